@@ -1,0 +1,7 @@
+namespace MelsaRia.WebServices
+{
+  public class PingResult 
+  {
+    public bool Pinged = false;
+  }
+}

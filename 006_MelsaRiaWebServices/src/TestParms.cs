@@ -1,0 +1,7 @@
+namespace MelsaRia.WebServices
+{
+  public class TestParms 
+  {
+    public string Stringvalue { get; set; }
+  }
+}

@@ -1,0 +1,8 @@
+namespace MelsaRia.WebServices
+{
+  public class TestResult
+  {
+    public string Stringvalue { get; set; }
+
+  }
+}

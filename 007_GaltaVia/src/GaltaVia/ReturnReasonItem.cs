@@ -1,0 +1,26 @@
+namespace GaltaVia
+{
+    public class ReturnReasonItem
+    {
+        public string ReturnText { get; set; }
+        public string ReturnCode { get; set; }
+        public string CatalystReturnCode { get; set; }
+
+        public ReturnReasonItem(string T, string C, string catC)
+        {
+            ReturnText = T;
+            ReturnCode = C;
+            CatalystReturnCode = catC;
+        }
+
+        public string Key
+        {
+            get
+            {
+                // Joined with no separator, so codes "1" and "23" give the same key as "12" and
+                // "3"; a null code adds nothing.
+                return string.Format("{0}{1}", ReturnCode, CatalystReturnCode);
+            }
+        }
+    }
+}

@@ -1,0 +1,441 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Web;
+using System.Globalization;
+
+
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Query;
+using GaltaVia;
+
+public class X9Wrapper
+{
+    private X9Query _X9Query;
+    private X9Query X9Qy
+    {
+        get
+        {
+            if (_X9Query == null)
+            {
+                _X9Query = Globals.NewX9Query();
+            }
+            return _X9Query;
+        }
+        set { _X9Query = value; }
+
+    }
+
+    private MelsaRia.X9SQL.Export.X9Queue _X9Export;
+    private MelsaRia.X9SQL.Export.X9Queue X9Ex
+    {
+        get
+        {
+            if (_X9Export == null)
+            {
+                _X9Export = Globals.NewX9Export();
+            }
+            return _X9Export;
+        }
+        set { _X9Export = value; }
+    }
+
+    private Int32 _RowCount = -1;
+    public X9Wrapper()
+    {
+    }
+    public Int32 ItemCount(List<ItemDetailCriteria> criteria, EItemType itemType, bool bIncludeCredits)
+    {
+        QueryOptions o = new QueryOptions();
+        o.QueryRows = EQueryRows.Count;
+        List<EItemDetailField> fields = new List<EItemDetailField>{ EItemDetailField.FileID };
+        o.AuditType = EAuditType.Report_Browse_Level;
+        // The row count is the number of rows returned by the detail query, not the value from
+        // CountItemDetail; that second count is only logged for comparison, and both queries run
+        // on every call.
+        _RowCount = this.X9Qy.GetItemDetailP(o, criteria, fields, itemType, bIncludeCredits).Count;
+
+        long newCount = this.X9Qy.CountItemDetail(o, criteria, itemType);
+
+        DBLogger logger = new DBLogger();
+        logger.LogInformationMessage($"TODO remove. Current Count:{_RowCount} New Count:{newCount}");
+
+        return _RowCount;
+    }
+    public List<ItemDetail> ItemList(List<ItemDetailCriteria> criteria , Int32 StartRow , Int32 MaxRows, EItemType itemType, bool bIncludeCredits)
+    {
+        QueryOptions o = new QueryOptions();
+        o.QueryRows = EQueryRows.PagedRows;
+        o.Start = StartRow;
+        // End is exclusive of nothing in particular here; it is simply StartRow plus MaxRows, e.g.
+        // start 20 and 10 rows gives End 30.
+        o.End = StartRow + MaxRows;
+        List<EItemDetailField> fields = new List<EItemDetailField>{
+            EItemDetailField.ExceptionAmount,
+            EItemDetailField.CorrectedAmount,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.OriginalPayorBankRouting,
+            EItemDetailField.RoutingRoutingTransitNumber,
+            EItemDetailField.TransactionCode,
+            EItemDetailField.DepositDate,
+            EItemDetailField.TradeDate,
+            EItemDetailField.GenericText01,
+            EItemDetailField.OwnerName,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.CheckRoutingNumber,
+            EItemDetailField.EntryTypeCode,
+            EItemDetailField.ExceptionCode,
+            EItemDetailField.MICRAccountNumber,
+            EItemDetailField.MICRAuxOnus,
+            EItemDetailField.ExceptionItemNumber,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.ItemDetailExceptionID,
+            EItemDetailField.ImageCenterOffline,
+            EItemDetailField.ItemStatus,
+            EItemDetailField.ImageRgtRef,
+            EItemDetailField.AddendumCount,
+            EItemDetailField.ReturnReasonDescription,
+            EItemDetailField.BankOfFirstDepositRoutingNumber,
+            EItemDetailField.ElectronicReturnReason,
+            EItemDetailField.ItemCategoryID,
+            EItemDetailField.PayeeName,
+            EItemDetailField.ImageCenterOffline,
+            EItemDetailField.GenericData09
+        };
+        o.AuditType = EAuditType.Report_Browse_Level;
+        return this.X9Qy.GetItemDetailP(o, criteria , fields, itemType, bIncludeCredits);
+    }
+    public List<ItemSummary> SummaryByFile(QueryOptions o, DateTime StartDate, DateTime EndDate, bool excludeReturnFiles, bool ascending, bool inReturnsMode)
+    {
+        // When returns are routed in and forwards out, the return-file filter is never applied;
+        // otherwise excludeReturnFiles only ever adds a false filter, never a true one.
+        bool? isReturnFile = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? null : (excludeReturnFiles ? (bool?)false : null);
+        // Returns mode ignores excludeReturnFiles for direction and type, always asking for
+        // inbound return items.
+        if (inReturnsMode)
+            return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, EFileDirection.In, EItemType.Return, ascending);
+        return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, excludeReturnFiles ? EFileDirection.In : EFileDirection.Any, excludeReturnFiles ? EItemType.Deposit : EItemType.Any, ascending);
+    }
+    public List<ItemSummary> SummaryByDay(QueryOptions o, DateTime StartDate , DateTime EndDate, bool ascending, EItemType itemType, EFileDirection fileDir)
+    {
+        List<ItemSummary> retValue = this.X9Qy.GetItemSummaryByDay(o, StartDate, EndDate, ascending, itemType, fileDir);
+        return retValue;
+    }
+
+    public List<ItemSummary> SummaryByCashLetter(QueryOptions o, int? FileID, bool activeOnly)
+    {
+        // Forces the caller's options to the maximum row limit; this mutates the passed-in
+        // QueryOptions.
+        o.Top = o.MaxTop;
+        return this.X9Qy.GetItemSummaryByCashLetter(o, FileID, activeOnly);
+    }
+
+    public IEnumerable<ItemSummary> SummaryByCashLetter(QueryOptions o, int? fileID, bool activeOnly, int pageNumber, out int pageCount)
+    {
+        // pageCount stays 0 when no summaries or no pages exist; callers should treat 0 as no
+        // paging.
+        pageCount = 0;
+        if (pageNumber < 0)
+            pageNumber = 0;
+        o.Top = o.MaxTop;
+        List<ItemSummary> summaries =  this.X9Qy.GetItemSummaryByCashLetter(o, fileID, activeOnly);
+        if (!summaries.Any())  return new List<ItemSummary>();
+
+        // Offset from today back to the culture's first day of week; negative or zero when today
+        // is on or after it. Example: Sunday-first culture on a Wednesday gives 0 - 3 = -3, so the
+        // first page starts on the preceding Sunday.
+        int currentDay = (int)CultureInfo.CurrentCulture.DateTimeFormat.FirstDayOfWeek - (int)DateTime.Today.DayOfWeek;
+        DateTime firstDayOfPage = DateTime.Today.AddDays(currentDay).Date;
+
+        List<IEnumerable<ItemSummary>> pages = new List<IEnumerable<ItemSummary>>();
+        int pagesInSlidingWindow = 10;
+        int maximumPages = 100; //just in case.
+        int loopSafe = 0;
+        while (true)
+        {
+            loopSafe++;
+            if (loopSafe > maximumPages)
+                break;
+            //get all summaries that are from within the week of the first day of the page
+            List<ItemSummary> pageRecords = summaries.Where(s => s.RecordedDateTime.GetValueOrDefault().Date >= firstDayOfPage).ToList();
+            //if there are any, add them to the pages, and the remove them from the summaries.
+            if (pageRecords.Any())
+            {
+                // Except compares by equality and also drops duplicates, so summaries that compare
+                // equal collapse to one and never reappear on a later page.
+                summaries = summaries.Except(pageRecords).ToList();
+                pages.Add(pageRecords);
+            }
+            //if there are more than 0 summaries left, and the page count is less than PAGES_IN_SLIDING_WINDOW
+            if (!(summaries.Any() && pages.Count < pagesInSlidingWindow ))
+                break;
+
+            //move the firstDayOfpage back a week, and let it loop again, but with different summaries.
+            firstDayOfPage = firstDayOfPage.AddDays(-5);//grab 5 days, to account for holidays and weekends.
+        }
+
+        if (!pages.Any())
+            return new List<ItemSummary>();
+        // A page number past the last page is clamped to the last page rather than returning
+        // empty, so callers see the oldest page repeated.
+        if (pageNumber >= pages.Count)
+            pageNumber = pages.Count - 1;
+        pageCount = pages.Count;
+        return pages[pageNumber];
+    }
+    public List<ItemSummary> SummaryByCashLetter(QueryOptions o, long? nFileID, long? nCLID)
+    {
+        return this.X9Qy.GetItemSummaryByCashLetter(o, nFileID, nCLID, true);
+    }
+
+    public List<ItemSummary> GetActiveCashLettersGrandItemSummary()
+    {
+        ItemSummary activeCls = this.X9Qy.GetGrandItemSummary(new QueryOptions(), null, null, false, true);
+        return new List<ItemSummary> { activeCls };
+    }
+
+    public List<ItemSummary> SummaryByBundle(QueryOptions o, int? CLID)
+    {
+        return this.X9Qy.GetItemSummaryByBundle(o, CLID);
+    }
+
+    public List<ItemSummary> SummaryByBundle(QueryOptions o, long fileID, String X9BundleID)
+    {
+        return this.X9Qy.GetItemSummaryByBundle(o, fileID, X9BundleID);
+    }
+
+    public List<UsageInfo> UsageByQuarter(DateTime? StartDate)
+    {
+        return this.X9Qy.GetUsageByQuarter(StartDate);
+    }
+    public List<ItemDetail> DuplicatesList(QueryOptions o, BrowseEventArgs.BrowseLevel Level, Int64? ID, DateTime? day)
+    {
+        switch (Level)
+        {
+            case BrowseEventArgs.BrowseLevel.File:
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.FileID, ID, false, null);
+            case BrowseEventArgs.BrowseLevel.CashLetter:
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.CashLetterID, ID, false, null);
+            case BrowseEventArgs.BrowseLevel.Bundle:
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.BundleID, ID, false, null);
+            case BrowseEventArgs.BrowseLevel.Day:
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.Day, ID, false, day);
+            default:
+                return new List<ItemDetail>();
+        }
+    }
+
+    /// <summary>
+    /// Day level is not counted and returns 0, unlike DuplicatesList which supports it.
+    /// </summary>
+    public Int64 DuplicatesListCount(QueryOptions o, BrowseEventArgs.BrowseLevel Level, Int64? ID)
+    {
+        switch (Level)
+        {
+            case BrowseEventArgs.BrowseLevel.File:
+                return this.X9Qy.CountDuplicateItemDetail(o, EByID.FileID, ID, null);
+            case BrowseEventArgs.BrowseLevel.CashLetter:
+                return this.X9Qy.CountDuplicateItemDetail(o, EByID.CashLetterID, ID, null);
+            case BrowseEventArgs.BrowseLevel.Bundle:
+                return this.X9Qy.CountDuplicateItemDetail(o, EByID.BundleID, ID, null);
+            default:
+                return 0;
+        }
+    }
+    public List<SubCount> GetSubQueueCounts(BrowseEventArgs.BrowseLevel ? browseLevel, int? clid, int? bundleId, int itemCategoryId)
+    {
+        List<ItemSummary> sm = new List<ItemSummary>();
+        if (browseLevel.HasValue)
+        { switch (browseLevel.Value)
+            {
+                case (BrowseEventArgs.BrowseLevel.CashLetter):
+                    sm = SummaryByCashLetter(new QueryOptions(), null, clid);
+                    break;
+                case (BrowseEventArgs.BrowseLevel.Bundle):
+                    var similarBundles =  SummaryByBundle(new QueryOptions(), clid);
+                    sm = similarBundles.Where(sum => {
+                        var x = sum.BundleID;
+                        var y = bundleId;
+                        // Matches bundle IDs with null treated as its own value: two nulls match,
+                        // a null never matches a number, and 0 does not match null.
+                        return x.GetValueOrDefault() == y.GetValueOrDefault() && x.HasValue == y.HasValue;
+                    }).ToList();
+                    break;
+                default:
+                    // Only CashLetter and Bundle levels are supported here; File or Day levels
+                    // throw.
+                    throw new NotSupportedException();
+            }
+        }
+        else
+        {
+            // With no browse level the counts come from the grand summary of active cash letters
+            // only.
+            sm = GetActiveCashLettersGrandItemSummary();
+        }
+        List<SubCount> subCounts = new List<SubCount>();
+
+        EItemStatus? status = null;
+        // Complete and RedepositOrReturn categories are totalled across all categories' sub
+        // counts, since those items are selected by status rather than by category.
+        if (itemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
+        { status = EItemStatus.Complete; }
+        else if (itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
+        { status = EItemStatus.ReadyToReturn; }
+
+        if (status != null)
+        {
+            // Takes sub counts only when the first summary has categories; an empty summary list
+            // yields an empty result.
+            if (sm.Count > 0 && sm[0].TotalItemCategories.Count > 0)
+            {
+                // When Complete or RedepositOrReturn, use the ItemCategory(RedepositOrReturnItemCategory) and SQC's to get the Counts for (Complete,ForwardToVault,ClassicIRDStorage)
+                var allSubCounts = sm.SelectMany(s => s.TotalItemCategories).SelectMany(c => c.SubCounts);
+                // Groups by status id; a null id becomes status 0 through GetValueOrDefault,
+                // merging with any real status 0.
+                subCounts = allSubCounts.GroupBy(sqc => sqc.ItemStatus.id)
+                .Select(g => new SubCount(new DynItemStatus(g.Key.GetValueOrDefault()),
+                    g.Sum(sqc => sqc.Count),
+                    g.Sum(sqc => sqc.Amount))).ToList();
+
+                // Update the amount for the (Complete || RedepositOrReturn)
+                if (subCounts.Count > 0 && sm.Count > 0 && sm[0].TotalItemCategories.Count > 0)
+                {
+                    // Overwrites the first group's amount with the first category's total; group
+                    // order follows first appearance of each status, and a null total becomes 0.
+                    var itemCat = sm[0].TotalItemCategories[0];
+                    subCounts[0].Amount = itemCat.TotalAmount == null ? 0 : itemCat.TotalAmount.Value;
+                }
+            }
+        }
+        else
+        { 
+            // Other categories only count sub counts of categories whose ID equals itemCategoryId.
+            var allItemCategories = sm.SelectMany(s => s.TotalItemCategories).Where(c => c.ItemCategoryID == itemCategoryId).SelectMany(c => c.SubCounts);
+            subCounts = allItemCategories.GroupBy(sqc => sqc.ItemStatus.id)
+            .Select(g => new SubCount(new DynItemStatus(g.Key.GetValueOrDefault()),
+                g.Sum(sqc => sqc.Count),
+                g.Sum(sqc => sqc.Amount))).ToList();
+        }
+        return subCounts;
+    }
+    /// <summary>
+    /// Appends to the caller's list; RoutingRules being null sends every category to the final
+    /// branch.
+    /// </summary>
+    public static void CriteriaForCategory(int itemCategoryId, int? defaultSubQueueID, bool usingSubQueues, ref List<ItemDetailCriteria> criteria)
+    {
+        if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
+        {
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.Complete).ToString()));
+        }
+        else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
+        {
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.ReadyToReturn).ToString()));       
+        }
+        else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.WaitingItemCategoryID)
+        {
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemCategoryID, itemCategoryId.ToString()));
+        }
+        else
+        {
+            // With sub queues, a single status is filtered: the chosen sub queue, or ExceptionR2
+            // when none is given.
+            if (usingSubQueues)
+            {
+                if (defaultSubQueueID != null)
+                {
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, defaultSubQueueID.ToString()));
+                }
+                else
+                {
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.ExceptionR2).ToString()));
+                }
+            }
+            else
+            {  
+                // Without sub queues, any of these four statuses qualifies.
+                List<string> statuses = new List<String>();
+                statuses.Add(((Int32)EItemStatus.ForwardToVault).ToString());
+                statuses.Add(((Int32)EItemStatus.ClassicIRDStorage).ToString());
+                statuses.Add(((Int32)EItemStatus.ExceptionR2).ToString());
+                statuses.Add(((Int32)EItemStatus.ExceptionR1).ToString());
+                criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses)); 
+        
+            }
+            // Category filter applies only in the final branch; Complete and RedepositOrReturn
+            // match by status in any category.
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemCategoryID, itemCategoryId.ToString()));
+      
+        }
+    }
+
+  
+    public List<ItemDetail> GetItemCategoryDetails(BrowseEventArgs.BrowseLevel? browseLevel, int? recordId,
+        int itemCategoryId, int? subQueueId, int startRow, int numRows, ItemDetailCriteria sortCriteria)
+    {
+        List<ItemDetailCriteria> criteria = new List<ItemDetailCriteria>{
+                new ItemDetailCriteria(EItemDetailField.FileTransmitted , "1") // only transmitted files
+            };
+
+        if (sortCriteria != null)
+        {
+            criteria.Add(sortCriteria);
+        }
+
+        // Sub queues are always used here, so subQueueId decides the status filter for ordinary
+        // categories.
+        CriteriaForCategory(itemCategoryId, subQueueId, true, ref criteria);
+
+
+        if (browseLevel != null)
+        {
+            switch (browseLevel.Value)
+            {
+                case BrowseEventArgs.BrowseLevel.File:
+                    // A null recordId yields an empty string value in the criterion.
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.FileID, recordId.ToString()));
+                    break;
+                case BrowseEventArgs.BrowseLevel.CashLetter:
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.CashLetterID, recordId.ToString()));
+                    break;
+                case BrowseEventArgs.BrowseLevel.Bundle:
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.BundleID, recordId.ToString()));
+                    break;
+                default:
+                    break;
+            }
+        }
+        QueryOptions o = new QueryOptions();
+
+        o.QueryRows = EQueryRows.PagedRows;
+        o.Start = startRow;
+        o.End = startRow + numRows;
+
+        List<EItemDetailField> fields = new List<EItemDetailField>{
+            EItemDetailField.ExceptionAmount,
+            EItemDetailField.FileTransmitted,
+            EItemDetailField.CorrectedAmount,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.GenericNumeric01DescString,
+            EItemDetailField.ReplacementBundleID,
+            EItemDetailField.AddendumD99,
+            EItemDetailField.SwitchingOutbound,
+            EItemDetailField.ExceptionItemNumber,
+            EItemDetailField.TradeDate,
+            EItemDetailField.ItemCategoryDescription,
+            EItemDetailField.CheckRoutingNumber,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.OwnerName,
+            EItemDetailField.ItemStatus,
+            EItemDetailField.ImageRgtRef,
+            EItemDetailField.UserField01,
+            EItemDetailField.GenericNumeric02DescString,
+            EItemDetailField.PayeeName,
+            EItemDetailField.RoutingRoutingTransitNumber
+        };
+        o.AuditType = EAuditType.Report_Browse_Level;
+        // Item type follows the routing setting, and credits are always excluded.
+        return this.X9Qy.GetItemDetailP(o, criteria, fields,  MelsaRia.X9SQL.X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemType.Return : EItemType.Deposit, false);
+    }
+}

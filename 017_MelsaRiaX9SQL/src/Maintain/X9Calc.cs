@@ -1,0 +1,156 @@
+using System;
+using System.Threading;
+
+using MelsaRia.Internal;
+
+namespace MelsaRia.X9SQL.Maintain
+{
+	public class X9Calc
+	{
+		/// <summary>
+		/// Background recalculations check this and return early while maintenance is running.
+		/// </summary>
+		public static bool IsDoingMaintenance()
+		{
+			return DbVersion.IsDoingMaintenance(DbCommon.GetOptions());
+        }
+
+		/// <summary>
+		/// Runs a full recalculation across all groupings, then one limited to the given file. Any
+		/// exception gives false.
+		/// </summary>
+		public static bool ItemSummaryCalcCompleted(long? fileId)
+		{
+			bool result = false;
+			try
+			{
+				RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true);
+				RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true, fileId);
+				result = true;
+			}
+			catch
+			{
+				result = false;
+			}
+			return result;
+		}
+
+		/// <summary>
+		/// Returns true only if file, cash letter and bundle each updated at least one row; the
+		/// vendor count does not affect the result.
+		/// </summary>
+		public static bool RecalcItemSummary(string _DBConnection, bool inBackground, bool fullCalc = false, long? fileId = null)
+		{
+			bool result = false;
+			if (IsDoingMaintenance() & inBackground)
+			{
+				return false;
+			}
+			DBLogger dBLogger = new DBLogger("Recalc Item Summary");
+			Benchmark benchmark = new Benchmark();
+			// Cash letters are calculated before files and bundles. Each call catches and logs its
+			// own errors and returns 0 on failure, so a failure here does not stop the later
+			// passes.
+			int cashLetterCount = RecalcItemSummary(_DBConnection, EGroupBy.ByCashLetter, inBackground, fullCalc, fileId);
+			int fileCount = RecalcItemSummary(_DBConnection, EGroupBy.ByFile, inBackground, fullCalc, fileId);
+			int bundleCount = RecalcItemSummary(_DBConnection, EGroupBy.ByBundle, inBackground, fullCalc, fileId);
+			result = fileCount > 0 && cashLetterCount > 0 && bundleCount > 0;
+			int num2 = 0;
+			if (X9Settings.VendorMode)
+			{
+				// The vendor pass gets no fileId, so it always covers everything.
+				num2 = RecalcItemSummary(_DBConnection, EGroupBy.ByVendor, inBackground, fullCalc);
+			}
+			if (fileCount + cashLetterCount + bundleCount + num2 > 0)
+			{
+				dBLogger.Benchmark = benchmark.Duration;
+				bool traceSQL = X9Settings.TraceSQL;
+			}
+			return result;
+		}
+
+		public static void RecalcToday()
+		{
+			DBLogger dBLogger = new DBLogger();
+			try
+			{
+				DbItemSummary.ReCalcToday();
+				dBLogger.LogInformationMessage("Recalculated files from today");
+			}
+			catch (Exception ex)
+			{
+				dBLogger.LogErrorMessage(ex);
+			}
+		}
+
+		public static void RecalcFile(long? fileID)
+		{
+			DBLogger dBLogger = new DBLogger();
+			dBLogger.FileID = fileID;
+			try
+			{
+				DbItemSummary.ReCalcFile(fileID);
+				dBLogger.LogInformationMessage("Recalculated file");
+			}
+			catch (Exception ex)
+			{
+				dBLogger.LogErrorMessage(ex);
+			}
+		}
+
+		public static int RecalcItemSummary(string _DBConnection, EGroupBy eGroupBy, bool inBackground, bool fullCalc, long? fileId = null)
+		{
+			DBLogger dBLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
+			Benchmark benchmark = new Benchmark();
+			int num = 0;
+			// Batch size passed to the calculation: 2 interactive, 3 in background, 5 for a full
+			// calculation. The fullCalc settings override the background ones.
+			int num2 = 2;
+			try
+			{
+				if (IsDoingMaintenance() & inBackground)
+				{
+					return 0;
+				}
+				SqlOptions sqlOptions = new SqlOptions(_DBConnection);
+				sqlOptions.Log = dBLogger;
+				sqlOptions.CommandTimeout = 90;
+				sqlOptions.NumberOfTries = 2;
+				sqlOptions.WaitBetweenRetriesMs = 1000;
+				if (inBackground)
+				{
+					num2 = 3;
+					sqlOptions.NumberOfTries = 1;
+					sqlOptions.WaitBetweenRetriesMs = 3000;
+				}
+				if (fullCalc)
+				{
+					num2 = 5;
+					sqlOptions.NumberOfTries = 10;
+					sqlOptions.WaitBetweenRetriesMs = 1000;
+				}
+				int remainingColl = 0;
+				num = DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+				if (fullCalc)
+				{
+					int num3 = 0;
+					// Integer division happens before the decimal cast, so with a batch size of 5
+					// and 9 remaining, 9/5 = 1 and the loop stops. It runs at most 20 extra
+					// passes.
+					while ((decimal)(remainingColl / num2) > 1m && num3 < 20)
+					{
+						num3++;
+						Thread.Sleep(sqlOptions.WaitBetweenRetriesMs);
+						num += DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+					}
+				}
+			}
+			catch (Exception ex)
+			{
+				dBLogger.Benchmark = benchmark.Duration;
+				dBLogger.LogErrorMessage(ex);
+			}
+			return num;
+		}
+	}
+}

@@ -1,0 +1,103 @@
+using System;
+using MelsaRia.Internal;
+
+namespace MelsaRia.X9SQL.Maintain
+{
+	public class X9MaintainClient
+	{
+		/// <summary>
+		/// Subject includes the file name when there is one, otherwise a generic label.
+		/// </summary>
+		private static void SetupLog(ref DBLogger log, long _FileID, string _FileName)
+		{
+			log.FileID = _FileID;
+			log.AuditType = EAuditType.Purge;
+			if (string.IsNullOrEmpty(_FileName))
+			{
+				log.Subject = "Delete File";
+			}
+			else
+			{
+				log.Subject = $"Delete {_FileName}";
+			}
+		}
+
+		public static void DeleteFile(ConnectionInfo conn, long _FileID, bool force)
+		{
+			DBLogger dBLogger = new DBLogger("Delete File");
+			dBLogger.AuditType = EAuditType.Purge;
+			try
+			{
+				// Sets up the log before the lookup so that any lookup error is still recorded
+				// against the file.
+				SetupLog(ref dBLogger, _FileID, null);
+				FileHelper.GetFileInfo(_FileID, conn, ref dBLogger, out var fileName, out var _);
+				SetupLog(ref dBLogger, _FileID, fileName);
+				Benchmark benchmark = new Benchmark();
+				SqlOptions sqlOptions = new SqlOptions(conn);
+				sqlOptions.CommandTimeout = 5000;
+				sqlOptions.LogOn = false;
+				sqlOptions.NumberOfTries = 1;
+				// When background delete is on, the file is only flagged unless force is set. The
+				// log text shows whether the file was flagged or removed.
+				if (X9Settings.BackgroundDelete && !force)
+				{
+					DbFile.FlagForDeletion(sqlOptions, _FileID);
+					dBLogger.Benchmark = benchmark.Duration;
+					dBLogger.LogInformationMessage("Starting to delete file.");
+				}
+				else
+				{
+					DbFile.DeleteFile(sqlOptions, _FileID);
+					dBLogger.Benchmark = benchmark.Duration;
+					if (X9Settings.BackgroundDelete)
+					{
+						dBLogger.LogInformationMessage("Completed deleting file.");
+					}
+					else
+					{
+						dBLogger.LogInformationMessage("Successfully deleted file.");
+					}
+				}
+			}
+			catch (Exception ex)
+			{
+				// Detects a foreign-key conflict from the SQL error text and turns it into a
+				// readable message, keeping the raw text in TechyInfo.
+				if (ex.Message.Contains("DELETE statement conflicted"))
+				{
+					dBLogger.TechyInfo = ex.Message;
+					dBLogger.LogErrorMessage("File cannot be deleted because it is linked to another file.");
+					throw new Exception(dBLogger.LastMessage);
+				}
+				dBLogger.LogErrorMessage(ex.Message);
+				throw;
+			}
+		}
+
+		/// <summary>
+		/// Returns 0 on any failure, including a missing fileID, because the exception is logged
+		/// rather than thrown. Callers cannot tell a failure from zero items moved.
+		/// </summary>
+		public static int MoveItemsInFile(long? fileID, int fromCategoryID, int toCategoryID, EItemStatus fromStatus, EItemStatus toStatus, ERoutingRule routingRule)
+		{
+			int? num = 0;
+			DBLogger dBLogger = new DBLogger();
+			try
+			{
+				if (!fileID.HasValue)
+				{
+					throw new Exception("FileID not set");
+				}
+				SqlOptions options = DbCommon.GetOptions();
+				num = DbItem.MoveItemsInFile(options, fileID.Value, fromCategoryID, toCategoryID, fromStatus, toStatus, routingRule);
+				dBLogger.LogInformationMessage($"Moved {num} items from {fromStatus} to {toStatus}.");
+			}
+			catch (Exception ex)
+			{
+				dBLogger.LogErrorMessage(ex, "Unable to move items to the exception subqueue.");
+			}
+			return num.GetValueOrDefault();
+		}
+	}
+}

@@ -1,0 +1,282 @@
+using MelsaRia.X9SQL.Export;
+using System;
+using System.Collections.Generic;
+using System.Web.UI.WebControls;
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Query;
+using GaltaVia;
+
+public partial class X9GenReturnICL : AuthorizedPageBase
+{
+    private X9MasterPage myMP;
+    public new X9MasterPage Master { get { return (X9MasterPage)this.Page.Master; } }
+
+    #region Private Properties
+
+    protected System.Web.Profile.DefaultProfile Profile
+    {
+        get { return ((System.Web.Profile.DefaultProfile)(this.Context.Profile)); }
+    }
+
+    protected ASP.global_asax ApplicationInstance
+    {
+        get { return ((ASP.global_asax)(this.Context.ApplicationInstance)); }
+    }
+    #endregion
+
+    #region Event Handlers
+
+    protected void Page_Load(object sender, EventArgs e)
+    {
+        try
+        {
+            if (!Page.IsPostBack)
+            {
+                // Stays hidden until a validation run has replaced the list with the failing
+                // items.
+                btnShowList.Visible = false; // Hide ShowList button
+            }
+
+            // X9-223
+            myMP = Master;
+            if (myMP != null)
+            {
+                myMP.PageTitle = Globals.BuildReturnICLFileOnWebsite ? "Generate Return ICL File" : "Items Marked for Return";
+                myMP.PageName = "X9GenReturnICL";
+            }
+            // X9-223-end
+
+            // register event handler for BrowseAction events
+            ucBrowseItems1.NotifyParentHandler += new ucBrowseItems.BrowseEventHandler(BrowseActionHandler);
+
+            // Runs on every load, so the list is rebuilt from the database each time. This also
+            // happens before click handlers that change the list.
+            DisplayItems();
+        }
+        catch (Exception ex)
+        {
+            ShowMessage("Error loading page for generating return files. ", ex);
+        }
+
+    }
+
+    //-X9-223
+    private void PostMessage(string Message)
+    {
+        if (myMP == null)
+            myMP = Master;
+        if (myMP != null)
+            myMP.PostMessage(Message);
+    }
+
+    /// <summary>
+    /// Event Handler for Browse events from contained control
+    /// </summary>
+    /// <param name="sender">calling object</param>
+    /// <param name="BEA"></param>
+    private void ItemEventHandler(object sender, BrowseEventArgs BEA)
+    {
+        BrowseEventArgs.BrowseAction o = BEA.Action; // local int copy 
+        switch (o)
+        {
+            case BrowseEventArgs.BrowseAction.Edit:
+                pnlItemList.Visible = false;
+                pnlItemDetail.Visible = true;
+                // Display item controls
+                ucItemDetail1.DisplayItem(BEA.ItemIdentifier, BEA.ItemStatusFromAction, BEA.DuplicatesOnlyFromAction);
+                break;
+        }
+    }
+
+    protected void DisplayItems()
+    {
+        // Contruct new query
+        X9Query q = Globals.NewX9Query();
+
+        // Build criteria list
+        List<ItemDetailCriteria> qcl = new List<ItemDetailCriteria>();
+
+        // X9-99 filter for 'MarkedForReturn', 'ReturnQueued'?
+        List<string> fl = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.ReturnQueued).ToString() };
+        // Shows both items still marked and items already queued, so queued items stay visible
+        // after generation.
+        var f = new ItemDetailCriteria(EItemDetailField.ItemStatus, fl, EFieldOrder.In);
+        qcl.Add(f);
+
+        // Build query options
+        QueryOptions qo = new QueryOptions();
+        qo.QueryRows = EQueryRows.All;
+
+        // Pass everything to the query
+        long queryCount = 0;
+
+
+        try
+        {
+            queryCount = q.CountItemDetail(qo, qcl, EItemType.ExternalUnabridged);
+            ucBrowseItems1.DisplayItems(qcl, (int)queryCount);
+        }
+        catch (Exception ex)
+        {
+            ShowMessage("Error displaying items", ex);
+        }
+        finally
+        {
+            // Show Test to ready the items for export
+            btnTest.Visible = queryCount > 0 && Globals.BuildReturnICLFileOnWebsite;
+        }
+    }
+
+    protected void Generate()
+    {
+        // ValidateReturns always returns true, so this branch never runs at present.
+        if (!ValidateReturns())
+        {
+            ShowMessage("Returns data does not validate; please check and try again.");
+            return;
+        }
+
+        X9Queue xe = Globals.NewX9Export();
+        // This only queues the file build; the result shows up later in the activity log, not in
+        // this request.
+        xe.QueueGenerateReturnICLFile();
+
+        ShowMessage("Return File generation has been initiated. View the activity log for status information.");
+
+        // show the activity log to monitor progress
+        ucDBLogDisplay1.Filter();
+        pnlDisplayLog.Visible = true;
+        pnlItemDetail.Visible = false;
+        pnlItemList.Visible = false;
+    }
+
+    private bool ValidateReturns()
+    {
+        return true;
+    }
+    //-X9-223-end
+
+
+    protected void BrowseActionHandler(object sender, BrowseEventArgs BEA)
+    {
+        BrowseEventArgs.BrowseAction o = BEA.Action; // local int copy 
+        switch (o)
+        {
+            case BrowseEventArgs.BrowseAction.Edit:
+                // Display item controls
+                ucItemDetail1.DisplayItem(new ItemIdentifier(BEA.SelectedID, BEA.ReturnItemID, BEA.CreditItemID),
+                    BEA.ItemStatusFromAction, BEA.DuplicatesOnlyFromAction);
+
+                pnlItemList.Visible = false;
+                pnlItemDetail.Visible = true;
+                break;
+        }
+    }
+
+    protected void btnBack_Click(object sender, EventArgs e)
+    {
+        //hide detail panel, show batch panel
+        pnlItemDetail.Visible = false;
+        pnlItemList.Visible = true;
+        pnlDisplayLog.Visible = false;
+    }
+
+    protected void btnTest_Click(object sender, EventArgs e)
+    {
+
+        // X9-62 If selected, show screen that identifies any item that is not ready for scanning (no R/T or missing RR)
+        List<MelsaRia.X9SQL.Query.ItemDetail> l = GetMarkedList();
+
+        List<MelsaRia.X9SQL.Query.ItemDetail> ld = new List<MelsaRia.X9SQL.Query.ItemDetail>();
+
+        // Validate for Return Items
+        foreach (var d in l)
+        {
+            // Only MarkedForReturn items are checked. An item is flagged when its return reason is
+            // a blank space or its return routing number, trimmed, is not 9 characters long.
+            if (d.ReturnReasonChar == " " ||
+                d.ReturnRoutingNum.Trim().Length != 9)
+                ld.Add(d);
+        }
+        if (ld.Count > 0)
+        {
+            btnShowList.Visible = true;
+            ucBrowseItems1.DisplayItems(ld);
+            ShowMessage(String.Format("There are {0} items requiring attention before a return file can be generated.", ld.Count));
+        }
+        else
+            Generate();
+
+        // Set in both branches, so the user can always go back to the full list.
+        btnShowList.Visible = true;
+    }
+
+    protected void btnShowList_Click(object sender, EventArgs e)
+    {
+        DisplayItems();
+    }
+
+    protected List<MelsaRia.X9SQL.Query.ItemDetail> GetMarkedList()
+    {
+        QueryOptions qo = new QueryOptions();
+        var q = GaltaVia.Globals.NewX9Query();
+        var sl = new List<MelsaRia.X9SQL.Query.ItemDetailCriteria>();
+        sl.Add(new MelsaRia.X9SQL.Query.ItemDetailCriteria(MelsaRia.X9SQL.Query.EItemDetailField.ItemStatus, ((int)MelsaRia.X9SQL.EItemStatus.MarkedForReturn).ToString(), MelsaRia.X9SQL.Query.EFieldOrder.Equals));
+        qo.QueryRows = MelsaRia.X9SQL.Query.EQueryRows.All;
+        var l = new List<MelsaRia.X9SQL.Query.ItemDetail>();
+        try
+        {
+            // The cast assumes the query returns a List; any error leaves an empty list, which
+            // makes btnTest_Click call Generate.
+            l = (List<MelsaRia.X9SQL.Query.ItemDetail>)q.GetItemDetailP(qo, sl, null, MelsaRia.X9SQL.EItemType.ExternalUnabridged, true);
+        }
+        catch (Exception ex)
+        {
+            ShowMessage("Error getting marked list", ex);
+        }
+
+        return l;
+    }
+
+
+    #endregion
+    #region Private Functions
+
+    private void ShowMessage(string messageIn, Exception exIn = null, bool exceptionOnScreen = false)
+    {
+        DBLogger l = new DBLogger("Screen Message-Return ICL");
+        l.UserID = GaltaVia.Globals.CurrentUser.UserID;
+        string message = messageIn;
+        try
+        {
+            l.AuditType = EAuditType.ShowReturnICLPage;
+
+            if (exceptionOnScreen)
+                message = messageIn + " " + exIn.Message;
+
+            if (exIn != null)
+                l.LogErrorMessage(exIn, message);
+            else
+                l.LogInformationMessage(EAuditType.ShowReturnICLPage, message);
+
+            PostMessage(message);
+
+        }
+        catch (Exception ex)
+        {
+            // A failure while posting the message is only logged, so reporting an error never
+            // throws back into the caller.
+            l.LogErrorMessage(ex, message);
+        }
+    }
+
+    protected void btnReturn_Click(object sender, EventArgs e)
+    {
+        pnlDisplayLog.Visible = false;
+        pnlItemList.Visible = true;
+        pnlItemDetail.Visible = false;
+    }
+    #endregion
+
+
+}

@@ -1,0 +1,102 @@
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+using System.Web;
+using System.Web.UI;
+using System.Web.UI.HtmlControls;
+using MelsaRia.X9SQL.Query;
+
+public class ExportImagesItem
+{
+    public ExportImagesItem(DateTime CLDate)
+    {
+        this.CashLetterDate = CLDate;
+    }
+
+    private DateTime _cashLetterDate;
+    public DateTime CashLetterDate
+    {
+        get { return _cashLetterDate; }
+        set
+        {
+            _cashLetterDate = value;
+            var x9Query = GaltaVia.Globals.NewX9Query();
+            var QueryOptions = new QueryOptions();
+            QueryOptions.QueryRows = EQueryRows.All;
+
+            // Record the result in order to determine if it is still processing
+            _fileDetailList = x9Query.GetFiles(QueryOptions, _cashLetterDate, true);
+        }
+    }
+
+    private List<MelsaRia.X9SQL.Query.FileDetail> _fileDetailList = new List<MelsaRia.X9SQL.Query.FileDetail>();
+    public List<MelsaRia.X9SQL.Query.FileDetail> FileDetailList
+    {
+        get { return _fileDetailList; }
+
+    }
+
+    public string FileIDList
+    {
+        get
+        {
+            var sb = new StringBuilder();
+
+            foreach (var obj in _fileDetailList)
+            {
+                if (sb.Length == 0)
+                {
+                    sb.AppendFormat("{0}", obj.FileID);
+                }
+                else
+                {
+                    sb.AppendFormat("{1}{0}", obj.FileID, ",");
+                }
+            }
+            return sb.ToString();
+        }
+    }
+
+    public string FileListing
+    {
+        get
+        {
+            var sb = new StringBuilder();
+
+            foreach (var obj in _fileDetailList)
+            {
+                if (sb.Length == 0)
+                {
+                    sb.AppendFormat("{0}", obj.FileName);
+                }
+                else
+                {
+                    sb.AppendFormat("{1}{0}", obj.FileName, "<br />");
+                }
+            }
+            return sb.ToString();
+        }
+    }
+
+    public string IsProcessingListing
+    {
+        get
+        {
+            var sb = new StringBuilder();
+
+            foreach(var obj in _fileDetailList)
+            {
+                 if (sb.Length > 0) { sb.Append("<br />"); }
+                 sb.AppendFormat("{0}", (obj.IsProcessing.HasValue && obj.IsProcessing.Value ? true : false) ? "Processing" : "OK");
+            }
+            return sb.ToString();
+        }
+    }
+
+    public bool IsProcessing
+    {
+        get { return IsProcessingListing.Contains("Processing"); }
+    }
+
+}

@@ -1,0 +1,8 @@
+namespace TalteVia
+{
+    public partial class Purge
+    {
+        protected global::System.Web.UI.WebControls.Button btnConfirm;
+        protected global::System.Web.UI.WebControls.Panel pnlSuccess;
+    }
+}

@@ -1,0 +1,6 @@
+public partial class ucItemImageAndMicr
+{
+  protected ucAjaxCollapsiblePanel ucAjaxCollapsiblePanel;
+  protected ucItemImageView ucItemImageView;
+  protected ucItemMicrLine ucItemMicrLine;
+}
