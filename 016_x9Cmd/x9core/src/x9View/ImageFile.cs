@@ -306,7 +306,7 @@ namespace x9View
             foreach (x9Item item in m_items)
             {
                 BaseRecord d = item.Detail;
-                if (d.Type == "25") d.SetNumber(13, item.Records.Count(r => r.Type == "26" || r.Type == "27" || r.Type == "28"));
+                if (d.Type == "25") d.SetNumber(12, item.Records.Count(r => r.Type == "26" || r.Type == "27" || r.Type == "28"));
                 if (d.Type == "31") d.SetNumber(6, item.Records.Count(r => string.CompareOrdinal(r.Type, "32") >= 0 && string.CompareOrdinal(r.Type, "35") <= 0));
             }
         }
@@ -348,7 +348,7 @@ namespace x9View
                 BaseRecord c;
                 if (o is x9Bundle && (c = o.Record("70")) != null)
                 {
-                    decimal micrValid = items.Where(i => i.Detail.Type == "25" && i.Detail[11].Text == "1").Sum(i => (decimal)i.Amount);
+                    decimal micrValid = items.Where(i => i.Detail.Type == "25" && i.Detail[10].Text == "1").Sum(i => (decimal)i.Amount);
                     yield return new Totals { Control = c, Fields = new[] { 1, 2, 3, 4 }, Values = new[] { items.Count, amount * 100, micrValid * 100, images(o) } };
                 }
                 else if (o is x9CashLetter && (c = o.Record("90")) != null)

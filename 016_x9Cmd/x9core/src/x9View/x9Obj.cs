@@ -112,7 +112,7 @@ namespace x9View
             {
                 switch (Detail.Type)
                 {
-                    case "25": return x9Amount.FromText(Detail[7].Text);
+                    case "25": return x9Amount.FromText(Detail[6].Text);
                     case "31": return x9Amount.FromText(Detail[4].Text);
                     case "61": return x9Amount.FromText(Detail[5].Text);
                 }
@@ -126,7 +126,7 @@ namespace x9View
             {
                 switch (Detail.Type)
                 {
-                    case "25": return Detail[8].Text.Trim();
+                    case "25": return Detail[7].Text.Trim();
                     case "31": return Detail[9].Text.Trim();
                     case "61": return Detail[6].Text.Trim();
                 }
