@@ -1271,11 +1271,10 @@ namespace x9View
             // Keep a ref to the ListView.
             analyzeLog = lv;
 
-            // The handle to the header control is returned. Mono has no User32.dll: there the
-            // header is not hooked and the column menu is not offered.
-            IntPtr hHeader;
-            try { hHeader = SendMessage(lv.Handle, LVM_GETHEADER, IntPtr.Zero, IntPtr.Zero); }
-            catch (DllNotFoundException) { return; }
+            // The handle to the header control is returned.
+            IntPtr hHeader = SendMessage(lv.Handle,
+                LVM_GETHEADER,
+                IntPtr.Zero, IntPtr.Zero);
 
             // Assign handle
             AssignHandle( hHeader );       
