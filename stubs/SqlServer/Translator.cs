@@ -1,0 +1,431 @@
+// Stands in for SQL Server's T-SQL parser: splits a batch into statements (IF/BEGIN/END blocks
+// included) and rewrites each statement for PostgreSQL. Only the T-SQL that the project's code and
+// Mono's LINQ to SQL send is handled: [brackets], dbo., N'', TOP (n), DELETE TOP, UPDATE/DELETE
+// with FROM/JOIN, CONVERT/CAST types, DATEADD/DATEDIFF/DATEPART, ISNULL, COUNT (int), SUM/AVG,
+// LIKE (case-insensitive), table hints, NEXT VALUE FOR, @@IDENTITY/@@ROWCOUNT and @variables.
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using System.Text;
+
+namespace SqlServerStandIn
+{
+    enum K { Word, Quoted, Str, Num, Var, Op }
+
+    sealed class Tok
+    {
+        public K Kind; public string Text;
+        public Tok(K k, string t) { Kind = k; Text = t; }
+        public bool Is(string w) => (Kind == K.Word) && string.Equals(Text, w, StringComparison.OrdinalIgnoreCase);
+        public bool IsOp(string o) => Kind == K.Op && Text == o;
+        public bool IsName => Kind == K.Word || Kind == K.Quoted;
+        public override string ToString() => Text;
+    }
+
+    sealed class Stmt
+    {
+        public List<Tok> T;                 // a simple statement, or the IF condition
+        public List<Stmt> Then, Else;       // IF / BEGIN...END block (Then only)
+        public bool IsIf, IsBlock;
+    }
+
+    static class Translator
+    {
+        // ---------------------------------------------------------------- tokenizer
+        public static List<Tok> Tokenize(string s)
+        {
+            var r = new List<Tok>(); int i = 0, n = s.Length;
+            while (i < n)
+            {
+                char c = s[i];
+                if (char.IsWhiteSpace(c)) { i++; continue; }
+                if (c == '-' && i + 1 < n && s[i + 1] == '-') { while (i < n && s[i] != '\n') i++; continue; }
+                if (c == '/' && i + 1 < n && s[i + 1] == '*')
+                {
+                    int depth = 0;
+                    do
+                    {
+                        if (s[i] == '/' && i + 1 < n && s[i + 1] == '*') { depth++; i += 2; }
+                        else if (s[i] == '*' && i + 1 < n && s[i + 1] == '/') { depth--; i += 2; }
+                        else i++;
+                    } while (i < n && depth > 0);
+                    continue;
+                }
+                if (c == '\'' || ((c == 'N' || c == 'n') && i + 1 < n && s[i + 1] == '\''))
+                {
+                    if (c != '\'') i++;
+                    var sb = new StringBuilder(); i++;
+                    while (i < n) { if (s[i] == '\'') { if (i + 1 < n && s[i + 1] == '\'') { sb.Append('\''); i += 2; continue; } i++; break; } sb.Append(s[i++]); }
+                    r.Add(new Tok(K.Str, sb.ToString())); continue;
+                }
+                if (c == '[' || c == '"')
+                {
+                    char close = c == '[' ? ']' : '"'; var sb = new StringBuilder(); i++;
+                    while (i < n) { if (s[i] == close) { if (i + 1 < n && s[i + 1] == close) { sb.Append(close); i += 2; continue; } i++; break; } sb.Append(s[i++]); }
+                    r.Add(new Tok(K.Quoted, sb.ToString())); continue;
+                }
+                if (c == '@')
+                {
+                    int st = i; i++; if (i < n && s[i] == '@') i++;
+                    while (i < n && (char.IsLetterOrDigit(s[i]) || s[i] == '_' || s[i] == '#' || s[i] == '$' || s[i] == '@')) i++;
+                    r.Add(new Tok(K.Var, s.Substring(st + 1, i - st - 1))); continue;
+                }
+                if (char.IsDigit(c) || (c == '.' && i + 1 < n && char.IsDigit(s[i + 1])))
+                {
+                    int st = i;
+                    if (c == '0' && i + 1 < n && (s[i + 1] == 'x' || s[i + 1] == 'X')) { i += 2; while (i < n && Uri.IsHexDigit(s[i])) i++; }
+                    else
+                    {
+                        while (i < n && (char.IsDigit(s[i]) || s[i] == '.')) i++;
+                        if (i < n && (s[i] == 'e' || s[i] == 'E') && i + 1 < n && (char.IsDigit(s[i + 1]) || s[i + 1] == '-' || s[i + 1] == '+')) { i += 2; while (i < n && char.IsDigit(s[i])) i++; }
+                    }
+                    r.Add(new Tok(K.Num, s.Substring(st, i - st))); continue;
+                }
+                if (char.IsLetter(c) || c == '_' || c == '#')
+                {
+                    int st = i;
+                    while (i < n && (char.IsLetterOrDigit(s[i]) || s[i] == '_' || s[i] == '#' || s[i] == '$' || s[i] == '@')) i++;
+                    r.Add(new Tok(K.Word, s.Substring(st, i - st))); continue;
+                }
+                if (i + 1 < n)
+                {
+                    string two = s.Substring(i, 2);
+                    if (two == "<=" || two == ">=" || two == "<>" || two == "!=" || two == "!<" || two == "!>" || two == "+=" || two == "-=" || two == "::")
+                    { r.Add(new Tok(K.Op, two == "!<" ? ">=" : two == "!>" ? "<=" : two)); i += 2; continue; }
+                }
+                r.Add(new Tok(K.Op, c.ToString())); i++;
+            }
+            return r;
+        }
+
+        // ---------------------------------------------------------------- statements
+        static readonly HashSet<string> StartWords = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "SELECT", "INSERT", "UPDATE", "DELETE", "IF", "ELSE", "BEGIN", "END", "DECLARE", "SET", "EXEC", "EXECUTE",
+          "RETURN", "WHILE", "COMMIT", "ROLLBACK", "TRUNCATE", "CREATE", "DROP", "ALTER", "PRINT", "RAISERROR", "MERGE", "SAVE" };
+
+        public static List<Stmt> Parse(List<Tok> t)
+        {
+            int i = 0; return ParseList(t, ref i, false);
+        }
+
+        static List<Stmt> ParseList(List<Tok> t, ref int i, bool untilEnd)
+        {
+            var list = new List<Stmt>();
+            while (i < t.Count)
+            {
+                if (t[i].IsOp(";")) { i++; continue; }
+                if (untilEnd && t[i].Is("END")) { i++; return list; }
+                list.Add(ParseOne(t, ref i));
+            }
+            return list;
+        }
+
+        static bool IsTran(List<Tok> t, int i) => i + 1 < t.Count && (t[i + 1].Is("TRAN") || t[i + 1].Is("TRANSACTION"));
+
+        static Stmt ParseOne(List<Tok> t, ref int i)
+        {
+            if (t[i].Is("IF"))
+            {
+                int st = ++i, depth = 0;
+                while (i < t.Count)
+                {
+                    if (t[i].IsOp("(")) depth++;
+                    else if (t[i].IsOp(")")) depth--;
+                    else if (depth == 0 && t[i].Kind == K.Word && StartWords.Contains(t[i].Text) && i > st) break;
+                    i++;
+                }
+                var s = new Stmt { IsIf = true, T = t.GetRange(st, i - st) };
+                s.Then = new List<Stmt> { ParseOne(t, ref i) };
+                while (i < t.Count && t[i].IsOp(";")) i++;
+                if (i < t.Count && t[i].Is("ELSE")) { i++; s.Else = new List<Stmt> { ParseOne(t, ref i) }; }
+                return s;
+            }
+            if (t[i].Is("BEGIN") && !IsTran(t, i))
+            {
+                i++;
+                return new Stmt { IsBlock = true, Then = ParseList(t, ref i, true) };
+            }
+            int start = i, d = 0, caseDepth = 0;
+            string first = t[i].Text.ToUpperInvariant();
+            bool ddl = first == "CREATE" || first == "ALTER";
+            bool needSet = first == "UPDATE", insertOpen = first == "INSERT";
+            i++;
+            if (first == "BEGIN" || first == "COMMIT" || first == "ROLLBACK" || first == "SAVE")
+            {
+                while (i < t.Count && (t[i].Is("TRAN") || t[i].Is("TRANSACTION") || (t[i].Kind == K.Word && !StartWords.Contains(t[i].Text)))) i++;
+                return new Stmt { T = t.GetRange(start, i - start) };
+            }
+            for (; i < t.Count; i++)
+            {
+                var k = t[i];
+                if (k.IsOp("(")) { d++; continue; }
+                if (k.IsOp(")")) { d--; continue; }
+                if (d > 0) continue;
+                if (k.IsOp(";")) break;
+                if (k.Kind != K.Word) continue;
+                if (k.Is("CASE")) { caseDepth++; continue; }
+                if (k.Is("END") && caseDepth > 0) { caseDepth--; continue; }
+                if (caseDepth > 0 || ddl || !StartWords.Contains(k.Text)) { if (k.Is("VALUES")) insertOpen = false; continue; }
+                var prev = t[i - 1];
+                if (k.Is("SELECT") && (prev.Is("UNION") || prev.Is("ALL") || prev.Is("EXCEPT") || prev.Is("INTERSECT") || insertOpen)) { insertOpen = false; continue; }
+                if (k.Is("SET") && needSet) { needSet = false; continue; }
+                if (k.Is("EXEC") && insertOpen) continue;
+                break;
+            }
+            return new Stmt { T = t.GetRange(start, i - start) };
+        }
+
+        // ---------------------------------------------------------------- translation
+        static int Close(List<Tok> t, int open)
+        {
+            int d = 0;
+            for (int i = open; i < t.Count; i++)
+            {
+                if (t[i].IsOp("(")) d++;
+                else if (t[i].IsOp(")") && --d == 0) return i;
+            }
+            throw new FormatException("unbalanced parentheses");
+        }
+
+        static int FindTop(List<Tok> t, int from, int to, Func<Tok, bool> pred)
+        {
+            int d = 0;
+            for (int i = from; i < to; i++)
+            {
+                if (t[i].IsOp("(")) d++;
+                else if (t[i].IsOp(")")) d--;
+                else if (d == 0 && pred(t[i])) return i;
+            }
+            return -1;
+        }
+
+        static Tok W(string s) => new Tok(K.Word, s);
+        static Tok O(string s) => new Tok(K.Op, s);
+
+        static readonly HashSet<string> Hints = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "NOLOCK", "XLOCK", "ROWLOCK", "UPDLOCK", "HOLDLOCK", "READPAST", "PAGLOCK", "TABLOCK", "TABLOCKX", "READUNCOMMITTED", "READCOMMITTED", "NOWAIT", "SERIALIZABLE", "REPEATABLEREAD" };
+
+        /// <summary>Maps a T-SQL type (tokens) to a PostgreSQL type name.</summary>
+        public static string MapType(List<Tok> t)
+        {
+            if (t.Count == 0) return "text";
+            string name = t[0].Text.ToLowerInvariant();
+            string args = t.Count > 1 && t[1].IsOp("(") ? string.Concat(t.Skip(1).Select(x => x.Text)) : "";
+            bool max = args.Equals("(max)", StringComparison.OrdinalIgnoreCase);
+            switch (name)
+            {
+                case "bit": return "boolean";
+                case "tinyint": return "smallint";
+                case "datetime": case "smalldatetime": case "datetime2": return "timestamp";
+                case "datetimeoffset": return "timestamptz";
+                case "money": case "smallmoney": return "numeric(19,4)";
+                case "nvarchar": case "varchar": case "sysname": return max || args == "" ? "varchar" : "varchar" + args;
+                case "nchar": case "char": return max ? "text" : "char" + args;
+                case "ntext": case "text": case "sql_variant": return "text";
+                case "uniqueidentifier": return "uuid";
+                case "varbinary": case "binary": case "image": return "bytea";
+                case "float": return "double precision";
+                default: return name + args;
+            }
+        }
+
+        /// <summary>Rewrites one simple statement for PostgreSQL. varRef turns a @variable into a
+        /// placeholder; spellings collects the code's spelling of every identifier.</summary>
+        public static string Translate(List<Tok> src, Func<string, string> varRef, Dictionary<string, string> spellings)
+        {
+            var t = new List<Tok>();
+            for (int i = 0; i < src.Count; i++)
+            {
+                var k = src[i];
+                // dbo. and database.dbo. prefixes
+                if (k.IsName && i + 1 < src.Count && src[i + 1].IsOp(".") && k.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
+                if (k.IsName && i + 2 < src.Count && src[i + 1].IsOp(".") && src[i + 2].IsOp(".")) { i += 2; continue; }
+                if (k.IsName && spellings != null) spellings.TryAdd(k.Text.ToLowerInvariant(), k.Text);
+                t.Add(k);
+            }
+            StatementRewrites(t);
+            ExpressionRewrites(t);
+            return Emit(t, varRef);
+        }
+
+        static void StatementRewrites(List<Tok> t)
+        {
+            if (t.Count == 0) return;
+            // DELETE TOP (n) FROM x WHERE c  ->  DELETE FROM x WHERE ctid IN (SELECT ctid FROM x WHERE c LIMIT n)
+            if (t[0].Is("DELETE") && t.Count > 2 && t[1].Is("TOP"))
+            {
+                int e = t[2].IsOp("(") ? Close(t, 2) : 2;
+                var lim = t.GetRange(2, e - 1);
+                t.RemoveRange(1, e);
+                int f = t[1].Is("FROM") ? 2 : 1;
+                var tbl = t[f];
+                int w = FindTop(t, f, t.Count, x => x.Is("WHERE"));
+                var wc = w < 0 ? new List<Tok>() : t.GetRange(w, t.Count - w);
+                t.RemoveRange(f + 1, t.Count - f - 1);
+                t.Insert(1, W("FROM")); if (f == 2) t.RemoveAt(2);
+                t.AddRange(new[] { W("WHERE"), W("ctid"), W("IN"), O("("), W("SELECT"), W("ctid"), W("FROM"), tbl });
+                t.AddRange(wc); t.Add(W("LIMIT")); t.AddRange(lim); t.Add(O(")"));
+                return;
+            }
+            // UPDATE x SET ... FROM <from> [WHERE c]  and  DELETE [FROM] x FROM <from> [WHERE c]
+            bool upd = t[0].Is("UPDATE"), del = t[0].Is("DELETE");
+            if (!upd && !del) return;
+            int tgt = del && t[1].Is("FROM") ? 2 : 1;
+            if (tgt + 1 >= t.Count) return;
+            int from = FindTop(t, tgt + 1, t.Count, x => x.Is("FROM"));
+            if (from < 0) return;
+            int where = FindTop(t, from, t.Count, x => x.Is("WHERE"));
+            int fromEnd = where < 0 ? t.Count : where;
+            var fromClause = t.GetRange(from + 1, fromEnd - from - 1);
+            string target = t[tgt].Text;
+            // find the target among the FROM tables: "<table> [AS] <alias>" where alias or table matches
+            Tok table = null; string alias = null;
+            for (int i = 0; i < fromClause.Count; i++)
+            {
+                if (!fromClause[i].IsName) continue;
+                if (i > 0 && fromClause[i - 1].IsOp(".")) continue;
+                int a = i + 1; if (a < fromClause.Count && fromClause[a].Is("AS")) a++;
+                string al = a < fromClause.Count && fromClause[a].IsName && !IsClauseWord(fromClause[a]) ? fromClause[a].Text : null;
+                bool prevOk = i == 0 || fromClause[i - 1].Is("JOIN") || fromClause[i - 1].IsOp(",") || fromClause[i - 1].Is("FROM");
+                if (!prevOk) continue;
+                if (string.Equals(fromClause[i].Text, target, StringComparison.OrdinalIgnoreCase) || string.Equals(al, target, StringComparison.OrdinalIgnoreCase))
+                { table = fromClause[i]; alias = al ?? fromClause[i].Text; break; }
+            }
+            if (table == null) return;
+            var cond = where < 0 ? new List<Tok>() : t.GetRange(where + 1, t.Count - where - 1);
+            var r = new List<Tok>();
+            if (upd)
+            {
+                var set = t.GetRange(tgt + 1, from - tgt - 1);     // SET a = b, I.c = d
+                // SET targets are unqualified in PostgreSQL
+                for (int i = 0; i + 2 < set.Count; i++)
+                    if ((i == 0 || set[i - 1].Is("SET") || set[i - 1].IsOp(",")) && set[i].IsName && set[i + 1].IsOp(".") && i + 3 < set.Count && set[i + 3].IsOp("="))
+                        set.RemoveRange(i, 2);
+                r.Add(W("UPDATE")); r.Add(table); r.Add(W("AS")); r.Add(W("tsql_target")); r.AddRange(set);
+                r.Add(W("FROM")); r.AddRange(fromClause);
+            }
+            else
+            {
+                r.Add(W("DELETE")); r.Add(W("FROM")); r.Add(table); r.Add(W("AS")); r.Add(W("tsql_target"));
+                r.Add(W("USING")); r.AddRange(fromClause);
+            }
+            r.AddRange(new[] { W("WHERE"), W("tsql_target"), O("."), W("ctid"), O("="), new Tok(table.Kind == K.Quoted && alias == table.Text ? K.Quoted : K.Word, alias), O("."), W("ctid") });
+            if (cond.Count > 0) { r.Add(W("AND")); r.Add(O("(")); r.AddRange(cond); r.Add(O(")")); }
+            t.Clear(); t.AddRange(r);
+        }
+
+        static bool IsClauseWord(Tok k) => k.Kind == K.Word && (k.Is("INNER") || k.Is("LEFT") || k.Is("RIGHT") || k.Is("FULL") || k.Is("JOIN") || k.Is("ON") || k.Is("WHERE") || k.Is("CROSS") || k.Is("OUTER") || k.Is("WITH") || k.Is("GROUP") || k.Is("ORDER"));
+
+        static void ExpressionRewrites(List<Tok> t)
+        {
+            for (int i = 0; i < t.Count; i++)
+            {
+                var k = t[i];
+                bool call = i + 1 < t.Count && t[i + 1].IsOp("(") && k.Kind == K.Word;
+                if (call && k.Is("CONVERT"))
+                {
+                    int c = Close(t, i + 1);
+                    int comma = FindTop(t, i + 2, c, x => x.IsOp(","));
+                    int comma2 = FindTop(t, comma + 1, c, x => x.IsOp(","));
+                    var type = MapType(t.GetRange(i + 2, comma - i - 2));
+                    var expr = t.GetRange(comma + 1, (comma2 < 0 ? c : comma2) - comma - 1);
+                    t.RemoveRange(i, c - i + 1);
+                    var r = new List<Tok> { W("CAST"), O("(") }; r.AddRange(expr); r.Add(W("AS")); r.Add(W(type)); r.Add(O(")"));
+                    t.InsertRange(i, r);
+                    continue;
+                }
+                if (call && k.Is("CAST"))
+                {
+                    int c = Close(t, i + 1);
+                    int a = -1, d = 0;
+                    for (int j = i + 1; j < c; j++) { if (t[j].IsOp("(")) d++; else if (t[j].IsOp(")")) d--; else if (d == 1 && t[j].Is("AS")) a = j; }
+                    if (a > 0)
+                    {
+                        var type = MapType(t.GetRange(a + 1, c - a - 1));
+                        t.RemoveRange(a + 1, c - a - 1); t.Insert(a + 1, W(type));
+                    }
+                    continue;
+                }
+                if (call && (k.Is("DATEADD") || k.Is("DATEDIFF") || k.Is("DATEPART") || k.Is("DATENAME")) && i + 2 < t.Count && t[i + 2].IsName)
+                { t[i] = W(k.Text.ToLowerInvariant() == "datename" ? "datepart" : k.Text.ToLowerInvariant()); t[i + 2] = new Tok(K.Str, t[i + 2].Text); continue; }
+                if (call && k.Is("COUNT"))
+                {
+                    int c = Close(t, i + 1);
+                    if (c + 2 < t.Count && t[c + 1].Is("OVER") && t[c + 2].IsOp("(")) c = Close(t, c + 2);
+                    t.Insert(c + 1, O(")")); t.Insert(c + 1, W("int")); t.Insert(c + 1, W("AS"));
+                    t.Insert(i, O("(")); t.Insert(i, W("CAST"));
+                    i += 2; t[i] = W("count"); continue;
+                }
+                if (call && k.Is("COUNT_BIG")) { t[i] = W("count"); continue; }
+                if (call && k.Is("ISNULL")) { t[i] = W("coalesce"); continue; }
+                if (call && k.Is("SUM")) { t[i] = W("tsum"); continue; }
+                if (call && k.Is("AVG")) { t[i] = W("tavg"); continue; }
+                if (call && k.Is("NEWID")) { t[i] = W("gen_random_uuid"); continue; }
+                if (k.Is("LIKE")) { t[i] = W("ILIKE"); continue; }
+                if (k.Kind == K.Var && k.Text.Equals("@IDENTITY", StringComparison.OrdinalIgnoreCase))
+                { t[i] = W("scope_identity"); t.Insert(i + 1, O("(")); t.Insert(i + 2, O(")")); continue; }
+                if (k.Is("NEXT") && i + 3 < t.Count && t[i + 1].Is("VALUE") && t[i + 2].Is("FOR"))
+                {
+                    var seq = t[i + 3].Text.ToLowerInvariant();
+                    t.RemoveRange(i, 4); t.InsertRange(i, new[] { W("nextval"), O("("), new Tok(K.Str, seq), O(")") });
+                    continue;
+                }
+                // table hints: WITH (NOLOCK, ...) or (NOLOCK)
+                if (k.IsOp("(") && i > 0 && (t[i - 1].IsName || t[i - 1].Is("WITH")))
+                {
+                    int c = Close(t, i);
+                    bool allHints = c > i + 1 && t.Skip(i + 1).Take(c - i - 1).All(x => x.IsOp(",") || (x.Kind == K.Word && Hints.Contains(x.Text)));
+                    if (allHints)
+                    {
+                        int s = t[i - 1].Is("WITH") ? i - 1 : i;
+                        t.RemoveRange(s, c - s + 1); i = s - 1; continue;
+                    }
+                }
+            }
+            // SELECT [DISTINCT] TOP (n) ... -> SELECT [DISTINCT] ... LIMIT n (at the end of that query's scope)
+            for (int i = 0; i < t.Count; i++)
+            {
+                if (!t[i].Is("SELECT")) continue;
+                int p = i + 1;
+                if (p < t.Count && (t[p].Is("DISTINCT") || t[p].Is("ALL"))) p++;
+                if (p >= t.Count || !t[p].Is("TOP")) continue;
+                int e = t[p + 1].IsOp("(") ? Close(t, p + 1) : p + 1;
+                var lim = t.GetRange(p + 1, e - p);
+                int cut = e - p + 1;
+                if (e + 1 < t.Count && t[e + 1].Is("PERCENT")) cut++;
+                t.RemoveRange(p, cut);
+                // end of scope: the ")" closing the parenthesis this SELECT sits in, or the end
+                int d = 0, end = t.Count;
+                for (int j = i; j < t.Count; j++)
+                {
+                    if (t[j].IsOp("(")) d++;
+                    else if (t[j].IsOp(")") && --d < 0) { end = j; break; }
+                }
+                t.InsertRange(end, new[] { W("LIMIT") }.Concat(lim));
+            }
+        }
+
+        static string Emit(List<Tok> t, Func<string, string> varRef)
+        {
+            var sb = new StringBuilder();
+            Tok prev = null;
+            foreach (var k in t)
+            {
+                if (prev != null && !k.IsOp(".") && !prev.IsOp(".")) sb.Append(' ');
+                switch (k.Kind)
+                {
+                    case K.Quoted: sb.Append('"').Append(k.Text.ToLowerInvariant().Replace("\"", "\"\"")).Append('"'); break;
+                    case K.Str: sb.Append('\'').Append(k.Text.Replace("'", "''")).Append('\''); break;
+                    case K.Var: sb.Append(varRef(k.Text)); break;
+                    case K.Num:
+                        if (k.Text.StartsWith("0x", StringComparison.OrdinalIgnoreCase)) sb.Append("'\\x").Append(k.Text.Substring(2)).Append("'::bytea");
+                        else sb.Append(k.Text);
+                        break;
+                    default: sb.Append(k.Text); break;
+                }
+                prev = k;
+            }
+            return sb.ToString();
+        }
+    }
+}
