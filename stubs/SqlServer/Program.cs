@@ -180,7 +180,7 @@ namespace SqlServerStandIn
             try
             {
                 var name = db.Equals("master", StringComparison.OrdinalIgnoreCase) ? "postgres" : db.ToLowerInvariant();
-                pg = new NpgsqlConnection(Program.PgConn + ";Database=" + name + ";Application Name=sqlstandin");
+                pg = new NpgsqlConnection(Program.PgConn + ";Database=" + name + ";Application Name=sqlstandin;Include Error Detail=true");
                 pg.Open();
                 LoadTinyints();
             }
