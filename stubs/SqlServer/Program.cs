@@ -12,7 +12,8 @@
 //  * one result set: RETURNS TABLE(...) / RETURNS SETOF t (no OUTPUT parameters then);
 //    several result sets, or result sets plus OUTPUT parameters: OUT parameters of type refcursor
 //    (sent in argument order) or RETURNS SETOF refcursor.
-//  * OUT/INOUT columns are the OUTPUT parameters; an OUT column return_value is the RETURN value.
+//  * OUT/INOUT columns are the OUTPUT parameters; an OUT column return_value is the RETURN value,
+//    an OUT column rows_affected the row count ExecuteNonQuery returns (else -1, as with NOCOUNT).
 //  * a function with no OUT arguments and a scalar result (a scalar UDF called as a procedure)
 //    gives its value to the command's ReturnValue parameter.
 //  * table-valued parameters: argument of type <tabletype>[] where <tabletype> is a composite type
@@ -369,7 +370,7 @@ namespace SqlServerStandIn
             {
                 ResultSet main = null;
                 RunCommand(sql, ps, rd => main = ReadSet(rd, null), "EXEC");
-                var cursors = new List<string>();
+                var cursors = new List<string>(); object rows = null;
                 if (fi.RetSet)
                 {
                     if (fi.RetType == "refcursor") cursors.AddRange(main.Rows.Select(x => (string)x[0]));
@@ -382,6 +383,7 @@ namespace SqlServerStandIn
                     {
                         if (main.PgTypes[i] == "refcursor") { if (row[i] != null) cursors.Add((string)row[i]); }
                         else if (main.Names[i].Equals("return_value", StringComparison.OrdinalIgnoreCase)) res.Return = row[i];
+                        else if (main.Names[i].Equals("rows_affected", StringComparison.OrdinalIgnoreCase)) rows = row[i];
                         else res.Outputs[main.Names[i]] = row[i];
                     }
                 }
@@ -393,6 +395,7 @@ namespace SqlServerStandIn
                     RunCommand($"FETCH ALL FROM \"{c.Replace("\"", "\"\"")}\"", new List<NpgsqlParameter>(), rd => set = ReadSet(rd, null), "EXEC");
                     SendSet(set, inProc);
                 }
+                if (rows != null) w.Done(TdsWriter.DoneMore | TdsWriter.DoneCount, 0xC5, Convert.ToInt64(rows, Inv), 0xFF);
                 if (localTx) { tx.Commit(); tx = null; }
             }
             catch { if (localTx) { try { tx?.Rollback(); } catch { } tx = null; } throw; }
