@@ -1,27 +1,33 @@
 #!/usr/bin/env bash
 # Starts the SQL Server stand-in: a throwaway PostgreSQL 15 cluster in run/sqlserver/ (run as the
-# postgres user when started by root), the databases made from the project's schema files
-# (017_MelsaRiaX9SQL/database/*.sql -> X9ImageClearing, 001_ElroRiaData/database/*.sql -> ElroRia),
-# then the TDS listener on 127.0.0.1:${SQLSTANDIN_PORT:-1433}. Stop it with stop.sh.
+# postgres user when started by root; if that user cannot reach the repo's folder, the cluster
+# goes to a temporary folder named in run/sqlserver/pgdir), the databases made from the project's
+# schema files (017_MelsaRiaX9SQL/database/*.sql -> X9ImageClearing, 001_ElroRiaData/database/*.sql
+# -> ElroRia), then the TDS listener on 127.0.0.1:${SQLSTANDIN_PORT:-1433}. Stop it with stop.sh.
 set -eu
 here="$(cd "$(dirname "$0")" && pwd)"; repo="$(cd "$here/../.." && pwd)"
-run="$repo/run/sqlserver"; data="$run/pgdata"
+run="$repo/run/sqlserver"
 pgport="${SQLSTANDIN_PGPORT:-5433}"; port="${SQLSTANDIN_PORT:-1433}"
 bin=/usr/lib/postgresql/15/bin
-as_pg() { if [ "$(id -u)" = 0 ]; then runuser -u postgres -- "$@"; else "$@"; fi; }
+as_pg() { if [ "$(id -u)" = 0 ]; then (cd / && runuser -u postgres -- "$@"); else "$@"; fi; }
 psql_() { as_pg /usr/bin/psql -X -h 127.0.0.1 -p "$pgport" -U postgres -v ON_ERROR_STOP=1 -q "$@"; }
 
 bash "$here/stop.sh" >/dev/null 2>&1 || true
-rm -rf "$data"; mkdir -p "$run"
-[ "$(id -u)" = 0 ] && chown postgres "$run"
-as_pg "$bin/initdb" -D "$data" -U postgres -A trust -E UTF8 --no-locale >/dev/null
-as_pg "$bin/pg_ctl" -D "$data" -l "$run/postgres.log" -w -o "-p $pgport -h 127.0.0.1 -k $run" start >/dev/null
-psql_ -d template1 -f "$here/compat.sql"
+mkdir -p "$run"; pgdir="$run"
+if [ "$(id -u)" = 0 ]; then
+  chown postgres "$run"
+  runuser -u postgres -- test -w "$run" || { pgdir="$(mktemp -d /tmp/sqlstandin-pg.XXXXXX)"; chown postgres "$pgdir"; }
+fi
+echo "$pgdir" > "$run/pgdir"
+rm -rf "$pgdir/pgdata"
+as_pg "$bin/initdb" -D "$pgdir/pgdata" -U postgres -A trust -E UTF8 --no-locale >/dev/null
+as_pg "$bin/pg_ctl" -D "$pgdir/pgdata" -l "$pgdir/postgres.log" -w -o "-p $pgport -h 127.0.0.1 -k $pgdir" start >/dev/null
+psql_ -d template1 < "$here/compat.sql"
 for spec in "x9imageclearing:017_MelsaRiaX9SQL/database" "elroria:001_ElroRiaData/database"; do
   name="${spec%%:*}"; dir="$repo/${spec#*:}"
   psql_ -d postgres -c "CREATE DATABASE $name"
   if [ -d "$dir" ]; then
-    for f in $(ls "$dir"/*.sql 2>/dev/null | sort); do psql_ -d "$name" -f "$f"; done
+    for f in $(ls "$dir"/*.sql 2>/dev/null | sort); do psql_ -d "$name" < "$f"; done
   fi
 done
 
