@@ -12,7 +12,7 @@ namespace MelsaRia.Tools
     /// <summary>
     /// File Logger
     /// </summary>
-    internal class FileLogger : ILogger
+    public class FileLogger : ILogger
     {
         #region Properties 
 

@@ -8,7 +8,7 @@ using System.Text.RegularExpressions;
 
 namespace MelsaRia.Internal.Extensions
 {
-    internal static class StringEx
+    public static class StringEx
     {
         /// <summary>
         /// Chooses what ToInteger returns for null or empty input.

@@ -40,14 +40,14 @@ namespace MelsaRia.Tools
         /// len 100 that is 1 + 92 = 93 characters. A capacity below 8 makes the count negative and
         /// Append throws.
         /// </summary>
-        internal static void InitStr(int len, ref string s, out StringBuilder sb)
+        public static void InitStr(int len, ref string s, out StringBuilder sb)
         {
             sb = new StringBuilder(len);
             sb.Append('\0');
             sb.Append('*', sb.Capacity - 8);
             s = sb.ToString();
         }
-        internal static void InitStr(string input, int len, ref string s, out StringBuilder sb)
+        public static void InitStr(string input, int len, ref string s, out StringBuilder sb)
         {
             // input comes first. The asterisk count is read from Capacity after the null is
             // appended, so it follows the buffer size, not input's length.

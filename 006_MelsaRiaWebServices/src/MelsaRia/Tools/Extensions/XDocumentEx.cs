@@ -3,7 +3,7 @@ using System.Xml.Linq;
 
 namespace MelsaRia.Tools.Extensions
 {
-  internal static class XDocumentEx
+  public static class XDocumentEx
   {
     public static XElement FirstDescendant(this XDocument x, string descendant)
     {

@@ -1,0 +1,13 @@
+namespace MelsaRia.Interfaces
+{
+    /// <summary>
+    /// Level of a log row.
+    /// </summary>
+    public enum ELogType
+    {
+        Information,
+        Warning,
+        Error,
+        Techy
+    }
+}
