@@ -308,14 +308,14 @@ namespace MelsaRia.Internal.Extensions
                 int sign = businessDays > 0 ? 1 : -1;
                 for (int i = 0; i < numberOfAbsBusinessDays; ++i)
                 {
-                    // Each step taken from a Saturday or Sunday lengthens the loop by one, so
+                    ret = ret.AddDays(sign);
+                    // Each step landing on a Saturday or Sunday lengthens the loop by one, so
                     // weekend days do not use up the count.
                     if (ret.DayOfWeek == DayOfWeek.Saturday ||
                         ret.DayOfWeek == DayOfWeek.Sunday)
                     {
                         ++numberOfAbsBusinessDays;
                     }
-                    ret = ret.AddDays(sign);
                 }
 
             }
