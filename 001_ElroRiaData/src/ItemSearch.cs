@@ -1,7 +1,6 @@
 using ElroRia.Data.DataAccess;
 using ElroRia.Data.Models;
 using ElroRia.Data.Persistence;
-using AmpVerifier.Interfaces.Logging;
 using System;
 using System.Data;
 using System.Linq;

@@ -49,7 +49,8 @@ namespace ElroRia.Data
     internal enum LogMonitorMessageType
     {
         Ignore,
-        Expect
+        Expect,
+        Error = Ignore
     }
 
     /// <summary>

@@ -1,5 +1,4 @@
 using ElroRia.Data.Imports;
-using ElroRia.Data.Interfaces;
 using MelsaRia.Interfaces;
 using MelsaRia.Tools.Extensions;
 using System;

@@ -483,7 +483,7 @@ namespace ElroRia.Data
                 LastMessage = LogEntry.Message;
                 // Clears the entry fields so the next message on the same instance does not reuse
                 // them.
-                LogEntry.Reset();
+                LogEntry.Reset(false, false);
                 m_LastExceptionMessage = null;
             }
             catch (Exception ex)

@@ -35,7 +35,7 @@ namespace ElroRia.Data
             if (String.IsNullOrWhiteSpace(userName) == false)
             {
                 UserRepository userRepository = new UserRepository(this.ConnectionString);
-                return userRepository.GetByName(userName);
+                return userRepository.GetByName(userName, false);
             }
             else
             {
@@ -68,7 +68,7 @@ namespace ElroRia.Data
                 UserRepository userRepository = new UserRepository(ConnectionString);
                 // When this returns null, a configuration is built from the template and the user
                 // is added with the default cash letter format.
-                user = userRepository.GetByName(userName, createIfNotExist: true);
+                user = userRepository.GetByName(userName, updateLoginDate: true);
                 InstanceConfig config;
 
                 if (user == null)
@@ -83,8 +83,6 @@ namespace ElroRia.Data
                     var cashLetterFormatId = cashLetterFormatRepository.GetDefaultCashLetterFormatId();
 
                     user = userRepository.Add(userName, config.Id, cashLetterFormatId);
-
-                    //  NoticE: this code should not be hit because GetByName with createIfNotExist: true does the same thing.
                 }
                 else
                 {
@@ -113,7 +111,7 @@ namespace ElroRia.Data
             if (String.IsNullOrWhiteSpace(windowsUsername) == false)
             {
                 UserRepository userRepository = new UserRepository(ConnectionString);
-                var user = userRepository.GetByName(windowsUsername, createIfNotExist: true);
+                var user = userRepository.GetByName(windowsUsername, updateLoginDate: false);
 
                 if (user == null)
                 {
@@ -188,7 +186,7 @@ namespace ElroRia.Data
             if (String.IsNullOrWhiteSpace(userName) == false)
             {
                 var userRepository = new UserRepository(ConnectionString);
-                user = userRepository.GetByName(userName, createIfNotExist: true);
+                user = userRepository.GetByName(userName, updateLoginDate: false);
                 if (user == null)
                 {
                     //  If this is a new user, then we need to add a default instance first.
@@ -225,7 +223,7 @@ namespace ElroRia.Data
             }
             if (String.IsNullOrWhiteSpace(userName) == false)
             {
-                user = userRepository.GetByName(userName);
+                user = userRepository.GetByName(userName, false);
             }
             else
             {

@@ -21,7 +21,7 @@ namespace ElroRia.Data.DataAccess
 		public const string ColumnEncryptionSetting = "Column Encryption Setting";
 
 		public DbConnection Connection { get; private set; }
-		public IDbCommand Command { get; private set; }
+		public DbCommand Command { get; private set; }
 		public string ConnectionString { get; private set; }
 		public Logger Log { get; set; }
 		public AuditType AuditType { get; set; }

@@ -44,7 +44,7 @@ namespace ElroRia.Data.Imports
                 }
 
                 var repository = new SectionRepository();
-                var existingSections = repository.GetAll();
+                var existingSections = repository.GetAll(null);
 
                 // Store each section, either update or insert; disable local sections not in import file
                 foreach (var dbSection in existingSections)

@@ -143,7 +143,7 @@ namespace ElroRia.Data.Imports
                 {
                     // Each imported format is fixed type and uses the same credit image file
                     // names.
-                    format.IclFormatType = (int)CashLetterIclFormatType.Fixed;
+                    format.IclFormatType = (int)Types.IclFormatType.Fixed;
                     format.CreditBackImage = "back61.tif";
                     format.CreditFrontImage = "front61.tif";
 

@@ -1,6 +1,5 @@
 using System;
 using System.Collections.Generic;
-using MelsaRia.Icl;
 using MelsaRia.Tools;
 using ElroRia.Data.Types;
 

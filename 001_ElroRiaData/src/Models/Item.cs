@@ -7,7 +7,6 @@ using MelsaRia.Tools.Extensions;
 using ElroRia.Data.Types;
 using System.ComponentModel;
 using System.IO;
-using AmpVerifier.Interfaces;
 
 namespace ElroRia.Data.Models
 {

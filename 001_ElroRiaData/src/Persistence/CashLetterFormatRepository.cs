@@ -3,7 +3,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using ElroRia.Data.DataAccess;
-using ElroRia.Data.Interfaces;
 using ElroRia.Data.Models;
 using ElroRia.Data.Types;
 using MelsaRia.Tools.Extensions;
@@ -728,7 +727,7 @@ namespace ElroRia.Data.Persistence
                             // database.
                             field.CashLetterFormatId = newFormatId;
                             field.RecordNumber = cashLetterExportRow.RecordNumber;
-                            field.Field = cashLetterExportRow.Field;
+                            field.Field = cashLetterExportRow.Field<int>("Field");
                             field.CashLetter = cashLetterExportRow.Field<int?>("CashLetter");
                             field.Bundle = cashLetterExportRow.Field<int?>("Bundle");
                             field.Item = cashLetterExportRow.Field<int?>("Item");

@@ -39,7 +39,7 @@ namespace ElroRia.Data.Persistence
             using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
             {
                 //  Create stored procedure.
-                db.CreateCommand(GetProcedure);
+                db.CreateCommand(GetProcedure, CommandType.StoredProcedure);
                 // When no command could be created, nothing is read and the caller gets null
                 // rather than an exception.
                 if (db.Command != null)
@@ -73,7 +73,7 @@ namespace ElroRia.Data.Persistence
             using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
             {
                 //  Create stored procedure.
-                db.CreateCommand(GetProcedure);
+                db.CreateCommand(GetProcedure, CommandType.StoredProcedure);
                 if (db.Command != null)
                 {
                     //  Add parameters.
@@ -104,7 +104,7 @@ namespace ElroRia.Data.Persistence
             using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
             {
                 //  Create stored procedure.
-                db.CreateCommand(GetProcedure);
+                db.CreateCommand(GetProcedure, CommandType.StoredProcedure);
                 if (db.Command != null)
                 {
                     using (var reader = db.Command.ExecuteReader())
@@ -164,7 +164,7 @@ namespace ElroRia.Data.Persistence
             using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
             {
                 //  Create stored procedure.
-                db.CreateCommand(SaveOrAddProcedure);
+                db.CreateCommand(SaveOrAddProcedure, CommandType.StoredProcedure);
                 if (db.Command != null)
                 {
                     //  Add all parameters.

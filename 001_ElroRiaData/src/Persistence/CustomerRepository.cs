@@ -50,7 +50,7 @@ namespace ElroRia.Data.Persistence
 			using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
 			{
                 //  Create stored procedure.
-                db.CreateCommand(SaveProcedure);
+                db.CreateCommand(SaveProcedure, CommandType.StoredProcedure);
 				if (db.Command != null)
 				{
                     //  Add all parameters.
@@ -134,7 +134,7 @@ namespace ElroRia.Data.Persistence
 			using (SqlDatabaseProvider db = new SqlDatabaseProvider(ConnectionString))
 			{
 				//  Create stored procedure.
-				db.CreateCommand(CustomerGetByIdAndCalc);
+				db.CreateCommand(CustomerGetByIdAndCalc, CommandType.StoredProcedure);
 				if (db.Command != null)
 				{
 					//  Add parameters.

@@ -5,7 +5,6 @@ using System;
 using System.Collections.Generic;
 using System.Data;
 using ElroRia.Data.DataAccess;
-using PRIRORIO.ICL.ClassException;
 
 namespace ElroRia.Data.Persistence
 {

@@ -5,7 +5,6 @@ using System.Linq;
 using ElroRia.Data.DataAccess;
 using ElroRia.Data.Models;
 using ElroRia.Data.Types;
-using MelsaRia.Interfaces.Data;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
 
@@ -1011,10 +1010,10 @@ namespace ElroRia.Data.Persistence
                 int filesDeleted = 0;
                 // The count includes only the calls where DeleteFile returned true. For example,
                 // if only the two input images existed, filesDeleted is 2.
-                filesDeleted += MelsaRia.Tools.axFile.DeleteFile(item.FrontImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Tools.axFile.DeleteFile(item.RearImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Tools.axFile.DeleteFile(item.InputFrontImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Tools.axFile.DeleteFile(item.InputRearImagePath, false) ? 1 : 0;
+                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.FrontImagePath, false) ? 1 : 0;
+                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.RearImagePath, false) ? 1 : 0;
+                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputFrontImagePath, false) ? 1 : 0;
+                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputRearImagePath, false) ? 1 : 0;
 
                 var itemIdList = new List<long>();
                 itemIdList.Add(id);

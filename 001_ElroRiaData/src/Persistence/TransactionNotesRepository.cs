@@ -153,7 +153,7 @@ namespace ElroRia.Data.Persistence
 
             // Created before the database work so the outcome below is logged whether or not the
             // command was created.
-            var logger = new Logger(Enums.AuditType.Delete);
+            var logger = new Logger(AuditType.Delete);
 
             using (var dbProvider = new SqlDatabaseProvider(ConnectionString))
             {

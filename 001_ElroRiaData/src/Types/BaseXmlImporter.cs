@@ -1,6 +1,5 @@
 using ElroRia.Data.Models;
 using ElroRia.Data.Types;
-using MelsaRia.Icl;
 using MelsaRia.Tools;
 using System;
 using System.ComponentModel;
@@ -136,7 +135,8 @@ namespace ElroRia.Data.Types
 		CannotLocateCashLetterFormatNameInDB = 0x41B,
 		FileAlreadyExists = 0x41C,
 		MicrReadError = 0x41D,
-		VerifierError = 0x41E
+		VerifierError = 0x41E,
+		Ok = Success, GeneralFailure = Error, CheckMicrReadError = MicrReadError
 	}
 
 	/// <summary>
@@ -155,7 +155,8 @@ namespace ElroRia.Data.Types
 		[Description("Amount Confidence Too Low")]
 		AmountConfidenceTooLow = 4,
 		[Description("Amount does not match input amount")]
-		AmountMismatch = 8
+		AmountMismatch = 8,
+		None = Passed, No_Focus = Passed, AmountConf = AmountConfidenceTooLow
 	}
 
 	/// <summary>
@@ -235,7 +236,9 @@ namespace ElroRia.Data.Types
 		[Description("Money Order")]
 		MoneyOrder,
 		[Description("Cashier's Check")]
-		CashiersCheck
+		CashiersCheck,
+		[Description("Bank Check")]
+		BankCheck
 	}
 
 	public enum CropImageMode

@@ -84,6 +84,8 @@ namespace ElroRia.Data.Types
         CompletedIclFile = 3,
         MarkedForRescan = 4,
         IclFormatUnknown = 5,
+        ErrorFocusReset = 6,
+        ItemWasRescanned = MarkedForRescan,
     }
 
     public enum ItemType
@@ -141,7 +143,8 @@ namespace ElroRia.Data.Types
     {
         [Description("left")]Left,
         [Description("center")]Center,
-        [Description("right")]Right
+        [Description("right")]Right,
+        left = Left, center = Center, right = Right
     }
 
     /// <summary>
@@ -163,6 +166,7 @@ namespace ElroRia.Data.Types
     {
         [Description("vertical")] Vertical = 0,
         [Description("horizontal")] Horizontal = 1,
+        vertical = Vertical, horizontal = Horizontal
     }
 
     public enum SendBackType
@@ -273,7 +277,12 @@ namespace ElroRia.Data.Types
         /// <summary>
         /// Access is based on the group in which the section is organized. If the first user organizes the section into a group, only that group will have access to it after that. Other users that attempt to access the section will be rejected.
         /// </summary>
-        Group
+        Group,
+
+        /// <summary>
+        /// No user may access the section (the default access when sections are disabled).
+        /// </summary>
+        Lockout
     }
 
     /// <summary>
@@ -327,7 +336,9 @@ namespace ElroRia.Data.Types
         [Description("Incorrect Size")]NotSize = 8,
         [Description("Front Image Missing")]FrontMissing = 16,
         [Description("Rear Image Missing")]RearMissing = 32,
-        [Description("General IQA Exception")]IqaException = 64
+        [Description("General IQA Exception")]IqaException = 64,
+        None = Passed, No_Focus = Passed, Image = IqaException, AmpLibImageTooDark = TooDark, AmpLibImageTooLight = TooLight,
+        AmpLibImageNotSize = NotSize, AmpLibImageFrontMissing = FrontMissing, AmpLibImageRearMissing = RearMissing
     }
 
     [Flags] public enum MicrFocus
@@ -341,6 +352,7 @@ namespace ElroRia.Data.Types
         [Description("Micr not valid")]MicrNotOk = 4,
         [Description("Micr Confidence Too Low")]MicrConfidenceTooLow = 8,
         [Description("Micr read does not match input micr")]AmpMicrDoesNotMatchInputMicr = 16,
+        None = Passed, No_Focus = Passed, Amount = AmountMicrMismatch
     }
 
     /// <summary>
@@ -356,7 +368,8 @@ namespace ElroRia.Data.Types
         [Description("Coupon Out of Order")]CouponOutOfOrder = 8,
         [Description("Missing Data")]MissingData = 16,
         [Description("Stale (captured, not confirmed)")]Stale = 32,
-        [Description("Account Missing")]AccountMissing = 64
+        [Description("Account Missing")]AccountMissing = 64,
+        None = Passed, No_Focus = Passed
     }
 
     /// <summary>
@@ -377,6 +390,7 @@ namespace ElroRia.Data.Types
         [Description("jpg")]Jpg,
         [Description("bmp")]Bmp,
         [Description("pdf")]Pdf,
+        Jpeg = Jpg,
         [Description("Unsupported")]Unsupported
     }
 
@@ -384,6 +398,7 @@ namespace ElroRia.Data.Types
     {
         [Description("front")]FrontView,
         [Description("back")]BackView,
+        RearView = BackView,
     }
 
     public enum ICLEndorsementType
@@ -413,5 +428,6 @@ namespace ElroRia.Data.Types
         [Description("Umpqua")]Umpqua = 5,
         [Description("UMB")]UMB = 6,
         [Description("USBank")]USBank = 7,
+        [Description("Fixed")]Fixed = 8,
     }
 }
