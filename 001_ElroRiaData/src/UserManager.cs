@@ -160,8 +160,7 @@ namespace ElroRia.Data
                 {
                     foreach (IdentityReference idr in id.Groups)
                     {
-                        // Group names are upper-cased before lookup, so mapping keys must be upper
-                        // case to match.
+                        // Group names are upper-cased before lookup; the mapping ignores case.
                         string groupName = idr.Translate(typeof(NTAccount)).Value.ToUpper();
                         string roleName;
                         if (UserRoles.GroupRoleMappings.TryGetValue(groupName, out roleName))
@@ -170,6 +169,10 @@ namespace ElroRia.Data
                         }
                     }
                 }
+            }
+            catch (NotImplementedException)
+            {
+                // Mono has no Windows group list (WindowsIdentity.Groups): the process user gets no group roles.
             }
             catch (Exception ex)
             {

@@ -1,3 +1,4 @@
+using System;
 using System.Collections.Generic;
 
 namespace ElroRia.Data
@@ -9,7 +10,7 @@ namespace ElroRia.Data
         public const string Admin = "Admin";
 
         //  Also make a dictionary of groups to user roles.
-        public readonly static IDictionary<string, string> GroupRoleMappings = new Dictionary<string, string>
+        public readonly static IDictionary<string, string> GroupRoleMappings = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase)
         {
             {"ViewOnlyGroup",ViewOnly},
             {"ReviewGroup",Review},
