@@ -1,9 +1,9 @@
--- ElroRia database: the stored procedures and the two functions that ElroRia.Data calls, as PostgreSQL functions.
--- How a call maps (the SQL Server stand-in's convention): procedure spX(@A, @B OUTPUT) is function spX(a, INOUT b), every
--- parameter named as in the code without '@' and defaulting to NULL; a procedure's result set is the function's rows;
--- an output parameter of a procedure that also returns rows (spLogGet's @RowCount) is the same-named column of those
--- rows; a return value (@rtn) is the function's scalar result; a table-valued parameter of type T is an array of the
--- composite type T. Written from the parameters and result columns the repositories use.
+-- ElroRia database: the stored procedures and the two functions that ElroRia.Data calls, as PostgreSQL functions
+-- in the SQL Server stand-in's convention (stubs/SqlServer): procedure spX(@A, @B OUTPUT) is function spx(a, INOUT b),
+-- parameters named as in the code without '@' and defaulting to NULL; a result set is the function's rows; rows plus
+-- OUTPUT parameters (spLogGet) come through an OUT refcursor; a procedure's RETURN value is OUT return_value; a scalar
+-- function's value is its result; a table-valued parameter of type T is an array of the composite type T.
+-- Written from the parameters and result columns the repositories use.
 SET search_path = dbo, public;
 
 CREATE FUNCTION spItemSearch(sectionList BigIntegerTableType[] DEFAULT NULL, IdLow bigint DEFAULT NULL, IdHigh bigint DEFAULT NULL, SeqLow bigint DEFAULT NULL, SeqHigh bigint DEFAULT NULL, RTLow varchar DEFAULT NULL, RTHigh varchar DEFAULT NULL, CheckNumberLow varchar DEFAULT NULL, CheckNumberHigh varchar DEFAULT NULL, AmountLow numeric DEFAULT NULL, AmountHigh numeric DEFAULT NULL, AmountConfLow int DEFAULT NULL, AmountConfHigh int DEFAULT NULL, MicrConfLow int DEFAULT NULL, MicrConfHigh int DEFAULT NULL, ItemStatus int DEFAULT NULL, CashEquivalentType int DEFAULT NULL, IsForeign boolean DEFAULT NULL, IsSendBack boolean DEFAULT NULL, TransactionIdLow bigint DEFAULT NULL, TransactionIdHigh bigint DEFAULT NULL, BatchIdLow bigint DEFAULT NULL, BatchIdHigh bigint DEFAULT NULL, TransactionNameLow varchar DEFAULT NULL, TransactionNameHigh varchar DEFAULT NULL, BatchNameLow varchar DEFAULT NULL, BatchNameHigh varchar DEFAULT NULL, BatchCreateDateLow timestamp DEFAULT NULL, BatchCreateDateHigh timestamp DEFAULT NULL, BatchApprovedDateLow timestamp DEFAULT NULL, BatchApprovedDateHigh timestamp DEFAULT NULL, AccountLow varchar DEFAULT NULL, AccountHigh varchar DEFAULT NULL, DepositAccountLow varchar DEFAULT NULL, DepositAccountHigh varchar DEFAULT NULL, PolicyAccountLow varchar DEFAULT NULL, PolicyAccountHigh varchar DEFAULT NULL, SuspenseAccountLow varchar DEFAULT NULL, SuspenseAccountHigh varchar DEFAULT NULL, ReviewedByUserId int DEFAULT NULL, LastAccessUserId int DEFAULT NULL, IsItemReserved boolean DEFAULT NULL, BatchStatus int DEFAULT NULL, debug boolean DEFAULT NULL) RETURNS SETOF vItem LANGUAGE sql AS $$
@@ -762,16 +762,23 @@ BEGIN
 END
 $$;
 
-CREATE TYPE spLogGet_Result AS (Message varchar, Subject varchar, LogDateTime timestamp, LogType int, AuditType int, BatchId bigint, ItemId bigint, FileId bigint, Benchmark varchar, TechyInfo varchar, Computer varchar, Source varchar, AuditBefore varchar, AuditAfter varchar, BatchName varchar, UserName varchar, RowNumber bigint, Sequence bigint, "RowCount" int);
-CREATE FUNCTION spLogGet(StartRow int DEFAULT NULL, PageSize int DEFAULT NULL, StartDate timestamp DEFAULT NULL, EndDate timestamp DEFAULT NULL, Sequence bigint DEFAULT NULL, BatchName varchar DEFAULT NULL, MessagePiece varchar DEFAULT NULL, LogTypeList IntegerTableType[] DEFAULT NULL, AuditTypeList IntegerTableType[] DEFAULT NULL) RETURNS SETOF spLogGet_Result LANGUAGE sql AS $$
-WITH m AS (SELECT l.*, b.Name AS BatchName, u.Name AS UserName, i.Sequence FROM Log l LEFT JOIN Batch b ON b.Id = l.BatchId LEFT JOIN Users u ON u.Id = l.UserId LEFT JOIN Item i ON i.Id = l.ItemId
+CREATE FUNCTION spLogGet(StartRow int DEFAULT NULL, PageSize int DEFAULT NULL, StartDate timestamp DEFAULT NULL, EndDate timestamp DEFAULT NULL, Sequence bigint DEFAULT NULL, BatchName varchar DEFAULT NULL, MessagePiece varchar DEFAULT NULL, INOUT RowCount int DEFAULT NULL, LogTypeList IntegerTableType[] DEFAULT NULL, AuditTypeList IntegerTableType[] DEFAULT NULL, OUT rows refcursor) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
+BEGIN
+ OPEN rows FOR WITH m AS (SELECT l.*, b.Name AS BatchName, u.Name AS UserName, i.Sequence FROM Log l LEFT JOIN Batch b ON b.Id = l.BatchId LEFT JOIN Users u ON u.Id = l.UserId LEFT JOIN Item i ON i.Id = l.ItemId
   WHERE ($3 IS NULL OR l.LogDateTime >= $3) AND ($4 IS NULL OR l.LogDateTime <= $4) AND ($5 IS NULL OR i.Sequence = $5)
    AND (coalesce($6, '') = '' OR b.Name = $6) AND (coalesce($7, '') = '' OR l.Message ILIKE '%' || $7 || '%')
-   AND (coalesce(cardinality($8), 0) = 0 OR l.LogType IN (SELECT Id FROM unnest($8)))
-   AND (coalesce(cardinality($9), 0) = 0 OR l.AuditType IN (SELECT Id FROM unnest($9)))),
+   AND (coalesce(cardinality($9), 0) = 0 OR l.LogType IN (SELECT Id FROM unnest($9)))
+   AND (coalesce(cardinality($10), 0) = 0 OR l.AuditType IN (SELECT Id FROM unnest($10)))),
  n AS (SELECT m.*, row_number() OVER (ORDER BY m.LogDateTime DESC, m.Id DESC) AS RowNumber, count(*) OVER ()::int AS Total FROM m)
- SELECT Message, Subject, LogDateTime, LogType, AuditType, BatchId, ItemId, FileId, Benchmark, TechyInfo, Computer, Source, AuditBefore, AuditAfter, BatchName, UserName, RowNumber, Sequence, Total
- FROM n WHERE RowNumber >= coalesce($1, 1) AND (coalesce($2, 0) <= 0 OR RowNumber < coalesce($1, 1) + $2) ORDER BY RowNumber
+ SELECT Message, Subject, LogDateTime, LogType, AuditType, BatchId, ItemId, FileId, Benchmark, TechyInfo, Computer, Source, AuditBefore, AuditAfter, BatchName, UserName, RowNumber, Sequence
+ FROM n WHERE RowNumber >= coalesce($1, 1) AND (coalesce($2, 0) <= 0 OR RowNumber < coalesce($1, 1) + $2) ORDER BY RowNumber;
+ SELECT count(*)::int INTO RowCount FROM Log l LEFT JOIN Batch b ON b.Id = l.BatchId LEFT JOIN Item i ON i.Id = l.ItemId
+  WHERE ($3 IS NULL OR l.LogDateTime >= $3) AND ($4 IS NULL OR l.LogDateTime <= $4) AND ($5 IS NULL OR i.Sequence = $5)
+   AND (coalesce($6, '') = '' OR b.Name = $6) AND (coalesce($7, '') = '' OR l.Message ILIKE '%' || $7 || '%')
+   AND (coalesce(cardinality($9), 0) = 0 OR l.LogType IN (SELECT Id FROM unnest($9)))
+   AND (coalesce(cardinality($10), 0) = 0 OR l.AuditType IN (SELECT Id FROM unnest($10)));
+END
 $$;
 
 CREATE FUNCTION spSectionGet(Id int DEFAULT NULL, Code varchar DEFAULT NULL, IsEnabled boolean DEFAULT NULL) RETURNS SETOF Section LANGUAGE sql AS $$
@@ -817,11 +824,11 @@ BEGIN
 END
 $$;
 
-CREATE FUNCTION spTaskSend(useServiceBroker boolean DEFAULT NULL, nQueue int DEFAULT NULL, MessageXML xml DEFAULT NULL) RETURNS int LANGUAGE plpgsql AS $$
+CREATE FUNCTION spTaskSend(useServiceBroker boolean DEFAULT NULL, nQueue int DEFAULT NULL, MessageXML xml DEFAULT NULL, OUT return_value int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- IF $1 THEN RETURN 1; END IF;
- INSERT INTO TaskQueue (Queue, MessageXML) VALUES ($2, $3); RETURN 0;
+ IF $1 THEN return_value := 1; RETURN; END IF;
+ INSERT INTO TaskQueue (Queue, MessageXML) VALUES ($2, $3); return_value := 0;
 END
 $$;
 

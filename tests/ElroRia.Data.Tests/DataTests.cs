@@ -1,0 +1,216 @@
+using System;
+using System.Collections.Generic;
+using System.IO;
+using System.Linq;
+using System.Xml.Linq;
+using ElroRia.Data;
+using ElroRia.Data.DataAccess;
+using ElroRia.Data.Imports;
+using ElroRia.Data.Models;
+using ElroRia.Data.Persistence;
+using ElroRia.Data.Types;
+using Xunit;
+
+namespace ElroRia.Data.Tests
+{
+    /// <summary>ElroRia.Data's jobs against the ElroRia database on the SQL Server stand-in.</summary>
+    public class DataTests
+    {
+        private static readonly TimeZoneInfo Tz = TimeZoneInfo.Utc;
+
+        private static Batch NewBatch()
+        {
+            var batch = new Batch { Name = "T" + Guid.NewGuid().ToString("N").Substring(0, 12), DateCreated = DateTime.Now, Status = BatchStatus.Active, CreatedByUserId = 1 };
+            batch.Id = new BatchRepository().Save(batch, Tz);
+            return batch;
+        }
+
+        private static Item NewItem(Batch batch, ItemType type, ItemStatus status, decimal amount, long sequence, long? transactionId = null)
+        {
+            return new Item
+            {
+                BatchId = batch.Id, ItemType = (int)type, ItemStatus = (int)status, Amount = amount, Sequence = sequence, DateAdded = DateTime.Now,
+                RoutingNumber = "011000015", Account = "12345", CheckNumber = sequence.ToString(), TransactionId = transactionId,
+                ItemIdentifier = Guid.NewGuid().ToString(), InputFrontImagePath = "in/front" + sequence + ".tif"
+            };
+        }
+
+        private static List<Item> Insert(params Item[] items)
+        {
+            var list = items.ToList();
+            new ItemRepository().Insert(list);
+            return list;
+        }
+
+        [Fact]
+        public void BatchWithItemsIsReadBackByStatus()
+        {
+            var batch = NewBatch();
+            Insert(NewItem(batch, ItemType.Check, ItemStatus.WaitingForReview, 10.25m, 1), NewItem(batch, ItemType.Check, ItemStatus.ReadyForExport, 7m, 2),
+                NewItem(batch, ItemType.Coupon, ItemStatus.WaitingForReview, 3m, 3));
+
+            var review = new ItemRepository().GetItemsForBatch(new List<ItemStatus> { ItemStatus.WaitingForReview }, new List<Batch> { batch });
+
+            Assert.Equal(new long?[] { 1, 3 }, review.Select(i => i.Sequence).ToArray());
+            Assert.Equal(10.25m, review[0].Amount);
+            Assert.Equal(batch.Name, new BatchRepository().Get(batch.Id).Name);
+        }
+
+        [Fact]
+        public void ItemSearchFindsItemsInAmountRange()
+        {
+            var batch = NewBatch();
+            Insert(NewItem(batch, ItemType.Check, ItemStatus.Captured, 5m, 1), NewItem(batch, ItemType.Check, ItemStatus.Captured, 50m, 2));
+
+            var found = new ItemSearch().GetMatchingItems(new ItemSearchCriteria { BatchIdLow = batch.Id, BatchIdHigh = batch.Id, AmountLow = 10m });
+
+            Assert.Equal(new decimal?[] { 50m }, found.Select(i => i.Amount).ToArray());
+        }
+
+        [Fact]
+        public void ReservationHoldsItemForOneUserUntilReleased()
+        {
+            var item = Insert(NewItem(NewBatch(), ItemType.Check, ItemStatus.Captured, 1m, 1))[0];
+
+            Assert.True(ItemManager.ReserveItem(item.Id, 7));
+            // The second insert hits the unique key: SqlDatabaseProvider answers -2 and the holder decides.
+            Assert.True(ItemManager.ReserveItem(item.Id, 7));
+            Assert.False(ItemManager.ReserveItem(item.Id, 8));
+            Assert.Equal(7, ItemManager.GetReservation(item.Id).UserId);
+
+            ItemManager.ReleaseItem(item.Id, Reservation.ReleaseType.SingleItemByUser, 7);
+            Assert.True(ItemManager.ReserveItem(item.Id, 8));
+        }
+
+        [Fact]
+        public void DuplicateKeyIsAnsweredWithMinusTwo()
+        {
+            var item = Insert(NewItem(NewBatch(), ItemType.Check, ItemStatus.Captured, 1m, 1))[0];
+            long Add()
+            {
+                using (var db = new SqlDatabaseProvider { HandleDuplicateKey = true })
+                {
+                    db.CreateCommand("spInUseAdd", System.Data.CommandType.StoredProcedure);
+                    db.AddParameter("@UserId", System.Data.DbType.Int32, 1);
+                    db.AddParameter("@ItemId", System.Data.DbType.Int64, item.Id);
+                    return db.ExecuteNonQuery();
+                }
+            }
+
+            Assert.NotEqual(-2, Add());
+            Assert.Equal(-2, Add());
+        }
+
+        [Fact]
+        public void DivideByEnvelopeLastStartsANewTransactionAfterEachEnvelope()
+        {
+            var batch = NewBatch();
+            var first = new Transaction { Id = -1, BatchId = batch.Id, Name = "T1", Filename = "in/front1.tif" };
+            new TransactionRepository().Save(first, Tz);
+            var items = Insert(NewItem(batch, ItemType.Check, ItemStatus.Captured, 1m, 1, first.Id), NewItem(batch, ItemType.Check, ItemStatus.Captured, 2m, 2, first.Id),
+                NewItem(batch, ItemType.Envelope, ItemStatus.Captured, 0m, 3, first.Id), NewItem(batch, ItemType.Check, ItemStatus.Captured, 4m, 4, first.Id),
+                NewItem(batch, ItemType.Envelope, ItemStatus.Captured, 0m, 5, first.Id));
+
+            new TransactionManager(Tz).DivideBy(items, TransactionDefinedByType.ByEnvelopeLast);
+
+            var stored = new ItemRepository().Get(items.Select(i => i.Id).ToList()).OrderBy(i => i.Sequence).ToList();
+            Assert.Equal(first.Id, stored[2].TransactionId);
+            Assert.NotEqual(first.Id, stored[3].TransactionId);
+            Assert.Equal(stored[3].TransactionId, stored[4].TransactionId);
+        }
+
+        [Fact]
+        public void ActivityLogIsWrittenAndPaged()
+        {
+            string tag = Guid.NewGuid().ToString("N");
+            var logger = new Logger();
+            for (int i = 0; i < 3; i++)
+                logger.LogInformationMessage($"{tag} entry {i}");
+
+            var page = new LogRepository().Get(new LogCriteria { StartRow = 1, PageSize = 2, MessagePiece = tag }, out int total);
+
+            Assert.Equal(3, total);
+            Assert.Equal(2, page.Count);
+            Assert.All(page, e => Assert.Contains(tag, e.Message));
+        }
+
+        [Fact]
+        public void SettingsAndAliasesImportAndAMalformedFileIsRefused()
+        {
+            string dir = Directory.CreateDirectory(Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N"))).FullName;
+            string settings = Path.Combine(dir, "SystemSettings.xml"), aliases = Path.Combine(dir, "Aliases.xml"), bad = Path.Combine(dir, "BadAliases.xml");
+            File.WriteAllText(settings, "<SystemSettings><SystemSetting name=\"EnableSections\" type=\"Boolean\">true</SystemSetting></SystemSettings>");
+            File.WriteAllText(aliases, "<Aliases><Alias Type=\"Status_Captured\" ShowOnItemList=\"false\">Scanned</Alias></Aliases>");
+            File.WriteAllText(bad, "<Aliases><Alias Type=\"Status_Captured\" IsEnabled=\"maybe\">Scanned</Alias></Aliases>");
+
+            Assert.True(new SystemSettingsXmlImporter(settings, new Logger()).Import());
+            Assert.True(new AliasesXmlImporter(aliases, new Logger()).Import());
+
+            Assert.Equal("true", new SystemSettingsRepository().GetAll().Single(s => s.Name == "EnableSections").Value);
+            var alias = new AliasRepository().GetAll(true).Single(a => a.AliasType == AliasType.Status_Captured);
+            Assert.Equal("Scanned", alias.AliasName);
+            Assert.False(alias.ShowOnItemList);
+            Assert.Throws<InvalidDataException>(() => new AliasesXmlImporter(bad, new Logger()));
+        }
+
+        [Fact]
+        public void CsvFileBecomesItems()
+        {
+            string file = Path.GetTempFileName();
+            File.WriteAllText(file, "Amt,Acct,Chk\n12.50,555,101\n3.00,556,102\n");
+
+            var items = new CsvReader(file).ReadFile(new Dictionary<string, string> { { "Amt", "Amount" }, { "Acct", "Account" }, { "Chk", "CheckNumber" } });
+
+            Assert.Equal(new[] { "555", "556" }, items.Select(i => i.Account).ToArray());
+            Assert.Equal(12.50m, items[0].Amount);
+        }
+
+        [Fact]
+        public void CashLetterFormatsGoToXmlAndBack()
+        {
+            var repository = new CashLetterFormatRepository();
+            var format = new CashLetterFormat { Id = -1, Name = "F" + Guid.NewGuid().ToString("N").Substring(0, 10), DestinationRT = "011000015", BundleLimit = 300, IsEnabled = true };
+            int id = repository.Save(format);
+            new CashLetterRecordFieldRepository().Save(new CashLetterRecordField { Id = -1, CashLetterFormatId = id, RecordNumber = 25, Field = 9, Value = "X", SetAll = true });
+            string file = Path.GetTempFileName();
+
+            Assert.False(repository.ExportToXml(new List<int> { id }, file).IsError);
+            Assert.False(repository.ImportFromXml(file).IsError);
+
+            var copy = repository.Get().Last(f => f.Name.StartsWith(format.Name) && f.Id != id);
+            Assert.Equal("011000015", copy.DestinationRT);
+            Assert.Equal(300, copy.BundleLimit);
+            Assert.Equal("X", new CashLetterRecordFieldRepository().Get(copy.Id).Single().Value);
+        }
+
+        [Fact]
+        public void PurgeRemovesAgedFilesAndTheirItems()
+        {
+            var batch = NewBatch();
+            var file = new FileEntity { Name = "old.x937", DateCreated = DateTime.Now.AddDays(-30), CreatedByUserId = 42 };
+            file.Id = new FileEntityRepository().Save(file);
+            var item = NewItem(batch, ItemType.Check, ItemStatus.ExportComplete, 1m, 1);
+            item.FileId = file.Id;
+            Insert(item);
+
+            var counts = new FileEntityRepository().PurgeFiles(DateTime.Now.AddDays(-7), 42, false);
+
+            Assert.Equal(1, counts.FileCount);
+            Assert.Equal(1, counts.ItemCount);
+            Assert.Null(new ItemRepository().Get(item.Id));
+        }
+
+        [Fact]
+        public void TaskQueueSendsAndReceivesInTableMode()
+        {
+            var queue = new TaskQueueRepository(false);
+            Assert.False(queue.IsServiceBrokerEnabled());
+            var task = new XElement("Task", new XAttribute("Id", Guid.NewGuid()));
+
+            Assert.True(queue.TaskSend(task, TaskQueueType.Queue3));
+
+            Assert.Equal(task.ToString(), queue.TaskReceive(TaskQueueType.Queue3).ToString());
+            Assert.Null(queue.TaskReceive(TaskQueueType.Queue3));
+        }
+    }
+}
