@@ -1,6 +1,7 @@
 // Stand-in for the native AMPLIB64.DLL imaging library (Windows only, not available here).
 // Published with NativeAOT as libAMPLIB64.so; exports only the entry points that AmpLibNetClasses'
-// AmpLibAPI wrappers call for AmpLibNet and for x9TIF. The image work is real (ImageCodec, ImageOps).
+// AmpLibAPI wrappers call for AmpLibNet and for x9TIF, and those X9SQL's WorkImage imports itself
+// (its ordinals #121 and #139 are ampGetImageBlock and ampGrayGetImageBlock by name here). The image work is real (ImageCodec, ImageOps).
 // Recognition (camera MICR read, coupon detection) and the licence refresh answer as an unlicensed
 // library does: ampERR_SECLICREQUIRED, with empty results.
 using System;
@@ -46,6 +47,13 @@ namespace AmpLib
             return R(SUCCESS);
         }
 
+        [UnmanagedCallersOnly(EntryPoint = "ampCreateGrayWorkImage")]
+        public static int ampCreateGrayWorkImage(IntPtr* pWorkImage, int maxWidth, int maxHeight)
+        {
+            *pWorkImage = GCHandle.ToIntPtr(GCHandle.Alloc(new Img()));
+            return R(SUCCESS);
+        }
+
         [UnmanagedCallersOnly(EntryPoint = "ampFreeImage")]
         public static int ampFreeImage(IntPtr pWorkImage)
         {
@@ -70,6 +78,19 @@ namespace AmpLib
 
         [UnmanagedCallersOnly(EntryPoint = "ampLoadImageBuffer")]
         public static int ampLoadImageBuffer(IntPtr pWorkImage, byte* opts, byte* ctype, int imgnum, byte* buffer, int size)
+        {
+            string o = Str(opts);
+            var data = buffer == null || size <= 0 ? Array.Empty<byte>() : new ReadOnlySpan<byte>(buffer, size).ToArray();
+            return Run(() =>
+            {
+                var img = Get(pWorkImage);
+                if (img == null) return BADHANDLE;
+                return data.Length == 0 ? ZEROIMAGE : ImageCodec.Load(img, data, imgnum, o);
+            });
+        }
+
+        [UnmanagedCallersOnly(EntryPoint = "ampLoadImageBufferEx")]
+        public static int ampLoadImageBufferEx(IntPtr pWorkImage, byte* opts, byte* ctype, int imgnum, byte* buffer, int size, IntPtr license)
         {
             string o = Str(opts);
             var data = buffer == null || size <= 0 ? Array.Empty<byte>() : new ReadOnlySpan<byte>(buffer, size).ToArray();
@@ -130,6 +151,24 @@ namespace AmpLib
             return Op(src, dest, s => ImageOps.Majority(s, threshold));
         }
 
+        [UnmanagedCallersOnly(EntryPoint = "ampInvertImage")]
+        public static int ampInvertImage(IntPtr pWorkImage) => Op(pWorkImage, pWorkImage, ImageOps.Invert);
+
+        // 1-bit image at nDestRes dpi (0: as it is), dblInchesWidth x dblInchesHeight (0: as it is).
+        [UnmanagedCallersOnly(EntryPoint = "ampThresholdImage")]
+        public static int ampThresholdImage(IntPtr src, IntPtr dest, int destRes, double inchesWidth, double inchesHeight, int type)
+            => Op(src, dest, s =>
+            {
+                int res = destRes > 0 ? destRes : s.XRes;
+                int w = inchesWidth > 0 ? (int)(inchesWidth * res) : s.W * res / s.XRes;
+                int h = inchesHeight > 0 ? (int)(inchesHeight * res) : s.H * res / s.XRes;
+                var d = w == s.W && h == s.H ? s : ImageOps.Scale(s, w, h, 0);
+                if (d == null) return null;
+                d = ImageOps.ToBitonal(d, type == 1 || type == 3 ? type : 2);
+                d.XRes = d.YRes = res;
+                return d;
+            });
+
         // Crops the image to what lies inside the given margins.
         [UnmanagedCallersOnly(EntryPoint = "ampSetImageMargins")]
         public static int ampSetImageMargins(IntPtr pWorkImage, int top, int left, int bottom, int right)
@@ -185,7 +224,38 @@ namespace AmpLib
             if (img.W == 0) return R(NOIMAGE, name);
             *dx = img.W; *dy = img.H; *ix = 1; *iy = 1; *height = img.H;
             *bpp = img.Bitonal ? 1 : 8 * img.C;
-            *pitch = img.Bitonal ? (img.W + 31) / 32 * 4 : (img.W * img.C + 3) / 4 * 4;
+            // Row length in pixels, a whole number of dwords.
+            *pitch = img.Bitonal ? (img.W + 31) / 32 * 32 : (img.W + 3) / 4 * 4;
+            return R(SUCCESS, name);
+        }
+
+        // A dx x dy block from (x, y) into buf, rows of dx pixels: 1 bit a pixel (1 = black) or, for
+        // the grey form, 1 byte a pixel (grey level). Outside the image is white.
+        [UnmanagedCallersOnly(EntryPoint = "ampGetImageBlock")]
+        public static int ampGetImageBlock(IntPtr pWorkImage, int dx, int dy, int x, int y, byte* buf) => Block(pWorkImage, dx, dy, x, y, buf, false);
+
+        [UnmanagedCallersOnly(EntryPoint = "ampGrayGetImageBlock")]
+        public static int ampGrayGetImageBlock(IntPtr pWorkImage, int dx, int dy, int x, int y, byte* buf) => Block(pWorkImage, dx, dy, x, y, buf, true);
+
+        static int Block(IntPtr h, int dx, int dy, int x0, int y0, byte* buf, bool gray, [CallerMemberName] string name = "")
+        {
+            var img = Get(h);
+            if (img == null) return R(BADHANDLE, name);
+            if (img.W == 0) return R(NOIMAGE, name);
+            if (buf == null || dx <= 0 || dy <= 0) return R(INVARG, name);
+            int stride = gray ? dx : (dx + 7) / 8;
+            for (int y = 0; y < dy; y++)
+            {
+                byte* row = buf + (long)y * stride;
+                if (!gray) new Span<byte>(row, stride).Clear();
+                for (int x = 0; x < dx; x++)
+                {
+                    int sx = x0 + x, sy = y0 + y;
+                    int v = sx < img.W && sy < img.H && sx >= 0 && sy >= 0 ? img.Gray(sy * img.W + sx) : 255;
+                    if (gray) row[x] = (byte)v;
+                    else if (v < 128) row[x >> 3] |= (byte)(0x80 >> (x & 7));
+                }
+            }
             return R(SUCCESS, name);
         }
 
@@ -226,6 +296,9 @@ namespace AmpLib
             if (micrOutput != null) *micrOutput = 0;
             return R(SECLICREQUIRED);
         }
+
+        [UnmanagedCallersOnly(EntryPoint = "ampPrepMicrEx")]
+        public static int ampPrepMicrEx(IntPtr src, IntPtr dest, byte* prepInfo, byte* virtualCoord) => R(SECLICREQUIRED);
 
         [UnmanagedCallersOnly(EntryPoint = "ampDetectCoupon")]
         public static int ampDetectCoupon(IntPtr front, IntPtr back, int forceResolution, int fieldsCount, int* detected, int* rotated180, int* side,

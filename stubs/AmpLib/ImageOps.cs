@@ -57,6 +57,13 @@ namespace AmpLib
             return d;
         }
 
+        public static Img Invert(Img s)
+        {
+            var d = s.Clone();
+            for (int i = 0; i < d.Px.Length; i++) d.Px[i] = (byte)(255 - d.Px[i]);
+            return d;
+        }
+
         public static Img ToGray(Img s)
         {
             var d = new Img(s.W, s.H, 1, s) { Bitonal = false };
