@@ -201,6 +201,17 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void LoginProvisionsTheProcessUserFromTheTemplateConfiguration()
+        {
+            var config = new UserManager().LoginCurrentUser(out User user);
+
+            Assert.Equal(Environment.UserName, user.Name);
+            Assert.Equal(config.Id, user.InstanceId);
+            Assert.Equal(new InstanceConfigRepository().GetDefault().ImageFolder, config.ImageFolder);
+            Assert.Equal(user.Id, new UserManager().GetCurrentUserId());
+        }
+
+        [Fact]
         public void TaskQueueSendsAndReceivesInTableMode()
         {
             var queue = new TaskQueueRepository(false);
