@@ -36,6 +36,7 @@ nohup dotnet "$here/bin/Release/SqlServer.dll" --port="$port" --pg="Host=127.0.0
   > "$run/sqlserver.log" 2>&1 &
 echo $! > "$run/sqlserver.pid"
 for i in $(seq 1 60); do
+  kill -0 "$(cat "$run/sqlserver.pid")" 2>/dev/null || break
   if (exec 3<>"/dev/tcp/127.0.0.1/$port") 2>/dev/null; then echo "SQL Server stand-in on 127.0.0.1:$port (PostgreSQL on 127.0.0.1:$pgport)"; exit 0; fi
   sleep 0.5
 done
