@@ -46,9 +46,9 @@ namespace MelsaRia.IRDPrint.OutputDevices
             {
                 List<x9Device> l = new List<x9Device>();
                 Trace.WriteLine("OutputDevices");
-                Trace.WriteLine("  sid -> " + WindowsIdentity.GetCurrent().User.ToString());
-
-                string sid = WindowsIdentity.GetCurrent().User.ToString();
+                // Mono gives no SID for the user (User throws NotImplementedException): its name stands in.
+                string sid = Environment.OSVersion.Platform == PlatformID.Unix ? WindowsIdentity.GetCurrent().Name : WindowsIdentity.GetCurrent().User.ToString();
+                Trace.WriteLine("  sid -> " + sid);
 
                 l.Add(new x9PDF_File());
                 l.Add(new x9TIF_File());

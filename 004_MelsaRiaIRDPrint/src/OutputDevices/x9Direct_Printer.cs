@@ -386,6 +386,15 @@ namespace MelsaRia.IRDPrint.OutputDevices
 
             public PrinterBounds(System.Drawing.Printing.PrintPageEventArgs e)
             {
+                if (System.Environment.OSVersion.Platform == System.PlatformID.Unix)
+                {
+                    // No GDI device context here: the page settings give the hard margins, in
+                    // hundredths of an inch.
+                    HardMarginLeft = (int)e.PageSettings.HardMarginX;
+                    HardMarginTop = (int)e.PageSettings.HardMarginY;
+                }
+                else
+                {
                 System.IntPtr hdc = e.Graphics.GetHdc();
                 HardMarginLeft = GetDeviceCaps(hdc, 112);
                 HardMarginTop = GetDeviceCaps(hdc, 113);
@@ -393,6 +402,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 // Converts device pixels to hundredths of an inch, e.g. 50 px at 600 DPI gives 8.
                 HardMarginLeft = (int)((double)HardMarginLeft * 100.0 / (double)e.Graphics.DpiX);
                 HardMarginTop = (int)((double)HardMarginTop * 100.0 / (double)e.Graphics.DpiY);
+                }
                 Bounds = e.MarginBounds;
                 Bounds.Offset(-HardMarginLeft, -HardMarginTop);
             }

@@ -76,15 +76,15 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 {
                     if (index < m_images.Length)
                     {
-                        return XImage.FromFile(m_images[index]);
+                        return FromFile(m_images[index]);
                     }
-                    return XImage.FromFile(VoidFrontPath);
+                    return FromFile(VoidFrontPath);
                 }
                 if (index < m_images.Length)
                 {
-                    return XImage.FromFile(m_images[index].Replace("_F", "_B"));
+                    return FromFile(m_images[index].Replace("_F", "_B"));
                 }
-                return XImage.FromFile(VoidRearPath);
+                return FromFile(VoidRearPath);
             }
             catch (Exception ex)
             {
@@ -217,7 +217,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                             if (irdPdfSharp != null && IsFront)
                             {
                                 text = m_images[m_imageIndex].Replace("_F", "_L");
-                                XImage xImage = XImage.FromFile(text);
+                                XImage xImage = FromFile(text);
                                 if (xImage != null)
                                 {
                                     xGraphics.DrawImage(xImage, point);
@@ -308,6 +308,18 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 x9Result = HandleException(ex, "Error printing IRD to PDF File. ", false);
             }
             return x9Result;
+        }
+
+        // PDFsharp's netstandard build reads no TIFF: the image is handed to it as PNG.
+        private static XImage FromFile(string path)
+        {
+            MemoryStream png = new MemoryStream();
+            using (Image image = Image.FromFile(path))
+            {
+                image.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+            }
+            png.Position = 0;
+            return XImage.FromStream(png);
         }
 
         internal override MelsaRia.IRDPrint.x9Out.x9Out GetIF(string file)

@@ -191,6 +191,23 @@ namespace MelsaRia.IRDPrint.OutputDevices
             m_trays = new List<x9Tray>();
             m_forms = new List<x9Form>();
 
+            // There is no winspool/gdi32 here: the trays and papers come from the printing system
+            // (CUPS) through System.Drawing.Printing.
+            if (Environment.OSVersion.Platform == PlatformID.Unix)
+            {
+                PrinterSettings ps = new PrinterSettings();
+                if (PrinterName != x9Direct_Printer.DefaultPrinter && PrinterName != Description)
+                    ps.PrinterName = PrinterName;
+                if (ps.IsValid)
+                {
+                    foreach (System.Drawing.Printing.PaperSource source in ps.PaperSources)
+                        m_trays.Add(new x9Tray(source.SourceName, (PaperSource)source.RawKind));
+                    foreach (PaperSize size in ps.PaperSizes)
+                        m_forms.Add(new x9Form_Implementation((gdiPAPER)size.RawKind, size.PaperName, new SizeF(size.Width / 100F, size.Height / 100F)));
+                }
+                return;
+            }
+
             if (OpenPrinter(PrinterName,out h,ref p))
             {
                 IntPtr ptrPrinter;

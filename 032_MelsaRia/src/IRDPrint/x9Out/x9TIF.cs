@@ -84,8 +84,8 @@ namespace MelsaRia.IRDPrint.x9Out
                     AmpLibAPI.ampFreeImage(ref tif1);
                 }
 
-                if (File.Exists(jpgPath))
-                    File.Delete(jpgPath);
+                if (System.IO.File.Exists(jpgPath))
+                    System.IO.File.Delete(jpgPath);
                 
                 Graphics?.Dispose();
                 Graphics = null;
