@@ -181,16 +181,22 @@ namespace MelsaRia.IRDPrint
         private static void DrawFront(x9Out.x9Out o, MicrData m, float y, float height, x9Parameters p)
         {
             // Reconverting bank, date and item sequence number at the left.
+            // One line a call, each aligned near: libgdiplus measures text wrongly in inches, so
+            // no layout is left to the output.
             o.SetFont(OcrFont);
-            o.Bounds = new RectangleF(0.25f, y + 0.3f, 2.1f, 1.2f);
-            o.Text("*" + p.szCreatorRouting + "*\n" + FormatDate(p.szCreatorDate) + "\n" + m.Sequence, ampALIGNMENT.Near, ampALIGNMENT.Near, ampALIGNMENT.Near, 0);
+            string[] left = { "*" + p.szCreatorRouting + "*", FormatDate(p.szCreatorDate), m.Sequence };
+            for (int i = 0; i < left.Length; i++)
+            {
+                o.Bounds = new RectangleF(0.25f, y + 0.3f + i * 0.2f, 2.1f, 0.2f);
+                o.Text(left[i], ampALIGNMENT.Near, ampALIGNMENT.Near, ampALIGNMENT.Near, 0);
+            }
 
             o.SetFont(4148, 8, default(ampFONT_ORIENTATION), 0, default(ampFONT_SPACING), default(ampFONT_STROKE), default(ampFONT_STYLE), "", 0);
             o.Bounds = new RectangleF(ImageArea.X, y + ImageArea.Bottom + 0.05f, ImageArea.Width, 0.3f);
             string legend = p.bCRD != 0
                 ? "This is a LEGAL COPY of your cheque. You can use it the same way you would use the original cheque."
                 : "This is a LEGAL COPY of your check. You can use it the same way you would use the original check.";
-            o.Text(legend, ampALIGNMENT.Center, ampALIGNMENT.Center, ampALIGNMENT.Center, 0);
+            o.Text(legend, ampALIGNMENT.Near, ampALIGNMENT.Near, ampALIGNMENT.Near, 0);
 
             // The MICR line, field by field at its columns counted from the right edge.
             o.SetFont(MicrFont);
@@ -308,13 +314,12 @@ namespace MelsaRia.IRDPrint
                 using (Font title = new Font("Arial", 14, FontStyle.Bold))
                 using (Font body = new Font("Arial", 10))
                 {
-                    g.PageUnit = GraphicsUnit.Inch;
                     g.Clear(Color.White);
-                    float ly = 0.75f;
+                    float ly = 0.75f * dpi;
                     for (int i = 0; i < lines.Length; i++)
                     {
                         Font f = i == 0 ? title : body;
-                        g.DrawString(lines[i], f, Brushes.Black, 1f, ly);
+                        g.DrawString(lines[i], f, Brushes.Black, dpi, ly);
                         ly += f.GetHeight(g) * 1.2f;
                     }
                 }

@@ -327,7 +327,9 @@ namespace MelsaRia.IRDPrint.x9Out
 
                     try
                     {
-                        Graphics.DrawImage(gdiImage, (float)ix, (float)iy);
+                        // Drawn at its physical size given in full: libgdiplus (Mono) scales an
+                        // image drawn at a point wrongly when the page unit is inches.
+                        Graphics.DrawImage(gdiImage, (float)ix, (float)iy, gdiImage.Width / gdiImage.HorizontalResolution, gdiImage.Height / gdiImage.VerticalResolution);
                     }
                     catch (Exception e)
                     {
