@@ -310,16 +310,20 @@ namespace MelsaRia.IRDPrint.OutputDevices
             return x9Result;
         }
 
-        // PDFsharp's netstandard build reads no TIFF: the image is handed to it as PNG.
+        // PDFsharp's netstandard build reads no TIFF: the image is handed to it as BMP, with the
+        // image's own resolution put in its header (pixels per metre; libgdiplus writes 96 dpi).
         private static XImage FromFile(string path)
         {
-            MemoryStream png = new MemoryStream();
+            MemoryStream bmp = new MemoryStream();
             using (Image image = Image.FromFile(path))
             {
-                image.Save(png, System.Drawing.Imaging.ImageFormat.Png);
+                image.Save(bmp, System.Drawing.Imaging.ImageFormat.Bmp);
+                bmp.Position = 38;
+                bmp.Write(BitConverter.GetBytes((int)Math.Round(image.HorizontalResolution / 0.0254)), 0, 4);
+                bmp.Write(BitConverter.GetBytes((int)Math.Round(image.VerticalResolution / 0.0254)), 0, 4);
             }
-            png.Position = 0;
-            return XImage.FromStream(png);
+            bmp.Position = 0;
+            return XImage.FromStream(bmp);
         }
 
         internal override MelsaRia.IRDPrint.x9Out.x9Out GetIF(string file)
