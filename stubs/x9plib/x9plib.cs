@@ -10,6 +10,7 @@ using System.Drawing;
 using System.Drawing.Imaging;
 using System.Globalization;
 using System.IO;
+using AmpLibNetClasses;
 using MelsaRia.IRDPrint.OutputDevices;
 using MelsaRia.IRDPrint.x9Out;
 
@@ -323,7 +324,27 @@ namespace MelsaRia.IRDPrint
                         ly += f.GetHeight(g) * 1.2f;
                     }
                 }
-                bmp.Save(path, ImageFormat.Tiff);
+                // Saved through AmpLib, as x9TIF saves its pages, so that the TIF keeps its
+                // resolution (System.Drawing on libgdiplus writes none).
+                string png = path + ".png";
+                bmp.Save(png, ImageFormat.Png);
+                IntPtr image = IntPtr.Zero;
+                int width = 0, height = 0, page = 0;
+                string options = "", key = "";
+                if (AmpLibAPI.ampCreateWorkImage(ref image, ref width, ref height) == 0)
+                {
+                    if (AmpLibAPI.ampLoadImage(ref image, ref png, ref options, ref key, ref page) == 0)
+                    {
+                        options = "R=" + dpi;
+                        AmpLibAPI.ampSaveImage(ref image, ref path, ref options, ref key, ref page);
+                    }
+                    AmpLibAPI.ampFreeImage(ref image);
+                }
+                File.Delete(png);
+                if (!File.Exists(path))
+                {
+                    bmp.Save(path, ImageFormat.Tiff);
+                }
             }
             return path;
         }

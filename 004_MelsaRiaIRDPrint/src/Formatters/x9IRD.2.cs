@@ -36,6 +36,8 @@ namespace MelsaRia.IRDPrint.Formatters
         NonQualified_1up_11inch_AtBottom,
         NonQualified_1up_11inch_AtTop,
         Qualified_TIF,
-        NonQualified_TIF
+        NonQualified_TIF,
+        // Blank legal-size stock; the snippets print on it. Its sizes are the defaults the setter starts from.
+        BlankLegalRight
     }    
 }
