@@ -162,6 +162,26 @@ namespace MelsaRia.IRDPrint.Tests
             Assert.False(Directory.Exists(Path.Combine(m_dir, "tifs")));
         }
 
+        [Fact]
+        public void DirectPrinter_PrintsToTheCupsPdfPrinter()
+        {
+            // The CUPS printer "PDF" (cups-pdf) writes each job as a PDF into ~/PDF.
+            string spool = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF");
+            int before = Directory.Exists(spool) ? Directory.GetFiles(spool, "*.pdf").Length : 0;
+            x9IRD ird = Job(new x9IRD(X937Maker.Write(m_dir)), "unused");
+            ird.PrinterName = "PDF";
+            ird.PaperType = PaperType.NonQualified_1up_11inch_AtTop;
+
+            x9Result r = x9Device.DirectPrinter("PDF").Print(ird);
+
+            Assert.True(r.Success, r.Message);
+            for (int i = 0; i < 60 && (!Directory.Exists(spool) || Directory.GetFiles(spool, "*.pdf").Length == before); i++)
+            {
+                System.Threading.Thread.Sleep(500);
+            }
+            Assert.Equal(before + 1, Directory.GetFiles(spool, "*.pdf").Length);
+        }
+
         private static string IrdCmd(string args)
         {
             ProcessStartInfo psi = new ProcessStartInfo("mono", "IRDCMD.exe " + args)
