@@ -1,0 +1,195 @@
+using System;
+using System.Drawing;
+using System.Drawing.Imaging;
+using System.IO;
+using System.Linq;
+using System.Runtime.InteropServices;
+using System.Text;
+using MelsaRia.X9Lib.Native;
+
+namespace MelsaRia.X9Lib
+{
+    /// <summary>
+    /// X9Lib with the qualifier's test: the thresholds set through SetQA* go to the native
+    /// exchange-readiness test (ax9ExchangeReady4) in one X9ExchangeParameters block.
+    /// </summary>
+    [ComVisible(true), ClassInterface(ClassInterfaceType.None)]
+    public class X9qLib : X9Lib, IX9qLib
+    {
+        X9ExchangeParameters qa = new X9ExchangeParameters
+        {
+            dblMinWidth = 4.2, dblMinHeight = 2.28, dblMaxWidth = 9.4, dblMaxHeight = 4.52,
+            dblFrontBackDiffMaxWidth = 0.5, dblFrontBackDiffMaxHeight = 0.6,
+            nFrontCompressedMinSize = 414, nFrontCompressedMaxSize = 130000,
+            nBackCompressedMinSize = 414, nBackCompressedMaxSize = 130000,
+            eShouldBeByte = X9ByteOrder.Motorola, eShouldBeChar = X9CharType.Ebcdic,
+        };
+
+        public bool EnableTestAllItems { get; set; }
+        public bool EnableTestMicrUpsideDown { get; set; }
+        public bool EnableIRDMicrMatch { get; set; }
+        public bool DepositSlipAsPCSize { get; set; }
+        public int MinMicrConfidence { get; set; }
+        public int NotOriginallyPaperThreshold { get; set; }
+        public int ConvertOptions { get; set; }
+
+        /// <summary>
+        /// Qualifies a file: record structure, field validity, bad characters, TIFF tags and (when
+        /// iqaMask asks for it) image quality. The report text goes to ReportFile when one is set.
+        /// </summary>
+        public X9Result TestExchangeReadyEx(string fileName, int correctMask, int testMask, int iqaMask, out int nonConforming, out string report, out int itemCount)
+        {
+            nonConforming = 0;
+            report = "";
+            itemCount = 0;
+            var rc = X9Result.Success;
+            try
+            {
+                rc = Start(out X9Parameters param, out X9Parameters2 param2, out StringBuilder outParm);
+                if (rc != X9Result.Success)
+                {
+                    Finish(fileName, ref rc);
+                    return rc;
+                }
+                var exchange = qa;
+                exchange.szAnalysisFileName = AnalysisFile;
+                exchange.nToleranceMask = correctMask;
+                exchange.nUsageMask = testMask;
+                exchange.nUsageMaskIqa = iqaMask;
+                exchange.nTestDecompression = (testMask & ax9ExchangeNotDecomp) > 0 ? 1 : 0;
+                exchange.nIrdMicrMatchOnly = EnableIRDMicrMatch ? 1 : 0;
+                exchange.nMinMicrConfidence = MinMicrConfidence;
+                exchange.nTestAllItems = EnableTestAllItems ? 1 : 0;
+                exchange.nTestMicrUpSideDown = EnableTestMicrUpsideDown ? 1 : 0;
+                exchange.nDepositSlipAsPC = DepositSlipAsPCSize ? 1 : 0;
+                exchange.nNotOriginallyPaperThreshold = NotOriginallyPaperThreshold;
+                exchange.nConvertOptions = ConvertOptions;
+                LogX9Parameters(fileName, param, param2);
+
+                rc = (X9Result)oNative.ax9ExchangeReadyEx(fileName, ref param, ref param2, ref exchange);
+                report = param.szData;
+                nonConforming = exchange.nNonConformingCount;
+                itemCount = exchange.nItemCount;
+            }
+            catch (Exception ex)
+            {
+                HandleException(ex, ref rc);
+            }
+            Finish(fileName, ref rc);
+            return rc;
+        }
+
+        /// <summary>Rewrites an X9 file with every image re-encoded to conform (X9.100-181 TIFF).</summary>
+        public X9Result TIFFCorrect(string fileName, string destinationFile, int repair)
+        {
+            DestinationFile = destinationFile;
+            RepairImages = repair == 1;
+            return ConvertFrom937(fileName, X9CharType.Unknown, X9ByteOrder.Unknown, X9ByteOrder.Unknown, true, false);
+        }
+
+        /// <summary>Rewrites one image file as a bitonal CCITT G4 TIFF.</summary>
+        public X9Result TIFFImageCorrect(string imageFile, string destinationFile, int repair)
+        {
+            if (!File.Exists(imageFile))
+            {
+                return X9Result.ImageNotFound;
+            }
+            try
+            {
+                using (var source = new Bitmap(imageFile))
+                using (var bitonal = source.Clone(new Rectangle(0, 0, source.Width, source.Height), PixelFormat.Format1bppIndexed))
+                {
+                    var codec = ImageCodecInfo.GetImageEncoders().First(c => c.FormatID == ImageFormat.Tiff.Guid);
+                    var parameters = new EncoderParameters(1);
+                    parameters.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Compression, (long)EncoderValue.CompressionCCITT4);
+                    bitonal.SetResolution(source.HorizontalResolution, source.VerticalResolution);
+                    bitonal.Save(destinationFile, codec, parameters);
+                }
+                return X9Result.Success;
+            }
+            catch (Exception ex)
+            {
+                var rc = X9Result.Success;
+                HandleException(ex, ref rc);
+                return rc;
+            }
+        }
+
+        public void SetQACompressionSizeParams(int frontMin, int frontMax, int backMin, int backMax)
+        {
+            qa.nFrontCompressedMinSize = frontMin;
+            qa.nFrontCompressedMaxSize = frontMax;
+            qa.nBackCompressedMinSize = backMin;
+            qa.nBackCompressedMaxSize = backMax;
+        }
+
+        public void SetQAConfidenceParams(double auxOnUs, double route, double onUs, double amount)
+        {
+            qa.nCheckMinConfidence = (int)auxOnUs;
+            qa.nRouteMinConfidence = (int)route;
+            qa.nAccountMinConfidence = (int)onUs;
+            qa.nAmountMinConfidence = (int)amount;
+        }
+
+        public void SetQADarknessParams(double frontMin, double frontMax, double backMin, double backMax)
+        {
+            qa.dblFrontMinDark = frontMin;
+            qa.dblFrontMaxDark = frontMax;
+            qa.dblBackMinDark = backMin;
+            qa.dblBackMaxDark = backMax;
+        }
+
+        public void SetQADimensionParams(double minWidth, double minHeight, double maxWidth, double maxHeight, double maxHeightDelta, double maxWidthDelta)
+        {
+            qa.dblMinWidth = minWidth;
+            qa.dblMinHeight = minHeight;
+            qa.dblMaxWidth = maxWidth;
+            qa.dblMaxHeight = maxHeight;
+            qa.dblFrontBackDiffMaxHeight = maxHeightDelta;
+            qa.dblFrontBackDiffMaxWidth = maxWidthDelta;
+        }
+
+        public void SetQAPCDimensionParams(double minWidth, double minHeight, double maxWidth, double maxHeight)
+        {
+            qa.dblPCMinWidth = minWidth;
+            qa.dblPCMinHeight = minHeight;
+            qa.dblPCMaxWidth = maxWidth;
+            qa.dblPCMaxHeight = maxHeight;
+        }
+
+        public void SetQACornerParams(double frontUpperLeft, double frontLowerLeft, double frontUpperRight, double frontLowerRight, double backUpperLeft, double backLowerLeft, double backUpperRight, double backLowerRight)
+        {
+            qa.dblFrontCornerUpperLeft = frontUpperLeft;
+            qa.dblFrontCornerLowerLeft = frontLowerLeft;
+            qa.dblFrontCornerUpperRight = frontUpperRight;
+            qa.dblFrontCornerLowerRight = frontLowerRight;
+            qa.dblBackCornerUpperLeft = backUpperLeft;
+            qa.dblBackCornerLowerLeft = backLowerLeft;
+            qa.dblBackCornerUpperRight = backUpperRight;
+            qa.dblBackCornerLowerRight = backLowerRight;
+        }
+
+        public void SetQASkewParams(double front, double back)
+        {
+            qa.dblFrontSkew = front;
+            qa.dblBackSkew = back;
+        }
+
+        public void SetQASpotParams(int frontWidth, int frontHeight, int frontDensity, int backWidth, int backHeight, int backDensity)
+        {
+            qa.nFrontSpotSizeWidth = frontWidth;
+            qa.nFrontSpotSizeHeight = frontHeight;
+            qa.nFrontSpotsPerInch = frontDensity;
+            qa.nBackSpotSizeWidth = backWidth;
+            qa.nBackSpotSizeHeight = backHeight;
+            qa.nBackSpotsPerInch = backDensity;
+        }
+
+        /// <summary>The qualifier's codes: byte order 1 Intel, else Motorola; encoding 1 EBCDIC, else ASCII.</summary>
+        public void SetQATypeParams(int byteOrder, int encoding)
+        {
+            qa.eShouldBeByte = byteOrder == 1 ? X9ByteOrder.Intel : X9ByteOrder.Motorola;
+            qa.eShouldBeChar = encoding == 1 ? X9CharType.Ebcdic : X9CharType.Ascii;
+        }
+    }
+}
