@@ -18,6 +18,7 @@ namespace MelsaRia.Icl
         private IclFormat _IclFormat;
         private IclSettings _IclSettings;
         private double _LogMs;
+        private Notifier Notifier => new Notifier(_IclSettings);
 
         /// <summary>
         /// The base pass setup uses 4 and the file retry settings. The settings and their log must
