@@ -203,6 +203,8 @@ namespace MelsaRia.Icl
                 x9Pass.CreditItemTotalScheme = _IclFormat.IncludeCreditItemInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
                 x9Pass.CreditAmountTotalScheme = _IclFormat.IncludeCreditAmountInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
                 x9Pass.CreditImageTotalScheme = _IclFormat.IncludeCreditImageInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
+                // The file now holds the credit in the destination format, and Balance reads it as its source.
+                x9Pass.VersionSourceRecord61 = _IclFormat.DestinationFormat;
                 result = x9Pass.Balance(Source937);
 
                 // For base format 2, every record 61 field 10 is overwritten with "3".
