@@ -1,6 +1,6 @@
 // Stands in for the native Ax9Lib64.dll: MICR line text (E13B) into its fields. Canonical
-// symbols: A transit, B amount, C on-us, D dash, * reject. The translator lists the characters
-// the source uses for "0123456789ABCD* " in that order.
+// symbols: A transit, B amount, C on-us, D dash. The translator starts with the characters the
+// source uses for "0123456789ABCD" in that order; spaces and rejects (*) stay as they are.
 using System;
 using System.Linq;
 using System.Text;
@@ -10,7 +10,7 @@ namespace Ax9Lib
 {
     static class Micr
     {
-        const string Canonical = "0123456789ABCD* ";
+        const string Canonical = "0123456789ABCD";
 
         /// <summary>Fields in the order aux on-us, EPC, routing, on-us, amount; on-us symbols as '/', dashes as '-'.</summary>
         public static X9Result Parse(string source, string translator, out string[] fields)

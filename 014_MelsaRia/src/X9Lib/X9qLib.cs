@@ -1,10 +1,8 @@
 using System;
-using System.Drawing;
-using System.Drawing.Imaging;
 using System.IO;
-using System.Linq;
 using System.Runtime.InteropServices;
 using System.Text;
+using BitMiracle.LibTiff.Classic;
 using MelsaRia.X9Lib.Native;
 
 namespace MelsaRia.X9Lib
@@ -87,32 +85,72 @@ namespace MelsaRia.X9Lib
             return ConvertFrom937(fileName, X9CharType.Unknown, X9ByteOrder.Unknown, X9ByteOrder.Unknown, true, false);
         }
 
-        /// <summary>Rewrites one image file as a bitonal CCITT G4 TIFF.</summary>
+        /// <summary>Rewrites one TIFF image as X9.100-181 wants it: one bitonal CCITT G4 page, white is zero, 200 or 240 dpi.</summary>
         public X9Result TIFFImageCorrect(string imageFile, string destinationFile, int repair)
         {
+            var rc = X9Result.Success;
             if (!File.Exists(imageFile))
             {
                 return X9Result.ImageNotFound;
             }
             try
             {
-                using (var source = new Bitmap(imageFile))
-                using (var bitonal = source.Clone(new Rectangle(0, 0, source.Width, source.Height), PixelFormat.Format1bppIndexed))
+                int width, height;
+                float dpi;
+                int[] raster;
+                using (var input = Tiff.Open(imageFile, "r"))
                 {
-                    var codec = ImageCodecInfo.GetImageEncoders().First(c => c.FormatID == ImageFormat.Tiff.Guid);
-                    var parameters = new EncoderParameters(1);
-                    parameters.Param[0] = new EncoderParameter(System.Drawing.Imaging.Encoder.Compression, (long)EncoderValue.CompressionCCITT4);
-                    bitonal.SetResolution(source.HorizontalResolution, source.VerticalResolution);
-                    bitonal.Save(destinationFile, codec, parameters);
+                    if (input == null)
+                    {
+                        return X9Result.ImageFailsX9ConformanceRule;
+                    }
+                    width = input.GetField(TiffTag.IMAGEWIDTH)[0].ToInt();
+                    height = input.GetField(TiffTag.IMAGELENGTH)[0].ToInt();
+                    raster = new int[width * height];
+                    if (!input.ReadRGBAImageOriented(width, height, raster, Orientation.TOPLEFT))
+                    {
+                        return X9Result.ImageFailsX9ConformanceRule;
+                    }
+                    var resolution = input.GetField(TiffTag.XRESOLUTION);
+                    dpi = resolution == null ? 200 : resolution[0].ToFloat();
+                    if (dpi != 200 && dpi != 240)
+                    {
+                        dpi = 200;
+                    }
                 }
-                return X9Result.Success;
+                using (var output = Tiff.Open(destinationFile, "w"))
+                {
+                    output.SetField(TiffTag.IMAGEWIDTH, width);
+                    output.SetField(TiffTag.IMAGELENGTH, height);
+                    output.SetField(TiffTag.BITSPERSAMPLE, 1);
+                    output.SetField(TiffTag.SAMPLESPERPIXEL, 1);
+                    output.SetField(TiffTag.COMPRESSION, Compression.CCITTFAX4);
+                    output.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
+                    output.SetField(TiffTag.FILLORDER, FillOrder.MSB2LSB);
+                    output.SetField(TiffTag.XRESOLUTION, dpi);
+                    output.SetField(TiffTag.YRESOLUTION, dpi);
+                    output.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH);
+                    output.SetField(TiffTag.ROWSPERSTRIP, height);
+                    for (int y = 0; y < height; y++)
+                    {
+                        var row = new byte[(width + 7) / 8];
+                        for (int x = 0; x < width; x++)
+                        {
+                            int p = raster[y * width + x];
+                            if (Tiff.GetR(p) * 299 + Tiff.GetG(p) * 587 + Tiff.GetB(p) * 114 < 128000)
+                            {
+                                row[x >> 3] |= (byte)(0x80 >> (x & 7));
+                            }
+                        }
+                        output.WriteScanline(row, y);
+                    }
+                }
             }
             catch (Exception ex)
             {
-                var rc = X9Result.Success;
                 HandleException(ex, ref rc);
-                return rc;
             }
+            return rc;
         }
 
         public void SetQACompressionSizeParams(int frontMin, int frontMax, int backMin, int backMax)
