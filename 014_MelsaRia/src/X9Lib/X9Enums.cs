@@ -138,4 +138,7 @@ namespace MelsaRia.X9Lib
     }
 
     public enum LicAvailability { Available, AvailableWithWarning, NotAvailable }
+
+    /// <summary>The AmpLib (imaging) licence flag GetLicenseEx hands back: 1 when licensed.</summary>
+    public enum LicAMPLibrary { AMPLib = 1 }
 }
