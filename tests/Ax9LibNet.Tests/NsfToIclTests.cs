@@ -1,5 +1,6 @@
 using System.Drawing;
 using System.Drawing.Imaging;
+using System;
 using System.IO;
 using System.Linq;
 using MelsaRia.Icl;
@@ -9,9 +10,11 @@ using Xunit;
 
 namespace Ax9LibNet.Tests
 {
-    public class NsfToIclTests
+    public class NsfToIclTests : IDisposable
     {
         readonly string dir = X9Maker.Folder();
+
+        public void Dispose() => Directory.Delete(dir, true);
 
         static string Item(int n, long amount) =>
             string.Join(",", n, "072000018", "", 0, 0, "", 0, 0, amount.ToString("0000000000"), "4455/", "", "", "G", " ", "1", "Y", " ", " ",

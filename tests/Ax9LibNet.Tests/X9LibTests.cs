@@ -1,3 +1,4 @@
+using System;
 using System.IO;
 using System.Linq;
 using MelsaRia.X9Lib;
@@ -5,9 +6,11 @@ using Xunit;
 
 namespace Ax9LibNet.Tests
 {
-    public class X9LibTests
+    public class X9LibTests : IDisposable
     {
         readonly string dir = X9Maker.Folder();
+
+        public void Dispose() => Directory.Delete(dir, true);
 
         X9Lib Lib() => new X9Lib { WorkingDirectory = dir };
 
