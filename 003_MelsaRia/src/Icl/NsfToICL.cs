@@ -18,6 +18,7 @@ namespace MelsaRia.Icl
         private IclFormat _IclFormat;
         private IclSettings _IclSettings;
         private double _LogMs;
+        private Notifier Notifier => new Notifier(_IclSettings);
 
         /// <summary>
         /// The base pass setup uses 4 and the file retry settings. The settings and their log must
@@ -202,6 +203,8 @@ namespace MelsaRia.Icl
                 x9Pass.CreditItemTotalScheme = _IclFormat.IncludeCreditItemInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
                 x9Pass.CreditAmountTotalScheme = _IclFormat.IncludeCreditAmountInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
                 x9Pass.CreditImageTotalScheme = _IclFormat.IncludeCreditImageInTotals ? X9TotalingScheme.Include : X9TotalingScheme.Exclude;
+                // The file now holds the credit in the destination format, and Balance reads it as its source.
+                x9Pass.VersionSourceRecord61 = _IclFormat.DestinationFormat;
                 result = x9Pass.Balance(Source937);
 
                 // For base format 2, every record 61 field 10 is overwritten with "3".
