@@ -25,7 +25,7 @@ CREATE UNIQUE INDEX ux_channel_shortname ON _channel (shortname);
 CREATE TABLE _itemcategory (
   itemcategoryid int NOT NULL PRIMARY KEY,
   fullname varchar(100), shortname varchar(50),
-  hidden boolean NOT NULL DEFAULT false);
+  active boolean NOT NULL DEFAULT true, listorder int NOT NULL DEFAULT 0);
 
 CREATE TABLE _returncodes (
   code varchar(3) NOT NULL PRIMARY KEY,
@@ -56,14 +56,16 @@ CREATE TABLE _dbversion (
   subcategoryitemstatus tinyint,
   subcategoryitemstatus1 tinyint, subcategoryitemstatus2 tinyint, subcategoryitemstatus3 tinyint,
   subcategoryitemstatus4 tinyint, subcategoryitemstatus5 tinyint, subcategoryitemstatus6 tinyint,
-  subcategoryitemstatus7 tinyint,
+  subcategoryitemstatus7 tinyint, subcategoryitemstatus8 tinyint,
+  brokerenabled boolean NOT NULL DEFAULT false,
   completeitemcategoryid bigint, completeditemstatus tinyint,
   redeposititemcategoryid bigint, redeposititemstatus tinyint,
   lastupdated timestamp NOT NULL DEFAULT now());
 
 -- The business calendar: every day, and whether it is a business day.
 CREATE TABLE _calendar (
-  day timestamp NOT NULL PRIMARY KEY,
+  calendarid bigserial PRIMARY KEY,
+  day timestamp NOT NULL UNIQUE,
   isbusinessday boolean NOT NULL DEFAULT true,
   isverified boolean NOT NULL DEFAULT false);
 
@@ -401,7 +403,7 @@ CREATE TABLE _itemhistory (
 CREATE TABLE _inuse (
   inuseid bigserial PRIMARY KEY,
   itemid bigint, returnitemid bigint, credititemid bigint, fileid bigint, clid bigint, bundleid bigint,
-  userid int NOT NULL, inusedttm timestamp NOT NULL DEFAULT now(), lastupdated timestamp NOT NULL DEFAULT now());
+  userid int NOT NULL, inusedatetime timestamp NOT NULL DEFAULT now(), lastupdated timestamp NOT NULL DEFAULT now());
 CREATE UNIQUE INDEX ux_inuse_item ON _inuse (coalesce(itemid, 0), coalesce(returnitemid, 0), coalesce(credititemid, 0),
   coalesce(fileid, 0), coalesce(clid, 0), coalesce(bundleid, 0));
 
@@ -482,6 +484,14 @@ CREATE TABLE _dblog (
   includeinauditcount boolean NOT NULL DEFAULT false);
 CREATE INDEX ix_dblog_returnitemid ON _dblog (returnitemid);
 CREATE INDEX ix_dblog_itemid ON _dblog (itemid);
+
+-- The task queue: one table per EQueueType value (Export=1, FileLoad=2, Letter=3,
+-- Validation/SuspectLoad=4, PreFileLoad/CAR=5), read first in, first out (see 04_queue.sql).
+CREATE TABLE _taskqueue_export (taskid bigserial PRIMARY KEY, messagexml text NOT NULL, queueddttm timestamp NOT NULL DEFAULT now());
+CREATE TABLE _taskqueue_fileload (LIKE _taskqueue_export INCLUDING ALL);
+CREATE TABLE _taskqueue_letter (LIKE _taskqueue_export INCLUDING ALL);
+CREATE TABLE _taskqueue_validation (LIKE _taskqueue_export INCLUDING ALL);
+CREATE TABLE _taskqueue_prefileload (LIKE _taskqueue_export INCLUDING ALL);
 
 -- The Oracle push of X9ToOracle (020): the requests, kept here (see 03_procs.sql).
 CREATE TABLE _x9tooraclerequest (
