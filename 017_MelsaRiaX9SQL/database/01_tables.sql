@@ -122,7 +122,7 @@ CREATE TABLE _x937_25_item (
   itemstatus tinyint NOT NULL DEFAULT 0, ingesteditemstatus tinyint,
   originalitemcategoryid int, previousitemcategoryid int, routingrule int,
   markedforreturnreason varchar(1), markedforreturncatalystreason varchar(3), manualreturnroutingnum varchar(9),
-  matchaccountnum varchar(20), returnerror tinyint, returndatetime timestamp, returnstatus smallint, matchtype tinyint,
+  matchaccountnum varchar(20), returnerror tinyint, returndatetime timestamp, returnstatus tinyint, matchtype tinyint,
   isduplicate boolean, isreturnduplicate boolean, channelid int, vendoridentifier varchar(4),
   recordeddatetime timestamp NOT NULL DEFAULT now(), lastupdated timestamp);
 CREATE INDEX ix_item_bundleid ON _x937_25_item (bundleid);
@@ -163,7 +163,7 @@ CREATE TABLE _x937_31_returnitem (
   imagefileid bigint, accountnum varchar(20), checknum varchar(15),
   itemstatus tinyint NOT NULL DEFAULT 0, ingesteditemstatus tinyint, vendoridentifier varchar(4), matchtype tinyint,
   frontimagedataindex bigint, frontimagedatalength int, rearimagedataindex bigint, rearimagedatalength int,
-  picklistref bigint, userid int NOT NULL DEFAULT 0, itemcategoryid int, returnstatus smallint,
+  picklistref bigint, userid int NOT NULL DEFAULT 0, itemcategoryid int, returnstatus tinyint,
   matchitemid bigint, matchreturnid bigint, matchfirstitemid bigint, returnref bigint, itemchannelid int,
   isduplicate boolean, returncatalystreason varchar(3),
   auxonus varchar(15), ixroutingnum bigint, ixonus bigint, ixauxonus bigint, ixaccountnum bigint, ixchecknum bigint,
@@ -233,7 +233,7 @@ CREATE TABLE _x937_61_credititem (
   ismicrduplicate boolean, isimageduplicate boolean, isduplicate boolean, isreturnduplicate boolean,
   originalitemcategoryid int, previousitemcategoryid int, routingrule int,
   markedforreturnreason varchar(1), markedforreturncatalystreason varchar(3), manualreturnroutingnum varchar(9),
-  matchaccountnum varchar(20), returnerror tinyint, returndatetime timestamp, returnstatus smallint, matchtype tinyint,
+  matchaccountnum varchar(20), returnerror tinyint, returndatetime timestamp, returnstatus tinyint, matchtype tinyint,
   channelid int, vendoridentifier varchar(4), recordeddatetime timestamp NOT NULL DEFAULT now(), lastupdated timestamp);
 CREATE INDEX ix_61_bundleid ON _x937_61_credititem (bundleid);
 

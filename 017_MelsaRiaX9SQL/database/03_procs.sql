@@ -68,14 +68,18 @@ BEGIN
   WHERE v.id = 1;
 END $$;
 
-CREATE FUNCTION _dbversion_update_websiteuserid(userid int DEFAULT NULL) RETURNS void
- LANGUAGE sql AS $$ UPDATE _dbversion SET websiteuserid = $1, lastupdated = now() WHERE id = 1 $$;
-CREATE FUNCTION _dbversion_update_serviceuserid(userid int DEFAULT NULL) RETURNS void
- LANGUAGE sql AS $$ UPDATE _dbversion SET serviceuserid = $1, lastupdated = now() WHERE id = 1 $$;
-CREATE FUNCTION _dbversion_update_sqlmonitorpercentoftimeout(sqlmonitorpercentoftimeout int DEFAULT NULL) RETURNS void
- LANGUAGE sql AS $$ UPDATE _dbversion SET sqlmonitorpercentoftimeout = coalesce($1, sqlmonitorpercentoftimeout), lastupdated = now() WHERE id = 1 $$;
-CREATE FUNCTION _dbversion_update_doingmaintenance(doingmaintenance boolean DEFAULT NULL) RETURNS void
- LANGUAGE sql AS $$ UPDATE _dbversion SET doingmaintenance = coalesce($1, false), lastupdated = now() WHERE id = 1 $$;
+CREATE FUNCTION _dbversion_update_websiteuserid(userid int DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _dbversion SET websiteuserid = $1, lastupdated = now() WHERE id = 1 RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _dbversion_update_serviceuserid(userid int DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _dbversion SET serviceuserid = $1, lastupdated = now() WHERE id = 1 RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _dbversion_update_sqlmonitorpercentoftimeout(sqlmonitorpercentoftimeout int DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _dbversion SET sqlmonitorpercentoftimeout = coalesce($1, sqlmonitorpercentoftimeout), lastupdated = now() WHERE id = 1 RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _dbversion_update_doingmaintenance(doingmaintenance boolean DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _dbversion SET doingmaintenance = coalesce($1, false), lastupdated = now() WHERE id = 1 RETURNING 1) SELECT count(*)::int FROM x $$;
 CREATE FUNCTION _fndoingmaintenance() RETURNS boolean
  LANGUAGE sql STABLE AS $$ SELECT coalesce((SELECT doingmaintenance FROM _dbversion WHERE id = 1), false) $$;
 
@@ -85,7 +89,7 @@ CREATE FUNCTION _dblog_insert(
   subject varchar DEFAULT NULL, message text DEFAULT NULL, benchmark varchar DEFAULT NULL, techyinfo text DEFAULT NULL,
   fileref bigint DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   audittype int DEFAULT NULL, auditbefore varchar DEFAULT NULL, auditafter varchar DEFAULT NULL,
-  includeinauditcount boolean DEFAULT NULL, logtype smallint DEFAULT NULL, OUT nid int, OUT nerr int)
+  includeinauditcount boolean DEFAULT NULL, logtype smallint DEFAULT NULL, OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 BEGIN
@@ -96,13 +100,14 @@ BEGIN
           coalesce(logtype, 0))
   RETURNING logid INTO nid;
   nerr := 0;
+  rows_affected := 1;
 END $$;
 
 -- ---------------------------------------------------------------- reference lists
 CREATE FUNCTION _returncode_selectall() RETURNS TABLE (code varchar, description varchar, shortdescription varchar, catalystcode varchar)
  LANGUAGE sql STABLE AS $$ SELECT r.code, r.description, r.shortdescription, r.catalystcode FROM _returncodes r ORDER BY r.code $$;
 CREATE FUNCTION _returncode_insert(code varchar DEFAULT NULL, description varchar DEFAULT NULL,
-  shortdescription varchar DEFAULT NULL, catalystcode varchar DEFAULT NULL, OUT nid bigint, OUT nerr int)
+  shortdescription varchar DEFAULT NULL, catalystcode varchar DEFAULT NULL, OUT nid bigint, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 BEGIN
@@ -111,21 +116,28 @@ BEGIN
   ON CONFLICT ON CONSTRAINT _returncodes_pkey DO UPDATE SET description = excluded.description,
      shortdescription = excluded.shortdescription, catalystcode = excluded.catalystcode;
   nid := 0; nerr := 0;
+  rows_affected := 1;
 END $$;
-CREATE FUNCTION _returncode_deleteall() RETURNS void LANGUAGE sql AS $$ DELETE FROM _returncodes $$;
+CREATE FUNCTION _returncode_deleteall(OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (DELETE FROM _returncodes RETURNING 1) SELECT count(*)::int FROM x $$;
 
 -- Item categories come from ItemCategories.xml: the loader hides them all, then inserts each.
-CREATE FUNCTION _itemcategory_delete() RETURNS void LANGUAGE sql AS $$ DELETE FROM _itemcategory $$;
-CREATE FUNCTION _itemcategory_hideall() RETURNS void LANGUAGE sql AS $$ UPDATE _itemcategory SET active = false $$;
-CREATE FUNCTION _itemcategory_insert(itemcategoryid int DEFAULT NULL, fullname varchar DEFAULT NULL, shortname varchar DEFAULT NULL)
- RETURNS void LANGUAGE sql AS $$
-  INSERT INTO _itemcategory (itemcategoryid, fullname, shortname, active, listorder)
+CREATE FUNCTION _itemcategory_delete(OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (DELETE FROM _itemcategory RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _itemcategory_hideall(OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _itemcategory SET active = false RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _itemcategory_insert(itemcategoryid int DEFAULT NULL, fullname varchar DEFAULT NULL, shortname varchar DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (INSERT INTO _itemcategory (itemcategoryid, fullname, shortname, active, listorder)
   VALUES ($1, $2, $3, true, (SELECT count(*) FROM _itemcategory WHERE active))
   ON CONFLICT (itemcategoryid) DO UPDATE SET fullname = excluded.fullname, shortname = excluded.shortname,
-     active = true, listorder = excluded.listorder $$;
+     active = true, listorder = excluded.listorder RETURNING 1) SELECT count(*)::int FROM x $$;
 
 -- A channel named in the settings that the table does not hold yet.
-CREATE FUNCTION _channel_shortname_insert(shortname varchar DEFAULT NULL, OUT nid int, OUT nerr int)
+CREATE FUNCTION _channel_shortname_insert(shortname varchar DEFAULT NULL, OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 BEGIN
@@ -135,13 +147,16 @@ BEGIN
     INSERT INTO _channel (channelid, shortname, longname, priority) VALUES (nid, shortname, shortname, nid);
   END IF;
   nerr := 0;
+  rows_affected := 1;
 END $$;
 
-CREATE FUNCTION _branch_delete() RETURNS void LANGUAGE sql AS $$ DELETE FROM _branch $$;
-CREATE FUNCTION _branch_insert(branchid int DEFAULT NULL, fullname varchar DEFAULT NULL, shortname varchar DEFAULT NULL)
- RETURNS void LANGUAGE sql AS $$
-  INSERT INTO _branch (branchid, fullname, shortname) VALUES ($1, $2, $3)
-  ON CONFLICT (branchid) DO UPDATE SET fullname = excluded.fullname, shortname = excluded.shortname $$;
+CREATE FUNCTION _branch_delete(OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (DELETE FROM _branch RETURNING 1) SELECT count(*)::int FROM x $$;
+CREATE FUNCTION _branch_insert(branchid int DEFAULT NULL, fullname varchar DEFAULT NULL, shortname varchar DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (INSERT INTO _branch (branchid, fullname, shortname) VALUES ($1, $2, $3)
+  ON CONFLICT (branchid) DO UPDATE SET fullname = excluded.fullname, shortname = excluded.shortname RETURNING 1) SELECT count(*)::int FROM x $$;
 
 -- ---------------------------------------------------------------- business calendar
 CREATE FUNCTION _businessday_selectall() RETURNS TABLE (calendarid bigint, day timestamp, isbusinessday boolean, isverified boolean)
@@ -150,7 +165,7 @@ CREATE FUNCTION _calendar_selectalldays() RETURNS TABLE (calendarid bigint, day 
  LANGUAGE sql STABLE AS $$ SELECT c.calendarid, c.day, c.isbusinessday, c.isverified FROM _calendar c ORDER BY c.day $$;
 -- (sic: the code calls it _Caliendar_UPDATE)
 CREATE FUNCTION _caliendar_update("day" timestamp DEFAULT NULL, isbusinessday boolean DEFAULT NULL,
-  isverified boolean DEFAULT NULL, OUT nid int, OUT nerr int)
+  isverified boolean DEFAULT NULL, OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 BEGIN
   INSERT INTO _calendar AS c ("day", isbusinessday, isverified)
@@ -158,6 +173,7 @@ BEGIN
   ON CONFLICT ("day") DO UPDATE SET isbusinessday = coalesce($2, c.isbusinessday), isverified = coalesce($3, c.isverified)
   RETURNING c.calendarid INTO nid;
   nerr := 0;
+  rows_affected := 1;
 END $$;
 
 -- ---------------------------------------------------------------- users
@@ -182,10 +198,10 @@ BEGIN
   nerr := 0;
 END $$;
 CREATE FUNCTION _user_update(userid int DEFAULT NULL, username varchar DEFAULT NULL, itemoptions text DEFAULT NULL,
-  scanneraddress varchar DEFAULT NULL, scannertype tinyint DEFAULT NULL) RETURNS void
+  scanneraddress varchar DEFAULT NULL, scannertype tinyint DEFAULT NULL, OUT rows_affected int)
  LANGUAGE sql AS $$
-  UPDATE _user SET username = coalesce($2, username), itemoptions = $3, scanneraddress = $4,
-         scannertype = coalesce($5, scannertype) WHERE userid = $1 $$;
+  WITH x AS (UPDATE _user SET username = coalesce($2, username), itemoptions = $3, scanneraddress = $4,
+         scannertype = coalesce($5, scannertype) WHERE userid = $1 RETURNING 1) SELECT count(*)::int FROM x $$;
 
 -- ---------------------------------------------------------------- reservations (_InUse)
 -- The row a reservation is about: the item of one kind, or a file, cash letter or bundle.
@@ -203,7 +219,7 @@ CREATE FUNCTION _inuse_getreservation(itemid bigint DEFAULT NULL, returnitemid b
 -- reads); the same user reserving again renews the reservation.
 CREATE FUNCTION _inuse_insert(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL,
-  OUT nid int, OUT nerr int)
+  OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 BEGIN
   UPDATE _inuse iu SET inusedatetime = now(), lastupdated = now()
@@ -213,18 +229,19 @@ BEGIN
     VALUES ($1, $2, $3, $4, $5, $6, $7) RETURNING inuseid INTO nid;
   END IF;
   nerr := 0;
+  rows_affected := 1;
 END $$;
 CREATE FUNCTION _inuse_update(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
-  credititemid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL)
- RETURNS void LANGUAGE sql AS $$
-  UPDATE _inuse iu SET userid = coalesce($1, iu.userid), inusedatetime = now(), lastupdated = now()
-   WHERE _inuse_match(iu, $2, $3, $4, $5, $6, $7) $$;
+  credititemid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _inuse iu SET userid = coalesce($1, iu.userid), inusedatetime = now(), lastupdated = now()
+   WHERE _inuse_match(iu, $2, $3, $4, $5, $6, $7) RETURNING 1) SELECT count(*)::int FROM x $$;
 CREATE FUNCTION _inuse_delete(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL,
-  releaseallitemsbyuser boolean DEFAULT NULL)
- RETURNS void LANGUAGE sql AS $$
-  DELETE FROM _inuse iu WHERE (coalesce($8, false) AND iu.userid = $1)
-     OR (NOT coalesce($8, false) AND _inuse_match(iu, $2, $3, $4, $5, $6, $7)) $$;
+  releaseallitemsbyuser boolean DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (DELETE FROM _inuse iu WHERE (coalesce($8, false) AND iu.userid = $1)
+     OR (NOT coalesce($8, false) AND _inuse_match(iu, $2, $3, $4, $5, $6, $7)) RETURNING 1) SELECT count(*)::int FROM x $$;
 
 -- ---------------------------------------------------------------- files
 CREATE FUNCTION _fngetfileref(fileid bigint DEFAULT NULL) RETURNS bigint
@@ -266,7 +283,7 @@ CREATE FUNCTION _fileloadlog_insert(fileid bigint DEFAULT NULL, filename varchar
   enddttm timestamp DEFAULT NULL, overallduration int DEFAULT NULL, parseduration int DEFAULT NULL, saveduration int DEFAULT NULL,
   filerecordcount int DEFAULT NULL, recordssaved int DEFAULT NULL, itemssaved int DEFAULT NULL, numopsthisinstance int DEFAULT NULL,
   dupimagecount int DEFAULT NULL, dupitemcount int DEFAULT NULL, result varchar DEFAULT NULL, errormessage varchar DEFAULT NULL,
-  recordssavedpersecond int DEFAULT NULL, itemssavedpersecond int DEFAULT NULL, OUT nnewid bigint, OUT nerr int)
+  recordssavedpersecond int DEFAULT NULL, itemssavedpersecond int DEFAULT NULL, OUT nnewid bigint, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
 BEGIN
@@ -277,11 +294,12 @@ BEGIN
     itemssaved, numopsthisinstance, dupimagecount, dupitemcount, result, errormessage, recordssavedpersecond, itemssavedpersecond)
   RETURNING fileloadlogid INTO nnewid;
   nerr := 0;
+  rows_affected := 1;
 END $$;
 
 -- Deleting a file deletes its cash letters, bundles, items and addenda (ON DELETE CASCADE), and
 -- the work rows of its items with them; the log keeps its rows.
-CREATE FUNCTION _deletefile(fileid bigint DEFAULT NULL) RETURNS void
+CREATE FUNCTION _deletefile(fileid bigint DEFAULT NULL, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
 BEGIN
   DELETE FROM _inuse u WHERE u.fileid = $1
@@ -290,6 +308,7 @@ BEGIN
      OR u.returnitemid IN (SELECT i.returnitemid FROM _x937_31_returnitem i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
                       JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE c.fileid = $1);
   DELETE FROM _x937_01_file f WHERE f.fileid = $1;
+  GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END $$;
 -- Files flagged for deletion, for the background purge.
 CREATE FUNCTION _deletefile_getfilesflaggedfordeletion()
@@ -365,5 +384,6 @@ CREATE FUNCTION _files_getgrandfilesummary(startdate timestamp DEFAULT NULL, mon
 -- Stands in for the Oracle push: the real procedure sends the files' items to an Oracle archive
 -- database, which can't be had here. The request is recorded in _x9tooraclerequest (status
 -- 'Recorded', Oracle not reached), where it can be read back.
-CREATE FUNCTION x9tooracle(fileidlist varchar DEFAULT NULL) RETURNS void
- LANGUAGE sql AS $$ INSERT INTO _x9tooraclerequest (fileidlist, status) VALUES (coalesce($1, ''), 'Recorded') $$;
+CREATE FUNCTION x9tooracle(fileidlist varchar DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (INSERT INTO _x9tooraclerequest (fileidlist, status) VALUES (coalesce($1, ''), 'Recorded') RETURNING 1) SELECT count(*)::int FROM x $$;

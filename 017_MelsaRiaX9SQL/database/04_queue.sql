@@ -36,8 +36,9 @@ END $$;
 
 CREATE FUNCTION _fnisservicebrokerenabled() RETURNS boolean
  LANGUAGE sql STABLE AS $$ SELECT coalesce((SELECT brokerenabled FROM _dbversion WHERE id = 1), false) $$;
-CREATE FUNCTION _enableservicebroker() RETURNS void
- LANGUAGE sql AS $$ UPDATE _dbversion SET brokerenabled = true WHERE id = 1 $$;
+CREATE FUNCTION _enableservicebroker(OUT rows_affected int)
+ LANGUAGE sql AS $$
+  WITH x AS (UPDATE _dbversion SET brokerenabled = true WHERE id = 1 RETURNING 1) SELECT count(*)::int FROM x $$;
 -- SQL Server's version ends the other sessions so the broker can be enabled; nothing here holds
 -- the queue tables that way, so there is no one to disconnect.
 CREATE FUNCTION _disconnectusers() RETURNS void LANGUAGE sql AS $$ SELECT $$;

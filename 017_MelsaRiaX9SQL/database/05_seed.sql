@@ -4,7 +4,7 @@
 -- no channel pattern claims, and a calendar of business days (Monday to Friday).
 
 INSERT INTO _user (userid, username) VALUES (1, 'X9SQL Database'), (2, 'X9SQL Website'), (3, 'X9SQL Service');
-SELECT setval(pg_get_serial_sequence('_user', 'userid'), 3);
+ALTER SEQUENCE _user_userid_seq RESTART WITH 4;
 
 INSERT INTO _dbversion (id, version, tracesql, systemmode, ifauxisnulluserrtandonusonly, feeamount, databaseuserid,
   websiteuserid, serviceuserid, systemshortname, doingmaintenance, sqlmonitorpercentoftimeout)
