@@ -46,7 +46,7 @@ CREATE TABLE _dbversion (
   version varchar(50) NOT NULL,
   tracesql boolean NOT NULL DEFAULT false,
   systemmode tinyint NOT NULL DEFAULT 0,
-  ifauxisnulluserrtandonusonly boolean NOT NULL DEFAULT false,
+  ifauxisnullusertandonusonly boolean NOT NULL DEFAULT false,
   vendors text, businessunits text,
   feeamount numeric(19,4) NOT NULL DEFAULT 0,
   websiteuserid int, serviceuserid int, databaseuserid int,

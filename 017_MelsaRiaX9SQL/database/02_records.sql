@@ -1115,6 +1115,7 @@ CREATE FUNCTION _x937_33_returnaddendumb_update(returnitemid bigint, auxonus var
 CREATE FUNCTION _x937_68_billertrace_retrieve_byfk(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL, format68 int DEFAULT NULL)
  RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'billertrace'; wide boolean;
 BEGIN
   SELECT v.systemmode = 4 INTO wide FROM _dbversion v;

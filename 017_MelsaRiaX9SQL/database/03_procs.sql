@@ -6,7 +6,7 @@
 -- ---------------------------------------------------------------- version and settings
 CREATE FUNCTION _dbversion_getsettings(
   INOUT systemmode tinyint DEFAULT NULL, INOUT version varchar DEFAULT NULL, INOUT tracesql boolean DEFAULT NULL,
-  INOUT ifauxisnulluserrtandonusonly boolean DEFAULT NULL, INOUT vendors text DEFAULT NULL,
+  INOUT ifauxisnullusertandonusonly boolean DEFAULT NULL, INOUT vendors text DEFAULT NULL,
   INOUT businessunits text DEFAULT NULL, INOUT feeamount numeric(19,4) DEFAULT NULL,
   INOUT websiteuserid int DEFAULT NULL, INOUT serviceuserid int DEFAULT NULL, INOUT databaseuserid int DEFAULT NULL,
   INOUT systemshortname varchar DEFAULT NULL, INOUT doingmaintenance boolean DEFAULT NULL,
@@ -16,13 +16,14 @@ CREATE FUNCTION _dbversion_getsettings(
   INOUT subcategoryitemstatus5 tinyint DEFAULT NULL, INOUT subcategoryitemstatus6 tinyint DEFAULT NULL,
   INOUT subcategoryitemstatus7 tinyint DEFAULT NULL, INOUT subcategoryitemstatus8 tinyint DEFAULT NULL)
  LANGUAGE plpgsql STABLE AS $$
+#variable_conflict use_column
 BEGIN
-  SELECT v.systemmode, v.version, v.tracesql, v.ifauxisnulluserrtandonusonly, v.vendors, v.businessunits, v.feeamount,
+  SELECT v.systemmode, v.version, v.tracesql, v.ifauxisnullusertandonusonly, v.vendors, v.businessunits, v.feeamount,
          v.websiteuserid, v.serviceuserid, v.databaseuserid, v.systemshortname, v.doingmaintenance,
          v.sqlmonitorpercentoftimeout, v.subcategoryitemstatus1, v.subcategoryitemstatus2, v.subcategoryitemstatus3,
          v.subcategoryitemstatus4, v.subcategoryitemstatus5, v.subcategoryitemstatus6, v.subcategoryitemstatus7,
          v.subcategoryitemstatus8
-    INTO systemmode, version, tracesql, ifauxisnulluserrtandonusonly, vendors, businessunits, feeamount,
+    INTO systemmode, version, tracesql, ifauxisnullusertandonusonly, vendors, businessunits, feeamount,
          websiteuserid, serviceuserid, databaseuserid, systemshortname, doingmaintenance,
          sqlmonitorpercentoftimeout, subcategoryitemstatus1, subcategoryitemstatus2, subcategoryitemstatus3,
          subcategoryitemstatus4, subcategoryitemstatus5, subcategoryitemstatus6, subcategoryitemstatus7,
@@ -33,7 +34,7 @@ END $$;
 -- Settings saved from the settings pages; a value not sent keeps the stored one.
 CREATE FUNCTION _dbversion_update(
   version varchar DEFAULT NULL, systemmode tinyint DEFAULT NULL, tracesql boolean DEFAULT NULL,
-  ifauxisnulluserrtandonusonly boolean DEFAULT NULL, vendors text DEFAULT NULL, businessunits text DEFAULT NULL,
+  ifauxisnullusertandonusonly boolean DEFAULT NULL, vendors text DEFAULT NULL, businessunits text DEFAULT NULL,
   completeitemcategoryid bigint DEFAULT NULL, completeditemstatus tinyint DEFAULT NULL,
   redeposititemcategoryid bigint DEFAULT NULL, redeposititemstatus tinyint DEFAULT NULL,
   sqlmonitorpercentoftimeout int DEFAULT NULL, feeamount numeric(19,4) DEFAULT NULL,
@@ -48,7 +49,7 @@ BEGIN
   UPDATE _dbversion AS v SET
     version = coalesce(version, v.version), systemmode = coalesce(systemmode, v.systemmode),
     tracesql = coalesce(tracesql, v.tracesql),
-    ifauxisnulluserrtandonusonly = coalesce(ifauxisnulluserrtandonusonly, v.ifauxisnulluserrtandonusonly),
+    ifauxisnullusertandonusonly = coalesce(ifauxisnullusertandonusonly, v.ifauxisnullusertandonusonly),
     vendors = coalesce(vendors, v.vendors), businessunits = coalesce(businessunits, v.businessunits),
     completeitemcategoryid = coalesce(completeitemcategoryid, v.completeitemcategoryid),
     completeditemstatus = coalesce(completeditemstatus, v.completeditemstatus),
@@ -167,6 +168,7 @@ CREATE FUNCTION _calendar_selectalldays() RETURNS TABLE (calendarid bigint, day 
 CREATE FUNCTION _caliendar_update("day" timestamp DEFAULT NULL, isbusinessday boolean DEFAULT NULL,
   isverified boolean DEFAULT NULL, OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   INSERT INTO _calendar AS c ("day", isbusinessday, isverified)
   VALUES (date_trunc('day', $1), coalesce($2, true), coalesce($3, false))
@@ -180,6 +182,7 @@ END $$;
 -- A user is known by name; the first call for a name adds it.
 CREATE FUNCTION _getuserid(username varchar DEFAULT NULL, OUT nid int, OUT nerr int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   SELECT u.userid INTO nid FROM _user u WHERE lower(u.username) = lower($1);
   IF nid IS NULL AND $1 IS NOT NULL THEN
@@ -191,6 +194,7 @@ END $$;
 CREATE FUNCTION _getuserbyname(username varchar DEFAULT NULL, INOUT itemoptions text DEFAULT NULL,
   INOUT scanneraddress varchar DEFAULT NULL, INOUT scannertype tinyint DEFAULT NULL, OUT nid int, OUT nerr int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   SELECT g.nid INTO nid FROM _getuserid($1) g;
   SELECT u.itemoptions, u.scanneraddress, u.scannertype INTO itemoptions, scanneraddress, scannertype
@@ -221,6 +225,7 @@ CREATE FUNCTION _inuse_insert(userid int DEFAULT NULL, itemid bigint DEFAULT NUL
   credititemid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL,
   OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   UPDATE _inuse iu SET inusedatetime = now(), lastupdated = now()
    WHERE iu.userid = $1 AND _inuse_match(iu, $2, $3, $4, $5, $6, $7) RETURNING iu.inuseid INTO nid;
@@ -301,6 +306,7 @@ END $$;
 -- the work rows of its items with them; the log keeps its rows.
 CREATE FUNCTION _deletefile(fileid bigint DEFAULT NULL, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   DELETE FROM _inuse u WHERE u.fileid = $1
      OR u.itemid IN (SELECT i.itemid FROM _x937_25_item i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
@@ -320,6 +326,7 @@ CREATE FUNCTION _deletefile_getfilesflaggedfordeletion()
 -- files left empty.
 CREATE FUNCTION _backgrounddeleteblock(top bigint DEFAULT 1000) RETURNS void
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   DELETE FROM _x937_25_item WHERE itemid IN (
     SELECT i.itemid FROM _x937_25_item i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
@@ -334,6 +341,7 @@ END $$;
 -- Index maintenance: PostgreSQL's ANALYZE refreshes the planner's statistics (no REINDEX needed).
 CREATE FUNCTION _reindex(fileid bigint DEFAULT NULL) RETURNS void
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   ANALYZE _x937_25_item; ANALYZE _x937_31_returnitem; ANALYZE _itemex;
 END $$;

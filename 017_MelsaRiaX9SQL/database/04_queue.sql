@@ -7,6 +7,7 @@
 -- ENABLE_BROKER), turns the queue on, and the answer is yes from then on.
 
 CREATE FUNCTION _taskqueue_table(nqueue int) RETURNS text LANGUAGE plpgsql IMMUTABLE AS $$
+#variable_conflict use_column
 BEGIN
   RETURN CASE nqueue WHEN 1 THEN '_taskqueue_export' WHEN 2 THEN '_taskqueue_fileload' WHEN 3 THEN '_taskqueue_letter'
                      WHEN 4 THEN '_taskqueue_validation' WHEN 5 THEN '_taskqueue_prefileload' END;
@@ -15,6 +16,7 @@ END $$;
 -- Puts a task message on queue @nQueue; RETURN 0 when it is queued.
 CREATE FUNCTION _tasksend(nqueue int DEFAULT NULL, useservicebroker boolean DEFAULT NULL, messagexml text DEFAULT NULL,
   OUT return_value int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE t text := _taskqueue_table(nqueue);
 BEGIN
   IF t IS NULL THEN RAISE EXCEPTION 'Unknown task queue %', nqueue; END IF;
@@ -26,6 +28,7 @@ END $$;
 -- Takes the oldest task message off queue @nQueue into @MessageXML ('' when the queue is empty).
 CREATE FUNCTION _taskreceive(nqueue int DEFAULT NULL, useservicebroker boolean DEFAULT NULL, INOUT messagexml text DEFAULT NULL)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE t text := _taskqueue_table(nqueue);
 BEGIN
   IF t IS NULL THEN RAISE EXCEPTION 'Unknown task queue %', nqueue; END IF;

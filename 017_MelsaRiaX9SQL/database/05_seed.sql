@@ -6,7 +6,7 @@
 INSERT INTO _user (userid, username) VALUES (1, 'X9SQL Database'), (2, 'X9SQL Website'), (3, 'X9SQL Service');
 ALTER SEQUENCE _user_userid_seq RESTART WITH 4;
 
-INSERT INTO _dbversion (id, version, tracesql, systemmode, ifauxisnulluserrtandonusonly, feeamount, databaseuserid,
+INSERT INTO _dbversion (id, version, tracesql, systemmode, ifauxisnullusertandonusonly, feeamount, databaseuserid,
   websiteuserid, serviceuserid, systemshortname, doingmaintenance, sqlmonitorpercentoftimeout)
 VALUES (1, '1.0.0.0', false, 1, false, 0, 1, 2, 3, 'X9SQL', false, 80);
 

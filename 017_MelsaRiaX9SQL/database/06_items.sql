@@ -11,6 +11,7 @@ CREATE TYPE _inttabletype AS (id int);
 -- The _ItemEx row of an item, made on first use.
 CREATE FUNCTION _itemex_ensure(itemid bigint, returnitemid bigint, credititemid bigint) RETURNS bigint
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE id bigint;
 BEGIN
   IF $1 IS NULL AND $2 IS NULL AND $3 IS NULL THEN RETURN NULL; END IF;
@@ -25,6 +26,7 @@ END $$;
 -- Runs "UPDATE <item table> SET <sets> WHERE <id> = $1" on the table of the item kind given.
 CREATE FUNCTION _item_set(itemid bigint, returnitemid bigint, credititemid bigint, sets text) RETURNS int
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE n int;
 BEGIN
   IF $1 IS NOT NULL THEN EXECUTE 'UPDATE _x937_25_item SET ' || sets || ' WHERE itemid = $1' USING $1;
@@ -98,6 +100,7 @@ END $$;
 -- Puts the item at the end of the review order.
 CREATE FUNCTION _itemex_update_revieworder(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, reservation int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE id bigint := _itemex_ensure($2, $3, $4);
 BEGIN
   UPDATE _itemex x SET revieworder = (SELECT coalesce(max(y.revieworder), 0) + 1 FROM _itemex y), lastupdated = now()
@@ -106,6 +109,7 @@ BEGIN
 END $$;
 CREATE FUNCTION _itemex_update_hold(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, reservation int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE id bigint := _itemex_ensure($2, $3, $4);
 BEGIN
   UPDATE _itemex x SET holdstatus = 1, holddatetime = now(), userid = coalesce($1, x.userid), lastupdated = now() WHERE x.itemexid = id;
@@ -113,6 +117,7 @@ BEGIN
 END $$;
 CREATE FUNCTION _itemex_update_cancelhold(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, reservation int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE id bigint := _itemex_ensure($2, $3, $4);
 BEGIN
   UPDATE _itemex x SET holdstatus = 0, holddatetime = NULL, userid = coalesce($1, x.userid), lastupdated = now() WHERE x.itemexid = id;
@@ -120,6 +125,7 @@ BEGIN
 END $$;
 CREATE FUNCTION _itemex_update_irdprinted(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, reservation int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE id bigint := _itemex_ensure($2, $3, $4);
 BEGIN
   UPDATE _itemex x SET irdprintuserid = $1, irdprintdatetime = now(), lastupdated = now() WHERE x.itemexid = id;
@@ -167,6 +173,7 @@ CREATE FUNCTION _itemex_getitemsforfilebystatus(fileid bigint DEFAULT NULL, item
 -- Forward items waiting in the routing category, with what routing reads of them.
 CREATE FUNCTION _itemex_getroutingforwarditems(top int DEFAULT 50, routingcategoryid int DEFAULT NULL, fileid bigint DEFAULT NULL,
   itemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'routingforward';
 BEGIN
   OPEN c FOR
@@ -189,6 +196,7 @@ END $$;
 -- Returns waiting in the routing category, with their match and account.
 CREATE FUNCTION _itemex_getroutingitems(top int DEFAULT 50, routingcategoryid int DEFAULT NULL, fileid bigint DEFAULT NULL,
   returnitemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'routingreturns';
 BEGIN
   OPEN c FOR
@@ -218,6 +226,7 @@ END $$;
 CREATE FUNCTION _itemex_moveitemsinfile(fileid bigint DEFAULT NULL, fromitemcategoryid int DEFAULT NULL, toitemcategoryid int DEFAULT NULL,
   fromitemstatus int DEFAULT NULL, toitemstatus int DEFAULT NULL, toroutingrule int DEFAULT NULL, userid int DEFAULT NULL,
   reservation int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE n int;
 BEGIN
   UPDATE _x937_25_item i SET previousitemcategoryid = i.itemcategoryid, itemcategoryid = $3, itemstatus = coalesce($5, i.itemstatus),
@@ -259,6 +268,7 @@ CREATE FUNCTION _itemex_update_routingstatuses(fileid bigint DEFAULT NULL, fromr
 CREATE FUNCTION _item_updatequeue(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL, reservation int DEFAULT NULL, itemcategoryid int DEFAULT NULL, routingrule int DEFAULT NULL,
   itemstatus int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   rows_affected := _item_set($2, $3, $4, format('userid = coalesce(%L::int, userid), itemcategoryid = coalesce(%L::int, itemcategoryid),
       routingrule = coalesce(%L::int, routingrule), itemstatus = coalesce(%L::int, itemstatus), lastupdated = now()', $1, $6, $7, $8));
@@ -367,6 +377,7 @@ CREATE FUNCTION _findItemByPickListRef(nfileref bigint DEFAULT NULL, npicklistre
   INOUT nitemid bigint DEFAULT NULL, INOUT nreturnitemid bigint DEFAULT NULL, INOUT nbundleid bigint DEFAULT NULL,
   INOUT nclid bigint DEFAULT NULL, INOUT nchannelid int DEFAULT NULL, INOUT nfileid bigint DEFAULT NULL,
   INOUT nerr int DEFAULT NULL) LANGUAGE plpgsql STABLE AS $$
+#variable_conflict use_column
 BEGIN
   SELECT a.itemid, a.returnitemid, a.bundleid, a.clid, a.itemchannelid, a.fileid
     INTO nitemid, nreturnitemid, nbundleid, nclid, nchannelid, nfileid
@@ -394,6 +405,7 @@ END $$;
 -- The item's accounts, the first one added being the primary one.
 CREATE FUNCTION _itemaccount_select(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL)
  RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'itemaccounts';
 BEGIN
   OPEN c FOR SELECT a.*, a.itemaccountid = min(a.itemaccountid) OVER () AS isprimary FROM _itemaccount a
@@ -461,6 +473,7 @@ CREATE FUNCTION _fnissplit(itemid bigint DEFAULT NULL, returnitemid bigint DEFAU
 CREATE FUNCTION _itemmemberaccount_insert(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   accountnum varchar DEFAULT NULL, accounttype varchar DEFAULT NULL, accountsubtype varchar DEFAULT NULL,
   OUT nid int, OUT nerr int, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   INSERT INTO _itemmemberaccount (itemid, returnitemid, credititemid, accountnum, accounttype, accountsubtype)
   VALUES ($1, $2, $3, $4, $5, $6) RETURNING itemmemberaccountid INTO nid;
@@ -479,6 +492,7 @@ CREATE FUNCTION _itemmemberaccount_delete(itemid bigint DEFAULT NULL, returnitem
 CREATE FUNCTION _itemnote_insert(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   userid int DEFAULT NULL, reservation int DEFAULT NULL, note varchar DEFAULT NULL, OUT nid int, OUT nerr int, OUT rows_affected int)
  LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   INSERT INTO _itemnote (itemid, returnitemid, credititemid, userid, note) VALUES ($1, $2, $3, $4, $6) RETURNING itemnoteid INTO nid;
   nerr := 0; rows_affected := 1;
@@ -501,6 +515,7 @@ CREATE FUNCTION _accountnote_select(itemaccountid bigint DEFAULT NULL)
 CREATE FUNCTION _accountnote_update(accountnoteid bigint DEFAULT NULL, itemaccountid bigint DEFAULT NULL, note varchar DEFAULT NULL,
   postingnotestatus smallint DEFAULT NULL, reservation int DEFAULT NULL, userid int DEFAULT NULL,
   OUT nid bigint, OUT nerr int, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   IF $1 IS NULL OR $1 <= 0 THEN
     INSERT INTO _accountnote (itemaccountid, note, postingnotestatus, userid,
@@ -533,6 +548,7 @@ CREATE FUNCTION _accountletter_select(itemaccountid bigint DEFAULT NULL)
 CREATE FUNCTION _accountletter_update(accountletterid bigint DEFAULT NULL, itemaccountid bigint DEFAULT NULL,
   reservation int DEFAULT NULL, prepfilename varchar DEFAULT NULL, letterstatus int DEFAULT NULL, lettertype int DEFAULT NULL,
   OUT nid bigint, OUT nerr int, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   IF $1 IS NULL OR $1 <= 0 THEN
     INSERT INTO _accountletter (itemaccountid, prepfilename, letterstatus, lettertype) VALUES ($2, $4, $5, $6)
@@ -556,6 +572,7 @@ CREATE FUNCTION _accountletter_delete(accountletterid bigint DEFAULT NULL, retur
 CREATE FUNCTION _accountletter_select_byletterstatus(lettertypes _inttabletype[] DEFAULT NULL,
   letterstatuses _inttabletype[] DEFAULT NULL, startdate timestamp DEFAULT NULL, enddate timestamp DEFAULT NULL,
   fileid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'letters';
 BEGIN
   OPEN c FOR
@@ -610,6 +627,7 @@ CREATE FUNCTION _itemadjustment_filter(a _itemadjustment, itemid bigint, returni
 CREATE FUNCTION _itemadjustment_select(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   adjstatus tinyint DEFAULT NULL, adjtype tinyint DEFAULT NULL, itemadjustmentid bigint DEFAULT NULL, isdebit boolean DEFAULT NULL,
   isbatch boolean DEFAULT NULL, fileid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'adjustments';
 BEGIN
   OPEN c FOR
@@ -636,6 +654,7 @@ CREATE FUNCTION _itemadjustment_retrymemberfailures(fileid bigint DEFAULT NULL, 
 -- Records which bank's endorsement the return's history was built from.
 CREATE FUNCTION _itemhistory_update(bankrt varchar DEFAULT NULL, returnitemid bigint DEFAULT NULL, redo boolean DEFAULT NULL,
   OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   IF coalesce($3, false) THEN DELETE FROM _itemhistory h WHERE h.returnitemid = $2; END IF;
   INSERT INTO _itemhistory (returnitemid, matchitemid, matchreturnitemid, bankrt)
@@ -660,6 +679,7 @@ CREATE FUNCTION _itemhistory_select(returnitemid bigint DEFAULT NULL, include68 
 CREATE FUNCTION _itembenchmark_update(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   benchmarktype smallint DEFAULT NULL, start boolean DEFAULT NULL, "end" boolean DEFAULT NULL, clear boolean DEFAULT NULL,
   OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   IF coalesce($7, false) THEN
     DELETE FROM _itembenchmark b WHERE (b.itemid = $1 OR b.returnitemid = $2 OR b.credititemid = $3) AND b.benchmarktype = $4;
@@ -691,7 +711,7 @@ CREATE FUNCTION _filechecklist_update(fileref bigint DEFAULT NULL, receivedfilen
 #variable_conflict use_variable
 BEGIN
   INSERT INTO _filechecklist AS f (receivedfilename, fileref) VALUES (receivedfilename, fileref)
-  ON CONFLICT (receivedfilename) DO NOTHING;
+  ON CONFLICT ON CONSTRAINT _filechecklist_receivedfilename_key DO NOTHING;
   UPDATE _filechecklist f SET fileref = coalesce(fileref, f.fileref),
     tiffpassfilename1 = coalesce(tiffpassfilename1, f.tiffpassfilename1), tiffpassfilename2 = coalesce(tiffpassfilename2, f.tiffpassfilename2),
     micriqapassfilename = coalesce(micriqapassfilename, f.micriqapassfilename),
@@ -716,6 +736,7 @@ CREATE FUNCTION _fnalreadyinfilechecklist(receivedfilename varchar DEFAULT NULL,
 -- Recounts the summary rows of a file (GroupBy 1 file, 2 bundle, 3 cash letter; the code's
 -- EGroupBy) and the per-category counts below them.
 CREATE FUNCTION _itemsummary_recalcfile(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   DELETE FROM _itemsummary s WHERE s.fileid = $1;
   WITH it AS (SELECT a.*, coalesce(i.markedforreturnreason, r.markedforreturnreason) AS mfr,
@@ -747,6 +768,7 @@ BEGIN
 END $$;
 -- Recounts the files received today (or the one file given).
 CREATE FUNCTION _itemsummary_recalctoday(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE f bigint;
 BEGIN
   rows_affected := 0;
@@ -757,6 +779,7 @@ END $$;
 -- Counts the files not counted yet (at most @MaxPreCalcCount of them); @PreCalcCount is how many.
 CREATE FUNCTION _itemsummary_calc(groupby int DEFAULT NULL, maxprecalccount int DEFAULT NULL, fileid bigint DEFAULT NULL,
   INOUT precalccount int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE f bigint;
 BEGIN
   precalccount := 0; rows_affected := 0;
@@ -780,6 +803,7 @@ CREATE FUNCTION _fnminrecordeddttm(suggestedtop int DEFAULT NULL) RETURNS timest
 -- Where the images of the items asked for are: file, position and length of front and back.
 CREATE FUNCTION _x937_getitemimageandfiledetail(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
   credititemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 DECLARE c refcursor := 'imagedetail';
 BEGIN
   OPEN c FOR
@@ -822,6 +846,7 @@ CREATE FUNCTION _itemsuspect_insert(itemid bigint DEFAULT NULL, returnitemid big
   clid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, channelid int DEFAULT NULL, suspecttype smallint DEFAULT NULL,
   suspectstatus smallint DEFAULT NULL, userid int DEFAULT NULL, suspectfields varchar DEFAULT NULL, INOUT updated int DEFAULT NULL,
   OUT return_value int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   INSERT INTO _itemsuspect (itemid, returnitemid, suspecttype, suspectstatus, suspectuserid, suspectdatetime, suspectfields)
   VALUES ($1, $2, $7, $8, $9, now(), $10)
@@ -833,6 +858,7 @@ END $$;
 CREATE FUNCTION _itemsuspect_update(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL,
   clid bigint DEFAULT NULL, fileid bigint DEFAULT NULL, suspecttype smallint DEFAULT NULL, suspectstatus smallint DEFAULT NULL,
   userid int DEFAULT NULL, OUT return_value int) LANGUAGE plpgsql AS $$
+#variable_conflict use_column
 BEGIN
   UPDATE _itemsuspect s SET suspectstatus = $7, suspectuserid = $8, suspectdatetime = now()
    WHERE s.itemid IS NOT DISTINCT FROM $1 AND s.returnitemid IS NOT DISTINCT FROM $2 AND ($6 IS NULL OR s.suspecttype = $6);
