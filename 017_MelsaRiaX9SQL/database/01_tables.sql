@@ -171,7 +171,7 @@ CREATE TABLE _x937_31_returnitem (
   originalitemcategoryid int, previousitemcategoryid int, primaryitemcategoryid int, routingrule int,
   markedforreturnreason varchar(1), markedforreturncatalystreason varchar(3), manualreturnroutingnum varchar(9),
   matchaccountnum varchar(20), returnerror tinyint, returndatetime timestamp, channelid int,
-  lettergenstatus tinyint, recordeddatetime timestamp NOT NULL DEFAULT now(), lastupdated timestamp);
+  recordeddatetime timestamp NOT NULL DEFAULT now(), lastupdated timestamp);
 CREATE INDEX ix_31_bundleid ON _x937_31_returnitem (bundleid);
 CREATE INDEX ix_31_returnref ON _x937_31_returnitem (returnref);
 
@@ -336,8 +336,9 @@ CREATE TABLE _itemex (
   papercapturesourcegl varchar(50), carconf int, micrconf int, papercaptureuserid int,
   frontimagefilename varchar(50), rearimagefilename varchar(50), lastsplitcategoryid int,
   depositdate timestamp, checkdate timestamp, closestatus int, closeuserid int, closeddatetime timestamp,
-  routingstatus int, holdstatus int, holddatetime timestamp, irdprintuserid int, irdprintdatetime timestamp,
-  overdrawnstatus int, lastupdated timestamp NOT NULL DEFAULT now());
+  routingstatus int, routeddatetime timestamp, holdstatus int, holddatetime timestamp, holdreleasedatetime timestamp,
+  irdprintuserid int, irdprintdatetime timestamp,
+  overdrawnstatus int, lettergenstatus tinyint, lastupdated timestamp NOT NULL DEFAULT now());
 
 -- Accounts an item is split across / posted to.
 CREATE TABLE _itemaccount (
@@ -394,10 +395,14 @@ CREATE TABLE _accountletter (
   lettertype int, letterstatus int, submitdatetime timestamp NOT NULL DEFAULT now(),
   prepdatetime timestamp, printdatetime timestamp, prepfilename varchar(512), userid int);
 
+-- The clearing history of a return, stored by _ItemHistory_UPDATE: one row per earlier event of the
+-- same check (the forward item it matched, MatchItemID; every other return of it, MatchReturnItemID).
 CREATE TABLE _itemhistory (
   itemhistoryid bigserial PRIMARY KEY,
   returnitemid bigint NOT NULL REFERENCES _x937_31_returnitem (returnitemid) ON DELETE CASCADE,
-  matchitemid bigint, matchreturnitemid bigint, bankrt varchar(9), lastupdated timestamp NOT NULL DEFAULT now());
+  matchitemid bigint, matchreturnitemid bigint, sequencenum varchar(15), recordeddatetime timestamp,
+  itemamount numeric(19,4), itemchannelid int, matchaccountnum varchar(20), bofdbusinessdate timestamp,
+  bofdaddendcount int, matchreturnref bigint, bankrt varchar(9), lastupdated timestamp NOT NULL DEFAULT now());
 
 -- Item reservations: who works which item (or file/cash letter/bundle) right now.
 CREATE TABLE _inuse (

@@ -92,7 +92,9 @@ BEGIN
     closestatus = coalesce(closestatus, x.closestatus),
     closeuserid = CASE WHEN closestatus > 0 THEN coalesce(enduserid, userid) ELSE x.closeuserid END,
     closeddatetime = CASE WHEN closestatus > 0 THEN now() ELSE x.closeddatetime END,
-    routingstatus = coalesce(routingstatus, x.routingstatus), lastupdated = now()
+    routingstatus = coalesce(routingstatus, x.routingstatus),
+    routeddatetime = CASE WHEN routingstatus IS DISTINCT FROM x.routingstatus AND routingstatus IS NOT NULL THEN now() ELSE x.routeddatetime END,
+    lastupdated = now()
   WHERE x.itemexid = id;
   GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END $$;
@@ -120,7 +122,7 @@ CREATE FUNCTION _itemex_update_cancelhold(userid int DEFAULT NULL, itemid bigint
 #variable_conflict use_column
 DECLARE id bigint := _itemex_ensure($2, $3, $4);
 BEGIN
-  UPDATE _itemex x SET holdstatus = 0, holddatetime = NULL, userid = coalesce($1, x.userid), lastupdated = now() WHERE x.itemexid = id;
+  UPDATE _itemex x SET holdstatus = 0, holdreleasedatetime = now(), userid = coalesce($1, x.userid), lastupdated = now() WHERE x.itemexid = id;
   GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END $$;
 CREATE FUNCTION _itemex_update_irdprinted(userid int DEFAULT NULL, itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL,
@@ -651,30 +653,41 @@ CREATE FUNCTION _itemadjustment_retrymemberfailures(fileid bigint DEFAULT NULL, 
   SELECT count(*)::int FROM x $$;
 
 -- ---------------------------------------------------------------- history, benchmark, biller trace
--- Records which bank's endorsement the return's history was built from.
+-- Builds the stored clearing history of a return (kept until @Redo): the forward item it matched,
+-- with its BOFD addendum (26), and every other return of that item with its first addendum A (32).
 CREATE FUNCTION _itemhistory_update(bankrt varchar DEFAULT NULL, returnitemid bigint DEFAULT NULL, redo boolean DEFAULT NULL,
   OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
   IF coalesce($3, false) THEN DELETE FROM _itemhistory h WHERE h.returnitemid = $2; END IF;
-  INSERT INTO _itemhistory (returnitemid, matchitemid, matchreturnitemid, bankrt)
-  SELECT r.returnitemid, r.matchitemid, r.matchreturnid, $1 FROM _x937_31_returnitem r
-   WHERE r.returnitemid = $2 AND NOT EXISTS (SELECT 1 FROM _itemhistory h WHERE h.returnitemid = $2);
-  GET DIAGNOSTICS rows_affected = ROW_COUNT;
+  rows_affected := 0;
+  IF EXISTS (SELECT 1 FROM _itemhistory h WHERE h.returnitemid = $2) THEN RETURN; END IF;
+  INSERT INTO _itemhistory (returnitemid, matchitemid, sequencenum, recordeddatetime, itemamount, itemchannelid, matchaccountnum,
+    bofdbusinessdate, bofdaddendcount, bankrt)
+  SELECT $2, i.itemid, i.sequencenum, i.recordeddatetime, i.itemamt, i.itemchannelid, a.bofddepaccntnum, a.bofdbusinessdt,
+         (SELECT count(*)::int FROM _x937_26_addenduma z WHERE z.itemid = i.itemid), $1
+    FROM _x937_31_returnitem r JOIN _x937_25_item i ON i.itemid = r.matchitemid
+    LEFT JOIN LATERAL (SELECT * FROM _x937_26_addenduma z WHERE z.itemid = i.itemid ORDER BY z.addendaid LIMIT 1) a ON true
+   WHERE r.returnitemid = $2;
+  INSERT INTO _itemhistory (returnitemid, matchreturnitemid, sequencenum, recordeddatetime, itemamount, itemchannelid,
+    matchaccountnum, bofdbusinessdate, bofdaddendcount, matchreturnref, bankrt)
+  SELECT $2, o.returnitemid, o.sequencenum, o.recordeddatetime, o.itemamt, o.itemchannelid, coalesce(o.matchaccountnum, a.bofddepaccountnum),
+         to_timestamp(nullif(trim(a.bofdbusinessdate), ''), 'YYYYMMDD')::timestamp,
+         (SELECT count(*)::int FROM _x937_32_returnaddenduma z WHERE z.returnitemid = o.returnitemid), o.returnref, $1
+    FROM _x937_31_returnitem r JOIN _x937_31_returnitem o ON o.matchitemid = r.matchitemid AND o.returnitemid <> r.returnitemid
+    LEFT JOIN LATERAL (SELECT * FROM _x937_32_returnaddenduma z WHERE z.returnitemid = o.returnitemid ORDER BY z.retaddendaid LIMIT 1) a ON true
+   WHERE r.returnitemid = $2;
+  SELECT count(*)::int INTO rows_affected FROM _itemhistory h WHERE h.returnitemid = $2;
 END $$;
--- The clearing history of a return: every return of the same forward item, oldest first.
+-- The stored clearing history of a return, newest first.
 CREATE FUNCTION _itemhistory_select(returnitemid bigint DEFAULT NULL, include68 boolean DEFAULT NULL)
  RETURNS TABLE (returnitemid bigint, matchitemid bigint, matchreturnitemid bigint, sequencenum varchar, recordeddatetime timestamp,
-  itemamount numeric(19,4), itemchannelid int, bofddepaccountnum varchar, bofdbusinessdate varchar, bofdaddendcount int,
+  itemamount numeric(19,4), itemchannelid int, bofddepaccountnum varchar, bofdbusinessdate timestamp, bofdaddendcount int,
   returnref bigint) LANGUAGE sql STABLE AS $$
-  SELECT r.returnitemid, r.matchitemid, r.matchreturnid, r.sequencenum, r.recordeddatetime, r.itemamt, r.itemchannelid,
-         a.bofddepaccountnum, a.bofdbusinessdate,
-         (SELECT count(*)::int FROM _x937_32_returnaddenduma z WHERE z.returnitemid = r.returnitemid), r.returnref
-    FROM _x937_31_returnitem r
-    LEFT JOIN LATERAL (SELECT * FROM _x937_32_returnaddenduma z WHERE z.returnitemid = r.returnitemid ORDER BY z.retaddendaid LIMIT 1) a ON true
-   WHERE r.returnitemid = $1
-      OR r.matchitemid = (SELECT t.matchitemid FROM _x937_31_returnitem t WHERE t.returnitemid = $1)
-   ORDER BY r.returnitemid $$;
+  SELECT h.returnitemid, h.matchitemid, h.matchreturnitemid, h.sequencenum, h.recordeddatetime, h.itemamount, h.itemchannelid,
+         h.matchaccountnum, h.bofdbusinessdate, h.bofdaddendcount, h.matchreturnref
+    FROM _itemhistory h WHERE h.returnitemid = $1
+   ORDER BY h.recordeddatetime DESC, h.matchreturnitemid DESC NULLS LAST, h.matchitemid DESC NULLS LAST $$;
 
 CREATE FUNCTION _itembenchmark_update(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL,
   benchmarktype smallint DEFAULT NULL, start boolean DEFAULT NULL, "end" boolean DEFAULT NULL, clear boolean DEFAULT NULL,
@@ -889,7 +902,7 @@ CREATE FUNCTION _fninvalidmarkedforreturn(itemstatus int, markedforreturnreason 
   SELECT coalesce($1, 0) = 1 AND (coalesce(trim($2), '') = '' OR length(coalesce(trim($3), '')) <> 9) $$;
 -- The original forward item of a return and what its clearing history says (OriginalHistoryInfo).
 CREATE FUNCTION _tfnoriginalhistorywithitemhistory(matchroutingnum varchar, returnitemid bigint)
- RETURNS TABLE (bestdepaccountnum varchar, bestdepositdate timestamp, bestendorsingseqnum varchar, originalitemid bigint,
+ RETURNS TABLE (returnitemid bigint, bestdepaccountnum varchar, bestdepositdate timestamp, bestendorsingseqnum varchar, originalitemid bigint,
   originalitemamount numeric(19,4), firstreturnitemid bigint, original28endorsingseqnum varchar, this35endorsingseqnum varchar,
   thismatchdepaccountnum varchar, original26depaccountnum varchar, firstreturnmatchdepaccountnum varchar,
   firstreturn32depaccountnum varchar, thisdepositdate timestamp, firstreturnmatchdepositdate timestamp,
@@ -906,7 +919,7 @@ CREATE FUNCTION _tfnoriginalhistorywithitemhistory(matchroutingnum varchar, retu
        f35 AS (SELECT d.* FROM _x937_35_returnaddendumd d, fr WHERE d.returnitemid = fr.returnitemid ORDER BY d.retaddenddid LIMIT 1),
        tx AS (SELECT x.* FROM _itemex x, t WHERE x.returnitemid = t.returnitemid),
        fx AS (SELECT x.* FROM _itemex x, fr WHERE x.returnitemid = fr.returnitemid)
-  SELECT coalesce((SELECT matchaccountnum FROM t), (SELECT bofddepaccntnum FROM a26)),
+  SELECT $2, coalesce((SELECT matchaccountnum FROM t), (SELECT bofddepaccntnum FROM a26)),
          coalesce((SELECT depositdate FROM tx), (SELECT bofdbusinessdt FROM a26)),
          coalesce((SELECT endorsingseqnum FROM c28), (SELECT endorsingseqnum FROM d35)),
          (SELECT itemid FROM o), (SELECT itemamt FROM o), (SELECT returnitemid FROM fr),
