@@ -477,7 +477,7 @@ CREATE TABLE _fileloadlog (
   fileloadlogid bigserial PRIMARY KEY,
   fileid bigint, filename varchar(400), result varchar(50), errormessage varchar(4000),
   startdttm timestamp, enddttm timestamp, filerecordcount int, recordssaved int, itemssaved int,
-  dupitemcount int, dupimagecount int, parseduration int, saveduration int, overallduration int,
+  duplicatecount int, dupimagecount int, parseduration int, saveduration int, overallduration int,
   recordssavedpersecond int, itemssavedpersecond int, numopsthisinstance int);
 
 CREATE TABLE _dblog (

@@ -293,7 +293,7 @@ CREATE FUNCTION _fileloadlog_insert(fileid bigint DEFAULT NULL, filename varchar
 #variable_conflict use_variable
 BEGIN
   INSERT INTO _fileloadlog (fileid, filename, startdttm, enddttm, overallduration, parseduration, saveduration, filerecordcount,
-    recordssaved, itemssaved, numopsthisinstance, dupimagecount, dupitemcount, result, errormessage, recordssavedpersecond,
+    recordssaved, itemssaved, numopsthisinstance, dupimagecount, duplicatecount, result, errormessage, recordssavedpersecond,
     itemssavedpersecond)
   VALUES (fileid, filename, startdttm, enddttm, overallduration, parseduration, saveduration, filerecordcount, recordssaved,
     itemssaved, numopsthisinstance, dupimagecount, dupitemcount, result, errormessage, recordssavedpersecond, itemssavedpersecond)
