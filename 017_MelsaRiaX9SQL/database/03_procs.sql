@@ -269,14 +269,15 @@ CREATE FUNCTION _fnisreturncl(clid bigint DEFAULT NULL) RETURNS boolean
  LANGUAGE sql STABLE AS $$ SELECT EXISTS (SELECT 1 FROM _x937_20_bundle b WHERE b.clid = $1 AND _fnisreturnbundle(b.bundleid)) $$;
 CREATE FUNCTION _fnisreturnfile(fileid bigint DEFAULT NULL) RETURNS boolean
  LANGUAGE sql STABLE AS $$ SELECT EXISTS (SELECT 1 FROM _x937_10_cashletter c WHERE c.fileid = $1 AND _fnisreturncl(c.clid)) $$;
+-- Item counts of one file, or of all files when no file is given.
 CREATE FUNCTION _fnforwarditemcount(fileid bigint DEFAULT NULL) RETURNS int
  LANGUAGE sql STABLE AS $$
   SELECT count(*)::int FROM _x937_25_item i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
-    JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE c.fileid = $1 $$;
+    JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE $1 IS NULL OR c.fileid = $1 $$;
 CREATE FUNCTION _fnreturnitemcount(fileid bigint DEFAULT NULL) RETURNS int
  LANGUAGE sql STABLE AS $$
   SELECT count(*)::int FROM _x937_31_returnitem i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
-    JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE c.fileid = $1 $$;
+    JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE $1 IS NULL OR c.fileid = $1 $$;
 
 -- How many files with this hash (and size) are loaded: X9File refuses a file loaded before.
 CREATE FUNCTION _x937_01_file_filecount(filehash varchar DEFAULT NULL, filesize bigint DEFAULT NULL, OUT filecount int)
