@@ -265,7 +265,7 @@ namespace ElroRia.ImageAnalysis
 								logger.LogErrorMessage("Error with result " + result.ReturnCode.ToString());
 								// A failed return code is final for that item. It is marked as a
 								// technical issue and completed rather than sent again.
-								imageAnalysisResult.Item.ItemStatus = (int)ItemStatusFlags.TechIssue;
+								imageAnalysisResult.Item.ItemStatus = (int)ItemStatus.TechIssue;
 								imageAnalysisResult.Item.AddFocus<AmountFocus>(AmountFocus.Error);
 								string errorMessage = string.Format("Warning: Item {0} encountered an error in the image verifier and will not be included in the results. (Technical Details:{1}).",
 									imageAnalysisResult.Item.FrontImagePath,

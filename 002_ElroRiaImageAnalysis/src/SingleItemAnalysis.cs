@@ -1,5 +1,4 @@
 using ElroRia.Data.Extensions;
-using ElroRia.Data.Repository;
 using System;
 using ElroRia.Data;
 using ElroRia.Data.Models;

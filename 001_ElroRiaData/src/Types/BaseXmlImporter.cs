@@ -156,7 +156,8 @@ namespace ElroRia.Data.Types
 		AmountConfidenceTooLow = 4,
 		[Description("Amount does not match input amount")]
 		AmountMismatch = 8,
-		None = Passed, No_Focus = Passed, AmountConf = AmountConfidenceTooLow
+		None = Passed, No_Focus = Passed, AmountConf = AmountConfidenceTooLow,
+		Amount = NoAmount, Item = FailedVerify, Error = FailedVerify, Duplicate = AmountMismatch
 	}
 
 	/// <summary>

@@ -73,7 +73,10 @@ namespace ElroRia.Data.Types
         /// show "Reject".
         /// </summary>
         [Description("Reject")]Exclusion = 4,
-        [Description("Finished processing and written to cash letter file")]ExportComplete = 5
+        [Description("Finished processing and written to cash letter file")]ExportComplete = 5,
+        // names of 002 (ElroRia.ImageAnalysis): needing a user / passed review / left out by a verifier fault
+        ManualHandling = WaitingForReview, NotReviewed = WaitingForReview, Balancing = WaitingForReview, Analyzed = Captured,
+        Reviewed = ReadyForExport, Review_Completed = ReadyForExport, TechIssue = Exclusion
     }
 
     public enum ItemStatusReason
@@ -352,7 +355,8 @@ namespace ElroRia.Data.Types
         [Description("Micr not valid")]MicrNotOk = 4,
         [Description("Micr Confidence Too Low")]MicrConfidenceTooLow = 8,
         [Description("Micr read does not match input micr")]AmpMicrDoesNotMatchInputMicr = 16,
-        None = Passed, No_Focus = Passed, Amount = AmountMicrMismatch
+        None = Passed, No_Focus = Passed, Amount = AmountMicrMismatch,
+        MicrRead = MicrNotOk, MicrLine = MicrConfidenceTooLow, DuplicateMicrLineFields = AmpMicrDoesNotMatchInputMicr
     }
 
     /// <summary>
@@ -369,7 +373,7 @@ namespace ElroRia.Data.Types
         [Description("Missing Data")]MissingData = 16,
         [Description("Stale (captured, not confirmed)")]Stale = 32,
         [Description("Account Missing")]AccountMissing = 64,
-        None = Passed, No_Focus = Passed
+        None = Passed, No_Focus = Passed, CouponErrors = CouponAccountMissing
     }
 
     /// <summary>

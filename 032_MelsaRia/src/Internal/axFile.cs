@@ -611,7 +611,7 @@ namespace MelsaRia.Internal
             return true;
         }
 
-        public static byte[] SafeReadAllBytes(string path, string expectedRootPath)
+        public static byte[] SafeReadAllBytes(this string path, string expectedRootPath)
         {
             //normalize the names for comparison
             if (Path.GetFullPath(path).ToLower().StartsWith(expectedRootPath.ToLower()))
@@ -623,14 +623,14 @@ namespace MelsaRia.Internal
         }
 
 
-        public static void SafeFileCopy(string sourceFileName, string destFileName, string expectedRootPath)
+        public static void SafeFileCopy(this string sourceFileName, string destFileName, string expectedRootPath)
         {
             // Only the destination is checked against the root; the source can be any path.
             if (ValidateSafePath(destFileName, expectedRootPath))
                 System.IO.File.Copy(sourceFileName, destFileName, true);
         }
 
-        public static void SafeFileDelete(string fileName, string expectedRootPath)
+        public static void SafeFileDelete(this string fileName, string expectedRootPath)
         {
             if (ValidateSafePath(fileName, expectedRootPath))
                 System.IO.File.Delete(fileName);
