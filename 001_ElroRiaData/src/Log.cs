@@ -103,10 +103,7 @@ namespace ElroRia.Data
         Audit158,
         Audit159,
         Audit160,
-        UpdateItem = 300,
-        // names of 002 (ElroRia.ImageAnalysis)
-        ImageAnalysis = CaptureImages, Image_Analysis = CaptureImages, ImageProcessing = CaptureImages, ImageConversion = CaptureImages,
-        JobProcessor = Server, ElroRia = General
+        UpdateItem = 300
     }
 
     #endregion Enums

@@ -44,7 +44,7 @@ namespace ElroRia.ImageAnalysis
 
             // The logger is created before any check that logs, so AmpLib load failures below can
             // be reported.
-            _logger = Logger.Create(logger, AuditType.JobProcessor);
+            _logger = Logger.Create(logger, AuditType.Server);
             _logger.Subject = "Item Analysis";
 
             _analyzeOptions = analyzeOptions;
@@ -330,7 +330,7 @@ namespace ElroRia.ImageAnalysis
                         amplibtaskresult);
 
                     imageAnalysisData.Item.AddFocus(ImageFocus.Image);
-                    imageAnalysisData.Item.ItemStatus = (int)ItemStatus.ManualHandling;
+                    imageAnalysisData.Item.ItemStatus = (int)ItemStatus.WaitingForReview;
                 }
                 else
                 {
@@ -358,12 +358,12 @@ namespace ElroRia.ImageAnalysis
             catch (Exception x)
             {
                 string errorMsg = string.Format("MelsaRia Recognition task failed: {0}", x.Message);
-                _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.JobProcessor, errorMsg);
+                _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.Server, errorMsg);
                 imageAnalysisData.ErrorMessage = errorMsg;
                 imageAnalysisData.JobStatus = ImageAnalyzerJobStatus.Complete;
                 imageAnalysisData.IsJobError = true;
                 imageAnalysisData.Item.AddFocus(ImageFocus.Image);
-                imageAnalysisData.Item.ItemStatus = (int)ItemStatus.ManualHandling;
+                imageAnalysisData.Item.ItemStatus = (int)ItemStatus.WaitingForReview;
             }
         }
 
@@ -431,7 +431,7 @@ namespace ElroRia.ImageAnalysis
             catch (Exception x)
             {
                 string errorMsg = string.Format("MelsaRia cannot perform ampLib recognition on image {0}. Error: {1}", imageAnalysisData.Item.FrontImagePath, x.Message);
-                _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.JobProcessor, errorMsg);
+                _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.Server, errorMsg);
                 imageAnalysisData.ErrorMessage = errorMsg;
                 imageAnalysisData.JobStatus = ImageAnalyzerJobStatus.Complete;
                 imageAnalysisData.IsJobError = true;
@@ -455,7 +455,7 @@ namespace ElroRia.ImageAnalysis
                         if (item.RearImageIndex <= 0 && string.IsNullOrWhiteSpace(item.RearImagePath))
                         {
                             item.AddFocus(ImageFocus.AmpLibImageRearMissing);
-                            item.ItemStatus = (int)ItemStatus.ManualHandling;
+                            item.ItemStatus = (int)ItemStatus.WaitingForReview;
                         }
                     }
                 }
@@ -495,7 +495,7 @@ namespace ElroRia.ImageAnalysis
             if(!isImageLoaded || amplibtaskresult != 0)
             {
                 string errormsg = string.Format("Image file (front): {0} (page {1}) cannot be loaded. Micr analysis cannot not be performed.", imageFile, frontPage);
-                _logger.LogErrorMessage(imageAnalysisData.Item.Id, AuditType.JobProcessor, errormsg);
+                _logger.LogErrorMessage(imageAnalysisData.Item.Id, AuditType.Server, errormsg);
                 imageAnalysisData.ErrorMessage = errormsg;
                 imageAnalysisData.Item.AmpLibImageFrontMissing = true;
                 imageAnalysisData.IsJobError = true;
@@ -521,7 +521,7 @@ namespace ElroRia.ImageAnalysis
                 if (!isImageLoaded || amplibtaskresult != 0)
                 {
                     string errormsg = string.Format("Image file (rear): {0} cannot be loaded (page {1}). Amplib analysis cannot not be performed.", imageAnalysisData.Item.RearImagePath, rearPage);
-                    _logger.LogErrorMessage(imageAnalysisData.Item.Id, AuditType.JobProcessor, errormsg);
+                    _logger.LogErrorMessage(imageAnalysisData.Item.Id, AuditType.Server, errormsg);
                     imageAnalysisData.ErrorMessage = errormsg;
                     imageAnalysisData.IsJobError = true;
                     imageAnalysisData.Item.AmpLibImageRearMissing = true;
@@ -962,7 +962,7 @@ namespace ElroRia.ImageAnalysis
                     }
                     catch(Exception x)
                     {
-                        _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.JobProcessor, string.Format("Analyzer cannot load and save front image {0}.  Trying to copy original image to {1} also failed."
+                        _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.Server, string.Format("Analyzer cannot load and save front image {0}.  Trying to copy original image to {1} also failed."
                                             , imageAnalysisData.Item.FrontImagePath, imageAnalysisData.FrontImageOutPath));
                         imageReaderWriter.WriteErrorImage(imageAnalysisData.FrontImageOutPath);
                     }
@@ -982,7 +982,7 @@ namespace ElroRia.ImageAnalysis
                     }
                     catch(Exception x)
                     {
-                        _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.JobProcessor, string.Format("Analyzer cannot load and save rear image {0}.  Trying to copy original image to {1} also failed."
+                        _logger.LogErrorMessage(x, imageAnalysisData.Item.Id, AuditType.Server, string.Format("Analyzer cannot load and save rear image {0}.  Trying to copy original image to {1} also failed."
                                             , imageAnalysisData.Item.RearImagePath, imageAnalysisData.RearImageOutPath));
                         imageReaderWriter.WriteErrorImage(imageAnalysisData.RearImageOutPath);
                     }
@@ -1013,7 +1013,7 @@ namespace ElroRia.ImageAnalysis
                 if (item.Amount != null && item.Amount > 0.00m && item.Amount != amountToUse)
                 {
                     item.AddFocus(MicrFocus.Amount);
-                    item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                    item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                     item.AddFocus(AmountFocus.Duplicate);
                 }
                 else
@@ -1043,7 +1043,7 @@ namespace ElroRia.ImageAnalysis
                     if (!_micrParser.AreMicrEqual(micrResult, item.MicrLine, "0123456789ABCD* n",
                         _analyzeOptions.MicrTranslationCharacters))
                     {
-                        item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         item.AddFocus(MicrFocus.DuplicateMicrLineFields);
                     }
                 }
@@ -1082,11 +1082,11 @@ namespace ElroRia.ImageAnalysis
 
                 if (detectionError)
                 {
-                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                 }
                 else
                 {
-                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.Balancing);
+                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                 }
 
             }
@@ -1097,7 +1097,7 @@ namespace ElroRia.ImageAnalysis
                 if (string.IsNullOrWhiteSpace(imageAnalysisData.Item.MicrLine) ||
                     imageAnalysisData.Item.AmpLibMicrLineConf <= _analyzeOptions.MicrConfidenceThreshold)
                 {
-                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                     imageAnalysisData.Item.AddFocus(MicrFocus.MicrLine);
                 }
 
@@ -1106,14 +1106,14 @@ namespace ElroRia.ImageAnalysis
                     // Amount is only checked when the front image loaded.
                     if ((imageAnalysisData.Item.Amount ?? 0.00m) <= 0.00m)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(AmountFocus.Amount);
                     }
                 }
 
                 if (imageAnalysisData.Item.AmpLibMicrOk != true)
                 {
-                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                     imageAnalysisData.Item.AddFocus(MicrFocus.MicrRead);
                 }
 
@@ -1122,38 +1122,38 @@ namespace ElroRia.ImageAnalysis
                 {
                     if (imageAnalysisData.Item.AmpLibImagesOk != true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.Image);
                     }
 
                     if (imageAnalysisData.Item.AmpLibImagesTooDark == true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.AmpLibImageTooDark);
                     }
 
                     if (imageAnalysisData.Item.AmpLibImagesTooLight == true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.AmpLibImageTooLight);
                     }
 
                     if (imageAnalysisData.Item.AmpLibImagesNotSize == true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.AmpLibImageNotSize);
                     }
 
                     if (imageAnalysisData.Item.AmpLibImageRearMissing == true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.AmpLibImageRearMissing);
                     }
 
                     // Non check image (e.g. letter type document with no recognizable check image.
                     if (imageAnalysisData.Item.AmpLibImageFrontMissing == true)
                     {
-                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                        imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                         imageAnalysisData.Item.AddFocus(ImageFocus.AmpLibImageFrontMissing);
                     }
                 }
@@ -1162,7 +1162,7 @@ namespace ElroRia.ImageAnalysis
                 // manual handling.
                 if ((imageAnalysisData.Item.ErrorFocus ?? 0) != 0)
                 {
-                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ManualHandling);
+                    imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
                 }
             }
 
@@ -1340,7 +1340,7 @@ namespace ElroRia.ImageAnalysis
             { 
                 // A scaling failure is logged and the method still returns the last AmpLib result,
                 // so the caller decides whether to go on.
-                _logger.LogErrorMessage(x, AuditType.ImageProcessing, string.Format("Cannot scale image {0} to a conforming image.", imagePath));
+                _logger.LogErrorMessage(x, AuditType.CaptureImages, string.Format("Cannot scale image {0} to a conforming image.", imagePath));
             }
 
             return amplibtaskresult;

@@ -58,7 +58,7 @@ namespace ElroRia.ImageAnalysis
         /// <param name="logger">Error logger</param>
         public ImageReaderWriter(IElroRiaLogger logger = null)
         {
-            _logger = Logger.Create(logger, AuditType.ImageAnalysis);
+            _logger = Logger.Create(logger, AuditType.CaptureImages);
             bool tempTraceOn;
             // A missing or unparsable TraceAmpLib setting leaves tracing off.
             if (Boolean.TryParse(System.Configuration.ConfigurationManager.AppSettings["TraceAmpLib"], out tempTraceOn))
@@ -485,7 +485,7 @@ namespace ElroRia.ImageAnalysis
                 }
                 catch (Exception ex)
                 {
-                    _logger.LogErrorMessage(ex, AuditType.ImageConversion, $"Cannot convert image file {imageFilename} into a byte array.");
+                    _logger.LogErrorMessage(ex, AuditType.CaptureImages, $"Cannot convert image file {imageFilename} into a byte array.");
                     // The error is logged and rethrown, so callers still receive it.
                     throw;
                 }
@@ -647,7 +647,7 @@ namespace ElroRia.ImageAnalysis
                 if (!scaledResult)
                 {
                     result.IsError = true;
-                    _logger.LogErrorMessage(itemId, AuditType.ImageAnalysis, "Problem scaling and saving cropped image to a conforming image.");
+                    _logger.LogErrorMessage(itemId, AuditType.CaptureImages, "Problem scaling and saving cropped image to a conforming image.");
                 }
 
                 // origImage is disposed only on this path; when an exception is thrown earlier it
@@ -662,7 +662,7 @@ namespace ElroRia.ImageAnalysis
             {
                 result.IsError = true;
                 result.ErrorMessage = String.Format("Unable to extract image and crop from selected region. (Image physical path {0}. Error {1}.)", imagePhysicalPath, ex.Message);
-                _logger.LogErrorMessage(ex, itemId, AuditType.ImageAnalysis, result.ErrorMessage);
+                _logger.LogErrorMessage(ex, itemId, AuditType.CaptureImages, result.ErrorMessage);
             }
             return result;
         }

@@ -88,7 +88,7 @@ namespace ElroRia.ImageAnalysis
 			}
 
 			this._analyzeOptions = analyzeOptions;
-			this._logger = new Logger(AuditType.Image_Analysis);
+			this._logger = new Logger(AuditType.CaptureImages);
 
 			try
 			{
@@ -170,7 +170,7 @@ namespace ElroRia.ImageAnalysis
 		public bool checkforVerifyResults()
 		{
 			var hasResults = false;
-			var logger = new Logger(AuditType.Image_Analysis);
+			var logger = new Logger(AuditType.CaptureImages);
 
 			try
 			{
@@ -242,11 +242,11 @@ namespace ElroRia.ImageAnalysis
 									if (result.CAR.Confidence >= _analyzeOptions.CarConfidenceThreshold && imageAnalysisResult.Item.Amount > 0)
 									{
 										CarSuccess++;
-										logger.LogInformationMessage(imageAnalysisResult.Item.Id, AuditType.Image_Analysis, string.Format("Received good CAR ({0:C} conf {1})", result.CAR.Value, result.CAR.Confidence));
+										logger.LogInformationMessage(imageAnalysisResult.Item.Id, AuditType.CaptureImages, string.Format("Received good CAR ({0:C} conf {1})", result.CAR.Value, result.CAR.Confidence));
 									}
 									else
 									{
-										logger.LogInformationMessage(imageAnalysisResult.Item.Id, AuditType.Image_Analysis, string.Format("Received CAR with low confidence ({0:C} conf {1})", result.CAR.Value, result.CAR.Confidence));
+										logger.LogInformationMessage(imageAnalysisResult.Item.Id, AuditType.CaptureImages, string.Format("Received CAR with low confidence ({0:C} conf {1})", result.CAR.Value, result.CAR.Confidence));
 									}
 
 									CopyVerifyResultsToItem(result, imageAnalysisResult);
@@ -265,13 +265,13 @@ namespace ElroRia.ImageAnalysis
 								logger.LogErrorMessage("Error with result " + result.ReturnCode.ToString());
 								// A failed return code is final for that item. It is marked as a
 								// technical issue and completed rather than sent again.
-								imageAnalysisResult.Item.ItemStatus = (int)ItemStatus.TechIssue;
+								imageAnalysisResult.Item.ItemStatus = (int)ItemStatus.Exclusion;
 								imageAnalysisResult.Item.AddFocus<AmountFocus>(AmountFocus.Error);
 								string errorMessage = string.Format("Warning: Item {0} encountered an error in the image verifier and will not be included in the results. (Technical Details:{1}).",
 									imageAnalysisResult.Item.FrontImagePath,
 									result.Message);
 								logger.TechyInfo = logger.TechyInfo + " " + result.TechyMessage;
-								logger.LogWarningMessage(imageAnalysisResult.Item.Id, AuditType.Image_Analysis, errorMessage);
+								logger.LogWarningMessage(imageAnalysisResult.Item.Id, AuditType.CaptureImages, errorMessage);
 								imageAnalysisResult.vContext.ReturnCode = result.ReturnCode;
 								imageAnalysisResult.vContext.Message = result.Message;
 								_completedStack.Enqueue(imageAnalysisResult);
@@ -590,11 +590,11 @@ namespace ElroRia.ImageAnalysis
 			            if (dataTask.Item.AmpLibMicrLineConf > _analyzeOptions.MicrConfidenceThreshold && !dataTask.Item.AmpLibImageFrontMissing.GetValueOrDefault())
 			            {
 				            MicrSuccess++;
-				            _logger.LogInformationMessage(dataTask.Item.Id, AuditType.Image_Analysis, $"MICR successfully completed. {dataTask.Item.MicrLine} conf {dataTask.Item.AmpLibMicrLineConf}");
+				            _logger.LogInformationMessage(dataTask.Item.Id, AuditType.CaptureImages, $"MICR successfully completed. {dataTask.Item.MicrLine} conf {dataTask.Item.AmpLibMicrLineConf}");
 			            }
 			            else
 			            {
-				            _logger.LogInformationMessage(dataTask.Item.Id, AuditType.Image_Analysis, $"MICR completed low confidence. {dataTask.Item.MicrLine} conf {dataTask.Item.AmpLibMicrLineConf}");
+				            _logger.LogInformationMessage(dataTask.Item.Id, AuditType.CaptureImages, $"MICR completed low confidence. {dataTask.Item.MicrLine} conf {dataTask.Item.AmpLibMicrLineConf}");
 			            }
 
 			            // Copying the final status into the slot marks it as no longer Active,
@@ -658,7 +658,7 @@ namespace ElroRia.ImageAnalysis
             }
             catch (Exception ex)
             {
-                _logger.LogErrorMessage(ex, AuditType.Image_Analysis, "Error occurred in verify.");
+                _logger.LogErrorMessage(ex, AuditType.CaptureImages, "Error occurred in verify.");
             }
 		}
 
@@ -701,7 +701,7 @@ namespace ElroRia.ImageAnalysis
 		private bool CancelVerifyJobs()
 		{
 			var methodStatus = true;
-			var logger = new Logger(AuditType.Image_Analysis);
+			var logger = new Logger(AuditType.CaptureImages);
 
 			var verifier = this.CreateVerify();
 
@@ -761,7 +761,7 @@ namespace ElroRia.ImageAnalysis
 				analysisResult.JobStatus = ImageAnalyzerJobStatus.Terminated;
 				analysisResult.IsJobError = true;
 				analysisResult.ErrorMessage = errorMessage;
-				_logger.LogTechyMessage(analysisResult.Item.Id, AuditType.Image_Analysis, errorMessage);
+				_logger.LogTechyMessage(analysisResult.Item.Id, AuditType.CaptureImages, errorMessage);
 			}
 		}
 
@@ -796,7 +796,7 @@ namespace ElroRia.ImageAnalysis
 							analysisData.ErrorMessage = errorMsg;
 							analysisData.IsJobError = true;
 							analysisData.JobStatus = ImageAnalyzerJobStatus.Terminated;
-							_logger.LogTechyMessage(analysisData.Item.Id, AuditType.Image_Analysis, errorMsg);
+							_logger.LogTechyMessage(analysisData.Item.Id, AuditType.CaptureImages, errorMsg);
 
 							// Only the first item found on this slot is marked; a slot holds one
 							// active job at a time.
@@ -813,7 +813,7 @@ namespace ElroRia.ImageAnalysis
 		/// <param name="analysisResult">The image analysis result.</param>
 		private void VerifyJobUsingVerifyDirect(ImageAnalysisData analysisResult)
 		{
-			var logger = new Logger(AuditType.Image_Analysis);
+			var logger = new Logger(AuditType.CaptureImages);
 
 			try
 			{

@@ -26,7 +26,7 @@ namespace ElroRia.ImageAnalysis
 
         public MicrParser(IElroRiaLogger logger = null)
         {
-            _logger = Logger.Create(logger, AuditType.ImageAnalysis);
+            _logger = Logger.Create(logger, AuditType.CaptureImages);
             _x9Lib = new X9Lib();
         }
 
@@ -121,14 +121,14 @@ namespace ElroRia.ImageAnalysis
                 }
                 else
                 {
-                    _logger.LogErrorMessage(item.Id, AuditType.ImageAnalysis, $"Micr correction failed with error: {result.X9Result}");
+                    _logger.LogErrorMessage(item.Id, AuditType.CaptureImages, $"Micr correction failed with error: {result.X9Result}");
                 }
 
             }
             catch (Exception ex)
             {
                 success = false;
-                _logger.LogErrorMessage(item?.Id ?? 0, AuditType.ImageAnalysis, $"Cannot perform micr correct on item.  Error details: {ex.Message}.");
+                _logger.LogErrorMessage(item?.Id ?? 0, AuditType.CaptureImages, $"Cannot perform micr correct on item.  Error details: {ex.Message}.");
             }
 
             return success;
@@ -366,7 +366,7 @@ namespace ElroRia.ImageAnalysis
         private void LogResult(MicrMatchResult result, Item item)
         {
             var logMessage = $"Micr Corrected Image: {item.FrontImagePath}  # asterisks: {result.NumAsterisks} # Corrected: {result.NumCorrected}.";
-            _logger.LogInformationMessage(item, AuditType.ImageAnalysis, logMessage);
+            _logger.LogInformationMessage(item, AuditType.CaptureImages, logMessage);
         }
 
         /// <summary>

@@ -38,7 +38,7 @@ namespace ElroRia.ImageAnalysis
 
             if (logger == null)
             {
-                _logger = new Logger(AuditType.ImageAnalysis);
+                _logger = new Logger(AuditType.CaptureImages);
             }
             else
             {
@@ -78,7 +78,7 @@ namespace ElroRia.ImageAnalysis
             // The status is set to Analyzed here, so the later SetItemStatus call, which only
             // fills a missing status, leaves it as it is unless a MICR failure restored a null
             // status.
-            item.ItemStatus = Convert.ToInt32(ItemStatus.Analyzed);
+            item.ItemStatus = Convert.ToInt32(ItemStatus.Captured);
             decimal? origAmount = item.Amount;
             // The amount is zeroed so that only the verifier can supply it. If verification is
             // skipped, the amount stays zero.
@@ -224,11 +224,11 @@ namespace ElroRia.ImageAnalysis
                 if (item.ImageFocus.GetValueOrDefault() == 0 && item.ErrorFocus.GetValueOrDefault() == 0 &&
                     item.MicrFocus.GetValueOrDefault() == 0 && item.AmountFocus.GetValueOrDefault() == 0)
                 {
-                    item.ItemStatus = Convert.ToInt32(ItemStatus.Analyzed);
+                    item.ItemStatus = Convert.ToInt32(ItemStatus.Captured);
                 }
                 else
                 {
-                    item.ItemStatus = Convert.ToInt32(ItemStatus.Review_Completed);
+                    item.ItemStatus = Convert.ToInt32(ItemStatus.ReadyForExport);
                 }
             }
         }

@@ -34,7 +34,7 @@ namespace ElroRia.ImageAnalysis
       // The URL is stored in a static field, so constructing another instance changes the URL used
       // by every instance and by the static helpers.
       _verifyUrl = verifyUrl;
-      _logger = Data.Logger.Create(logger, AuditType.ElroRia);
+      _logger = Data.Logger.Create(logger, AuditType.General);
       _analyzeOptions = analyzeOptions;
       try
       {
@@ -155,7 +155,7 @@ namespace ElroRia.ImageAnalysis
               _logger.LogErrorMessage(string.Format("Verifier return error code {0} for item {1}.", verifyResult.ReturnCode, imageAnalysisData.Item.FrontImagePath));
               // A non-success return code puts the item back to NotReviewed with item focus so it
               // is shown to a user.
-              imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.NotReviewed);
+              imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
               imageAnalysisData.Item.ResetFocus(AmountFocus.Item);
               message = string.Format("Warning: Item {0} encountered an error in the image verifier and will not be included in the results. (Technical Details:{1}).", imageAnalysisData.Item.FrontImagePath, verifyResult.Message);
               _logger.TechyInfo += " " + verifyResult.TechyMessage;
@@ -192,12 +192,12 @@ namespace ElroRia.ImageAnalysis
           // Reviewed is set only when no error, image or MICR focus is pending, but the amount
           // focus is cleared either way.
           if ((imageAnalysisData.Item.ErrorFocus ?? 0) == 0 && (imageAnalysisData.Item.ImageFocus ?? 0) == 0 && (imageAnalysisData.Item.MicrFocus ?? 0) == 0)
-            imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.Reviewed);
+            imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.ReadyForExport);
           imageAnalysisData.Item.ResetFocus(AmountFocus.None);
         }
         else
         {
-          imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.NotReviewed);
+          imageAnalysisData.Item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
           message = string.Empty;
           // Null amounts count as zero here, so they take the "No amount was read" path rather
           // than the low-confidence path.
@@ -211,7 +211,7 @@ namespace ElroRia.ImageAnalysis
             imageAnalysisData.Item.AddFocus(AmountFocus.AmountConf);
             message = string.Format("Amount {0:C} was read but with confidence {1}, which is below the threshold confidence level {2}.", imageAnalysisData.Item.Amount.GetValueOrDefault(), imageAnalysisData.Item.CARConf, _analyzeOptions.CarConfidenceThreshold);
           }
-          _logger.LogInformationMessage(imageAnalysisData.Item, AuditType.ElroRia, message);
+          _logger.LogInformationMessage(imageAnalysisData.Item, AuditType.General, message);
           // Callers choose whether low confidence fails the job; the verifier path passes true so
           // a weak read marks the job as errored.
           if (treatBadCarAsError)
@@ -390,7 +390,7 @@ namespace ElroRia.ImageAnalysis
     public static IVerify CreateVerify(IElroRiaLogger logger = null)
     {
       IVerify verifier = new MelsaRia.WebServices.Verify.Verify();
-      verifier.Logger = (IVerifyLogger)Data.Logger.Create(logger, AuditType.ElroRia);
+      verifier.Logger = (IVerifyLogger)Data.Logger.Create(logger, AuditType.General);
       verifier.ServerUrl = VerifyUrl;
       // Distributed settings are loaded once per process and cached in static fields; later
       // changes to the settings file are not picked up until restart.

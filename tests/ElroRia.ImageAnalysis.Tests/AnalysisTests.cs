@@ -54,7 +54,7 @@ namespace ElroRia.ImageAnalysis.Tests
         {
             var dir = Images.Folder(name);
             var item = new Item { Id = 11, FrontImagePath = Path.Combine(dir, "front.tif"), RearImagePath = Path.Combine(dir, "rear.tif"),
-                ItemStatus = (int)ItemStatus.Captured, Amount = 0m };
+                ItemStatus = (int)ItemStatus.ReadyForExport, Amount = 0m };
             Images.Tiff(item.FrontImagePath, 1);
             Images.Tiff(item.RearImagePath, 1);
             return item;
@@ -72,7 +72,7 @@ namespace ElroRia.ImageAnalysis.Tests
             // no MICR means no check detected, so the verifier is not asked
             Assert.True(result.VerifierResult.IsError);
             Assert.Contains("not detected to be a check", result.VerifierResult.ErrorMessage);
-            Assert.Equal((int)ItemStatus.Captured, item.ItemStatus);
+            Assert.Equal((int)ItemStatus.ReadyForExport, item.ItemStatus);
             Assert.Equal(0m, item.Amount);
             // the front (already a TIF) was still rewritten in black and white
             Assert.Equal(1, Images.TiffBitsAndDpi(item.FrontImagePath)[0]);

@@ -73,10 +73,7 @@ namespace ElroRia.Data.Types
         /// show "Reject".
         /// </summary>
         [Description("Reject")]Exclusion = 4,
-        [Description("Finished processing and written to cash letter file")]ExportComplete = 5,
-        // names of 002 (ElroRia.ImageAnalysis): needing a user / passed review / left out by a verifier fault
-        ManualHandling = WaitingForReview, NotReviewed = WaitingForReview, Balancing = WaitingForReview, Analyzed = Captured,
-        Reviewed = ReadyForExport, Review_Completed = ReadyForExport, TechIssue = Exclusion
+        [Description("Finished processing and written to cash letter file")]ExportComplete = 5
     }
 
     public enum ItemStatusReason
