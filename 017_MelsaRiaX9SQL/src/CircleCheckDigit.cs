@@ -1,5 +1,4 @@
 using MelsaRia.Internal;
-using MelsaRia.X9UI;
 using System;
 using System.Collections.Generic;
 using System.Data;

@@ -3,27 +3,15 @@ using System.Collections.Generic;
 using System.Text;
 using System.Data;
 using System.Data.SqlClient;
-using MelsaRia.BASE;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Extensions;
 
-using dbMisc = MelsaRia.BASE.stDBMisc;
 
 using CDBItem = MelsaRia.X9SQL.DbItem;
-using CDBItemEx = MelsaRia.X9SQL.DbItemEx;
-using CDBLockbox = MelsaRia.X9SQL.DbLockbox;
-using CDBFRB = MelsaRia.X9SQL.DbFRB;
-using CDBClosedLockbox = MelsaRia.X9SQL.DbClosedLockbox;
 using CDBItemAccount = MelsaRia.X9SQL.DbItemAccount;
 using CDBAccountNote = MelsaRia.X9SQL.DbAccountNote;
 using CAdjustment = MelsaRia.X9SQL.DbItemAdjustment;
-using CDBX937_25_Item = MelsaRia.X9SQL.DbX937_25_Item;
-using CDBX937_31_ReturnItem = MelsaRia.X9SQL.DbX937_31_ReturnItem;
-using CDBX937_61_CreditItem = MelsaRia.X9SQL.DbX937_61_CreditItem;
 using CDBItemAdjustment = MelsaRia.X9SQL.DbItemAdjustment;
-using CDBX937_20_Bundle = MelsaRia.X9SQL.DbX937_20_Bundle;
-using CDBX937_10_CashLetter = MelsaRia.X9SQL.DbX937_10_CashLetter;
-using CDBX937_01_FileHeader = MelsaRia.X9SQL.DbX937_01_FileHeader;
 
 
 namespace MelsaRia.X9SQL

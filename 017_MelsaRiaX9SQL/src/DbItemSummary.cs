@@ -4,7 +4,6 @@ using System.Data;
 using System.Data.SqlClient;
 
 using MelsaRia.X9SQL.Settings;
-using MelsaRia.X9SQL.Importer;
 
 namespace MelsaRia.X9SQL
 {

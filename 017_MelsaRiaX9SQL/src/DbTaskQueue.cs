@@ -2,7 +2,6 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 
-using MelsaRia.X9SQL.Logs;
 
 namespace MelsaRia.X9SQL
 {

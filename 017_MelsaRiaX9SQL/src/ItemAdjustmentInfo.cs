@@ -1,7 +1,6 @@
 using System;
 using System.Text;
 using System.Data.SqlClient;
-using MelsaRia.X9SQL.Params;
 using MelsaRia.X9SQL;
 using MelsaRia.Internal.Extensions;
 

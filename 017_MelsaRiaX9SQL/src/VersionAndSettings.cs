@@ -1,7 +1,6 @@
 using System;
 using System.Data.SqlClient;
 
-using MelsaRia.X9SQL.Logs;
 
 namespace MelsaRia.X9SQL
 {

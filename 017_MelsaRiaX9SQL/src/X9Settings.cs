@@ -4,10 +4,8 @@ using System.Configuration;
 using System.Data.SqlClient;
 using System.Linq;
 using System.Xml.Linq;
-using MelsaRia.BusinessObject;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Licensing;
-using MelsaRia.X9;
 using MelsaRia.Internal.Hash;
 
 namespace MelsaRia.X9SQL

@@ -6,7 +6,6 @@
 using System;
 using System.Data.SqlClient;
 
-using Bofd.Database;
 
 using MelsaRia.X9Lib;
 using MelsaRia.X9SQL.Linq;

@@ -2,12 +2,9 @@ using System;
 using System.Linq;
 using System.Text;
 using System.Web;
-using checkscan;
 using MelsaRia.Tools.Extensions;
 using MelsaRia.Tools;
 #if !RetrievalService
-using AmpVerifier.Interfaces;
-using MelsaRia.Interfaces;
 #endif
 
 namespace MelsaRia.X9SQL

@@ -3,14 +3,12 @@ using System.Text;
 using System.Collections.Generic;
 using System.Linq;
 using System.IO;
-using MelsaRia.Interfaces;
 using MelsaRia.Internal.Extensions;
 using MelsaRia.Tools;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
-using AmpLibNet;
 
 namespace MelsaRia.X9SQL
 {

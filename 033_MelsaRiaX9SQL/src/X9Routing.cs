@@ -4,8 +4,6 @@ using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.ICL;
-using MelsaRia.X9SQL.QA;
-using X9SQL;
 
 namespace MelsaRia.X9SQL
 {

@@ -1,6 +1,5 @@
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
-using MelsaRia.X9SQL.DataLayer;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Linq;
 using System;

@@ -1,7 +1,6 @@
 using System;
 using System.Data.SqlClient;
 using MelsaRia.Internal;
-using MelsaRia.Internal.GramCacheDE;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Database;
 using MelsaRia.X9SQL.Query;

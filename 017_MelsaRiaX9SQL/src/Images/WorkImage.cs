@@ -5,7 +5,6 @@ using System.Drawing;
 using AmpLibNetClasses;
 using MelsaRia.X9SQL.Linq;
 using MelsaRia.X9SQL.Images;
-using MelsaRia.X9SQL.Systems;
 using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;

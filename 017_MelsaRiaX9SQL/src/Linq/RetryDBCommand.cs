@@ -4,7 +4,6 @@ using System.Data;
 using System.Data.Linq;
 using System.Data.SqlClient;
 using System.Threading;
-using MelsaRia.X9SQL.LinqModel;
 
 namespace MelsaRia.X9SQL.Linq
 {

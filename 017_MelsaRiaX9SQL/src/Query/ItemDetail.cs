@@ -9,7 +9,6 @@ using System.Collections;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Extensions;
 using System.IO;
-using MelsaRia.X9SQL.Query.Config;
 using System.Drawing;
 
 namespace MelsaRia.X9SQL.Query

@@ -2,8 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using MelsaRia.X9SQL.Query;
-using AmpLib.Misc;
-using AmpLib.Type;
 
 namespace MelsaRia.X9SQL.Query {
 	[Serializable]

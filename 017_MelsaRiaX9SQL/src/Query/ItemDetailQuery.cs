@@ -5,7 +5,6 @@ using System.Xml.Linq;
 using System.Data.Common;
 using System.Text;
 
-using Ax9;
 
 using MelsaRia.Internal.Extensions;
 

@@ -1,10 +1,8 @@
 using System;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
-using MelsaRia.X9SQL.X9DatabaseClasses;
 using MelsaRia.X9SQL.Properties;
 using MelsaRia.X9SQL.Linq;
-using MelsaRia.X9Lib.X9CriticalError;
 using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.Adjust

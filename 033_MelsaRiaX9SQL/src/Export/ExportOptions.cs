@@ -1,7 +1,5 @@
 using MelsaRia.Icl;
-using MelsaRia.Interfaces;
 using MelsaRia.Internal.Extensions;
-using MelsaRia.Internal.PlugIn;
 using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Query;
 using System;

@@ -3,7 +3,6 @@ using System.Web;
 using System.IO;
 using System.Drawing;
 using System.Drawing.Imaging;
-using MelsaRia.Tools.FileEx;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Query;
 

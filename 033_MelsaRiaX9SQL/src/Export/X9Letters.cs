@@ -8,9 +8,7 @@ using System.Linq;
 using MelsaRia.IRDPrint;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
-using NotificationLetterInfo = MelsaRia.X9SQL.Query.NotificationLetterInfo;
 using ReturnNotificationData = MelsaRia.X9SQL.Reports.ReturnNotificationData;
-using SqlOptions = MelsaRia.X9SQL.Db.SqlOptions;
 using X9File = MelsaRia.X9SQL.ICL.X9File;
 
 namespace MelsaRia.X9SQL.Export

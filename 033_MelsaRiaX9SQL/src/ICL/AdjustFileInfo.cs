@@ -1,8 +1,6 @@
 using System.Collections.Concurrent;
 using System.Data.SqlClient;
 using ElroRia.Data;
-using ElroRia.Data.X9Table;
-using MelsaRia.Interfaces;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
 using MelsaRia.X9SQL.ICL;

@@ -1,5 +1,3 @@
-using ElroRia.Data.Internal;
-using MelsaRia.Interfaces.Ntdb;
 using System;
 using System.IO;
 using System.Linq;

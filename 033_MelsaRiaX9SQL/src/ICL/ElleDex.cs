@@ -9,7 +9,6 @@ using ElroRia.ImageAnalysis;
 using ElroRia.Data;
 using ElroRia.Data.Types;
 using ElroRia.Data.Models;
-using ElroRia.Data.ExceptionManagement;
 using System.Data.SqlClient;
 using MelsaRia.X9SQL.Tasks;
 using MelsaRia.X9SQL.Maintain;

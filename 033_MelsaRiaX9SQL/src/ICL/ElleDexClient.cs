@@ -4,12 +4,10 @@ using System.Data;
 using System.Data.SqlClient;
 using System.Linq;
 using System.Text;
-using MelsaRia.Tools.ICL;
 using MelsaRia.Internal.Extensions;
 using System.IO;
 using MelsaRia.X9SQL.Tasks;
 using MelsaRia.X9SQL.Import;
-using MelsaRia.X9SQL.Image;
 
 namespace MelsaRia.X9SQL.ICL
 {

@@ -1,7 +1,3 @@
-using ElroRia.Data.Internal;
-using MelsaRia.Icl.ClassExtensions;
-using MelsaRia.Interfaces.Business;
-using MelsaRia.Tools.ICL;
 using MelsaRia.Tools.Threading;
 using MelsaRia.X9Lib;
 using System;

@@ -1,8 +1,6 @@
 using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
-using ElroRia.Data.Internal;
-using MelsaRia.Tools.ICL;
 using MelsaRia.Tools.Threading;
 
 namespace MelsaRia.X9SQL.ICL

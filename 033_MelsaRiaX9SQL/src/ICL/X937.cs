@@ -3,7 +3,6 @@ using System.Text;
 using System.Data;
 using System.Data.SqlClient;
 
-using Ax9LibNet;
 
 namespace MelsaRia.X9SQL.ICL
 {

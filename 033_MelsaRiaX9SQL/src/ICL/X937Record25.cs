@@ -3,12 +3,9 @@ using System.Data;
 using System.Data.SqlClient;
 using System.IO;
 using System.Text;
-using MelsaRia.Interfaces;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Extensions;
-using MelsaRia.Utils;
 using MelsaRia.X9SQL.Export;
-using MelsaRia.X9SQL.Kofax;
 using MelsaRia.X9SQL.Utils;
 namespace MelsaRia.X9SQL.ICL
 {

@@ -1,8 +1,5 @@
 using System;
 using MelsaRia.X9SQL.Export;
-using MelsaRia.Export.Script;
-using MelsaRia.X9SQL.Kofax;
-using MelsaRia.X9SQL.KofaxGeneric.X937;
 using MelsaRia.X9SQL.Utils;
 using System.Data.SqlClient;
 using System.Data;

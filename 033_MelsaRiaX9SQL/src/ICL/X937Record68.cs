@@ -1,5 +1,3 @@
-using ElroRia.Data.Internal;
-using MelsaRia.Tools.ICL;
 using System.Data;
 using System.Data.SqlClient;
 using System.IO;

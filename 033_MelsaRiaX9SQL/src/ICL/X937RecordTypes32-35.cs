@@ -1,6 +1,5 @@
 using System;
 using MelsaRia.X9SQL.Utils;
-using MelsaRia.X9SQL.Errors;
 using System.IO;
 using System.Text;
 using System.Data.SqlClient;

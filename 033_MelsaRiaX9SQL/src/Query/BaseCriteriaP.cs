@@ -2,7 +2,6 @@ using System;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
-using AMP = Ax9LibNet;
 using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.Query

@@ -5,7 +5,6 @@ using System.Data.SqlClient;
 using System.Linq;
 using System.Text;
 using System.Threading;
-using AMP = Ax9LibNet;
 
 namespace MelsaRia.X9SQL.Query
 {

@@ -1,5 +1,3 @@
-using MelsaRia.AmpLibNet;
-using MelsaRia.Ax9LibNet;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;

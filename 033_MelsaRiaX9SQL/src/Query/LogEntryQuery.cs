@@ -4,7 +4,6 @@ using System.Linq;
 using System.Text;
 using System.Data;
 using System.Data.SqlClient;
-using AMP.Logging;
 
 namespace MelsaRia.X9SQL.Query
 {

@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using MelsaRia.X9SQL.Data;
 using MelsaRia.Tools.Extensions;
 
 namespace MelsaRia.X9SQL.Reports

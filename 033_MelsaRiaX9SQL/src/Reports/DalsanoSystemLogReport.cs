@@ -1,7 +1,6 @@
 using System;
 using System.Data;
 using System.Data.SqlClient;
-using MelsaRia.Common;
 using MelsaRia.Tools.Extensions;
 
 namespace MelsaRia.X9SQL.Reports

@@ -1,6 +1,5 @@
 using System.Data;
 using System.Data.SqlClient;
-using MelsaRia.X9SQL.Data;
 
 namespace MelsaRia.X9SQL.Reports
 {

@@ -3,7 +3,6 @@ using System;
 using System.Collections.Generic;
 using System.Data.SqlClient;
 using System.Web;
-using AMP = Ax9LibNet;
 
 namespace MelsaRia.X9SQL.Reports
 {

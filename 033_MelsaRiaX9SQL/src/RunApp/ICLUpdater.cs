@@ -5,7 +5,6 @@ using System.Text;
 using System.Xml.Linq;
 using MelsaRia.Tools;
 
-using Ax9TaskDb;
 
 using MelsaRia.Tools.Extensions;
 

@@ -6,7 +6,6 @@ using System.Xml.Linq;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
 using MelsaRia.X9Lib;
-using Ax9TaskDb;
 
 namespace MelsaRia.X9SQL.RunApp
 {
