@@ -166,9 +166,8 @@ namespace MelsaRia.X9SQL.Query
         MicrConf = 143,
         PaperCaptureUserID = 144,
 		PaperCaptureUserName = 145,
-		/// <summary>
-		/// Last value in use; the next added field would be 147.
-		/// </summary>
-		IsIncoming = 146
+		IsIncoming = 146,
+		UsedCount = 147,
+		UnusedCount = 148
 	}
 }

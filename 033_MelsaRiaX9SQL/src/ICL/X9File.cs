@@ -3474,16 +3474,4 @@ namespace MelsaRia.X9SQL.ICL
             System.GC.Collect();
         }
     }
-    /// <summary>
-    /// A reference type, so one counter can be shared by the save loop and the queued background
-    /// image saves.
-    /// </summary>
-    public class RefInteger {
-        public int Value { get; set; }
-        public RefInteger Inc()
-        {
-            Value++;
-            return this;
-        }
-    }
 }

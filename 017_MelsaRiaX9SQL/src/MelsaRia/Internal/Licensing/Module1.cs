@@ -332,7 +332,10 @@ namespace MelsaRia.X9SQL
 		ManualReject,
 		ManualEscalate,
 		ManualLetterGen = 301,
-		ManualIRD
+		ManualIRD,
+		ClientAppStart = 6,
+		ItemError = 102,
+		ManualICLCreate = 303
 	}
 
 	public enum EBenchmarkType
@@ -372,7 +375,12 @@ namespace MelsaRia.X9SQL
 	public enum EChargedOffStatus
 	{
 		NotChargedOff,
-		ChargedOff
+		ChargedOff,
+		/// <summary>
+		/// _0Normal names the stored 0; Unknown is never stored and means "leave unchanged".
+		/// </summary>
+		_0Normal = NotChargedOff,
+		Unknown = -1
 	}
 
 	public enum ECheckListStatus
@@ -382,7 +390,8 @@ namespace MelsaRia.X9SQL
 		WaitingToLoad = 2,
 		Success = 3,
 		WaitingFor187Load = 4,
-		Error = 5
+		Error = 5,
+		Fail = Error
 	}
 
 	public enum ECloseStatus
@@ -427,7 +436,11 @@ namespace MelsaRia.X9SQL
 		CloseStatus37 = 37,
 		CloseStatus38 = 38,
 		CloseStatus39 = 39,
-		CloseStatus40 = 40
+		CloseStatus40 = 40,
+		/// <summary>
+		/// Never stored: a status left at UNKNOWN is not written.
+		/// </summary>
+		UNKNOWN = -1
 	}
 
 	public enum ECounterType
@@ -567,7 +580,8 @@ namespace MelsaRia.X9SQL
 		AdjustedButNoteNotPosted = 92,
 		NoAccessNumber = 93,
 		BatchError = 98,
-		CriticalError = 99
+		CriticalError = 99,
+		QueuedForRedeposit = 4
 	}
 
 	public enum EItemAdjustmentType
@@ -584,7 +598,8 @@ namespace MelsaRia.X9SQL
 		RedepositFile = 3,
 		Bu2BuSplit = 4,
 		Bu2Redeposit = 5,
-		PaperOverrideAndBusinessUnit = 6
+		PaperOverrideAndBusinessUnit = 6,
+		None = -1
 	}
 
 	public enum EItemStatus
@@ -604,7 +619,25 @@ namespace MelsaRia.X9SQL
 		LateReturns = 16,
 		MarkedForDeposit = 17,
 		Deposited = 18,
-		InvalidForDeposit = 19
+		InvalidForDeposit = 19,
+		Verify = 20,
+		Holder = 21,
+		Cashier = 22,
+		Manager = 23,
+		ValidationComplete = 24,
+		/// <summary>
+		/// The sub-category statuses of the routing mode (DbVersion sends them as slots 1 to 7) and
+		/// the statuses given to items loaded straight into the complete and redeposit categories.
+		/// </summary>
+		InReturnsPendingRouting = 30,
+		OutForwardsCompleted = 31,
+		OutForwardsPendingRouting1 = 32,
+		OutForwardsPendingRouting2 = 33,
+		OutForwardsPendingRouting3 = 34,
+		OutForwardsPendingRouting4 = 35,
+		OutForwardsPendingRouting5 = 36,
+		CompleteLoaded = 37,
+		RedepositLoaded = 38
 	}
 
 	public enum EItemType
@@ -612,7 +645,8 @@ namespace MelsaRia.X9SQL
 		All,
 		ForwardItem,
 		ReturnItem,
-		CreditItem
+		CreditItem,
+		Invalid = -1
 	}
 
 	public enum ELetterStatus
@@ -648,14 +682,16 @@ namespace MelsaRia.X9SQL
 		OverdrawnLetter,
 		NonOverdrawnLetter,
 		RedepositLetter,
-		TBDLetter
+		TBDLetter,
+		Error = 99
 	}
 
 	public enum ELettersToProcess
 	{
 		All,
 		Type1AndType2,
-		Type3
+		Type3,
+		NotSet = All
 	}
 
 	public enum ELogType
@@ -701,7 +737,8 @@ namespace MelsaRia.X9SQL
 		ManualMatchedWithSeqNum32to26 = 106,
 		ManualMatchedWithReturnItem = 107,
 		ManualMatchAccountManuallyEntered = 109,
-		ManualUnmatched = 199
+		ManualUnmatched = 199,
+		_99NoMatch = Unmatched
 	}
 
 	public enum EOverdrawnStatus
@@ -711,7 +748,8 @@ namespace MelsaRia.X9SQL
 		/// </summary>
 		NotDetermined = -1,
 		NotOverdrawn = 0,
-		Overdrawn = 1
+		Overdrawn = 1,
+		No = NotOverdrawn
 	}
 
 	public enum EPostingNoteStatus
@@ -739,7 +777,21 @@ namespace MelsaRia.X9SQL
 		CARQueue = 5,
 		PreFileLoadQueue = 5,
 		SuspectLoadQueue = 4,
-		Queue5 = 5
+		Queue5 = 5,
+		/// <summary>
+		/// The names the service's workers use. FILELOAD is the pre-file-load worker's queue and
+		/// localFileQueue the validation and suspect-load workers'.
+		/// </summary>
+		Export = 1,
+		FileLoad = 2,
+		Letter = 3,
+		LetterTask = 3,
+		Validation = 4,
+		SuspectLoad = 4,
+		localFileQueue = 4,
+		PreFileLoad = 5,
+		CAR = 5,
+		FILELOAD = 5
 	}
 
 	public enum EReservation
@@ -832,7 +884,8 @@ namespace MelsaRia.X9SQL
 		SystemDown = 98,
 		GeneralError = 99,
 		AutoAccepted = 201,
-		GeneralReview = 202
+		GeneralReview = 202,
+		Undefined = -1
 	}
 
 	public enum ERoutingStatus
@@ -889,7 +942,11 @@ namespace MelsaRia.X9SQL
 		Amount,
 		Iqa,
 		Bofd,
-		Unknown = 99
+		Unknown = 99,
+		/// <summary>
+		/// Not a suspect: it has no suspect table.
+		/// </summary>
+		Normal = -1
 	}
 
 	public enum ESystemMode
@@ -935,7 +992,8 @@ namespace MelsaRia.X9SQL
 		GIF,
 		JPEG,
 		PNG,
-		TIF
+		TIF,
+		TIFF = TIF
 	}
 
 	public enum PostingFileType
@@ -1122,81 +1180,6 @@ namespace MelsaRia.X9SQL.ICL
 		ItemStatus,
 		IngestedItemStatus,
 		Count
-	}
-
-	public enum X937Record70Field
-	{
-		BundleID,
-		RecordType,
-		ItemsWithinBundleCount,
-		BundleTotalAmount,
-		MICRValidTotalAmount,
-		ImagesWithinBundleCount,
-		UserField,
-		Reserved,
-		Count
-	}
-
-	public enum X937Record90Field
-	{
-		CashLetterID,
-		RecordType,
-		BundleCount,
-		ItemsWithinCashLetterCount,
-		CashLetterTotalAmount,
-		ImagesWithinCashLetterCount,
-		ECEInstitutionName,
-		SettlementDate,
-		Reserved,
-		Count
-	}
-
-	public enum X937Record99Field
-	{
-		FileID,
-		RecordType,
-		CashLetterCount,
-		TotalRecordCount,
-		TotalItemCount,
-		FileTotalAmount,
-		ImmediateOriginContactName,
-		ImmediateOriginContactPhoneNumber,
-		Reserved,
-		Count
-	}
-
-	public enum X937RecordType
-	{
-		/// <summary>
-		/// The record types are numbered by position, not by record code, and X937Record68 comes
-		/// before X937Record66, so inserting or reordering a member changes the value of every
-		/// member after it.
-		/// </summary>
-		X937Record01,
-		X937Record10,
-		X937Record20,
-		X937Record25,
-		X937Record26,
-		X937Record27,
-		X937Record28,
-		X937Record31,
-		X937Record32,
-		X937Record33,
-		X937Record34,
-		X937Record35,
-		X937Record40,
-		X937Record41,
-		X937Record50,
-		X937Record52,
-		X937Record54,
-		X937Record61,
-		X937Record68,
-		X937Record66,
-		X937Record70,
-		X937Record75,
-		X937Record85,
-		X937Record90,
-		X937Record99
 	}
 }
 namespace MelsaRia.X9SQL.Import
