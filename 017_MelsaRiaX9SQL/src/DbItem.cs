@@ -1421,7 +1421,7 @@ namespace MelsaRia.X9SQL
         /// </summary>
         public static DateTime? GetBOFDDepositDate(SqlOptions o, ItemIdentifier iid)
         {
-            DbItemHistory.Update(DbCommon.GetOptions(), iid.ReturnItemID, X9Settings.MatchRoutingNum);
+            DbItemHistory.Update(DbCommon.GetOptions(), iid.ReturnItemID, X9Settings.MatchRoutingNum, false);
 
             var oHistory = GetOriginalHistory(o, iid.ReturnItemIDAsNeg1);
             return oHistory.BestDepositDate;

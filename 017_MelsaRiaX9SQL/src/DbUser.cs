@@ -50,6 +50,16 @@ namespace MelsaRia.X9SQL
             return GetUserID(DbCommon.GetOptions(conn), null, overrideUserName);
         }
 
+        static public Int32? GetUserID(SqlOptions o)
+        {
+            return GetUserID(o, null, null);
+        }
+
+        static public Int32? GetUserID(SqlOptions o, Int32? overrideUser)
+        {
+            return GetUserID(o, overrideUser, null);
+        }
+
         static public string CurrentUserName
         {
             get

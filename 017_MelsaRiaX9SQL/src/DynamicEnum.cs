@@ -61,6 +61,10 @@ public abstract class DynamicEnum {
         Add(item);
     }
 
+    internal void Add(int id, string name, string text, XElement e) {
+        Add(id, name, text, e, new Item());
+    }
+
     //Used by classes that wrap this class to look up
     internal Item GetItem(int id) {
         if (m_ById.Keys.Contains(id))
@@ -250,6 +254,8 @@ public abstract class DynamicEnum {
             this.name = name;
             this.text = text;
         }
+
+        public Item(int id,string name,string text,XElement e) : this(id, name, text, e, new Item()) { }
 
         public Item(int id,string name,string text,XElement e,Item defaultItem) { 
             Init();

@@ -508,6 +508,10 @@ namespace MelsaRia.X9SQL
         {
             this.Result = r;
         }
+        public X9Exception(ResultCode r)
+            : this(r, r.ToString())
+        {
+        }
         public ResultCode Result;
     }
 

@@ -8,13 +8,21 @@ namespace MelsaRia.X9SQL
         /// <summary>
         /// Is the accounting service running?
         /// </summary>
-        public static bool IsAccountingServiceRunning { get { return true; } }
+        public static bool IsAccountingServiceRunning { get; set; } = true;
 
         /// <summary>
-        /// Always null, so LoadBusinessDays throws as soon as EnableSOA is on, and no days get
-        /// filled in.
+        /// Created on first use from AccountingServiceConfig; null while EnableSOA is off.
         /// </summary>
-        public static AccountingServicesWithRetry AccountingService { get { return null; } }
-        public static string AccountingServiceConfig { get; private set; }
+        public static AccountingServicesWithRetry AccountingService
+        {
+            get
+            {
+                if (m_AccountingService == null && X9Settings.EnableSOA)
+                    m_AccountingService = new AccountingServicesWithRetry(AccountingServiceConfig);
+                return m_AccountingService;
+            }
+        }
+        private static AccountingServicesWithRetry m_AccountingService;
+        public static string AccountingServiceConfig { get; set; }
     }
 }

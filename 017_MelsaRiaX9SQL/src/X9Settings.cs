@@ -6,7 +6,7 @@ using System.Linq;
 using System.Xml.Linq;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Licensing;
-using MelsaRia.Internal.Hash;
+using static MelsaRia.Internal.Hash;
 
 namespace MelsaRia.X9SQL
 {
@@ -644,12 +644,12 @@ namespace MelsaRia.X9SQL
 			}
 		}
 
-		public static string GetReason(char? code, string catcode)
+		public static string GetReason(char? code, string catcode = null)
 		{
 			return XmlReturnCodes.GetReason(code, catcode);
 		}
 
-		public static string GetShortReason(char? code, string catcode)
+		public static string GetShortReason(char? code, string catcode = null)
 		{
 			return XmlReturnCodes.GetShortReason(code, catcode);
 		}

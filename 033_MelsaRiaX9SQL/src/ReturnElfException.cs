@@ -168,9 +168,9 @@ namespace MelsaRia.X9SQL
             StringBuilder set = new StringBuilder();
 
             if (Status == EStatus.MarkForReturn)
-                set.AppendFormat("ItemStatus = {0}", (int)X9Update.EItemStatus.MarkForReturn);
+                set.AppendFormat("ItemStatus = {0}", (int)EItemStatus.MarkedForReturn);
             else if (Status == EStatus.MarkForReview)
-                set.AppendFormat("ItemStatus = {0}", (int)X9Update.EItemStatus.MarkedForReview);
+                set.AppendFormat("ItemStatus = {0}", (int)EItemStatus.WaitingReview);
 
             if(set.Length > 0)
                 set.Append(", ");
@@ -215,7 +215,7 @@ namespace MelsaRia.X9SQL
             }
 
             // Prevent updates to exceptions which have been reviewed
-            str.AppendFormat(" AND (I.ItemStatus = {0} OR I.ItemStatus = {1})", (int)X9Update.EItemStatus.FinalizedNoChange, (int)X9Update.EItemStatus.MarkedForReview);
+            str.AppendFormat(" AND (I.ItemStatus = {0} OR I.ItemStatus = {1})", (int)EItemStatus.Presented, (int)EItemStatus.WaitingReview);
 
             return str.ToString();
 

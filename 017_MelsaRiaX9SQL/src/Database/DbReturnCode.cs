@@ -37,7 +37,7 @@ namespace MelsaRia.X9SQL.Database
                             while (dr.Read())
                             {
                                 ReturnCode retCode = new ReturnCode();
-                                retCode.Code = dr.GetChar("Code");
+                                retCode.Code = (char)dr.GetChar("Code");
                                 retCode.Description = dr.GetString("Description");
                                 retCode.ShortDescription = dr.GetString("ShortDescription");
                                 retCode.CatalystCode = dr.GetString("CatalystCode");
@@ -106,7 +106,7 @@ namespace MelsaRia.X9SQL.Database
                             while (dr.Read())
                             {
                                 ReturnCode retCode = new ReturnCode();
-                                retCode.Code = dr.GetChar("Code");
+                                retCode.Code = (char)dr.GetChar("Code");
                                 retCode.Description = dr.GetString("Description");
                                 retCode.ShortDescription = dr.GetString("ShortDescription");
                                 retCode.CatalystCode = dr.GetString("CatalystCode");

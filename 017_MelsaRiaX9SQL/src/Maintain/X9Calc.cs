@@ -39,7 +39,7 @@ namespace MelsaRia.X9SQL.Maintain
 		/// Returns true only if file, cash letter and bundle each updated at least one row; the
 		/// vendor count does not affect the result.
 		/// </summary>
-		public static bool RecalcItemSummary(string _DBConnection, bool inBackground, bool fullCalc = false, long? fileId = null)
+		public static bool RecalcItemSummary(string _DBConnection, bool inBackground = false, bool fullCalc = false, long? fileId = null)
 		{
 			bool result = false;
 			if (IsDoingMaintenance() & inBackground)

@@ -421,7 +421,7 @@ namespace MelsaRia.X9SQL.Query
             QueryOptions queryOptions = new QueryOptions();
             ItemSummaryPreCalcQuery isq = new ItemSummaryPreCalcQuery();
             isq.Conn = this.Conn;
-            IQueryable<ItemSummary> isl =
+            IEnumerable<ItemSummary> isl =
                  isq.GetItemSummaryByFile(null, DateTime.Now, null,
                     fileDirection, itemType, bAscending);
             foreach (ItemSummary i in isl)

@@ -580,7 +580,7 @@ namespace MelsaRia.X9SQL.Query {
 		#region Constructore
 
 		public ItemDetailCriteria() { Init(); }
-		public ItemDetailCriteria(EItemDetailField tag, string strEqualValue, EFieldOrder order) : base(tag, strEqualValue, order) { Init(); }
+		public ItemDetailCriteria(EItemDetailField tag, string strEqualValue, EFieldOrder order = EFieldOrder.NoOrder) : base(tag, strEqualValue, order) { Init(); }
 		public ItemDetailCriteria(EItemDetailField tag, List<string> EqualValueList, EFieldOrder order) : base(tag, EqualValueList, order) { Init(); }
 		public ItemDetailCriteria(EItemDetailField tag, string lowvalue, string highvalue, EFieldOrder order) : base(tag, lowvalue, highvalue, order) { Init(); }
 		public ItemDetailCriteria(EItemDetailField tag, EFieldCompareMethod compareMethod, EFieldOrder order) : base(tag, compareMethod, order) { Init(); }

@@ -205,7 +205,7 @@ namespace MelsaRia.X9SQL.Query
         ////////////////////////////////X9 DETAIL LEVEL ROUTINES//////////////////////////////////////////
         
         #region DUPLICATES
-        public List<ItemDetail> GetDuplicateItemDetail(QueryOptions o, EByID eBy, long? nID, bool bRequireReservation, DateTime? day = null)
+        public List<ItemDetail> GetDuplicateItemDetail(QueryOptions o, EByID eBy, long? nID, bool bRequireReservation = false, DateTime? day = null)
         {
             QueryOptions = o;
             // IsTheDuplicate appears twice in this field list. The list order is whatever
@@ -391,7 +391,7 @@ namespace MelsaRia.X9SQL.Query
 
         public List<ItemDetail> GetItemDetailP(
             QueryOptions o, 
-            List<ItemDetailCriteria> criteria, List<EItemDetailField> fields, EItemType eItemType, bool bIncludeCredits)
+            List<ItemDetailCriteria> criteria, List<EItemDetailField> fields, EItemType eItemType, bool bIncludeCredits = false)
         {
             // convert to object-oriented parameters
             QueryOptions = o;
@@ -573,6 +573,21 @@ namespace MelsaRia.X9SQL.Query
         #endregion
 
         #region ITEM ROUTING INFO
+        public List<ItemRoutingInfo> GetRoutingItems(long? fileID, long? returnItemID, bool reRouting)
+        {
+            try
+            {
+                SqlOptions sqlOptions = DbCommon.GetOptions(X9Settings.ConnectionString);
+                sqlOptions.NumberOfTries = 1;
+
+                return DbItem.GetRoutingItems(sqlOptions, fileID, returnItemID, null);
+            }
+            catch (X9Exception)
+            {
+                return new List<ItemRoutingInfo>();
+            }
+        }
+
         public List<ItemRoutingInfo> GetRoutingForwardItems(long? fileID = null, long? itemID = null)
         {
             try

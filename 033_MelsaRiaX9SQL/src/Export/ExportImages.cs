@@ -73,7 +73,7 @@ namespace MelsaRia.X9SQL.Export
                     // extracted and deletes its export file.
                     ExtractImagesFromFile(file.ExportFileName, o);
                     //Update file detail record - image extraction complete
-                    X9Update.UpdateFile(conn, file.FileID, null, null, updateExtractImagesFlag: true, updateViewedLockFlag: false);
+                    X9Update.UpdateFile(conn, file.FileID, null, null, null, bImagesExported: true, bIsProcessing: false);
                     // The exported file is removed once its images are out, so a rerun for the
                     // same date cannot extract it again.
                     File.Delete(file.ExportFileName);
@@ -87,7 +87,7 @@ namespace MelsaRia.X9SQL.Export
             {
                 //Clear must process flag
                 if (o != null)
-                    X9Update.UpdateFile(conn, o.FileID, null, null, null, updateViewedLockFlag: false);
+                    X9Update.UpdateFile(conn, o.FileID, null, null, null, null, bIsProcessing: false);
             }
         }
 

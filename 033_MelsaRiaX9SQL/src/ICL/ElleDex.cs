@@ -565,7 +565,7 @@ namespace MelsaRia.X9SQL.ICL
 					RecognitionMode = RecognitionModes.RequiresVerifyConfirmation
 				};
 
-				SingleItemAnalysis itemAnalysis = new SingleItemAnalysis(opts, X9ServerGlobals.VerifyUrl, logger);
+				SingleItemAnalysis itemAnalysis = new SingleItemAnalysis(opts, X9Settings.VerifyUrl, logger);
 
 				Item item = new Item();
 				item.FrontImagePath = info.FrontImageFileName;

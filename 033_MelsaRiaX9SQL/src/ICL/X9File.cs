@@ -1760,7 +1760,7 @@ namespace MelsaRia.X9SQL.ICL
                     case X937RecordType.X937Record70:
                         X937Record70 r70 = (X937Record70)oCntl;
                         strCount = Convert.ToInt32(r70.ItemsWithinBundleCount.Trim()).ToString();
-                        strAmt = r70.DisplayFormattedData((int)X937Record70.Field.BundleTotalAmount);
+                        strAmt = r70.DisplayFormattedData((int)X937Record70Field.BundleTotalAmount);
                         strXPath = "Duplicates/File/CashLetters/CashLetter[last()]/Bundles/Bundle[last()]";
 
                         oDocNd = m_oDuplicateXml.SelectSingleNode(strXPath);
@@ -1768,7 +1768,7 @@ namespace MelsaRia.X9SQL.ICL
                     case X937RecordType.X937Record90:
                         X937Record90 r90 = (X937Record90)oCntl;
                         strCount = Convert.ToInt32(r90.ItemsWithinCashLetterCount.Trim()).ToString();
-                        strAmt = r90.DisplayFormattedData((int)X937Record90.Field.CashLetterTotalAmount);
+                        strAmt = r90.DisplayFormattedData((int)X937Record90Field.CashLetterTotalAmount);
                         strXPath = "Duplicates/File/CashLetters/CashLetter[last()]";
 
                         oDocNd = m_oDuplicateXml.SelectSingleNode(strXPath);
@@ -1776,7 +1776,7 @@ namespace MelsaRia.X9SQL.ICL
                     case X937RecordType.X937Record99:
                         X937Record99 r99 = (X937Record99)oCntl;
                         strCount = Convert.ToInt32(r99.TotalItemCount.Trim()).ToString();
-                        strAmt = r99.DisplayFormattedData((int)X937Record99.Field.FileTotalAmount);
+                        strAmt = r99.DisplayFormattedData((int)X937Record99Field.FileTotalAmount);
                         strXPath = "Duplicates/File";
 
                         oDocNd = m_oDuplicateXml.SelectSingleNode(strXPath);
@@ -2071,7 +2071,7 @@ namespace MelsaRia.X9SQL.ICL
 
                     SetAttribute(oBunNd, "PosInCL", o20.RelativeIndex.ToString());
                     SetAttribute(oBunNd, "BunID", o20.BundleID.Trim());
-                    String sDate = o20.DisplayFormattedData((int)X937Record20.Field.BusinessDate);
+                    String sDate = o20.DisplayFormattedData((int)X937Record20Field.BundleBusinessDate);
                     SetAttribute(oBunNd, "BusinessDt", Convert.ToDateTime(sDate).ToString("yyyy-MM-dd"));
                     SetAttribute(oBunNd, "CollectionType", o20.CollectionTypeIndicator.Trim());
                     SetAttribute(oDocNd, "TotalItemCount", "");
@@ -2101,14 +2101,14 @@ namespace MelsaRia.X9SQL.ICL
                         case X937RecordType.X937Record25:
                             X937Record25 o25 = (X937Record25)oItem;
                             sStrPosInBun = o25.RelativeIndex.ToString();
-                            sStrAmt = o25.DisplayFormattedData((int)X937Record25.Field.ItemAmount);
+                            sStrAmt = o25.DisplayFormattedData((int)ELoadItemFieldOrdinal.ItemAmtFromMicr);
                             sStrPayorRT = o25.PayorBankRoutingNumber.Trim();
                             sStrItemSeqNum = o25.ECEInstitutionItemSequenceNumber.Trim();
                             break;
                         case X937RecordType.X937Record31:
                             X937Record31 o31 = (X937Record31)oItem;
                             sStrPosInBun = o31.RelativeIndex.ToString();
-                            sStrAmt = o31.DisplayFormattedData((int)X937Record31.Field.ItemAmount);
+                            sStrAmt = o31.DisplayFormattedData(5); // @ItemAmt, entry 5 of X937Record31's field table
                             sStrPayorRT = o31.PayorBankRoutingNumber.Trim();
                             sStrItemSeqNum = o31.ECEInstitutionItemSequenceNumber.Trim();
                             break;

@@ -487,7 +487,7 @@ namespace MelsaRia.X9SQL.Query
             }
             if (rv == null || rv.Count == 0)
             {
-                DbItemHistory.ItemHistoryUpdate(DbCommon.GetOptions(), nReturnID, endorsingRoutingNum, forceRedo);
+                DbItemHistory.Update(DbCommon.GetOptions(), nReturnID, endorsingRoutingNum, forceRedo);
                 rv = ExecuteQuery(sql, "GetClearingHistory", nReturnID);
             }
 
@@ -522,7 +522,7 @@ namespace MelsaRia.X9SQL.Query
             sql.Append("\n");
             sql.Append(GetDupItemDetailFromClause(eBy, nID, sqlParms));
             sql.Append("\n");
-            if (X9Settings.ReturnDepositMode == true && eBy == EByID.ItemID)
+            if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards == true && eBy == EByID.ItemID)
             {
                 m_SQL.AppendUNION(ref sql);
                 sqlParms.IsForReturns = true;
@@ -539,7 +539,7 @@ namespace MelsaRia.X9SQL.Query
                 sql.Append("\n");                
             }
 
-            if (X9Settings.ReturnDepositMode)
+            if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
             {
                 m_SQL.AppendWithNoComma("ORDER BY COALESCE(I.RecordedDateTime, F.RecdDttm) desc", ref sql);
             }
@@ -1554,7 +1554,7 @@ namespace MelsaRia.X9SQL.Query
 
             if (!bCountDuplicates)
             {
-                if (X9Settings.ReturnDepositMode == true)
+                if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards == true)
                 {
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN _Channel AS CH ON CH.ChannelID = I.ItemChannelID", ref result);
                 }

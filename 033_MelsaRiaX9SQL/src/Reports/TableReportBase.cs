@@ -367,7 +367,7 @@ namespace MelsaRia.X9SQL.Reports
                 // method created the file itself.
                 if (!passedInWriter && sourcePath != destinationPath)
                 {
-                    filePath.MoveFile(destinationPath, X9Settings.CompleteFileSleepMs, X9Settings.CompleteFileTries,
+                    axFile.MoveFile(filePath, destinationPath, X9Settings.CompleteFileSleepMs, X9Settings.CompleteFileTries,
                         X9Settings.CompleteFileConfirmSleepMs, X9Settings.CompleteFileConfirmTries);
                 }
             }
@@ -375,7 +375,7 @@ namespace MelsaRia.X9SQL.Reports
             {
                 // Errors are passed to HandleException with the retry options and are not rethrown
                 // here. The finally block still closes a writer this method opened.
-                ex.HandleException(options, "");
+                DbCommon.HandleException(ex, options, "");
             }
             finally
             {
