@@ -527,19 +527,19 @@ namespace MelsaRia.X9SQL
 		{
 			this.LogErrorMessage(ex, null);
 		}
-		public void LogInformationMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID, string _Message)
+		public void LogInformationMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID = null, string msg = null)
 		{
 			this.LogType = ELogType.Information;
-			this.Message = _Message;
+			this.Message = msg;
 			this.AuditType = _AuditType;
 			this.ItemCategoryID = _ItemCategoryID;
 			this.Item = iid;
 			this.LogMessage();
 		}
-		public void LogItemInformationMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID, string _Message)
+		public void LogItemInformationMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID = null, string msg = null)
 		{
 			this.LogType = ((iid != null) ? ELogType.ItemInformation : ELogType.Information);
-			this.Message = _Message;
+			this.Message = msg;
 			this.AuditType = _AuditType;
 			this.ItemCategoryID = _ItemCategoryID;
 			this.Item = iid;
@@ -572,19 +572,19 @@ namespace MelsaRia.X9SQL
 			this.Item = iid;
 			this.LogMessage();
 		}
-		public void LogErrorMessage(Exception ex, ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID, string _Message)
+		public void LogErrorMessage(Exception ex, ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID = null, string msg = null)
 		{
 			this.AuditType = _AuditType;
 			this.ItemCategoryID = _ItemCategoryID;
 			this.Item = iid;
-			this.LogErrorMessage(ex, _Message);
+			this.LogErrorMessage(ex, msg);
 		}
-		public void LogErrorMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID, string _Message)
+		public void LogErrorMessage(ItemIdentifier iid, EAuditType _AuditType, int? _ItemCategoryID = null, string msg = null)
 		{
 			this.AuditType = _AuditType;
 			this.ItemCategoryID = _ItemCategoryID;
 			this.Item = iid;
-			this.LogErrorMessage(_Message);
+			this.LogErrorMessage(msg);
 		}
 		private static void AppendPeriod(ref StringBuilder sb)
 		{

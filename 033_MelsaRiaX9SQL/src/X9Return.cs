@@ -445,7 +445,7 @@ namespace MelsaRia.X9SQL
                     return EReturnableResult.NoReturnReason;
                 if (string.IsNullOrEmpty(_item.ReturnRoutingNum))
                     return EReturnableResult.NoReturnRoutingNum;
-                if (!Micr.IsValidRT(_item.ReturnRoutingNum))
+                if (!MelsaRia.Internal.Micr.IsValidRT(_item.ReturnRoutingNum))
                     return EReturnableResult.InvalidReturnRoutingNum;
             }
             if (_item.ReturnItemID > 0) //Unknown type

@@ -25,7 +25,7 @@ namespace MelsaRia.X9SQL.Query
         public List<string> EqualValues { get; set; }
         public FieldTagT FieldTag { get; set; }
         protected abstract string DBField { get; }
-        internal abstract MyPapersDBEnums.EFieldDataType FieldDataType { get; }
+        internal abstract EFieldDataType FieldDataType { get; }
         public EFieldCompareMethod CompareMethod { get; set; }
         public bool SortFieldOnly { get; set; }
         internal string WhereEqualFormatString { get; set; }        
@@ -156,7 +156,7 @@ namespace MelsaRia.X9SQL.Query
             String strAns;
             // Left, Right and Numeric reshape only string fields; bool and number fields are
             // always compared as they are.
-            if (this.FieldDataType != MyPapersDBEnums.EFieldDataType.String)
+            if (this.FieldDataType != EFieldDataType.String)
                 return this.FullDBField;
 
             switch (this.CompareMethod)
@@ -192,13 +192,13 @@ namespace MelsaRia.X9SQL.Query
             
             // Don't quote numeric values when doing a numeric comparison but in any other
             // case of String compare we need to quote the string
-            if ((this.FieldDataType == MyPapersDBEnums.EFieldDataType.String) && (this.CompareMethod == EFieldCompareMethod.Numeric))
+            if ((this.FieldDataType == EFieldDataType.String) && (this.CompareMethod == EFieldCompareMethod.Numeric))
                 return FormatNumberForWhere(strValue);
 
             string strAns = "";
             switch (this.FieldDataType)
             {
-                case MyPapersDBEnums.EFieldDataType.Bool:
+                case EFieldDataType.Bool:
                     // Any text other than true, on, yes or 1 (in any case) counts as false, so a
                     // typo filters on 0 and does not raise an error.
                     if ((strValue.ToLower() == "true") ||
@@ -209,10 +209,10 @@ namespace MelsaRia.X9SQL.Query
                     else
                         strAns = "0";
                     break;
-                case MyPapersDBEnums.EFieldDataType.Number:
+                case EFieldDataType.Number:
                     strAns = FormatNumberForWhere(strValue);
                     break;
-                case MyPapersDBEnums.EFieldDataType.String:
+                case EFieldDataType.String:
                 default:
                     // Unknown data types fall through to this quoted string form.
                     strAns = string.Format("'{0}'", EscapeSqlString(strValue));

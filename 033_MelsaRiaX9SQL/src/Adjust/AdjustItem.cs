@@ -36,7 +36,7 @@ namespace MelsaRia.X9SQL.Adjust
                     throw new Exception("Item does not exist");
                 }
 
-                axLogging.LogErrorMessage(ex);
+                MelsaRia.Internal.axLogging.LogErrorMessage(ex);
                 throw;
             }
         }

@@ -899,7 +899,7 @@ namespace MelsaRia.X9SQL.Export
                 ReturnAddendumARecordNumber = r26.CheckDetailAddendumARecordNumber,
 
 
-                BOFDRoutingNumber = (Micr.IsValidRT(_Item.ReturnRoutingNum)) ? (_Item.ReturnRoutingNum) : (r26.BOFDRoutingNumber),
+                BOFDRoutingNumber = (MelsaRia.Internal.Micr.IsValidRT(_Item.ReturnRoutingNum)) ? (_Item.ReturnRoutingNum) : (r26.BOFDRoutingNumber),
                 // BOFD business date
                 BOFDBusinessDate = X9SQLField.ToYYYYMMDD(r26.BOFDBusinessDate),
                 BOFDItemSequenceNumber = r26.BOFDItemSequenceNumber,

@@ -528,8 +528,8 @@ namespace MelsaRia.X9SQL.Export
                     if (info.LetterType != ELetterType.RedepositLetter)
                     {
                         o.SpecificItem = item.ItemIdentifier;
-                        o.FileEncodingType = ICL.FileEncodingType.EBCDIC;
-                        o.ByteOrderType = ICL.ByteOrderType.Motorola;
+                        o.FileEncodingType = FileEncodingType.EBCDIC;
+                        o.ByteOrderType = ByteOrderType.Motorola;
                         o.InsertLetter = true;
                         o.GramImage = gramImage;
                         strImageBench.Stop();
@@ -538,7 +538,7 @@ namespace MelsaRia.X9SQL.Export
                         var strICLBench = new Benchmark();
                         o.FileID = info.FileID ?? -1;
                         var iclFile = GenerateX937FileFromDB(o, strOutputIclFileName);
-                        if (iclFile.LastOperationResult != ICL.ResultCode.Success)
+                        if (iclFile.LastOperationResult != ResultCode.Success)
                         {
                             iclFile.Dispose();
                             throw new Exception("Error generating x9 file for notification letter. " + iclFile.ErrorMessage);
@@ -819,12 +819,12 @@ namespace MelsaRia.X9SQL.Export
                 var strOutputIclFileName = Path.Combine(X9Settings.WorkFolder, strName + "." + X9Settings.ICLExtension);
 
                 o.SpecificItem = item.ItemIdentifier;
-                o.FileEncodingType = ICL.FileEncodingType.EBCDIC;
-                o.ByteOrderType = ICL.ByteOrderType.Motorola;
+                o.FileEncodingType = FileEncodingType.EBCDIC;
+                o.ByteOrderType = ByteOrderType.Motorola;
                 o.InsertLetter = false;
                 o.FileID = detail.FileID ?? -1;
                 var iclFile = GenerateX937FileFromDB(o, strOutputIclFileName);
-                if (iclFile.LastOperationResult != ICL.ResultCode.Success)
+                if (iclFile.LastOperationResult != ResultCode.Success)
                 {
                     iclFile.Dispose();
                     throw new Exception("Error generating x9 file for ird print. " + iclFile.ErrorMessage);

@@ -1391,7 +1391,7 @@ namespace MelsaRia.X9SQL.Query
             // Criteria may be null, as when called for duplicates, and then no extra addendum or
             // log tables are joined.
             if (criteria != null)
-                foreach (var c in criteria)
+                foreach (ItemDetailCriteriaP c in criteria)
                 {
                     if (c.DbTable == EDbTable.AddendumA)
                         bIncludeAddendaReturns = true;

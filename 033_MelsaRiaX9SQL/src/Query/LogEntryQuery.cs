@@ -152,16 +152,16 @@ namespace MelsaRia.X9SQL.Query
             // Placeholder order differs from argument order: {1} is DatabaseUserID, {2}
             // WebsiteUserID, {3} ServiceUserID. Unset IDs become -1 so the CASE stays valid SQL.
             m_SQL.AppendWithComma(String.Format("(CASE WHEN L.UserID = {1} THEN '{0}' + ' Database' WHEN L.UserID = {3} THEN '{0}' + ' System' WHEN L.UserID = {2} THEN '{0}' + ' Web' ELSE UserName END) AS UserName",
-                BELTALIA.X9SQL.Characterize.X9Settings.SystemShortName,
-                BELTALIA.X9SQL.Characterize.X9Settings.DatabaseUserID.GetValueOrDefault(-1),
-                BELTALIA.X9SQL.Characterize.X9Settings.WebsiteUserID.GetValueOrDefault(-1),
-                BELTALIA.X9SQL.Characterize.X9Settings.ServiceUserID.GetValueOrDefault(-1)
+                X9Settings.SystemShortName,
+                X9Settings.DatabaseUserID.GetValueOrDefault(-1),
+                X9Settings.WebsiteUserID.GetValueOrDefault(-1),
+                X9Settings.ServiceUserID.GetValueOrDefault(-1)
                 ), ref select);
             m_SQL.AppendWithComma("Computer", ref select);
             m_SQL.AppendWithComma("ReturnRef", ref select);
             // Must match the Item25ReturnMode check in GetFromClause, since the Payor alias is
             // joined only there.
-            if (BELTALIA.X9SQL.Characterize.X9Settings.Item25ReturnMode)
+            if (X9Settings.X9Returns_InForwards_OutReturns)
             {
                 m_SQL.AppendWithComma("Payor.EndorsingSeqNum AS PayorSequenceNum", ref select);
             }
@@ -188,7 +188,7 @@ namespace MelsaRia.X9SQL.Query
             m_SQL.AppendWithNoComma("LEFT OUTER JOIN _ItemCategory AS IC on IC.ItemCategoryID = L.ItemCategoryID", ref from);
 
 
-            if (BELTALIA.X9SQL.Characterize.X9Settings.Item25ReturnMode)
+            if (X9Settings.X9Returns_InForwards_OutReturns)
             {
                 m_SQL.AppendWithNoComma("LEFT OUTER JOIN _X937_25_Item AS I ON I.ItemID = L.ItemID", ref from);
                 // Picks the highest internal AddendumC per item so each log row joins at most one
