@@ -3,6 +3,7 @@ using System.Linq;
 using System.Text;
 using System.Web;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.Tools;
 #if !RetrievalService
 #endif

@@ -170,8 +170,8 @@ namespace MelsaRia.X9SQL
                 
                 MelsaRia.Tools.Benchmark b = new MelsaRia.Tools.Benchmark();
 
-                X9CharType x9Type = o.FileEncodingType;
-                X9ByteOrder x9ByteOrder = o.ByteOrderType;
+                X9CharType x9Type = o.FileEncodingType == FileEncodingType.EBCDIC ? X9CharType.Ebcdic : X9CharType.Ascii;
+                X9ByteOrder x9ByteOrder = o.ByteOrderType == ByteOrderType.Motorola ? X9ByteOrder.Motorola : X9ByteOrder.Intel;
                                 
                 FileDetailQuery q = new FileDetailQuery();
                 q.ConnectionString = X9Settings.ConnectionString;

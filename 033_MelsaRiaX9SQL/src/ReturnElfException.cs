@@ -1,4 +1,5 @@
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using System;
 using System.Text;
 

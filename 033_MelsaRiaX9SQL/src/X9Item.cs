@@ -1,6 +1,7 @@
 using MelsaRia.Icl;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Collections;

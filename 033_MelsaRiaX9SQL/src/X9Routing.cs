@@ -2,6 +2,7 @@ using System;
 using System.Threading;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.ICL;
 
@@ -1489,7 +1490,7 @@ namespace MelsaRia.X9SQL
 										uFileCheck.RoutingPass = ECheckListStatus.Success;
 										xq.UpdateFileCheckList(uFileCheck);
 
-										Benchmark duration = new Benchmark();
+										MelsaRia.Internal.Benchmark duration = new MelsaRia.Internal.Benchmark();
                                         if (fc.RoutingPass == ECheckListStatus.WaitingToRun)
                                         {
                                             if (fc.RoutingPassDateTime.HasValue)

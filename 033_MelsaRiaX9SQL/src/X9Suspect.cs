@@ -1,5 +1,6 @@
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Linq;
 using System;

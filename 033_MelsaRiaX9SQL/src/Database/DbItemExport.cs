@@ -6,6 +6,7 @@ using System.Collections.Generic;
 
 using MelsaRia.Tools.Extensions;
 using MelsaRia.X9SQL.Export;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.Database
 {

@@ -5,6 +5,7 @@ using System.Linq;
 using System.Text;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9Lib;
 using MelsaRia.X9SQL.Database;
 using MelsaRia.X9SQL.ICL;

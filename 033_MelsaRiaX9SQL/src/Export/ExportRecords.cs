@@ -5,6 +5,7 @@ using System.Data.SqlClient;
 
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Query;
 using MelsaRia.X9SQL.Import;

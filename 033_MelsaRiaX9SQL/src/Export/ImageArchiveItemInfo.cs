@@ -1,4 +1,5 @@
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.ICL;
 using System;
 using System.IO;

@@ -12,6 +12,7 @@ using ElroRia.Data;
 using MelsaRia.IRDPrint;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Reports;
@@ -625,7 +626,7 @@ namespace MelsaRia.X9SQL.Export
 
 
             // initialize the writer based on the byte writing options
-            if (o.ByteOrderType == default(X9Lib.X9ByteOrder))
+            if (o.ByteOrderType == default(ByteOrderType))
                 oWriter = new BigEndianWriter(osx937File, codec);
             else
                 oWriter = new LittleEndianWriter(osx937File, codec);

@@ -8,6 +8,7 @@ using System.Linq;
 using MelsaRia.IRDPrint;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using ReturnNotificationData = MelsaRia.X9SQL.Reports.ReturnNotificationData;
 using X9File = MelsaRia.X9SQL.ICL.X9File;
 

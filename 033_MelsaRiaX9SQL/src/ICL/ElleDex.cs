@@ -1,5 +1,6 @@
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using System;
 using System.Linq;
 using System.IO;

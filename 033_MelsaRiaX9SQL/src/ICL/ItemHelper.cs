@@ -7,6 +7,7 @@ using System.IO;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
 using MelsaRia.X9SQL.Linq;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.ICL
 {

@@ -7,6 +7,7 @@ using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Utils;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.ICL
 {

@@ -353,7 +353,7 @@ namespace MelsaRia.X9SQL.ICL
                                         // A return item can keep its images in another stored
                                         // file. Images are read from that file when one is
                                         // recorded, and from this file's stream otherwise.
-                                        int fileID = oRec31.ImageFileID.ToInteger(MelsaRia.Internal.Extensions.StringEx.EIntNull.Neg1);
+                                        int fileID = oRec31.ImageFileID.ToInteger(MelsaRia.Internal.Extensions.StringEx.EIntNull.NegOne);
                                         if (fileID != -1)
                                         {
                                             FileStream nextFile = OpenForRead(FileHelper.GetFullFileName(fileID, Conn));

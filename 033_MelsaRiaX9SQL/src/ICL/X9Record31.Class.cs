@@ -8,6 +8,7 @@ using System.Xml.Serialization;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Utils;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.ICL
 {
@@ -619,7 +620,7 @@ namespace MelsaRia.X9SQL.ICL
             get
             {
                 // we use -1 explicit as null type
-                int matchType = m_arFieldData[27].ToInteger(StringEx.EIntNull.Null);
+                int matchType = m_arFieldData[27].ToInteger(StringEx.EIntNull.NegOne);
 
                 return matchType == -1 ? null : (EMatchType?)matchType;
             }

@@ -8,6 +8,7 @@ using MelsaRia.X9SQL.Query;
 using MelsaRia.X9SQL.Tasks;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using System.IO;
 
 
@@ -392,7 +393,7 @@ namespace MelsaRia.X9SQL.Maintain
                                 // file still counts as deleted.
                                 if (File.Exists(dbFileInfo.FullFileName))
                                 {
-                                    axFile.DeleteFile(dbFileInfo.FullFileName, true);
+                                    MelsaRia.Internal.axFile.DeleteFile(dbFileInfo.FullFileName, true);
                                     log.LogInformationMessage("Deleted " + type + " ICL file and check images from the disk archive");
                                 }
                                 else

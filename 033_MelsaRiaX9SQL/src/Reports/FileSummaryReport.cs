@@ -1,4 +1,5 @@
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Query;
 using Microsoft.Reporting.WebForms;

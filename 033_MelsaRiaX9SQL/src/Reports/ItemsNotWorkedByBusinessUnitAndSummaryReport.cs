@@ -2,6 +2,7 @@ using System;
 using System.Data;
 using System.Data.SqlClient;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.Reports
 {

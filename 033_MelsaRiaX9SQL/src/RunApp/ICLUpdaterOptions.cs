@@ -1,5 +1,6 @@
 using System.IO;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.RunApp
 {

@@ -5,6 +5,7 @@ using System.Text;
 using System.Xml.Linq;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9Lib;
 
 namespace MelsaRia.X9SQL.RunApp
