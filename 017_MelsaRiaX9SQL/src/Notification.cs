@@ -69,8 +69,8 @@ namespace MelsaRia.X9SQL
         {
             Success(fileID, "Return ICL File Created", string.IsNullOrEmpty(vendorID) ? null : "Vendor " + vendorID);
         }
-        public static void ReturnLoaded(long? fileID, int items, int duplicates) { Success(fileID, "Return ICL File Loaded", $"Items:{items} Duplicates:{duplicates}"); }
-        public static void ForwardLoaded(long? fileID, int items, int duplicates) { Success(fileID, "Forward ICL File Loaded", $"Items:{items} Duplicates:{duplicates}"); }
+        public static void ReturnLoaded(long? fileID, long items, long duplicates) { Success(fileID, "Return ICL File Loaded", $"Items:{items} Duplicates:{duplicates}"); }
+        public static void ForwardLoaded(long? fileID, long items, long duplicates) { Success(fileID, "Forward ICL File Loaded", $"Items:{items} Duplicates:{duplicates}"); }
         public static void ForwardSubmitted(long? fileID) { Success(fileID, "Forward ICL File Submitted", null); }
         public static void ItemRouted(ItemIdentifier iid) { Success("Item Routed", "Item " + iid); }
         public static void ReturnsRouted(long? fileID) { Success(fileID, "Return Items Routed", null); }

@@ -93,7 +93,7 @@ namespace MelsaRia.X9SQL
 		public static bool EnableIclFormatFiles { get; set; } = false;
 		public static string DefaultIclFormat { get; set; } = "Default";
 
-		internal static HashType HashType { get; set; }
+		public static HashType HashType { get; set; }
 		public static void CheckAuthorization()
 		{
 			if (AmpLM.AMPSQL_IsEnabled() != 1)

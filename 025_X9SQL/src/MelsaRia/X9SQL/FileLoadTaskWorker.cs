@@ -3,9 +3,7 @@ using System.IO;
 using System.Text;
 using System.Xml;
 using System.Xml.Linq;
-using ElroRia.Data.Import;
 using MelsaRia.Tools;
-using MelsaRia.X9SQL.Eventing;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.ICL;
@@ -69,7 +67,7 @@ namespace MelsaRia.X9SQL
                 case "LoadFile":
                     m_Log.TechyInfo = Path.GetFileName(Task.FileName);
                     m_Log.Subject = $"{X9Common.DisplayFileName(Task.FileName)}";
-                    m_Log.AuditType = EAuditType.Ingest;
+                    m_Log.AuditType = EAuditType.FileLoad;
                     m_Log.LogInformationMessage("Starting to load file...");
                     LoadFile(Task);
                     break;
@@ -119,7 +117,7 @@ namespace MelsaRia.X9SQL
 
             m_Log.Subject = Path.GetFileName(Task.FileName);
             m_Log.DBConnection = ServiceSettings.m_strDBConnection;
-            m_Log.AuditType = EAuditType.Ingest;
+            m_Log.AuditType = EAuditType.FileLoad;
 
             X9Query oQuery = new X9Query(DBConnection);
             FileCheckList oFileCheckList = new FileCheckList();
@@ -136,11 +134,11 @@ namespace MelsaRia.X9SQL
                 m_Log.LogErrorMessage($"Error {nResult} loading file to database. {m_strErrorMessage}");
 
             oFileCheckList.FileRef = Task.FileRef;
-            oFileCheckList.DatabaseLoad = nFileID > 0 ? ECheckListStatus.Pass : ECheckListStatus.Failed;
+            oFileCheckList.DatabaseLoad = nFileID > 0 ? ECheckListStatus.Success : ECheckListStatus.Error;
 
             // Routing waits (NotReady) only when a file ID exists; otherwise it is marked NotRun.
             if (X9Settings.BusinessQueuesAndRouting)
-                oFileCheckList.RoutingPass = nFileID > 0 ? ECheckListStatus.NotReady : ECheckListStatus.NotRun;
+                oFileCheckList.RoutingPass = nFileID > 0 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
 
             // A failed SOA health check is only logged; the checklist is still saved and loading
             // carries on.
@@ -280,7 +278,7 @@ namespace MelsaRia.X9SQL
                     if (X9Settings.ArchiveImagesAfterFileLoad)
                     {
                         var oExportQueue = new X9Queue(ServiceSettings.m_strDBConnection);
-                        oExportQueue.QueueArchiveImages(nFileID);
+                        oExportQueue.QueueArchiveImages(nFileID, null, null, null);
                     }
                 }
             }
@@ -328,7 +326,7 @@ namespace MelsaRia.X9SQL
                 if (ServiceSettings.m_strDBConnection == string.Empty)
                 {
                     m_strErrorMessage = "Empty database connection string.";
-                    return ResultCode.NoDBConnection;
+                    return ResultCode.NoDatabaseServer;
                 }
 
 
@@ -399,7 +397,7 @@ namespace MelsaRia.X9SQL
             catch (Exception ex)
             {
                 m_strErrorMessage = ex.Message;
-                nReturn = ResultCode.UnhandledError;
+                nReturn = ResultCode.UnknownError;
             }
 
             return nReturn;

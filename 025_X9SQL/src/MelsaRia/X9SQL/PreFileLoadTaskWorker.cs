@@ -8,10 +8,13 @@ using System.Threading;
 using System.ServiceProcess;
 using System.Reflection;
 
-using ClassLibrary;
 
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
+using Benchmark = MelsaRia.Internal.Benchmark;
+using LoadOptions = MelsaRia.X9SQL.Import.LoadOptions;
+using axFile = MelsaRia.Internal.axFile;
 using MelsaRia.X9Lib;
 using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.ICL;
@@ -53,7 +56,7 @@ namespace MelsaRia.X9SQL
 		protected override bool OnDoTaskWork(PreFileLoadTask task)
 		{
 			DBLogger log = new DBLogger();
-			log.AuditType = EAuditType.SYSTEM;
+			log.AuditType = EAuditType.Server;
 			log.FileRef = task.FileRef;
 
 			// Only "PreLoadFile" tasks are handled; other types are logged and still return true.
@@ -77,7 +80,7 @@ namespace MelsaRia.X9SQL
 		private void ProcessInboundFile(PreFileLoadTask task)
 		{
 			DBLogger log = new DBLogger();
-			log.AuditType = EAuditType.SYSTEM;
+			log.AuditType = EAuditType.Server;
 
 			try
 			{
@@ -134,7 +137,7 @@ namespace MelsaRia.X9SQL
                     {
                         if (ReturnExceptions.IsCatalystFile(sFilename) == true)
                         {
-                            ProcessInboundExceptionFile(task, EExceptionFileType.CATALYST);
+                            ProcessInboundExceptionFile(task, EExceptionFileType.Catalyst);
                             return;
                         }
                     }
@@ -170,7 +173,7 @@ namespace MelsaRia.X9SQL
 
 			try
 			{
-				auditInfo.AuditType = EAuditType.SYSTEM;
+				auditInfo.AuditType = EAuditType.Server;
 				auditInfo.Subject = Path.GetFileName(task.FileName);
 
 				// The file must be complete and readable before it is moved; an incomplete file is
@@ -196,7 +199,7 @@ namespace MelsaRia.X9SQL
 				exceptionsService.Log = auditInfo;
 
 				// Catalyst lists are only loaded here, while ELF lists also update the database.
-				if (fileType == EExceptionFileType.CATALYST)
+				if (fileType == EExceptionFileType.Catalyst)
 				{
 					exceptionsService.LoadCatalystExceptionList(sFilename);
 				}
@@ -239,7 +242,7 @@ namespace MelsaRia.X9SQL
 			int? nCategory = 1;
 
 			DBLogger auditInfo = new DBLogger();
-			auditInfo.AuditType = EAuditType.SYSTEM;
+			auditInfo.AuditType = EAuditType.Server;
 			auditInfo.TechyInfo = Thread.CurrentThread.Name;
 			auditInfo.ForceTechyInfo = true;
 
@@ -340,16 +343,16 @@ namespace MelsaRia.X9SQL
 				checkList.ReceivedFileName = Path.GetFileName(outboundFilename);
 				// Checks this path does not run are marked notrun; the steps it does run, or that
 				// run after it for this channel, are marked pass in advance.
-				checkList.ConvertTo187 = channel.ConvertTo187 ? ECheckListStatus.pass : ECheckListStatus.notrun;
-				checkList.DatabaseLoad = ECheckListStatus.pass;
-				checkList.RoutingPass = ECheckListStatus.pass;
-				checkList.EndorsePass = ECheckListStatus.notrun;
-				checkList.MicrIqaPass = channel.ConvertTo187 ? ECheckListStatus.pass : ECheckListStatus.notrun;
-				checkList.TiffPass = channel.ConvertTo187 ? ECheckListStatus.pass : ECheckListStatus.notrun;
-				checkList.CarPass = channel.AmountVerification ? ECheckListStatus.pass : ECheckListStatus.notrun;
+				checkList.ConvertTo187 = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
+				checkList.DatabaseLoad = ECheckListStatus.Success;
+				checkList.RoutingPass = ECheckListStatus.Success;
+				checkList.EndorsePass = ECheckListStatus.DoNotRun;
+				checkList.MicrIqaPass = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
+				checkList.TiffPass = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
+				checkList.CarPass = channel.AmountVerification ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
 				ResultCode resultList = qry.UpdateFileCheckList(checkList);
 
-				if (resultList != ResultCode.success)
+				if (resultList != ResultCode.Success)
 				{
 					auditInfo.LogInformationMessage(string.Format(
 						"Cannot update files checklist. {0}", resultList));
@@ -364,7 +367,7 @@ namespace MelsaRia.X9SQL
 					ValidationTask vtask = new ValidationTask();
 					vtask.FileRef = fileRef;
 					vtask.FileName = outboundFilename;
-					vtask.Mode = EValidationMode.CONVERT187;
+					vtask.Mode = EValidationMode.ConvertTo187;
 
 					if (!task1.TaskSend(vtask))
 					{
@@ -378,7 +381,7 @@ namespace MelsaRia.X9SQL
 					ValidationTask vtask = new ValidationTask();
 					vtask.FileRef = fileRef;
 					vtask.FileName = outboundFilename;
-					vtask.Mode = EValidationMode.QUICKCLEANUP;
+					vtask.Mode = EValidationMode.CleanUp;
 
 					if (!task1.TaskSend(vtask))
 					{
@@ -419,7 +422,7 @@ namespace MelsaRia.X9SQL
 		private bool Validate(PreFileLoadTask task)
 		{
 			DBLogger auditInfo = new DBLogger();
-			auditInfo.AuditType = EAuditType.SYSTEM;
+			auditInfo.AuditType = EAuditType.Server;
 
 			if (task == null)
 			{
@@ -491,7 +494,7 @@ namespace MelsaRia.X9SQL
 				// The thread argument must be a file path string; any other type throws and is
 				// logged below.
 				sFilename = (string)o;
-				auditInfo.AuditType = EAuditType.SYSTEM;
+				auditInfo.AuditType = EAuditType.Server;
 				auditInfo.Subject = Path.GetFileName(sFilename);
 
 				if (!axFile.PauseUntilFileComplete(sFilename, X9Settings.CompleteFileSleepMs, X9Settings.CompleteFileTries,
@@ -562,7 +565,7 @@ namespace MelsaRia.X9SQL
 
 			try
 			{
-				auditInfo.AuditType = EAuditType.SYSTEM;
+				auditInfo.AuditType = EAuditType.Server;
 				auditInfo.Subject = Path.GetFileName(task.FileName);
 
 				// Need to use a different function when waiting to look for the 99 record, because if
@@ -689,7 +692,7 @@ namespace MelsaRia.X9SQL
 			techyInfo = "";
 
 			DBLogger auditInfo = new DBLogger();
-			auditInfo.AuditType = EAuditType.SYSTEM;
+			auditInfo.AuditType = EAuditType.Server;
 			auditInfo.Subject = Path.GetFileName(iclFilename);
 
 			try
@@ -819,7 +822,7 @@ namespace MelsaRia.X9SQL
 				ingest = true;
 
 				DBLogger auditInfo = new DBLogger();
-				auditInfo.AuditType = EAuditType.SYSTEM;
+				auditInfo.AuditType = EAuditType.Server;
 				auditInfo.Subject = Path.GetFileName(iclFilename);
 
 				string sCode = "NA";

@@ -1,8 +1,6 @@
-using MelsaRia.Tasks.TaskWorkers;
 using MelsaRia.Tools;
 using MelsaRia.X9SQL.Query;
 using MelsaRia.X9SQL.Tasks;
-using MelsaRia.X9SQL.Workers;
 using System.Xml.Linq;
 
 namespace MelsaRia.X9SQL
@@ -48,10 +46,10 @@ namespace MelsaRia.X9SQL
                 case EValidationMode.Endorse:
                     fcl.EndorsePass = (ECheckListStatus?)status;
                     break;
-                case EValidationMode.MicrIqa:
+                case EValidationMode.MicrAndIqa:
                     fcl.MicrIqaPass = (ECheckListStatus?)status;
                     break;
-                case EValidationMode.TIFF:
+                case EValidationMode.Tiff:
                 default:
                     fcl.TiffPass = (ECheckListStatus?)status;
                     break;
@@ -90,7 +88,7 @@ namespace MelsaRia.X9SQL
                 }
 
                 // Only TIFF needs the first-pass pick list; MicrIqa tasks are sent with it empty.
-                if (success && string.IsNullOrEmpty(Task.PickListFirstPass) && Task.Mode == EValidationMode.TIFF)
+                if (success && string.IsNullOrEmpty(Task.PickListFirstPass) && Task.Mode == EValidationMode.Tiff)
                 {
                     success = false;
                     m_Log.LogErrorMessage(string.Format("First Pass Picklist not defined. {0}", strDetail));
@@ -114,10 +112,10 @@ namespace MelsaRia.X9SQL
                 {
                     // Suspects can only be imported after the file is loaded. Marking the mode
                     // Waiting records the hold, but this worker does not requeue the task itself.
-                    if (fcl.DatabaseLoad != ECheckListStatus.Passed)
+                    if (fcl.DatabaseLoad != ECheckListStatus.Success)
                     {
-                        SetStatusForMode(Task.Mode, ECheckListStatus.Waiting, ref fcl);
-                        if (query.UpdateFileCheckList(fcl) == ResultCode.rSuccess)
+                        SetStatusForMode(Task.Mode, ECheckListStatus.WaitingToRun, ref fcl);
+                        if (query.UpdateFileCheckList(fcl) == ResultCode.Success)
                         {
                             success = false;
                             m_Log.LogInformationMessage("187 file not loaded yet.  Suspect load will wait for database load to complete.");
@@ -135,24 +133,24 @@ namespace MelsaRia.X9SQL
                 {
                     X9Suspect x9Suspect = new X9Suspect(DBConnection);
                     ResultCode nResult = x9Suspect.ImportSuspects(Task.PickList, Task.PickListFirstPass, Task.FileRef, Task.Mode);
-                    if (nResult == ResultCode.rSuccess)
+                    if (nResult == ResultCode.Success)
                     {
                         // The checklist is written back whole, so the other columns keep the
                         // values just read.
-                        SetStatusForMode(Task.Mode, ECheckListStatus.Passed, ref fcl);
+                        SetStatusForMode(Task.Mode, ECheckListStatus.Success, ref fcl);
                     }
                     else
                     {
-                        SetStatusForMode(Task.Mode, ECheckListStatus.Failed, ref fcl);
+                        SetStatusForMode(Task.Mode, ECheckListStatus.Error, ref fcl);
                     }
-                    if (query.UpdateFileCheckList(fcl) != ResultCode.rSuccess)
+                    if (query.UpdateFileCheckList(fcl) != ResultCode.Success)
                     {
                         m_Log.LogErrorMessage(string.Format("Error updating status for {0}", Task.Mode));
                     }
 
                     // The result follows the import alone; a failed checklist write is only
                     // logged.
-                    success = (nResult == ResultCode.rSuccess);
+                    success = (nResult == ResultCode.Success);
                 }
 
             }

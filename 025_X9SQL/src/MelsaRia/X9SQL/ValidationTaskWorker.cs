@@ -1,9 +1,7 @@
-using MelsaRia.Tasks.TaskWorkers;
 using MelsaRia.Tools;
 using MelsaRia.X9SQL.Query;
 using MelsaRia.X9SQL.RunApp;
 using MelsaRia.X9SQL.Tasks;
-using MelsaRia.X9SQL.Workers;
 using System;
 using System.Xml.Linq;
 
@@ -53,12 +51,12 @@ namespace MelsaRia.X9SQL
             {
                 if (Task.TaskType == "Validation")
                 {
-                    m_Log.AuditType = EAuditType.logFile;
+                    m_Log.AuditType = EAuditType.General;
                     m_Log.FileID = Task.FileRef;
                     m_Log.TechyInfo = System.IO.Path.GetFileName(Task.FileName);
                     m_Log.Subject = string.Format("{0} {1}", Task.Mode, X9Common.DisplayFileName(Task.FileName));
 
-                    if (Task.Mode == EValidationMode.CleanUpFile)
+                    if (Task.Mode == EValidationMode.CleanUp)
                     {
                         return CleanUpFile(Task);
                     }
@@ -87,12 +85,12 @@ namespace MelsaRia.X9SQL
                         string strNewPickList;
                         FileCheckList fcl = new FileCheckList();
                         fcl.FileRef = Task.FileRef;
-                        if (Task.Mode == EValidationMode.TIFF)
+                        if (Task.Mode == EValidationMode.Tiff)
                         {
                             bValidationSuccess = TiffCorrect(Task.ChannelID, Task.FileName, Task.FileRef, out strNewPickList);
                             // Passed is left for the suspect load to set. This step marks only
                             // InProgress or Failed.
-                            fcl.TiffPass = bValidationSuccess ? ECheckListStatus.InProgress : ECheckListStatus.Failed;
+                            fcl.TiffPass = bValidationSuccess ? ECheckListStatus.WaitingToLoad : ECheckListStatus.Error;
                             // The first-pass pick list comes from the 187 conversion, and the new
                             // one comes from this second TIFF pass. Both are kept so the suspect
                             // load can use them together.
@@ -103,7 +101,7 @@ namespace MelsaRia.X9SQL
                         else
                         {
                             bValidationSuccess = IQAValidation(Task.ChannelID, Task.FileName, Task.FileRef, out strNewPickList);
-                            fcl.MicrIqaPass = bValidationSuccess ? ECheckListStatus.InProgress : ECheckListStatus.Failed;
+                            fcl.MicrIqaPass = bValidationSuccess ? ECheckListStatus.WaitingToLoad : ECheckListStatus.Error;
                             fcl.MicrIqaPassFileName = strNewPickList;
                             // Empty here, because the suspect load worker requires a first-pass
                             // pick list only for TIFF.
@@ -115,7 +113,7 @@ namespace MelsaRia.X9SQL
                         ResultCode nResult = query.UpdateFileCheckList(fcl);
                         // A suspect load is queued only if validation passed and the checklist
                         // write succeeded.
-                        if (bValidationSuccess && nResult == ResultCode.rSuccess)
+                        if (bValidationSuccess && nResult == ResultCode.Success)
                         {
                             m_Log.TechyInfo = System.IO.Path.GetFileName(strNewPickList);
                             m_Log.Benchmark = benchmark.Duration;
@@ -340,13 +338,13 @@ namespace MelsaRia.X9SQL
             fcl.FileRef = Task.FileRef;
             // Written before the outcome is checked, so a failed conversion is recorded in the
             // checklist.
-            fcl.ConvertTo187 = success ? ECheckListStatus.Passed : ECheckListStatus.Failed;
+            fcl.ConvertTo187 = success ? ECheckListStatus.Success : ECheckListStatus.Error;
             fcl.ReceivedFileName = Task.FileName;
             X9Query query = new X9Query(DBConnection);
             ResultCode nResult = query.UpdateFileCheckList(fcl);
 
             // An empty output path counts as failure even when the module raised no exception.
-            if (string.IsNullOrEmpty(str187) || !success || nResult != ResultCode.rSuccess)
+            if (string.IsNullOrEmpty(str187) || !success || nResult != ResultCode.Success)
             {
                 m_Log.LogErrorMessage("Unable to create 187 file, and cannot process the file.");
                 axFile.MoveFile(Task.FileName, global::X9SQL.Service.ServiceSettings.m_strInboundX937ErrorDir, X9Settings.CompleteFileSleepMs, X9Settings.CompleteFileTries, X9Settings.CompleteFileConfirmSleepMs, X9Settings.CompleteFileConfirmTries);
@@ -386,12 +384,12 @@ namespace MelsaRia.X9SQL
             ValidationTask vTask = new ValidationTask();
             // Pending means the pass has not started. A status already set by earlier processing
             // is left alone.
-            if (fcl.TiffPass == ECheckListStatus.Pending)
+            if (fcl.TiffPass == ECheckListStatus.WaitingToRun)
             {
                 vTask.FileRef = Task.FileRef;
                 vTask.FileName = strNew187;
                 vTask.TiffPickList = strPickList;
-                vTask.Mode = EValidationMode.TIFF;
+                vTask.Mode = EValidationMode.Tiff;
                 if (!vt.TaskSend(vTask))
                 {
                     m_Log.LogInformationMessage("Cannot queue file for 2nd Tiff Validation.");
@@ -401,10 +399,10 @@ namespace MelsaRia.X9SQL
 
             // The same task object is reused. FileRef and FileName set above carry over only if
             // the TIFF branch ran; otherwise they stay at their defaults.
-            if (fcl.MicrIqaPass == ECheckListStatus.Pending)
+            if (fcl.MicrIqaPass == ECheckListStatus.WaitingToRun)
             {
                 vTask.TiffPickList = "";
-                vTask.Mode = EValidationMode.MicrIqa;
+                vTask.Mode = EValidationMode.MicrAndIqa;
                 if (!vt.TaskSend(vTask))
                 {
                     m_Log.LogInformationMessage("Cannot queue file for IQA/Micr Validation.");
@@ -454,19 +452,19 @@ namespace MelsaRia.X9SQL
 
                 // Each step runs only if all earlier steps succeeded. InputFileName advances only
                 // when a step produces output, so skipped steps pass the prior file through.
-                if (X9Qualifier.Run("CorrectBadCharacters", x9q, ref success))
+                if (X9Qualifier.Run("CorrectBadCharacters", x9q, out success))
                 {
                     x9q.InputFileName = x9q.OutputFileName;
                 }
 
                 x9q.OutputFileName = Task.FileName + "_CorrectFile";
-                if (success && X9Qualifier.Run("CorrectFile", x9q, ref success))
+                if (success && X9Qualifier.Run("CorrectFile", x9q, out success))
                 {
                     x9q.InputFileName = x9q.OutputFileName;
                 }
 
                 x9q.OutputFileName = Task.FileName + "_CorrectMICR";
-                if (success && X9Qualifier.Run("CorrectMICR", x9q, ref success))
+                if (success && X9Qualifier.Run("CorrectMICR", x9q, out success))
                 {
                     x9q.InputFileName = x9q.OutputFileName;
                 }
@@ -479,7 +477,7 @@ namespace MelsaRia.X9SQL
                     ICLUpdaterOptions iclUpdater = new ICLUpdaterOptions(x9q);
                     iclUpdater.AccountTranslationFile = X9Settings.AccountTranslationFile;
 
-                    if (success && ICLUpdater.Run(iclUpdater, ref success))
+                    if (success && ICLUpdater.Run(iclUpdater, out success))
                     {
                         x9q.InputFileName = x9q.OutputFileName;
                     }
@@ -494,7 +492,7 @@ namespace MelsaRia.X9SQL
                 FileCheckList fcl = new FileCheckList();
                 fcl.FileRef = Task.FileRef;
                 // The cleanup outcome is stored in the TiffPass column.
-                fcl.TiffPass = success ? ECheckListStatus.Passed : ECheckListStatus.Failed;
+                fcl.TiffPass = success ? ECheckListStatus.Success : ECheckListStatus.Error;
                 fcl.ReceivedFileName = Task.FileName;
                 X9Query query = new X9Query(DBConnection);
                 query.UpdateFileCheckList(fcl);

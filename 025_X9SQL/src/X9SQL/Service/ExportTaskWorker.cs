@@ -7,6 +7,7 @@ using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Tasks;
 using System.Threading;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace X9SQL.Service
 {
@@ -91,7 +92,7 @@ namespace X9SQL.Service
                             if (X9TaskQueue.GetTaskType(xml) == "LoadItem")
                             {
                                 ItemLoadTask load = new ItemLoadTask(); load.XmlTask = xml; m_Log.Subject = "Load Item";
-                                m_Log.Item = new ItemIdentifier(EItemType.Item, load.ItemID);
+                                m_Log.Item = new ItemIdentifier(EItemType.ForwardItem, load.ItemID);
                                 m_Log.LogInformationMessage($"Received Load Item for {load.SequenceNum}");
                             }
                             else

@@ -2,6 +2,7 @@ using System;
 using System.Xml.Linq;
 
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Maintain;
@@ -95,8 +96,8 @@ namespace X9SQL.Service
                                     options.InsertBOFD = true;
                                     options.ExportDestinationFolder = ServiceSettings.RedepositDestinationFolder;
                                     options.ReturnICLDestinationFolder = ServiceSettings.RedepositDestinationFolder;
-                                    options.FileEncodingType = FileEncodingType.Windows;
-                                    options.ByteOrderType = ByteOrderType.Default;
+                                    options.FileEncodingType = FileEncodingType.ASCII;
+                                    options.ByteOrderType = ByteOrderType.Motorola;
                                     options.MaxRedepositsPerFile = ServiceSettings.MaxRedepositsPerFile;
                                     options.MaxLinesPerPage = ServiceSettings.MaxLinesPerPage;
                                     // DaysAgo is taken from the task, not from service settings.

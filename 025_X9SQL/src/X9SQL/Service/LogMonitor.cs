@@ -46,8 +46,8 @@ namespace X9SQL.Service
             // the same way.
             var criteria = new List<LogEntryCriteria>
             {
-                new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), DateTime.Now.ToString(), EFieldOrder.Between),
-                new LogEntryCriteria(ELogEntryField.LogType, 2.ToString(), EFieldOrder.EqualTo)
+                new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), DateTime.Now.ToString(), EFieldOrder.NoOrder),
+                new LogEntryCriteria(ELogEntryField.LogType, 2.ToString(), EFieldOrder.NoOrder)
             };
 
             var errorEntries = new X9Query(X9Settings.ConnectionString).GetLogEntries(queryOptions, criteria);
@@ -64,12 +64,12 @@ namespace X9SQL.Service
             var queryOptions = new QueryOptions();
             var criteria = new List<LogEntryCriteria>();
 
-            criteria.Add(new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), endDateTime.ToString(), EFieldOrder.Between));
+            criteria.Add(new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), endDateTime.ToString(), EFieldOrder.NoOrder));
             var log = new List<string>();
             log.Add(0.ToString());
             log.Add(4.ToString());
-            criteria.Add(new LogEntryCriteria(ELogEntryField.LogType, log, EFieldOrder.EqualTo));
-            criteria.Add(new LogEntryCriteria(ELogEntryField.Message, msgPiece, EFieldCompareMethod.CaseInsensitiveContains, EFieldOrder.EqualTo));
+            criteria.Add(new LogEntryCriteria(ELogEntryField.LogType, log, EFieldOrder.NoOrder));
+            criteria.Add(new LogEntryCriteria(ELogEntryField.Message, msgPiece, EFieldCompareMethod.Like, EFieldOrder.NoOrder));
 
             var successEntries = new X9Query(X9Settings.ConnectionString).GetLogEntries(queryOptions, criteria);
 

@@ -9,7 +9,7 @@ using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.Tools.Extensions;
-using ClassLibrary;
+using MelsaRia.Internal.Extensions;
 
 namespace X9SQL.Service
 {
@@ -416,13 +416,13 @@ namespace X9SQL.Service
 			//defaults to X9REturns
 			if (axConfig.GetConfigValueAsBool("Item25ReturnMode", false))
 			{
-				SystemMode = ESystemMode.Item25Return;
+				SystemMode = ESystemMode.X9Returns_InForwards_OutReturns;
 
 			}
 
 			if (axConfig.GetConfigValueAsBool("ReturnDepositMode", false))
 			{
-				SystemMode = ESystemMode.ReturnDeposit;
+				SystemMode = ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards;
 
 			}
 
@@ -435,11 +435,11 @@ namespace X9SQL.Service
 					// as a special case, can set system mode to an incomplete ESystemMode, it will assume Item25
 					if (sysString == "Item25Return")
 					{
-						SystemMode = ESystemMode.Item25Return;
+						SystemMode = ESystemMode.X9Returns_InForwards_OutReturns;
 					}
 					else if (sysString == "ReturnDeposit")
 					{
-						SystemMode = ESystemMode.ReturnDeposit;
+						SystemMode = ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards;
 					}
 					else
 					{
@@ -452,7 +452,7 @@ namespace X9SQL.Service
 			catch (Exception ex)
 			{
 				log.LogErrorMessage(ex, "Error setting system mode " + sysString + ". Defaulting to X9Returns");
-				SystemMode = ESystemMode.Item25Return;    // for backward compatiblity
+				SystemMode = ESystemMode.X9Returns_InForwards_OutReturns;    // for backward compatiblity
 			}
 
 			//default to one folder for backward comp
@@ -742,7 +742,7 @@ namespace X9SQL.Service
 			// false = HashType otherimplementation
 			if (! axConfig.GetConfigValueAsBool("EnableFIPS", true))
 			{
-				X9Settings.HashType = Hash.HashType.Otherimplementation;
+				X9Settings.HashType = Hash.HashType.SHA256;
 			}
 
 			// This must run after the duplicate flags are computed above. Note that
@@ -788,7 +788,7 @@ namespace X9SQL.Service
 			}
 			else
 			{
-				m_LoadOptions.SeqNumCounterType = ECounterType.ContinuousCounter;
+				m_LoadOptions.SeqNumCounterType = ECounterType.Continuous;
 			}
 
 			// By default, purging runs at midnight of the day the settings are loaded.
@@ -1049,7 +1049,7 @@ namespace X9SQL.Service
 						if (icl != null)
 						{
 							X9Settings.EndorsingBankRoutingNum = icl.CreatorRouting;
-							ExportOptions.FileEncodingType = icl.IsEbcdic ? FileEncodingType.Ebcdic : FileEncodingType.Ascii;
+							ExportOptions.FileEncodingType = icl.IsEbcdic ? FileEncodingType.EBCDIC : FileEncodingType.ASCII;
 							ExportOptions.ByteOrderType = icl.IsMotorola ? ByteOrderType.Motorola : ByteOrderType.Intel;
 							ExportOptions.DestinationRoutingNum = icl.DestinationRouting;
 							X9Settings.DestinationRoutingNum = icl.DestinationRouting;
@@ -1081,7 +1081,7 @@ namespace X9SQL.Service
 					// The legacy path always uses EBCDIC. Byte order is Motorola only when the
 					// config holds exactly "Motorola"; otherwise it is Intel.
 					X9Settings.EndorsingBankRoutingNum = m_LoadOptions.EndorsingBankRoutingNum;
-					ExportOptions.FileEncodingType = FileEncodingType.Ebcdic;
+					ExportOptions.FileEncodingType = FileEncodingType.EBCDIC;
 					if (axConfig.GetConfigValue("ByteOrderType") == "Motorola")
 						ExportOptions.ByteOrderType = ByteOrderType.Motorola;
 					else

@@ -9,10 +9,11 @@ using System.ServiceModel.Dispatcher;
 using System.ServiceProcess;
 using System.Timers;
 using ElroRia.Data;
-using ElroRia.Data.Query;
 using MelsaRia.Internal.Licensing;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
+using axLogging = MelsaRia.Internal.axLogging;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.ICL;
@@ -73,16 +74,15 @@ namespace X9SQL.Service
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strInboundX937ErrorDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strInboundX937ReportDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strInboundX937WatchDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
-                // Work folders are called without the last argument that the other folders pass as
-                // false.
-                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strInboundX937WorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk);
-                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.ValidationWorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk);
+                // Work folders are emptied with their subfolders.
+                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strInboundX937WorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk, true);
+                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.ValidationWorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk, true);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strShortTermArchiveDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strOutboundX937ArchiveDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strOutboundX937ErrorDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strOutboundX937WatchDir, ServiceSettings.PurgeOptions.DaysToKeepFilesOnDisk, false);
-                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strOutboundX937WorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk);
-                nCount += X9Maintain.DeleteFilesInFolder(X9Settings.WorkFolder, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk);
+                nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.m_strOutboundX937WorkDir, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk, true);
+                nCount += X9Maintain.DeleteFilesInFolder(X9Settings.WorkFolder, ServiceSettings.PurgeOptions.DaysToKeepWorkFilesOnDisk, true);
 
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.ExportOptions.ECPDestinationFolder, ServiceSettings.PurgeOptions.DaysToKeepExportFilesOnDisk, false);
                 nCount += X9Maintain.DeleteFilesInFolder(ServiceSettings.ExportOptions.ReturnICLDestinationFolder, ServiceSettings.PurgeOptions.DaysToKeepExportFilesOnDisk, false);
@@ -292,7 +292,7 @@ namespace X9SQL.Service
                 m_oTaskExportWorker = new ExportTaskWorker();
                 m_oTaskExportWorker.ExportOptions = ServiceSettings.ExportOptions;
                 // Single-threaded export worker, so queued exports run one at a time.
-                m_oTaskExportWorker.Start(iWorkerThreads: 1);
+                m_oTaskExportWorker.Start(nThreads: 1);
 
                 // A failure to start the letter worker is caught so the rest of the service still
                 // starts.
@@ -301,7 +301,7 @@ namespace X9SQL.Service
                     {
                         m_oTaskLetterWorker = new LetterTaskWorker();
                         m_oTaskLetterWorker.ExportOptions = ServiceSettings.ExportOptions;
-                        m_oTaskLetterWorker.Start(iWorkerThreads: 1);
+                        m_oTaskLetterWorker.Start(nThreads: 1);
                     }
                     catch (Exception ex)
                     {
@@ -312,20 +312,20 @@ namespace X9SQL.Service
                 m_oTaskFileLoadWorker = new FileLoadTaskWorker();
                 // File loading runs on one thread, while pre-load and validation use the
                 // configured thread counts.
-                m_oTaskFileLoadWorker.Start(iWorkerThreads: 1);
+                m_oTaskFileLoadWorker.Start(nThreads: 1);
                 
                 m_oTaskPreFileLoadWorker = new PreFileLoadTaskWorker();
-                m_oTaskPreFileLoadWorker.Start(iWorkerThreads: ServiceSettings.m_nPreLoadThreads);
+                m_oTaskPreFileLoadWorker.Start(nThreads: ServiceSettings.m_nPreLoadThreads);
 
                 if (X9Settings.MultiSuspectMode) {
                     m_oTaskSuspectLoadWorker = new SuspectLoadTaskWorker();
-                    m_oTaskSuspectLoadWorker.Start(iWorkerThreads: 1);
+                    m_oTaskSuspectLoadWorker.Start(nThreads: 1);
                 }
 
                 if (X9Settings.CleanupIncomingFiles)
                 {
                     m_oTaskValidationWorker = new ValidationTaskWorker();
-                    m_oTaskValidationWorker.Start(iWorkerThreads: ServiceSettings.m_nFileThreads);
+                    m_oTaskValidationWorker.Start(nThreads: ServiceSettings.m_nFileThreads);
                 }
 
                 // The routing worker is always created, which lets OnStop stop it, but it only
@@ -333,7 +333,7 @@ namespace X9SQL.Service
                 m_oRoutingWorker = new RoutingWorker();
                 m_oRoutingWorker.IdleWaitMs = 5000;
                 if (X9Settings.BusinessQueuesAndRouting) {
-                    m_oRoutingWorker.Start(iWorkerThreads: 1);
+                    m_oRoutingWorker.Start(nThreads: 1);
                 }
                 #endregion
 
@@ -400,7 +400,7 @@ namespace X9SQL.Service
                 try
                 {
                     var sCurrentBusinessDay = string.Empty;
-                    var oBussDay = X9Calendar.GetBusinessDate(DateTime.Now);
+                    var oBussDay = X9Calendar.GetBusinessDate(DateTime.Now, 0);
                     if (oBussDay != null)
                     {
                         sCurrentBusinessDay = $"Today is {DateTime.Now.ToShortDateString()}, and current business day is {oBussDay.Value.ToShortDateString()}.";
@@ -565,7 +565,7 @@ namespace X9SQL.Service
                 {
                     if (X9Settings.ScheduleReturnICL)
                     {
-                        WakeUp(ServiceSettings.ReturnICLTime, EAuditType.Batch, "Return ICL");
+                        WakeUp(ServiceSettings.ReturnICLTime, EAuditType.General, "Return ICL");
                     }
 
                     // The work is only queued to the database broker queue here; the export worker
@@ -577,24 +577,24 @@ namespace X9SQL.Service
                     }
                     else if (X9Settings.ScheduleArchiveImagesForPayed)
                     {
-                        WakeUp(ServiceSettings.ArchiveImagesPayedTime, EAuditType.Batch, "Archive Payed Images");
+                        WakeUp(ServiceSettings.ArchiveImagesPayedTime, EAuditType.General, "Archive Payed Images");
                     }
 
                     // These else branches mean the wake-up message for the next job is only logged
                     // when the earlier job did not fire on this tick.
                     if (X9Settings.ScheduleArchiveImagesForPayed && IsTime(ServiceSettings.ArchiveImagesPayedTime, ref m_dtLastArchiveImagesPayed))
                     {
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueArchiveImages(isPayed: true);
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueArchiveImages(null, 0, archivePayed: true, archiveReturned: false);
                         return;
                     }
                     else if (X9Settings.ScheduleArchiveImagesForReturns)
                     {
-                        WakeUp(ServiceSettings.ArchiveImagesReturnedTime, EAuditType.Batch, "Archive Return Images");
+                        WakeUp(ServiceSettings.ArchiveImagesReturnedTime, EAuditType.General, "Archive Return Images");
                     }
 
                     if (X9Settings.ScheduleArchiveImagesForReturns && IsTime(ServiceSettings.ArchiveImagesReturnedTime, ref m_dtLastArchiveImagesReturned))
                     {
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueArchiveImages(isReturns: true);
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueArchiveImages(null, 0, archivePayed: false, archiveReturned: true);
                         return;
                     }
                     else if (IsTime(ServiceSettings.WorkDayStartTime, ref m_dtLastWorkStart))
@@ -607,29 +607,29 @@ namespace X9SQL.Service
 
                 // The report wake-up message is logged whether or not reports are enabled; the
                 // queuing below still needs one of the two settings.
-                WakeUp(ServiceSettings.ReportTime, EAuditType.Batch, "Reports");
+                WakeUp(ServiceSettings.ReportTime, EAuditType.General, "Reports");
                 if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards || X9Settings.ScheduleReports)
                 {
                     if (IsTime(ServiceSettings.ReportTime, ref m_dtLastReport))
                     {
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueReports();
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueReports(0, X9Settings.ReturnDeposits_Routing_InReturns_OutForwards);
                         return;
                     }
                 }
 
                 if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
                 {
-                    WakeUp(ServiceSettings.RedepositTime, EAuditType.X937AdjustmentRedeposit, "Redeposit File");
+                    WakeUp(ServiceSettings.RedepositTime, EAuditType.Redeposit, "Redeposit File");
                     // Redeposit, adjustment, letter prep and letter print are checked in this
                     // order, and the first one that is due ends the tick.
                     if (IsTime(ServiceSettings.RedepositTime, ref m_dtLastRedeposit))
                     {
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueRedepositFile();
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueRedepositFile(0);
                         return;
                     }
                     else 
                     {
-                        WakeUp(ServiceSettings.AdjustmentTime, EAuditType.X937ReturnAdjustment, "Adjustment File");
+                        WakeUp(ServiceSettings.AdjustmentTime, EAuditType.Adjustment, "Adjustment File");
                     }
 
                     if (IsTime(ServiceSettings.AdjustmentTime, ref m_dtLastAdjustment))
@@ -639,7 +639,7 @@ namespace X9SQL.Service
                     }
                     else 
                     {
-                        WakeUp(ServiceSettings.LetterPrepTime, EAuditType.NotificationManifest, "Letter Prep");
+                        WakeUp(ServiceSettings.LetterPrepTime, EAuditType.Email, "Letter Prep");
                     }
 
                     if (IsTime(ServiceSettings.LetterPrepTime, ref m_dtLastPrepLetters))
@@ -647,12 +647,12 @@ namespace X9SQL.Service
                         oLogger.TechyInfo = $"LetterPrepTime:{ServiceSettings.LetterPrepTime} TimeNow:{m_dtLastPrepLetters} DaysAgo:{ServiceSettings.LetterPrepDaysAgo}";
                         oLogger.ForceTechyInfo = true;
                         oLogger.LogInformationMessage("Time to prepare letters");
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueuePrepareLetters(numberOfDaysAgo: ServiceSettings.LetterPrepDaysAgo);
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueuePrepareLetters(ServiceSettings.LetterPrepDaysAgo, false, ELettersToProcess.All);
                         return;
                     }
                     else if (X9Calendar.IsBusinessDay(DateTime.Now))
                     {
-                        WakeUp(ServiceSettings.LetterPrintTime, EAuditType.NotificationManifest, "Letter Print");
+                        WakeUp(ServiceSettings.LetterPrintTime, EAuditType.Email, "Letter Print");
                     }
 
                     // Letters are printed only on business days. On other days IsTime is not
@@ -662,7 +662,7 @@ namespace X9SQL.Service
                         oLogger.TechyInfo = $"LetterPrintTime:{ServiceSettings.LetterPrintTime} TimeNow:{m_dtLastPrintLetters} DaysAgo:{ServiceSettings.LetterPrintDaysAgo}";
                         oLogger.ForceTechyInfo = true;
                         oLogger.LogInformationMessage("Time to print letters");
-                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueuePrintLetters(numberOfDaysAgo: ServiceSettings.LetterPrintDaysAgo);
+                        new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueuePrintLetters(ServiceSettings.LetterPrintDaysAgo, false, ELettersToProcess.All);
                         return;
                     }
                     else
@@ -696,7 +696,7 @@ namespace X9SQL.Service
                     var rFCLs = oQ.GetFileCheckList();
                     foreach (var oFCL in rFCLs)
                     {
-                        if (oFCL.DatabaseLoad == ECheckListStatus.InProgress) 
+                        if (oFCL.DatabaseLoad == ECheckListStatus.WaitingToLoad) 
                         {
                             var oLoad = new SuspectLoadTaskWorker();
                             // One task object is reused for the three passes; Mode and PickList
@@ -706,34 +706,34 @@ namespace X9SQL.Service
                             oTask.FileRef = oFCL.FileRef;
                             oLogger.Subject = Path.GetFileName(oFCL.ReceivedFileName);
 
-                            if (oFCL.TiffPass == ECheckListStatus.Ready)
+                            if (oFCL.TiffPass == ECheckListStatus.WaitingToLoad)
                             {
-                                oTask.Mode = EValidationMode.TiffValidation;
+                                oTask.Mode = EValidationMode.Tiff;
                                 oTask.PickList = oFCL.TiffPassFileName2;
                                 oTask.PickListFirstPass = oFCL.TiffPassFileName1;
 
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued Tiff suspect load.");
-                                    new FileCheckList().TiffPass = ECheckListStatus.Queued;
+                                    new FileCheckList().TiffPass = ECheckListStatus.WaitingToRun;
                                 }
                             }
 
-                            if (oFCL.MicrIqaPass == ECheckListStatus.Ready)
+                            if (oFCL.MicrIqaPass == ECheckListStatus.WaitingToLoad)
                             {
-                                oTask.Mode = EValidationMode.IqaValidation;
+                                oTask.Mode = EValidationMode.MicrAndIqa;
                                 oTask.PickList = oFCL.MicrIqaPassFileName;
 
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued Micr Iqa suspect load.");
-                                    new FileCheckList().MicrIqaPass = ECheckListStatus.Queued;
+                                    new FileCheckList().MicrIqaPass = ECheckListStatus.WaitingToRun;
                                 }
                             }
 
-                            if (oFCL.CarPass == ECheckListStatus.Ready)
+                            if (oFCL.CarPass == ECheckListStatus.WaitingToLoad)
                             {
-                                oTask.Mode = EValidationMode.CARValidation;
+                                oTask.Mode = EValidationMode.CAR;
                                 // The CAR pass reuses the first-pass TIFF file name as its pick
                                 // list.
                                 oTask.PickList = oFCL.TiffPassFileName1;
@@ -741,7 +741,7 @@ namespace X9SQL.Service
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued CAR suspect load.");
-                                    new FileCheckList().CarPass = ECheckListStatus.Queued;
+                                    new FileCheckList().CarPass = ECheckListStatus.WaitingToRun;
                                 }
                             }
                         }
@@ -771,8 +771,8 @@ namespace X9SQL.Service
             {
                 if (X9Settings.Stopping) { return; }
                 var ci = new ConnectionInfo(ServiceSettings.m_strDBConnection);
-                X9Maintain.PurgeIncompleteFiles(ci, ServiceSettings.PurgeOptions, includeBatches: false);
-                if (ServiceSettings.PurgeOptions.IsTimeToPurge(ref m_dtLastPurge))
+                X9Maintain.PurgeIncompleteFiles(ci, ServiceSettings.PurgeOptions, goDeep: false);
+                if (IsTime(ServiceSettings.PurgeOptions.PurgeTime, ref m_dtLastPurge))
                 {
                     var businessDays = X9Calendar.ProcessedBusinessDayCount;
                     // A count of zero means no processed business days are recorded, so the
@@ -786,7 +786,7 @@ namespace X9SQL.Service
                         oLogger.LogInformationMessage($"Before purge, the system has {X9Maintain.ForwardItemCount()} forward items and {X9Maintain.ReturnItemCount()} return items. {businessDays} business days from {X9Calendar.EarliestBusinessDayText} to {X9Calendar.LatestBusinessDayText}.");
                         // Incomplete files are purged with their batches before the main purge,
                         // while the item counts above still reflect the state before purging.
-                        X9Maintain.PurgeIncompleteFiles(ci, ServiceSettings.PurgeOptions, includeBatches:true);
+                        X9Maintain.PurgeIncompleteFiles(ci, ServiceSettings.PurgeOptions, goDeep: true);
                         X9Maintain.Purge(ServiceSettings.PurgeOptions);
                         PurgeFilesOnDisk();
                     }
@@ -834,7 +834,7 @@ namespace X9SQL.Service
 
                         // When the check fails, processing stays suspended until a later tick
                         // finds it healthy.
-                        if (!X9ServerGlobals.AccountingService.IsSOAHealthy(singleQuery: false))
+                        if (!X9ServerGlobals.AccountingService.IsSOAHealthy(assumeHealthy: false))
                         {
                             oLogger.Benchmark = oBenchmark.Duration;
                             oLogger.LogErrorMessage($"SOA is not healthy. Processing is suspended. Retrying in {ServiceSettings.SOAHealthPollingIntervalMins} minutes");

@@ -1,11 +1,12 @@
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Images;
 using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
-using DALSANO_SOA_Class.AccountingServices;
+using static DALSANO_SOA_Class.AccountingServices;
 using System;
 using System.Collections.Generic;
 using System.Drawing.Imaging;
@@ -62,7 +63,7 @@ namespace X9SQL.WcfService
                     byte[] b = new byte[cb];
                     int bytesRead = fs.Read(b, 0, cb);
 
-                    byte[] ret = WorkImage.GetModifiedImage(b, imageFormat, mods, w, h, ref imageX, ref imageY);
+                    byte[] ret = WorkImage.GetModifiedImage(b, imageFormat, mods, w, h, out imageX, out imageY);
                     if (X9Settings.TraceSQL)
                     {
                         log.Benchmark = bm.Duration;
@@ -87,8 +88,8 @@ namespace X9SQL.WcfService
             {
                 ConnectionInfo connInfo = new ConnectionInfo(X9Settings.ConnectionString);
 
-                bool needsDetail = ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.ReSubmitLetter && ActionID != (int)EReviewAction.Save;
-                bool needsAccounting = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards && ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.Save && ActionID != (int)EReviewAction.PrintProcessingForm;
+                bool needsDetail = ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.PrintLetter && ActionID != (int)EReviewAction.Save;
+                bool needsAccounting = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards && ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.Save && ActionID != (int)EReviewAction.PrintIRD;
 
                 bool routesDeposits = needsDetail && X9Settings.ReturnDeposits_Routing_InReturns_OutForwards;
 
@@ -142,7 +143,7 @@ namespace X9SQL.WcfService
 
                 if (needsDetail && routesDeposits && !detail.SplitAccountsAreBalanced() && !string.IsNullOrEmpty(detail.MatchAccountNumber))
                 {
-                    if (ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.Match)
+                    if (ActionID != (int)EReviewAction.Skip && ActionID != (int)EReviewAction.Rematch)
                     {
                         ret.ReturnCode = ClrReturnCode.Error;
                         ret.Message = string.Format("The account list does not balance with the item amount {0:C}.  Please resolve the balance difference using Edit Acounts or Edit Accounts.", detail.ItemAmount);
@@ -181,7 +182,7 @@ namespace X9SQL.WcfService
                 }
                 if (info.ReturnRoutingNumber != null)
                 {
-                    if (MelsaRia.Tools.Micr.IsValidRT(info.ReturnRoutingNumber))
+                    if (MelsaRia.Internal.Micr.IsValidRT(info.ReturnRoutingNumber))
                     {
                         iuiTo.ManualReturnRoutingNum = info.ReturnRoutingNumber;
                     }
@@ -211,7 +212,7 @@ namespace X9SQL.WcfService
                     item.Update(iuiTo);
                     log.AuditBefore = detail.ItemCategoryID.GetValueOrDefault(0).ToString();
                     log.AuditAfter = iuiTo.ItemCategoryID.GetValueOrDefault(0).ToString();
-                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, detail.CurrentAccount.ItemCategoryID ?? 3, string.Format("Routing account {0}", detail.CurrentAccount.AccountNum));
+                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, detail.CurrentAccount.ItemCategoryID ?? 3, string.Format("Routing account {0}", detail.CurrentAccount.AccountNum));
                     return ret;
                 }
 
@@ -258,24 +259,24 @@ namespace X9SQL.WcfService
                 {
                     switch ((EReviewAction)ActionID.Value)
                     {
-                        case EReviewAction.Match:
-                        case EReviewAction.Reroute:
+                        case EReviewAction.Rematch:
+                        case EReviewAction.LookupAccountAndTransferToResearch:
                             iuiExTo.ManuallyProcessed = true;
-                            if (detail.ItemStatus == EItemStatus.C)
+                            if (detail.ItemStatus == EItemStatus.Completed)
                             {
                                 ret.Message = "Cannot rematch item. Item is already closed. ";
                                 ret.ReturnCode = ClrReturnCode.Error;
                             }
-                            else if (detail.ItemStatus == EItemStatus.P)
+                            else if (detail.ItemStatus == EItemStatus.Redeposits)
                             {
                                 ret.Message = string.Format("Cannot rematch item. Item is in redeposit queue.");
                                 ret.ReturnCode = ClrReturnCode.Error;
                             }
-                            else if (detail.ItemStatus != EItemStatus.N)
+                            else if (detail.ItemStatus != EItemStatus.Unmatched)
                             {
-                                iuiTo.ItemStatus = EItemStatus.N;
+                                iuiTo.ItemStatus = EItemStatus.Unmatched;
                                 iuiTo.ItemCategoryID = X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID;
-                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualAction, ret);
+                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualGeneralItem, ret);
                             }
                             else
                             {
@@ -289,37 +290,37 @@ namespace X9SQL.WcfService
                                     {
                                         item.DeleteAccount();
                                         iuiTo.MatchAccountNum = info.OverrideDepositAccount;
-                                        iuiTo.MatchType = EMatchType.Manual;
+                                        iuiTo.MatchType = EMatchType.ManualMatchAccountManuallyEntered;
                                         if (detail.ReturnStatus == null)
                                         {
-                                            iuiTo.ReturnStatus = EReturnClearingStatus.NotSent;
+                                            iuiTo.ReturnStatus = EReturnClearingStatus.Unknown;
                                         }
                                         item.Update(iuiTo, iuiExTo);
 
                                         evalMessage = string.Format("Rerouting item with account number {0} which was manually entered into the system.", info.OverrideDepositAccount);
-                                        log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualOverridePrimaryAccount, detail.ItemCategoryID, evalMessage);
+                                        log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualGeneralItem, detail.ItemCategoryID, evalMessage);
                                         ret.Message = evalMessage;
                                         ret.ReturnCode = ClrReturnCode.Success;
                                     }
                                 }
                                 if (info.ForceRematch == true)
                                 {
-                                    if (ActionID == (int)EReviewAction.Match)
+                                    if (ActionID == (int)EReviewAction.Rematch)
                                     {
                                         item.Update(iuiTo, iuiExTo);//  save all of the updated information first
-                                        if (detail.MatchType != EMatchType.AssignedRegularCheck
-                                            && detail.MatchType != EMatchType.Unknown
-                                            && detail.MatchType != EMatchType.EleAccountOnly
-                                            && detail.MatchType != EMatchType.Unknown)
+                                        if (detail.MatchType != EMatchType.ManualUnmatched
+                                            && detail.MatchType != EMatchType.Unmatched
+                                            && detail.MatchType != EMatchType.PaperItemAccountManuallyEntered
+                                            && detail.MatchType != EMatchType.Unmatched)
                                         {
-                                            if (item.ReMatch(EAuditType.ManualOverridePrimaryAccount, true, info.OverrideDepositAccount, info.OverrideBOFDSequence, info.OverrideEndorsementSequence, info.OverrideEndorsementDate, out evalMessage, out OverrideBOFDSequence, out OverrideItemStatus, out OverrideMatchType))
+                                            if (item.ReMatch(EAuditType.ManualGeneralItem, true, info.OverrideDepositAccount, info.OverrideBOFDSequence, info.OverrideEndorsementSequence, info.OverrideEndorsementDate, out evalMessage, out OverrideBOFDSequence, out OverrideItemStatus, out OverrideMatchType))
                                             {
                                                 ret.Message = evalMessage;
                                                 ret.ReturnCode = ClrReturnCode.Success;
                                             }
                                             else
                                             {
-                                                if (iuiTo.MatchType == EMatchType.Manual)
+                                                if (iuiTo.MatchType == EMatchType.ManualMatchAccountManuallyEntered)
                                                 {
                                                     item.Update(iuiTo, iuiExTo);//  the match info ist still important to save, even when the account is not matched
                                                     ret.Message = "Manually matched account, but unable to rematch item with MICR and endorsements. " + evalMessage;
@@ -338,17 +339,17 @@ namespace X9SQL.WcfService
                                         }
                                     }
                                 }
-                                bool autoClose = ActionID == (int)EReviewAction.Reroute ? false : true;
+                                bool autoClose = ActionID == (int)EReviewAction.LookupAccountAndTransferToResearch ? false : true;
                                 RoutingResult rr;
                                 ret = RouteItemSync(user, detail.ReturnItemID, autoClose, out rr);
                             }
                             break;
                         case EReviewAction.Hold:
                             iuiExTo.ManuallyProcessed = true;
-                            if (buTo.SubQueues.Contains((int)EItemStatus.Q))
+                            if (buTo.SubQueues.Contains((int)EItemStatus.Hold))
                             {
-                                iuiTo.ItemStatus = EItemStatus.Q;
-                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManuallyAssignToHold, ret);
+                                iuiTo.ItemStatus = EItemStatus.Hold;
+                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualHold, ret);
                             }
                             else
                             {
@@ -356,17 +357,17 @@ namespace X9SQL.WcfService
                                 ret.ReturnCode = ClrReturnCode.Error;
                             }
                             break;
-                        case EReviewAction.PrepareForReturn:
+                        case EReviewAction.Research:
                             iuiExTo.ManuallyProcessed = true;
-                            iuiTo.ItemStatus = EItemStatus.F;
-                            ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManuallyAssignReturnChecksOutQueue, ret);
+                            iuiTo.ItemStatus = EItemStatus.Research;
+                            ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualReturn, ret);
                             break;
                         case EReviewAction.Exception:
                             iuiExTo.ManuallyProcessed = true;
-                            if (buTo.SubQueues.Contains((int)EItemStatus.O))
+                            if (buTo.SubQueues.Contains((int)EItemStatus.Exceptions))
                             {
-                                iuiTo.ItemStatus = EItemStatus.O;
-                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManuallyAssignException, ret);
+                                iuiTo.ItemStatus = EItemStatus.Exceptions;
+                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualException, ret);
                             }
                             else
                             {
@@ -376,7 +377,7 @@ namespace X9SQL.WcfService
                             break;
                         case EReviewAction.Return:
                             iuiExTo.ManuallyProcessed = true;
-                            if (buTo.SubQueues.Contains((int)EItemStatus.R))
+                            if (buTo.SubQueues.Contains((int)EItemStatus.MarkedForReturn))
                             {
                                 if (string.IsNullOrWhiteSpace(info.ReturnReasonCode))
                                 {
@@ -385,8 +386,8 @@ namespace X9SQL.WcfService
                                 }
                                 else
                                 {
-                                    iuiTo.ItemStatus = EItemStatus.R;
-                                    ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManuallyAssignReturn, ret);
+                                    iuiTo.ItemStatus = EItemStatus.MarkedForReturn;
+                                    ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualReturn, ret);
                                 }
                             }
                             else
@@ -395,12 +396,12 @@ namespace X9SQL.WcfService
                                 ret.ReturnCode = ClrReturnCode.Error;
                             }
                             break;
-                        case EReviewAction.ForcePayLate:
+                        case EReviewAction.LateReturns:
                             iuiExTo.ManuallyProcessed = true;
-                            if (buTo.SubQueues.Contains((int)EItemStatus.L))
+                            if (buTo.SubQueues.Contains((int)EItemStatus.LateReturns))
                             {
-                                iuiTo.ItemStatus = EItemStatus.L;
-                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManuallyAssignLateReturn, ret);
+                                iuiTo.ItemStatus = EItemStatus.LateReturns;
+                                ChangeSubQueue(item, detail, log, iuiTo, iuiExTo, updateAccountInfo, actionString, EAuditType.ManualLateReturns, ret);
                             }
                             else
                             {
@@ -410,17 +411,17 @@ namespace X9SQL.WcfService
                             break;
                         case EReviewAction.Skip:
                             item.Update(iuiTo, iuiExTo);
-                            if (item.SetReviewOrder(EReservation.None))
+                            if (item.SetReviewOrder(EReservation.NoRequirement))
                             {
                                 ret.Message = actionString;
                                 ret.ReturnCode = ClrReturnCode.Success;
-                                log.LogItemAudit(item.ItemIdentifier, EAuditType.ItemReviewSkipped, info.ItemCategoryID, ret.Message);
+                                log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualSkipped, info.ItemCategoryID, ret.Message);
                             }
                             else
                             {
                                 ret.Message = "Unable to skip iid";
                                 ret.ReturnCode = ClrReturnCode.Error;
-                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ItemReviewSkipped, info.ItemCategoryID, ret.Message);
+                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualSkipped, info.ItemCategoryID, ret.Message);
                             }
                             break;
                         case EReviewAction.Save:
@@ -434,17 +435,17 @@ namespace X9SQL.WcfService
                                 RedoPostingNotesIfNeeded(item, detailAfter, ref iuiTo, ref iuiExTo, ref subResult);
                                 if (subResult.ReturnCode == ClrReturnCode.Error)
                                 {
-                                    log.LogErrorMessage(item.ItemIdentifier, EAuditType.ReprocessMICR, info.ItemCategoryID, $"Item posting notes not updated. Details: {subResult.Message}");
+                                    log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualRematch, info.ItemCategoryID, $"Item posting notes not updated. Details: {subResult.Message}");
                                 }
                             }
                             break;
                         case EReviewAction.Redeposit:
                             iuiExTo.ManuallyProcessed = true;
-                            if (detail.ItemStatus == EItemStatus.P)
+                            if (detail.ItemStatus == EItemStatus.Redeposits)
                             {
                                 ret.Message = "Item is already in the redeposit queue";
                                 ret.ReturnCode = ClrReturnCode.Error;
-                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ItemReassigned, detail.ItemCategoryID, ret.Message);
+                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualReassign, detail.ItemCategoryID, ret.Message);
                                 return ret;
                             }
 
@@ -452,11 +453,11 @@ namespace X9SQL.WcfService
                             {
                                 ret.Message = "Split items cannot be redeposited";
                                 ret.ReturnCode = ClrReturnCode.Error;
-                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ItemReassigned, detail.ItemCategoryID, ret.Message);
+                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualReassign, detail.ItemCategoryID, ret.Message);
                                 return ret;
                             }
 
-                            iuiTo.ItemStatus = EItemStatus.P;
+                            iuiTo.ItemStatus = EItemStatus.Redeposits;
                             iuiTo.ItemCategoryID = detail.ItemCategoryID;
                             string placeHoldMessage = "";
 
@@ -464,29 +465,29 @@ namespace X9SQL.WcfService
                             {
                                 RedoPostingNotesIfNeeded(item, detail, ref iuiTo, ref iuiExTo, ref ret);
                                 detail.CurrentAccount.SplitCloseStatus = ECloseStatus.NotClosed;
-                                item.PlaceHoldAndLetterForRedeposit(detail.CurrentAccount, detail.RRN, detail.CheckNumber, buTo, ref placeHoldMessage, true);
+                                item.PlaceHoldAndLetterForRedeposit(detail.CurrentAccount, detail.RRN, detail.CheckNumber, buTo, out placeHoldMessage, true);
                             }
                             BusinessUnit buRedepositAuto = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.RedepositOrReturnItemCategoryID);
-                            iai.AdjType = EItemAdjustmentType.GeneratedByManagerRedepositing;
+                            iai.AdjType = EItemAdjustmentType.Bu2Redeposit;
                             item.BatchReassign(iai, buTo, buRedepositAuto);
 
                             item.Update(iuiTo, iuiExTo);
 
                             ret.Message = actionString + ". " + placeHoldMessage;
                             ret.ReturnCode = ClrReturnCode.Success;
-                            log.LogItemAudit(item.ItemIdentifier, EAuditType.ItemReassigned, detail.ItemCategoryID, ret.Message);
+                            log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualReassign, detail.ItemCategoryID, ret.Message);
                             break;
-                        case EReviewAction.Security:
+                        case EReviewAction.Fraud:
                             iuiExTo.ManuallyProcessed = true;
                             iuiTo.ItemCategoryID = X9Settings.RoutingRules.SecurityItemCategoryID;
                             iai.ItemCategoryID = X9Settings.RoutingRules.SecurityItemCategoryID;
-                            iai.TargetItemStatus = EItemStatus.F;
+                            iai.TargetItemStatus = EItemStatus.Research;
                             iai.TargetCloseStatus = ECloseStatus.NotClosed;
-                            iai.AdjType = EItemAdjustmentType.BatchReassign;
+                            iai.AdjType = EItemAdjustmentType.Bu2Bu;
                             bool route = !buTo.RouteToThisUsingAccount || buTo.ItemCategoryID == X9Settings.RoutingRules.BusinessDefaultItemCategoryID;
                             if ((detail.IsSplit == false || route) || (detail.IsSplit == true && detail.IsClosed == true))
                             {
-                                Reassign(item, detail, iai, log, ref iuiTo, ref iuiExTo, ref updateAccountInfo, actionString, EAuditType.TransferToSecurity, ref ret);
+                                Reassign(item, detail, iai, log, ref iuiTo, ref iuiExTo, ref updateAccountInfo, actionString, EAuditType.ManualFraud, ref ret);
                             }
                             else
                             {
@@ -509,21 +510,21 @@ namespace X9SQL.WcfService
                                     // If coming from the redeposit queue, reverse the posting notes and inverse the checkbook adjustments
                                     if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
                                     {
-                                        if (detail.ItemStatus == EItemStatus.P)
+                                        if (detail.ItemStatus == EItemStatus.Redeposits)
                                         {
                                             iai.InvolvesRedeposits = true;
-                                            iai.TargetItemStatus = EItemStatus.F;
-                                            iai.AdjType = EItemAdjustmentType.GeneratedByManagerRedepositing;
+                                            iai.TargetItemStatus = EItemStatus.Research;
+                                            iai.AdjType = EItemAdjustmentType.Bu2Redeposit;
                                         }
                                         else
                                         {
-                                            iai.AdjType = EItemAdjustmentType.BatchReassign;
+                                            iai.AdjType = EItemAdjustmentType.Bu2Bu;
                                             iai.TargetItemStatus = detail.ItemStatus;
                                             iai.TargetCloseStatus = detail.CurrentAccount.SplitCloseStatus ?? ECloseStatus.NotClosed;
                                         }
                                     }
 
-                                    Reassign(item, detail, iai, log, ref iuiTo, ref iuiExTo, ref updateAccountInfo, null, EAuditType.ReassignItem, ref ret);
+                                    Reassign(item, detail, iai, log, ref iuiTo, ref iuiExTo, ref updateAccountInfo, null, EAuditType.ManualReassign, ref ret);
 
                                     item.Update(iuiTo, iuiExTo);
                                     Notification.ItemRouted(item.ItemIdentifier);
@@ -545,7 +546,7 @@ namespace X9SQL.WcfService
                             {
                                 ret.Message = "Not enough information to reassign item";
                                 ret.ReturnCode = ClrReturnCode.Error;
-                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.DetailedException, detail.ItemCategoryID, ret.Message);
+                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualException, detail.ItemCategoryID, ret.Message);
                             }
                             break;
                         case EReviewAction.Close:
@@ -559,7 +560,7 @@ namespace X9SQL.WcfService
                                 if (notAccountSelected || altClosingStatus || detail.NumAccounts == 0 || isSplitClosing)
                                 {
                                     // old behavior, but taking into account that the user may choose a close status
-                                    iuiTo.ItemStatus = EItemStatus.C;
+                                    iuiTo.ItemStatus = EItemStatus.Completed;
                                     iuiExTo.CloseStatus = (ECloseStatus)CloseStatusID.Value;
                                     item.Update(iuiTo, iuiExTo);
                                     ret.ReturnCode = ClrReturnCode.Success;
@@ -584,21 +585,21 @@ namespace X9SQL.WcfService
                             }
                             else
                             {
-                                iuiTo.ItemStatus = EItemStatus.C;
-                                iuiExTo.CloseStatus = ECloseStatus.Closed;
+                                iuiTo.ItemStatus = EItemStatus.Completed;
+                                iuiExTo.CloseStatus = ECloseStatus.Close;
                                 item.Update(iuiTo, iuiExTo);
                                 ret.ReturnCode = ClrReturnCode.Success;
                                 ret.Message = "Closed item";
                                 log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualClose, detail.ItemCategoryID, ret.Message);
                             }
                             break;
-                        case EReviewAction.ReSubmitLetter:
-                            log.AuditType = EAuditType.ManuallyPrepareRedepositLetter;
+                        case EReviewAction.PrintLetter:
+                            log.AuditType = EAuditType.ManualLetterGen;
                             item.ReSubmitPhase1Letter();
                             ExportOptions options = new ExportOptions(Service.ServiceSettings.ExportOptions);
                             options.ConvertToCsv = false;
                             options.ConvertToECP = false;
-                            bool isRedeposit = !X9Settings.PrintRedepositLetters && info.ItemStatus == (int)EItemStatus.P;
+                            bool isRedeposit = !X9Settings.PrintRedepositLetters && info.ItemStatus == (int)EItemStatus.Redeposits;
                             X9Letters letters = new X9Letters(X9Settings.ConnectionString);
                             int rowCount = letters.PrepareLetters(options, isRedeposit, ELettersToProcess.All, null, iid.ReturnItemID);
                             if (isRedeposit)
@@ -625,7 +626,7 @@ namespace X9SQL.WcfService
                                 {
                                     ret.Message = actionString;
                                     ret.ReturnCode = ClrReturnCode.SuccessButReportMessage;
-                                    log.LogItemAudit(item.ItemIdentifier, EAuditType.ManuallyPrepareRedepositLetter, info.ItemCategoryID, ret.Message);
+                                    log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualLetterGen, info.ItemCategoryID, ret.Message);
                                 }
                                 else
                                 {
@@ -635,19 +636,19 @@ namespace X9SQL.WcfService
                                     {
                                         ret.Message = actionString + " (re-prepared)";
                                         ret.ReturnCode = ClrReturnCode.SuccessButReportMessage;
-                                        log.LogItemAudit(item.ItemIdentifier, EAuditType.ManuallyPrepareRedepositLetter, info.ItemCategoryID, ret.Message);
+                                        log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualLetterGen, info.ItemCategoryID, ret.Message);
                                     }
                                     else
                                     {
                                         ret.Message = "Unable to print notification letter";
                                         ret.ReturnCode = ClrReturnCode.Error;
-                                        log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManuallyPrepareRedepositLetter, info.ItemCategoryID, ret.Message);
+                                        log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualLetterGen, info.ItemCategoryID, ret.Message);
                                     }
                                 }
                             }
                             item.Update(iuiExTo);
                             break;
-                        case EReviewAction.PrintProcessingForm:
+                        case EReviewAction.PrintIRD:
                             ExportOptions options2 = new ExportOptions(Service.ServiceSettings.ExportOptions);
                             options2.ConvertToCsv = false;
                             options2.ConvertToECP = false;
@@ -655,26 +656,26 @@ namespace X9SQL.WcfService
                             {
                                 ret.Message = actionString;
                                 ret.ReturnCode = ClrReturnCode.SuccessButReportMessage;
-                                log.LogItemAudit(item.ItemIdentifier, EAuditType.ManuallyPrintResearchForm, detail.ItemCategoryID, ret.Message);
+                                log.LogItemAudit(item.ItemIdentifier, EAuditType.ManualLetterGen, detail.ItemCategoryID, ret.Message);
                             }
                             else
                             {
                                 ret.Message = "Unable to print IRD";
                                 ret.ReturnCode = ClrReturnCode.Error;
-                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManuallyPrintResearchForm, detail.ItemCategoryID, ret.Message);
+                                log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualLetterGen, detail.ItemCategoryID, ret.Message);
                             }
                             item.Update(iuiExTo);
                             break;
                         default:
                             ret.Message = string.Format("{0} not implemented", ((EReviewAction)ActionID.Value).ToString());
                             ret.ReturnCode = ClrReturnCode.NotImplemented;
-                            log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualAction, detail.ItemCategoryID, ret.Message);
+                            log.LogErrorMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, detail.ItemCategoryID, ret.Message);
                             break;
                     }
                 }
                 if (ret.ReturnCode == ClrReturnCode.Success || ret.ReturnCode == ClrReturnCode.SuccessButReportMessage)
                 {
-                    log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, "Success. " + ret.Message);
+                    log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, "Success. " + ret.Message);
                 }
             }
             catch (Exception ex)
@@ -687,7 +688,7 @@ namespace X9SQL.WcfService
 
         private void UndoRedepositIfNeeded(X9Item item, ItemDetail detail, ref ItemUpdateInfo iui, ref ItemUpdateExInfo iuiExTo, ref ItemAccountInfo updateAccountInfo, ref ClrResult result)
         {
-            if (detail.ItemStatus != EItemStatus.P || iui.ItemStatus == EItemStatus.P)
+            if (detail.ItemStatus != EItemStatus.Redeposits || iui.ItemStatus == EItemStatus.Redeposits)
             {
                 return;
             }
@@ -705,7 +706,7 @@ namespace X9SQL.WcfService
                 iai.InvolvesRedeposits = true;
                 iai.ItemCategoryID = detail.ItemCategoryID;
 
-                iai.AdjType = EItemAdjustmentType.GeneratedByManagerRedepositing;
+                iai.AdjType = EItemAdjustmentType.Bu2Redeposit;
                 iai.AccountName = updateAccountInfo.FullName;
                 iai.OverdrawnStatus = detail.CurrentAccount.OverdrawnStatus;
                 iuiExTo.CloseStatus = ECloseStatus.NotClosed;
@@ -766,7 +767,7 @@ namespace X9SQL.WcfService
             try
             {
                 //  if the item is going to be closed or sent to security, we need to reverse the memnber adjustment
-                if (detail.ItemStatus != EItemStatus.C && iuiTo.ItemStatus != EItemStatus.F && detail.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
+                if (detail.ItemStatus != EItemStatus.Completed && iuiTo.ItemStatus != EItemStatus.Research && detail.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
                 {
                     return;
                 }
@@ -789,7 +790,7 @@ namespace X9SQL.WcfService
                     }
                     foreach (AccountLetterInfo letter in account.Letters)
                     {
-                        if (letter.PrepDateTime.IsEmpty() && letter.LetterType != ELetterType.CountyWorksheet)
+                        if (letter.PrepDateTime.IsEmpty() && letter.LetterType != ELetterType.TBDLetter)
                         {
                             lettersAlreadyPrepared = false;
                         }
@@ -797,15 +798,15 @@ namespace X9SQL.WcfService
                 }
                 if (lettersAlreadyPrepared)
                 {
-                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, "Adjustment cannot be reversed because notification letters were already prepared");
+                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, "Adjustment cannot be reversed because notification letters were already prepared");
                     return;
                 }
                 if (!isAdjusted)
                 {
-                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, "Adjustment cannot be reversed because the item was not adjusted");
+                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, "Adjustment cannot be reversed because the item was not adjusted");
                     return;
                 }
-                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, "Reversing adjustment and notification letters");
+                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, "Reversing adjustment and notification letters");
                 foreach (ItemAccountInfo account in detail.ItemAccounts)
                 {
                     if (account.AccountType != buFrom.AccountType)
@@ -816,10 +817,10 @@ namespace X9SQL.WcfService
                     {
                         foreach (AccountLetterInfo letter in account.Letters)
                         {
-                            if ((letter.LetterType ?? ELetterType.CountyWorksheet) != ELetterType.CountyWorksheet)//  do not cancel county worksheets
+                            if ((letter.LetterType ?? ELetterType.TBDLetter) != ELetterType.TBDLetter)//  do not cancel county worksheets
                             {
                                 item.DeleteAccountLetter(letter.AccountLetterID ?? -1);
-                                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, $"Cancelled {letter.LetterType}");
+                                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, $"Cancelled {letter.LetterType}");
                             }
                         }
                         ItemAdjustmentInfo iai = new ItemAdjustmentInfo();
@@ -842,7 +843,7 @@ namespace X9SQL.WcfService
                     }
                     catch (Exception ex)
                     {
-                        log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, null, "Error reversing adjustment");
+                        log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ManualAdjustment, null, "Error reversing adjustment");
                         result.ReturnCode = ClrReturnCode.Error;
                         result.Message = "Error reversing adjustment";
                     }
@@ -850,7 +851,7 @@ namespace X9SQL.WcfService
             }
             catch (Exception ex)
             {
-                log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, null, "Error reversing adjustment");
+                log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ManualAdjustment, null, "Error reversing adjustment");
                 result.ReturnCode = ClrReturnCode.Error;
                 result.Message = "Error reversing adjustment";
             }
@@ -863,12 +864,12 @@ namespace X9SQL.WcfService
             try
             {
                 //  if the item is going to be closed or sent to security, we need to cancel the notification letters
-                if (detail.ItemStatus != EItemStatus.C && iuiTo.ItemStatus != EItemStatus.F && detail.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
+                if (detail.ItemStatus != EItemStatus.Completed && iuiTo.ItemStatus != EItemStatus.Research && detail.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
                 {
                     return;
                 }
                 BusinessUnit buFrom = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID);
-                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, "Cancelling notification letters... Adjustment will not be reversed.");
+                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, "Cancelling notification letters... Adjustment will not be reversed.");
                 foreach (ItemAccountInfo account in detail.ItemAccounts)
                 {
                     if (account.AccountType != buFrom.AccountType)
@@ -879,16 +880,16 @@ namespace X9SQL.WcfService
                     {
                         foreach (AccountLetterInfo letter in account.Letters)
                         {
-                            if ((letter.LetterType ?? ELetterType.CountyWorksheet) != ELetterType.CountyWorksheet)//  do not cancel county worksheets
+                            if ((letter.LetterType ?? ELetterType.TBDLetter) != ELetterType.TBDLetter)//  do not cancel county worksheets
                             {
                                 item.DeleteAccountLetter(letter.AccountLetterID ?? -1);
-                                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, detail.ItemCategoryID, $"Cancelled {letter.LetterType}");
+                                log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAdjustment, detail.ItemCategoryID, $"Cancelled {letter.LetterType}");
                             }
                         }
                     }
                     catch (Exception ex)
                     {
-                        log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, null, "Error cancelling letter");
+                        log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ManualAdjustment, null, "Error cancelling letter");
                         result.ReturnCode = ClrReturnCode.Error;
                         result.Message = "Error cancelling letter";
                     }
@@ -896,7 +897,7 @@ namespace X9SQL.WcfService
             }
             catch (Exception ex)
             {
-                log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ReverseMemberAdjustment, null, "Error cancelling letter");
+                log.LogErrorMessage(ex, item.ItemIdentifier, EAuditType.ManualAdjustment, null, "Error cancelling letter");
                 result.ReturnCode = ClrReturnCode.Error;
                 result.Message = "Error cancelling letter";
             }
@@ -918,8 +919,8 @@ namespace X9SQL.WcfService
                 }
                 // If coming or going from the redeposit queue, redo posting notes
                 bool isInBusinessQueue = iuiTo.ItemCategoryID == X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID || (iuiTo.ItemCategoryID == null && detailFrom.ItemCategoryID == X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID);
-                bool isInRedepositQueue = iuiTo.ItemStatus == EItemStatus.P || (iuiTo.ItemStatus == null && detailFrom.ItemStatus == EItemStatus.P);
-                bool wasInRedepositQueue = detailFrom.ItemStatus == EItemStatus.P;
+                bool isInRedepositQueue = iuiTo.ItemStatus == EItemStatus.Redeposits || (iuiTo.ItemStatus == null && detailFrom.ItemStatus == EItemStatus.Redeposits);
+                bool wasInRedepositQueue = detailFrom.ItemStatus == EItemStatus.Redeposits;
                 bool forceWrite = detailFrom.ItemStatus != iuiTo.ItemStatus && isInRedepositQueue != wasInRedepositQueue;
                 EItemStatus? statusTo = iuiTo.ItemStatus == null ? detailFrom.ItemStatus : iuiTo.ItemStatus;
                 if (statusTo == null)
@@ -940,7 +941,7 @@ namespace X9SQL.WcfService
                     bool success = false;
                     foreach (AccountNoteUpdateInfo info in account.Notes)
                     {
-                        if (info.PostingNoteStatus == EPostingNoteStatus.NotProcessed && info.AccountNoteID != null)
+                        if (info.PostingNoteStatus == EPostingNoteStatus.NotPosted && info.AccountNoteID != null)
                         {
                             if (!success)
                             {
@@ -1004,11 +1005,11 @@ namespace X9SQL.WcfService
                 result.ReturnCode = ClrReturnCode.SuccessButReportMessage;
                 extraMessage += result.Message;
             }
-            if (uItemTo.ItemStatus == EItemStatus.L)
+            if (uItemTo.ItemStatus == EItemStatus.LateReturns)
             {
                 item.DeleteNonGeneratedLetters(detailFrom);
             }
-            if (detailFrom.ItemStatus == EItemStatus.C)
+            if (detailFrom.ItemStatus == EItemStatus.Completed)
             {
                 item.UndoClosedStatus(detailFrom.CurrentAccount.ItemAccountID);
             }
@@ -1042,8 +1043,8 @@ namespace X9SQL.WcfService
             BusinessUnit buTo = X9Settings.GetBusinessUnit(iuiTo.ItemCategoryID.Value);
             if (!iai.TargetItemStatus.HasValue || !buTo.SubQueues.Contains((int)iai.TargetItemStatus.Value))
             {
-                log.LogItemInformationMessage(item.ItemIdentifier, auditType, buTo.ItemCategoryID, string.Format("Changing item status from {0} to {1} because {0} is not valid for {2}.  Changing to Research.", iai.TargetItemStatus, EItemStatus.F, buTo.BusinessUnitName));
-                iai.TargetItemStatus = EItemStatus.F;
+                log.LogItemInformationMessage(item.ItemIdentifier, auditType, buTo.ItemCategoryID, string.Format("Changing item status from {0} to {1} because {0} is not valid for {2}.  Changing to Research.", iai.TargetItemStatus, EItemStatus.Research, buTo.BusinessUnitName));
+                iai.TargetItemStatus = EItemStatus.Research;
             }
 
             RedoPostingNotesIfNeeded(item, detailFrom, ref iuiTo, ref iuiExTo, ref result);
@@ -1075,7 +1076,7 @@ namespace X9SQL.WcfService
                     iai.Amount = account.Amount ?? 0m;
                     iai.FeeAmount = account.FeeAmount;
                     iai.IsPosted = account.IsPosted;
-                    bool adjusted = item.Reassign(iai, buFrom, buTo, true, ref adjustResult, ref adjustResultMessage, isTest, true);
+                    bool adjusted = item.Reassign(iai, buFrom, buTo, true, out adjustResult, out adjustResultMessage, isTest, true);
 
                     if (adjustResult == EAdjustType.LowerInterest || adjustResult == EAdjustType.FromInterest)
                     {
@@ -1095,15 +1096,15 @@ namespace X9SQL.WcfService
             }
             if (noAccountStyle)
             {
-                if (detailFrom.ItemStatus != EItemStatus.P)
+                if (detailFrom.ItemStatus != EItemStatus.Redeposits)
                 {
-                    if (buTo.BusinessQueue.ItemCategoryID == X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID && (string.IsNullOrEmpty(detailFrom.MatchAccountNumber) || detailFrom.RoutingRule == ERoutingRule.ManualRoutingReturnStatus || detailFrom.RoutingRule == ERoutingRule.ExceptionItemExcludedGL))
+                    if (buTo.BusinessQueue.ItemCategoryID == X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID && (string.IsNullOrEmpty(detailFrom.MatchAccountNumber) || detailFrom.RoutingRule == ERoutingRule.NoAccountIn937 || detailFrom.RoutingRule == ERoutingRule.ManuallyMovedToExceptions))
                     {
-                        iuiTo.ItemStatus = EItemStatus.N;
+                        iuiTo.ItemStatus = EItemStatus.Unmatched;
                     }
                     else
                     {
-                        iuiTo.ItemStatus = EItemStatus.F;
+                        iuiTo.ItemStatus = EItemStatus.Research;
                     }
                 }
                 if (string.IsNullOrEmpty(completedMsg))
@@ -1119,11 +1120,11 @@ namespace X9SQL.WcfService
                     result.ReturnCode = ClrReturnCode.Success;
                 }
                 log.LogItemAudit(item.ItemIdentifier, auditType, detailFrom.ItemCategoryID.Value, "Success. " + result.Message);
-                log.LogItemAudit(item.ItemIdentifier, EAuditType.ItemAdjusted, detailFrom.ItemCategoryID.Value, result.Message);
+                log.LogItemAudit(item.ItemIdentifier, EAuditType.Adjustment, detailFrom.ItemCategoryID.Value, result.Message);
             }
             else
             {
-                if (detailFrom.ItemStatus == EItemStatus.N)
+                if (detailFrom.ItemStatus == EItemStatus.Unmatched)
                 {
                     result.Message = string.Format("Item not transferred from {0} to {1}. {2} not adjusted because item is still unmatched.", buFrom.BusinessQueue.Name, buTo.BusinessQueue.Name, adjustResult);
                 }
@@ -1177,7 +1178,7 @@ namespace X9SQL.WcfService
             parts.ItemAmount = account.Amount ?? 0m;
             parts.DepositAccount = account.AccountNum;
             parts.BankName = account.BankName;
-            parts.ItemStatus = statusTo == null ? EItemStatus.C : statusTo.Value;
+            parts.ItemStatus = statusTo == null ? EItemStatus.Completed : statusTo.Value;
             parts.RRN = detailFrom.RRN;
             parts.CheckAccount = detailFrom.AccountNumber;
             parts.CheckNumber = detailFrom.CheckNumber;
@@ -1193,7 +1194,7 @@ namespace X9SQL.WcfService
             parts.ItemAmount = info.Amount ?? 0m;
             parts.DepositAccount = info.Account;
             parts.BankName = accountInfo.BankName;
-            parts.ItemStatus = EItemStatus.F;
+            parts.ItemStatus = EItemStatus.Research;
             parts.RRN = info.RRN;
             parts.CheckAccount = info.CheckAccount;
             parts.CheckNumber = info.CheckNumber;
@@ -1217,7 +1218,7 @@ namespace X9SQL.WcfService
                     throw new Exception("Accounting services not available");
                 }
 
-                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.Return, iid.ReturnItemID);
+                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.ReturnItem, iid.ReturnItemID);
                 item.UserID = user.UserID;
                 item.Processed(user.UserID);
                 BusinessUnit buTo = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID);
@@ -1240,7 +1241,7 @@ namespace X9SQL.WcfService
                         {
                             ret.ReturnCode = ClrReturnCode.Error;
                             ret.Message = "Account " + info.Account + " cannot have a fee. Saving with no fee.";
-                            log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, ret.Message);
+                            log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, ret.Message);
                         }
                     }
                     BusinessUnit buForAccount = X9Settings.GetBusinessUnitByAccountType(account.AccountType);
@@ -1259,13 +1260,13 @@ namespace X9SQL.WcfService
                         ret.Message = string.Format("Added {0} for {1:C}. {2}-{3}", info.Account, info.Amount, account.AccountType, account.AccessNumber);
                     }
 
-                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, ret.Message);
+                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, ret.Message);
                 }
                 else
                 {
                     ret.ReturnCode = ClrReturnCode.Error;
                     ret.Message = "Account " + info.Account + " not found. Please edit the account list.";
-                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, ret.Message);
+                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, ret.Message);
                 }
             }
             catch (Exception ex)
@@ -1299,7 +1300,7 @@ namespace X9SQL.WcfService
                     info.Account = "";
                 }
 
-                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.Return, iid.ReturnItemID);
+                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.ReturnItem, iid.ReturnItemID);
                 item.UserID = user.UserID;
                 item.Processed(user.UserID);
 
@@ -1325,7 +1326,7 @@ namespace X9SQL.WcfService
                     {
                         ret.ReturnCode = ClrReturnCode.Error;
                         ret.Message = "Account " + info.Account + " not found. Please edit the account list.";
-                        log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, ret.Message);
+                        log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, ret.Message);
                         return ret;
                     }
                 }
@@ -1360,7 +1361,7 @@ namespace X9SQL.WcfService
                 {
                     ret.Message = string.Format("Updated {0} for {1:C}. {2}-{3}", info.Account, info.Amount, account.AccountType, account.AccessNumber);
                 }
-                log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualAction, info.ItemCategoryID, ret.Message);
+                log.LogInformationMessage(item.ItemIdentifier, EAuditType.ManualGeneralItem, info.ItemCategoryID, ret.Message);
             }
             catch (Exception ex)
             {
@@ -1412,7 +1413,7 @@ namespace X9SQL.WcfService
                         }
                         if (detailFrom.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
                         {
-                            if (accountFrom.AccountType == "DDA" && accountFrom.TargetCloseStatus == ECloseStatus.DF_DeceasedAccountWithRemainingFunds)
+                            if (accountFrom.AccountType == "DDA" && accountFrom.TargetCloseStatus == ECloseStatus.UNKNOWN)
                             {
                                 continue;
                             }
@@ -1440,11 +1441,11 @@ namespace X9SQL.WcfService
                         }
                     }
 
-                    EItemStatus status = numOpenAccounts > 1 ? EItemStatus.F : EItemStatus.C;
+                    EItemStatus status = numOpenAccounts > 1 ? EItemStatus.Research : EItemStatus.Completed;
                     bool isResult = false;
                     if (adjust == EAdjustType.Fee)
                     {
-                        if (detailFrom.RoutingRule == ERoutingRule.MissingAccessNumber || detailFrom.RoutingRule == ERoutingRule.ManualRoutingReturnStatus)
+                        if (detailFrom.RoutingRule == ERoutingRule.AccountFoundWithNoAccessNumber || detailFrom.RoutingRule == ERoutingRule.NoAccountIn937)
                         {
                             ret.Message = "Member adjustment is not allowed on an item with no account or access number";
                         }
@@ -1461,9 +1462,9 @@ namespace X9SQL.WcfService
                             string evalMessage = "Item could not be adjusted and was not closed";
                             try
                             {
-                                if (item.MemberAdjustItemSync(iai, buFrom, ref OverrideBOFDSequence))
+                                if (item.MemberAdjustItemSync(iai, buFrom, out OverrideBOFDSequence))
                                 {
-                                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ItemAdjusted, detailFrom.ItemCategoryID, $"Adjusted item");
+                                    log.LogItemInformationMessage(item.ItemIdentifier, EAuditType.Adjustment, detailFrom.ItemCategoryID, $"Adjusted item");
                                 }
                                 else
                                 {
@@ -1540,7 +1541,7 @@ namespace X9SQL.WcfService
                         {
                             RoutingResult rr = new RoutingResult();
                             ret = RouteItemSync(user, detailFrom.ReturnItemID , true, out rr);
-                            if (rr.RoutingRule != ERoutingRule.ClosingAllSplitAccountsLettersPrinted)
+                            if (rr.RoutingRule != ERoutingRule.AccountIsClosedSplit)
                             {
                                 break;
                             }
@@ -1577,7 +1578,7 @@ namespace X9SQL.WcfService
             int numOpenAccounts = 0;
             try
             {
-                var accounts = item.GetAccounts(new List<EItemDetailField>() { EItemDetailField.ItemAccounts });
+                var accounts = item.GetAccounts(new List<EItemDetailField>() { EItemDetailField.AccountDefaultinfo });
                 if (accounts == null || accounts.Count == 0)
                 {
                     throw new Exception("No accounts found when revieing close status for splits");
@@ -1610,33 +1611,33 @@ namespace X9SQL.WcfService
                 else
                 {
                     ItemUpdateExInfo exInfo = new ItemUpdateExInfo();
-                    exInfo.Reservation = EReservation.None;
+                    exInfo.Reservation = EReservation.NoRequirement;
                     exInfo.LastSplitCategoryID = -1;
                     ItemUpdateInfo info = new ItemUpdateInfo();
-                    info.Reservation = EReservation.None;
+                    info.Reservation = EReservation.NoRequirement;
                     if (detailFrom.LastSplitCategoryID > 0)
                     {
                         info.ItemCategoryID = detailFrom.LastSplitCategoryID;
-                        info.ItemStatus = EItemStatus.F;
+                        info.ItemStatus = EItemStatus.Research;
 
                         if (detailFrom.LastSplitCategoryID == X9Settings.RoutingRules.SecurityItemCategoryID)
                         {
-                            item.ItemBenchmarkStart(EBenchmarkType.SecurityQueue);
+                            item.ItemBenchmarkStart(EBenchmarkType.Security);
                         }
                         else if (detailFrom.LastSplitCategoryID == X9Settings.RoutingRules.OverdrawnAccountsItemCategoryID)
                         {
-                            item.ItemBenchmarkStart(EBenchmarkType.OverdraftQueue);
+                            item.ItemBenchmarkStart(EBenchmarkType.OverdrawnAccounts);
                         }
                         else if (detailFrom.LastSplitCategoryID == X9Settings.RoutingRules.BusinessDefaultItemCategoryID)
                         {
-                            item.ItemBenchmarkStart(EBenchmarkType.ResearchQueue);
+                            item.ItemBenchmarkStart(EBenchmarkType.Research);
                         }
                         result.Message = "Split accounts closed, then routed to " + detailFrom.LastSplitCategoryName;
                         result.ReturnCode = ClrReturnCode.Success;
                     }
                     else
                     {
-                        info.ItemStatus = EItemStatus.C;
+                        info.ItemStatus = EItemStatus.Completed;
                     }
                     item.Update(info, exInfo);
                 }
@@ -1653,7 +1654,7 @@ namespace X9SQL.WcfService
         {
             ClrResult result = new ClrResult();
             DBLogger log = new DBLogger("Close Item Accounts", user.UserID);
-            X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.Return, iid.ReturnItemID);
+            X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.ReturnItem, iid.ReturnItemID);
             try
             {
                 log.UserID = user.UserID;
@@ -1667,11 +1668,11 @@ namespace X9SQL.WcfService
 
                 ItemUpdateInfo info = new ItemUpdateInfo();
                 info.UserID = user.UserID;
-                info.Reservation = EReservation.Reservation;
+                info.Reservation = EReservation.RequireReservation;
 
                 ItemUpdateExInfo infoEx = new ItemUpdateExInfo();
                 infoEx.UserID = user.UserID;
-                info.Reservation = EReservation.Reservation;
+                info.Reservation = EReservation.RequireReservation;
                 infoEx.ManuallyProcessed = true;
                 result = CloseItemAccounts(detailFrom, item, info, infoEx);
             }
@@ -1689,13 +1690,13 @@ namespace X9SQL.WcfService
         {
             ClrResult result = new ClrResult();
             DBLogger log = new DBLogger("Route Item Sync", user.UserID);
-            ItemIdentifier iid = new ItemIdentifier(EItemType.Return, returnItemID);
+            ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, returnItemID);
             try
             {
-                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.Return, returnItemID);
+                X9Item item = new X9Item(X9Settings.ConnectionString, EItemType.ReturnItem, returnItemID);
                 ItemUpdateInfo info = new ItemUpdateInfo();
                 info.UserID = user.UserID;
-                info.Reservation = EReservation.None;
+                info.Reservation = EReservation.NoRequirement;
                 info.ItemCategoryID = X9Settings.RoutingRules.WaitingItemCategoryID;
                 item.Update(info);
             }
@@ -1703,7 +1704,7 @@ namespace X9SQL.WcfService
             {
                 result.ReturnCode = ClrReturnCode.Error;
                 result.Message = "Unable to route item asynchronously";
-                log.LogErrorMessage(ex, iid, EAuditType.DetailedException, null, result.Message);
+                log.LogErrorMessage(ex, iid, EAuditType.ManualException, null, result.Message);
             }
         }
 
@@ -1711,15 +1712,15 @@ namespace X9SQL.WcfService
         {
             ClrResult result = new ClrResult();
             DBLogger log = new DBLogger("Route Item Sync", user.UserID);
-            ItemIdentifier iid = new ItemIdentifier(EItemType.Return, returnItemID);
+            ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, returnItemID);
             rr = new RoutingResult();
             try
             {
                 X9Routing routing = new X9Routing();
                 rr = routing.RouteItemSync(user.UserID, returnItemID, autoClose, true);
-                if (rr.RoutingRule == ERoutingRule.BadLetterMissingAccount || rr.RoutingRule == ERoutingRule.ClosedRoutingResult
-                    || rr.RoutingRule == ERoutingRule.ItemCaptureIssue || rr.RoutingRule == ERoutingRule.UnableToLookupAccountInformation
-                    || rr.RoutingRule == ERoutingRule.BadReturnInformation)
+                if (rr.RoutingRule == ERoutingRule.AccountNotFoundInSystem || rr.RoutingRule == ERoutingRule.AccountIsClosed
+                    || rr.RoutingRule == ERoutingRule.GeneralReview || rr.RoutingRule == ERoutingRule.AccountLookupError
+                    || rr.RoutingRule == ERoutingRule.GeneralError)
                 {
                     result.ReturnCode = ClrReturnCode.Error;
                     result.Message = rr.RoutingRule.ToString() + ". " + rr.Message;
@@ -1734,7 +1735,7 @@ namespace X9SQL.WcfService
             {
                 result.ReturnCode = ClrReturnCode.Error;
                 result.Message = "Unable to route item synchronously";
-                log.LogErrorMessage(ex, iid, EAuditType.DetailedException, null, result.Message);
+                log.LogErrorMessage(ex, iid, EAuditType.ManualException, null, result.Message);
             }
             return result;
         }
@@ -1790,14 +1791,14 @@ namespace X9SQL.WcfService
                 if (pInfo.ReturnRef <= 0)
                 {
                     pInfo.ReturnRef = GetReturnRefForPaperItem();
-                    log.LogItemInformationMessage(iid, EAuditType.PaperCapture, null, "Resetting RRN just before saving new paper item");
+                    log.LogItemInformationMessage(iid, EAuditType.ManualPaperCapture, null, "Resetting RRN just before saving new paper item");
                 }
 
-                if (!new ElleDex().AddPaperItem(pInfo, Service.ServiceSettings.m_LoadOptions, ref iid))
+                if (!new ElleDex().AddPaperItem(pInfo, Service.ServiceSettings.m_LoadOptions, out iid))
                 {
                     result.Message = "Error adding item";
                     result.ReturnCode = ClrReturnCode.Error;
-                    log.LogErrorMessage(iid, EAuditType.PaperCapture, null, result.Message);
+                    log.LogErrorMessage(iid, EAuditType.ManualPaperCapture, null, result.Message);
                     return result;
                 }
                 else
@@ -1810,15 +1811,15 @@ namespace X9SQL.WcfService
                         EItemStatus? OverrideItemStatus;
                         EMatchType? OverrideMatchType;
                         string message;
-                        item.ReMatch(EAuditType.PaperCapture, false, info.DepositAccountNum, info.BOFDSeqNum, info.EndoringSeqNum, info.BusinessDate, out message, out OverrideBOFDSeq, out OverrideItemStatus, out OverrideMatchType);
+                        item.ReMatch(EAuditType.ManualPaperCapture, false, info.DepositAccountNum, info.BOFDSeqNum, info.EndoringSeqNum, info.BusinessDate, out message, out OverrideBOFDSeq, out OverrideItemStatus, out OverrideMatchType);
                     }
                     else
                     {
                         //  we need to save the account and route information
                         ItemUpdateInfo updateInfo = new ItemUpdateInfo();
-                        updateInfo.Reservation = EReservation.None;
+                        updateInfo.Reservation = EReservation.NoRequirement;
                         updateInfo.MatchAccountNum = info.DepositAccountNum;
-                        updateInfo.MatchType = EMatchType.PaperWithNoAccountInformation;
+                        updateInfo.MatchType = EMatchType.Unmatched;
                         item.Update(updateInfo);
                     }
 
@@ -1834,22 +1835,22 @@ namespace X9SQL.WcfService
                         result.ItemCategoryID = rr.ItemCategoryID;
                         result.ReturnCode = ClrReturnCode.Success;
                         result.Message = string.Format("Successfully added paper capture item, and moved item to {1} in {0}", buTo.BusinessUnitName, (EItemStatus)result.ItemStatus.Value);
-                        log.LogInformationMessage(iid, EAuditType.PaperCapture, rr.ItemCategoryID, result.Message);
+                        log.LogInformationMessage(iid, EAuditType.ManualPaperCapture, rr.ItemCategoryID, result.Message);
                     }
                     else
                     {
                         result.ReturnCode = ClrReturnCode.Error;
                         result.Message = "Item added to the system, but matching and routing was incomplete.";
-                        log.LogErrorMessage(iid, EAuditType.PaperCapture, rr.ItemCategoryID, result.Message);
+                        log.LogErrorMessage(iid, EAuditType.ManualPaperCapture, rr.ItemCategoryID, result.Message);
                     }
-                    log.LogItemAudit(iid, EAuditType.ManualOverridePrimaryAccount, rr.ItemCategoryID, "Added paper capture item to system and routed");
+                    log.LogItemAudit(iid, EAuditType.ManualGeneralItem, rr.ItemCategoryID, "Added paper capture item to system and routed");
                 }
             }
             catch (Exception ex)
             {
                 result.ReturnCode = ClrReturnCode.Error;
                 result.Message = "Error with paper item";
-                log.LogErrorMessage(ex, iid, EAuditType.PaperCapture, null, result.Message);
+                log.LogErrorMessage(ex, iid, EAuditType.ManualPaperCapture, null, result.Message);
             }
             return result;
         }

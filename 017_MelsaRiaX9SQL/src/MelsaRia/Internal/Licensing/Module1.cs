@@ -280,7 +280,10 @@ namespace MelsaRia.X9SQL
 		Member,
 		Batch,
 		Reverse,
-		Cancel
+		Cancel,
+		Fee,
+		LowerInterest,
+		FromInterest
 	}
 
 	public enum EAuditType

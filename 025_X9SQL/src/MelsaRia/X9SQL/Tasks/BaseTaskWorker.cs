@@ -1,6 +1,5 @@
 using System;
 using System.Xml.Linq;
-using MelsaRia.X9SQL.Tasks.Update;
 
 namespace MelsaRia.X9SQL.Tasks
 {
