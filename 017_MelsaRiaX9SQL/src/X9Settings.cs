@@ -4,11 +4,9 @@ using System.Configuration;
 using System.Data.SqlClient;
 using System.Linq;
 using System.Xml.Linq;
-using MelsaRia.BusinessObject;
 using MelsaRia.Internal;
 using MelsaRia.Internal.Licensing;
-using MelsaRia.X9;
-using MelsaRia.Internal.Hash;
+using static MelsaRia.Internal.Hash;
 
 namespace MelsaRia.X9SQL
 {
@@ -95,7 +93,7 @@ namespace MelsaRia.X9SQL
 		public static bool EnableIclFormatFiles { get; set; } = false;
 		public static string DefaultIclFormat { get; set; } = "Default";
 
-		internal static HashType HashType { get; set; }
+		public static HashType HashType { get; set; }
 		public static void CheckAuthorization()
 		{
 			if (AmpLM.AMPSQL_IsEnabled() != 1)
@@ -646,12 +644,12 @@ namespace MelsaRia.X9SQL
 			}
 		}
 
-		public static string GetReason(char? code, string catcode)
+		public static string GetReason(char? code, string catcode = null)
 		{
 			return XmlReturnCodes.GetReason(code, catcode);
 		}
 
-		public static string GetShortReason(char? code, string catcode)
+		public static string GetShortReason(char? code, string catcode = null)
 		{
 			return XmlReturnCodes.GetShortReason(code, catcode);
 		}

@@ -3,14 +3,12 @@ using System.Text;
 using System.Collections.Generic;
 using System.Linq;
 using System.IO;
-using MelsaRia.Interfaces;
 using MelsaRia.Internal.Extensions;
 using MelsaRia.Tools;
 using MelsaRia.X9SQL.Export;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
-using AmpLibNet;
 
 namespace MelsaRia.X9SQL
 {
@@ -447,7 +445,7 @@ namespace MelsaRia.X9SQL
                     return EReturnableResult.NoReturnReason;
                 if (string.IsNullOrEmpty(_item.ReturnRoutingNum))
                     return EReturnableResult.NoReturnRoutingNum;
-                if (!Micr.IsValidRT(_item.ReturnRoutingNum))
+                if (!MelsaRia.Internal.Micr.IsValidRT(_item.ReturnRoutingNum))
                     return EReturnableResult.InvalidReturnRoutingNum;
             }
             if (_item.ReturnItemID > 0) //Unknown type

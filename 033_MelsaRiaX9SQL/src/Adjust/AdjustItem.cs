@@ -1,10 +1,8 @@
 using System;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
-using MelsaRia.X9SQL.X9DatabaseClasses;
 using MelsaRia.X9SQL.Properties;
 using MelsaRia.X9SQL.Linq;
-using MelsaRia.X9Lib.X9CriticalError;
 using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.Adjust
@@ -38,7 +36,7 @@ namespace MelsaRia.X9SQL.Adjust
                     throw new Exception("Item does not exist");
                 }
 
-                axLogging.LogErrorMessage(ex);
+                MelsaRia.Internal.axLogging.LogErrorMessage(ex);
                 throw;
             }
         }

@@ -5,6 +5,7 @@ using System.Data.SqlClient;
 
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Query;
 using MelsaRia.X9SQL.Import;
@@ -899,7 +900,7 @@ namespace MelsaRia.X9SQL.Export
                 ReturnAddendumARecordNumber = r26.CheckDetailAddendumARecordNumber,
 
 
-                BOFDRoutingNumber = (Micr.IsValidRT(_Item.ReturnRoutingNum)) ? (_Item.ReturnRoutingNum) : (r26.BOFDRoutingNumber),
+                BOFDRoutingNumber = (MelsaRia.Internal.Micr.IsValidRT(_Item.ReturnRoutingNum)) ? (_Item.ReturnRoutingNum) : (r26.BOFDRoutingNumber),
                 // BOFD business date
                 BOFDBusinessDate = X9SQLField.ToYYYYMMDD(r26.BOFDBusinessDate),
                 BOFDItemSequenceNumber = r26.BOFDItemSequenceNumber,

@@ -8,9 +8,8 @@ using System.Linq;
 using MelsaRia.IRDPrint;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
-using NotificationLetterInfo = MelsaRia.X9SQL.Query.NotificationLetterInfo;
+using MelsaRia.Internal.Extensions;
 using ReturnNotificationData = MelsaRia.X9SQL.Reports.ReturnNotificationData;
-using SqlOptions = MelsaRia.X9SQL.Db.SqlOptions;
 using X9File = MelsaRia.X9SQL.ICL.X9File;
 
 namespace MelsaRia.X9SQL.Export
@@ -530,8 +529,8 @@ namespace MelsaRia.X9SQL.Export
                     if (info.LetterType != ELetterType.RedepositLetter)
                     {
                         o.SpecificItem = item.ItemIdentifier;
-                        o.FileEncodingType = ICL.FileEncodingType.EBCDIC;
-                        o.ByteOrderType = ICL.ByteOrderType.Motorola;
+                        o.FileEncodingType = FileEncodingType.EBCDIC;
+                        o.ByteOrderType = ByteOrderType.Motorola;
                         o.InsertLetter = true;
                         o.GramImage = gramImage;
                         strImageBench.Stop();
@@ -540,7 +539,7 @@ namespace MelsaRia.X9SQL.Export
                         var strICLBench = new Benchmark();
                         o.FileID = info.FileID ?? -1;
                         var iclFile = GenerateX937FileFromDB(o, strOutputIclFileName);
-                        if (iclFile.LastOperationResult != ICL.ResultCode.Success)
+                        if (iclFile.LastOperationResult != ResultCode.Success)
                         {
                             iclFile.Dispose();
                             throw new Exception("Error generating x9 file for notification letter. " + iclFile.ErrorMessage);
@@ -821,12 +820,12 @@ namespace MelsaRia.X9SQL.Export
                 var strOutputIclFileName = Path.Combine(X9Settings.WorkFolder, strName + "." + X9Settings.ICLExtension);
 
                 o.SpecificItem = item.ItemIdentifier;
-                o.FileEncodingType = ICL.FileEncodingType.EBCDIC;
-                o.ByteOrderType = ICL.ByteOrderType.Motorola;
+                o.FileEncodingType = FileEncodingType.EBCDIC;
+                o.ByteOrderType = ByteOrderType.Motorola;
                 o.InsertLetter = false;
                 o.FileID = detail.FileID ?? -1;
                 var iclFile = GenerateX937FileFromDB(o, strOutputIclFileName);
-                if (iclFile.LastOperationResult != ICL.ResultCode.Success)
+                if (iclFile.LastOperationResult != ResultCode.Success)
                 {
                     iclFile.Dispose();
                     throw new Exception("Error generating x9 file for ird print. " + iclFile.ErrorMessage);

@@ -1,5 +1,6 @@
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using System;
 using System.Linq;
 using System.IO;
@@ -9,7 +10,6 @@ using ElroRia.ImageAnalysis;
 using ElroRia.Data;
 using ElroRia.Data.Types;
 using ElroRia.Data.Models;
-using ElroRia.Data.ExceptionManagement;
 using System.Data.SqlClient;
 using MelsaRia.X9SQL.Tasks;
 using MelsaRia.X9SQL.Maintain;
@@ -566,7 +566,7 @@ namespace MelsaRia.X9SQL.ICL
 					RecognitionMode = RecognitionModes.RequiresVerifyConfirmation
 				};
 
-				SingleItemAnalysis itemAnalysis = new SingleItemAnalysis(opts, X9ServerGlobals.VerifyUrl, logger);
+				SingleItemAnalysis itemAnalysis = new SingleItemAnalysis(opts, X9Settings.VerifyUrl, logger);
 
 				Item item = new Item();
 				item.FrontImagePath = info.FrontImageFileName;

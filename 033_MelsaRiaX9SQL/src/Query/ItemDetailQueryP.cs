@@ -1,5 +1,3 @@
-using MelsaRia.AmpLibNet;
-using MelsaRia.Ax9LibNet;
 using System.Collections.Generic;
 using System.Linq;
 using System.Text;
@@ -489,7 +487,7 @@ namespace MelsaRia.X9SQL.Query
             }
             if (rv == null || rv.Count == 0)
             {
-                DbItemHistory.ItemHistoryUpdate(DbCommon.GetOptions(), nReturnID, endorsingRoutingNum, forceRedo);
+                DbItemHistory.Update(DbCommon.GetOptions(), nReturnID, endorsingRoutingNum, forceRedo);
                 rv = ExecuteQuery(sql, "GetClearingHistory", nReturnID);
             }
 
@@ -524,7 +522,7 @@ namespace MelsaRia.X9SQL.Query
             sql.Append("\n");
             sql.Append(GetDupItemDetailFromClause(eBy, nID, sqlParms));
             sql.Append("\n");
-            if (X9Settings.ReturnDepositMode == true && eBy == EByID.ItemID)
+            if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards == true && eBy == EByID.ItemID)
             {
                 m_SQL.AppendUNION(ref sql);
                 sqlParms.IsForReturns = true;
@@ -541,7 +539,7 @@ namespace MelsaRia.X9SQL.Query
                 sql.Append("\n");                
             }
 
-            if (X9Settings.ReturnDepositMode)
+            if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
             {
                 m_SQL.AppendWithNoComma("ORDER BY COALESCE(I.RecordedDateTime, F.RecdDttm) desc", ref sql);
             }
@@ -1393,7 +1391,7 @@ namespace MelsaRia.X9SQL.Query
             // Criteria may be null, as when called for duplicates, and then no extra addendum or
             // log tables are joined.
             if (criteria != null)
-                foreach (var c in criteria)
+                foreach (ItemDetailCriteriaP c in criteria)
                 {
                     if (c.DbTable == EDbTable.AddendumA)
                         bIncludeAddendaReturns = true;
@@ -1556,7 +1554,7 @@ namespace MelsaRia.X9SQL.Query
 
             if (!bCountDuplicates)
             {
-                if (X9Settings.ReturnDepositMode == true)
+                if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards == true)
                 {
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN _Channel AS CH ON CH.ChannelID = I.ItemChannelID", ref result);
                 }

@@ -5,9 +5,9 @@ using System.Text;
 using System.Xml.Linq;
 using MelsaRia.Tools;
 
-using Ax9TaskDb;
 
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.X9SQL.RunApp
 {

@@ -5,8 +5,8 @@ using System.Text;
 using System.Xml.Linq;
 using MelsaRia.Tools;
 using MelsaRia.Tools.Extensions;
+using MelsaRia.Internal.Extensions;
 using MelsaRia.X9Lib;
-using Ax9TaskDb;
 
 namespace MelsaRia.X9SQL.RunApp
 {
