@@ -15,6 +15,7 @@ using System.Linq;
 using System.Reflection;
 using System.Text;
 using System.Xml.Linq;
+using BitMiracle.LibTiff.Classic;
 
 namespace Microsoft.Reporting.WebForms
 {
@@ -196,8 +197,8 @@ namespace Microsoft.Reporting.WebForms
 
         public override void Rect(int page, double x, double y, double w, double h) => Page(page).DrawRectangle(Pens.Black, (float)x, (float)y, (float)w, (float)h);
 
-        /// <summary>Pages first..last (1-based) as one TIFF.</summary>
-        public byte[] Save(int first, int last)
+        /// <summary>Pages first..last (1-based) as one TIFF; a colour depth of 1 gives black and white pages.</summary>
+        public byte[] Save(int first, int last, int colorDepth)
         {
             foreach (var g in _graphics) g.Dispose();
             last = last <= 0 || last > _pages.Count ? _pages.Count : last;
@@ -205,7 +206,9 @@ namespace Microsoft.Reporting.WebForms
             var codec = ImageCodecInfo.GetImageEncoders().First(c => c.FormatID == ImageFormat.Tiff.Guid);
             using (var ms = new MemoryStream())
             {
-                if (first == last)
+                if (colorDepth == 1)
+                    Bitonal(_pages.Skip(first - 1).Take(last - first + 1).ToList(), ms);
+                else if (first == last)
                 {
                     _pages[first - 1].Save(ms, ImageFormat.Tiff);
                 }
@@ -221,6 +224,45 @@ namespace Microsoft.Reporting.WebForms
                 }
                 foreach (var b in _pages) b.Dispose();
                 return ms.ToArray();
+            }
+        }
+
+        /// <summary>Black and white pages as a CCITT group 4 TIFF (LibTiff.Net: libgdiplus writes no 1-bit TIFF).</summary>
+        private static void Bitonal(List<Bitmap> pages, Stream output)
+        {
+            using (var tiff = BitMiracle.LibTiff.Classic.Tiff.ClientOpen("page", "w", output, new BitMiracle.LibTiff.Classic.TiffStream()))
+            {
+                foreach (var page in pages)
+                {
+                    var rect = new Rectangle(0, 0, page.Width, page.Height);
+                    var src = page.LockBits(rect, ImageLockMode.ReadOnly, PixelFormat.Format24bppRgb);
+                    var rgb = new byte[src.Stride * page.Height];
+                    System.Runtime.InteropServices.Marshal.Copy(src.Scan0, rgb, 0, rgb.Length);
+                    page.UnlockBits(src);
+                    tiff.SetField(TiffTag.IMAGEWIDTH, page.Width);
+                    tiff.SetField(TiffTag.IMAGELENGTH, page.Height);
+                    tiff.SetField(TiffTag.BITSPERSAMPLE, 1);
+                    tiff.SetField(TiffTag.SAMPLESPERPIXEL, 1);
+                    tiff.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
+                    tiff.SetField(TiffTag.COMPRESSION, Compression.CCITTFAX4);
+                    tiff.SetField(TiffTag.ROWSPERSTRIP, page.Height);
+                    tiff.SetField(TiffTag.XRESOLUTION, (double)page.HorizontalResolution);
+                    tiff.SetField(TiffTag.YRESOLUTION, (double)page.VerticalResolution);
+                    tiff.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH);
+                    if (pages.Count > 1) tiff.SetField(TiffTag.SUBFILETYPE, FileType.PAGE);
+                    var row = new byte[(page.Width + 7) / 8];
+                    for (var y = 0; y < page.Height; y++)
+                    {
+                        Array.Clear(row, 0, row.Length);
+                        for (var x = 0; x < page.Width; x++)
+                        {
+                            var o = y * src.Stride + x * 3;
+                            if (rgb[o] + rgb[o + 1] + rgb[o + 2] < 384) row[x / 8] |= (byte)(0x80 >> (x % 8));
+                        }
+                        tiff.WriteScanline(row, y);
+                    }
+                    tiff.WriteDirectory();
+                }
             }
         }
     }
@@ -283,7 +325,7 @@ namespace Microsoft.Reporting.WebForms
                         var canvas = new ImageCanvas(report.PageWidth, report.PageHeight, dpiX, dpiY);
                         new RdlcRenderer(report, parameters, data, canvas, warnings).RenderBody();
                         mimeType = "image/tiff"; extension = "tif";
-                        return canvas.Save(int.Parse(info("StartPage") ?? "1"), int.Parse(info("EndPage") ?? "0"));
+                        return canvas.Save(int.Parse(info("StartPage") ?? "1"), int.Parse(info("EndPage") ?? "0"), int.Parse(info("ColorDepth") ?? "24"));
                     }
                 default:
                     throw new NotSupportedException($"The rendering extension '{format}' is not supported.");

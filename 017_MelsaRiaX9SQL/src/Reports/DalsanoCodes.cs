@@ -1,21 +1,27 @@
 namespace MelsaRia.X9SQL.Reports
 {
 	/// <summary>
-	/// Codes of the customer's own database that the Dalsano reports pass as query parameters.
+	/// Codes the Dalsano reports pass as query parameters (ReportQueries), stored in the X9ImageClearing
+	/// tables: item statuses (EItemStatus), audit types (EAuditType) and log types (ELogType).
 	/// </summary>
 	public enum StatusCodes
 	{
-		Completed,
-		LateReturns
-	}
-
-	public enum UpdateSubQueueID
-	{
-		Federal
+		/// <summary>EItemStatus.Completed, the 10 that SecurityCacsReport passes for the same parameter.</summary>
+		Completed = 10,
+		/// <summary>EItemStatus.LateReturns.</summary>
+		LateReturns = 16
 	}
 
 	/// <summary>
-	/// Picked is the 4 that DalsanoReturnsReport passes for the same parameter.
+	/// Federal is EAuditType.UpdateSubQueue: the log entry of an item's move to the late returns sub queue.
+	/// </summary>
+	public enum UpdateSubQueueID
+	{
+		Federal = 129
+	}
+
+	/// <summary>
+	/// Picked is ELogType.ItemInformation, the 4 that DalsanoReturnsReport passes for the same parameter.
 	/// </summary>
 	public enum ItemInformationLogTypeID
 	{
