@@ -29,7 +29,8 @@ namespace ElroRia.Data.Types
         [Description("Camera")]Camera,
         [Description("Page Scanner")]PageScanner,
         [Description("Check Scanner")]CheckScanner,
-        [Description("Custom")] Custom
+        [Description("Custom")] Custom,
+        [Description("Requires Verify Confirmation")] RequiresVerifyConfirmation
     }
 
     public enum CurrencyType
