@@ -494,6 +494,7 @@ namespace MelsaRia.X9SQL.ICL
                     break;
 
                 case "A":
+                case "AB":
                 case "B":
                 case "S":
                 case "AN":

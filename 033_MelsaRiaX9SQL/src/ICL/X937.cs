@@ -593,12 +593,12 @@ namespace MelsaRia.X9SQL.ICL
 		#endregion
 
 		/// <summary>
-		/// Unlike the other records, field 0 here is given width 2 rather than being marked as a
-		/// key with no width. The later widths sum to 2 + 9 + 14 + 6 + 24 + 25 = 80.
+		/// Field 0 is the key, with no width in the record. The widths sum to
+		/// 2 + 9 + 14 + 6 + 24 + 25 = 80.
 		/// </summary>
 		private static X9SQLField[] m_arFields = new X9SQLField[]
 		{ 
-			new X9SQLField(2,      "N", true, "@CLID",                    SqlDbType.BigInt),
+			new X9SQLField(false,  "N", true, "@CLID",                    SqlDbType.BigInt),
 			new X9SQLField(2,      "N", true, "Record Type",              SqlDbType.VarChar),
 			new X9SQLField(9,      "N", true, "@RtNumCLCount",            SqlDbType.Int),
 			new X9SQLField(14,     "N", true, "@RtNumAmt",                SqlDbType.Money),
