@@ -77,7 +77,7 @@ CREATE TABLE _x937_01_file (
   standardlevel varchar(2), testfileindicator varchar(1), destroutingnum varchar(9), originroutingnum varchar(9),
   filecreationdt timestamp, filecreationtime int, resendindicator varchar(1), destname varchar(18), originname varchar(18),
   fileidmodify varchar(1), countrycode varchar(2), userfield varchar(4), companiondocindicator varchar(1),
-  filehash varchar(50), fileexists boolean, lastupdateddttm timestamp, isprocessing boolean NOT NULL DEFAULT false,
+  filehash varchar(128), fileexists boolean, lastupdateddttm timestamp, isprocessing boolean NOT NULL DEFAULT false,
   fileexported boolean, exportfilename varchar(1024), exportdttm timestamp, imagesexported boolean, imageexportdttm timestamp,
   vendoridentifier varchar(4), isincoming boolean NOT NULL DEFAULT true,
   channelid int REFERENCES _channel (channelid),
@@ -141,7 +141,7 @@ CREATE TABLE _x937_27_addendumb (
   addendbid bigserial PRIMARY KEY,
   itemid bigint NOT NULL REFERENCES _x937_25_item (itemid) ON DELETE CASCADE,
   length int, variablerecindicator varchar(1), microfilmarchiveseqnum varchar(15), microfilearchiveseqnum varchar(15),
-  imagearchiveseqnumlength int, imagearchiveseqnumindex bigint, imagearchiveseqnumhash varchar(50),
+  imagearchiveseqnumlength int, imagearchiveseqnumindex bigint, imagearchiveseqnumhash varchar(128),
   description varchar(15), userfield varchar(4), reserved varchar(5));
 CREATE INDEX ix_27_itemid ON _x937_27_addendumb (itemid);
 
@@ -194,7 +194,7 @@ CREATE TABLE _x937_34_returnaddendumc (
   retaddendcid bigserial PRIMARY KEY,
   returnitemid bigint NOT NULL REFERENCES _x937_31_returnitem (returnitemid) ON DELETE CASCADE,
   length int, variablerecindicator varchar(1), microfilearchiveseqnum varchar(15), imagearchiveseqnumlength int,
-  imagearchiveseqnumindex bigint, imagearchiveseqnumhash varchar(50), description varchar(15),
+  imagearchiveseqnumindex bigint, imagearchiveseqnumhash varchar(128), description varchar(15),
   userfield varchar(4), reserved varchar(5));
 CREATE INDEX ix_34_returnitemid ON _x937_34_returnaddendumc (returnitemid);
 
@@ -258,9 +258,9 @@ CREATE TABLE _x937_52_imageviewdata (
   length int, routingnum varchar(9), bundlebusinessdt timestamp, cyclenum varchar(2), seqnum varchar(15),
   originatorname varchar(16), authenticatorname varchar(16), keyname varchar(16), clippingorigin varchar(1),
   coordinateh1 int, corrdinateh2 int, coordinatev1 int, coordinatev2 int,
-  imagekeylength int, imagekeyindex bigint, imagekeyhash varchar(50),
-  digitalsiglength int, digitalsigindex bigint, digitalsighash varchar(50),
-  imagedatalength int, imagedataindex bigint, imagedatahash varchar(50), iximagedatahash bigint);
+  imagekeylength int, imagekeyindex bigint, imagekeyhash varchar(128),
+  digitalsiglength int, digitalsigindex bigint, digitalsighash varchar(128),
+  imagedatalength int, imagedataindex bigint, imagedatahash varchar(128), iximagedatahash bigint);
 CREATE INDEX ix_52_imgdetailid ON _x937_52_imageviewdata (imgdetailid);
 CREATE INDEX ix_52_hash ON _x937_52_imageviewdata (iximagedatahash);
 
@@ -459,7 +459,10 @@ CREATE TABLE _itemcategorysummary (
   subcount int NOT NULL DEFAULT 0, subamount numeric(19,4) NOT NULL DEFAULT 0,
   subcount1 int NOT NULL DEFAULT 0, subcount2 int NOT NULL DEFAULT 0, subcount3 int NOT NULL DEFAULT 0,
   subcount4 int NOT NULL DEFAULT 0, subcount5 int NOT NULL DEFAULT 0, subcount6 int NOT NULL DEFAULT 0,
-  subcount7 int NOT NULL DEFAULT 0,
+  subcount7 int NOT NULL DEFAULT 0, subcount8 int NOT NULL DEFAULT 0,
+  subamount1 numeric(19,4) NOT NULL DEFAULT 0, subamount2 numeric(19,4) NOT NULL DEFAULT 0, subamount3 numeric(19,4) NOT NULL DEFAULT 0,
+  subamount4 numeric(19,4) NOT NULL DEFAULT 0, subamount5 numeric(19,4) NOT NULL DEFAULT 0, subamount6 numeric(19,4) NOT NULL DEFAULT 0,
+  subamount7 numeric(19,4) NOT NULL DEFAULT 0, subamount8 numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (summaryid, itemcategoryid));
 
 -- Files seen by the pre-load checks, by the name they were received under.

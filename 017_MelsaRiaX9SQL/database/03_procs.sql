@@ -270,13 +270,13 @@ CREATE FUNCTION _fnisreturncl(clid bigint DEFAULT NULL) RETURNS boolean
 CREATE FUNCTION _fnisreturnfile(fileid bigint DEFAULT NULL) RETURNS boolean
  LANGUAGE sql STABLE AS $$ SELECT EXISTS (SELECT 1 FROM _x937_10_cashletter c WHERE c.fileid = $1 AND _fnisreturncl(c.clid)) $$;
 -- Item counts of one file, or of all files when no file is given.
-CREATE FUNCTION _fnforwarditemcount(fileid bigint DEFAULT NULL) RETURNS int
+CREATE FUNCTION _fnforwarditemcount(fileid bigint DEFAULT NULL) RETURNS bigint
  LANGUAGE sql STABLE AS $$
-  SELECT count(*)::int FROM _x937_25_item i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
+  SELECT count(*) FROM _x937_25_item i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
     JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE $1 IS NULL OR c.fileid = $1 $$;
-CREATE FUNCTION _fnreturnitemcount(fileid bigint DEFAULT NULL) RETURNS int
+CREATE FUNCTION _fnreturnitemcount(fileid bigint DEFAULT NULL) RETURNS bigint
  LANGUAGE sql STABLE AS $$
-  SELECT count(*)::int FROM _x937_31_returnitem i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
+  SELECT count(*) FROM _x937_31_returnitem i JOIN _x937_20_bundle b ON b.bundleid = i.bundleid
     JOIN _x937_10_cashletter c ON c.clid = b.clid WHERE $1 IS NULL OR c.fileid = $1 $$;
 
 -- How many files with this hash (and size) are loaded: X9File refuses a file loaded before.
@@ -321,7 +321,7 @@ END $$;
 CREATE FUNCTION _deletefile_getfilesflaggedfordeletion()
  RETURNS TABLE (fileid bigint, fileref bigint, filename varchar, itemcount int, returnitemcount int)
  LANGUAGE sql STABLE AS $$
-  SELECT f.fileid, f.fileref, f.filename, _fnforwarditemcount(f.fileid), _fnreturnitemcount(f.fileid)
+  SELECT f.fileid, f.fileref, f.filename, _fnforwarditemcount(f.fileid)::int, _fnreturnitemcount(f.fileid)::int
     FROM _x937_01_file f WHERE f.flagfordeletion ORDER BY f.fileid $$;
 -- One block of the background purge: up to @top items of files flagged for deletion, then the
 -- files left empty.

@@ -12,6 +12,11 @@ namespace X9SQL.Tests
         static Db()
         {
             X9Settings.ConnectionString = Conn;
+            // The service's defaults (ServiceSettings) for the settings the jobs read.
+            X9Settings.LoadProgressItemInterval = 10000;
+            X9Settings.LoadProgressReturnItemInterval = 100;
+            X9Settings.MaxHashLength = 1000;
+            X9Settings.ConfigDir = X9Settings.XsdDir = System.IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "config");
             X9Settings.LoadSettingsFromDb();
         }
 
