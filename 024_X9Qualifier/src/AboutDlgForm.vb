@@ -1,7 +1,7 @@
 Public Class AboutDlgForm
 
 
-    Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs)
+    Private Sub LinkLabel1_LinkClicked(sender As Object, e As LinkLabelLinkClickedEventArgs) Handles linkLabelMelsaRia.LinkClicked
 
         Process.Start("https://www.northwind-docs.example")
 

@@ -11,7 +11,7 @@ Imports MelsaRia.X9Lib
 ''' code. With no function it hands over to the desktop interface instead.
 ''' </summary>
 Class CommandLineMode
-    Dim x9qobj As X9Lib.IX9qLib
+    Dim x9qobj As IX9qLib
     Dim VBG As vbax9globals
     Dim FIO As VBAX9FileIO
     ''' <summary>
@@ -1484,11 +1484,11 @@ Class CommandLineMode
 
         cl_T_RepairMaxImageSize = FIO.s_RepairMaxImageSize
         cl_T_RepairThreshold = FIO.s_RepairThreshold
-        cl_T_DimMinWidth = FIO.s_DimMinHeight
+        cl_T_DimMinWidth = FIO.s_DimMinWidth
         cl_T_DimMaxWidth = FIO.s_DimMaxWidth
         cl_T_DimMinHeight = FIO.s_DimMinHeight
         cl_T_DimMaxHeight = FIO.s_DimMaxHeight
-        cl_T_PCDimMinWidth = FIO.s_PCDimMinHeight
+        cl_T_PCDimMinWidth = FIO.s_PCDimMinWidth
         cl_T_PCDimMaxWidth = FIO.s_PCDimMaxWidth
         cl_T_PCDimMinHeight = FIO.s_PCDimMinHeight
         cl_T_PCDimMaxHeight = FIO.s_PCDimMaxHeight

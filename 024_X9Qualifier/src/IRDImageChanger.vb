@@ -11,8 +11,8 @@ Public Class x9cmd
     Private m_analysisLog As IO.StreamWriter
     Private m_hInstance As IntPtr
     Private m_hWnd As IntPtr
-    Private strMap As Dictionary(Of StandardsVersion, String)
-    Private stdMap As New Dictionary(Of String, StandardsVersion)
+    Private strMap As Dictionary(Of Standard, String)
+    Private stdMap As New Dictionary(Of String, Standard)
     Private x9qobj As Global.MelsaRia.X9Lib.IX9qLib
     Private m_nStatus As Integer            '0=everything ok, 1=license problem, 2=user canceled, 4=image file open problem
     Public Const MAXCOMMANDLINEARGS As Integer = 20
@@ -96,29 +96,29 @@ Public Class x9cmd
         ' count.
         i = j
         ' The keys are lowercase because every argument is lowercased before it is looked up.
-        stdMap = New Dictionary(Of String, StandardsVersion)
-        stdMap.Add("937", StandardsVersion.DSTU_X9_37_2003)
-        stdMap.Add("937w61", StandardsVersion.Wachovia_937_with61)
-        stdMap.Add("937w", StandardsVersion.Wachovia_937_without61)
-        stdMap.Add("180", StandardsVersion.X9_100_180_2006)
-        stdMap.Add("cdn", StandardsVersion.X9_100_180_Canadian)
-        stdMap.Add("ucd", StandardsVersion.X9_100_187_UCD)
-        stdMap.Add("frb", StandardsVersion.X9_100_187_FRB)
-        stdMap.Add("vpt", StandardsVersion.X9_100_187_US_VIEWPOINTE)
-        stdMap.Add("ept", StandardsVersion.X9_100_187_US_ENDPOINT)
-        stdMap.Add("svpco", StandardsVersion.X9_100_187_UCD_SVPCO_VIEWPOINT)
+        stdMap = New Dictionary(Of String, Standard)
+        stdMap.Add("937", Standard.Find("937"))
+        stdMap.Add("937w61", Standard.Find("937w61"))
+        stdMap.Add("937w", Standard.Find("937w"))
+        stdMap.Add("180", Standard.Find("180"))
+        stdMap.Add("cdn", Standard.Find("cdn"))
+        stdMap.Add("ucd", Standard.Find("ucd"))
+        stdMap.Add("frb", Standard.Find("frb"))
+        stdMap.Add("vpt", Standard.Find("vpt"))
+        stdMap.Add("ept", Standard.Find("ept"))
+        stdMap.Add("svpco", Standard.Find("svpco"))
 
-        strMap = New Dictionary(Of StandardsVersion, String)
-        strMap.Add(StandardsVersion.DSTU_X9_37_2003, "DSTU X9.37-2003")
-        strMap.Add(StandardsVersion.Wachovia_937_with61, "Wachovia DSTU X9.37-2003 With 61")
-        strMap.Add(StandardsVersion.Wachovia_937_without61, "Wachovia DSTU X9.37-2003 Without 61")
-        strMap.Add(StandardsVersion.X9_100_180_2006, "X9.100-180-2006")
-        strMap.Add(StandardsVersion.X9_100_180_Canadian, "Canadian X9.100-180-2006")
-        strMap.Add(StandardsVersion.X9_100_187_UCD, "UCD 187")
-        strMap.Add(StandardsVersion.X9_100_187_FRB, "UCD FRB")
-        strMap.Add(StandardsVersion.X9_100_187_US_VIEWPOINTE, "UCD Viewpointe")
-        strMap.Add(StandardsVersion.X9_100_187_US_ENDPOINT, "UCD Endpoint")
-        strMap.Add(StandardsVersion.X9_100_187_UCD_SVPCO_VIEWPOINT, "UCD SVPCO")
+        strMap = New Dictionary(Of Standard, String)
+        strMap.Add(Standard.Find("937"), "DSTU X9.37-2003")
+        strMap.Add(Standard.Find("937w61"), "Wachovia DSTU X9.37-2003 With 61")
+        strMap.Add(Standard.Find("937w"), "Wachovia DSTU X9.37-2003 Without 61")
+        strMap.Add(Standard.Find("180"), "X9.100-180-2006")
+        strMap.Add(Standard.Find("cdn"), "Canadian X9.100-180-2006")
+        strMap.Add(Standard.Find("ucd"), "UCD 187")
+        strMap.Add(Standard.Find("frb"), "UCD FRB")
+        strMap.Add(Standard.Find("vpt"), "UCD Viewpointe")
+        strMap.Add(Standard.Find("ept"), "UCD Endpoint")
+        strMap.Add(Standard.Find("svpco"), "UCD SVPCO")
         m_lm = New AmpLM
 
         Try
@@ -250,12 +250,18 @@ Public Class x9cmd
                     x9qobj.LogMessage(sMsg)
 
                     ' The root is deselected so that only items matching the rule end up selected.
-                    TryCast(m_file.Root, x9Obj).IsSelected = False
+                    m_file.Root.Delete()
 
                     j = 0
                     If CommandLineInfo.ContainsKey("qry") Then
                         Dim myRule As New Rule
-                        If myRule.ParseRule(DirectCast(CommandLineInfo("qry"), String)) Then
+                        Dim bParsed As Boolean = True
+                        Try
+                            myRule.Parse(DirectCast(CommandLineInfo("qry"), String))
+                        Catch
+                            bParsed = False
+                        End Try
+                        If bParsed Then
                             ' nArgCount is reused here as the last item index.
                             nArgCount = m_file.ItemCount - 1
                             For i = 0 To nArgCount
@@ -263,7 +269,7 @@ Public Class x9cmd
                                 ' InlineAssignHelper sets IsSelected to the match result and
                                 ' returns that result, so j counts the matches. If ParseRule
                                 ' fails, nothing is selected and nothing is logged.
-                                If InlineAssignHelper(CType(item, x9Obj).IsSelected, myRule.IsMatch(CType(item, x9Obj).Components)) Then j = j + 1
+                                If myRule.IsMatch(m_file.Standard, item.Components) Then item.Restore() : j = j + 1
                             Next
                             sMsg = "Format analysis selected: " + j.ToString
                             x9qobj.LogMessage(sMsg)
@@ -281,10 +287,7 @@ Public Class x9cmd
 
         ' When no source was opened, m_file is Nothing, and the empty Catch absorbs the resulting
         ' exception.
-        Try
-            m_file.Close()
-        Catch
-        End Try
+        m_file = Nothing
 
         pDialog.Close()
         pDialog.Dispose()
@@ -299,7 +302,7 @@ Public Class x9cmd
     Private m_NumEntries As Integer
     Private m_FileNames As Collection
     Private m_MenuItems As Collection
-    Dim mySettings As Settings
+    Dim mySettings As ApplicationSettings
     ''' <summary>
     ''' Reads FileName1 through FileNameN from the PresetsList section and skips empty values.
     ''' Collection.Add throws if the same name is added twice as a key.
@@ -322,8 +325,8 @@ Public Class x9cmd
     ''' <summary>
     ''' Appends to logItems, which is created only in Open when an analysis report was requested.
     ''' </summary>
-    Public Sub LogString(ByVal typ As x9LogMessageType, ByVal obj As x9Obj, ByVal rec As BaseRecord, ByVal fld As Integer, ByVal m As LogMessage, ByVal arg As Object, ByVal warning As Boolean)
-        logItems.Add(New AnalyzeLogItem(typ, obj, rec, fld, m, arg, warning))
+    Public Sub LogString(ByVal sender As Object, ByVal e As LogEvent)
+        logItems.Add(e.logItem)
     End Sub
 
     Public Sub UpdateProgress(ByVal percentComplete As Integer, ByVal recordsProcessed As Integer, ByVal userContext As Object, ByRef doCancel As Boolean)
@@ -362,21 +365,19 @@ Public Class x9cmd
         Dim nIndex As Integer
         Dim sText As String
         If parameters.ContainsKey("src") Then
-            mySettings = New Settings
+            mySettings = New ApplicationSettings
             mySettings.Load()
             m_file = New ImageFile
-            ' Files in the 180 standard are accepted only if the license allows them.
-            m_file.Allow180Files = m_lm.CanProcess180
             m_file.UpdateFields = True
-            If parameters.ContainsKey("ver") Then
-                m_file.SetVersion(DirectCast(parameters("ver"), StandardsVersion))
-            End If
+            AddHandler m_file.EventCreated, AddressOf LogString
             context = New UserContext
             Try
-                bResult = m_file.Open(DirectCast(parameters("src"), String), AddressOf LogString, AddressOf UpdateProgress, context, False)
+                bResult = m_file.Open(DirectCast(parameters("src"), String), If(parameters.ContainsKey("ver"), DirectCast(parameters("ver"), Standard), Nothing), AddressOf UpdateProgress, context, False)
+                ' Files in the 180 standard are accepted only if the license allows them.
+                If m_file.Standard.Level = "20" And Not m_lm.CanProcess180 Then Throw New NotSupportedException("X9.100-180 files are not licensed.")
                 ' The context is reset between passes so that each pass starts its progress again.
                 context.Reset()
-                m_file.Parse(AddressOf LogString, AddressOf UpdateProgress, context, mySettings.UseAbsoluteIndices)
+                m_file.Parse(AddressOf UpdateProgress, context, mySettings.UseAbsoluteIndices)
                 If parameters.ContainsKey("ana") Then
                     sLogFile = DirectCast(parameters("ana"), String)
                     sSemFile = sLogFile & ".sem"
@@ -385,10 +386,10 @@ Public Class x9cmd
                     logItems = New List(Of AnalyzeLogItem)
                     ' Columns are ordered by m_displayIndex. For example, display indices 2, 0, 1
                     ' are written in the order 0, 1, 2. The type column is left out.
-                    For nIndex = 0 To mySettings.m_logColumns.Length - 1
-                        For Each col As LogColumn In mySettings.m_logColumns
-                            If col.m_displayIndex = nIndex Then
-                                If col.m_guid <> LogColumn.m_guidType Then
+                    For nIndex = 0 To mySettings.LogColumns.Length - 1
+                        For Each col As LogColumn In mySettings.LogColumns
+                            If col.DisplayIndex = nIndex Then
+                                If col.Guid <> LogColumn.TheErrorNumberID Then
                                     ordered.Add(col)
                                 End If
                                 Exit For
@@ -397,20 +398,20 @@ Public Class x9cmd
                     Next
                     ' The first column is written without a leading comma, so ordered must hold at
                     ' least one column.
-                    m_analysisLog.Write("""" & ordered(0).m_title & """")
+                    m_analysisLog.Write("""" & ordered(0).Title & """")
                     For nIndex = 1 To ordered.Count - 1
-                        m_analysisLog.Write(",""" & ordered(nIndex).m_title & """")
+                        m_analysisLog.Write(",""" & ordered(nIndex).Title & """")
                     Next
                     context.Reset()
-                    m_file.Analyze(AddressOf LogString, AddressOf UpdateProgress, context)
+                    m_file.Analyze(AddressOf UpdateProgress, context)
                     ' The header row ends with one extra cell that holds the number of logged
                     ' items.
                     m_analysisLog.Write(",""" & logItems.Count.ToString & """" & vbCrLf)
                     For Each logItem As AnalyzeLogItem In logItems
-                        sText = LogColumn.GetText(logItem, ordered(0).m_guid, mySettings.UseAbsoluteIndices)
+                        sText = GetText(logItem, ordered(0).Guid, mySettings.UseAbsoluteIndices)
                         m_analysisLog.Write("""" & sText & """")
                         For nCol As Integer = 1 To ordered.Count - 1
-                            sText = LogColumn.GetText(logItem, ordered(nCol).m_guid, mySettings.UseAbsoluteIndices)
+                            sText = GetText(logItem, ordered(nCol).Guid, mySettings.UseAbsoluteIndices)
                             m_analysisLog.Write(",""" & sText & """")
                         Next
                         m_analysisLog.Write(vbCrLf)
@@ -430,28 +431,39 @@ Public Class x9cmd
     End Function
 
     ''' <summary>
-    ''' The file is always written as X9, EBCDIC and big-endian. Without -v, the standard is DSTU
-    ''' X9.37-2003. Returns True only if m_file.Save succeeds.
+    ''' The file is always written as X9, EBCDIC and big-endian, in the standard it was opened
+    ''' as. Returns True only if the save was not cancelled.
     ''' </summary>
     Public Function Save(ByVal parameters As Dictionary(Of String, Object)) As Boolean
         Dim bResult As Boolean = False
         If parameters.ContainsKey("dst") AndAlso m_file IsNot Nothing Then
             Dim context As New UserContext
-            m_file.Type = FileType.X9
-            m_file.Encoding = CodePage.EBCDIC
-            m_file.Order = ByteOrder.BigEndian
-            m_file.FileName = DirectCast(parameters("dst"), String)
-            If parameters.ContainsKey("ver") Then
-                m_file.StandardsLevel = DirectCast(parameters("ver"), StandardsVersion)
-            Else
-                m_file.StandardsLevel = StandardsVersion.DSTU_X9_37_2003
-            End If
-            Dim bCancelled As Boolean
-            If m_file.Save(True, True, Nothing, True, False, AddressOf UpdateProgress, context, False, bCancelled) Then
-                bResult = True
-            End If
+            ' The standard is the one the file was opened as (-v).
+            m_file.Save(DirectCast(parameters("dst"), String), File_Types.x9StreamType.Image, File_Types.x9StreamOptions.Default, ByteOrder.BigEndian, CodePage.EBCDIC, AddressOf UpdateProgress, context)
+            bResult = Not context.Cancelled
         End If
         Return bResult
+    End Function
+
+    ''' <summary>
+    ''' The text of one analysis log column for one finding, as the viewer's log shows it.
+    ''' </summary>
+    Private Shared Function GetText(ByVal item As AnalyzeLogItem, ByVal guid As String, ByVal useAbsolute As Boolean) As String
+        Select Case guid
+            Case LogColumn.TheAmountID : Return item.Amount.ToString()
+            Case LogColumn.TheCashLetterID : Return If(item.CashLetterIndex <= 0, "", item.CashLetterIndex.ToString())
+            Case LogColumn.TheBundleID : Return If(item.BundleIndex <= 0, "", item.BundleIndex.ToString())
+            Case LogColumn.TheItemID : Return If(item.ItemIndex <= 0, "", item.ItemIndex & If(useAbsolute, " (" & item.CBI & ")", ""))
+            Case LogColumn.TheRecordID : Return If(item.RecordIndex <= 0, "", item.RecordIndex.ToString())
+            Case LogColumn.TheCrecordID : Return If(item.RecordNumber <= 0, "", item.RecordNumber.ToString())
+            Case LogColumn.TheFieldID : Return If(item.FieldIndex = 0, "", (item.FieldIndex + 1).ToString())
+            Case LogColumn.TheFieldValueID : Return If(item.Field Is Nothing, "", item.Field.Text)
+            Case LogColumn.TheLogMessageID : Return String.Format(item.Code.Message, item.Arguments)
+            Case LogColumn.TheECEID : Return item.ECE
+            Case LogColumn.TheLogCodeID : Return If(TypeOf item.Code Is frbCode, DirectCast(item.Code, frbCode).ErrorCode.ToString("D6"), "")
+            Case LogColumn.TheFileOffsetID : Return item.Weight.ToString()
+        End Select
+        Return ""
     End Function
 
     ''' <summary>

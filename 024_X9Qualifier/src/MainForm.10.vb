@@ -9,7 +9,12 @@ Imports MelsaRia.Tools
 Partial Public Class MainForm
     Inherits System.Windows.Forms.Form
 
-    Dim g_nZalleFenLicenseFlag As Integer
+    ' The "ZalleFen" image functions are the AMPLib imaging tier that GetAMPLibLicenses sets.
+    ReadOnly Property g_nZalleFenLicenseFlag As Integer
+        Get
+            Return g_nAMPLibLicenseFlag
+        End Get
+    End Property
 
     Private Sub TIFFCorrectOrRepairFiles(ByVal doRepair As Integer)
         Dim szStatus = ""

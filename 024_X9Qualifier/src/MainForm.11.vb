@@ -353,7 +353,7 @@ Partial Public Class MainForm
 
 		Try
 			Dim ViewDialog As ViewFileSetupDialog = New ViewFileSetupDialog
-			ViewDialog.ViewDialog(VBG)
+			ViewDialog.Display(VBG)
 		Catch ex As Exception
 			MessageBox.Show("Error. " & ex.Message)
 		End Try

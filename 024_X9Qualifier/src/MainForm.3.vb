@@ -84,7 +84,11 @@ Partial Public Class MainForm
     <STAThread()>
     Public Shared Sub Main()
         Application.EnableVisualStyles()
-        SetThemeAppProperties(CType(-8, ThemeAppProperties))
+        ' uxtheme is a Windows library; elsewhere the default theme stays.
+        Try
+            SetThemeAppProperties(CType(-8, ThemeAppProperties))
+        Catch ex As DllNotFoundException
+        End Try
         Application.Run(New MainForm())
     End Sub
 

@@ -34,11 +34,11 @@ Partial Public Class MainForm
         T_Filename.Text = FIO.s_FileName
         T_CorrectorDest.Text = FIO.s_DestinationFile
         T_CorrectMicrDest.Text = FIO.s_DestinationCorrectMicrFile
-        g_ReportFile = FIO.s_ReportFile
-        g_PickFile = FIO.s_PickFile
-        g_AnalysisFile = FIO.s_AnalysisFile
-        g_ax9workingDir = FIO.s_WorkingDirectory
-        g_ax9resultsDir = FIO.s_ResultsDirectory
+        VBG.g_ReportFile = FIO.s_ReportFile
+        VBG.g_PickFile = FIO.s_PickFile
+        VBG.g_AnalysisFile = FIO.s_AnalysisFile
+        VBG.g_ax9workingDir = FIO.s_WorkingDirectory
+        VBG.g_ax9resultsDir = FIO.s_ResultsDirectory
         T_SourceConvertToUCD.Text = FIO.s_SourceConvertToUCD
         T_DestinationConvertToUCD.Text = FIO.s_DestinationConvertToUCD
         ' The status box always ends this block empty, white on black. The saved return-code data
@@ -143,9 +143,9 @@ Partial Public Class MainForm
         T_SpotBackHeight.Text = FIO.s_BackSpotHeight
         T_SpotBackDensity.Text = FIO.s_BackSpotDensity
 
-        g_strX9Viewer = FIO.s_X9Viewer
-        g_strXMLViewer = FIO.s_XMLViewer
-        g_strTextViewer = FIO.s_txtViewer
+        VBG.g_strX9Viewer = FIO.s_X9Viewer
+        VBG.g_strXMLViewer = FIO.s_XMLViewer
+        VBG.g_strTextViewer = FIO.s_txtViewer
 
         ' Every flag below is on only for the exact string "Yes". "yes", "True" or an empty value
         ' all leave the box unchecked.
@@ -424,11 +424,11 @@ Partial Public Class MainForm
 
         ' These engine paths come from the globals and the text box set earlier in this method, so
         ' those assignments must run first.
-        x9qobj.WorkingDirectory = g_ax9workingDir
+        x9qobj.WorkingDirectory = VBG.g_ax9workingDir
         x9qobj.DestinationFile = T_CorrectorDest.Text
-        x9qobj.PickFile = g_PickFile
-        x9qobj.AnalysisFile = g_AnalysisFile
-        x9qobj.ReportFile = g_ReportFile
+        x9qobj.PickFile = VBG.g_PickFile
+        x9qobj.AnalysisFile = VBG.g_AnalysisFile
+        x9qobj.ReportFile = VBG.g_ReportFile
         ' The auxiliary file is always cleared here. The GUI load never passes a saved auxiliary
         ' name to the engine.
         x9qobj.AuxillaryFile = ""
@@ -444,237 +444,237 @@ Partial Public Class MainForm
     ''' </summary>
     Public Function F_LoadSettingsToCLM() As Boolean
 
-        cl_T_FileName = FIO.s_FileName
+        CLM.cl_T_FileName = FIO.s_FileName
         ' The auxiliary file name is loaded only on this path. The GUI load sets the engine's
         ' auxiliary file to an empty string instead.
-        cl_T_AuxFileName = FIO.s_AuxFileName
-        cl_T_SourceDir = FIO.s_WorkingDirectory
-        cl_T_ResultsDir = FIO.s_ResultsDirectory
-        cl_T_DestinationFileName = FIO.s_DestinationFile
-        cl_T_SourceConvertToUCD = FIO.s_SourceConvertToUCD
-        cl_T_DestinationConvertToUCD = FIO.s_DestinationConvertToUCD
-        cl_T_ReportFileName = FIO.s_ReportFile
-        cl_T_PickFileName = FIO.s_PickFile
-        cl_T_AnalysisFileName = FIO.s_AnalysisFile
+        CLM.cl_T_AuxFileName = FIO.s_AuxFileName
+        CLM.cl_T_SourceDir = FIO.s_WorkingDirectory
+        CLM.cl_T_ResultsDir = FIO.s_ResultsDirectory
+        CLM.cl_T_DestinationFileName = FIO.s_DestinationFile
+        CLM.cl_T_SourceConvertToUCD = FIO.s_SourceConvertToUCD
+        CLM.cl_T_DestinationConvertToUCD = FIO.s_DestinationConvertToUCD
+        CLM.cl_T_ReportFileName = FIO.s_ReportFile
+        CLM.cl_T_PickFileName = FIO.s_PickFile
+        CLM.cl_T_AnalysisFileName = FIO.s_AnalysisFile
         ' The return-code data is kept here, whereas the GUI load discards it from the status box.
-        cl_T_ReturnCodeData = FIO.s_ReturnCodeData
-        cl_T_SourceRec61Version = FIO.s_SourceRec61Version
-        cl_T_DestRec61Version = FIO.s_DestRec61Version
-        cl_T_SourceRec68Version = FIO.s_SourceRec68Version
-        cl_T_DestRec68Version = FIO.s_DestRec68Version
+        CLM.cl_T_ReturnCodeData = FIO.s_ReturnCodeData
+        CLM.cl_T_SourceRec61Version = FIO.s_SourceRec61Version
+        CLM.cl_T_DestRec61Version = FIO.s_DestRec61Version
+        CLM.cl_T_SourceRec68Version = FIO.s_SourceRec68Version
+        CLM.cl_T_DestRec68Version = FIO.s_DestRec68Version
 
-        cl_C_Encoding = FIO.s_Encoding
-        cl_C_ByteOrder = FIO.s_ByteOrder
-        cl_C_TIFFByteOrder = FIO.s_TIFFByteOrder
-        cl_C_OpTypeByteOrder = FIO.s_OpTypeByteOrder
-        cl_C_OpTypeEncoding = FIO.s_OpTypeEncoding
-        cl_T_RepairMaxImageSize = FIO.s_RepairMaxImageSize
-        cl_T_RepairThreshold = FIO.s_RepairThreshold
+        CLM.cl_C_Encoding = FIO.s_Encoding
+        CLM.cl_C_ByteOrder = FIO.s_ByteOrder
+        CLM.cl_C_TIFFByteOrder = FIO.s_TIFFByteOrder
+        CLM.cl_C_OpTypeByteOrder = FIO.s_OpTypeByteOrder
+        CLM.cl_C_OpTypeEncoding = FIO.s_OpTypeEncoding
+        CLM.cl_T_RepairMaxImageSize = FIO.s_RepairMaxImageSize
+        CLM.cl_T_RepairThreshold = FIO.s_RepairThreshold
 
 
         ' Flags use the same exact "Yes" rule as the GUI load. OpMissingImage, OpNotTIFF,
         ' OpWrongDataType, OpDataMismatch, OpOrientation, OpMultipleStrips and OpX937Format are
         ' not set by this method.
         If (FIO.s_DepositSlipAsPCSize = "Yes") Then
-            cl_B_DepositSlipAsPCSize = True
+            CLM.cl_B_DepositSlipAsPCSize = True
         Else
-            cl_B_DepositSlipAsPCSize = False
+            CLM.cl_B_DepositSlipAsPCSize = False
         End If
 
         If (FIO.s_TestAllItems = "Yes") Then
-            cl_B_TestAllItems = True
+            CLM.cl_B_TestAllItems = True
         Else
-            cl_B_TestAllItems = False
+            CLM.cl_B_TestAllItems = False
         End If
 
         If (FIO.s_TestMicrUpsideDown = "Yes") Then
-            cl_B_TestMicrUpsideDown = True
+            CLM.cl_B_TestMicrUpsideDown = True
         Else
-            cl_B_TestMicrUpsideDown = False
+            CLM.cl_B_TestMicrUpsideDown = False
         End If
 
         If (FIO.s_OpValidEOFB = "Yes") Then
-            cl_B_OpValidEOFB = True
+            CLM.cl_B_OpValidEOFB = True
         Else
-            cl_B_OpValidEOFB = False
+            CLM.cl_B_OpValidEOFB = False
         End If
 
         If (FIO.s_OpCompG4 = "Yes") Then
-            cl_B_OpCompG4 = True
+            CLM.cl_B_OpCompG4 = True
         Else
-            cl_B_OpCompG4 = False
+            CLM.cl_B_OpCompG4 = False
         End If
 
         If (FIO.s_OpCompSize = "Yes") Then
-            cl_B_OpCompSize = True
+            CLM.cl_B_OpCompSize = True
         Else
-            cl_B_OpCompSize = False
+            CLM.cl_B_OpCompSize = False
         End If
 
         If (FIO.s_OpDimensions = "Yes") Then
-            cl_B_OpDimensions = True
+            CLM.cl_B_OpDimensions = True
         Else
-            cl_B_OpDimensions = False
+            CLM.cl_B_OpDimensions = False
         End If
 
         If (FIO.s_OpDecompression = "Yes") Then
-            cl_B_OpDecompression = True
+            CLM.cl_B_OpDecompression = True
         Else
-            cl_B_OpDecompression = False
+            CLM.cl_B_OpDecompression = False
         End If
 
         If (FIO.s_OpDarkness = "Yes") Then
-            cl_B_OpDarkness = True
+            CLM.cl_B_OpDarkness = True
         Else
-            cl_B_OpDarkness = False
+            CLM.cl_B_OpDarkness = False
         End If
 
         If (FIO.s_OpSpotNoise = "Yes") Then
-            cl_B_OpSpotNoise = True
+            CLM.cl_B_OpSpotNoise = True
         Else
-            cl_B_OpSpotNoise = False
+            CLM.cl_B_OpSpotNoise = False
         End If
 
         If (FIO.s_OpImageSkew = "Yes") Then
-            cl_B_OpImageSkew = True
+            CLM.cl_B_OpImageSkew = True
         Else
-            cl_B_OpImageSkew = False
+            CLM.cl_B_OpImageSkew = False
         End If
 
         If (FIO.s_OpCorners = "Yes") Then
-            cl_B_OpCorners = True
+            CLM.cl_B_OpCorners = True
         Else
-            cl_B_OpCorners = False
+            CLM.cl_B_OpCorners = False
         End If
 
         If (FIO.s_OpMICRMismatch = "Yes") Then
-            cl_B_OpMICRMismatch = True
+            CLM.cl_B_OpMICRMismatch = True
         Else
-            cl_B_OpMICRMismatch = False
+            CLM.cl_B_OpMICRMismatch = False
         End If
 
         If (FIO.s_OpIRDMicrMismatch = "Yes") Then
-            cl_B_OpIRDMicrMismatch = True
+            CLM.cl_B_OpIRDMicrMismatch = True
         Else
-            cl_B_OpIRDMicrMismatch = False
+            CLM.cl_B_OpIRDMicrMismatch = False
         End If
 
         If (FIO.s_OpResolution = "Yes") Then
-            cl_B_OpResolution = True
+            CLM.cl_B_OpResolution = True
         Else
-            cl_B_OpResolution = False
+            CLM.cl_B_OpResolution = False
         End If
 
         If (FIO.s_OpBW = "Yes") Then
-            cl_B_OpBW = True
+            CLM.cl_B_OpBW = True
         Else
-            cl_B_OpBW = False
+            CLM.cl_B_OpBW = False
         End If
 
         If (FIO.s_OpRes200dpi = "Yes") Then
-            cl_B_OpRes200dpi = True
+            CLM.cl_B_OpRes200dpi = True
         Else
-            cl_B_OpRes200dpi = False
+            CLM.cl_B_OpRes200dpi = False
         End If
 
         If (FIO.s_OpFillOrder = "Yes") Then
-            cl_B_OpFillOrder = True
+            CLM.cl_B_OpFillOrder = True
         Else
-            cl_B_OpFillOrder = False
+            CLM.cl_B_OpFillOrder = False
         End If
 
 
         If (FIO.s_OpPhotoInterp = "Yes") Then
-            cl_B_OpPhotoInterp = True
+            CLM.cl_B_OpPhotoInterp = True
         Else
-            cl_B_OpPhotoInterp = False
+            CLM.cl_B_OpPhotoInterp = False
         End If
 
         If (FIO.s_OpEndianDir = "Yes") Then
-            cl_B_OpEndianDir = True
+            CLM.cl_B_OpEndianDir = True
         Else
-            cl_B_OpEndianDir = False
+            CLM.cl_B_OpEndianDir = False
         End If
 
 
         If (FIO.s_OpMissingTags = "Yes") Then
-            cl_B_OpMissingTags = True
+            CLM.cl_B_OpMissingTags = True
         Else
-            cl_B_OpMissingTags = False
+            CLM.cl_B_OpMissingTags = False
         End If
 
 
         If (FIO.s_OPTIFFOptions = "Yes") Then
-            cl_B_OPTIFFOptions = True
+            CLM.cl_B_OPTIFFOptions = True
         Else
-            cl_B_OPTIFFOptions = False
+            CLM.cl_B_OPTIFFOptions = False
         End If
 
         If (FIO.s_OpSubFile = "Yes") Then
-            cl_B_OpSubFile = True
+            CLM.cl_B_OpSubFile = True
         Else
-            cl_B_OpSubFile = False
+            CLM.cl_B_OpSubFile = False
         End If
 
         If (FIO.s_OpPrivateTags = "Yes") Then
-            cl_B_OpPrivateTags = True
+            CLM.cl_B_OpPrivateTags = True
         Else
-            cl_B_OpPrivateTags = False
+            CLM.cl_B_OpPrivateTags = False
         End If
 
         If (FIO.s_OpPrintReady = "Yes") Then
-            cl_B_OpPrintReady = True
+            CLM.cl_B_OpPrintReady = True
         Else
-            cl_B_OpPrintReady = False
+            CLM.cl_B_OpPrintReady = False
         End If
         If (FIO.s_OpBalance = "Yes") Then
-            cl_B_OpBalance = True
+            CLM.cl_B_OpBalance = True
         Else
-            cl_B_OpBalance = False
+            CLM.cl_B_OpBalance = False
         End If
         If (FIO.s_OpType = "Yes") Then
-            cl_B_OpType = True
+            CLM.cl_B_OpType = True
         Else
-            cl_B_OpType = False
+            CLM.cl_B_OpType = False
         End If
         If (FIO.s_OpBadChars = "Yes") Then
-            cl_B_OpBadChars = True
+            CLM.cl_B_OpBadChars = True
         Else
-            cl_B_OpBadChars = False
+            CLM.cl_B_OpBadChars = False
         End If
 
         If (FIO.s_CB_OpenAnalysis = "Yes") Then
-            cl_CB_OpenAnalysis = True
+            CLM.cl_CB_OpenAnalysis = True
         Else
-            cl_CB_OpenAnalysis = False
+            CLM.cl_CB_OpenAnalysis = False
         End If
 
-        cl_T_TIFFCorrectorSource = FIO.s_T_TIFFCorrectorSource
-        cl_T_TIFFCorrectorDest = FIO.s_T_TIFFCorrectorDest
-        cl_C_AnalyzerICLFormat = FIO.s_C_AnalyzerICLFormat
+        CLM.cl_T_TIFFCorrectorSource = FIO.s_T_TIFFCorrectorSource
+        CLM.cl_T_TIFFCorrectorDest = FIO.s_T_TIFFCorrectorDest
+        CLM.cl_C_AnalyzerICLFormat = FIO.s_C_AnalyzerICLFormat
 
         If (FIO.s_ConvertImages = "Yes") Then
-            cl_B_ConvertImages = True
+            CLM.cl_B_ConvertImages = True
         Else
-            cl_B_ConvertImages = False
+            CLM.cl_B_ConvertImages = False
         End If
 
         If (FIO.s_RepairImages = "Yes") Then
-            cl_B_RepairImages = True
+            CLM.cl_B_RepairImages = True
         Else
-            cl_B_RepairImages = False
+            CLM.cl_B_RepairImages = False
         End If
 
         If (FIO.s_TIFFCorrectSingleFile = "Yes") Then
-            cl_B_TIFFCorrectSingleFile = True
+            CLM.cl_B_TIFFCorrectSingleFile = True
         Else
-            cl_B_TIFFCorrectSingleFile = False
+            CLM.cl_B_TIFFCorrectSingleFile = False
         End If
 
         If (FIO.s_TIFFCorrectRepairImages = "Yes") Then
-            cl_B_TIFFCorrectRepairImages = True
+            CLM.cl_B_TIFFCorrectRepairImages = True
         Else
-            cl_B_TIFFCorrectRepairImages = False
+            CLM.cl_B_TIFFCorrectRepairImages = False
         End If
 
         ' This flag is set only on the command-line path and is written through CLM rather than as
@@ -692,7 +692,7 @@ Partial Public Class MainForm
     ''' entry such as "-", the engine runs with 6 until a valid number is typed. A digit string
     ''' beyond Int32 range throws OverflowException out of the handler.
     ''' </summary>
-    Private Sub T_RepairThresh_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub T_RepairThresh_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_RepairThresh.TextChanged
         Dim repairthresh As String
 
         repairthresh = T_RepairThresh.Text
@@ -712,7 +712,7 @@ Partial Public Class MainForm
     ''' This mirrors the threshold handler. Empty or non-numeric text gives 140000, and out-of-range
     ''' digits throw OverflowException.
     ''' </summary>
-    Private Sub T_MaxImageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub T_MaxImageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_MaxImageSize.TextChanged
 
         Dim repairMaxImageSize As String
 

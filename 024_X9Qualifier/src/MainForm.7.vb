@@ -144,11 +144,11 @@ Partial Public Class MainForm
         ' The default is an Images folder beside the input file; D:\x9\in.x9 gives D:\x9\Images.
         ' It is stored in the global, so later runs keep using it even for an input in another
         ' folder.
-        If g_ax9workingDir.Length = 0 Then
-            g_ax9workingDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Images"
+        If VBG.g_ax9workingDir.Length = 0 Then
+            VBG.g_ax9workingDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Images"
         End If
-        If g_ax9workingDir.Length > 0 Then
-            tmp = g_ax9workingDir
+        If VBG.g_ax9workingDir.Length > 0 Then
+            tmp = VBG.g_ax9workingDir
             If Directory.Exists(tmp) = False Then
                 ' Any failure to create the folder is reported as a missing directory and stops
                 ' the run.
@@ -161,11 +161,11 @@ Partial Public Class MainForm
                 End Try
             End If
         End If
-        If g_ax9resultsDir.Length = 0 Then
-            g_ax9resultsDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Results"
+        If VBG.g_ax9resultsDir.Length = 0 Then
+            VBG.g_ax9resultsDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Results"
         End If
-        If g_ax9resultsDir.Length > 0 Then
-            res_dir = g_ax9resultsDir
+        If VBG.g_ax9resultsDir.Length > 0 Then
+            res_dir = VBG.g_ax9resultsDir
             If Directory.Exists(res_dir) = False Then
                 Try
                     Directory.CreateDirectory(res_dir)
@@ -374,10 +374,10 @@ Partial Public Class MainForm
             MessageBox.Show(s_err_msg, "X9.37 QA Test")
             Return
         End Try
-        If g_ax9workingDir.Length = 0 Then
+        If VBG.g_ax9workingDir.Length = 0 Then
             image_working = ""
         Else
-            image_working = g_ax9workingDir
+            image_working = VBG.g_ax9workingDir
         End If
         ' CInt rounds to the nearest whole number with halves going to even, so 80.5 is sent as 80
         ' and 81.5 as 82.
@@ -426,9 +426,9 @@ Partial Public Class MainForm
             x9qobj.NotOriginallyPaperThreshold = CInt(dRCCThreshold)
         End If
 
-        x9qobj.PickFile = g_PickFile
-        x9qobj.ReportFile = g_ReportFile
-        x9qobj.AnalysisFile = g_AnalysisFile
+        x9qobj.PickFile = VBG.g_PickFile
+        x9qobj.ReportFile = VBG.g_ReportFile
+        x9qobj.AnalysisFile = VBG.g_AnalysisFile
         ' Buttons are disabled only here, after every check and parse. Each earlier Return
         ' therefore leaves the form usable with nothing to restore.
         QualifierGo.Enabled = False
@@ -634,15 +634,15 @@ Partial Public Class MainForm
         End If
         ' A summary file is written only when the library returns a positive summary count.
         If n_summary > 0 Then
-            If g_ax9resultsDir.Length = 0 Then
-                If g_ax9workingDir.Length = 0 Then
+            If VBG.g_ax9resultsDir.Length = 0 Then
+                If VBG.g_ax9workingDir.Length = 0 Then
                     res_path = Path.GetDirectoryName(T_Filename.Text) & "\" & "Images"
                 Else
-                    res_path = g_ax9workingDir
+                    res_path = VBG.g_ax9workingDir
                 End If
-                g_ax9resultsDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Results"
+                VBG.g_ax9resultsDir = Path.GetDirectoryName(T_Filename.Text) & "\" & "Results"
             Else
-                res_path = g_ax9resultsDir
+                res_path = VBG.g_ax9resultsDir
             End If
 
             ' The summary name is the input file name plus .sum, so in.x9 gives in.x9.sum.

@@ -108,7 +108,7 @@ Partial Public Class MainForm
         End Try
     End Sub
 
-    Private Sub SourceFile_Click(sender As Object, e As EventArgs) Handles SourceFile.Click
+    Private Sub SourceFile_Click(sender As Object, e As EventArgs) Handles SourceFile.Click, MenuSourceFile.Click
         Try
 
             SelectSourceFile()
@@ -118,7 +118,7 @@ Partial Public Class MainForm
         End Try
     End Sub
 
-    Private Sub DestinationFile_Click(sender As Object, e As EventArgs)
+    Private Sub DestinationFile_Click(sender As Object, e As EventArgs) Handles MenuDestFile.Click
         Try
 
             SelectDestinationFile()

@@ -586,8 +586,8 @@ Class VBAX9FileIO
         s_T_TIFFCorrectorSource = ""
         s_T_TIFFCorrectorDest = ""
 
-        s_C_AnalyzerICLFormat = "No"
-        s_CB_OpenAnalysis = "UCD 187"
+        s_C_AnalyzerICLFormat = "UCD 187"
+        s_CB_OpenAnalysis = "No"
 
         ' IntPtr.Size is 8 in a 64-bit process, which picks the Program Files path. Otherwise the
         ' (x86) path is used.
@@ -1438,8 +1438,8 @@ Class VBAX9FileIO
         s_T_TIFFCorrectorSource = ""
         s_T_TIFFCorrectorDest = ""
 
-        s_C_AnalyzerICLFormat = "No"
-        s_CB_OpenAnalysis = "UCD 187"
+        s_C_AnalyzerICLFormat = "UCD 187"
+        s_CB_OpenAnalysis = "No"
 
         s_OpTypeEncoding = "EBCDIC"
         s_OpTypeByteOrder = "Intel"

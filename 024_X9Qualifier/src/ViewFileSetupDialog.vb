@@ -43,7 +43,6 @@ Public Class ViewFileSetupDialog
         End Try
 
         If Keyk1 Is Nothing Then
-            MsgBox("!")
             ' IntPtr.Size gives the bitness of the running process, not of the OS.
             If IntPtr.Size = 8 Then
                 'Code to run on a 64 bit machine.

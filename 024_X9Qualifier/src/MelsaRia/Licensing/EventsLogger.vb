@@ -1,4 +1,4 @@
-Namespace MelsaRia.Licensing
+Namespace Global.MelsaRia.Licensing
 Public Enum LicProductCode
     [int] = 0
     AmpLib = 101
