@@ -17,15 +17,15 @@ Partial Public Class MainForm
     ' The engine's pick list, report and analysis go into the working directory as
     ' <source name>.lst, .xml and .ana (as the command line names them).
     Private Sub BuildSuspectsFilename()
-        VBG.g_PickFile = VBG.g_ax9workingDir & "\" & Path.GetFileName(CurrentSourceFile()) & ".lst"
+        VBG.g_PickFile = Path.Combine(VBG.g_ax9workingDir, Path.GetFileName(CurrentSourceFile()) & ".lst")
     End Sub
 
     Private Sub BuildReportFilename()
-        VBG.g_ReportFile = VBG.g_ax9workingDir & "\" & Path.GetFileName(CurrentSourceFile()) & ".xml"
+        VBG.g_ReportFile = Path.Combine(VBG.g_ax9workingDir, Path.GetFileName(CurrentSourceFile()) & ".xml")
     End Sub
 
     Private Sub BuildAnalysisFilename()
-        VBG.g_AnalysisFile = VBG.g_ax9workingDir & "\" & Path.GetFileName(CurrentSourceFile()) & ".ana"
+        VBG.g_AnalysisFile = Path.Combine(VBG.g_ax9workingDir, Path.GetFileName(CurrentSourceFile()) & ".ana")
     End Sub
 
     ''' <summary>
@@ -38,8 +38,8 @@ Partial Public Class MainForm
         Try
             If Not Directory.Exists(VBG.g_ax9resultsDir) Then Directory.CreateDirectory(VBG.g_ax9resultsDir)
             For Each strExt As String In New String() {".log", ".xml", ".lst", ".ana"}
-                Dim strSource As String = VBG.g_ax9workingDir & "\" & strName & strExt
-                If File.Exists(strSource) Then File.Copy(strSource, VBG.g_ax9resultsDir & "\" & strName & strExt, True)
+                Dim strSource As String = Path.Combine(VBG.g_ax9workingDir, strName & strExt)
+                If File.Exists(strSource) Then File.Copy(strSource, Path.Combine(VBG.g_ax9resultsDir, strName & strExt), True)
             Next
         Catch ex As Exception
             VBG.logMessage("There was a problem copying the results files to " & VBG.g_ax9resultsDir & ": " & ex.Message)

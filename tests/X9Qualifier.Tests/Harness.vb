@@ -1,0 +1,61 @@
+Imports System.Reflection
+Imports System.Windows.Forms
+Imports X9Qualifier
+
+''' <summary>
+''' Run as a program (mono X9Qualifier.Tests.dll, no arguments, so MainForm starts its GUI):
+''' builds the main form, closes every dialog it opens (noting each), does the job named in
+''' X9Q_JOB through the form's own handlers and prints what the form then shows.
+''' </summary>
+Public Module Harness
+    Private ReadOnly Dialogs As New List(Of String)
+    Private Form As MainForm
+
+    <STAThread>
+    Public Sub Main()
+        Dim closer As New Timer With {.Interval = 200}
+        AddHandler closer.Tick, Sub()
+                                    For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
+                                        If Not TypeOf f Is MainForm AndAlso f.Visible AndAlso f.Modal Then Dialogs.Add(f.GetType().Name & ":" & f.Text) : f.Close()
+                                    Next
+                                End Sub
+        closer.Start()
+        Form = New MainForm()
+        ' The folders as Setup > Folder and File Defaults sets them.
+        Dim vbg = GetType(MainForm).GetField("VBG", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Form)
+        vbg.g_ax9workingDir = Environment.GetEnvironmentVariable("X9Q_WORK")
+        vbg.g_ax9resultsDir = Environment.GetEnvironmentVariable("X9Q_RESULTS")
+        Dim file As String = Environment.GetEnvironmentVariable("X9Q_FILE")
+        Select Case Environment.GetEnvironmentVariable("X9Q_JOB")
+            Case "preset"
+                Handler("MenuPresets_Click", Ctl("MenuPresetBalance"))
+            Case "testfile"
+                Ctl("T_Filename").Text = file
+                Handler("QualifierGo_Click_1", Nothing)
+            Case "correctall"
+                ' Behind the licence checks: the form as a licensed run with full imaging sets them.
+                Form.g_nActiveLicenseFlag = 1
+                Form.g_nAMPLibLicenseFlag = 16
+                Ctl("T_Filename").Text = file
+                Handler("QualifierGo_Click_1", Nothing)
+                Ctl("T_CorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
+                Handler("CorrectorGoAll_Click", Nothing)
+        End Select
+        Console.WriteLine("dialogs=" & String.Join("|", Dialogs))
+        For Each name In {"MenuPresetIQA", "MenuPresetBalance", "B_OpCompG4", "B_OpBalance", "B_OpDecompression"}
+            Console.WriteLine(name & "=" & Ctl(name).Checked)
+        Next
+        Console.WriteLine("status=" & Ctl("T_QualifierStatus").Text)
+        Console.WriteLine("engine=" & Form.x9qobj.LastMessage)
+        GC.SuppressFinalize(Form)
+        Environment.Exit(0)
+    End Sub
+
+    Private Function Ctl(name As String) As Object
+        Return GetType(MainForm).GetProperty(name, BindingFlags.Instance Or BindingFlags.NonPublic Or BindingFlags.Public).GetValue(Form)
+    End Function
+
+    Private Sub Handler(name As String, sender As Object)
+        GetType(MainForm).GetMethod(name, BindingFlags.Instance Or BindingFlags.NonPublic).Invoke(Form, {sender, EventArgs.Empty})
+    End Sub
+End Module

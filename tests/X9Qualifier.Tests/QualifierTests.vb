@@ -1,0 +1,115 @@
+Imports System.Diagnostics
+
+''' <summary>
+''' X9Qualifier run as its users run it: the command line (mono X9Qualifier.exe Function ...) and the
+''' form (through Harness, a program of its own). Both need an X display (Xvfb).
+''' </summary>
+Public Class QualifierTests
+    Implements IDisposable
+
+    Private ReadOnly dir As String = Path.Combine(Path.GetTempPath(), "x9qtest-" & Guid.NewGuid().ToString("N"))
+    Private ReadOnly bad As String
+    Private ReadOnly ini As String
+
+    Public Sub New()
+        Directory.CreateDirectory(Path.Combine(dir, "work"))
+        Directory.CreateDirectory(Path.Combine(dir, "results"))
+        bad = X9Maker.Write(Path.Combine(dir, "bad.x9"), True)
+        ini = Path.Combine(dir, "q.ini")
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf)
+    End Sub
+
+    Public Sub Dispose() Implements IDisposable.Dispose
+        Directory.Delete(dir, True)
+    End Sub
+
+    ''' <summary>Runs mono with the arguments in the test's folder; HOME is the test folder (settings and qlog.txt).</summary>
+    Private Function Run(args As String, Optional job As String = Nothing, Optional file As String = Nothing, Optional dest As String = Nothing) As Tuple(Of Integer, String)
+        Dim psi As New ProcessStartInfo("mono", args) With {.UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = AppDomain.CurrentDomain.BaseDirectory}
+        psi.EnvironmentVariables("HOME") = dir
+        psi.EnvironmentVariables.Remove("XDG_CONFIG_HOME")
+        psi.EnvironmentVariables("MONO_IOMAP") = "all"
+        psi.EnvironmentVariables("X9Q_JOB") = If(job, "")
+        psi.EnvironmentVariables("X9Q_FILE") = If(file, "")
+        psi.EnvironmentVariables("X9Q_DEST") = If(dest, "")
+        psi.EnvironmentVariables("X9Q_WORK") = Path.Combine(dir, "work")
+        psi.EnvironmentVariables("X9Q_RESULTS") = Path.Combine(dir, "results")
+        Using p = Process.Start(psi)
+            Dim output = p.StandardOutput.ReadToEnd()
+            Assert.True(p.WaitForExit(180000), "the program did not end")
+            Return Tuple.Create(p.ExitCode, output)
+        End Using
+    End Function
+
+    Private Function Switches() As String
+        Return " -i """ & ini & """ -w """ & Path.Combine(dir, "work") & """ -r """ & Path.Combine(dir, "results") & """"
+    End Function
+
+    Private Function QLog() As String
+        Return File.ReadAllText(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier", "qlog.txt"))
+    End Function
+
+    <Fact>
+    Public Sub CommandLineTestFileFindsTheBadCharacter()
+        Dim r = Run("X9Qualifier.exe TestFile """ & bad & """" & Switches())
+        Assert.Equal(156, r.Item1)
+        Assert.Contains("TestFile " & bad, QLog())
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineCorrectBadCharactersWritesTheDestination()
+        Dim fixedFile = Path.Combine(dir, "fixed.x9")
+        Run("X9Qualifier.exe CorrectBadCharacters """ & bad & """ """ & fixedFile & """" & Switches())
+        Dim data = File.ReadAllBytes(fixedFile)
+        ' record 4 (the first check) starts after three records and four length words
+        Dim pos = (4 + 80) * 3 + 4 + 40
+        Assert.Equal(AscW("*"c), CInt(data(pos)))
+        Assert.Equal(File.ReadAllBytes(bad).Length, data.Length)
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineRefusesUnknownFunctionAndMissingIni()
+        ' The exit status keeps the low 8 bits of 5000.
+        Assert.Equal(5000 And 255, Run("X9Qualifier.exe NoSuchFunction """ & bad & """" & Switches()).Item1)
+        Assert.Equal(5000 And 255, Run("X9Qualifier.exe TestFile """ & bad & """ -i """ & Path.Combine(dir, "none.ini") & """").Item1)
+    End Sub
+
+    <Fact>
+    Public Sub FreeVersionStartShowsTheNoticeAndAppliesTheFreePreset()
+        Dim output = Run("X9Qualifier.Tests.dll", "free").Item2
+        Assert.Contains("FreeVersionDialog:", output)
+        Assert.Contains("MenuPresetIQA=True", output)
+        Assert.Contains("B_OpCompG4=True", output)
+        Assert.Contains("B_OpDecompression=False", output)
+    End Sub
+
+    <Fact>
+    Public Sub PresetMenuSetsItsTests()
+        Dim output = Run("X9Qualifier.Tests.dll", "preset").Item2
+        Assert.Contains("MenuPresetBalance=True", output)
+        Assert.Contains("MenuPresetIQA=False", output)
+        Assert.Contains("B_OpBalance=True", output)
+        Assert.Contains("B_OpCompG4=False", output)
+    End Sub
+
+    <Fact>
+    Public Sub TestFileButtonReportsInvalidCharacters()
+        Dim output = Run("X9Qualifier.Tests.dll", "testfile", bad).Item2
+        Assert.Contains("status=Invalid characters were detected in the X9.37 file.", output)
+        Assert.True(File.Exists(Path.Combine(dir, "work", "bad.x9.lst")), output)
+        Assert.Contains("X9.37 QA Test Failed", output)
+    End Sub
+
+    <Fact>
+    Public Sub CorrectAllWritesTheCorrectedFile()
+        Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
+        Dim dest = Path.Combine(dir, "corrected.x9")
+        ' The credit (61) images the engine takes from the working directory.
+        File.WriteAllBytes(Path.Combine(dir, "work", "front61.tif"), {})
+        File.WriteAllBytes(Path.Combine(dir, "work", "back61.tif"), {})
+        Dim output = Run("X9Qualifier.Tests.dll", "correctall", good, dest).Item2
+        Assert.Contains("status=Conversion was successful.", output)
+        ' Written as the Correct Options default to: EBCDIC records with Intel (little-endian) length words.
+        Assert.Equal(New Byte() {80, 0, 0, 0, &HF0, &HF1}, File.ReadAllBytes(dest).Take(6).ToArray())
+    End Sub
+End Class
