@@ -292,27 +292,52 @@ namespace SqlServerStandIn
                 { table = fromClause[i]; alias = al ?? fromClause[i].Text; break; }
             }
             if (table == null) return;
-            var cond = where < 0 ? new List<Tok>() : t.GetRange(where + 1, t.Count - where - 1);
+            // The FROM clause runs in a subquery, so unqualified names resolve among its tables alone
+            // as SQL Server resolves them (beside a second copy of the target they are ambiguous):
+            // UPDATE t AS tsql_target SET c = tsql_src.tsql_v1 FROM (SELECT alias.ctid AS tsql_ctid,
+            // <expr> AS tsql_v1 FROM <from> WHERE c) AS tsql_src WHERE tsql_target.ctid = tsql_src.tsql_ctid.
+            // Values that name no column stay in the SET, where they take the column's type.
+            var aliasRef = new Tok(table.Kind == K.Quoted && alias == table.Text ? K.Quoted : K.Word, alias);
+            var sub = new List<Tok> { W("SELECT"), aliasRef, O("."), W("ctid"), W("AS"), W("tsql_ctid") };
             var r = new List<Tok>();
             if (upd)
             {
                 var set = t.GetRange(tgt + 1, from - tgt - 1);     // SET a = b, I.c = d
-                // SET targets are unqualified in PostgreSQL
-                for (int i = 0; i + 2 < set.Count; i++)
-                    if ((i == 0 || set[i - 1].Is("SET") || set[i - 1].IsOp(",")) && set[i].IsName && set[i + 1].IsOp(".") && i + 3 < set.Count && set[i + 3].IsOp("="))
-                        set.RemoveRange(i, 2);
-                r.Add(W("UPDATE")); r.Add(table); r.Add(W("AS")); r.Add(W("tsql_target")); r.AddRange(set);
-                r.Add(W("FROM")); r.AddRange(fromClause);
+                r.Add(W("UPDATE")); r.Add(table); r.Add(W("AS")); r.Add(W("tsql_target")); r.Add(W("SET"));
+                for (int s = 1, n = 0; s < set.Count; n++)
+                {
+                    int e = FindTop(set, s, set.Count, x => x.IsOp(",")); if (e < 0) e = set.Count;
+                    int eq = FindTop(set, s, e, x => x.IsOp("="));
+                    if (n > 0) r.Add(O(","));
+                    r.Add(set[eq - 1]); r.Add(O("="));                 // SET targets are unqualified in PostgreSQL
+                    var val = set.GetRange(eq + 1, e - eq - 1);
+                    if (NamesColumn(val))
+                    {
+                        sub.Add(O(",")); sub.AddRange(val); sub.Add(W("AS")); sub.Add(W("tsql_v" + n));
+                        r.Add(W("tsql_src")); r.Add(O(".")); r.Add(W("tsql_v" + n));
+                    }
+                    else r.AddRange(val);
+                    s = e + 1;
+                }
+                sub.Add(W("FROM")); sub.AddRange(t.GetRange(from + 1, t.Count - from - 1));
+                r.Add(W("FROM")); r.Add(O("(")); r.AddRange(sub); r.Add(O(")")); r.Add(W("AS")); r.Add(W("tsql_src"));
+                r.AddRange(new[] { W("WHERE"), W("tsql_target"), O("."), W("ctid"), O("="), W("tsql_src"), O("."), W("tsql_ctid") });
             }
             else
             {
-                r.Add(W("DELETE")); r.Add(W("FROM")); r.Add(table); r.Add(W("AS")); r.Add(W("tsql_target"));
-                r.Add(W("USING")); r.AddRange(fromClause);
+                sub.Add(W("FROM")); sub.AddRange(t.GetRange(from + 1, t.Count - from - 1));
+                r.AddRange(new[] { W("DELETE"), W("FROM"), table, W("AS"), W("tsql_target"), W("WHERE"), W("tsql_target"), O("."), W("ctid"), W("IN"), O("(") });
+                r.AddRange(sub); r.Add(O(")"));
             }
-            r.AddRange(new[] { W("WHERE"), W("tsql_target"), O("."), W("ctid"), O("="), new Tok(table.Kind == K.Quoted && alias == table.Text ? K.Quoted : K.Word, alias), O("."), W("ctid") });
-            if (cond.Count > 0) { r.Add(W("AND")); r.Add(O("(")); r.AddRange(cond); r.Add(O(")")); }
             t.Clear(); t.AddRange(r);
         }
+
+        static readonly HashSet<string> Keywords = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "NULL", "CASE", "WHEN", "THEN", "ELSE", "END", "AND", "OR", "NOT", "IS", "IN", "AS", "LIKE", "BETWEEN" };
+
+        // whether an expression reads a column: a [name], a.b, or a word that is no keyword, function or type
+        static bool NamesColumn(List<Tok> e) => e.Where((k, i) => k.Kind == K.Quoted || (k.Kind == K.Word && !Keywords.Contains(k.Text)
+            && !(i + 1 < e.Count && e[i + 1].IsOp("(")) && !(i > 0 && e[i - 1].Is("AS")))).Any();
 
         static bool IsClauseWord(Tok k) => k.Kind == K.Word && (k.Is("INNER") || k.Is("LEFT") || k.Is("RIGHT") || k.Is("FULL") || k.Is("JOIN") || k.Is("ON") || k.Is("WHERE") || k.Is("CROSS") || k.Is("OUTER") || k.Is("WITH") || k.Is("GROUP") || k.Is("ORDER"));
 
@@ -357,7 +382,19 @@ namespace SqlServerStandIn
                     i += 2; t[i] = W("count"); continue;
                 }
                 if (call && k.Is("COUNT_BIG")) { t[i] = W("count"); continue; }
-                if (call && k.Is("ISNULL")) { t[i] = W("coalesce"); continue; }
+                if (call && (k.Is("ISNULL") || k.Is("COALESCE")))
+                {
+                    // (x, 0|1) where x may be a bit (boolean) column, which PostgreSQL won't mix with an
+                    // integer: ISNULL takes x's type ('0' becomes it), COALESCE int's (tsql_bitnum, compat.sql)
+                    int c = Close(t, i + 1), comma = FindTop(t, i + 2, c, x => x.IsOp(","));
+                    if (comma > 0 && comma + 2 == c && t[c - 1].Kind == K.Num && (t[c - 1].Text == "0" || t[c - 1].Text == "1"))
+                    {
+                        if (k.Is("ISNULL")) t[c - 1] = new Tok(K.Str, t[c - 1].Text);
+                        else { t.Insert(comma, O(")")); t.Insert(i + 2, O("(")); t.Insert(i + 2, W("tsql_bitnum")); }
+                    }
+                    t[i] = W("coalesce"); continue;
+                }
+                if (k.Is("CASE")) BitCaseResults(t, i);
                 if (call && k.Is("SUM")) { t[i] = W("tsum"); continue; }
                 if (call && k.Is("AVG")) { t[i] = W("tavg"); continue; }
                 if (call && k.Is("NEWID")) { t[i] = W("gen_random_uuid"); continue; }
@@ -403,6 +440,34 @@ namespace SqlServerStandIn
                 }
                 t.InsertRange(end, new[] { W("LIMIT") }.Concat(lim));
             }
+        }
+
+        // CASE ... THEN 1 ... ELSE S.IsReturnFile END: a bare column beside an integer literal or a
+        // CASE result may be a bit (boolean); tsql_bitnum turns it into int as SQL Server does.
+        static void BitCaseResults(List<Tok> t, int i)
+        {
+            var res = new List<(int S, int E)>();
+            int d = 0, cd = 0, st = -1;
+            for (int j = i + 1; j < t.Count && d >= 0; j++)
+            {
+                if (t[j].IsOp("(")) d++;
+                else if (t[j].IsOp(")")) d--;
+                else if (d > 0) continue;
+                else if (t[j].Is("CASE")) cd++;
+                else if (t[j].Is("END") && cd > 0) cd--;
+                else if (cd > 0) continue;
+                else if (t[j].Is("WHEN") || t[j].Is("ELSE") || t[j].Is("END"))
+                {
+                    if (st >= 0) res.Add((st, j)); st = t[j].Is("ELSE") ? j + 1 : -1;
+                    if (t[j].Is("END")) break;
+                }
+                else if (t[j].Is("THEN")) st = j + 1;
+            }
+            bool Bare(int s, int e) => (e - s == 1 && t[s].IsName && !t[s].Is("NULL")) || (e - s == 3 && t[s].IsName && t[s + 1].IsOp(".") && t[s + 2].IsName);
+            bool IntLike(int s, int e) => (e - s == 1 && t[s].Kind == K.Num) || t[s].Is("CASE") || (t[s].IsOp("(") && t[s + 1].Is("CASE"));
+            if (!res.Any(x => IntLike(x.S, x.E))) return;
+            foreach (var (s, e) in res.Where(x => Bare(x.S, x.E)).Reverse())
+            { t.Insert(e, O(")")); t.Insert(s, O("(")); t.Insert(s, W("tsql_bitnum")); }
         }
 
         static string Emit(List<Tok> t, Func<string, string> varRef)

@@ -87,3 +87,18 @@ CREATE AGGREGATE tavg(integer) (SFUNC = tsql_avg_sf, STYPE = numeric[], INITCOND
 CREATE AGGREGATE tavg(bigint) (SFUNC = tsql_avg_sf, STYPE = numeric[], INITCOND = '{0,0}', FINALFUNC = tsql_avg_big);
 CREATE AGGREGATE tavg(numeric) (SFUNC = tsql_avg_sf, STYPE = numeric[], INITCOND = '{0,0}', FINALFUNC = tsql_avg_num);
 CREATE AGGREGATE tavg(double precision) (SFUNC = float8_accum, STYPE = float8[], INITCOND = '{0,0,0}', FINALFUNC = float8_avg);
+
+-- bit beside an integer (COALESCE(IsMicrDuplicate, 0), CASE ... THEN 1 ELSE S.IsReturnFile END): the
+-- translation wraps the bit side in tsql_bitnum, which makes a boolean an int as SQL Server's type
+-- precedence does and passes other types through; CAST(bigint AS bit).
+CREATE FUNCTION tsql_bitnum(boolean) RETURNS int LANGUAGE sql IMMUTABLE AS $$ SELECT $1::int $$;
+CREATE FUNCTION tsql_bitnum(smallint) RETURNS smallint LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(int) RETURNS int LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(bigint) RETURNS bigint LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(numeric) RETURNS numeric LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(real) RETURNS real LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(double precision) RETURNS double precision LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(text) RETURNS text LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bitnum(timestamp) RETURNS timestamp LANGUAGE sql IMMUTABLE AS $$ SELECT $1 $$;
+CREATE FUNCTION tsql_bigint_bit(bigint) RETURNS boolean LANGUAGE sql IMMUTABLE AS $$ SELECT $1 <> 0 $$;
+CREATE CAST (bigint AS boolean) WITH FUNCTION tsql_bigint_bit(bigint);

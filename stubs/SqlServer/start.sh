@@ -13,6 +13,11 @@ as_pg() { if [ "$(id -u)" = 0 ]; then (cd / && runuser -u postgres -- "$@"); els
 psql_() { as_pg /usr/bin/psql -X -h 127.0.0.1 -p "$pgport" -U postgres -v ON_ERROR_STOP=1 -q "$@"; }
 
 bash "$here/stop.sh" >/dev/null 2>&1 || true
+# another server (another worktree's stand-in) on either port: fail rather than use it
+for p in "$pgport" "$port"; do
+  for i in $(seq 1 10); do (exec 3<>"/dev/tcp/127.0.0.1/$p") 2>/dev/null || continue 2; sleep 0.5; done
+  echo "port $p on 127.0.0.1 is in use: set SQLSTANDIN_PORT / SQLSTANDIN_PGPORT" >&2; exit 1
+done
 mkdir -p "$run"; pgdir="$run"
 if [ "$(id -u)" = 0 ]; then
   chown postgres "$run"
@@ -21,7 +26,8 @@ fi
 echo "$pgdir" > "$run/pgdir"
 rm -rf "$pgdir/pgdata"
 as_pg "$bin/initdb" -D "$pgdir/pgdata" -U postgres -A trust -E UTF8 --no-locale >/dev/null
-as_pg "$bin/pg_ctl" -D "$pgdir/pgdata" -l "$pgdir/postgres.log" -w -o "-p $pgport -h 127.0.0.1 -k $pgdir" start >/dev/null
+as_pg "$bin/pg_ctl" -D "$pgdir/pgdata" -l "$pgdir/postgres.log" -w -o "-p $pgport -h 127.0.0.1 -k $pgdir" start >/dev/null ||
+  { tail -n 5 "$pgdir/postgres.log" >&2; echo "PostgreSQL did not start on port $pgport; see $pgdir/postgres.log" >&2; exit 1; }
 psql_ -d template1 < "$here/compat.sql"
 for spec in "x9imageclearing:017_MelsaRiaX9SQL/database" "elroria:001_ElroRiaData/database"; do
   name="${spec%%:*}"; dir="$repo/${spec#*:}"
