@@ -83,7 +83,7 @@ namespace SqlServerStandIn
         public bool HasCursor => RetType == "refcursor" || Args.Any(a => a.Mode != 'i' && a.Type == "refcursor");
         public bool HasOutCols => Args.Any(a => a.Mode == 'o' || a.Mode == 'b' || a.Mode == 't');
     }
-    sealed class ProcResult { public Dictionary<string, object> Outputs = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase); public object Return; public bool IsUdf; }
+    sealed class ProcResult { public Dictionary<string, object> Outputs = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase); public object Return; public bool IsUdf; public TdsType ReturnType; }
 
     sealed class Session
     {
@@ -299,8 +299,8 @@ namespace SqlServerStandIn
                 ProcResult res = null;
                 try { res = CallProc(proc, args, true); }
                 catch (Exception e) { WriteError(e, proc); ok = false; }
-                if (res != null && res.IsUdf && res.Return != null)
-                    w.ReturnValue(0, "", 2, TypeForValue(res.Return), res.Return);
+                if (res != null && res.IsUdf) // a scalar function's NULL is a NULL of its type, as SQL Server returns it
+                    w.ReturnValue(0, "", 2, res.Return != null ? TypeForValue(res.Return) : ForReturn(res.ReturnType), res.Return);
                 else
                     w.ReturnStatus(res?.Return == null ? (ok ? 0 : -6) : Convert.ToInt32(res.Return, Inv));
                 foreach (var a in args.Where(a => a.Output))
@@ -388,7 +388,7 @@ namespace SqlServerStandIn
                     }
                 }
                 else if (fi.RetType == "refcursor") { if (main.Rows.Count > 0 && main.Rows[0][0] != null) cursors.Add((string)main.Rows[0][0]); }
-                else if (fi.RetType != "void" && main.Rows.Count > 0) { res.Return = main.Rows[0][0]; res.IsUdf = true; }
+                else if (fi.RetType != "void" && main.Rows.Count > 0) { res.Return = main.Rows[0][0]; res.IsUdf = true; res.ReturnType = main.Types[0]; }
                 foreach (var c in cursors)
                 {
                     ResultSet set = null;
