@@ -161,7 +161,7 @@ CREATE FUNCTION _branch_insert(branchid int DEFAULT NULL, fullname varchar DEFAU
 
 -- ---------------------------------------------------------------- business calendar
 CREATE FUNCTION _businessday_selectall() RETURNS TABLE (calendarid bigint, day timestamp, isbusinessday boolean, isverified boolean)
- LANGUAGE sql STABLE AS $$ SELECT c.calendarid, c.day, c.isbusinessday, c.isverified FROM _calendar c WHERE c.isbusinessday ORDER BY c.day $$;
+ LANGUAGE sql STABLE AS $$ SELECT c.calendarid, c.day, c.isbusinessday, c.isverified FROM _calendar c WHERE c.isbusinessday ORDER BY c.day DESC $$; -- newest first, as X9Calendar indexes it
 CREATE FUNCTION _calendar_selectalldays() RETURNS TABLE (calendarid bigint, day timestamp, isbusinessday boolean, isverified boolean)
  LANGUAGE sql STABLE AS $$ SELECT c.calendarid, c.day, c.isbusinessday, c.isverified FROM _calendar c ORDER BY c.day $$;
 -- (sic: the code calls it _Caliendar_UPDATE)
