@@ -1,0 +1,41 @@
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Query;
+using System;
+using System.Collections.Generic;
+using System.Linq;
+using Xunit;
+
+namespace X9SQL.Tests
+{
+    /// <summary>The parameterised item search (ItemDetailQueryP) the web's item pages use, with its criteria and row limit.</summary>
+    public class ItemQueryTests
+    {
+        public ItemQueryTests() { Db.Init(); }
+
+        private static object Run(string method, QueryOptions o, params ItemDetailCriteriaP[] criteria)
+        {
+            var t = typeof(X9Query).Assembly.GetType("MelsaRia.X9SQL.Query.ItemDetailQueryP");
+            var q = Activator.CreateInstance(t, true);
+            var conn = new ConnectionInfo(Db.Conn);
+            t.GetProperty("Conn").SetValue(q, conn);
+            t.GetProperty("QueryOptions").SetValue(q, o);
+            return t.GetMethod(method).Invoke(q, new object[] { conn, o, criteria.ToList(), EItemType.ForwardItem, false });
+        }
+
+        [Fact]
+        public void CriteriaSelectSortAndLimitItems()
+        {
+            var seqs = new[] { LoadTests.NewSeq(), LoadTests.NewSeq(), LoadTests.NewSeq(), LoadTests.NewSeq() };
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "query" + seqs[0] + ".icl",
+                X9FileGen.File(seqs[0].Substring(seqs[0].Length - 8), false, (seqs[0], 100), (seqs[1], 200), (seqs[2], 300), (seqs[3], 90000))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            var inFile = new ItemDetailCriteriaP(EItemDetailField.FileID, f.FileID.ToString(), EFieldOrder.NoOrder);
+            var amount = new ItemDetailCriteriaP(EItemDetailField.ItemAmount, "0.50", "500.00", EFieldOrder.Descending);
+
+            Assert.Equal(3L, Run("CountItemDetail", new QueryOptions(), inFile, amount));
+            var page = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions { QueryRows = EQueryRows.ByTop, Top = 2 }, inFile, amount);
+            Assert.Equal(new decimal?[] { 3.00m, 2.00m }, page.Select(i => i.ItemAmount));
+            Assert.Equal(seqs[2], page[0].SequenceNum);
+        }
+    }
+}
