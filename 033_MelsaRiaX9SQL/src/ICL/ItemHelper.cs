@@ -138,7 +138,7 @@ namespace MelsaRia.X9SQL.ICL
                     //--- Type 50, 52 and 54 x937 Records (optional) ---
                     // Offset 16,7,8,9 of the X9.25 file ('Number of Records Associated with bundle collection')
                     // is not maintained with 'IncludeImages'. Leaving it (NumRecords) as past count.
-                    long imageFilenameId = StringEx.ToInteger(r25.ImageFileID, StringEx.EIntNull.Zero);
+                    long imageFilenameId = StringEx.ToInteger(r25.ImageFileID, StringEx.EIntNull.NegOne);
 
                     // A positive explicit image file ID takes priority over the one read from the
                     // record. A null, zero or negative value leaves the record's ID in place.

@@ -1,0 +1,40 @@
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Export;
+using System;
+using System.Collections.Generic;
+using Xunit;
+
+namespace X9SQL.Tests
+{
+    /// <summary>Marking a loaded item for return and generating the return records (X9Return behind X9Export's licence check).</summary>
+    public class ReturnTests
+    {
+        public ReturnTests() { Db.Init(); }
+
+        [Fact]
+        public void ReturnFileRefusesWithoutLicence()
+        {
+            Assert.Throws<Exception>(() => new X9Export().GenerateReturnICLFile(new ExportOptions()));
+        }
+
+        [Fact]
+        public void MarkedItemBecomesReturnRecord()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "ret" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1500), (s2, 2500))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            var id = Convert.ToInt64(Db.Scalar("SELECT ItemID FROM _X937_25_Item WHERE SequenceNum = @p0", s1));
+            var conn = new ConnectionInfo(Db.Conn);
+            X9Update.UpdateItem(conn, new ItemUpdateInfo { ItemIdentifier = new ItemIdentifier(EItemType.ForwardItem, id), ItemStatus = EItemStatus.MarkedForReturn, MarkedForReturnReason = 'A', Reservation = EReservation.RequireNoReservation });
+
+            var o = new ExportOptions { CreateDateTime = DateTime.Now, GeneratingReturn = true, DaysAgo = -1, StartDate = DateTime.Today.AddDays(-1), EndDate = DateTime.Today.AddDays(1), WorkFolder = LoadTests.Dir, CompletedFolder = LoadTests.Dir };
+            var args = new object[] { conn, o, new DBLogger("Return test"), true, null };
+            var fileID = (long)typeof(X9Export).Assembly.GetType("MelsaRia.X9SQL.X9Return").GetMethod("GenerateReturnICLFileInDB", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).Invoke(null, args);
+
+            Assert.True(fileID > 0);
+            Assert.Contains((int)id, (List<int>)args[4]);
+            Assert.Equal(15.00m, Convert.ToDecimal(Db.Scalar("SELECT R.ItemAmt FROM _X937_31_ReturnItem R JOIN _X937_20_Bundle B ON B.BundleID = R.BundleID JOIN _X937_10_CashLetter C ON C.CLID = B.CLID WHERE C.FileID = @p0 AND R.ReturnReason = 'A'", fileID)));
+            Assert.Equal((int)EItemStatus.Returned, Convert.ToInt32(Db.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = @p0", id)));
+        }
+    }
+}
