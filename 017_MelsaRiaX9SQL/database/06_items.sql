@@ -195,7 +195,8 @@ BEGIN
   RETURN NEXT c;
 END $$;
 
--- Returns waiting in the routing category, with their match and account.
+-- Returns waiting for routing (in the routing category or with routing status Waiting, as the loader marks them),
+-- with their match and account; file -999 looks up the one item given, wherever it is.
 CREATE FUNCTION _itemex_getroutingitems(top int DEFAULT 50, routingcategoryid int DEFAULT NULL, fileid bigint DEFAULT NULL,
   returnitemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
 #variable_conflict use_column
@@ -212,7 +213,7 @@ BEGIN
          ia.accountsubtype AS currentaccountsubtype, _fnissplit(NULL, r.returnitemid, NULL) AS issplit,
          r.previousitemcategoryid, coalesce(r.isreturnduplicate, false) AS isreturnduplicate, x.depositdate,
          ia.chargedoffstatus AS currentchargedoffstatus, c.businessdt AS cashletterbusinessdate,
-         coalesce(x.ispapercapture, false) AS ispapercapture
+         coalesce(x.ispapercapture, false) AS ispapercapture, coalesce(x.papercapturegenletter, false) AS papercapturegenletter, x.papercapturesourcegl
     FROM _x937_31_returnitem r JOIN _x937_20_bundle b ON b.bundleid = r.bundleid JOIN _x937_10_cashletter c ON c.clid = b.clid
     LEFT JOIN _itemex x ON x.returnitemid = r.returnitemid LEFT JOIN _channel ch ON ch.channelid = r.itemchannelid
     LEFT JOIN LATERAL (SELECT * FROM _x937_32_returnaddenduma z WHERE z.returnitemid = r.returnitemid ORDER BY z.retaddendaid LIMIT 1) a32 ON true
@@ -220,7 +221,7 @@ BEGIN
     LEFT JOIN LATERAL (SELECT * FROM _itemaccount z WHERE z.returnitemid = r.returnitemid ORDER BY z.itemaccountid LIMIT 1) ia ON true
     LEFT JOIN LATERAL (SELECT i.itemamt, i.routingnum, cc.businessdt FROM _x937_25_item i JOIN _x937_20_bundle bb ON bb.bundleid = i.bundleid
                         JOIN _x937_10_cashletter cc ON cc.clid = bb.clid WHERE i.itemid = r.matchitemid) fi ON true
-   WHERE ($3 IS NULL OR c.fileid = $3) AND ($4 IS NULL OR r.returnitemid = $4) AND ($2 IS NULL OR r.itemcategoryid = $2)
+   WHERE ($3 IS NULL OR $3 = -999 OR c.fileid = $3) AND ($4 IS NULL OR r.returnitemid = $4) AND ($3 = -999 OR $2 IS NULL OR r.itemcategoryid = $2 OR x.routingstatus = 1)
    ORDER BY r.returnitemid LIMIT coalesce($1, 50);
   RETURN NEXT c;
 END $$;

@@ -356,6 +356,8 @@ namespace SqlServerStandIn
                     return;
                 case 0xA5: case 0xA7: case 0xAD: case 0xAF: case 0xE7: case 0xEF: case 0xF1:
                     {
+                        // SQL Server keeps no XML declaration in an xml value (the client reads it as UTF-16).
+                        if (t.Code == 0xF1 && v is string xs && xs.StartsWith("<?xml") && xs.IndexOf("?>") > 0) v = xs.Substring(xs.IndexOf("?>") + 2).TrimStart();
                         byte[] data = v == null ? null : Encode(t, v);
                         if (t.IsPlp)
                         {
