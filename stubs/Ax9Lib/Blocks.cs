@@ -81,5 +81,8 @@ namespace Ax9Lib
         }
 
         public static string Str(IntPtr p) => p == IntPtr.Zero ? "" : Marshal.PtrToStringUTF8(p) ?? "";
+
+        /// <summary>A path as the Windows DLL takes it: a backslash is a separator too.</summary>
+        public static string FilePath(string s) => s.Replace('\\', '/');
     }
 }

@@ -46,8 +46,11 @@ namespace Ax9Lib
         static readonly Dictionary<long, (string file, X9File x9)> Tocs = new Dictionary<long, (string, X9File)>();
         static long nextToc = 1;
 
-        /// <summary>Runs a job: a failure gives its result code and its text in ax9lib.err in the work folder.</summary>
-        public static int Run(string what, Func<X9Result> job)
+        /// <summary>
+        /// Runs a job: a failure gives its result code and its text in ax9lib.err in the work folder;
+        /// a job on an input file logs its result in the work folder's &lt;input name without extension&gt;.log.
+        /// </summary>
+        public static int Run(string what, Func<X9Result> job, string source = null)
         {
             X9Result rc;
             string message = null;
@@ -71,6 +74,8 @@ namespace Ax9Lib
                 }
                 catch (IOException) { }
             }
+            if (!string.IsNullOrEmpty(source) && Directory.Exists(WorkDir))
+                try { File.AppendAllText(Path.Combine(WorkDir, Path.GetFileNameWithoutExtension(source) + ".log"), $"{DateTime.Now:s} {what}: {(int)rc} {rc}\n{(message != null ? message + "\n" : "")}"); } catch (IOException) { }
             return (int)rc;
         }
 

@@ -20,11 +20,11 @@ namespace Ax9Lib
         {
             var j = new Job
             {
-                Source = Ansi.Str(file),
-                Dest = Ansi.Get(p->szDestFileName, 512),
-                Aux = Ansi.Get(p->szAuxFileName, 512),
-                Pick = Ansi.Get(p->szPickFileName, 512),
-                Report = Ansi.Get(p->szReportFileName, 512),
+                Source = Ansi.FilePath(Ansi.Str(file)),
+                Dest = Ansi.FilePath(Ansi.Get(p->szDestFileName, 512)),
+                Aux = Ansi.FilePath(Ansi.Get(p->szAuxFileName, 512)),
+                Pick = Ansi.FilePath(Ansi.Get(p->szPickFileName, 512)),
+                Report = Ansi.FilePath(Ansi.Get(p->szReportFileName, 512)),
                 Data = Ansi.Get(p->szData, Math.Clamp(p->nDataLength, 0, 3072) is var n && n > 0 ? n : 3072),
                 DestinationRouting = Ansi.Get(p->szDestinationRouting, 16),
                 CreatorRouting = Ansi.Get(p->szCreatorRouting, 16),
@@ -79,7 +79,7 @@ namespace Ax9Lib
                 var r = job();
                 j.Progress(1, 1, what);
                 return r;
-            });
+            }, j.Source);
             if (j.OutData != null)
             {
                 Ansi.Set(p->szData, 3072, j.OutData);
@@ -94,10 +94,10 @@ namespace Ax9Lib
         // ---------------------------------------------------------------- set-up, trace, messages
 
         [UnmanagedCallersOnly(EntryPoint = "ax9SetWorkDir")]
-        static int SetWorkDir(IntPtr dir) { Engine.WorkDir = Ansi.Str(dir); return Success; }
+        static int SetWorkDir(IntPtr dir) { Engine.WorkDir = Ansi.FilePath(Ansi.Str(dir)); return Success; }
 
         [UnmanagedCallersOnly(EntryPoint = "x9TraceEnable")]
-        static int TraceEnable(int state, IntPtr file) { Engine.TraceFile = state != 0 ? Ansi.Str(file) : null; return Success; }
+        static int TraceEnable(int state, IntPtr file) { Engine.TraceFile = state != 0 ? Ansi.FilePath(Ansi.Str(file)) : null; return Success; }
 
         [UnmanagedCallersOnly(EntryPoint = "x9TraceMessage")]
         static int TraceMessage(IntPtr message) { Engine.Trace(Ansi.Str(message)); return Success; }
@@ -186,7 +186,7 @@ namespace Ax9Lib
         [UnmanagedCallersOnly(EntryPoint = "ax9ItemsInFile")]
         static int ItemsInFile(Params* p, IntPtr file, int* items, int* cashLetters, int* records, long* amount)
         {
-            var name = Ansi.Str(file);
+            var name = Ansi.FilePath(Ansi.Str(file));
             return Engine.Run("ItemsInFile " + name, () =>
             {
                 var rc = Engine.ItemsInFile(name, out var i, out var c, out var r, out var a);
@@ -198,7 +198,7 @@ namespace Ax9Lib
         [UnmanagedCallersOnly(EntryPoint = "ax9HeaderInFile")]
         static int HeaderInFile(Params* p, IntPtr file, byte* test, byte* destRouting, byte* origRouting, byte* destName, byte* origName, byte* date, byte* time, byte* modifier)
         {
-            var name = Ansi.Str(file);
+            var name = Ansi.FilePath(Ansi.Str(file));
             return Engine.Run("HeaderInFile " + name, () =>
             {
                 var h = Engine.Load(name).Records[0];
@@ -463,7 +463,7 @@ namespace Ax9Lib
         [UnmanagedCallersOnly(EntryPoint = "ax9PrependLine")]
         static int PrependLine(IntPtr file, IntPtr dest, IntPtr line)
         {
-            string source = Ansi.Str(file), output = Ansi.Str(dest), text = Ansi.Str(line);
+            string source = Ansi.FilePath(Ansi.Str(file)), output = Ansi.FilePath(Ansi.Str(dest)), text = Ansi.Str(line);
             return Engine.Run("PrependLine " + source, () =>
             {
                 var body = File.ReadAllBytes(source);
@@ -477,7 +477,7 @@ namespace Ax9Lib
         [UnmanagedCallersOnly(EntryPoint = "ax9RemoveFirstLine")]
         static int RemoveFirstLine(IntPtr file, IntPtr dest)
         {
-            string source = Ansi.Str(file), output = Ansi.Str(dest);
+            string source = Ansi.FilePath(Ansi.Str(file)), output = Ansi.FilePath(Ansi.Str(dest));
             return Engine.Run("RemoveFirstLine " + source, () =>
             {
                 var body = File.ReadAllBytes(source);

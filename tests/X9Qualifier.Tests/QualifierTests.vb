@@ -54,6 +54,7 @@ Public Class QualifierTests
         Dim r = Run("X9Qualifier.exe TestFile """ & bad & """" & Switches())
         Assert.Equal(156, r.Item1)
         Assert.Contains("TestFile " & bad, QLog())
+        Assert.Contains("Fail - Null or bad characters detected - Error = 156", QLog())
     End Sub
 
     <Fact>
@@ -104,9 +105,6 @@ Public Class QualifierTests
     Public Sub CorrectAllWritesTheCorrectedFile()
         Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
         Dim dest = Path.Combine(dir, "corrected.x9")
-        ' The credit (61) images the engine takes from the working directory.
-        File.WriteAllBytes(Path.Combine(dir, "work", "front61.tif"), {})
-        File.WriteAllBytes(Path.Combine(dir, "work", "back61.tif"), {})
         Dim output = Run("X9Qualifier.Tests.dll", "correctall", good, dest).Item2
         Assert.Contains("status=Conversion was successful.", output)
         ' Written as the Correct Options default to: EBCDIC records with Intel (little-endian) length words.

@@ -139,6 +139,6 @@ namespace MelsaRia.X9Lib
 
     public enum LicAvailability { Available, AvailableWithWarning, NotAvailable }
 
-    /// <summary>The AmpLib (imaging) licence flag GetLicenseEx hands back: 1 when licensed.</summary>
-    public enum LicAMPLibrary { AMPLib = 1 }
+    /// <summary>The AmpLib (imaging) licence tier X9Qualifier derives from GetLicenseEx (0/1/2/4/8/16): 16 is the full tier (MICR).</summary>
+    public enum LicAMPLibrary { AMPLib = 16 }
 }

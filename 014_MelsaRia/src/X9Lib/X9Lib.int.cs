@@ -154,7 +154,7 @@ namespace MelsaRia.X9Lib
                 var localCreditImageFilename = Path.Combine(WorkingDirectory, creditImageFilename);
                 if (!File.Exists(localCreditImageFilename))
                 {
-                    var nativeCreditImageFilename = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), FrontCreditImageFilename);
+                    var nativeCreditImageFilename = Path.Combine(Path.GetDirectoryName(System.Reflection.Assembly.GetExecutingAssembly().Location), creditImageFilename);
                     if (!File.Exists(nativeCreditImageFilename))
                     {
                         throw new FileNotFoundException($"The credit image {nativeCreditImageFilename} does not exist. Copy the credit image to this location and try the operation again.");
