@@ -7,7 +7,7 @@ using Xunit;
 
 namespace X9SQL.Tests
 {
-    /// <summary>The parameterised item search (ItemDetailQueryP) the web's item pages use, with its criteria and row limit.</summary>
+    /// <summary>The parameterised item search (ItemDetailQueryP) the web's item pages use, with its criteria and paging.</summary>
     public class ItemQueryTests
     {
         public ItemQueryTests() { Db.Init(); }
@@ -23,7 +23,7 @@ namespace X9SQL.Tests
         }
 
         [Fact]
-        public void CriteriaSelectSortAndLimitItems()
+        public void CriteriaSelectSortAndPageItems()
         {
             var seqs = new[] { LoadTests.NewSeq(), LoadTests.NewSeq(), LoadTests.NewSeq(), LoadTests.NewSeq() };
             var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "query" + seqs[0] + ".icl",
@@ -36,6 +36,8 @@ namespace X9SQL.Tests
             var page = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions { QueryRows = EQueryRows.ByTop, Top = 2 }, inFile, amount);
             Assert.Equal(new decimal?[] { 3.00m, 2.00m }, page.Select(i => i.ItemAmount));
             Assert.Equal(seqs[2], page[0].SequenceNum);
+            var second = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions { QueryRows = EQueryRows.ByStartEnd, Start = 2, End = 3 }, inFile, amount);
+            Assert.Equal(new decimal?[] { 2.00m, 1.00m }, second.Select(i => i.ItemAmount));
         }
     }
 }
