@@ -20,12 +20,15 @@ namespace X9SQL.Tests
         public ReportTests()
         {
             X9Settings.ConnectionString = Conn;
+            // Routing mode (4) with the business units whose GL accounts the adjustment file reads, loaded as the service loads them.
+            Exec("UPDATE _DBVersion SET SystemMode = 4, BusinessUnits = @p0", BusinessUnits);
+            X9Settings.LoadSettingsFromDb();
             X9Settings.ReportHeader = "Test Bank";
+            X9Settings.ReportIdForAuditReport = "DALSANO130.06";
+            X9Settings.ReportTitleForAuditReport = "System Log";
             X9Settings.LetterFederallyInsuredText = "Insured ({0})";
             X9Settings.FedGeneralLedger = "999000";
             X9Settings.FedCostCenter = "100";
-            X9Settings.RedepositGeneralLedger = "555000";
-            X9Settings.LoanCollectionGeneralLedger = "777000";
             Directory.CreateDirectory(_dir);
             _o = new ExportOptions
             {
@@ -53,7 +56,20 @@ namespace X9SQL.Tests
             Exec("INSERT INTO _DBLog (LogType, AuditType, Message, ReturnItemID, ItemCategoryID, LogDateTime) VALUES (4, 129, 'Moved to late returns', 7002, 1, @p0)", DateTime.Now);
         }
 
-        public void Dispose() { Directory.Delete(_dir, true); }
+        private const string BusinessUnits = @"<BusinessUnits completeBusinessQueue=""Complete"" unmatchedBusinessQueue=""Unmatched"" matchedOnlyBusinessQueue=""MatchedOnly""
+  waitingBusinessQueue=""Waiting"" redepositBusinessQueue=""Redeposit"" loanCollectionBusinessQueue=""Research"" matchedOnlySubQueue=""WaitingReview"">
+  <BusinessQueueDef itemCategoryID=""1"">Complete</BusinessQueueDef><BusinessQueueDef itemCategoryID=""2"">Unmatched</BusinessQueueDef>
+  <BusinessQueueDef itemCategoryID=""3"">MatchedOnly</BusinessQueueDef><BusinessQueueDef itemCategoryID=""4"">Waiting</BusinessQueueDef>
+  <BusinessQueueDef itemCategoryID=""5"">Redeposit</BusinessQueueDef><BusinessQueueDef itemCategoryID=""6"">Research</BusinessQueueDef>
+  <SubQueueDef text=""Waiting Review"">WaitingReview</SubQueueDef>
+  <BusinessUnit businessQueue=""Redeposit"" generalLedgerAccount=""555000""/><BusinessUnit businessQueue=""Research"" generalLedgerAccount=""777000""/>
+</BusinessUnits>";
+
+        public void Dispose()
+        {
+            Exec("UPDATE _DBVersion SET SystemMode = 1, BusinessUnits = NULL");
+            Directory.Delete(_dir, true);
+        }
 
         private static void Exec(string sql, params object[] values)
         {
@@ -80,7 +96,7 @@ namespace X9SQL.Tests
         [InlineData(typeof(DailyFinalDispositionReport), "CHK7002")]
         [InlineData(typeof(LateReturnsReport), "CHK7002")]
         [InlineData(typeof(CollectionsReturnedItemsReport), "ACCT7001")]
-        [InlineData(typeof(FraudLostSavingsDetailsReport), "AC7001")]
+        [InlineData(typeof(FraudLostSavingsReport), "AC7001")]
         [InlineData(typeof(DalsanoSystemLogReport), "Moved to late returns")]
         [InlineData(typeof(DalsanoFirstReturnReport), "PAT MEMBER")]
         public void ReportWritesInsertedRows(Type report, string expected)

@@ -44,8 +44,8 @@ namespace MelsaRia.X9SQL.Reports
 
         protected override SqlCommand GetGroupHeadersSqlCommand(SqlConnection connection)
         {
-            // Both commands return the null data set. The base report gets no rows of its own, and
-            // all content comes from the summary page and the details report.
+            // Grouping is off, so this is never run. All content comes from the summary page and
+            // the details report.
             return new SqlCommand(ReportQueries.NullDataSet, connection)
             {
                 CommandType = CommandType.Text
@@ -54,7 +54,9 @@ namespace MelsaRia.X9SQL.Reports
 
         protected override SqlCommand GetDataSqlCommand(SqlConnection connection)
         {
-            return new SqlCommand(ReportQueries.NullDataSet, connection)
+            // One empty row, so the base report writes the summary page and OnGroupCompleted
+            // continues with the details (NullDataSet is a message, not a query).
+            return new SqlCommand("SELECT NULL AS Label", connection)
             {
                 CommandType = CommandType.Text
             };
