@@ -49,6 +49,19 @@ namespace X9SQL.Tests
                 Exec("INSERT INTO _ItemAccount (ItemAccountID, ReturnItemID, AccountNum, AccessNumber, AccountType, ClosingBalance, FullName, ProductCode, DueDate) VALUES (@p0, @p0, @p1, @p2, 'S', -40, 'PAT MEMBER', 'AUTO', @p3)",
                      r[0], "ACCT" + r[0], "AC" + r[0], DateTime.Today.AddDays(-5));
             }
+            // The same items as the other database holds them (the tables of database/50_reports.sql).
+            foreach (var t in new[] { "Item", "Record", "CoreData", "CheckMicr", "Credits" })
+                Exec($"DELETE FROM {t} WHERE {(t == "Item" || t == "Credits" ? "ItemId" : "RecId")} IN (7001, 7002)");
+            Exec("DELETE FROM Payor WHERE Rt = '123456780'");
+            Exec("INSERT INTO Payor (Rt, BankRT, BankName) VALUES ('123456780', '123456780', 'PAYOR BANK')");
+            foreach (var r in new[] { new object[] { 7001, 125.50m }, new object[] { 7002, 60.25m } })
+            {
+                Exec("INSERT INTO Item (ItemId, RecId, ItemSequenceId, PayorBankRT, ItemRT, OnUsField, Amount) VALUES (@p0, @p0, @p1, '123456780', '123456780', @p1, @p2)", r[0], "CHK" + r[0], r[1]);
+                Exec("INSERT INTO Record (RecId, UserLAN, SessionSequenceId) VALUES (@p0, 'tester', '1')", r[0]);
+                Exec("INSERT INTO CoreData (RecId, DepositDate, PayorBankRT, ItemReturnReasonCode) VALUES (@p0, @p1, '123456780', 'A')", r[0], DateTime.Today.AddDays(-3));
+                Exec("INSERT INTO CheckMicr (RecId, AmountField, WhichX9Record) VALUES (@p0, '0000012550', '25')", r[0]);
+                Exec("INSERT INTO Credits (ItemId) VALUES (@p0)", r[0]);
+            }
             Exec("INSERT INTO _AccountLetter (ItemAccountID, LetterType, LetterStatus, PrepDateTime) VALUES (7001, 1, 3, @p0)", DateTime.Now);
             Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, GLAccount, CostCenter, AccountName, AdjStatus, AdjType, AccessNumber, LastUpdated) VALUES (7001, @p1, 125.50, '100200', '300', 'PAT MEMBER', 1, 0, 'AC7001', @p0)", DateTime.Now, true);
             Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7001, @p1, 125.50, 'FED SETTLEMENT', 1, 1, @p0)", DateTime.Now, false);
@@ -57,11 +70,11 @@ namespace X9SQL.Tests
         }
 
         private const string BusinessUnits = @"<BusinessUnits completeBusinessQueue=""Complete"" unmatchedBusinessQueue=""Unmatched"" matchedOnlyBusinessQueue=""MatchedOnly""
-  waitingBusinessQueue=""Waiting"" redepositBusinessQueue=""Redeposit"" loanCollectionBusinessQueue=""Research"" matchedOnlySubQueue=""WaitingReview"">
+  waitingBusinessQueue=""Waiting"" redepositBusinessQueue=""Redeposit"" securityBusinessQueue=""Complete"" loanCollectionBusinessQueue=""Research"" matchedOnlySubQueue=""WaitingReview"">
   <BusinessQueueDef itemCategoryID=""1"">Complete</BusinessQueueDef><BusinessQueueDef itemCategoryID=""2"">Unmatched</BusinessQueueDef>
   <BusinessQueueDef itemCategoryID=""3"">MatchedOnly</BusinessQueueDef><BusinessQueueDef itemCategoryID=""4"">Waiting</BusinessQueueDef>
   <BusinessQueueDef itemCategoryID=""5"">Redeposit</BusinessQueueDef><BusinessQueueDef itemCategoryID=""6"">Research</BusinessQueueDef>
-  <SubQueueDef text=""Waiting Review"">WaitingReview</SubQueueDef>
+  <SubQueueDef text=""Waiting Review"">WaitingReview</SubQueueDef><ActionDef text=""Close"">Close</ActionDef>
   <BusinessUnit businessQueue=""Redeposit"" generalLedgerAccount=""555000""/><BusinessUnit businessQueue=""Research"" generalLedgerAccount=""777000""/>
 </BusinessUnits>";
 
@@ -99,6 +112,9 @@ namespace X9SQL.Tests
         [InlineData(typeof(FraudLostSavingsReport), "AC7001")]
         [InlineData(typeof(DalsanoSystemLogReport), "Moved to late returns")]
         [InlineData(typeof(DalsanoFirstReturnReport), "PAT MEMBER")]
+        [InlineData(typeof(ItemsWorkedByEmployeeAndSummaryDailyReport), "Complete")]
+        [InlineData(typeof(SecurityCacsReport), "ACCT7001")]
+        [InlineData(typeof(DalsanoReturnsReport), "DALSANO130.11")]
         public void ReportWritesInsertedRows(Type report, string expected)
         {
             var file = Path.Combine(_dir, report.Name + ".txt");
@@ -136,6 +152,9 @@ namespace X9SQL.Tests
             var log = new DBLogger("test");
             AdjustmentUtils.UpdateStatus(EItemAdjustmentStatus.Waiting, EItemAdjustmentStatus.InProcess, _o.StartDate.Value, _o.EndDate.Value, log);
             Assert.True(AdjustmentUtils.DoDebitsAndCreditsBalance(EItemAdjustmentStatus.InProcess, _o.StartDate.Value, _o.EndDate.Value));
+            var report = Path.Combine(_dir, "glreport.txt");
+            new GeneralLedgerAdjustmentReport().GenerateReport(_o, report);
+            Assert.Contains("FED SETTLEMENT", File.ReadAllText(report));
             var file = Path.Combine(_dir, "gl.txt");
             new AdjustmentFile().GenerateReport(_o, file);
             var lines = File.ReadAllLines(file);
