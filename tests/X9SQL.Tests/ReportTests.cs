@@ -1,10 +1,16 @@
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
+using MelsaRia.X9SQL.ICL;
+using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Reports;
 using System;
 using System.Data.SqlClient;
+using System.Drawing;
+using System.Drawing.Imaging;
 using System.IO;
 using System.Linq;
+using System.Reflection;
+using System.Text;
 using UglyToad.PdfPig;
 using Xunit;
 
@@ -20,6 +26,9 @@ namespace X9SQL.Tests
         public ReportTests()
         {
             X9Settings.ConnectionString = Conn;
+            X9Settings.LoadProgressItemInterval = 10000;
+            X9Settings.LoadProgressReturnItemInterval = 100;
+            X9Settings.MaxHashLength = 1000;
             // Routing mode (4) with the business units whose GL accounts the adjustment file reads, loaded as the service loads them.
             Exec("UPDATE _DBVersion SET SystemMode = 4, BusinessUnits = @p0", BusinessUnits);
             X9Settings.LoadSettingsFromDb();
@@ -75,12 +84,13 @@ namespace X9SQL.Tests
   <BusinessQueueDef itemCategoryID=""3"">MatchedOnly</BusinessQueueDef><BusinessQueueDef itemCategoryID=""4"">Waiting</BusinessQueueDef>
   <BusinessQueueDef itemCategoryID=""5"">Redeposit</BusinessQueueDef><BusinessQueueDef itemCategoryID=""6"">Research</BusinessQueueDef>
   <SubQueueDef text=""Waiting Review"">WaitingReview</SubQueueDef><ActionDef text=""Close"">Close</ActionDef>
-  <BusinessUnit businessQueue=""Redeposit"" generalLedgerAccount=""555000""/><BusinessUnit businessQueue=""Research"" generalLedgerAccount=""777000""/>
+  <BusinessUnit businessQueue=""Unmatched""/><BusinessUnit businessQueue=""Redeposit"" generalLedgerAccount=""555000""/><BusinessUnit businessQueue=""Research"" generalLedgerAccount=""777000""/>
 </BusinessUnits>";
 
         public void Dispose()
         {
             Exec("UPDATE _DBVersion SET SystemMode = 1, BusinessUnits = NULL");
+            X9Settings.LoadSettingsFromDb();
             Directory.Delete(_dir, true);
         }
 
@@ -128,13 +138,7 @@ namespace X9SQL.Tests
         [InlineData(false, "Notice of Returned Deposited Item")]
         public void LetterRendersToPdf(bool overdrawn, string heading)
         {
-            var data = new ReturnNotificationData
-            {
-                ReferenceNumber = "AC7001", MemberName = "PAT MEMBER", MemberAddress = "1 Main St\nSpringfield", ReturnReason = "NSF", AccountType = "Savings",
-                AccountNumber = "ACCT7001", ItemCategoryName = "Complete", RRN = "7001", Amount = 125.50m, DeductedAmount = 125.50m, FeeAmount = 25m,
-                OverdrawnAmount = 40m, DepositDateText = "three days ago"
-            };
-            SsrsReportBase letter = overdrawn ? new ReturnNotificationOverdrawnReport(data) : (SsrsReportBase)new ReturnNotificationNonOverdrawnReport(data);
+            var letter = Letter(overdrawn, "7001");
             var file = Path.Combine(_dir, "letter.pdf");
             letter.GenerateReport(_o, file);
             using (var pdf = PdfDocument.Open(file))
@@ -144,6 +148,116 @@ namespace X9SQL.Tests
                 Assert.Contains("PAT MEMBER", text);
                 Assert.Contains("XX7001", text);
             }
+        }
+
+        private static object Scalar(string sql, params object[] values)
+        {
+            using (var c = new SqlConnection(Conn))
+            using (var cmd = new SqlCommand(sql, c))
+            {
+                for (var i = 0; i < values.Length; i++) cmd.Parameters.AddWithValue("@p" + i, values[i]);
+                c.Open();
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        private static object Call(object target, string method, params object[] args) =>
+            target.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(target, args);
+
+        /// <summary>An X9.37 return file (big-endian lengths, ASCII): one return item (31, 32) with front and back TIFF images (50, 52).</summary>
+        private static string ReturnFile(string folder, string seq)
+        {
+            var path = Path.Combine(folder, "r" + seq + ".icl");
+            Func<string, int, string> f = (v, n) => v.PadRight(n).Substring(0, n);
+            using (var fs = File.Create(path))
+            {
+                Action<string, byte[]> rec = (text, image) =>
+                {
+                    var t = Encoding.ASCII.GetBytes(text);
+                    var n = t.Length + (image?.Length ?? 0);
+                    fs.Write(new[] { (byte)(n >> 24), (byte)(n >> 16), (byte)(n >> 8), (byte)n }, 0, 4);
+                    fs.Write(t, 0, t.Length);
+                    if (image != null) fs.Write(image, 0, image.Length);
+                };
+                var day = DateTime.Today.ToString("yyyyMMdd");
+                rec(f("0103T123456780987654321" + day + "1200N" + f("DEST BANK", 18) + f("ORIGIN BANK", 18) + "AUS", 80), null);
+                rec(f("1003123456780987654321" + day + day + "1200IG" + seq.Substring(seq.Length - 8), 80), null);
+                rec(f("2003123456780987654321" + day + day + seq.Substring(seq.Length - 10) + "0001", 80), null);
+                rec(f("3112345678" + "0" + f("5555/" + seq, 20) + "0000012550A01G" + day + seq + "  B", 80), null);
+                rec(f("321123456780" + day + seq + f("ACCT7001", 18) + "00001" + f("PAT MEMBER", 15) + "Y20", 80), null);
+                for (var side = 0; side < 2; side++)
+                {
+                    byte[] img;
+                    using (var b = new Bitmap(600, 275))
+                    using (var g = Graphics.FromImage(b))
+                    using (var ms = new MemoryStream())
+                    {
+                        b.SetResolution(100, 100);
+                        g.Clear(Color.White);
+                        g.DrawString(side == 0 ? "FRONT" : "BACK", new Font("DejaVu Sans", 20), Brushes.Black, 40, 40);
+                        b.Save(ms, ImageFormat.Tiff);
+                        img = ms.ToArray();
+                    }
+                    rec(f("501123456780" + day + "0000" + img.Length.ToString("D7") + side + "00", 80), null);
+                    rec("52123456780" + day + "01" + seq + new string(' ', 48) + "0" + new string(' ', 16) + "000000000" + img.Length.ToString("D7"), img);
+                }
+                rec(f("700001000000012550000000000000" + "0002", 80), null);
+                rec(f("90000001000000010000000000125500000000002", 80), null);
+                rec(f("9900000100000012000000010000000000012550", 80), null);
+            }
+            return path;
+        }
+
+        [Theory]
+        [InlineData(true)]
+        [InlineData(false)]
+        public void LetterPreparedAndPrintedThroughIrdPrint(bool overdrawn)
+        {
+            // The return item, loaded as X9Loader loads it behind its licence check.
+            var seq = (DateTime.Now.Ticks % 1000000000000000).ToString("D15");
+            var icl = new X9File(new ConnectionInfo(Conn)) { FileName = ReturnFile(_dir, seq), ChannelID = 1 };
+            Assert.Equal(ResultCode.Success, Call(icl, "LoadFileToDB", new LoadOptions { SourceFileName = icl.FileName }));
+            var rid = Convert.ToInt64(Scalar("SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0", seq));
+            Exec("INSERT INTO _ItemAccount (ReturnItemID, AccountNum, AccessNumber, FullName) VALUES (@p0, 'ACCT7001', 'AC7001', 'PAT MEMBER')", rid);
+            var accountId = Convert.ToInt64(Scalar("SELECT MAX(ItemAccountID) FROM _ItemAccount WHERE ReturnItemID = @p0", rid));
+            Exec("INSERT INTO _AccountLetter (ItemAccountID, LetterType, LetterStatus) VALUES (@p0, @p1, 100)", accountId, overdrawn ? 1 : 2);
+            var letterId = Convert.ToInt64(Scalar("SELECT MAX(AccountLetterID) FROM _AccountLetter WHERE ItemAccountID = @p0", accountId));
+            X9Settings.ReturnLetterPrepFolder = X9Settings.ReturnLetterDestinationFolder = _dir;
+            X9Settings.IRDPrintToFile = true;
+            X9Settings.IRDPrintToFileName = Path.Combine(_dir, "printed.pdf");
+            X9Settings.MatchRoutingNum = "123456780";
+            var info = new NotificationLetterInfo
+            {
+                ReturnItemID = rid, ReturnRef = rid, FileID = icl.FileID, ItemAccountID = accountId, AccountLetterID = letterId, PrepFileName = "RTNITMLTR_" + rid + ".icl",
+                LetterType = overdrawn ? ELetterType.OverdrawnLetter : ELetterType.NonOverdrawnLetter
+            };
+
+            // What PrepareLetter runs behind its licence check: the letter's gram image, the item's ICL with the letter inserted, the voided PDF.
+            byte[] gram;
+            Letter(overdrawn, rid.ToString()).GenerateReport(new ExportOptions(_o), info.ItemIdentifier, out gram);
+            var o = new ExportOptions(_o) { SpecificItem = info.ItemIdentifier, FileEncodingType = FileEncodingType.EBCDIC, ByteOrderType = ByteOrderType.Motorola, InsertLetter = true, GramImage = gram, FileID = icl.FileID };
+            var prep = Path.Combine(_dir, info.PrepFileName);
+            var letters = new X9Letters(Conn);
+            Assert.Equal(ResultCode.Success, Call(new X9File(new ConnectionInfo(Conn)) { FileID = icl.FileID }, "GenerateX937FileFromDB", o, prep));
+            Assert.Equal(ELetterStatus.Prepared, Call(letters, "LetterToPdf", info, prep, o, "voided" + rid, new ReturnNotificationData()));
+            Assert.True(File.Exists(Path.Combine(_dir, "voided" + rid + ".PDF")));
+
+            // What PrintLetters runs behind its check for each letter: the IRD of the prepared ICL, printed to the file.
+            Assert.Equal(ELetterStatus.Printed, Call(letters, "PrintLetter", info, o));
+            using (var pdf = PdfDocument.Open(X9Settings.IRDPrintToFileName))
+                Assert.True(pdf.NumberOfPages >= 2);
+            Assert.Equal((int)ELetterStatus.Printed, Convert.ToInt32(Scalar("SELECT LetterStatus FROM _AccountLetter WHERE AccountLetterID = @p0", letterId)));
+        }
+
+        private static SsrsReportBase Letter(bool overdrawn, string rrn)
+        {
+            var data = new ReturnNotificationData
+            {
+                ReferenceNumber = "AC7001", MemberName = "PAT MEMBER", MemberAddress = "1 Main St\nSpringfield", ReturnReason = "NSF", AccountType = "Savings",
+                AccountNumber = "ACCT7001", ItemCategoryName = "Complete", RRN = rrn, Amount = 125.50m, DeductedAmount = 125.50m, FeeAmount = 25m,
+                OverdrawnAmount = 40m, DepositDateText = "three days ago"
+            };
+            return overdrawn ? new ReturnNotificationOverdrawnReport(data) : (SsrsReportBase)new ReturnNotificationNonOverdrawnReport(data);
         }
 
         [Fact]
