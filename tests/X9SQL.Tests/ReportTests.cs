@@ -164,10 +164,11 @@ namespace X9SQL.Tests
         private static object Call(object target, string method, params object[] args) =>
             target.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(target, args);
 
-        /// <summary>An X9.37 return file (big-endian lengths, ASCII): one return item (31, 32) with front and back TIFF images (50, 52).</summary>
-        private static string ReturnFile(string folder, string seq)
+        /// <summary>An X9.37 file (big-endian lengths, ASCII): one return item (31, 32) or forward item (25, 26) with front and back TIFF images (50, 52).</summary>
+        private static string X9File(string folder, string seq, bool returns = true)
         {
-            var path = Path.Combine(folder, "r" + seq + ".icl");
+            var path = Path.Combine(folder, (returns ? "r" : "f") + seq + ".icl");
+            var ct = returns ? "03" : "01";
             Func<string, int, string> f = (v, n) => v.PadRight(n).Substring(0, n);
             using (var fs = File.Create(path))
             {
@@ -181,10 +182,18 @@ namespace X9SQL.Tests
                 };
                 var day = DateTime.Today.ToString("yyyyMMdd");
                 rec(f("0103T123456780987654321" + day + "1200N" + f("DEST BANK", 18) + f("ORIGIN BANK", 18) + "AUS", 80), null);
-                rec(f("1003123456780987654321" + day + day + "1200IG" + seq.Substring(seq.Length - 8), 80), null);
-                rec(f("2003123456780987654321" + day + day + seq.Substring(seq.Length - 10) + "0001", 80), null);
-                rec(f("3112345678" + "0" + f("5555/" + seq, 20) + "0000012550A01G" + day + seq + "  B", 80), null);
-                rec(f("321123456780" + day + seq + f("ACCT7001", 18) + "00001" + f("PAT MEMBER", 15) + "Y20", 80), null);
+                rec(f("10" + ct + "123456780987654321" + day + day + "1200IG" + seq.Substring(seq.Length - 8), 80), null);
+                rec(f("20" + ct + "123456780987654321" + day + day + seq.Substring(seq.Length - 10) + "0001", 80), null);
+                if (returns)
+                {
+                    rec(f("3112345678" + "0" + f("5555/" + seq, 20) + "0000012550A01G" + day + seq + "  B", 80), null);
+                    rec(f("321123456780" + day + seq + f("ACCT7001", 18) + "00001" + f("PAT MEMBER", 15) + "Y20", 80), null);
+                }
+                else
+                {
+                    rec(f("25" + new string(' ', 15) + "1" + "12345678" + "0" + f("5555/" + seq, 20) + "0000012550" + seq + "G91Y020B", 80), null);
+                    rec(f("261123456780" + day + seq + f("ACCT7001", 18) + "00001" + f("PAT MEMBER", 15) + "N20", 80), null);
+                }
                 for (var side = 0; side < 2; side++)
                 {
                     byte[] img;
@@ -208,6 +217,14 @@ namespace X9SQL.Tests
             return path;
         }
 
+        /// <summary>Loads the file as X9Loader does behind its licence check.</summary>
+        private static X9File Load(string path)
+        {
+            var icl = new X9File(new ConnectionInfo(Conn)) { FileName = path, ChannelID = 1 };
+            Assert.Equal(ResultCode.Success, Call(icl, "LoadFileToDB", new LoadOptions { SourceFileName = path }));
+            return icl;
+        }
+
         [Theory]
         [InlineData(true)]
         [InlineData(false)]
@@ -215,8 +232,7 @@ namespace X9SQL.Tests
         {
             // The return item, loaded as X9Loader loads it behind its licence check.
             var seq = (DateTime.Now.Ticks % 1000000000000000).ToString("D15");
-            var icl = new X9File(new ConnectionInfo(Conn)) { FileName = ReturnFile(_dir, seq), ChannelID = 1 };
-            Assert.Equal(ResultCode.Success, Call(icl, "LoadFileToDB", new LoadOptions { SourceFileName = icl.FileName }));
+            var icl = Load(X9File(_dir, seq));
             var rid = Convert.ToInt64(Scalar("SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0", seq));
             Exec("INSERT INTO _ItemAccount (ReturnItemID, AccountNum, AccessNumber, FullName) VALUES (@p0, 'ACCT7001', 'AC7001', 'PAT MEMBER')", rid);
             var accountId = Convert.ToInt64(Scalar("SELECT MAX(ItemAccountID) FROM _ItemAccount WHERE ReturnItemID = @p0", rid));
@@ -247,6 +263,17 @@ namespace X9SQL.Tests
             using (var pdf = PdfDocument.Open(X9Settings.IRDPrintToFileName))
                 Assert.True(pdf.NumberOfPages >= 2);
             Assert.Equal((int)ELetterStatus.Printed, Convert.ToInt32(Scalar("SELECT LetterStatus FROM _AccountLetter WHERE AccountLetterID = @p0", letterId)));
+        }
+
+        [Fact]
+        public void FileSummaryReportRendersToPdf()
+        {
+            var seq = (DateTime.Now.Ticks % 1000000000000000).ToString("D15");
+            Load(X9File(_dir, seq, false));
+            var file = Path.Combine(_dir, "summary.pdf");
+            new FileSummaryReport(_o).GenerateReport(_o, file);
+            using (var pdf = PdfDocument.Open(file))
+                Assert.Contains("f" + seq + ".icl", string.Concat(pdf.GetPages().Select(p => p.Text)));
         }
 
         private static SsrsReportBase Letter(bool overdrawn, string rrn)
