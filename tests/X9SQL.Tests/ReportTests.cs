@@ -165,7 +165,7 @@ namespace X9SQL.Tests
             target.GetType().GetMethod(method, BindingFlags.NonPublic | BindingFlags.Instance, null, args.Select(a => a.GetType()).ToArray(), null).Invoke(target, args);
 
         /// <summary>An X9.37 file (big-endian lengths, ASCII): one return item (31, 32) or forward item (25, 26) with front and back TIFF images (50, 52).</summary>
-        private static string X9File(string folder, string seq, bool returns = true)
+        private static string IclFile(string folder, string seq, bool returns = true)
         {
             var path = Path.Combine(folder, (returns ? "r" : "f") + seq + ".icl");
             var ct = returns ? "03" : "01";
@@ -232,7 +232,7 @@ namespace X9SQL.Tests
         {
             // The return item, loaded as X9Loader loads it behind its licence check.
             var seq = (DateTime.Now.Ticks % 1000000000000000).ToString("D15");
-            var icl = Load(X9File(_dir, seq));
+            var icl = Load(IclFile(_dir, seq));
             var rid = Convert.ToInt64(Scalar("SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0", seq));
             Exec("INSERT INTO _ItemAccount (ReturnItemID, AccountNum, AccessNumber, FullName) VALUES (@p0, 'ACCT7001', 'AC7001', 'PAT MEMBER')", rid);
             var accountId = Convert.ToInt64(Scalar("SELECT MAX(ItemAccountID) FROM _ItemAccount WHERE ReturnItemID = @p0", rid));
@@ -269,7 +269,7 @@ namespace X9SQL.Tests
         public void FileSummaryReportRendersToPdf()
         {
             var seq = (DateTime.Now.Ticks % 1000000000000000).ToString("D15");
-            Load(X9File(_dir, seq, false));
+            Load(IclFile(_dir, seq, false));
             var file = Path.Combine(_dir, "summary.pdf");
             new FileSummaryReport(_o).GenerateReport(_o, file);
             using (var pdf = PdfDocument.Open(file))
