@@ -73,7 +73,7 @@ namespace SqlServerStandIn
     }
     sealed class ReturnSignal : Exception { }
 
-    sealed class Var { public object Value; public string PgType; public TdsType Tds; public bool Output; public int Ordinal; public string Name; }
+    sealed class Var { public object Value; public string PgType; public TdsType Tds; public bool Output; public int Ordinal; public string Name; public string Table; }
     sealed class Ctx { public Dictionary<string, Var> Vars = new Dictionary<string, Var>(StringComparer.OrdinalIgnoreCase); public bool InProc; public object Return; }
     sealed class ResultSet { public List<string> Names = new List<string>(), PgTypes = new List<string>(); public List<TdsType> Types = new List<TdsType>(); public List<object[]> Rows = new List<object[]>(); }
     sealed class FuncInfo
@@ -471,7 +471,14 @@ namespace SqlServerStandIn
                 if (i < t.Count && t[i].Is("AS")) i++;
                 int st = i, d = 0;
                 while (i < t.Count && !(d == 0 && (t[i].IsOp("=") || t[i].IsOp(",")))) { if (t[i].IsOp("(")) d++; else if (t[i].IsOp(")")) d--; i++; }
-                if (st < t.Count && t[st].Is("TABLE")) throw new TsqlError(50000, "Table variables are not supported by the stand-in.");
+                if (st < t.Count && t[st].Is("TABLE"))
+                {   // a table variable: a temporary table of the connection, made anew by each DECLARE
+                    var tv = ctx.Vars[name] = new Var { Name = name, Table = "tv_" + name.ToLowerInvariant() };
+                    RunCommand("DROP TABLE IF EXISTS " + tv.Table, new List<NpgsqlParameter>(), r => { }, "DROP");
+                    RunCommand("CREATE TEMP TABLE " + tv.Table + " " + Translator.Translate(t.GetRange(st + 1, i - st - 1), x => x, null), new List<NpgsqlParameter>(), r => { }, "CREATE");
+                    if (i < t.Count && t[i].IsOp(",")) i++;
+                    continue;
+                }
                 ctx.Vars[name] = new Var { Name = name };
                 if (i < t.Count && t[i].IsOp("="))
                 {
@@ -586,6 +593,7 @@ namespace SqlServerStandIn
                 throw new TsqlError(137, $"@{name} is not supported by the stand-in.");
             }
             if (!ctx.Vars.TryGetValue(name, out var v)) throw new TsqlError(137, $"Must declare the scalar variable \"@{name}\".");
+            if (v.Table != null) return v.Table;
             ps.Add(MakeParam(v.Value is List<object[]> rows ? CompositeArray(rows) : v.Value, v.PgType));
             return "$" + ps.Count.ToString(Inv);
         }
