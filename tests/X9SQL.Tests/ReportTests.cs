@@ -76,6 +76,7 @@ namespace X9SQL.Tests
             Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7001, @p1, 125.50, 'FED SETTLEMENT', 1, 1, @p0)", DateTime.Now, false);
             Exec("INSERT INTO _DBLog (LogType, AuditType, Message, ReturnItemID, ItemCategoryID, LogDateTime) VALUES (4, 214, 'Closed by tester', 7001, 1, @p0)", DateTime.Now);
             Exec("INSERT INTO _DBLog (LogType, AuditType, Message, ReturnItemID, ItemCategoryID, LogDateTime) VALUES (4, 129, 'Moved to late returns', 7002, 1, @p0)", DateTime.Now);
+            Exec("INSERT INTO _DBLog (LogType, AuditType, Message, ReturnItemID, ItemCategoryID, LogDateTime) VALUES (4, 128, 'Moved to loan collection', 7001, 6, @p0)", DateTime.Now);
         }
 
         private const string BusinessUnits = @"<BusinessUnits completeBusinessQueue=""Complete"" unmatchedBusinessQueue=""Unmatched"" matchedOnlyBusinessQueue=""MatchedOnly""
@@ -124,7 +125,7 @@ namespace X9SQL.Tests
         [InlineData(typeof(DalsanoFirstReturnReport), "PAT MEMBER")]
         [InlineData(typeof(ItemsWorkedByEmployeeAndSummaryDailyReport), "Complete")]
         [InlineData(typeof(SecurityCacsReport), "ACCT7001")]
-        [InlineData(typeof(DalsanoReturnsReport), "DALSANO130.11")]
+        [InlineData(typeof(DalsanoReturnsReport), "ACCT7001")]
         public void ReportWritesInsertedRows(Type report, string expected)
         {
             var file = Path.Combine(_dir, report.Name + ".txt");
