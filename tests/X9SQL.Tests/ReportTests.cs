@@ -291,18 +291,24 @@ namespace X9SQL.Tests
         [Fact]
         public void AdjustmentFileBalancesDebitsAndCredits()
         {
+            // A balanced pair to the redeposit GL (batch 074) and an adjustment queued for redeposit, which the report lists after that batch.
+            foreach (var debit in new[] { true, false })
+                Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, GLAccount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7002, @p1, 10, '555000', 'REDEPOSIT GL', 1, 0, @p0)", DateTime.Now, debit);
+            Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7002, @p1, 60.25, 'QUEUED MEMBER', 4, 0, @p0)", DateTime.Now, true);
             var log = new DBLogger("test");
             AdjustmentUtils.UpdateStatus(EItemAdjustmentStatus.Waiting, EItemAdjustmentStatus.InProcess, _o.StartDate.Value, _o.EndDate.Value, log);
             Assert.True(AdjustmentUtils.DoDebitsAndCreditsBalance(EItemAdjustmentStatus.InProcess, _o.StartDate.Value, _o.EndDate.Value));
             var report = Path.Combine(_dir, "glreport.txt");
             new GeneralLedgerAdjustmentReport().GenerateReport(_o, report);
             Assert.Contains("FED SETTLEMENT", File.ReadAllText(report));
+            Assert.Contains("QUEUED MEMBER", File.ReadAllText(report));
             var file = Path.Combine(_dir, "gl.txt");
             new AdjustmentFile().GenerateReport(_o, file);
             var lines = File.ReadAllLines(file);
             Assert.Contains(lines, l => l.StartsWith("01") && l.Contains("100200") && l.Contains("12550"));
             Assert.Contains(lines, l => l.StartsWith("02") && l.Contains("999000") && l.Contains("12550"));
             Assert.Contains(lines, l => l.StartsWith("98") && l.Contains("25100"));
+            Assert.Contains(lines, l => l.StartsWith("98") && l.Contains("0074") && l.Contains("2000"));
 
             Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7001, @p1, 10, 'EXTRA', 2, 0, @p0)", DateTime.Now, true);
             Assert.False(AdjustmentUtils.DoDebitsAndCreditsBalance(EItemAdjustmentStatus.InProcess, _o.StartDate.Value, _o.EndDate.Value));
