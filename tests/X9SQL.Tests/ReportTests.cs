@@ -277,15 +277,26 @@ namespace X9SQL.Tests
                 Assert.Contains("f" + seq + ".icl", string.Concat(pdf.GetPages().Select(p => p.Text)));
         }
 
-        private static SsrsReportBase Letter(bool overdrawn, string rrn)
+        private static ReturnNotificationData LetterData(string rrn) => new ReturnNotificationData
         {
-            var data = new ReturnNotificationData
-            {
-                ReferenceNumber = "AC7001", MemberName = "PAT MEMBER", MemberAddress = "1 Main St\nSpringfield", ReturnReason = "NSF", AccountType = "Savings",
-                AccountNumber = "ACCT7001", ItemCategoryName = "Complete", RRN = rrn, Amount = 125.50m, DeductedAmount = 125.50m, FeeAmount = 25m,
-                OverdrawnAmount = 40m, DepositDateText = "three days ago"
-            };
-            return overdrawn ? new ReturnNotificationOverdrawnReport(data) : (SsrsReportBase)new ReturnNotificationNonOverdrawnReport(data);
+            ReferenceNumber = "AC7001", MemberName = "PAT MEMBER", MemberAddress = "1 Main St\nSpringfield", ReturnReason = "NSF", AccountType = "Savings",
+            AccountNumber = "ACCT7001", ItemCategoryName = "Complete", RRN = rrn, Amount = 125.50m, DeductedAmount = 125.50m, FeeAmount = 25m,
+            OverdrawnAmount = 40m, DepositDateText = "three days ago", HoldAmount = 125.50m, HoldDate = DateTime.Today, HoldNumberOfDays = 5
+        };
+
+        private static SsrsReportBase Letter(bool overdrawn, string rrn) =>
+            overdrawn ? new ReturnNotificationOverdrawnReport(LetterData(rrn)) : (SsrsReportBase)new ReturnNotificationNonOverdrawnReport(LetterData(rrn));
+
+        [Fact]
+        public void RedepositLetterPreparedToPdfAndCopied()
+        {
+            // What PrepareLetter runs behind its licence check for a redeposit letter: the hold letter's PDF, copied to the redeposit folder.
+            X9Settings.ReturnLetterDestinationFolder = _dir;
+            X9Settings.RedepositLetterDestinationFolder = Directory.CreateDirectory(Path.Combine(_dir, "redeposit")).FullName;
+            var info = new NotificationLetterInfo { ReturnItemID = 7001, ReturnRef = 7001, ItemCategoryID = 1, LetterType = ELetterType.RedepositLetter };
+            Assert.Equal(ELetterStatus.Prepared, Call(new X9Letters(Conn), "LetterToPdf", info, "", new ExportOptions(_o), "hold7001", LetterData("7001")));
+            using (var pdf = PdfDocument.Open(Path.Combine(_dir, "redeposit", "hold7001.PDF")))
+                Assert.Contains("PAT MEMBER", string.Concat(pdf.GetPages().Select(p => p.Text)));
         }
 
         [Fact]
