@@ -4,7 +4,6 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using GaltaVia;
-using GaltaVia.Helpers;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Query;
 
@@ -130,7 +129,7 @@ public class AbandonedItemsTracker
 
                         // Release and log that the items have been abandoned
                         X9Reserve.ReleaseItem(ci, item.ItemIdentifier);
-                        logger.LogItemInformationMessage(item.ItemIdentifier, EAuditType.BusinessQueueItemAbandoned,
+                        logger.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReleaseItem,
                                                          item.ItemCategoryID, "Abandoned item released.");
                     }
                     catch (Exception ex)
@@ -172,27 +171,27 @@ public class AbandonedItemsTracker
         QueryOptions qo = new QueryOptions
         {
             Top = 1,
-            QueryRows = EQueryRows.Information,
-            AuditType = EAuditType.Unknown
+            QueryRows = EQueryRows.All,
+            AuditType = EAuditType.General
         };
 
         List<ItemDetailCriteria> itemCriteria = new List<ItemDetailCriteria>();
         if (itemIdentifier.ForwardItemID > 0)
         {
-            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ForwardItemID, itemIdentifier.ForwardItemID.ToString(), EFieldOrder.Unknown));
+            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ItemID, itemIdentifier.ForwardItemID.ToString(), EFieldOrder.NoOrder));
         }
         else if (itemIdentifier.ReturnItemID > 0)
         {
-            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, itemIdentifier.ReturnItemID.ToString(), EFieldOrder.Unknown));
+            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, itemIdentifier.ReturnItemID.ToString(), EFieldOrder.NoOrder));
         }
         else if (itemIdentifier.CreditItemID > 0)
         {
-            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, itemIdentifier.CreditItemID.ToString(), EFieldOrder.Unknown));
+            itemCriteria.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, itemIdentifier.CreditItemID.ToString(), EFieldOrder.NoOrder));
         }
 
         // Any item without a forward ID is queried as a Return item, including one identified only
         // by a credit ID.
-        EItemType itemType = (itemIdentifier.ForwardItemID > 0) ? EItemType.Forward : EItemType.Return;
+        EItemType itemType = (itemIdentifier.ForwardItemID > 0) ? EItemType.ForwardItem : EItemType.ReturnItem;
         
         List<EItemDetailField> selectFields = new List<EItemDetailField>
                                                   {                                                

@@ -32,7 +32,7 @@ public abstract class BrowseBaseControl : System.Web.UI.UserControl
             NotifyParentHandler(this, e);
         }
     }
-    protected void NotifyParent(BrowseEventArgs.BrowseAction action, long recordId, string recordName, int itemCount, int itemIndex, int actionContext, String bundleName = null)
+    protected void NotifyParent(BrowseEventArgs.BrowseAction action, long recordId, string recordName, int itemCount, int itemIndex, int actionContext = 0, String bundleName = null)
     {
         if (NotifyParentHandler != null)
         {

@@ -47,9 +47,9 @@ public class X9Wrapper
     public Int32 ItemCount(List<ItemDetailCriteria> criteria, EItemType itemType, bool bIncludeCredits)
     {
         QueryOptions o = new QueryOptions();
-        o.QueryRows = EQueryRows.Count;
+        o.QueryRows = EQueryRows.All;
         List<EItemDetailField> fields = new List<EItemDetailField>{ EItemDetailField.FileID };
-        o.AuditType = EAuditType.Report_Browse_Level;
+        o.AuditType = EAuditType.Navigation;
         // The row count is the number of rows returned by the detail query, not the value from
         // CountItemDetail; that second count is only logged for comparison, and both queries run
         // on every call.
@@ -65,44 +65,44 @@ public class X9Wrapper
     public List<ItemDetail> ItemList(List<ItemDetailCriteria> criteria , Int32 StartRow , Int32 MaxRows, EItemType itemType, bool bIncludeCredits)
     {
         QueryOptions o = new QueryOptions();
-        o.QueryRows = EQueryRows.PagedRows;
+        o.QueryRows = EQueryRows.ByStartEnd;
         o.Start = StartRow;
         // End is exclusive of nothing in particular here; it is simply StartRow plus MaxRows, e.g.
         // start 20 and 10 rows gives End 30.
         o.End = StartRow + MaxRows;
         List<EItemDetailField> fields = new List<EItemDetailField>{
-            EItemDetailField.ExceptionAmount,
-            EItemDetailField.CorrectedAmount,
-            EItemDetailField.RecordedDateTime,
-            EItemDetailField.OriginalPayorBankRouting,
-            EItemDetailField.RoutingRoutingTransitNumber,
-            EItemDetailField.TransactionCode,
-            EItemDetailField.DepositDate,
-            EItemDetailField.TradeDate,
-            EItemDetailField.GenericText01,
-            EItemDetailField.OwnerName,
-            EItemDetailField.RecordedDateTime,
-            EItemDetailField.CheckRoutingNumber,
-            EItemDetailField.EntryTypeCode,
-            EItemDetailField.ExceptionCode,
-            EItemDetailField.MICRAccountNumber,
-            EItemDetailField.MICRAuxOnus,
-            EItemDetailField.ExceptionItemNumber,
             EItemDetailField.ItemAmount,
-            EItemDetailField.ItemDetailExceptionID,
-            EItemDetailField.ImageCenterOffline,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.PayorRoutingNum,
+            EItemDetailField.RoutingNum,
+            EItemDetailField.VendorIdentifier,
+            EItemDetailField.DepositDate,
+            EItemDetailField.BusinessDate,
+            EItemDetailField.VendorIdentifier,
+            EItemDetailField.MemberName,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.RoutingNum,
+            EItemDetailField.VendorIdentifier,
+            EItemDetailField.RoutingRule,
+            EItemDetailField.AccountNum,
+            EItemDetailField.AuxOnUs,
+            EItemDetailField.ItemID,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.ItemCategoryID,
+            EItemDetailField.HasImageInFile,
             EItemDetailField.ItemStatus,
-            EItemDetailField.ImageRgtRef,
-            EItemDetailField.AddendumCount,
-            EItemDetailField.ReturnReasonDescription,
-            EItemDetailField.BankOfFirstDepositRoutingNumber,
-            EItemDetailField.ElectronicReturnReason,
+            EItemDetailField.FileURL,
+            EItemDetailField.PayorAddendumCID,
+            EItemDetailField.ReturnReason,
+            EItemDetailField.BOFDRoutingNum,
+            EItemDetailField.ReturnReason,
             EItemDetailField.ItemCategoryID,
             EItemDetailField.PayeeName,
-            EItemDetailField.ImageCenterOffline,
-            EItemDetailField.GenericData09
+            EItemDetailField.HasImageInFile,
+            EItemDetailField.VendorIdentifier
         };
-        o.AuditType = EAuditType.Report_Browse_Level;
+        o.AuditType = EAuditType.Navigation;
         return this.X9Qy.GetItemDetailP(o, criteria , fields, itemType, bIncludeCredits);
     }
     public List<ItemSummary> SummaryByFile(QueryOptions o, DateTime StartDate, DateTime EndDate, bool excludeReturnFiles, bool ascending, bool inReturnsMode)
@@ -113,8 +113,8 @@ public class X9Wrapper
         // Returns mode ignores excludeReturnFiles for direction and type, always asking for
         // inbound return items.
         if (inReturnsMode)
-            return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, EFileDirection.In, EItemType.Return, ascending);
-        return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, excludeReturnFiles ? EFileDirection.In : EFileDirection.Any, excludeReturnFiles ? EItemType.Deposit : EItemType.Any, ascending);
+            return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, EFileDirection.Incoming, EItemType.ReturnItem, ascending);
+        return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, excludeReturnFiles ? EFileDirection.Incoming : EFileDirection.All, excludeReturnFiles ? EItemType.CreditItem : EItemType.All, ascending);
     }
     public List<ItemSummary> SummaryByDay(QueryOptions o, DateTime StartDate , DateTime EndDate, bool ascending, EItemType itemType, EFileDirection fileDir)
     {
@@ -215,11 +215,11 @@ public class X9Wrapper
             case BrowseEventArgs.BrowseLevel.File:
                 return this.X9Qy.GetDuplicateItemDetail(o, EByID.FileID, ID, false, null);
             case BrowseEventArgs.BrowseLevel.CashLetter:
-                return this.X9Qy.GetDuplicateItemDetail(o, EByID.CashLetterID, ID, false, null);
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.CLID, ID, false, null);
             case BrowseEventArgs.BrowseLevel.Bundle:
                 return this.X9Qy.GetDuplicateItemDetail(o, EByID.BundleID, ID, false, null);
             case BrowseEventArgs.BrowseLevel.Day:
-                return this.X9Qy.GetDuplicateItemDetail(o, EByID.Day, ID, false, day);
+                return this.X9Qy.GetDuplicateItemDetail(o, EByID.DayDate, ID, false, day);
             default:
                 return new List<ItemDetail>();
         }
@@ -235,7 +235,7 @@ public class X9Wrapper
             case BrowseEventArgs.BrowseLevel.File:
                 return this.X9Qy.CountDuplicateItemDetail(o, EByID.FileID, ID, null);
             case BrowseEventArgs.BrowseLevel.CashLetter:
-                return this.X9Qy.CountDuplicateItemDetail(o, EByID.CashLetterID, ID, null);
+                return this.X9Qy.CountDuplicateItemDetail(o, EByID.CLID, ID, null);
             case BrowseEventArgs.BrowseLevel.Bundle:
                 return this.X9Qy.CountDuplicateItemDetail(o, EByID.BundleID, ID, null);
             default:
@@ -279,9 +279,9 @@ public class X9Wrapper
         // Complete and RedepositOrReturn categories are totalled across all categories' sub
         // counts, since those items are selected by status rather than by category.
         if (itemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
-        { status = EItemStatus.Complete; }
+        { status = EItemStatus.Completed; }
         else if (itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
-        { status = EItemStatus.ReadyToReturn; }
+        { status = EItemStatus.MarkedForReturn; }
 
         if (status != null)
         {
@@ -327,11 +327,11 @@ public class X9Wrapper
     {
         if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
         {
-            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.Complete).ToString()));
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.Completed).ToString()));
         }
         else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
         {
-            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.ReadyToReturn).ToString()));       
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.MarkedForReturn).ToString()));       
         }
         else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.WaitingItemCategoryID)
         {
@@ -349,18 +349,18 @@ public class X9Wrapper
                 }
                 else
                 {
-                    criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.ExceptionR2).ToString()));
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.Exceptions).ToString()));
                 }
             }
             else
             {  
                 // Without sub queues, any of these four statuses qualifies.
                 List<string> statuses = new List<String>();
-                statuses.Add(((Int32)EItemStatus.ForwardToVault).ToString());
-                statuses.Add(((Int32)EItemStatus.ClassicIRDStorage).ToString());
-                statuses.Add(((Int32)EItemStatus.ExceptionR2).ToString());
-                statuses.Add(((Int32)EItemStatus.ExceptionR1).ToString());
-                criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses)); 
+                statuses.Add(((Int32)EItemStatus.Hold).ToString());
+                statuses.Add(((Int32)EItemStatus.Completed).ToString());
+                statuses.Add(((Int32)EItemStatus.Exceptions).ToString());
+                statuses.Add(((Int32)EItemStatus.Exceptions).ToString());
+                criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses, EFieldOrder.NoOrder)); 
         
             }
             // Category filter applies only in the final branch; Complete and RedepositOrReturn
@@ -375,7 +375,7 @@ public class X9Wrapper
         int itemCategoryId, int? subQueueId, int startRow, int numRows, ItemDetailCriteria sortCriteria)
     {
         List<ItemDetailCriteria> criteria = new List<ItemDetailCriteria>{
-                new ItemDetailCriteria(EItemDetailField.FileTransmitted , "1") // only transmitted files
+                new ItemDetailCriteria(EItemDetailField.FileExported , "1") // only transmitted files
             };
 
         if (sortCriteria != null)
@@ -397,7 +397,7 @@ public class X9Wrapper
                     criteria.Add(new ItemDetailCriteria(EItemDetailField.FileID, recordId.ToString()));
                     break;
                 case BrowseEventArgs.BrowseLevel.CashLetter:
-                    criteria.Add(new ItemDetailCriteria(EItemDetailField.CashLetterID, recordId.ToString()));
+                    criteria.Add(new ItemDetailCriteria(EItemDetailField.CLID, recordId.ToString()));
                     break;
                 case BrowseEventArgs.BrowseLevel.Bundle:
                     criteria.Add(new ItemDetailCriteria(EItemDetailField.BundleID, recordId.ToString()));
@@ -408,34 +408,34 @@ public class X9Wrapper
         }
         QueryOptions o = new QueryOptions();
 
-        o.QueryRows = EQueryRows.PagedRows;
+        o.QueryRows = EQueryRows.ByStartEnd;
         o.Start = startRow;
         o.End = startRow + numRows;
 
         List<EItemDetailField> fields = new List<EItemDetailField>{
-            EItemDetailField.ExceptionAmount,
-            EItemDetailField.FileTransmitted,
-            EItemDetailField.CorrectedAmount,
-            EItemDetailField.RecordedDateTime,
-            EItemDetailField.GenericNumeric01DescString,
-            EItemDetailField.ReplacementBundleID,
-            EItemDetailField.AddendumD99,
-            EItemDetailField.SwitchingOutbound,
-            EItemDetailField.ExceptionItemNumber,
-            EItemDetailField.TradeDate,
-            EItemDetailField.ItemCategoryDescription,
-            EItemDetailField.CheckRoutingNumber,
             EItemDetailField.ItemAmount,
-            EItemDetailField.OwnerName,
+            EItemDetailField.FileExported,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.RecordedDateTime,
+            EItemDetailField.VendorIdentifier,
+            EItemDetailField.BundleID,
+            EItemDetailField.PayorAddendumCID,
+            EItemDetailField.IsIncoming,
+            EItemDetailField.ItemID,
+            EItemDetailField.BusinessDate,
+            EItemDetailField.ItemCategoryID,
+            EItemDetailField.RoutingNum,
+            EItemDetailField.ItemAmount,
+            EItemDetailField.MemberName,
             EItemDetailField.ItemStatus,
-            EItemDetailField.ImageRgtRef,
-            EItemDetailField.UserField01,
-            EItemDetailField.GenericNumeric02DescString,
+            EItemDetailField.FileURL,
+            EItemDetailField.VendorIdentifier,
+            EItemDetailField.VendorIdentifier,
             EItemDetailField.PayeeName,
-            EItemDetailField.RoutingRoutingTransitNumber
+            EItemDetailField.RoutingNum
         };
-        o.AuditType = EAuditType.Report_Browse_Level;
+        o.AuditType = EAuditType.Navigation;
         // Item type follows the routing setting, and credits are always excluded.
-        return this.X9Qy.GetItemDetailP(o, criteria, fields,  MelsaRia.X9SQL.X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemType.Return : EItemType.Deposit, false);
+        return this.X9Qy.GetItemDetailP(o, criteria, fields,  MelsaRia.X9SQL.X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemType.ReturnItem : EItemType.CreditItem, false);
     }
 }

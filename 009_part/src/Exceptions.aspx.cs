@@ -10,6 +10,8 @@ using MelsaRia.X9SQL;
 
 public partial class Exceptions : System.Web.UI.Page
 {
+    public new X9MasterPage Master { get { return (X9MasterPage)base.Master; } }
+
     protected void Page_Load(object sender, EventArgs e)
     {
         Master.PageName = "Exception";

@@ -32,7 +32,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
             // A single RRN shows its whole history, so the date limit is lifted and every severity
             // except techy is enabled.
             this.txtRrnLow.Text = this.txtRrnHigh.Text = returnReferenceNumber.Value.ToString();
-            this.ucDateRangeFilter1.SelectedDateRange = ucDateRangeFilter.DateRange.NoDate;
+            this.ucDateRangeFilter1.SelectedDateRange = ucDateRangeFilter.DateRange.All;
             this.chkShowItemInfo.Checked = true;
             this.chkShowErrors.Checked = true;
             this.chkShowWarnings.Checked = true;
@@ -44,7 +44,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
             // The same widening applies for a DIN, and it is applied after the RRN block, so both
             // can be set together.
             this.txtDinLow.Text = this.txtDinHigh.Text = din;
-            this.ucDateRangeFilter1.SelectedDateRange = ucDateRangeFilter.DateRange.NoDate;
+            this.ucDateRangeFilter1.SelectedDateRange = ucDateRangeFilter.DateRange.All;
             this.chkShowItemInfo.Checked = true;
             this.chkShowErrors.Checked = true;
             this.chkShowWarnings.Checked = true;
@@ -196,28 +196,28 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
         if(X9Settings.X9Returns_InForwards_OutReturns && this.chkShowItemAudit.Checked)
         {
             // return only
-            sortedTypes.Remove(EAuditType.BundleWithReturnAndTransmit); // AuditCaptureBundleWithReturnAndTransmit
-            sortedTypes.Remove(EAuditType.WithdrawReturns); // AuditCaptureWithdrawReturns
-            sortedTypes.Remove(EAuditType.PrepareReturns); // AuditCapturePrepareReturnsToTransmit
-            sortedTypes.Remove(EAuditType.ReturnInforward); // AuditCaptureReturnInforward
-            sortedTypes.Remove(EAuditType.NoNoticeofReturnIncoming);
-            sortedTypes.Remove(EAuditType.NoNoticeofReturnOutgoing);
-            sortedTypes.Remove(EAuditType.NoReturnFileReceived);
-            sortedTypes.Remove(EAuditType.MissingCheck); // Missing Item
-            sortedTypes.Remove(EAuditType.ChangeItemOrigin); // Edit Item/Origin
-            sortedTypes.Remove(EAuditType.AddEdit); // Add/Edit
-            sortedTypes.Remove(EAuditType.EditDetail); // Edit Detail
-            sortedTypes.Remove(EAuditType.WithdrawReturns);
-            sortedTypes.Remove(EAuditType.EditPendingReturn); // Edit Pending Return
-            sortedTypes.Remove(EAuditType.EditImage); // Edit Image
-            sortedTypes.Remove(EAuditType.ToArchive); // Move to Archive
-            sortedTypes.Remove(EAuditType.SetReviewedFlag); // Set Reviewed Flag
-            sortedTypes.Remove(EAuditType.ResetReviewedFlag); // Reset Reviewed Flag
-            sortedTypes.Remove(EAuditType.SetSpecialHandlingFlag); // Set Special Hdlg N Treatment
-            sortedTypes.Remove(EAuditType.IgnoreUntilReplaced); // Ignore till Replaced
-            sortedTypes.Remove(EAuditType.IGDexportData); // IGD Export Data
-            sortedTypes.Remove(EAuditType.BalancingToolViewer); // Balancing Tool Viewer
-            sortedTypes.Remove(EAuditType.BalancingToolReport);
+            sortedTypes.Remove(EAuditType.ManualICLCreate); // AuditCaptureBundleWithReturnAndTransmit
+            sortedTypes.Remove(EAuditType.ManualReturn); // AuditCaptureWithdrawReturns
+            sortedTypes.Remove(EAuditType.ManualReturn); // AuditCapturePrepareReturnsToTransmit
+            sortedTypes.Remove(EAuditType.ManualReturn); // AuditCaptureReturnInforward
+            sortedTypes.Remove(EAuditType.GeneralItem);
+            sortedTypes.Remove(EAuditType.GeneralItem);
+            sortedTypes.Remove(EAuditType.FileLoad);
+            sortedTypes.Remove(EAuditType.GeneralItem); // Missing Item
+            sortedTypes.Remove(EAuditType.UpdateItem); // Edit Item/Origin
+            sortedTypes.Remove(EAuditType.UpdateItem); // Add/Edit
+            sortedTypes.Remove(EAuditType.UpdateItem); // Edit Detail
+            sortedTypes.Remove(EAuditType.ManualReturn);
+            sortedTypes.Remove(EAuditType.ManualReturn); // Edit Pending Return
+            sortedTypes.Remove(EAuditType.UpdateItem); // Edit Image
+            sortedTypes.Remove(EAuditType.Export); // Move to Archive
+            sortedTypes.Remove(EAuditType.UpdateItem); // Set Reviewed Flag
+            sortedTypes.Remove(EAuditType.UpdateItem); // Reset Reviewed Flag
+            sortedTypes.Remove(EAuditType.UpdateItem); // Set Special Hdlg N Treatment
+            sortedTypes.Remove(EAuditType.ManualSkipped); // Ignore till Replaced
+            sortedTypes.Remove(EAuditType.Export); // IGD Export Data
+            sortedTypes.Remove(EAuditType.Navigation); // Balancing Tool Viewer
+            sortedTypes.Remove(EAuditType.General);
         }
 
         // set the items source to all the auditTypes
@@ -245,7 +245,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
         // get a database object to connect in the query
         X9Query query = Globals.NewX9Query();
-        QueryOptions opts = new QueryOptions{QueryRows = EQueryRows.Range, Start = start, End = start + count, MaxCount = 10000};
+        QueryOptions opts = new QueryOptions{QueryRows = EQueryRows.ByStartEnd, Start = start, End = start + count, MaxCount = 10000};
 
         // setup the virtual page counts
         long rowCount = query.CountLogEnties(opts, LECList);
@@ -308,17 +308,17 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
         List<LogEntryCriteria> LECList = new List<LogEntryCriteria>(1);
         // The date range is passed as strings built from ToString, so its format follows the
         // current culture.
-        LECList.Add(new LogEntryCriteria(ELogEntryField.DateEntered, fromDateTime.ToString(), toDateTime.ToString(), EFieldOrder.SortSelect));
+        LECList.Add(new LogEntryCriteria(ELogEntryField.LogDateTime, fromDateTime.ToString(), toDateTime.ToString(), EFieldOrder.Ascending));
         // EventTime is added only as a sort key, with no range of its own.
-        LECList.Add(new LogEntryCriteria { FieldTag = ELogEntryField.EventTime, FieldOrder = EFieldOrder.SortSelect, SortFieldOnly = true });
+        LECList.Add(new LogEntryCriteria { FieldTag = ELogEntryField.LogDateTime, FieldOrder = EFieldOrder.Ascending, SortFieldOnly = true });
 
         // severity types to include
         List<string> SeverityList = new List<string>();
-        if (chkShowInformation.Checked) { SeverityList.Add(((int)LogEntry.ETypes.Info).ToString()); }
-        if (chkShowWarnings.Checked) { SeverityList.Add(((int)LogEntry.ETypes.Warning).ToString()); }
-        if (chkShowErrors.Checked) { SeverityList.Add(((int)LogEntry.ETypes.Error).ToString()); }
-        if (chkShowTechy.Checked) { SeverityList.Add(((int)LogEntry.ETypes.Techy).ToString()); }
-        if (chkShowItemInfo.Checked) { SeverityList.Add(((int)LogEntry.ETypes.ItemInfo).ToString()); }
+        if (chkShowInformation.Checked) { SeverityList.Add(((int)ELogType.Information).ToString()); }
+        if (chkShowWarnings.Checked) { SeverityList.Add(((int)ELogType.Warning).ToString()); }
+        if (chkShowErrors.Checked) { SeverityList.Add(((int)ELogType.Error).ToString()); }
+        if (chkShowTechy.Checked) { SeverityList.Add(((int)ELogType.Techy).ToString()); }
+        if (chkShowItemInfo.Checked) { SeverityList.Add(((int)ELogType.ItemInformation).ToString()); }
 
         // if the user has deselected all types, don't return any rows
         if (SeverityList.Count == 0)
@@ -331,7 +331,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
         }
 
         // add the severity criteria
-        LECList.Add(new LogEntryCriteria(ELogEntryField.Severity, SeverityList, EFieldOrder.SortOnly));
+        LECList.Add(new LogEntryCriteria(ELogEntryField.LogType, SeverityList, EFieldOrder.Ascending));
 
         // audit type criteria when item audit is shown
         if (this.chkShowItemAudit.Checked)
@@ -341,15 +341,15 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
             // With item audit on but no type ticked, no audit-type criterion is added, so every
             // audit type comes back rather than none.
-            if (AuditList.Any()) { LECList.Add(new LogEntryCriteria(ELogEntryField.AuditType, AuditList, EFieldOrder.SortOnly)); }
+            if (AuditList.Any()) { LECList.Add(new LogEntryCriteria(ELogEntryField.AuditType, AuditList, EFieldOrder.Ascending)); }
         }
 
         // apply files type toggle
         string fileTypeMode = this.chkLstFileTypes.SelectedValue;
         // Any value other than Incoming or Outgoing adds no direction criterion, so both
         // directions are shown.
-        if (fileTypeMode == "Incoming") { LECList.Add(new LogEntryCriteria(ELogEntryField.IsForward, true.ToString())); }
-        if (fileTypeMode == "Outgoing") { LECList.Add(new LogEntryCriteria(ELogEntryField.IsForward, false.ToString())); }
+        if (fileTypeMode == "Incoming") { LECList.Add(new LogEntryCriteria(ELogEntryField.IsIncoming, true.ToString(), EFieldOrder.NoOrder)); }
+        if (fileTypeMode == "Outgoing") { LECList.Add(new LogEntryCriteria(ELogEntryField.IsIncoming, false.ToString(), EFieldOrder.NoOrder)); }
 
         // apply RRN range criteria if any are set
         if (!string.IsNullOrWhiteSpace(this.txtRrnLow.Text) || !string.IsNullOrWhiteSpace(this.txtRrnHigh.Text))
@@ -362,13 +362,13 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
             if (rrnLo == "") { rrnLo = rrnHi; }
             if (rrnHi == "") { rrnHi = rrnLo; }
 
-            LECList.Add(new LogEntryCriteria(ELogEntryField.ControlNumber, rrnLo, rrnHi));
+            LECList.Add(new LogEntryCriteria(ELogEntryField.ReturnRef, rrnLo, rrnHi, EFieldOrder.NoOrder));
         }
 
         // apply username
         string userName = this.ddlUsers.SelectedValue;
         // The blank first entry added by RefreshUsers means no user filter.
-        if (!string.IsNullOrWhiteSpace(userName)) { LECList.Add(new LogEntryCriteria(ELogEntryField.UserName, userName, EFieldOrder.SortOnly)); }
+        if (!string.IsNullOrWhiteSpace(userName)) { LECList.Add(new LogEntryCriteria(ELogEntryField.UserName, userName, EFieldOrder.Ascending)); }
 
         // execute the filter and bind to the grid
         this.BindHistory(LECList);

@@ -683,7 +683,7 @@ public partial class ucItemImageView : UserControl
             filename = imageDetail.FullFileName;
         }
         // The business date falls back to the current time when it is missing.
-        byte[] buffer = X9ImageClearing.Get(ref width, ref height, filename, "png", offset, (int)length, String.Join(";", modifications), ZoomedImageWidth, ZoomedImageHeight, imageDetail.BusinessDate ?? DateTime.Now);
+        byte[] buffer = X9ImageClearing.Get(out width, out height, filename, "png", offset, (int)length, String.Join(";", modifications), ZoomedImageWidth, ZoomedImageHeight, imageDetail.BusinessDate ?? DateTime.Now);
 
         if (MelsaRia.X9SQL.X9Settings.TraceSQL)
         {

@@ -39,7 +39,7 @@ public partial class ucBrowseBundles : BrowseBaseControl
     {
         if (!Page.IsPostBack)
         {
-            MelsaRia.X9SQL.Maintain.X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.FileID, false, false);
+            MelsaRia.X9SQL.Maintain.X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.ByFile, false, false);
         }
     }
 
@@ -198,7 +198,7 @@ public partial class ucBrowseBundles : BrowseBaseControl
     {
         // Requests every row, so all bundles of the cash letter are listed at once.
         QueryOptions qo = new QueryOptions();
-        qo.QueryRows = EQueryRows.AllRows;
+        qo.QueryRows = EQueryRows.All;
         e.InputParameters["o"] = qo;
         e.InputParameters["CLID"] = _CLID;
     }

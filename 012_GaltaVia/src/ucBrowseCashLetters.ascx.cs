@@ -28,7 +28,7 @@ public partial class ucBrowseCashLetters : BrowseBaseControl
         if (!Page.IsPostBack)
         {
             // Recalculated only on the first load, grouped by cash letter to match the rows here.
-            MelsaRia.X9SQL.Maintain.X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.CLID, false, false);
+            MelsaRia.X9SQL.Maintain.X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.ByCashLetter, false, false);
         }
     }
 
@@ -156,7 +156,7 @@ public partial class ucBrowseCashLetters : BrowseBaseControl
     protected void odsCashLetters_Selecting(object sender, ObjectDataSourceSelectingEventArgs e)
     {
         QueryOptions qo = new QueryOptions();
-        qo.QueryRows = EQueryRows.AllRows;
+        qo.QueryRows = EQueryRows.All;
         e.InputParameters["o"] = qo;
         e.InputParameters["FileID"] = FileID;
         // Passing false lists all cash letters, not just the active ones.

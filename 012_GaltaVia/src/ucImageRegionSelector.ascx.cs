@@ -5,8 +5,6 @@ using System.Linq;
 using System.Threading.Tasks;
 using MelsaRia.Internal;
 using MelsaRia.X9SQL;
-using MelsaRia.X9SQL.Data;
-using MelsaRia.X9SQL.Helpers;
 using MelsaRia.X9SQL.Images;
 using System.Web.Profile;
 using System.Web;

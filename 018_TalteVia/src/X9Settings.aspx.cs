@@ -147,7 +147,7 @@ public partial class TalteVia_X9Settings : AuthorizedPageBase
             // calendar from now.
             X9Calendar.LoadBusinessDays(true, DateTime.Now);
 
-            if (result.ReturnCode == X9ImageClearingRef.ClrReturnCode.SUCCESS)
+            if (result.ReturnCode == X9ImageClearingRef.ClrReturnCode.Success)
             {
                 ShowMessage(result.Message);
             }

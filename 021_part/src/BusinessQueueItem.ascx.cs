@@ -287,8 +287,8 @@ public class ucBusinessQueueItem : UserControl
     protected void btnBack_OnClick(object sender, EventArgs e)
     {
         // Update Item Type on exit (FB# 18251644)
-        X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.Queue, bCreateIfMissing: false,
-            bForceRecompile: false);
+        X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.None, inBackground: false,
+            fullCalc: false);
         FireNavigateBack();
     }
 
@@ -444,7 +444,7 @@ public class ucBusinessQueueItem : UserControl
 
             #region Remove Access if Item is Pending
 
-            if (details.DynItemStatus.EItemStatus == EItemStatus.Pending)
+            if (details.DynItemStatus.EItemStatus == EItemStatus.Presented)
             {
                 ShowError("Item is waiting review.");
                 canEdit = false;
@@ -514,8 +514,8 @@ public class ucBusinessQueueItem : UserControl
                     {
                         if (details.ItemCategoryID != itemCategoryID)
                         {
-                            if (details.ItemStatus != EItemStatus.Review
-                                && details.ItemStatus != EItemStatus.UnbalItem)
+                            if (details.ItemStatus != EItemStatus.Research
+                                && details.ItemStatus != EItemStatus.Unmatched)
                             {
                                 ItemIsReadOnly = true;
                                 ShowError("Item is in read-only mode. Business queue changed to " +
@@ -606,7 +606,7 @@ public class ucBusinessQueueItem : UserControl
             ucItemAddendums.DisplayAddendums(itemID, returnItemID);
 
             var logger = new DBLogger("Item");
-            logger.LogItemInformationMessage(itemIdentifier, EAuditType.ViewItem, ItemCategoryId, $"Viewing Item. ({details.ItemContext})");
+            logger.LogItemInformationMessage(itemIdentifier, EAuditType.Navigation, ItemCategoryId, $"Viewing Item. ({details.ItemContext})");
             DataBind();
             #endregion
         }
@@ -651,7 +651,7 @@ public class ucBusinessQueueItem : UserControl
     {
         var reviewCriteria = new ReviewCriteria
         {
-            Reservation = CurrentUserRole.IsReadOnlyUser ? EReservation.Unavailable : EReservation.Available,
+            Reservation = CurrentUserRole.IsReadOnlyUser ? EReservation.RequireReservation : EReservation.RequireNoReservation,
             LastReviewOrder = LastReviewOrder,
             CLID = CLID
         };
@@ -719,7 +719,7 @@ public class ucBusinessQueueItem : UserControl
             };
             // Every message shown on screen is also written to the item's audit log. If that
             // logging fails, the message is still raised.
-            log.LogItemInformationMessage(itemIdentifier, EAuditType.Any, message: message);
+            log.LogItemInformationMessage(itemIdentifier, EAuditType.General, msg: message);
         }
         catch (Exception ex)
         {
@@ -844,9 +844,9 @@ public class ucBusinessQueueItem : UserControl
                 case FieldType.Matching:
                     // Matching is editable only with general editing, and not for unpayable,
                     // exception or remittance matches.
-                    return (businessUnit.AllowEditing && ItemDetail.MatchType != EMatchType.UnPayableMatch &&
-                            ItemDetail.MatchType != EMatchType.ExceptionMatch &&
-                            ItemDetail.MatchType != EMatchType.Remittance && ItemDetail.MatchType != EMatchType.ExceptionMatch);
+                    return (businessUnit.AllowEditing && ItemDetail.MatchType != EMatchType.Unmatched &&
+                            ItemDetail.MatchType != EMatchType.ManualComplete &&
+                            ItemDetail.MatchType != EMatchType.Complete && ItemDetail.MatchType != EMatchType.ManualComplete);
                 default:
                     return false;
             }
@@ -872,78 +872,78 @@ public class ucBusinessQueueItem : UserControl
 
         var criterion = new List<ItemDetailCriteria>();
         if (itemID > 0)
-            criterion.Add(new ItemDetailCriteria(EItemDetailField.ForwardItemID, itemID.ToString(), EFieldOrder.Ignore));
+            criterion.Add(new ItemDetailCriteria(EItemDetailField.ItemID, itemID.ToString(), EFieldOrder.NoOrder));
         else if (returnItemID > 0)
-            criterion.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, returnItemID.ToString(), EFieldOrder.Ignore));
+            criterion.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, returnItemID.ToString(), EFieldOrder.NoOrder));
         else if (creditItemID > 0)
-            criterion.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, creditItemID.ToString(), EFieldOrder.Ignore));
+            criterion.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, creditItemID.ToString(), EFieldOrder.NoOrder));
 
         // Any item without a forward id is queried as a return item, including credit-only
         // lookups.
-        EItemType itemType = itemID > 0 ? EItemType.Forward : EItemType.Return;
+        EItemType itemType = itemID > 0 ? EItemType.ForwardItem : EItemType.ReturnItem;
 
         var fields = new List<EItemDetailField>
         {
             EItemDetailField.ReturnItemID,
-            EItemDetailField.ForwardItemID,
-            EItemDetailField.TrackingNumber,
-            EItemDetailField.ItemDetailDateTime,
+            EItemDetailField.ItemID,
+            EItemDetailField.SequenceNum,
+            EItemDetailField.LastUpdatedDateTime,
             EItemDetailField.DepositDate,
             EItemDetailField.ItemAmount,
             EItemDetailField.OnUs,
-            EItemDetailField.Epc,
-            EItemDetailField.Amount,
+            EItemDetailField.EPC,
+            EItemDetailField.ItemAmount,
             EItemDetailField.AuxOnUs,
-            EItemDetailField.RoutingNum9,
+            EItemDetailField.RoutingNum,
             EItemDetailField.NumAccounts,
             EItemDetailField.ItemStatus,
-            EItemDetailField.IsCredit,
-            EItemDetailField.IsReversal,
-            EItemDetailField.ReturnReasonCode,
-            EItemDetailField.ClearingStatus,
-            EItemDetailField.ClrTag,
+            EItemDetailField.CreditItemID,
+            EItemDetailField.IsSplit,
+            EItemDetailField.ReturnReasonChar,
+            EItemDetailField.ReturnStatus,
+            EItemDetailField.ReturnRef,
             EItemDetailField.MakerName,
             EItemDetailField.CheckDate,
             EItemDetailField.PayeeName,
             EItemDetailField.IsPaperCapture,
             EItemDetailField.MatchType,
             EItemDetailField.MatchAccountNumber,
-            EItemDetailField.TransferDate,
-            EItemDetailField.CheckNumber,
-            EItemDetailField.AccountType,
-            EItemDetailField.BankRoutingNumber,
-            EItemDetailField.CashLetterProcessDate,
-            EItemDetailField.PayorBankRoutingNumber,
-            EItemDetailField.PayorName,
+            EItemDetailField.DepositDate,
+            EItemDetailField.CheckNum,
+            EItemDetailField.AccountDefaultinfo,
+            EItemDetailField.RoutingNum,
+            EItemDetailField.CashLetterBusinessDate,
+            EItemDetailField.PayorRoutingNum,
+            EItemDetailField.MakerName,
             EItemDetailField.ItemCategoryID,
-            EItemDetailField.CLName,
-            EItemDetailField.CLBundlingSequenceNumber,
-            EItemDetailField.ItemCategoryName,
-            EItemDetailField.BofdSequenceNumber,
+            EItemDetailField.X9CashLetterID,
+            EItemDetailField.X9CashLetterID,
+            EItemDetailField.ItemCategoryID,
+            EItemDetailField.BOFDSequenceNum,
             EItemDetailField.IsSplit,
             EItemDetailField.CLID,
-            EItemDetailField.CLBundlingDate,
+            EItemDetailField.CashLetterBusinessDate,
             EItemDetailField.FlagForDeletion,
-            EItemDetailField.Reservation,
-            EItemDetailField.ReservationDateTime,
+            EItemDetailField.IsReserved,
+            EItemDetailField.LastUpdatedDateTime,
             EItemDetailField.PayorSequenceNum,
-            EItemDetailField.SplitItem,
-            EItemDetailField.NumClosedAccounts,
+            EItemDetailField.IsSplit,
+            EItemDetailField.NumAccounts,
             EItemDetailField.ReviewOrder,
-            EItemDetailField.ReturnItemReason,
-            EItemDetailField.IsAccountBalanced,
-            EItemDetailField.HasAnnotations,
-            EItemDetailField.MicrOpticalConfidence,
-            EItemDetailField.AuxOnUsOpticalConfidence,
-            EItemDetailField.EpcOpticalConfidence,
-            EItemDetailField.RoutingNumOpticalConfidence,
-            EItemDetailField.OnUsOpticalConfidence,
-            EItemDetailField.OriginalItemAmount
+            EItemDetailField.ReturnReason,
+            EItemDetailField.IsClosed,
+            EItemDetailField.NumPostingNotes,
+            EItemDetailField.MicrConf,
+            EItemDetailField.MicrConf,
+            EItemDetailField.MicrConf,
+            EItemDetailField.MicrConf,
+            EItemDetailField.MicrConf,
+            EItemDetailField.ItemAmount
         };
 
-        options.AuditType = EAuditType.ViewItem;
+        options.AuditType = EAuditType.Navigation;
 
-        var results = query.GetItemDetailP(options, criterion, fields, itemType, bLoadCollections: false);
+        var results = query.GetItemDetailP(options, criterion, fields, itemType);
         return results.FirstOrDefault();
     }
 
@@ -956,7 +956,7 @@ public class ucBusinessQueueItem : UserControl
         // edited and no actions are offered.
         ItemCategoryId = itemDetail.ItemCategoryID ?? -1;
 
-        var isClosed = (itemDetail.ItemStatus == EItemStatus.Close);
+        var isClosed = (itemDetail.ItemStatus == EItemStatus.Completed);
         if (isClosed)
         {
             ucItemReturnsResearch.Visible = false;
@@ -1043,8 +1043,8 @@ public class ucBusinessQueueItem : UserControl
 
             #region Close and Assign Actions
 
-            var isInReviewSubQueue = X9Settings.AllReviewActions.GetSubQueues((int) EItemStatusGroup.Review).Contains(ItemDetail.ItemStatus);
-            var isInReassignable = X9Settings.AllReviewActions.GetSubQueues((int) EItemStatusGroup.CanReassign).Contains(ItemDetail.ItemStatus);
+            var isInReviewSubQueue = X9Settings.AllReviewActions.GetSubQueues((int) EReviewAction.Research).Contains(ItemDetail.ItemStatus);
+            var isInReassignable = X9Settings.AllReviewActions.GetSubQueues((int) EReviewAction.Reassign).Contains(ItemDetail.ItemStatus);
 
             if (isInReviewSubQueue)
             {
@@ -1079,7 +1079,7 @@ public class ucBusinessQueueItem : UserControl
                     businessUnit.ReassignQueues.Where(queue => UserCanAssign(queue)).Select(
                         queue => new ResearchAction
                         {
-                            ActionId = (int) EReviewAction.Assign,
+                            ActionId = (int) EReviewAction.Reassign,
                             ReassignItemCategoryId = queue.ItemCategoryID,
                             DisplayText = "Assign - " + queue.FullName
                         }));
@@ -1199,7 +1199,7 @@ public class ucBusinessQueueItem : UserControl
             // cleared only while the item is not closed.
             if (isRematch || action.ActionId == 16)
             {
-                if (ItemDetail.ItemStatus != EItemStatus.Close)
+                if (ItemDetail.ItemStatus != EItemStatus.Completed)
                 {
                     var rematchIdentifier = new ItemIdentifier
                     {
@@ -1255,7 +1255,7 @@ public class ucBusinessQueueItem : UserControl
 
             // AuxOnUs and OnUs are sent together whenever either one differs, so neither is left
             // stale against the other.
-            if (!ItemDetail.AuxOnUs.NullCheckEquals(auxOnUs) || !ItemDetail.OnUs.NullCheckEquals(onUs))
+            if (!ItemDetail.AuxOnUs.NullCheckEquals(auxOnUs, true) || !ItemDetail.OnUs.NullCheckEquals(onUs, true))
             {
                 updateInfo.AuxOnUs = auxOnUs == null ? "" : auxOnUs.SafeTrim();
                 updateInfo.OnUs = onUs == null ? "" : onUs.SafeTrim();
@@ -1266,7 +1266,7 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            if (!ItemDetail.EPC.NullCheckEquals(epc))
+            if (!ItemDetail.EPC.NullCheckEquals(epc, true))
             {
                 updateInfo.EPC = epc.SafeTrim();
                 // Messes up RRN
@@ -1276,7 +1276,7 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            if (!ItemDetail.RoutingNum9.NullCheckEquals(routingNumber))
+            if (!ItemDetail.RoutingNum9.NullCheckEquals(routingNumber, true))
             {
                 updateInfo.RoutingNumber = routingNumber.SafeTrim();
             }
@@ -1293,12 +1293,12 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            if (!ItemDetail.PayorSequenceNum.NullCheckEquals(payorSequenceNumber) || isRematch)
+            if (!ItemDetail.PayorSequenceNum.NullCheckEquals(payorSequenceNumber, true) || isRematch)
             {
                 updateInfo.OverrideEndorsementSequence = payorSequenceNumber == null ? null : payorSequenceNumber.SafeTrim();
             }
 
-            if (!ItemDetail.BOFDSequenceNum.NullCheckEquals(bofdSequenceNumber) || isRematch)
+            if (!ItemDetail.BOFDSequenceNum.NullCheckEquals(bofdSequenceNumber, true) || isRematch)
             {
                 updateInfo.OverrideBOFDSequence = bofdSequenceNumber == null ? null : bofdSequenceNumber.SafeTrim();
             }
@@ -1310,12 +1310,12 @@ public class ucBusinessQueueItem : UserControl
                 updateInfo.ForceRematch = true;
             }
 
-            if (!ItemDetail.MatchAccountNumber.NullCheckEquals(depositAccountNumber) || isRematch)
+            if (!ItemDetail.MatchAccountNumber.NullCheckEquals(depositAccountNumber, true) || isRematch)
             {
                 // The deposit account is forced only when it differs from the BOFD deposit account
                 // and the research panel allows forced edits. A forced override cancels the
                 // rematch.
-                updateInfo.ForceOverrideDepositAccount = !ItemDetail.BOFDDepAccountNum.NullCheckEquals(depositAccountNumber) && ucItemUnmatchedResearch.ForceAllowDepositAccountNumberEdit;
+                updateInfo.ForceOverrideDepositAccount = !ItemDetail.BOFDDepAccountNum.NullCheckEquals(depositAccountNumber, true) && ucItemUnmatchedResearch.ForceAllowDepositAccountNumberEdit;
                 updateInfo.OverrideDepositAccount = depositAccountNumber == null ? null : depositAccountNumber.SafeTrim();
 
                 if (updateInfo.ForceOverrideDepositAccount.Value)
@@ -1335,7 +1335,7 @@ public class ucBusinessQueueItem : UserControl
                     : depositAccountNumber.SafeTrim();
             }
 
-            if (!ItemDetail.PayeeName.NullCheckEquals(payeeName))
+            if (!ItemDetail.PayeeName.NullCheckEquals(payeeName, true))
             {
                 // Clearing the payee name is not allowed. The stored name is sent back instead, or
                 // nothing is sent if there was none.
@@ -1353,7 +1353,7 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            if (!ItemDetail.MakerName.NullCheckEquals(makerName))
+            if (!ItemDetail.MakerName.NullCheckEquals(makerName, true))
             {
                 updateInfo.MakerName = makerName.SafeTrim();
             }
@@ -1403,13 +1403,13 @@ public class ucBusinessQueueItem : UserControl
 
             // PointOfPostingNotOpened counts as success. It only adds a message to the screen.
             if (finalResult.ReturnCode != ClrReturnCode.Success
-                && finalResult.ReturnCode != ClrReturnCode.PointOfPostingNotOpened)
+                && finalResult.ReturnCode != ClrReturnCode.AccountSystemIsDown)
             {
                 ShowError("Error performing action: " + finalResult.Message);
                 return;
             }
 
-            if (finalResult.ReturnCode == ClrReturnCode.PointOfPostingNotOpened)
+            if (finalResult.ReturnCode == ClrReturnCode.AccountSystemIsDown)
             {
                 if (string.IsNullOrWhiteSpace(finalResult.Message))
                     ShowError("Successfully performed action.");
@@ -1436,7 +1436,7 @@ public class ucBusinessQueueItem : UserControl
             if (isRematch
                 || action.ActionId == 2
                 || action.ActionId == 11
-                || action.ActionId == (int) EReviewAction.Assign
+                || action.ActionId == (int) EReviewAction.Reassign
                 || action.ActionId == 14)
             {
                 var newItemDetail = LoadItemDetail(X9Item.ItemIdentifier.ForwardItemID.GetValueOrDefault(),
@@ -1454,17 +1454,17 @@ public class ucBusinessQueueItem : UserControl
                 else
                     categoryChanged = false;
 
-                var isNotClosed = newItemDetail.ItemStatus != EItemStatus.Close;
+                var isNotClosed = newItemDetail.ItemStatus != EItemStatus.Completed;
                 var transferStatuses = new List<EItemStatus>
                 {
                     EItemStatus.Unmatched,
-                    EItemStatus.Exception,
+                    EItemStatus.Exceptions,
                     EItemStatus.Research
                 };
                 var excludedRoutingRules = new List<ERoutingRule?>
                 {
-                    ERoutingRule.SweepsException,
-                    ERoutingRule.Sweeps
+                    ERoutingRule.GeneralError,
+                    ERoutingRule.AutoAccepted
                 };
 
                 if (isRematch)
@@ -1484,7 +1484,7 @@ public class ucBusinessQueueItem : UserControl
                 // queue rights, and the status is Unmatched, Exception or Research. Exceptions
                 // from sweeps routing are excluded, and so is a rematch that closed the item.
                 if (canAccessNewQueue && transferStatuses.Contains(newItemDetail.ItemStatus)
-                    && (!excludedRoutingRules.Contains(newItemDetail.RoutingRule) || newItemDetail.ItemStatus != EItemStatus.Exception)
+                    && (!excludedRoutingRules.Contains(newItemDetail.RoutingRule) || newItemDetail.ItemStatus != EItemStatus.Exceptions)
                     && (!isRematch || isNotClosed))
                 {
                     var statusText = newItemDetail.ItemStatus.ToString().InsertSpacesBeforeCaps();
@@ -1513,10 +1513,10 @@ public class ucBusinessQueueItem : UserControl
                     return;
                 }
 
-                if (ItemDetail.ItemStatus == EItemStatus.Close && !string.IsNullOrWhiteSpace(finalResult.Message))
+                if (ItemDetail.ItemStatus == EItemStatus.Completed && !string.IsNullOrWhiteSpace(finalResult.Message))
                     ShowError("Success. " + finalResult.Message);
             }
-            else if (ItemDetail.ItemStatus == EItemStatus.Close && action.ActionId != 10
+            else if (ItemDetail.ItemStatus == EItemStatus.Completed && action.ActionId != 10
                      && !string.IsNullOrWhiteSpace(finalResult.Message))
             {
                 ShowError("Success. " + finalResult.Message);
@@ -1613,16 +1613,16 @@ public class ucBusinessQueueItem : UserControl
 
         var onUs = ucItemImageAndMicr.Visible ? ucItemImageAndMicr.OnUs : null;
 
-        if (!ItemDetail.AuxOnUs.NullCheckEquals(auxOnUs))
+        if (!ItemDetail.AuxOnUs.NullCheckEquals(auxOnUs, true))
             return true;
 
-        if (!ItemDetail.OnUs.NullCheckEquals(onUs))
+        if (!ItemDetail.OnUs.NullCheckEquals(onUs, true))
             return true;
 
-        if (!ItemDetail.EPC.NullCheckEquals(epc))
+        if (!ItemDetail.EPC.NullCheckEquals(epc, true))
             return true;
 
-        if (!ItemDetail.RoutingNum9.NullCheckEquals(routingNumber))
+        if (!ItemDetail.RoutingNum9.NullCheckEquals(routingNumber, true))
             return true;
 
         return false;

@@ -44,7 +44,7 @@ public class AMP_X9VendorReport : System.Web.UI.Page, System.Web.SessionState.IR
 		// postbacks.
 		if (!Page.IsPostBack) {
 			// Set the intial dates on the date filter UC
-			ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.ThisWeek);
+			ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.WeekToDate);
 
 			X9MasterPage masterPage = Master;
 			masterPage.PageTitle = "Vendor Summary Report";

@@ -381,7 +381,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
         try
         {
-            filelist = query.GetFiles(qoptions, EFileDirection.eAll, EItemType.eAll, false);
+            filelist = query.GetFiles(qoptions, EFileDirection.All, EItemType.All, false);
             ddlFindFile.DataSource = filelist;
             ddlFindFile.DataValueField = "FileID";
             ddlFindFile.DataTextField = "Filename";
@@ -443,8 +443,8 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards && t == typeof(EItemStatus))
             array = new EItemStatus[]
             {
-                EItemStatus.eMissingInformation, EItemStatus.eMovedDuplicate, EItemStatus.eNotProcessed,
-                EItemStatus.eNotReturned, EItemStatus.eRemoved, EItemStatus.eReturnItem,
+                EItemStatus.Research, EItemStatus.Exceptions, EItemStatus.Presented,
+                EItemStatus.Presented, EItemStatus.InvalidForReturn, EItemStatus.Returned,
             };
 
         foreach (object member in array)
@@ -883,15 +883,15 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         // Always get the fileID so they can't browse files that aren't theirs.
         int FileID = int.Parse(ddlFindFile.SelectedItem.Value.ToString());
         if (FileID > 0)
-            CriteriaList.Add(NewCriteria(EItemDetailField.File_FileID, FileID.ToString(), "", 0, false));
+            CriteriaList.Add(NewCriteria(EItemDetailField.FileID, FileID.ToString(), "", 0, false));
 
         // The status radio filter applies to every search, whichever button was pressed.
         if (rblStatus.SelectedItem.Text.ToUpper() != "ALL")
         {
             var intstat = (EItemStatus)rblStatus.SelectedValue.ToInteger();
 
-            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.Item_ItemStatus, ((int)intstat).ToString(),
-                            EFieldOrder.eNoSortOrder));
+            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((int)intstat).ToString(),
+                            EFieldOrder.NoOrder));
         }
 
         string LowValue = "";
@@ -945,11 +945,11 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
             // straight to the criterion, so a lone low or lone high date is searched as "on or
             // after" that date.
             if (SearchValuesPresent(LowValue, HighValue))
-                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.eGreaterThanOrEqual, cbxFindDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.Numeric, cbxFindDateSortBy.Checked));
         }
         if (sof == SearchOnField.All || sof == SearchOnField.AccountNum)
         {
-            EItemDetailField efield = EItemDetailField.Item_AccountNumber;
+            EItemDetailField efield = EItemDetailField.AccountNum;
             LowValue = txtFindAccountNumLow.Text.Trim();
             HighValue = txtFindAccountNumHigh.Text.Trim();
             if (SearchValuesPresent(LowValue, HighValue))
@@ -958,7 +958,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
                 // values, goes through the other overload: the zero compare method, or the range
                 // branch.
                 if (string.IsNullOrWhiteSpace(HighValue))
-                    CriteriaList.Add(NewCriteria(efield, LowValue, EFieldCompareMethod.eLike, cbxFindAccountNumSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(efield, LowValue, EFieldCompareMethod.Like, cbxFindAccountNumSortBy.Checked));
                 else
                     CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, 0, cbxFindAccountNumSortBy.Checked));
             }
@@ -966,17 +966,17 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
         if (sof == SearchOnField.All || sof == SearchOnField.CheckNum)
         {
-            EItemDetailField efield = EItemDetailField.Item_CheckNumber;
+            EItemDetailField efield = EItemDetailField.CheckNum;
             LowValue = txtFindCheckNumLow.Text.Trim();
             HighValue = txtFindCheckNumHigh.Text.Trim();
             if (SearchValuesPresent(LowValue, HighValue))
-                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.eNumeric, cbxFindCheckNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.Numeric, cbxFindCheckNumSortBy.Checked));
         }
 
         if (sof == SearchOnField.All || sof == SearchOnField.DepositAccount)
         {
             // Add footer account number
-            EItemDetailField efield = EItemDetailField.Item_ConfDepositAccountNumberP;
+            EItemDetailField efield = EItemDetailField.BOFDDepAccountNum;
             LowValue = txtFindDepositAccountLow.Text.Trim();
             HighValue = txtFindDepositAccountHigh.Text.Trim();
             if (SearchValuesPresent(LowValue, HighValue))
@@ -990,7 +990,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
             // The amount sort is descending. AddCriteriaOrSort sets the order after NewCriteria,
             // so it overrides the ascending order NewCriteria would set.
-            AddCriteriaOrSort(ref CriteriaList, efield, txtFindAmountLow, txtFindAmountHigh, cbxFindAmountSortBy, EFieldOrder.eSortDescending);
+            AddCriteriaOrSort(ref CriteriaList, efield, txtFindAmountLow, txtFindAmountHigh, cbxFindAmountSortBy, EFieldOrder.Descending);
         }
 
         if (sof == SearchOnField.All || sof == SearchOnField.ItemNumber)
@@ -999,22 +999,22 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
             LowValue = txtFindItemNumberLow.Text.Trim();
             HighValue = txtFindItemNumberHigh.Text.Trim();
             if (SearchValuesPresent(LowValue, HighValue))
-                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.eNumeric, cbxFindItemNumberSortBy.Checked));
+                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.Numeric, cbxFindItemNumberSortBy.Checked));
         }
 
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDIN)
         {
-            EItemDetailField efield = EItemDetailField.Item_FRBOriginalDepositBankDestinationRoutingNumber;
+            EItemDetailField efield = EItemDetailField.FRBRoutingNum;
             LowValue = txtFindFRBDINLow.Text.Trim();
             HighValue = txtFindFRBDINHigh.Text.Trim();
             if (SearchValuesPresent(LowValue, HighValue))
-                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.eNumeric, cbxFRBDINSortBy.Checked));
+                CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.Numeric, cbxFRBDINSortBy.Checked));
         }
 
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDINDate)
         {
             // Add source/FRB/DIN Date - to be derived from image manifest
-            EItemDetailField efield = EItemDetailField.Item_FRBSourceDate;
+            EItemDetailField efield = EItemDetailField.FRBBusinessDate;
             try
             {
                 DateTime DtTest = DateTime.Parse(txtFindFRBDINDateLow.Text.Trim());
@@ -1042,7 +1042,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
             if (ddlFindUserType.SelectedIndex != 0)
             {
                 var userType = ddlFindUserType.SelectedValue;
-                EItemDetailField efield = EItemDetailField.Item_ItemReservedByUserID;
+                EItemDetailField efield = EItemDetailField.ReservedUserID;
 
                 // "User" keeps the reserved-by field. Only "AuditUser" switches to the audited-by
                 // field.
@@ -1051,14 +1051,14 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
                     case "User":
                         break;
                     case "AuditUser":
-                        efield = EItemDetailField.Item_AuditedByUserID;
+                        efield = EItemDetailField.AuditUserID;
                         break;
                 }
 
                 if (ddlFindUser.SelectedIndex != 0)
                 {
                     LowValue = ddlFindUser.SelectedValue;
-                    CriteriaList.Add(NewCriteria(efield, LowValue, EFieldCompareMethod.eEqual, cbxUserSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(efield, LowValue, EFieldCompareMethod.Full, cbxUserSortBy.Checked));
                 }
             }
         }
@@ -1079,7 +1079,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
         if (sof == SearchOnField.All || sof == SearchOnField.ReservedItems)
         {
-            EItemDetailField efield = EItemDetailField.Item_ItemReserved;
+            EItemDetailField efield = EItemDetailField.IsReserved;
             // The reserved flag is searched as the text of true.ToString().
             if (cbxFindReservedItems.Checked)
                 CriteriaList.Add(NewCriteria(efield, true.ToString(), string.Empty, 0, cbxReservedItemsSortBy.Checked));
@@ -1097,21 +1097,21 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
                 // Queue" also carries the EItemStatus type name, so it maps to Item_ItemStatus
                 // here. A type not listed throws rather than searching on a wrong field.
                 if (typename.Contains("EOverdrawnStatus"))
-                    efield = EItemDetailField.Item_OverdrawnStatus;
+                    efield = EItemDetailField.OverdrawnStatus;
                 else if (typename.Contains("ERoutingStatus"))
-                    efield = EItemDetailField.Item_RoutingStatus;
+                    efield = EItemDetailField.RoutingStatus;
                 else if (typename.Contains("ELetterType"))
-                    efield = EItemDetailField.Letter_Type;
+                    efield = EItemDetailField.LetterType;
                 else if (typename.Contains("ELetterStatus"))
-                    efield = EItemDetailField.Letter_Status;
+                    efield = EItemDetailField.LetterStatus;
                 else if (typename.Contains("ERoutingRule"))
-                    efield = EItemDetailField.Item_RoutingRule;
+                    efield = EItemDetailField.RoutingRule;
                 else if (typename.Contains("EItemStatus"))
-                    efield = EItemDetailField.Item_ItemStatus;
+                    efield = EItemDetailField.ItemStatus;
                 else if (typename.Contains("EMatchType"))
-                    efield = EItemDetailField.Item_MatchType;
+                    efield = EItemDetailField.MatchType;
                 else if (typename.Contains("ECloseStatus"))
-                    efield = EItemDetailField.Confirmation_CloseStatus;
+                    efield = EItemDetailField.CloseStatus;
                 else
                     throw new NotImplementedException("Unknown status type: " + typename);
 
@@ -1129,19 +1129,19 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
                 if (ddlFindIdType.SelectedValue == "FileID")
                 {
-                    efield = EItemDetailField.File_FileID;
+                    efield = EItemDetailField.FileID;
                 }
                 else if (ddlFindIdType.SelectedValue == "FileReference")
                 {
-                    efield = EItemDetailField.File_FileReference;
+                    efield = EItemDetailField.FileRef;
                 }
                 else if (ddlFindIdType.SelectedValue == "ItemID")
                 {
-                    efield = EItemDetailField.Item_ItemID;
+                    efield = EItemDetailField.ItemID;
                 }
                 else if (ddlFindIdType.SelectedValue == "ReturnItemID")
                 {
-                    efield = EItemDetailField.Item_ReturnItemID;
+                    efield = EItemDetailField.ReturnItemID;
                 }
                 else
                     throw new InvalidOperationException("Invalid n type specified: " + ddlFindIdType.SelectedValue);
@@ -1149,7 +1149,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
                 LowValue = txtFindIdLow.Text.Trim();
                 HighValue = txtFindIdHigh.Text.Trim();
                 if (SearchValuesPresent(LowValue, HighValue))
-                    CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.eEqual, cbxIdSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(efield, LowValue, HighValue, EFieldCompareMethod.Full, cbxIdSortBy.Checked));
             }
         }
 
@@ -1180,9 +1180,9 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         if (lowValue.Length > 0 && highValue.Length > 0)
         {
             crit = new ItemDetailCriteria(searchField, lowValue, highValue
-                , (compareMethod == EFieldCompareMethod.eGreaterThanOrEqual
-                    ? EFieldCompareMethod.eGreaterThanOrEqual : EFieldCompareMethod.eEqual)
-                , EFieldOrder.eNoSortOrder);
+                , (compareMethod == EFieldCompareMethod.Numeric
+                    ? EFieldCompareMethod.Numeric : EFieldCompareMethod.Full)
+                , EFieldOrder.NoOrder);
         }
         else
         {
@@ -1191,13 +1191,13 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
             // compare method, the same as typing "500" as low.
             SearchValue = string.Format("{0}{1}", lowValue, highValue);
             if (SearchValue.Length > 0)
-                crit = new ItemDetailCriteria(searchField, SearchValue, compareMethod, EFieldOrder.eNoSortOrder);
+                crit = new ItemDetailCriteria(searchField, SearchValue, compareMethod, EFieldOrder.NoOrder);
         }
 
         if (crit != null)
         {
             if (SortBy)
-                crit.FieldOrder = EFieldOrder.eSortAscending;
+                crit.FieldOrder = EFieldOrder.Ascending;
         }
 
         return crit;
@@ -1212,12 +1212,12 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         ItemDetailCriteria crit = null;
 
         SearchValue = value;
-        crit = new ItemDetailCriteria(searchField, SearchValue, compareMethod, EFieldOrder.eNoSortOrder);
+        crit = new ItemDetailCriteria(searchField, SearchValue, compareMethod, EFieldOrder.NoOrder);
 
         if (crit != null)
         {
             if (SortBy)
-                crit.FieldOrder = EFieldOrder.eSortAscending;
+                crit.FieldOrder = EFieldOrder.Ascending;
         }
 
         return crit;
@@ -1261,7 +1261,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
 
         // Resets the status filter to all items, which AllSearchFieldsValid treats as no status
         // filter.
-        rblStatus.SelectedValue = ((int)BrowseEventArgs.BrowseStatus.AllItems).ToString();
+        rblStatus.SelectedValue = ((int)BrowseEventArgs.BrowseStatus.All).ToString();
 
         txtFindRouting1Low.Text = string.Empty;
         txtFindRouting1High.Text = string.Empty;

@@ -4,11 +4,12 @@ using System.Web;
 using System.Web.UI;
 using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
-using UtilityLibraryWeb;
 using System.IO;
 
 public partial class AMP_X9ImportICL : AuthorizedPageBase
 {
+    public new X9MasterPage Master { get { return (X9MasterPage)base.Master; } }
+
     X9MasterPage myMP;
     protected void Page_Load(object sender, EventArgs e)
     {

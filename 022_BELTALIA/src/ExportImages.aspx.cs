@@ -49,7 +49,7 @@ public partial class BELTALIA_X9ExportImages : AuthorizedPageBase
         string messageScreen = messageIn;
         try
         {
-            log.AuditType = X9SQL.EAuditType.X937FileProcessing;
+            log.AuditType = X9SQL.EAuditType.FileLoad;
 
             // If requested, append the exception message to the screen message.
             if (exceptionOnScreen)
@@ -65,7 +65,7 @@ public partial class BELTALIA_X9ExportImages : AuthorizedPageBase
             else
             {
                 log.LogInformationMessage(
-                    X9SQL.EAuditType.X937FileProcessing, messageScreen);
+                    X9SQL.EAuditType.FileLoad, messageScreen);
             }
 
             // Show message box on screen.

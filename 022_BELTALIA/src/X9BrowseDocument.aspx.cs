@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.Linq;
 using System.Web;
 using System.Web.Security;
+using System.Web.Profile;
 using System.Web.UI;
 using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
@@ -11,18 +12,13 @@ using System.Web.UI.WebControls.WebParts;
 using System.Xml.Linq;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
-using MelsaRia.X9SQL.Image;
 using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
-using MelsaRia.X9SQL.Query.Letters;
-using MelsaRia.X9SQL.Query.Returns;
-using MelsaRia.X9SQL.XGraph;
 using MelsaRia.Internal.Extensions;
 using GaltaVia;
 using System.Diagnostics.Contracts;
 using MelsaRia.Internal;
-using MelsaRia.X9SQL.Query.Skip;
 
 public partial class X9BrowseDocument : AuthorizedPageBase
 {
@@ -200,11 +196,11 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 {
                     switch (X9Settings.SystemMode)
                     {
-                        case ESystemMode.X9___700:
+                        case ESystemMode.X9Returns_InForwards_OutReturns:
                             myMP.PageTitle = "X9 Returns - Home ";
                             break;
-                        case ESystemMode.ReturnDeposits_Routing__InReturns__OutForwards:
-                        case ESystemMode.ReturnDeposits_NonRouting__InReturns__OutForwards:
+                        case ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards:
+                        case ESystemMode.ReturnDeposits_NonRouting_InReturns_OutForwards:
                             myMP.PageTitle = "Return Deposits - Home ";
                             break;
                         default:
@@ -320,7 +316,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
 
         X9Wrapper wrapper = new X9Wrapper();
         var queryOpts = new QueryOptions();
-        queryOpts.QueryRows = EQueryRows.Summary;
+        queryOpts.QueryRows = EQueryRows.All;
 
         try
         {
@@ -331,11 +327,11 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 // Both calls ask for files recorded from 60 days before today through tomorrow;
                 // this mode lists only return files, and the other call lists everything but
                 // return files.
-                items = wrapper.SummaryByFile(queryOpts, DateTime.Today.AddDays(-60), DateTime.Today.AddDays(1), skipReturnFiles: false, skipForwardFiles: false, skipNonReturnFiles: true);
+                items = wrapper.SummaryByFile(queryOpts, DateTime.Today.AddDays(-60), DateTime.Today.AddDays(1), excludeReturnFiles: false, ascending: false, inReturnsMode: true);
             }
             else
             {
-                items = wrapper.SummaryByFile(queryOpts, DateTime.Today.AddDays(-60), DateTime.Today.AddDays(1), skipReturnFiles: true, skipForwardFiles: false, skipNonReturnFiles: false);
+                items = wrapper.SummaryByFile(queryOpts, DateTime.Today.AddDays(-60), DateTime.Today.AddDays(1), excludeReturnFiles: true, ascending: false, inReturnsMode: false);
             }
 
             //set up a GUI file list for each day
@@ -627,7 +623,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
         string message = messageIn;
         try
         {
-            l.AuditType = EAuditType.X9Browse;
+            l.AuditType = EAuditType.Navigation;
             if (exceptionOnScreen)
             {
                 // exIn must be set whenever exceptionOnScreen is true, or this line throws; that
@@ -640,7 +636,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
             }
             else
             {
-                l.LogInformationMessage(EAuditType.X9Browse, message);
+                l.LogInformationMessage(EAuditType.Navigation, message);
             }
 
             PostMessage(message);
@@ -840,7 +836,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
             btnAccept.Visible = true;
             btnNext.Visible = true;
             // inhibit the save and next button if the selected item is already updated.
-            var buttonEnabled = ((status == EItemStatus.ChangesSaved && Globals.IsSuperUser()) || (status != EItemStatus.ChangesSaved && Globals.IsEditUser()));
+            var buttonEnabled = ((status == EItemStatus.Completed && Globals.IsSuperUser()) || (status != EItemStatus.Completed && Globals.IsEditUser()));
             btnAccept.Enabled = buttonEnabled;
             btnNext.Enabled = buttonEnabled;
             // The button text names the status filter with spaces before capitals, for example a

@@ -121,18 +121,18 @@ public partial class X9BusinessQueue : AuthorizedPageBase
         // Warranty, then Maintenance, then the first configured sub-queue, and get null when none
         // are configured.
         if (X9Settings.RoutingRules != null && this.ItemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
-          this.SubQueueId = (int)EItemStatus.CompleteItemCategory;
+          this.SubQueueId = (int)EItemStatus.Completed;
         else if (X9Settings.RoutingRules != null && this.ItemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
-          this.SubQueueId = (int)(X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemStatus.RedepositOrReturn : EItemStatus.InReturns);
+          this.SubQueueId = (int)(X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemStatus.Redeposits : EItemStatus.Returned);
         else
         {
           var subQueues = X9Settings.GetSubQueuesForCategory (this.ItemCategoryId);
           if (subQueues.Any() == false)
             this.SubQueueId = null;
-          else if (subQueues.Any(s => s.id == (int)EItemStatus.Warranty))
-            this.SubQueueId = (int)EItemStatus.Warranty;
-          else if (subQueues.Any(s => s.id == (int)EItemStatus.Maintenance))
-            this.SubQueueId = (int)EItemStatus.Maintenance;
+          else if (subQueues.Any(s => s.id == (int)EItemStatus.Hold))
+            this.SubQueueId = (int)EItemStatus.Hold;
+          else if (subQueues.Any(s => s.id == (int)EItemStatus.Hold))
+            this.SubQueueId = (int)EItemStatus.Hold;
           else
             this.SubQueueId = subQueues.First().id;
         }

@@ -46,7 +46,7 @@ public partial class X9ExportMICR : AuthorizedPageBase
     {
         X9Query db = new X9Query(Globals.ConnectionString);
         QueryOptions qo = new QueryOptions();
-        qo.QueryRows = EQueryRows.AllDeposits;
+        qo.QueryRows = EQueryRows.All;
 
         int loadedItems = 0;
         // True hides exported files; ShowExported turns it off.
@@ -74,7 +74,7 @@ public partial class X9ExportMICR : AuthorizedPageBase
             Like_Item_Date,
             NotLike_Item_Date,
             excludeSameFileForward,
-            isCashLetterWindow ? EFileDirection.In : EFileDirection.All,
+            isCashLetterWindow ? EFileDirection.Incoming : EFileDirection.All,
             EItemType.All,
             exportedFilter
             );

@@ -391,7 +391,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         List<FileDetail> fdl = new List<FileDetail>();
         try
         {
-            fdl = x9q.GetFiles(vqo, EFileDirection.Outgoing, EItemType.Item, false);
+            fdl = x9q.GetFiles(vqo, EFileDirection.Outgoing, EItemType.ForwardItem, false);
             ddlFindFile.DataSource = fdl;
             ddlFindFile.DataValueField = "FileID";
             ddlFindFile.DataTextField = "Filename";
@@ -461,12 +461,12 @@ public partial class X9FindReturn : AuthorizedPageBase
             // Queue", even though "Item Status" itself is not listed in that mode.
             enumValues = new[]
                             {
-                                EItemStatus.eBusinessQueuesApplied,
-                                EItemStatus.eAccountLocked,
-                                EItemStatus.eSQLDeleted,
-                                EItemStatus.eQueuedForReturn,
-                                EItemStatus.eForwardRouted,
-                                EItemStatus.eNSFNtfyPnd
+                                EItemStatus.Completed,
+                                EItemStatus.Hold,
+                                EItemStatus.InvalidForReturn,
+                                EItemStatus.MarkedForReturn,
+                                EItemStatus.OutForwardsCompleted,
+                                EItemStatus.Hold
                             };
 
         }
@@ -689,7 +689,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         int fileid = int.Parse(ddlFindFile.SelectedItem.Value.ToString());
         if (fileid > 0)
         {
-            CriteriaList.Add(NewCriteria(EItemDetailField.FileID, fileid.ToString(), "", EFieldCompareMethod.Equals, false));
+            CriteriaList.Add(NewCriteria(EItemDetailField.FileID, fileid.ToString(), "", EFieldCompareMethod.Full, false));
         }
 
         if (rblStatus.SelectedItem.Text.ToUpper() != "ALL")
@@ -698,7 +698,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         }
 
         // If there are more than one criteria, then they need the '......And[1]'
-        CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, EFieldCompareMethod.NotEquals));
+        CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, EFieldCompareMethod.IsNotNull, EFieldOrder.NoOrder));
 
         string s1 = "";
         string s2 = "";
@@ -706,7 +706,7 @@ public partial class X9FindReturn : AuthorizedPageBase
 
         if (sof == SearchOnField.All || sof == SearchOnField.Date)
         {
-            detailField = EItemDetailField.serialDateTime;
+            detailField = EItemDetailField.RecordedDateTime;
             // An unparsable date is dropped silently rather than reported. Validation counted the
             // box as filled, so the search can still run without a date filter. Parsed dates are
             // normalised to the short date string of the server culture.
@@ -724,62 +724,62 @@ public partial class X9FindReturn : AuthorizedPageBase
             catch { s2 = ""; }
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.DateWithinRange, cbxFindDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFindDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.RoutingNum)
         {
-            detailField = EItemDetailField.RoutingNumber;
+            detailField = EItemDetailField.RoutingNum;
             s1 = txtFindRoutingNumLow.Text.Trim();
             s2 = txtFindRoutingNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.StringComparison, cbxFindRoutingNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindRoutingNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.SequenceNum)
         {
-            detailField = EItemDetailField.SerialNumber;
+            detailField = EItemDetailField.SequenceNum;
             s1 = txtFindSeqNumLow.Text.Trim();
             s2 = txtFindSeqNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.NumericComparison, cbxFindSeqNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindSeqNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.PayorBankEndorseDate)
         {
-            detailField = EItemDetailField.PayorBankEndorseDate;
+            detailField = EItemDetailField.PayorBusinessDate;
             s1 = txtFindPayorEndorseDateLow.Text.Trim();
             s2 = txtFindPayorEndorseDateHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.DateWithinRange, cbxFindPayorEndorseDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFindPayorEndorseDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.PayorBankSequenceNum)
         {
-            detailField = EItemDetailField.PayorBankSequenceNum;
+            detailField = EItemDetailField.PayorSequenceNum;
             s1 = txtFindPayorSeqNumLow.Text.Trim();
             s2 = txtFindPayorSeqNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.NumericComparison, cbxFindPayorSeqNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindPayorSeqNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.DepositAccountNum)
         {
-            detailField = EItemDetailField.DepositAccountNumber;
+            detailField = EItemDetailField.BOFDDepAccountNum;
             s1 = txtFindDepositAccountNumLow.Text.Trim();
             s2 = txtFindDepositAccountNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Equals, cbxFindDepositAccountNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindDepositAccountNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.AccountNum)
         {
-            detailField = EItemDetailField.AccountNumber;
+            detailField = EItemDetailField.AccountNum;
             s1 = txtFindAccountNumLow.Text.Trim();
             s2 = txtFindAccountNumHigh.Text.Trim();
             // With only the low box filled, the account number is matched as a suffix. For
@@ -789,45 +789,45 @@ public partial class X9FindReturn : AuthorizedPageBase
             if (SearchValuesPresent(s1, s2))
             {
                 if (string.IsNullOrWhiteSpace(s2))
-                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.EndsWith, cbxFindAccountNumSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Right, cbxFindAccountNumSortBy.Checked));
                 else
-                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Equals, cbxFindAccountNumSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindAccountNumSortBy.Checked));
 
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.CheckNum)
         {
-            detailField = EItemDetailField.CheckNumber;
+            detailField = EItemDetailField.CheckNum;
             s1 = txtFindCheckNumLow.Text.Trim();
             s2 = txtFindCheckNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.NumericComparison, cbxFindCheckNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindCheckNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.Amount)
         {
-            detailField = EItemDetailField.Amount;
+            detailField = EItemDetailField.ItemAmount;
             s1 = txtFindAmountLow.Text.Trim();
             s2 = txtFindAmountHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Equals, cbxFindAmountSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindAmountSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDIN)
         {
-            detailField = EItemDetailField.FRB_DIN;
+            detailField = EItemDetailField.FRBSequenceNum;
             s1 = txtFindFRBDINLow.Text.Trim();
             s2 = txtFindFRBDINHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.NumericComparison, cbxFRBDINSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFRBDINSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDINDate)
         {
-            detailField = EItemDetailField.FRB_Date;
+            detailField = EItemDetailField.FRBBusinessDate;
             try
             {
                 DateTime dt = DateTime.Parse(txtFindFRBDINDateLow.Text.Trim());
@@ -843,7 +843,7 @@ public partial class X9FindReturn : AuthorizedPageBase
 
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.DateWithinRange, cbxFRBDINDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFRBDINDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.User)
@@ -869,28 +869,28 @@ public partial class X9FindReturn : AuthorizedPageBase
                 if (ddlFindUser.SelectedIndex != 0)
                 {
                     s1 = ddlFindUser.SelectedValue;
-                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Contains, cbxUserSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Like, cbxUserSortBy.Checked));
                 }
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.ReturnReferenceNumber)
         {
-            detailField = EItemDetailField.ReturnReferenceNumber;
+            detailField = EItemDetailField.ReturnRef;
             s1 = txtReturnReferenceNumberLow.Text.Trim();
             s2 = txtReturnReferenceNumberHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Contains, cbxReturnReferenceNumberSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Like, cbxReturnReferenceNumberSortBy.Checked));
             }
         }
 
         if (sof == SearchOnField.All || sof == SearchOnField.ReturnCode)
         {
-            detailField = EItemDetailField.ReasonOfReturn;
+            detailField = EItemDetailField.ReturnReason;
             if (ddlFindReturnCode.SelectedIndex > 0)
             {
                 s1 = ddlFindReturnCode.SelectedValue;
-                CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Equals, cbxReturnCodeSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Full, cbxReturnCodeSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.DepositChannel)
@@ -898,32 +898,32 @@ public partial class X9FindReturn : AuthorizedPageBase
             // The channel field depends on the routing mode. It must match the channel list loaded
             // in LoadDepositChannels.
             if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
-                detailField = EItemDetailField.ForwardChannelID;
+                detailField = EItemDetailField.ChannelID;
             else
-                detailField = EItemDetailField.DepositChannelID;
+                detailField = EItemDetailField.ChannelID;
             s1 = ddlFindDepositChannel.SelectedValue;
             s2 = string.Empty;
             if (SearchValuesPresent(s1, s2))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Equals, cbxDepositChannelSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxDepositChannelSortBy.Checked));
             }
         }
         // Reserved items are those whose MutexLocked field equals "1". These criteria never
         // request sorting.
         if (sof == SearchOnField.All || sof == SearchOnField.ReservedItems)
         {
-            detailField = EItemDetailField.MutexLocked;
+            detailField = EItemDetailField.IsReserved;
             if (cbxFindReservedItems.Checked)
             {
-                CriteriaList.Add(NewCriteria(detailField, "1", string.Empty, EFieldCompareMethod.Equals, false));
+                CriteriaList.Add(NewCriteria(detailField, "1", string.Empty, EFieldCompareMethod.Full, false));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.SplitItems)
         {
-            detailField = EItemDetailField.OriginalItemID;
+            detailField = EItemDetailField.DuplicateItemID;
             if (cbxFindSplitItems.Checked)
             {
-                CriteriaList.Add(NewCriteria(detailField, "1", string.Empty, EFieldCompareMethod.Equals, false));
+                CriteriaList.Add(NewCriteria(detailField, "1", string.Empty, EFieldCompareMethod.Full, false));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.Status)
@@ -956,7 +956,7 @@ public partial class X9FindReturn : AuthorizedPageBase
                 else
                     throw new NotImplementedException("Unknown status type: " + TypeValue);
 
-                CriteriaList.Add(NewCriteria(detailField, FieldValue, string.Empty, EFieldCompareMethod.Equals, cbxStatusSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, FieldValue, string.Empty, EFieldCompareMethod.Full, cbxStatusSortBy.Checked));
             }
         }
         // Applies to every search button, not only btnFindId. Any Id criteria left on the form
@@ -970,7 +970,7 @@ public partial class X9FindReturn : AuthorizedPageBase
                 if (ddlFindIdType.SelectedValue == "FileID")
                     detailField = EItemDetailField.FileID;
                 else if (ddlFindIdType.SelectedValue == "FileReference")
-                    detailField = EItemDetailField.FileReference;
+                    detailField = EItemDetailField.FileRef;
                 else if (ddlFindIdType.SelectedValue == "ItemID")
                     detailField = EItemDetailField.ItemID;
                 else if (ddlFindIdType.SelectedValue == "ReturnItemID")
@@ -982,7 +982,7 @@ public partial class X9FindReturn : AuthorizedPageBase
                 s2 = txtFindIdHigh.Text.Trim();
                 if (SearchValuesPresent(s1, s2))
                 {
-                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Contains, cbxIdSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Like, cbxIdSortBy.Checked));
                 }
             }
         }
@@ -1012,14 +1012,14 @@ public partial class X9FindReturn : AuthorizedPageBase
 
         if (lowValue.Length > 0 && highValue.Length > 0)
         {
-            itemCriteria = new ItemDetailCriteria(searchField, lowValue, highValue, EFieldCompareMethod.Contains);
+            itemCriteria = new ItemDetailCriteria(searchField, lowValue, highValue, EFieldCompareMethod.Like, EFieldOrder.NoOrder);
         }
         else
         {
             fieldValue = lowValue + highValue;
             if (fieldValue.Length > 0)
             {
-                itemCriteria = new ItemDetailCriteria(searchField, fieldValue, compareMethod);
+                itemCriteria = new ItemDetailCriteria(searchField, fieldValue, compareMethod, EFieldOrder.NoOrder);
             }
         }
 
@@ -1042,7 +1042,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         ItemDetailCriteria itemCriteria = null;
 
         fieldValue = value;
-        itemCriteria = new ItemDetailCriteria(searchField, fieldValue, compareMethod);
+        itemCriteria = new ItemDetailCriteria(searchField, fieldValue, compareMethod, EFieldOrder.NoOrder);
 
         // For sorting with row number
         if (itemCriteria != null)

@@ -97,10 +97,10 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         List<ItemDetailCriteria> qcl = new List<ItemDetailCriteria>();
 
         // X9-99 filter for 'MarkedForReturn', 'ReturnQueued'?
-        List<string> fl = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.ReturnQueued).ToString() };
+        List<string> fl = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.Returned).ToString() };
         // Shows both items still marked and items already queued, so queued items stay visible
         // after generation.
-        var f = new ItemDetailCriteria(EItemDetailField.ItemStatus, fl, EFieldOrder.In);
+        var f = new ItemDetailCriteria(EItemDetailField.ItemStatus, fl, EFieldOrder.NoOrder);
         qcl.Add(f);
 
         // Build query options
@@ -113,8 +113,8 @@ public partial class X9GenReturnICL : AuthorizedPageBase
 
         try
         {
-            queryCount = q.CountItemDetail(qo, qcl, EItemType.ExternalUnabridged);
-            ucBrowseItems1.DisplayItems(qcl, (int)queryCount);
+            queryCount = q.CountItemDetail(qo, qcl, EItemType.ForwardItem);
+            ucBrowseItems1.DisplayItems(qcl, (int)queryCount, null, null);
         }
         catch (Exception ex)
         {
@@ -221,14 +221,14 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         QueryOptions qo = new QueryOptions();
         var q = GaltaVia.Globals.NewX9Query();
         var sl = new List<MelsaRia.X9SQL.Query.ItemDetailCriteria>();
-        sl.Add(new MelsaRia.X9SQL.Query.ItemDetailCriteria(MelsaRia.X9SQL.Query.EItemDetailField.ItemStatus, ((int)MelsaRia.X9SQL.EItemStatus.MarkedForReturn).ToString(), MelsaRia.X9SQL.Query.EFieldOrder.Equals));
+        sl.Add(new MelsaRia.X9SQL.Query.ItemDetailCriteria(MelsaRia.X9SQL.Query.EItemDetailField.ItemStatus, ((int)MelsaRia.X9SQL.EItemStatus.MarkedForReturn).ToString(), MelsaRia.X9SQL.Query.EFieldOrder.NoOrder));
         qo.QueryRows = MelsaRia.X9SQL.Query.EQueryRows.All;
         var l = new List<MelsaRia.X9SQL.Query.ItemDetail>();
         try
         {
             // The cast assumes the query returns a List; any error leaves an empty list, which
             // makes btnTest_Click call Generate.
-            l = (List<MelsaRia.X9SQL.Query.ItemDetail>)q.GetItemDetailP(qo, sl, null, MelsaRia.X9SQL.EItemType.ExternalUnabridged, true);
+            l = (List<MelsaRia.X9SQL.Query.ItemDetail>)q.GetItemDetailP(qo, sl, null, MelsaRia.X9SQL.EItemType.ForwardItem, true);
         }
         catch (Exception ex)
         {
@@ -249,7 +249,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         string message = messageIn;
         try
         {
-            l.AuditType = EAuditType.ShowReturnICLPage;
+            l.AuditType = EAuditType.Navigation;
 
             if (exceptionOnScreen)
                 message = messageIn + " " + exIn.Message;
@@ -257,7 +257,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
             if (exIn != null)
                 l.LogErrorMessage(exIn, message);
             else
-                l.LogInformationMessage(EAuditType.ShowReturnICLPage, message);
+                l.LogInformationMessage(EAuditType.Navigation, message);
 
             PostMessage(message);
 

@@ -17,7 +17,7 @@ public partial class BELTALIA_X9Reports : AuthorizedPageBase
             {
                 // Defaults the filter to the last seven days before the first date parameters are
                 // read.
-                ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.Last7Days);
+                ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.LastWeek);
 
                 //Set Bank Name
                 X9MasterPage masterPage = Master as X9MasterPage;
@@ -73,7 +73,7 @@ public partial class BELTALIA_X9Reports : AuthorizedPageBase
     protected void ObjectDataSource1_Selecting(object sender, ObjectDataSourceSelectingEventArgs e)
     {
         X9SQLQuery.QueryOptions options = new X9SQLQuery.QueryOptions();
-        options.QueryRows = X9SQLQuery.EQueryRows.AllRows;
+        options.QueryRows = X9SQLQuery.EQueryRows.All;
 
         DateTime fromDate = Convert.ToDateTime(ucDateRangeFilter1.FromDate);
         DateTime toDate = Convert.ToDateTime(ucDateRangeFilter1.ToDate);

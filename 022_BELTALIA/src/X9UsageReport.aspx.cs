@@ -2,7 +2,6 @@ using System;
 
 using System.Collections.Generic;
 using System.Configuration;
-using System.Data.OracleClient;
 using System.Web;
 using System.Web.UI;
 using System.Web.UI.WebControls;
@@ -16,6 +15,8 @@ using Microsoft.SqlServer;
 
 public partial class BELTALIA_X9UsageReport : AuthorizedPageBase
 {
+    public new X9MasterPage Master { get { return (X9MasterPage)base.Master; } }
+
     /// <summary>
     /// Sets the report title, bank name and date strings once, on the first request only; postbacks
     /// keep what the viewer already holds.

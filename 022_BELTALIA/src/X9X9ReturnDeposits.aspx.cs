@@ -153,7 +153,7 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         }
         MelsaRia.X9SQL.UserRole oUserRole = Globals.CurrentUserRole;
         MelsaRia.X9SQL.UserInfo oUser = Globals.CurrentUser;
-        IRDLogger.AuditType = EAuditType.HomeOpen;
+        IRDLogger.AuditType = EAuditType.Navigation;
         IRDLogger.LogInformationMessage(string.Format("{0} at home page. {1}. ",oUser.UserName, oUserRole.MemberGroupTypeText));
         }
 
@@ -324,7 +324,7 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
 
     protected void odsBundles_Selecting(object sender, ObjectDataSourceSelectingEventArgs e)
     {
-        e.InputParameters["o"] = new QueryOptions() { QueryRows = EQueryRows.AllDeposits };
+        e.InputParameters["o"] = new QueryOptions() { QueryRows = EQueryRows.All };
         e.InputParameters["CLID"] = this.CLID;
     }
 

@@ -7,6 +7,7 @@ using System.Web.UI.HtmlControls;
 using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using MelsaRia.Internal;
+using MelsaRia.Tools;
 
 public partial class ImagePrint : System.Web.UI.Page
 {

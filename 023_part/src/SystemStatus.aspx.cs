@@ -24,7 +24,7 @@ public partial class SystemStatus : System.Web.UI.Page
                 // afterward overrides both results.
                 if (!e.Message.Contains("No connection") || !e.Message.Contains("actively refused"))
                 {
-                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.CannotAccess;
+                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.ServerIsDown;
                     Result.Message = "Cannot access the " + MelsaRia.X9SQL.X9Settings.SystemShortName + " server";
                     dbSystemStatus.AddExceptionToErrorMsg = false;
                     dbSystemStatus.TechyInfo = DBLogger.ExceptionMsg(e);
@@ -33,12 +33,12 @@ public partial class SystemStatus : System.Web.UI.Page
                 }
                 else
                 {
-                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.NotRunning;
+                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.ServerIsDown;
                     Result.Message = "System may be doing maintenance";
                 }
                 if (X9Calc.IsDoingMaintenance())
                 {
-                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.DoingMaintenance;
+                    Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.DatabaseIsDown;
                     Result.Message = "System is doing maintenance";
                 }
             }
@@ -50,7 +50,7 @@ public partial class SystemStatus : System.Web.UI.Page
         }
         catch
         {
-            Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.CannotAccess;
+            Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.ServerIsDown;
         }
         return Result;
     }
@@ -84,7 +84,7 @@ public partial class SystemStatus : System.Web.UI.Page
             bool joined = t.Join(3 * 1000);
             if (!joined)
             {
-                Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.CannotAccess;
+                Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.ServerIsDown;
                 t.Abort();
             }
             // Stores the outcome so calls made before the next check report it.

@@ -164,9 +164,9 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
         try
         {
             if (itemInfo == null)
-                logger.LogInformationMessage(EAuditType.LocalLogging, message);
+                logger.LogInformationMessage(EAuditType.General, message);
             else
-                logger.LogItemInformationMessage(itemInfo, EAuditType.LocalLogging, null, message);
+                logger.LogItemInformationMessage(itemInfo, EAuditType.General, null, message);
         }
         catch (Exception ex)
         {
@@ -175,7 +175,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
 
         if (ControlErrorHandler != null)
         {
-            GaltaVia.ControlErrorEventArgs Ev = new GaltaVia.ControlErrorEventArgs(message);
+            ControlErrorEventArgs Ev = new ControlErrorEventArgs(message);
             ControlErrorHandler(this, Ev);
         }
     }
@@ -239,21 +239,21 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
         switch (BEA.Level)
         {
             case GaltaVia.BrowseEventArgs.BrowseLevel.Institution:
-                criteria = new ItemDetailCriteria(EItemDetailField.DestInstId, selectedID);
+                criteria = new ItemDetailCriteria(EItemDetailField.ECEInstitutionRoutingNum, selectedID);
                 break;
             case GaltaVia.BrowseEventArgs.BrowseLevel.Agent:
-                criteria = new ItemDetailCriteria(EItemDetailField.BankId, selectedID);
+                criteria = new ItemDetailCriteria(EItemDetailField.PayorRoutingNum, selectedID);
                 break;
             case GaltaVia.BrowseEventArgs.BrowseLevel.Lockbox:
-                criteria = new ItemDetailCriteria(EItemDetailField.PayToAccount, selectedID);
+                criteria = new ItemDetailCriteria(EItemDetailField.BOFDDepAccountNum, selectedID);
                 break;
             case GaltaVia.BrowseEventArgs.BrowseLevel.Date:
                 //DEPOSIT_DATE has changed from a datetime to varchar so need to use CT operator
                 if (BEA.Day != null)
                 {
                     string ServerDate = BEA.Day.Value.ToShortDateString();
-                    criteria = new ItemDetailCriteria(EItemDetailField.DepositDate, ServerDate, ServerDate, EFieldCompareMethod.Contains);
-                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.IsGoodItem, "1"));
+                    criteria = new ItemDetailCriteria(EItemDetailField.DepositDate, ServerDate, ServerDate, EFieldCompareMethod.Like, EFieldOrder.NoOrder);
+                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.IsActive, "1"));
                 }
 
                 break;
@@ -380,7 +380,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
             }
 
             // Special item styles
-            if (duplicate.ItemStatus == MelsaRia.X9SQL.EItemStatus.Marked)
+            if (duplicate.ItemStatus == MelsaRia.X9SQL.EItemStatus.MarkedForReturn)
             {
                 // A single space reason code counts as no reason chosen, so the dropdown is
                 // flagged as invalid.
@@ -459,7 +459,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
             List<string> statuses = new List<string>();
             // Unmarking only considers items that are currently Marked. Marking also takes
             // Presented items, so items already Marked are passed to MarkItemForReturn again.
-            statuses.Add(((int)EItemStatus.Marked).ToString());
+            statuses.Add(((int)EItemStatus.MarkedForReturn).ToString());
             if (mark)
                 statuses.Add(((int)EItemStatus.Presented).ToString());
 
@@ -474,25 +474,25 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
             switch (DrillLevel)
             {
                 case BrowseEventArgs.BrowseLevel.Institution:
-                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.DestInstId, DrillID.ToString()));
+                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.ECEInstitutionRoutingNum, DrillID.ToString()));
                     break;
                 case BrowseEventArgs.BrowseLevel.Agent:
-                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.BankId, DrillID.ToString()));
+                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.PayorRoutingNum, DrillID.ToString()));
                     break;
                 case BrowseEventArgs.BrowseLevel.Lockbox:
-                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.PayToAccount, DrillID.ToString()));
+                    detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.BOFDDepAccountNum, DrillID.ToString()));
                     break;
                 default:
                     // Only Institution, Agent and Lockbox drill levels are handled here. Any other
                     // level throws, and the catch below reports it through the completed callback.
                     throw new Exception(string.Format("{0} item(s) not supported for {1}", method, DrillLevel));
             }
-            detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses));
-            detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.IsDuplicate, "1"));
+            detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses, EFieldOrder.NoOrder));
+            detailCriteria.Add(new ItemDetailCriteria(EItemDetailField.IsTheDuplicate, "1"));
 
             // QueryRows is All, so every matching duplicate is loaded at once rather than one page
             // at a time.
-            List<ItemDetail> items = wrapper.ItemList(detailCriteria, queryOptions.Start, queryOptions.Top, EItemType.Standard, true);
+            List<ItemDetail> items = wrapper.ItemList(detailCriteria, queryOptions.Start, queryOptions.Top, EItemType.ForwardItem, true);
             logger.LogInformationMessage(string.Format("{0}ing {1} item(s) for return...", method, items.Count));
 
             // For each item, Mark/Unmark it
@@ -510,7 +510,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
                 // Preferable to use really short circuit logic
                 if (duplicate.IsReserved.GetValueOrDefault(false) && duplicate.ReservedUserID != UserID)
                 {
-                    logger.LogItemInformationMessage(duplicate.ItemIdentifier, EAuditType.LocalLogging, null, string.Format("Item is reserved and cannot be {0}ed", method.ToLower()));
+                    logger.LogItemInformationMessage(duplicate.ItemIdentifier, EAuditType.General, null, string.Format("Item is reserved and cannot be {0}ed", method.ToLower()));
                     cantWorkCount++;
                     continue;
                 }
@@ -559,7 +559,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
 
             X9Wrapper wrapper = new X9Wrapper();
             QueryOptions queryOptions = new QueryOptions();
-            queryOptions.QueryRows = EQueryRows.Page;
+            queryOptions.QueryRows = EQueryRows.ByStartEnd;
 
             // Rows
             queryOptions.Start = pageSize * grdMatches.PageIndex + 1;
@@ -643,7 +643,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
             long itemID = Convert.ToInt32(grdMatches.DataKeys[index][0]);
             int PayorSequenceNumIndex = Globals.GetColumnIndexByName(grdMatches.Rows[index], "PayorSequenceNum");
             string DIN = grdMatches.Rows[index].Cells[PayorSequenceNumIndex].Text;
-            MelsaRia.X9SQL.ItemIdentifier ii = new MelsaRia.X9SQL.ItemIdentifier(MelsaRia.X9SQL.EItemType.Standard, itemID);
+            MelsaRia.X9SQL.ItemIdentifier ii = new MelsaRia.X9SQL.ItemIdentifier(MelsaRia.X9SQL.EItemType.ForwardItem, itemID);
             if (!X9Reserve.ManuallyReleaseItem(new ConnectionInfo(GaltaVia.Globals.ConnectionString), ii))
                 ShowMessage("Unable to release item " + DIN, ii);
             else

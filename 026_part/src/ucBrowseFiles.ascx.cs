@@ -86,7 +86,7 @@ public partial class ucBrowseFiles : BrowseBaseControl
     {
         if (!Page.IsPostBack)
         {
-            X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.Day, false, false);
+            X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.None, false, false);
         }
     }
 
@@ -385,7 +385,7 @@ public partial class ucBrowseFiles : BrowseBaseControl
 
                     X9Queue queue = new X9Queue(Globals.ConnectionString);
 
-                    queue.QueueArchiveImages(fileID);
+                    queue.QueueArchiveImages(fileID, null, null, null);
 
                     this.X9MasterPage.PostMessage("Archiving Images for File");
                 }
@@ -402,9 +402,9 @@ public partial class ucBrowseFiles : BrowseBaseControl
                         fileID,
                         X9Settings.DefaultItemCategoryID,
                         X9Settings.DefaultItemCategoryID,
-                        EItemStatus.NotViewed,
+                        EItemStatus.Presented,
                         EItemStatus.WaitingReview,
-                        ERoutingRule.MoveWaitingReviewAmountAndBO);
+                        ERoutingRule.GeneralReview);
                 }
                 break;
 
@@ -436,7 +436,7 @@ public partial class ucBrowseFiles : BrowseBaseControl
                         // Subject is reset on each pass so the audit entry names the item being
                         // retried.
                         logger.Subject = "Retry " + item.SequenceNum;
-                        logger.LogItemInformationMessage(item.ItemIdentifier, EAuditType.ReReceive, null, "Retrying item " + item.SequenceNum);
+                        logger.LogItemInformationMessage(item.ItemIdentifier, EAuditType.FileLoad, null, "Retrying item " + item.SequenceNum);
                     }
                 }
                 catch (Exception ex)
@@ -524,7 +524,7 @@ public partial class ucBrowseFiles : BrowseBaseControl
     {
         QueryOptions qOpt = new QueryOptions();
 
-        qOpt.QueryRows = EQueryRows.AllItems;
+        qOpt.QueryRows = EQueryRows.All;
         e.InputParameters["o"] = qOpt;
 
         e.InputParameters["StartDate"] = this.StartDate;

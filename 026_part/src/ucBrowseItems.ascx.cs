@@ -19,7 +19,7 @@ public partial class ucBrowseItems : UserControl
 
     private int? _ItemCount;
     private List<ReturnReasonItem> _ReturnReasons;
-    private EItemType _showItemType = EItemType.Forward_atm;
+    private EItemType _showItemType = EItemType.ForwardItem;
 
     #endregion
 
@@ -124,7 +124,7 @@ public partial class ucBrowseItems : UserControl
         set
         {
             _showReturnFiles = value;
-            _showItemType = value ? EItemType.Return_atm : EItemType.Forward_atm;
+            _showItemType = value ? EItemType.ReturnItem : EItemType.ForwardItem;
         }
     }
 
@@ -198,7 +198,7 @@ public partial class ucBrowseItems : UserControl
         try
         {
             // Generic Messages
-            dbLogger.AuditType = EAuditType.BasicMessage;
+            dbLogger.AuditType = EAuditType.General;
             dbLogger.Item = itemInfo;
             // exIn must not be null when exceptionOnScreen is true, because its message is
             // appended to the text.
@@ -212,7 +212,7 @@ public partial class ucBrowseItems : UserControl
             }
             else
             {
-                dbLogger.LogInformationMessage(EAuditType.BasicMessage, displayedMessage);
+                dbLogger.LogInformationMessage(EAuditType.General, displayedMessage);
             }
             if (ControlErrorHandler != null)
             {
@@ -284,7 +284,7 @@ public partial class ucBrowseItems : UserControl
     {
         var cList = new List<ItemDetailCriteria>();
         var c = new ItemDetailCriteria(EItemDetailField.BundleID,
-                                       BundleID.ToString(), EFieldOrder.ascending);
+                                       BundleID.ToString(), EFieldOrder.Ascending);
         cList.Add(c);
         savedCriteriaList = cList;
         // The bundle's item count is used as the starting total until the last page corrects it in
@@ -366,10 +366,10 @@ public partial class ucBrowseItems : UserControl
         switch (BEA.Action)
         {
             case BrowseEventArgs.BrowseAction.ScanningErrorsAction:
-                cList.Add(new ItemDetailCriteria(EItemDetailField.ScanningError,
-                                                 "1", EFieldOrder.none));
+                cList.Add(new ItemDetailCriteria(EItemDetailField.IqaSuspectStatus,
+                                                 "1", EFieldOrder.NoOrder));
                 cList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus,
-                                                 "2", EFieldOrder.none));
+                                                 "2", EFieldOrder.NoOrder));
                 break;
             case BrowseEventArgs.BrowseAction.GalleyCategoryAction:
                 // The category criteria are added to cList through the ref parameter, not
@@ -380,12 +380,12 @@ public partial class ucBrowseItems : UserControl
                 if (BEA.ItemStatusFromAction != null)
                 {
                     cList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus,
-                                                     ((int) BEA.ItemStatusFromAction).ToString(), EFieldOrder.none));
+                                                     ((int) BEA.ItemStatusFromAction).ToString(), EFieldOrder.NoOrder));
                 }
                 if (BEA.BundleName != null)
                 {
-                    cList.Add(new ItemDetailCriteria(EItemDetailField.BundleName,
-                                                     BEA.BundleName, EFieldOrder.none));
+                    cList.Add(new ItemDetailCriteria(EItemDetailField.X9BundleID,
+                                                     BEA.BundleName, EFieldOrder.NoOrder));
                 }
                 break;
         }
@@ -395,16 +395,16 @@ public partial class ucBrowseItems : UserControl
         switch (BEA.Level)
         {
             case BrowseEventArgs.BrowseLevel.Daily:
-                localCriteria = new ItemDetailCriteria(EItemDetailField.DepositAccountNumber,
-                                                       span, EFieldOrder.none);
+                localCriteria = new ItemDetailCriteria(EItemDetailField.BOFDDepAccountNum,
+                                                       span, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.BalanceSummary:
-                localCriteria = new ItemDetailCriteria(EItemDetailField.LockboxID,
-                                                       span, EFieldOrder.none);
+                localCriteria = new ItemDetailCriteria(EItemDetailField.ChannelID,
+                                                       span, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.Bundle:
                 localCriteria = new ItemDetailCriteria(EItemDetailField.BundleID,
-                                                       span, EFieldOrder.none);
+                                                       span, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.Day:
                 // A Day level with no day adds no date criteria, and the reconciliation-reject
@@ -415,10 +415,10 @@ public partial class ucBrowseItems : UserControl
 
                     // A range with the same start and end date limits results to that one
                     // processing day.
-                    localCriteria = new ItemDetailCriteria(EItemDetailField.ProcessingDate, str, str,
-                                                           EFieldCompareMethod.Between,
-                                                           EFieldOrder.none);
-                    cList.Add(new ItemDetailCriteria(EItemDetailField.IsReconReject, "1", EFieldOrder.none));
+                    localCriteria = new ItemDetailCriteria(EItemDetailField.BusinessDate, str, str,
+                                                           EFieldCompareMethod.Full,
+                                                           EFieldOrder.NoOrder);
+                    cList.Add(new ItemDetailCriteria(EItemDetailField.IsInvalidMarkedForReturn, "1", EFieldOrder.NoOrder));
                 }
                 break;
         }
@@ -583,10 +583,10 @@ public partial class ucBrowseItems : UserControl
 
             var isEditor = writeExclearingReturnFile && Globals.IsEditUser();
 
-            var isSuperUserCanRouteAnyItems = canSuperUserEditPresented && idtl.ItemStatus == EItemStatus.USPS;
+            var isSuperUserCanRouteAnyItems = canSuperUserEditPresented && idtl.ItemStatus == EItemStatus.LateReturns;
             // USPS items can be edited only by a super user; items with other statuses are not
             // restricted by this check.
-            var canEditStatus = isSuperUserCanRouteAnyItems || idtl.ItemStatus != EItemStatus.USPS;
+            var canEditStatus = isSuperUserCanRouteAnyItems || idtl.ItemStatus != EItemStatus.LateReturns;
             // && binds tighter than ||, so vendor mode allows editing regardless of the item ID.
             var hasItem = X9Settings.X9Returns_InForwards_OutReturns && idtl.ItemID > 0 || X9Settings.VendorMode;
 
@@ -610,7 +610,7 @@ public partial class ucBrowseItems : UserControl
                                        "SaveRow('" + id + "', '" + idtl.PayorSequenceNum + "', '" +
                                        btnStatus.ClientID + "', '" + ddlReasons.ClientID + "', '" +
                                        txtRoutingNum.ClientID + "', '" + btnSave.ClientID + "');");
-                var bStatus = idtl.ItemStatus == EItemStatus.USPS;
+                var bStatus = idtl.ItemStatus == EItemStatus.LateReturns;
                 btnStatus.Attributes.Add("onclick",
                                          string.Format(
                                              "ChangeStatusLabel('{0}','{1}','{2}','{3}','{4}','{5}','{6}','{7}','{8}','{9}');",
@@ -683,17 +683,17 @@ public partial class ucBrowseItems : UserControl
                     txtRoutingNum.Enabled = false;
                     btnStatus.Attributes.Add("class", "ButtonPresented");
                     break;
-                case EItemStatus.USPS:
+                case EItemStatus.LateReturns:
                     ddlReasons.Enabled = false;
                     txtRoutingNum.Enabled = false;
                     btnStatus.Attributes.Add("class", "ButtonReturned");
                     break;
-                case EItemStatus.Invalid:
+                case EItemStatus.InvalidForReturn:
                     ddlReasons.Enabled = false;
                     txtRoutingNum.Enabled = false;
                     btnStatus.Attributes.Add("class", "ButtonInvalid");
                     break;
-                case EItemStatus.AwaitingReconciliation:
+                case EItemStatus.Unmatched:
                     ddlReasons.Enabled = false;
                     txtRoutingNum.Enabled = false;
                     btnStatus.Attributes.Add("class", "ButtonWaiting");
@@ -744,7 +744,7 @@ public partial class ucBrowseItems : UserControl
                 if (!isAll)
                 {
                     list.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus,
-                                                    rblStatus.SelectedValue, EFieldOrder.none));
+                                                    rblStatus.SelectedValue, EFieldOrder.NoOrder));
                 }
             }
             savedCriteriaList = list;

@@ -75,7 +75,7 @@ public partial class ucItemAccounts : UserControl
 
   protected bool IsRedeposit
   {
-    get { return ItemDetail == null ? false : ItemDetail.ItemStatus == EItemStatus.Redeposit; }
+    get { return ItemDetail == null ? false : ItemDetail.ItemStatus == EItemStatus.Redeposits; }
   }
   protected bool HasDispositionableAccounts
   {
@@ -202,7 +202,7 @@ public partial class ucItemAccounts : UserControl
 
       // Only deletions of accounts whose split is still Open go to the item. Removed accounts with
       // any other split status stay on the server.
-      foreach (var accountToDelete in AccountsToDelete.Where(a => a.SplitCloseStatus == ECloseStatus.Open))
+      foreach (var accountToDelete in AccountsToDelete.Where(a => a.SplitCloseStatus == ECloseStatus.NotClosed))
         X9Item.DeleteAccount(accountToDelete.OriginalAccountNumber, accountToDelete.AccountType);
 
       foreach (var account in CachedAccounts)
@@ -264,7 +264,7 @@ public partial class ucItemAccounts : UserControl
           var result = ws.AddItemAccount(user, itemIdentifier, accountInfo);
           // NothingUpdated counts as success. A resend with unchanged data therefore does not stop
           // the loop.
-          if (result.ReturnCode == ClrReturnCode.OK || result.ReturnCode == ClrReturnCode.NothingUpdated)
+          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.NotAdjusted)
           {
             account.IsNew = false;
           }
@@ -283,7 +283,7 @@ public partial class ucItemAccounts : UserControl
           accountInfo.ChangeAccountNum = account.OriginalAccountNumber != account.AccountNumber;
 
           var result = ws.UpdateItemAccount(user, itemIdentifier, accountInfo);
-          if (result.ReturnCode == ClrReturnCode.OK || result.ReturnCode == ClrReturnCode.NothingUpdated)
+          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.NotAdjusted)
           {
             account.IsNew = false;
           }
@@ -602,10 +602,10 @@ public partial class ucItemAccounts : UserControl
   protected bool CanDispositionAccount(AccountDto account)
   {
     // Only open items can be dispositioned. Redeposit items never can.
-    if (ItemDetail.CloseStatus != ECloseStatus.Open || ItemDetail.CloseStatus == null)
+    if (ItemDetail.CloseStatus != ECloseStatus.NotClosed || ItemDetail.CloseStatus == null)
       return false;
     
-    if (ItemDetail.ItemStatus == EItemStatus.Redeposit)
+    if (ItemDetail.ItemStatus == EItemStatus.Redeposits)
     {
       return false;
     }
@@ -618,7 +618,7 @@ public partial class ucItemAccounts : UserControl
           BusinessUnit.ItemCategoryID != X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID)
       {
         // If queue is not debit, then only dispo item if the account type matches the queue account type
-        if (ItemDetail.ItemStatus != EItemStatus.Debit)
+        if (ItemDetail.ItemStatus != EItemStatus.Presented)
         {
           return account.AccountType == BusinessUnit.AccountType;
         }
@@ -652,9 +652,9 @@ public partial class ucItemAccounts : UserControl
       var accounts = X9Item.GetAccounts(
         new List<EItemDetailField>
         {
-          EItemDetailField.RemitterName,
-          EItemDetailField.AccountType,
-          EItemDetailField.AccountSubType, // Show subtype on dialog
+          EItemDetailField.MakerName,
+          EItemDetailField.AccountDefaultinfo,
+          EItemDetailField.AccountDefaultinfo, // Show subtype on dialog
         });
 
       CachedAccounts = accounts
@@ -735,7 +735,7 @@ public partial class ucItemAccounts : UserControl
         CachedAccounts[index].AccountNumber = cmbAccountNumber.Text;
         CachedAccounts[index].DebitAmountEdit = txtDebitAmount.Text;
         CachedAccounts[index].FeeAmountEdit = txtFeeAmount.Text;
-        CachedAccounts[index].ChargedOffStatus = cbxChargedOff.Checked ? EChargedOffStatus.Yes : EChargedOffStatus.No;
+        CachedAccounts[index].ChargedOffStatus = cbxChargedOff.Checked ? EChargedOffStatus.ChargedOff : EChargedOffStatus.NotChargedOff;
 
         // The hidden type fields overwrite the cached type only when they are not blank. A blank
         // posted value keeps the previous type.

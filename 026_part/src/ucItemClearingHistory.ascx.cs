@@ -40,7 +40,7 @@ public partial class ucItemClearingHistory : System.Web.UI.UserControl
 			X9Query query = new X9Query(Globals.ConnectionString);
 			// At most 20 history rows are fetched.
 			QueryOptions qo = new QueryOptions() { Top = 20 };
-			List<ItemHistoryInfo> clearingHistory = query.GetClearingHistory(qo, EByID.ReturnItem, ReturnItemID, Globals.EndorsingBankRoutingNum, X9Settings.ReturnDeposits_Routing_InReturns_OutForwards, false);
+			List<ItemHistoryInfo> clearingHistory = query.GetClearingHistory(qo, EByID.ReturnItemID, ReturnItemID, Globals.EndorsingBankRoutingNum, X9Settings.ReturnDeposits_Routing_InReturns_OutForwards, false);
 			grdClearingHistory.DataSource = clearingHistory;
 			grdClearingHistory.DataBind();
 			// When the routing setting is off, the grid column is relabelled from "Early Warning"

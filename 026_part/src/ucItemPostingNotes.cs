@@ -130,7 +130,7 @@ public class ucItemPostingNotes : System.Web.UI.UserControl {
                 AccountNoteUpdateInfo note = ItemDetail.PostingNotes.ElementAt(item.ItemIndex);
                 // Completed notes are skipped, so their text is never sent back even if a box for
                 // them was posted.
-                if (note.PostingNoteStatus != EPostingNoteStatus.Completed) {
+                if (note.PostingNoteStatus != EPostingNoteStatus.Posted) {
                     TextBox txtPostingNote = (TextBox)item.FindControl("txtPostingNote");
                     note.Note = txtPostingNote.Text.Trim();
                     // A note with no AccountNoteID is sent with -1.
@@ -164,7 +164,7 @@ public class ucItemPostingNotes : System.Web.UI.UserControl {
         try {
             IEnumerable<AccountNoteUpdateInfo> noteDates = ItemDetail.PostingNotes;
             // Null and empty note lists both count as having nothing to edit.
-            HasEditablePostingNotes = noteDates != null && noteDates.Any(n => n.PostingNoteStatus != EPostingNoteStatus.Completed);
+            HasEditablePostingNotes = noteDates != null && noteDates.Any(n => n.PostingNoteStatus != EPostingNoteStatus.Posted);
             pnlEditPostingNotesContainer.Visible = !IsReadOnly;
             rptPostingNotes.DataSource = noteDates;
             rptPostingNotes.DataBind();

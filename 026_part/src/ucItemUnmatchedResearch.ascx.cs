@@ -9,7 +9,6 @@ using System.Web.UI.WebControls.WebParts;
 using GaltaVia;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Query;
-using GaltaVia.Common;
 using System.Data.SqlClient;
 using System.IO;
 
@@ -260,7 +259,7 @@ public partial class ucItemUnmatchedResearch : System.Web.UI.UserControl
             return;
 
         // ItemDetail is assumed to be set here. If it is null, this line throws.
-        bool isUnmatched = ItemDetail.MatchType == EMatchType.NoMatch;
+        bool isUnmatched = ItemDetail.MatchType == EMatchType.Unmatched;
 
         if (IsReadOnlyGeneral)
         {

@@ -45,7 +45,7 @@ public class ItemUpdate : System.Web.Services.WebService
 
     [WebMethod]
     public bool UpdateItemAll(int itemID, string status, string sReason, string routingNum) {
-        ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItemID, itemID);
+        ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, itemID);
 
         return UpdateItemAll2(iid, status, sReason, routingNum);
     }
@@ -60,7 +60,7 @@ public class ItemUpdate : System.Web.Services.WebService
             x9item.Reserve();
             var dynStatus = new DynItemStatus();
             dynStatus.name = status.Replace(" ", ""); // Convert Marked for Return to MarkedForReturn;
-            var dynReturnCode = X9Settings.GetValidatedReturnCode(sReason);
+            var dynReturnCode = X9Settings.GetReturnCode(sReason, null)?.Code;
 
             var connectionInfo = new ConnectionInfo(connString);
             var updateInfo = new ItemUpdateInfo()
@@ -69,7 +69,7 @@ public class ItemUpdate : System.Web.Services.WebService
                 ItemStatus = dynStatus.EItemStatus,
                 MarkedForReturnReason = dynReturnCode,
                 ManualReturnRoutingNum = routingNum,
-                Reservation = MelsaRia.X9SQL.EReservation.Remove
+                Reservation = MelsaRia.X9SQL.EReservation.NoRequirement
             };
 
             x9item.Update(updateInfo);
@@ -116,7 +116,7 @@ public class ItemUpdate : System.Web.Services.WebService
             var connectionInfo = new ConnectionInfo(connString);
             var updateInfo = new ItemUpdateInfo();                
             updateInfo.ItemIdentifier.ReturnItemID = returnItemID;
-            updateInfo.ItemStatus = MelsaRia.X9SQL.EItemStatus.NeedReturnReason;
+            updateInfo.ItemStatus = MelsaRia.X9SQL.EItemStatus.WaitingReview;
             updateInfo.VendorIdentifier = vendor;
             X9Update.UpdateItem(connectionInfo, updateInfo);
             return true;
@@ -136,20 +136,20 @@ public class ItemUpdate : System.Web.Services.WebService
             var dynStatus = new DynItemStatus();
             if(status == "Marked For Return")
             {
-                dynStatus.EItemStatus = EItemStatus.NeedReturnReason;
+                dynStatus.EItemStatus = EItemStatus.WaitingReview;
             }
             else
             {
                 dynStatus.name = status;
             }
 
-            if(dynStatus.EItemStatus == EItemStatus.NoReturn)
+            if(dynStatus.EItemStatus == EItemStatus.Presented)
             {
-                MelsaRia.X9SQL.X9Return.UnmarkItemForReturn(connString, itemID, false);
+                MelsaRia.X9SQL.X9ReturnClient.UnmarkItemForReturn(connString, itemID, false);
             }
             else
             {
-                MelsaRia.X9SQL.X9Return.UpdateItemStatus(connString, itemID, dynStatus.EItemStatus.Value);
+                MelsaRia.X9SQL.X9ReturnClient.UpdateItemStatus(connString, itemID, dynStatus.EItemStatus.Value);
             }
 
             return true;
@@ -167,8 +167,8 @@ public class ItemUpdate : System.Web.Services.WebService
         string connString = Globals.ConnectionString;
         try
         {
-            char reason = X9Settings.GetValidatedReturnCode(sReason).Value;
-            MelsaRia.X9SQL.X9Return.UpdateItemReturnReason(connString, itemID, reason);
+            char reason = X9Settings.GetReturnCode(sReason, null).Code;
+            MelsaRia.X9SQL.X9ReturnClient.UpdateItemReturnReason(connString, itemID, reason, null);
             return true;
         }
         catch
@@ -184,7 +184,7 @@ public class ItemUpdate : System.Web.Services.WebService
         try
         {
            
-            MelsaRia.X9SQL.X9Return.UpdateManualReturnRoutingNum(connString, itemID, routingNum);
+            MelsaRia.X9SQL.X9ReturnClient.UpdateManualReturnRoutingNum(connString, itemID, routingNum);
             return true;
         }
         catch

@@ -1,3 +1,4 @@
+using GaltaVia;
 public partial class X9FindReturn
 {
     protected global::System.Web.UI.WebControls.Panel pnlSearch;
@@ -115,11 +116,4 @@ public partial class X9FindReturn
     protected global::System.Web.UI.WebControls.Button btnPrint;
     protected ucItemDetail itemDetailControl;
 
-    public new X9MasterPage Master
-    {
-        get
-        {
-            return ((X9MasterPage)(base.Master));
-        }
-    }
 }

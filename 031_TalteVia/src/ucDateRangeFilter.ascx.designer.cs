@@ -1,28 +1,6 @@
 using UtilityWeb;
 public partial class ucDateRangeFilter
 {
-    public enum DateRange
-    {
-        All,
-        AllToDate,
-        Today,
-        Yesterday,
-        WeekToDate,
-        Week,
-        LastWeek,
-        LastHalfMonth,
-        FirstHalfMonth,
-        MonthToDate,
-        Month,
-        LastMonth,
-        YearToDate,
-        LastYear,
-        ThisMonth,
-        ThisYear,
-        NextMonth,
-        NextYear,
-        Custom
-    }
 
 
     protected System.Web.UI.WebControls.TextBox txtFromDate;

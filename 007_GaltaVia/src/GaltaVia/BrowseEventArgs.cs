@@ -18,7 +18,25 @@ namespace GaltaVia
 			CashLetter,
 			Bundle,
 			Item,
-			Day
+			Day,
+			// levels the browse pages and controls name
+			None,
+			Days,
+			Files,
+			Date,
+			Daily,
+			Items,
+			BrowseItems,
+			BrowseBundles,
+			Bundles,
+			BundleList,
+			FileCashLetter,
+			Categories,
+			Institution,
+			Agent,
+			Lockbox,
+			BalanceSummary,
+			DuplicateDetail,
 		}
 		/// <summary>
 		/// Values 0 to 5 are local; the deposit members take their numbers from EItemStatus, so
@@ -32,7 +50,7 @@ namespace GaltaVia
 			WaitingReview = 3,
 			InvalidForReturn = 4,
 			All = 5,
-			MarkedForDeposit = (int)EItemStatus.MarkedDeposit,
+			MarkedForDeposit = (int)EItemStatus.MarkedForDeposit,
 			Deposited = (int)EItemStatus.Deposited,
 			InvalidForDeposit = (int)EItemStatus.InvalidForDeposit
 		}
@@ -56,6 +74,46 @@ namespace GaltaVia
 			ShowDeposited = 15,
 			ShowDupsDeposited = 16,
 			ShowItemsByLevel = 17,	// takes an Level parameter specifying what level to show items for
+			// actions the browse pages and controls raise
+			BackToFiles = 18,
+			Edit = 19,
+			ViewItemDetail = 20,
+			ViewDups = 21,
+			ShowFilesForDateRange = 22,
+			RePrintLettersByFile = 23,
+			ViewExceptions_Edit = 24,
+			ViewExceptions_Notes = 25,
+			ViewExceptions_Miscellaneous = 26,
+			ViewExceptions_MiscellaneousSmall = 27,
+			ViewExceptions_UseOfCheckProtection = 28,
+			ViewExceptions_Date = 29,
+			ViewExceptions_StaleDated = 30,
+			ViewExceptions_PostDated = 31,
+			ViewExceptions_Large = 32,
+			SelectFile = 33,
+			SelectFileItems = 34,
+			SelectFileItemsByGroupLevel = 35,
+			SelectFileDuplicates = 36,
+			SelectFileDupsReturned = 37,
+			SelectFileDupsDeposited = 38,
+			SelectFileMarkedReturn = 39,
+			SelectFileMarkedDeposit = 40,
+			SelectFileReturned = 41,
+			SelectFileDeposited = 42,
+			SelectFileWaitingReview = 43,
+			SelectCashLetter = 44,
+			SelectBundle = 45,
+			SelectShow = 46,
+			SetCurrentFileID = 47,
+			Selected = 48,
+			SelectionMade = 49,
+			ShowDetail = 50,
+			ShowDuplicateChecks = 51,
+			ShowMarkedReturned = 52,
+			ShowMarkedForDeposit = 53,
+			ScanningErrorsAction = 54,
+			ItemSelectedAction = 55,
+			GalleyCategoryAction = 56,
 		}
 
 		public long SelectedID { get; set; }
@@ -242,13 +300,13 @@ namespace GaltaVia
 				switch(StatusFilter)
 				{
 					case BrowseStatus.MarkedForReturn:
-						return EItemStatus.MarkedReturn;
+						return EItemStatus.MarkedForReturn;
 					case BrowseStatus.Presented:
 						return EItemStatus.Presented;
 					case BrowseStatus.Returned:
 						return EItemStatus.Returned;
 					case BrowseStatus.WaitingReview:
-						return EItemStatus.InvalidFileWaitingReview;
+						return EItemStatus.WaitingReview;
 					case BrowseStatus.InvalidForReturn:
 						return EItemStatus.InvalidForReturn;
 					case BrowseStatus.Deposited:
@@ -264,7 +322,7 @@ namespace GaltaVia
 				// return a different status than the one that was set.
 				switch(value)
 				{
-					case EItemStatus.MarkedReturn :
+					case EItemStatus.MarkedForReturn :
 						StatusFilter = BrowseStatus.MarkedForReturn;
 						break;
 					case EItemStatus.Presented:
@@ -273,13 +331,13 @@ namespace GaltaVia
 					case EItemStatus.Returned:
 						StatusFilter = BrowseStatus.Returned;
 						break;
-					case EItemStatus.InvalidFileWaitingReview:
+					case EItemStatus.WaitingReview:
 						StatusFilter = BrowseStatus.WaitingReview;
 						break;
 					case EItemStatus.InvalidForReturn :
 						StatusFilter = BrowseStatus.InvalidForReturn;
 						break;
-                    case EItemStatus.MarkedDeposit:
+                    case EItemStatus.MarkedForDeposit:
                         StatusFilter = BrowseStatus.MarkedForDeposit;
                         break;
                     case EItemStatus.Deposited:
@@ -310,15 +368,15 @@ namespace GaltaVia
 					case BrowseAction.ShowDupsReturned:
                         return EItemStatus.Returned;
 					case BrowseAction.ShowWaitingReview :
-						return EItemStatus.InvalidFileWaitingReview;
+						return EItemStatus.WaitingReview;
 					case BrowseAction.ShowMarkedReturn :
-						return EItemStatus.MarkedReturn;
+						return EItemStatus.MarkedForReturn;
 					case BrowseAction.ShowReturned :
 						return EItemStatus.Returned;
                     case BrowseAction.ShowDeposited:
                         return EItemStatus.Deposited;
                     case BrowseAction.ShowMarkedDeposit:
-                        return EItemStatus.MarkedDeposit;
+                        return EItemStatus.MarkedForDeposit;
 					case BrowseAction.ShowFiles:
 						return null;
 					case BrowseAction.ShowItemsByLevel:

@@ -787,26 +787,26 @@ namespace GaltaVia
               case EItemStatus.Presented:
                 return "Presented";
 
-              case EItemStatus.Accepted:
+              case EItemStatus.MarkedForReturn:
                 return "Marked For Return";
 
-              case EItemStatus.Rejected:
+              case EItemStatus.InvalidForReturn:
                 return "Invalid For Return";
 
-              case EItemStatus.Deposited:
+              case EItemStatus.Returned:
                 return "Returned";
 
-              case EItemStatus.InRework:
+              case EItemStatus.WaitingReview:
                 return "Waiting Review";
 
 #region ROUTING ONLY
-              case EItemStatus.InRoutingDeposited:
+              case EItemStatus.Deposited:
                 return "Deposited";  
 
-              case EItemStatus.InRoutingRejected:
+              case EItemStatus.InvalidForDeposit:
                 return "Invalid";
 
-              case EItemStatus.InRoutingAccepted:
+              case EItemStatus.MarkedForDeposit:
                 return "Marked For Deposit";
 
 #endregion
@@ -1309,13 +1309,13 @@ namespace GaltaVia
                 case EItemStatus.Presented:
                     return "~/Images/ItemStatus/Presented.png";
 
-                case EItemStatus.InRework:
+                case EItemStatus.WaitingReview:
                     return "~/Images/ItemStatus/Waiting.png";
 
-                case EItemStatus.Accepted:
+                case EItemStatus.MarkedForReturn:
                     return "~/Images/ItemStatus/Accepted.png";
 
-                case EItemStatus.Rejected:
+                case EItemStatus.InvalidForReturn:
                     return "~/Images/ItemStatus/Rejected.png";
 
                 case EItemStatus.Deposited:

@@ -41,7 +41,7 @@ namespace GaltaVia
             s.AppendFormat(ShowCount == -1 ? "All Records" : "First {0} records", ShowCount);
             // second line - status or all
             s.AppendFormat(
-                (status == BrowseEventArgs.BrowseStatus.allstatuses)
+                (status == BrowseEventArgs.BrowseStatus.All)
                     ? " of ANY status<br/>"
                     : " where status is {0}<br/>",
                 status.ToString());
@@ -50,13 +50,13 @@ namespace GaltaVia
             foreach (ItemDetailCriteria crit in criteriaList)
             {
                 // Status criteria are skipped because the status line above already covers them.
-                if (crit.FieldTag != EItemDetailField.ItemStatusID)
+                if (crit.FieldTag != EItemDetailField.ItemStatus)
                 {
                     // A non-empty EqualValue takes priority over LowValue and HighValue. A null
                     // EqualValue throws here.
                     if ( crit.EqualValue.Length > 0 ) // either == or :like:
                     {
-                        if (crit.CompareMethod == EFieldCompareMethod.CompareLike)
+                        if (crit.CompareMethod == EFieldCompareMethod.Like)
                         {
                             // Values are HTML-encoded because the text goes into the label as raw
                             // HTML next to the br tags.
@@ -87,8 +87,8 @@ namespace GaltaVia
         {
             switch (FieldTag)
             {
-                case EItemDetailField.PayorDIN: return "Payor DIN"; 
-                case EItemDetailField.EndorsementDate: return "Payor Endorsement Date"; 
+                case EItemDetailField.PayorSequenceNum: return "Payor DIN"; 
+                case EItemDetailField.PayorBusinessDate: return "Payor Endorsement Date"; 
                 // Fields without a special label show their enum member name.
                 default: return FieldTag.ToString();
             }

@@ -16,7 +16,6 @@ namespace TalteVia
     using System.IO;
 
     using MelsaRia.X9SQL;
-    using MelsaRia.X9SQL.Utility;
     using MelsaRia.X9SQL.Export;
 
     using GaltaVia;

@@ -96,13 +96,13 @@ namespace TalteVia
                 try
                 {
                     ItemUpdateInfo newInfo = new ItemUpdateInfo();
-                    newInfo.ItemStatus = EItemStatus.ForwardToException;
+                    newInfo.ItemStatus = EItemStatus.Exceptions;
                     // Status, category and routing rule are set together so the item routes to
                     // exceptions under the savings-and-checking category.
                     newInfo.ItemCategoryID = MelsaRia.X9SQL.X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID;
-                    newInfo.RoutingRule = ERoutingRule.ForwardToException;
+                    newInfo.RoutingRule = ERoutingRule.ManuallyMovedToExceptions;
                     ic.Update(newInfo);
-                    logger.LogItemAudit(ic.ItemIdentifier, EAuditType.ForcedToExceptionQueue, null, "Forced item to move to excpetions from the Administrative menu");
+                    logger.LogItemAudit(ic.ItemIdentifier, EAuditType.ManualException, null, "Forced item to move to excpetions from the Administrative menu");
                 }
                 finally
                 {

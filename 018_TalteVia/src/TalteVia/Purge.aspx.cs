@@ -15,7 +15,6 @@ namespace TalteVia
     using System.Drawing.Imaging;
 
     using MelsaRia.X9SQL;
-    using MelsaRia.X9SQL.Utility;
     using MelsaRia.X9SQL.Export;
 
     using GaltaVia;

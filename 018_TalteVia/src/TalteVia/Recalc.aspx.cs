@@ -16,7 +16,6 @@ namespace TalteVia
 
     using MelsaRia.X9SQL;
     using MelsaRia.X9SQL.Maintain;
-    using MelsaRia.X9SQL.Utility;
     using MelsaRia.X9SQL.Export;
 
     using GaltaVia;

@@ -8,22 +8,16 @@ using System.Drawing.Imaging;
 
 namespace BELTALIA
 {
-	using BELTALIA.Helpers;
-	using MelsaRia.Internal.Utility;
 	using System.Web.UI.HtmlControls;
 
 	using MelsaRia.X9SQL;
 	using MelsaRia.X9SQL.Export;
-	using MelsaRia.X9SQL.Image.DataRefs;
 	using MelsaRia.X9SQL.Query;
-	using MelsaRia.X9SQL.Workflow;
-	using MelsaRia.X9SQL.X937File;
-	using BELTALIA.X9ImageClearingRef;
 
-	using MelsaRia.X9SQL.Scanner;
 
     using MelsaRia.Internal.Extensions;
     using MelsaRia.Scanner.PaniniScanner;
+	using X9ImageClearingRef;
 
 	/// <summary>
 	/// Page for adding paper items, including scanning

@@ -111,7 +111,7 @@ namespace BELTALIA {
         /// <summary>
         /// ucItemMicrLine control.
         /// </summary>
-        protected global::BELTALIA.ucItemMicrLine ucItemMicrLine;
+        protected global::ucItemMicrLine ucItemMicrLine;
         
         /// <summary>
         /// pnlImageScans control.

@@ -31,6 +31,8 @@ namespace GaltaVia
         /// </summary>
         public MelsaRia.X9SQL.EItemStatus? ItemStatus { get; set; }
         public bool DuplicatesOnly { get; set; }
+        public DateTime? Day { get; set; }
+        public int? ItemCategoryID { get; set; }
 
         public BreadCrumb()
         {
@@ -38,6 +40,7 @@ namespace GaltaVia
         }
     }
 
+#if X9WEB_G1 // the older BrowseEventArgs; 007 GaltaVia/BrowseEventArgs.cs is the copy built
     [Serializable()]
     public class BrowseEventArgs : EventArgs
     {
@@ -343,4 +346,5 @@ namespace GaltaVia
 
     }
 
+#endif
 }

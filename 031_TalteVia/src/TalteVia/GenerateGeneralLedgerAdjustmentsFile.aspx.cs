@@ -44,7 +44,7 @@ namespace TalteVia
             try
             {
                 int daysAgo = Convert.ToInt32(ddlDaysAgo.SelectedValue);
-                new X9Export(Globals.ConnectionString).QueueAdjustmentFile(daysAgo);
+                new X9Queue(Globals.ConnectionString).QueueAdjustmentFile(daysAgo);
                 pnlSuccess.Visible = true;
                 // Hiding the button and timeframe after queueing keeps a second click on the same
                 // postback view from queueing the file twice.

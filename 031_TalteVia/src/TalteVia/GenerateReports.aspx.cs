@@ -37,7 +37,7 @@ namespace TalteVia
             {
                 int daysAgo = Convert.ToInt32(ddlDaysAgo.SelectedValue);
                 // The second argument is always true from this page.
-                new X9Export(Globals.ConnectionString).QueueReports(daysAgo, true);
+                new X9Queue(Globals.ConnectionString).QueueReports(daysAgo, true);
                 pnlSuccess.Visible = true;
                 btnConfirm.Visible = false;
                 PanelTimeframe.Visible = false;

@@ -11,8 +11,6 @@ using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Query;
 using MelsaRia.Tools;
 
-namespace X9ImageClearing
-{
     public partial class ucItemDetail : System.Web.UI.UserControl
     {
         #region Properties
@@ -142,7 +140,7 @@ namespace X9ImageClearing
             String Message = messageIn;
             try
             {
-                l.AuditType = EAuditType.Information;
+                l.AuditType = EAuditType.General;
                 l.Item = ItemIdentifier;  //save for later when page is no longer available for reference.
                 if (exceptionOnScreen)
                 {
@@ -154,7 +152,7 @@ namespace X9ImageClearing
                 }
                 else
                 {
-                    l.LogInformationMessage(EAuditType.Information, Message);
+                    l.LogInformationMessage(EAuditType.General, Message);
                 }
                 if (ControlErrorHandler != null)
                 {
@@ -179,6 +177,11 @@ namespace X9ImageClearing
         /// release, next) act on this item even if the loading steps below fail. Any exception is
         /// reported through ShowMessage, not thrown.
         /// </summary>
+        public void DisplayItem(ItemIdentifier iid, EItemStatus? status = null)
+        {
+            DisplayItem(iid, status, false);
+        }
+
         public void DisplayItem(ItemIdentifier iid, EItemStatus? status, bool duplicatesOnly)
         {
             try
@@ -205,7 +208,7 @@ namespace X9ImageClearing
 
                 // The print button is looked up on the parent control. With no btnPrint there, the
                 // catch below turns this into a screen message.
-                if (X9Settings.Item25ReturnMode)
+                if (X9Settings.X9Returns_InForwards_OutReturns)
                 {
                     Button btnPrint = Parent.FindControl("btnPrint") as Button;
                     if (btnPrint == null)
@@ -256,65 +259,65 @@ namespace X9ImageClearing
             X9Query x9Query = Globals.NewX9Query();
             QueryOptions qo = new QueryOptions();
             qo.Top = 1;
-            qo.QueryRows = EQueryRows.ExceptHistory;
-            List<ItemDetailCriteriaP> lstItemCriteria = new List<ItemDetailCriteriaP>();
+            qo.QueryRows = EQueryRows.All;
+            List<ItemDetailCriteria> lstItemCriteria = new List<ItemDetailCriteria>();
             if (iid.ForwardItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.X9ItemID, ItemID.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ItemID, ItemID.ToString(), EFieldOrder.NoOrder));
             else if (iid.ReturnItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.ReturnID, ReturnItemID.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, ReturnItemID.ToString(), EFieldOrder.NoOrder));
             else if (iid.CreditItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.CreditID, CreditItemID.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, CreditItemID.ToString(), EFieldOrder.NoOrder));
             List<EItemDetailField> lstItemDetailFields = new List<EItemDetailField>()
                 {
-                    EItemDetailField.ReturnID,
-                    EItemDetailField.X9ItemID,
+                    EItemDetailField.ReturnItemID,
+                    EItemDetailField.ItemID,
                     EItemDetailField.FileName,
-                    EItemDetailField.AccountType,
-                    EItemDetailField.ItemUploadedDate,
-                    EItemDetailField.CustomerRoutingNumber,
-                    EItemDetailField.ImageReferenceKeyActual,
-                    EItemDetailField.GlueContentFieldI,
-                    EItemDetailField.OnUsCheckingAccountNumber,
-                    EItemDetailField.Amount,
-                    EItemDetailField.LastActionDescription,
-                    EItemDetailField.LastActionUser,
-                    EItemDetailField.DocumentTypeIndicator,
+                    EItemDetailField.AccountDefaultinfo,
+                    EItemDetailField.RecordedDateTime,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.FileURL,
+                    EItemDetailField.VendorIdentifier,
+                    EItemDetailField.OnUs,
+                    EItemDetailField.ItemAmount,
+                    EItemDetailField.LastUpdated,
+                    EItemDetailField.AuditUserName,
+                    EItemDetailField.IsPaperCapture,
                     EItemDetailField.PayeeName,
                     EItemDetailField.BundleID,
                     EItemDetailField.CLID,
                     EItemDetailField.SequenceNum,
-                    EItemDetailField.TransactionCode,
-                    EItemDetailField.ABARoutingNumber,
-                    EItemDetailField.ABARoutingNumberChecksum,
-                    EItemDetailField.ExternalProcessingCode,
-                    EItemDetailField.PayingBankAuxiliaryOnUs,
-                    EItemDetailField.PayingBankCheckDigit,
-                    EItemDetailField.PayingBankCheckingAccountNumber,
-                    EItemDetailField.PayingBankEPC,
-                    EItemDetailField.PayingBankOnUs,
-                    EItemDetailField.PayingBankRoutingNumber,
-                    EItemDetailField.PayingBankTransit,
-                    EItemDetailField.DstCashLetterID,
-                    EItemDetailField.DstBundleID
+                    EItemDetailField.VendorIdentifier,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.CheckDigit,
+                    EItemDetailField.EPC,
+                    EItemDetailField.AuxOnUs,
+                    EItemDetailField.CheckDigit,
+                    EItemDetailField.AccountNum,
+                    EItemDetailField.EPC,
+                    EItemDetailField.OnUs,
+                    EItemDetailField.PayorRoutingNum,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.CLID,
+                    EItemDetailField.BundleID
                 };
             // Originating items also fetch return branding, addenda and file ID. Other types get
             // only the shared field list.
-            if (iid.ItemType == EItemType.Originating)
+            if (iid.ItemType == EItemType.ForwardItem)
             {
-                lstItemDetailFields.Add(EItemDetailField.ReturnBranding);
-                lstItemDetailFields.Add(EItemDetailField.AddendumA);
-                lstItemDetailFields.Add(EItemDetailField.AddendumD);
+                lstItemDetailFields.Add(EItemDetailField.ReturnReasonChar);
+                lstItemDetailFields.Add(EItemDetailField.PayorAddendumCID);
+                lstItemDetailFields.Add(EItemDetailField.BOFDSequenceNum);
                 lstItemDetailFields.Add(EItemDetailField.FileID);
             }
-            qo.AuditType = EAuditType.ItemDetail;
+            qo.AuditType = EAuditType.Navigation;
             // The last argument asks for the forward view only when the item type is Forward.
             // LoadReturnInfo always passes true.
-            List<ItemDetail> itemDetails = x9Query.GetItemDetailP(qo, lstItemCriteria, lstItemDetailFields, iid.ItemType, iid.ItemType == EItemType.Forward);
+            List<ItemDetail> itemDetails = x9Query.GetItemDetailP(qo, lstItemCriteria, lstItemDetailFields, iid.ItemType, iid.ItemType == EItemType.ForwardItem);
             frmDetailView.DataSource = itemDetails;
             frmDetailView.DataBind();
 
             // disable return info if not enabled for this customer
-            if (!Globals.EnableReturns())
+            if (!Globals.Item25ReturnMode)
                 this.pnlReturnInfo.Visible = false;
 
             if (itemDetails != null && itemDetails.Count > 0)
@@ -343,49 +346,49 @@ namespace X9ImageClearing
             X9Query x9Query = Globals.NewX9Query();
             QueryOptions qo = new QueryOptions();
             qo.Top = 1;
-            List<ItemDetailCriteriaP> lstItemCriteria = new List<ItemDetailCriteriaP>();
+            List<ItemDetailCriteria> lstItemCriteria = new List<ItemDetailCriteria>();
             if (iid.ForwardItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.X9ItemID, iid.ForwardItemIDAsNeg1.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ItemID, iid.ForwardItemIDAsNeg1.ToString(), EFieldOrder.NoOrder));
             else if (iid.ReturnItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.ReturnID, iid.ReturnItemIDAsNeg1.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, iid.ReturnItemIDAsNeg1.ToString(), EFieldOrder.NoOrder));
             else if (iid.CreditItemID > 0)
-                lstItemCriteria.Add(new ItemDetailCriteriaP(EItemDetailField.CreditID, iid.CreditItemIDAsNeg1.ToString(), EFieldOrder.And));
+                lstItemCriteria.Add(new ItemDetailCriteria(EItemDetailField.CreditItemID, iid.CreditItemIDAsNeg1.ToString(), EFieldOrder.NoOrder));
             List<EItemDetailField> lstItemDetailFields = new List<EItemDetailField>()
                 {
-                    EItemDetailField.ReturnID,
-                    EItemDetailField.X9ItemID,
+                    EItemDetailField.ReturnItemID,
+                    EItemDetailField.ItemID,
                     EItemDetailField.FileName,
-                    EItemDetailField.AccountType,
-                    EItemDetailField.ItemUploadedDate,
-                    EItemDetailField.CustomerRoutingNumber,
-                    EItemDetailField.ImageReferenceKeyActual,
-                    EItemDetailField.GlueContentFieldI,
-                    EItemDetailField.OnUsCheckingAccountNumber,
-                    EItemDetailField.Amount,
-                    EItemDetailField.LastActionDescription,
-                    EItemDetailField.LastActionUser,
-                    EItemDetailField.DocumentTypeIndicator,
+                    EItemDetailField.AccountDefaultinfo,
+                    EItemDetailField.RecordedDateTime,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.FileURL,
+                    EItemDetailField.VendorIdentifier,
+                    EItemDetailField.OnUs,
+                    EItemDetailField.ItemAmount,
+                    EItemDetailField.LastUpdated,
+                    EItemDetailField.AuditUserName,
+                    EItemDetailField.IsPaperCapture,
                     EItemDetailField.PayeeName,
                     EItemDetailField.BundleID,
                     EItemDetailField.CLID,
                     EItemDetailField.SequenceNum,
-                    EItemDetailField.TransactionCode,
-                    EItemDetailField.ABARoutingNumber,
-                    EItemDetailField.ABARoutingNumberChecksum,
-                    EItemDetailField.ExternalProcessingCode,
-                    EItemDetailField.PayingBankAuxiliaryOnUs,
-                    EItemDetailField.PayingBankCheckDigit,
-                    EItemDetailField.PayingBankCheckingAccountNumber,
-                    EItemDetailField.PayingBankEPC,
-                    EItemDetailField.PayingBankOnUs,
+                    EItemDetailField.VendorIdentifier,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.CheckDigit,
+                    EItemDetailField.EPC,
+                    EItemDetailField.AuxOnUs,
+                    EItemDetailField.CheckDigit,
+                    EItemDetailField.AccountNum,
+                    EItemDetailField.EPC,
+                    EItemDetailField.OnUs,
                     EItemDetailField.FileID,
-                    EItemDetailField.PayingBankRoutingNumber,
-                    EItemDetailField.PayingBankTransit,
-                    EItemDetailField.DstCashLetterID,
-                    EItemDetailField.DstBundleID
+                    EItemDetailField.PayorRoutingNum,
+                    EItemDetailField.RoutingNum,
+                    EItemDetailField.CLID,
+                    EItemDetailField.BundleID
                 };
 
-            qo.AuditType = EAuditType.ItemDetail;
+            qo.AuditType = EAuditType.Navigation;
             List<ItemDetail> itemDetails = x9Query.GetItemDetailP(qo, lstItemCriteria, lstItemDetailFields, iid.ItemType, true);
             if (itemDetails.Count == 1)
                 itemDetail = itemDetails[0];
@@ -407,7 +410,7 @@ namespace X9ImageClearing
             btnStatus.Value = Globals.ItemStatusText(itemDetail.ItemStatus);
             // Client script reads this flag: "1" means marked for return, "0" anything else.
             // AcceptChanges maps it back to a status text.
-            hdnStatus.Value = itemDetail.ItemStatus == EItemStatus.MarkedForReturned ? "1" : "0";
+            hdnStatus.Value = itemDetail.ItemStatus == EItemStatus.MarkedForReturn ? "1" : "0";
             ddlReturnReason.DataTextField = "ReturnText";
             ddlReturnReason.DataValueField = "ReturnCode";
             ddlReturnReason.DataSource = Globals.ReturnReasons;
@@ -421,7 +424,7 @@ namespace X9ImageClearing
 
             // Only an item marked for return may have its reason and routing edited. Every other
             // status keeps both inputs disabled.
-            if (status == EItemStatus.MarkedForReturned)
+            if (status == EItemStatus.MarkedForReturn)
             {
                 btnStatus.Attributes.Add("class", "ButtonMarked");
 
@@ -458,7 +461,7 @@ namespace X9ImageClearing
             bool isSuperUser = Globals.IsSuperUser();
             // True when the status is ReturnApprovalNeeded. It is passed to ChangeStatusLabel as
             // the string "True" or "False".
-            bool bReturnIsApproved = itemDetail.ItemStatus == EItemStatus.ReturnApprovalNeeded;
+            bool bReturnIsApproved = itemDetail.ItemStatus == EItemStatus.WaitingReview;
             btnStatus.Attributes.Add("onclick", "ChangeStatusLabel('" +
                                                 hdnStatus.ClientID.ToString() + "', '" +
                                                 btnStatus.ClientID.ToString() + "', '" +
@@ -524,11 +527,11 @@ namespace X9ImageClearing
         }
 
         /// <summary>
-        /// Saves only in Item25ReturnMode for originating items; any other case does nothing.
+        /// Saves only in X9Returns_InForwards_OutReturns mode for originating items; any other case does nothing.
         /// Status comes from the hidden flag, not the button text. A missing ID in view state fails
         /// long.Parse and is reported as a save error.
         /// </summary>
-        public void AcceptChanges()
+        public bool AcceptChanges()
         {
             try
             {
@@ -540,16 +543,18 @@ namespace X9ImageClearing
                 iid.CreditItemID = long.Parse(CreditItemID);
                 
                 ItemUpdate itemUpdate = new ItemUpdate();
-                if (X9Settings.Item25ReturnMode && iid.ItemType == EItemType.Originating)
+                if (X9Settings.X9Returns_InForwards_OutReturns && iid.ItemType == EItemType.ForwardItem)
                 {
                     string status = this.hdnStatus.Value == "1" ? "Marked For Return" : "Presented";
                     string sRouting = this.txtRouting.Value;
-                    itemUpdate.UpdateItemAll2(iid, status, this.ddlReturnReason.SelectedValue, sRouting);
+                    return itemUpdate.UpdateItemAll2(iid, status, this.ddlReturnReason.SelectedValue, sRouting);
                 }
+                return true;
             }
             catch (Exception ex)
             {
                 ShowMessage("Error saving changes.", ex);
+                return false;
             }
         }
 
@@ -576,7 +581,7 @@ namespace X9ImageClearing
         /// Releases the current item before searching, so the release holds even when no next item
         /// is found. Reservation BlankOrMe keeps items reserved by other users out of the search.
         /// </summary>
-        public void NextItem(EItemStatus? status, long? fileID, bool duplicatesOnly)
+        public void NextItem(EItemStatus? status, long? fileID, DateTime? day, int? itemCategoryID, bool duplicatesOnly, bool saved)
         {
             try
             {
@@ -586,9 +591,11 @@ namespace X9ImageClearing
 
                 ReviewCriteria rc = new ReviewCriteria();
                 // Suspect is not used as a status filter, so the search covers all statuses.
-                rc.ItemStatus = status == EItemStatus.Suspect ? null : status;
-                rc.Reservation = EReservation.BlankOrMe;
+                rc.ItemStatus = status == EItemStatus.Verify ? null : status;
+                rc.Reservation = EReservation.NoRequirement;
                 rc.FileID = fileID;
+                rc.Day = day;
+                rc.ItemCategoryID = itemCategoryID;
                 rc.DuplicatesOnly = duplicatesOnly;
                 if (x9Item.Next(rc))
                     DisplayItem(x9Item.ItemIdentifier, this.ItemStatus, this.DuplicatesOnly);
@@ -619,4 +626,3 @@ namespace X9ImageClearing
         #endregion
 
     }
-}

@@ -1,8 +1,6 @@
-namespace X9ImageClearing
-{
     public partial class ucItemDetail
     {
-        protected global::X9ImageClearing.ucItemImageView ucItemImageView;
+        protected global::ucItemImageView ucItemImageView;
 
         protected global::System.Web.UI.WebControls.Panel pnlReturnInfo;
 
@@ -32,4 +30,3 @@ namespace X9ImageClearing
 
         protected global::System.Web.UI.WebControls.GridView gvwRecordCD;
     }
-}

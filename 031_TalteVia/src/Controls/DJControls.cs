@@ -1,0 +1,6 @@
+using System.Web.UI.WebControls;
+
+/// <summary>Drop-down list of the date-range filter (ucDateRangeFilter.ddlRange).</summary>
+public class DJDropDownList : DropDownList
+{
+}
