@@ -10,7 +10,7 @@ using GaltaVia;
 
 
 
-namespace ASP
+namespace X9Web
 {
 	public class global_asax: Global
 	{

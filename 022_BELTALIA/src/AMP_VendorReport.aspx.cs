@@ -27,9 +27,9 @@ public class AMP_X9VendorReport : System.Web.UI.Page, System.Web.SessionState.IR
 		}
 	}
 	///<summary>Strongly typed application class.</summary>
-	protected new ASP.global_asax ApplicationInstance {
+	protected new X9Web.global_asax ApplicationInstance {
 		get {
-			return ((ASP.global_asax)(this.Context.ApplicationInstance));
+			return ((X9Web.global_asax)(this.Context.ApplicationInstance));
 		}
 	}
 

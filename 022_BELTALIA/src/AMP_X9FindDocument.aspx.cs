@@ -62,9 +62,9 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
     {
         get { return (DefaultProfile)Context.Profile; }
     }
-    protected ASP.global_asax ApplicationInstance
+    protected X9Web.global_asax ApplicationInstance
     {
-        get { return (ASP.global_asax)Context.ApplicationInstance; }
+        get { return (X9Web.global_asax)Context.ApplicationInstance; }
     }
 
     public new X9MasterPage Master

@@ -158,7 +158,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 {
                     // Response.Redirect ends the request with ThreadAbortException; it is caught
                     // so the return below runs.
-                    Response.Redirect("~/BELTALIA/X9ReturnDeposits.aspx");
+                    Response.Redirect("~/AMP/X9ReturnDeposits.aspx");
                 }
                 catch(System.Threading.ThreadAbortException)
                 { }
@@ -899,11 +899,11 @@ public partial class X9BrowseDocument : AuthorizedPageBase
         {
              // Redirecting starts a fresh request, so the lists are rebuilt, while the crumb set
              // above stays in this page's ViewState and is not carried over.
-             Response.Redirect("~/BELTALIA/X9BrowseDocument.aspx?M=Home");
+             Response.Redirect("~/AMP/X9BrowseDocument.aspx?M=Home");
         }
         else
         {
-            Response.Redirect("~/BELTALIA/X9BrowseDocument.aspx");
+            Response.Redirect("~/AMP/X9BrowseDocument.aspx");
         }
 
     }
@@ -1032,11 +1032,11 @@ public partial class X9BrowseDocument : AuthorizedPageBase
 	        return ((DefaultProfile)(this.Context.Profile));
 	    }
 	}
-	protected new ASP.global_asax ApplicationInstance
+	protected new X9Web.global_asax ApplicationInstance
 	{
 	    get
 	    {
-	        return ((ASP.global_asax)(this.Context.ApplicationInstance));
+	        return ((X9Web.global_asax)(this.Context.ApplicationInstance));
 	    }
 	}
 	public new X9MasterPage Master

@@ -442,11 +442,11 @@ public partial class X9BusinessQueue : AuthorizedPageBase
     }
   }
 
-  protected new global::ASP.global_asax ApplicationInstance
+  protected new global::X9Web.global_asax ApplicationInstance
   {
     get
     {
-      return ((global::ASP.global_asax)(this.Context.ApplicationInstance));
+      return ((global::X9Web.global_asax)(this.Context.ApplicationInstance));
     }
   }
 

@@ -124,9 +124,9 @@ public class X9BusinessQueueItem : AuthorizedPageBase, System.Web.SessionState.I
 	}
 
 	///<summary>Strongly typed application class.</summary>
-	protected new ASP.global_asax ApplicationInstance {
+	protected new X9Web.global_asax ApplicationInstance {
 		get {
-			return ((ASP.global_asax)(this.Context.ApplicationInstance));
+			return ((X9Web.global_asax)(this.Context.ApplicationInstance));
 		}
 	}
 } // End of class

@@ -135,7 +135,7 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         if (X9Calc.IsDoingMaintenance())
         {
             IRDLogger.LogInformationMessage(X9Settings.SystemShortName + " is doing maintenance so the home page information is temporarily not available, so redirecting to the activity log.");
-            Response.Redirect("~/BELTALIA/X9ShowDBLog.aspx");
+            Response.Redirect("~/AMP/X9ShowDBLog.aspx");
         }
 
         // Binding here rather than in OnLoad picks up BrowseLevel and CLID changed by click
@@ -283,12 +283,12 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         string destination;
         // No record fields means a summary row, so only the category goes on the URL.
         if (!recordId.HasValue || recordName == null)
-            destination = string.Format("~/BELTALIA/X9BusinessQueue.aspx?&ItemCategoryId={0}", itemCategoryId);
+            destination = string.Format("~/AMP/X9BusinessQueue.aspx?&ItemCategoryId={0}", itemCategoryId);
         else if (this.BrowseLevel == null)
-            destination = string.Format("~/BELTALIA/X9BusinessQueue.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&ItemCategoryId={3}",
+            destination = string.Format("~/AMP/X9BusinessQueue.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&ItemCategoryId={3}",
                 BrowseEventArgs.BrowseLevel.BrowseBundles, recordId, Server.UrlEncode(recordName), itemCategoryId);
         else
-            destination = string.Format("~/BELTALIA/X9BusinessQueue.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&BundleId={3}&BundleName={4}&ItemCategoryId={5}",
+            destination = string.Format("~/AMP/X9BusinessQueue.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&BundleId={3}&BundleName={4}&ItemCategoryId={5}",
                 BrowseEventArgs.BrowseLevel.BrowseItems, this.CLID, Server.UrlEncode(this.CashLetterName), recordId, Server.UrlEncode(recordName), itemCategoryId);
 
         // Response.Redirect aborts the thread; the empty catch keeps that abort from bubbling up

@@ -31,8 +31,8 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
 
     protected System.Web.Profile.DefaultProfile Profile
     { get { return (System.Web.Profile.DefaultProfile)Context.Profile; } }
-    protected ASP.global_asax ApplicationInstance
-    { get { return (ASP.global_asax)Context.ApplicationInstance; } }
+    protected X9Web.global_asax ApplicationInstance
+    { get { return (X9Web.global_asax)Context.ApplicationInstance; } }
 
 
     private System.Drawing.Color lastColor;

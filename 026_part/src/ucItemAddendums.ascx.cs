@@ -7,9 +7,9 @@ using GaltaVia;
 
 public partial class ucItemAddendums : System.Web.UI.UserControl
 {
-    protected ASP.global_asax ApplicationInstance
+    protected X9Web.global_asax ApplicationInstance
     {
-        get { return (ASP.global_asax)this.Context.ApplicationInstance; }
+        get { return (X9Web.global_asax)this.Context.ApplicationInstance; }
     }
 
     /// <summary>

@@ -8,9 +8,9 @@ using MelsaRia.X9SQL.Query;
 
 public partial class ucItemInformationNotes : System.Web.UI.UserControl
 {
-    protected ASP.global_asax ApplicationInstance
+    protected X9Web.global_asax ApplicationInstance
     {
-        get { return (ASP.global_asax)this.Context.ApplicationInstance; }
+        get { return (X9Web.global_asax)this.Context.ApplicationInstance; }
     }
 
     /// <summary>

@@ -19,9 +19,9 @@ public partial class ucItemUnmatchedResearch : System.Web.UI.UserControl
         get { return (System.Web.Profile.DefaultProfile)this.Context.Profile; }
     }
 
-    protected ASP.global_asax ApplicationInstance
+    protected X9Web.global_asax ApplicationInstance
     {
-        get { return (ASP.global_asax)this.Context.ApplicationInstance; }
+        get { return (X9Web.global_asax)this.Context.ApplicationInstance; }
     }
 
     public string ValidationGroup

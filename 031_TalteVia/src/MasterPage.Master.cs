@@ -234,7 +234,7 @@ public class X9MasterPage : System.Web.UI.MasterPage
 
             HtmlMeta meta = new HtmlMeta();
             meta.HttpEquiv = "refresh";
-            meta.Content = SessionTime.ToString() + "; url=..\\BELTALIA\\Logout.aspx";
+            meta.Content = SessionTime.ToString() + "; url=..\\AMP\\Logout.aspx";
             this.head.Controls.Add(meta);
         }
     }

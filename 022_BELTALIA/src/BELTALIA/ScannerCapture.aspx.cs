@@ -40,9 +40,9 @@ namespace BELTALIA
         {
             get { return ((System.Web.Profile.DefaultProfile)(this.Context.Profile)); }
         }
-        protected ASP.global_asax ApplicationInstance
+        protected X9Web.global_asax ApplicationInstance
         {
-            get { return ((ASP.global_asax)(this.Context.ApplicationInstance)); }
+            get { return ((X9Web.global_asax)(this.Context.ApplicationInstance)); }
         }
 
 		/// <summary>

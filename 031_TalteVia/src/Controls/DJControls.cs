@@ -1,6 +1,9 @@
 using System.Web.UI.WebControls;
 
-/// <summary>Drop-down list of the date-range filter (ucDateRangeFilter.ddlRange).</summary>
-public class DJDropDownList : DropDownList
+namespace UtilityWeb
 {
+    /// <summary>Drop-down list of the date-range filter (ucDateRangeFilter.ddlRange).</summary>
+    public class DJDropDownList : DropDownList
+    {
+    }
 }

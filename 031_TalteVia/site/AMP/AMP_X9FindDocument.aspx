@@ -1,0 +1,93 @@
+<%@ Page Language="C#" MasterPageFile="~/Site.master" Inherits="AMP_X9FindDocument" %>
+<%@ Register TagPrefix="uc" TagName="ucBrowseItems" Src="~/UserControls/ucBrowseItems.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucBusinessQueueItem" Src="~/UserControls/ucBusinessQueueItem.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucCriteriaSummary" Src="~/UserControls/ucCriteriaSummary.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemDetail" Src="~/UserControls/ucItemDetail.ascx" %>
+<asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
+<asp:Button ID="ButtonBackToList" runat="server" OnClick="ButtonBackToList_Click" Text="ButtonBackToList" />
+<asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
+<asp:Button ID="btnNext" runat="server" Text="Next" />
+<asp:Button ID="btnPrev" runat="server" Text="Prev" />
+<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+<asp:CheckBox ID="cbxFRBDINDateSortBy" runat="server" />
+<asp:CheckBox ID="cbxFRBDINSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindAccountNumSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindAmountSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindCheckNumSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindDateSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindDepositAccountSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindItemNumberSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindReservedItems" runat="server" />
+<asp:CheckBox ID="cbxFindRouting1SortBy" runat="server" />
+<asp:CheckBox ID="cbxFindRouting2SortBy" runat="server" />
+<asp:CheckBox ID="cbxIdSortBy" runat="server" />
+<asp:CheckBox ID="cbxReservedItemsSortBy" runat="server" />
+<asp:CheckBox ID="cbxReturnCodeSortBy" runat="server" />
+<asp:CheckBox ID="cbxStatusSortBy" runat="server" />
+<asp:CheckBox ID="cbxUserSortBy" runat="server" />
+<uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
+<asp:DropDownList ID="ddlFindAmount" runat="server" />
+<asp:DropDownList ID="ddlFindDate" runat="server" />
+<asp:DropDownList ID="ddlFindFile" runat="server" />
+<asp:DropDownList ID="ddlFindIdType" runat="server" />
+<asp:DropDownList ID="ddlFindItemNumber" runat="server" />
+<asp:DropDownList ID="ddlFindReturnCode" runat="server" />
+<asp:DropDownList ID="ddlFindReturnCodeType" runat="server" />
+<asp:DropDownList ID="ddlFindRouting1" runat="server" />
+<asp:DropDownList ID="ddlFindRouting2" runat="server" />
+<asp:DropDownList ID="ddlFindStatus" runat="server" />
+<asp:DropDownList ID="ddlFindStatusType" runat="server" OnSelectedIndexChanged="ddlFindStatusType_OnSelectedIndexChanged" AutoPostBack="true" />
+<asp:DropDownList ID="ddlFindUser" runat="server" />
+<asp:DropDownList ID="ddlFindUserType" runat="server" />
+<asp:DropDownList ID="ddlLimitSearch" runat="server" />
+<uc:ucItemDetail ID="itemDetailControl" runat="server" />
+<asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
+<asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
+<asp:Panel ID="pnlSelectedItem" runat="server"></asp:Panel>
+<asp:RadioButtonList ID="rblStatus" runat="server" />
+<table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
+<table><tr id="rowByStatus" runat="server"><td></td></tr></table>
+<asp:TextBox ID="txtFindAccountNumHigh" runat="server" />
+<asp:TextBox ID="txtFindAccountNumLow" runat="server" />
+<asp:TextBox ID="txtFindAmountHigh" runat="server" />
+<asp:TextBox ID="txtFindAmountLow" runat="server" />
+<asp:TextBox ID="txtFindCheckNumHigh" runat="server" />
+<asp:TextBox ID="txtFindCheckNumLow" runat="server" />
+<asp:TextBox ID="txtFindDateHigh" runat="server" />
+<asp:TextBox ID="txtFindDateLow" runat="server" />
+<asp:TextBox ID="txtFindDepositAccountHigh" runat="server" />
+<asp:TextBox ID="txtFindDepositAccountLow" runat="server" />
+<asp:TextBox ID="txtFindFRBDINDateHigh" runat="server" />
+<asp:TextBox ID="txtFindFRBDINDateLow" runat="server" />
+<asp:TextBox ID="txtFindFRBDINHigh" runat="server" />
+<asp:TextBox ID="txtFindFRBDINLow" runat="server" />
+<asp:TextBox ID="txtFindIdHigh" runat="server" />
+<asp:TextBox ID="txtFindIdLow" runat="server" />
+<asp:TextBox ID="txtFindItemNumberHigh" runat="server" />
+<asp:TextBox ID="txtFindItemNumberLow" runat="server" />
+<asp:TextBox ID="txtFindRouting1High" runat="server" />
+<asp:TextBox ID="txtFindRouting1Low" runat="server" />
+<asp:TextBox ID="txtFindRouting2High" runat="server" />
+<asp:TextBox ID="txtFindRouting2Low" runat="server" />
+<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" />
+<asp:Button ID="btnClearSearch" runat="server" OnClick="btnClearSearch_Click" Text="ClearSearch" />
+<asp:Button ID="btnFindAccountNum" runat="server" OnClick="btnFindAccountNum_Click" Text="FindAccountNum" />
+<asp:Button ID="btnFindAccount" runat="server" OnClick="btnFindAccount_Click" Text="FindAccount" />
+<asp:Button ID="btnFindAmount" runat="server" OnClick="btnFindAmount_Click" Text="FindAmount" />
+<asp:Button ID="btnFindCheckNum" runat="server" OnClick="btnFindCheckNum_Click" Text="FindCheckNum" />
+<asp:Button ID="btnFindCheck" runat="server" OnClick="btnFindCheck_Click" Text="FindCheck" />
+<asp:Button ID="btnFindDate" runat="server" OnClick="btnFindDate_Click" Text="FindDate" />
+<asp:Button ID="btnFindDepositAccount" runat="server" OnClick="btnFindDepositAccount_Click" Text="FindDepositAccount" />
+<asp:Button ID="btnFindFRBDINDate" runat="server" OnClick="btnFindFRBDINDate_Click" Text="FindFRBDINDate" />
+<asp:Button ID="btnFindFRBDIN" runat="server" OnClick="btnFindFRBDIN_Click" Text="FindFRBDIN" />
+<asp:Button ID="btnFindId" runat="server" OnClick="btnFindId_Click" Text="FindId" />
+<asp:Button ID="btnFindItemNumber" runat="server" OnClick="btnFindItemNumber_Click" Text="FindItemNumber" />
+<asp:Button ID="btnFindReservedItems" runat="server" OnClick="btnFindReservedItems_Click" Text="FindReservedItems" />
+<asp:Button ID="btnFindReturnCode" runat="server" OnClick="btnFindReturnCode_Click" Text="FindReturnCode" />
+<asp:Button ID="btnFindRouting1" runat="server" OnClick="btnFindRouting1_Click" Text="FindRouting1" />
+<asp:Button ID="btnFindRouting2" runat="server" OnClick="btnFindRouting2_Click" Text="FindRouting2" />
+<asp:Button ID="btnFindStatus" runat="server" OnClick="btnFindStatus_Click" Text="FindStatus" />
+<asp:Button ID="btnFindUser" runat="server" OnClick="btnFindUser_Click" Text="FindUser" />
+<asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
+<asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
+</asp:Content>

@@ -1,0 +1,1 @@
+<%@ Application Language="C#" Inherits="X9Web.global_asax" %>

@@ -1,0 +1,7 @@
+<%@ Page Language="C#" Inherits="SystemStatus" %>
+<!DOCTYPE html>
+<html><head runat="server"><title></title></head><body>
+<form id="form1" runat="server">
+
+</form>
+</body></html>

@@ -1,0 +1,5 @@
+<%@ Page Language="C#" MasterPageFile="~/Site.master" Inherits="TalteVia.Recalc" %>
+<asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
+<asp:Button ID="btnConfirm" runat="server" OnClick="btnConfirm_Click" Text="Confirm" />
+<asp:Panel ID="pnlSuccess" runat="server"></asp:Panel>
+</asp:Content>

@@ -1,0 +1,31 @@
+<%@ Control Language="C#" Inherits="ucBusinessQueueItem" %>
+<%@ Register TagPrefix="uc" TagName="ucDBLogDisplay" Src="~/UserControls/ucDBLogDisplay.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemAccounts" Src="~/UserControls/ucItemAccounts.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemAddendums" Src="~/UserControls/ucItemAddendums.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemClearingHistory" Src="~/UserControls/ucItemClearingHistory.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemIclInformation" Src="~/UserControls/ucItemIclInformation.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemImageAndMicr" Src="~/UserControls/ucItemImageAndMicr.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemInformationNotes" Src="~/UserControls/ucItemInformationNotes.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemPostingNotes" Src="~/UserControls/ucItemPostingNotes.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemReturnsResearch" Src="~/UserControls/ucItemReturnsResearch.ascx" %>
+<%@ Register TagPrefix="uc" TagName="ucItemUnmatchedResearch" Src="~/UserControls/ucItemUnmatchedResearch.ascx" %>
+<asp:Button ID="btnSubmitAction" runat="server" OnClick="btnSubmitAction_OnClick" Text="SubmitAction" />
+<asp:DropDownList ID="ddlActions" runat="server" />
+<asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ErrorMessage="*" Display="Dynamic" />
+<asp:UpdatePanel ID="pnlActions" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
+<asp:Button ID="btnNext" runat="server" OnClick="btnNext_OnClick" Text="Next" />
+<asp:Button ID="btnUnlockItem" runat="server" OnClick="btnUnlockItem_OnClick" Text="UnlockItem" />
+<asp:Button ID="btnSave" runat="server" OnClick="btnSave_OnClick" Text="Save" />
+<asp:Button ID="btnBack" runat="server" OnClick="btnBack_OnClick" Text="Back" />
+<uc:ucItemImageAndMicr ID="ucItemImageAndMicr" runat="server" />
+<uc:ucItemUnmatchedResearch ID="ucItemUnmatchedResearch" runat="server" />
+<uc:ucItemReturnsResearch ID="ucItemReturnsResearch" runat="server" />
+<uc:ucItemPostingNotes ID="ucItemPostingNotes" runat="server" />
+<uc:ucItemInformationNotes ID="ucItemInformationNotes" runat="server" />
+<uc:ucItemAccounts ID="ucItemAccounts" runat="server" OnAccountsUpdated="ucItemAccounts_OnAccountsUpdated" OnCloseClicked="ucItemAccounts_OnCloseClicked" />
+<uc:ucItemIclInformation ID="ucItemIclInformation" runat="server" />
+<uc:ucItemAddendums ID="ucItemAddendums" runat="server" />
+<uc:ucItemClearingHistory ID="ucItemClearingHistory" runat="server" />
+<asp:Panel ID="pnlItemDetails" runat="server"></asp:Panel>
+<uc:ucDBLogDisplay ID="ucDBLogDisplay" runat="server" OnBackClicked="ucDBLogDisplay_OnBackClicked" />
+<asp:Panel ID="pnlItemLog" runat="server"></asp:Panel>

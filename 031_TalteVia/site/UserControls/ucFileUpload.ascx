@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="ucFileUpload" %>
+<asp:FileUpload ID="FileUploadMain" runat="server" />

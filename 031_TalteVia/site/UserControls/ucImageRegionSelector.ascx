@@ -1,0 +1,2 @@
+<%@ Control Language="C#" Inherits="ucImageRegionSelector" %>
+<asp:HiddenField ID="hdnSelectedRegion" runat="server" />

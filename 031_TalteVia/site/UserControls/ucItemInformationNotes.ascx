@@ -1,0 +1,13 @@
+<%@ Control Language="C#" Inherits="ucItemInformationNotes" %>
+<%@ Register TagPrefix="uc" TagName="ucAjaxCollapsiblePanel" Src="~/UserControls/ucAjaxCollapsiblePanel.ascx" %>
+<uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent" />
+<asp:Label ID="lblInformationNoteCount" runat="server" />
+<div id="divNoInformationNotes" runat="server"></div>
+<asp:Repeater ID="rptInformationNotes" runat="server"><ItemTemplate></ItemTemplate></asp:Repeater>
+<asp:Panel ID="pnlAddInformationNoteContainer" runat="server"></asp:Panel>
+<asp:LinkButton ID="btnShowAddInformationNote" runat="server" OnClick="btnShowAddInformationNote_OnClick" Text="ShowAddInformationNote" />
+<asp:Panel ID="pnlAddInformationNote" runat="server"></asp:Panel>
+<asp:TextBox ID="txtInformationNote" runat="server" />
+<asp:Button ID="btnAddInformationNote" runat="server" OnClick="btnAddInformationNote_OnClick" Text="AddInformationNote" />
+<asp:Button ID="btnCancelAddInformationNote" runat="server" OnClick="btnCancelAddInformationNote_OnClick" Text="CancelAddInformationNote" />
+<asp:Panel ID="panelInfoNotesText" runat="server"></asp:Panel>

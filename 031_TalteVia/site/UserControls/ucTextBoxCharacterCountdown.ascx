@@ -1,0 +1,3 @@
+<%@ Control Language="C#" Inherits="ucTextBoxCharacterCountdown" %>
+<span id="ltlInformationNoteCharactersRemaining" runat="server"></span>
+<asp:Panel ID="pnlInformationNoteCharacters" runat="server"></asp:Panel>
