@@ -1,8 +1,17 @@
 <%@ Page Language="C#" Inherits="_Default" %>
 <!DOCTYPE html>
-<html><head runat="server"><title></title></head><body>
+<html>
+<head runat="server"><title><%= OrganizationName %></title></head>
+<body>
 <form id="form1" runat="server">
-<asp:Panel ID="pnlLogin" runat="server"></asp:Panel>
-<asp:Panel ID="pnlNotAuthorized" runat="server"></asp:Panel>
+  <img src="<%= WebSiteLogo %>" alt="" />
+  <h1><%= OrganizationName %></h1>
+  <asp:Panel ID="pnlLogin" runat="server">
+    Signing in...
+  </asp:Panel>
+  <asp:Panel ID="pnlNotAuthorized" runat="server" Visible="false">
+    You are not authorized to use this site. Ask your administrator to add your account to one of the site's groups.
+  </asp:Panel>
 </form>
-</body></html>
+</body>
+</html>

@@ -1,22 +1,17 @@
 <%@ Control Language="C#" Inherits="ucBrowseCashLetters" %>
-<asp:Label ID="lblNoneFound" runat="server" />
-<asp:Repeater ID="rptCashLetters" runat="server" OnItemCommand="rptCashLetters_ItemCommand" OnItemDataBound="rptCashLetters_ItemDataBound"><ItemTemplate>
-    <asp:LinkButton ID="hylCashLetter" runat="server" Text="hylCashLetter" />
-    <asp:LinkButton ID="hylDeposited" runat="server" Text="hylDeposited" />
-    <asp:LinkButton ID="hylDuplicates" runat="server" Text="hylDuplicates" />
-    <asp:LinkButton ID="hylDupsDeposited" runat="server" Text="hylDupsDeposited" />
-    <asp:LinkButton ID="hylDupsReturned" runat="server" Text="hylDupsReturned" />
-    <asp:LinkButton ID="hylMarkedDeposit" runat="server" Text="hylMarkedDeposit" />
-    <asp:LinkButton ID="hylMarkedReturn" runat="server" Text="hylMarkedReturn" />
-    <asp:LinkButton ID="hylReturned" runat="server" Text="hylReturned" />
-    <asp:LinkButton ID="hylWaitingReview" runat="server" Text="hylWaitingReview" />
-    <asp:Label ID="lblDeposited" runat="server" />
-    <asp:Label ID="lblDuplicates" runat="server" />
-    <asp:Label ID="lblDupsDeposited" runat="server" />
-    <asp:Label ID="lblDupsReturned" runat="server" />
-    <asp:Label ID="lblMarkedDeposit" runat="server" />
-    <asp:Label ID="lblMarkedReturn" runat="server" />
-    <asp:Label ID="lblNumItems" runat="server" />
-    <asp:Label ID="lblReturned" runat="server" />
-    <asp:Label ID="lblWaitingReview" runat="server" />
-</ItemTemplate></asp:Repeater>
+<asp:ObjectDataSource ID="odsCashLetters" runat="server" TypeName="X9Wrapper" SelectMethod="SummaryByCashLetter" OnSelecting="odsCashLetters_Selecting" OnSelected="odsCashLetters_Selected" OnDataBinding="odsCashLetters_DataBinding" />
+<asp:Repeater ID="rptCashLetters" runat="server" DataSourceID="odsCashLetters" OnItemCommand="rptCashLetters_ItemCommand" OnItemDataBound="rptCashLetters_ItemDataBound">
+<HeaderTemplate><table class="grid"><tr><th>Cash Letter</th><th>Items</th><th>Amount</th><th>Duplicates</th><th>Dups Returned</th><th>Waiting Review</th><th>Marked for Return</th><th>Returned</th><th>Dups Deposited</th><th>Marked for Deposit</th><th>Deposited</th></tr></HeaderTemplate>
+<ItemTemplate><tr><td><asp:LinkButton ID="hylCashLetter" runat="server" CommandName="Select" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("X9CashLetterID") %>' /></td>
+<td><asp:Label ID="lblNumItems" runat="server" Text='<%# Eval("NumItems") ?? 0 %>' /></td><td><%# Eval("TotalItemAmount", "{0:C}") %></td>
+<td><asp:LinkButton ID="hylDuplicates" runat="server" CommandName="ShowDuplicates" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumDuplicateItemsDetected") %>' /><asp:Label ID="lblDuplicates" runat="server" Text='<%# Eval("NumDuplicateItemsDetected") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylDupsReturned" runat="server" CommandName="ShowDupsReturned" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumDuplicateItemsReturned") %>' /><asp:Label ID="lblDupsReturned" runat="server" Text='<%# Eval("NumDuplicateItemsReturned") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylWaitingReview" runat="server" CommandName="ShowWaitingReview" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumItemsWaitingReview") %>' /><asp:Label ID="lblWaitingReview" runat="server" Text='<%# Eval("NumItemsWaitingReview") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylMarkedReturn" runat="server" CommandName="ShowMarkedReturn" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumItemsMarkedForReturn") %>' /><asp:Label ID="lblMarkedReturn" runat="server" Text='<%# Eval("NumItemsMarkedForReturn") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylReturned" runat="server" CommandName="ShowReturned" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumItemsReturned") %>' /><asp:Label ID="lblReturned" runat="server" Text='<%# Eval("NumItemsReturned") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylDupsDeposited" runat="server" CommandName="ShowDupsDeposited" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumDuplicateItemsDeposited") %>' /><asp:Label ID="lblDupsDeposited" runat="server" Text='<%# Eval("NumDuplicateItemsDeposited") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylMarkedDeposit" runat="server" CommandName="ShowMarkedDeposit" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumItemsMarkedForDeposit") %>' /><asp:Label ID="lblMarkedDeposit" runat="server" Text='<%# Eval("NumItemsMarkedForDeposit") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylDeposited" runat="server" CommandName="ShowDeposited" CommandArgument='<%# Eval("CLID") %>' Text='<%# Eval("NumItemsDeposited") %>' /><asp:Label ID="lblDeposited" runat="server" Text='<%# Eval("NumItemsDeposited") ?? 0 %>' /></td></tr></ItemTemplate>
+<FooterTemplate></table></FooterTemplate>
+</asp:Repeater>
+<asp:Label ID="lblNoneFound" runat="server" Text="None found." Visible="false" />

@@ -1,30 +1,22 @@
 <%@ Control Language="C#" Inherits="ucBrowseFiles" %>
-<asp:Repeater ID="rptFiles" runat="server" OnItemCommand="rptFiles_ItemCommand" OnItemDataBound="rptFiles_ItemDataBound"><ItemTemplate>
-    <asp:LinkButton ID="hylFile" runat="server" Text="hylFile" />
-    <asp:LinkButton ID="hylFileDeposited" runat="server" Text="hylFileDeposited" />
-    <asp:LinkButton ID="hylFileDuplicates" runat="server" Text="hylFileDuplicates" />
-    <asp:LinkButton ID="hylFileDupsDeposited" runat="server" Text="hylFileDupsDeposited" />
-    <asp:LinkButton ID="hylFileDupsReturned" runat="server" Text="hylFileDupsReturned" />
-    <asp:LinkButton ID="hylFileMarkedDeposit" runat="server" Text="hylFileMarkedDeposit" />
-    <asp:LinkButton ID="hylFileMarkedReturn" runat="server" Text="hylFileMarkedReturn" />
-    <asp:LinkButton ID="hylFileRemove" runat="server" Text="hylFileRemove" />
-    <asp:LinkButton ID="hylFileReturned" runat="server" Text="hylFileReturned" />
-    <asp:LinkButton ID="hylFileWaitingReview" runat="server" Text="hylFileWaitingReview" />
-    <asp:LinkButton ID="hylNumItems" runat="server" Text="hylNumItems" />
-    <asp:Label ID="lblAmount" runat="server" />
-    <asp:Label ID="lblDate" runat="server" />
-    <asp:Label ID="lblFile" runat="server" />
-    <asp:Label ID="lblFileDeposited" runat="server" />
-    <asp:Label ID="lblFileDuplicates" runat="server" />
-    <asp:Label ID="lblFileDupsDeposited" runat="server" />
-    <asp:Label ID="lblFileDupsReturned" runat="server" />
-    <asp:Label ID="lblFileMarkedDeposit" runat="server" />
-    <asp:Label ID="lblFileMarkedReturn" runat="server" />
-    <asp:Label ID="lblFileReturned" runat="server" />
-    <asp:Label ID="lblFileWaitingReview" runat="server" />
-    <asp:Label ID="lblNumItems" runat="server" />
-    <asp:Label ID="lblTotalReturnedItemAmount" runat="server" />
-</ItemTemplate></asp:Repeater>
-<asp:Label ID="lblNoneFound" runat="server" />
-<asp:ObjectDataSource ID="odsFiles" runat="server" OnSelecting="odsFiles_Selecting" TypeName="X9Wrapper" />
+<asp:ObjectDataSource ID="odsFiles" runat="server" TypeName="X9Wrapper" SelectMethod="SummaryByFile" OnSelecting="odsFiles_Selecting" />
 <asp:ObjectDataSource ID="odsItemCategories" runat="server" TypeName="X9Wrapper" />
+<asp:Repeater ID="rptFiles" runat="server" OnItemCommand="rptFiles_ItemCommand" OnItemDataBound="rptFiles_ItemDataBound">
+<HeaderTemplate><asp:Label ID="lblDate" runat="server" /><table class="grid"><tr><th>File</th><th>Received</th><th>Items</th><th>Amount</th><th>Duplicates</th><th>Dups Returned</th><th>Waiting Review</th><th>Marked for Return</th><th>Returned</th><th>Dups Deposited</th><th>Marked for Deposit</th><th>Deposited</th><th>Returned Amount</th><th></th></tr></HeaderTemplate>
+<ItemTemplate><tr><td><asp:LinkButton ID="hylFile" runat="server" CommandName="Select" CommandArgument='<%# Eval("FileID") %>' /><asp:Label ID="lblFile" runat="server" /></td>
+<td><%# Eval("RecordedDateTime") %></td>
+<td><asp:LinkButton ID="hylNumItems" runat="server" CommandName="ShowItems" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItems") %>' /><asp:Label ID="lblNumItems" runat="server" Text='<%# Eval("NumItems") ?? 0 %>' /></td>
+<td><asp:Label ID="lblAmount" runat="server" Text='<%# Eval("TotalItemAmount", "{0:C}") %>' /></td>
+<td><asp:LinkButton ID="hylFileDuplicates" runat="server" CommandName="ShowDuplicates" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumDuplicateItemsDetected") %>' /><asp:Label ID="lblFileDuplicates" runat="server" Text='<%# Eval("NumDuplicateItemsDetected") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileDupsReturned" runat="server" CommandName="ShowDupsReturned" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumDuplicateItemsReturned") %>' /><asp:Label ID="lblFileDupsReturned" runat="server" Text='<%# Eval("NumDuplicateItemsReturned") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileWaitingReview" runat="server" CommandName="ShowWaitingReview" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItemsWaitingReview") %>' /><asp:Label ID="lblFileWaitingReview" runat="server" Text='<%# Eval("NumItemsWaitingReview") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileMarkedReturn" runat="server" CommandName="ShowMarkedReturn" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItemsMarkedForReturn") %>' /><asp:Label ID="lblFileMarkedReturn" runat="server" Text='<%# Eval("NumItemsMarkedForReturn") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileReturned" runat="server" CommandName="ShowReturned" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItemsReturned") %>' /><asp:Label ID="lblFileReturned" runat="server" Text='<%# Eval("NumItemsReturned") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileDupsDeposited" runat="server" CommandName="ShowDupsDeposited" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumDuplicateItemsDeposited") %>' /><asp:Label ID="lblFileDupsDeposited" runat="server" Text='<%# Eval("NumDuplicateItemsDeposited") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileMarkedDeposit" runat="server" CommandName="ShowMarkedDeposit" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItemsMarkedForDeposit") %>' /><asp:Label ID="lblFileMarkedDeposit" runat="server" Text='<%# Eval("NumItemsMarkedForDeposit") ?? 0 %>' /></td>
+<td><asp:LinkButton ID="hylFileDeposited" runat="server" CommandName="ShowDeposited" CommandArgument='<%# Eval("FileID") %>' Text='<%# Eval("NumItemsDeposited") %>' /><asp:Label ID="lblFileDeposited" runat="server" Text='<%# Eval("NumItemsDeposited") ?? 0 %>' /></td>
+<td><asp:Label ID="lblTotalReturnedItemAmount" runat="server" Text='<%# Eval("TotalReturnedItemAmount", "{0:C}") %>' /></td>
+<td><asp:LinkButton ID="hylFileRemove" runat="server" CommandName="RemoveFile" CommandArgument='<%# Eval("FileID") %>' Text="Remove" /> <asp:LinkButton runat="server" CommandName="PrintFile" CommandArgument='<%# Eval("FileID") %>' Text="PrintFile" /> <asp:LinkButton runat="server" CommandName="ExportICL" CommandArgument='<%# Eval("FileID") %>' Text="ExportICL" /> <asp:LinkButton runat="server" CommandName="ExportReturnICL" CommandArgument='<%# Eval("FileID") %>' Text="ExportReturnICL" /> <asp:LinkButton runat="server" CommandName="RecalcSummary" CommandArgument='<%# Eval("FileID") %>' Text="RecalcSummary" /> <asp:LinkButton runat="server" CommandName="ArchiveICLImages" CommandArgument='<%# Eval("FileID") %>' Text="ArchiveICLImages" /> <asp:LinkButton runat="server" CommandName="Rematch" CommandArgument='<%# Eval("FileID") %>' Text="Rematch" /> <asp:LinkButton runat="server" CommandName="RetryHolds" CommandArgument='<%# Eval("FileID") %>' Text="RetryHolds" /> <asp:LinkButton runat="server" CommandName="RetryPostingNotes" CommandArgument='<%# Eval("FileID") %>' Text="RetryPostingNotes" /> <asp:LinkButton runat="server" CommandName="RetryMemberAdjustments" CommandArgument='<%# Eval("FileID") %>' Text="RetryMemberAdjustments" /> <asp:LinkButton runat="server" CommandName="ReviewStuckItems" CommandArgument='<%# Eval("FileID") %>' Text="ReviewStuckItems" /> <asp:LinkButton runat="server" CommandName="ReReceiveItems" CommandArgument='<%# Eval("FileID") %>' Text="ReReceiveItems" /> <asp:LinkButton runat="server" CommandName="PrepareAll" CommandArgument='<%# Eval("FileID") %>' Text="PrepareAll" /></td></tr></ItemTemplate>
+<FooterTemplate></table></FooterTemplate>
+</asp:Repeater>
+<asp:Label ID="lblNoneFound" runat="server" Text="No files found." Visible="false" />

@@ -12,7 +12,7 @@
 <asp:Button ID="btnSubmitAction" runat="server" OnClick="btnSubmitAction_OnClick" Text="SubmitAction" />
 <asp:DropDownList ID="ddlActions" runat="server" />
 <asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ErrorMessage="*" Display="Dynamic" />
-<asp:UpdatePanel ID="pnlActions" runat="server"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
+<asp:UpdatePanel ID="pnlActions" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
 <asp:Button ID="btnNext" runat="server" OnClick="btnNext_OnClick" Text="Next" />
 <asp:Button ID="btnUnlockItem" runat="server" OnClick="btnUnlockItem_OnClick" Text="UnlockItem" />
 <asp:Button ID="btnSave" runat="server" OnClick="btnSave_OnClick" Text="Save" />

@@ -1,4 +1,8 @@
 <%@ Control Language="C#" Inherits="ucItemAddendums" %>
 <%@ Register TagPrefix="uc" TagName="ucAjaxCollapsiblePanel" Src="~/UserControls/ucAjaxCollapsiblePanel.ascx" %>
+<uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent">
+<HeaderTemplate>Addendums</HeaderTemplate>
+<ContentTemplate>
 <asp:GridView ID="grdAddendumRecords" runat="server" AutoGenerateColumns="true"></asp:GridView>
-<uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent" />
+</ContentTemplate>
+</uc:ucAjaxCollapsiblePanel>

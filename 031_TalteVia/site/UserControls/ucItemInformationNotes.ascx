@@ -1,6 +1,8 @@
 <%@ Control Language="C#" Inherits="ucItemInformationNotes" %>
 <%@ Register TagPrefix="uc" TagName="ucAjaxCollapsiblePanel" Src="~/UserControls/ucAjaxCollapsiblePanel.ascx" %>
-<uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent" />
+<uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent">
+<HeaderTemplate>Information Notes</HeaderTemplate>
+<ContentTemplate>
 <asp:Label ID="lblInformationNoteCount" runat="server" />
 <div id="divNoInformationNotes" runat="server"></div>
 <asp:Repeater ID="rptInformationNotes" runat="server"><ItemTemplate></ItemTemplate></asp:Repeater>
@@ -11,3 +13,5 @@
 <asp:Button ID="btnAddInformationNote" runat="server" OnClick="btnAddInformationNote_OnClick" Text="AddInformationNote" />
 <asp:Button ID="btnCancelAddInformationNote" runat="server" OnClick="btnCancelAddInformationNote_OnClick" Text="CancelAddInformationNote" />
 <asp:Panel ID="panelInfoNotesText" runat="server"></asp:Panel>
+</ContentTemplate>
+</uc:ucAjaxCollapsiblePanel>
