@@ -29,7 +29,8 @@ namespace ElroRia.Data.Types
         [Description("Camera")]Camera,
         [Description("Page Scanner")]PageScanner,
         [Description("Check Scanner")]CheckScanner,
-        [Description("Custom")] Custom
+        [Description("Custom")] Custom,
+        [Description("Requires Verify Confirmation")] RequiresVerifyConfirmation
     }
 
     public enum CurrencyType
@@ -352,7 +353,8 @@ namespace ElroRia.Data.Types
         [Description("Micr not valid")]MicrNotOk = 4,
         [Description("Micr Confidence Too Low")]MicrConfidenceTooLow = 8,
         [Description("Micr read does not match input micr")]AmpMicrDoesNotMatchInputMicr = 16,
-        None = Passed, No_Focus = Passed, Amount = AmountMicrMismatch
+        None = Passed, No_Focus = Passed, Amount = AmountMicrMismatch,
+        MicrRead = MicrNotOk, MicrLine = MicrConfidenceTooLow, DuplicateMicrLineFields = AmpMicrDoesNotMatchInputMicr
     }
 
     /// <summary>
@@ -369,7 +371,7 @@ namespace ElroRia.Data.Types
         [Description("Missing Data")]MissingData = 16,
         [Description("Stale (captured, not confirmed)")]Stale = 32,
         [Description("Account Missing")]AccountMissing = 64,
-        None = Passed, No_Focus = Passed
+        None = Passed, No_Focus = Passed, CouponErrors = CouponAccountMissing
     }
 
     /// <summary>
