@@ -23,15 +23,15 @@
 <asp:CheckBox ID="cbxDepositChannelSortBy" runat="server" />
 <asp:Button ID="btnFindPayorEndorseDate" runat="server" OnClick="btnFindPayorEndorseDate_Click" Text="FindPayorEndorseDate" />
 <asp:TextBox ID="txtFindPayorEndorseDateLow" runat="server" />
-<asp:CompareValidator ID="cmpEndorseDateLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpEndorseDateLow" runat="server" ControlToValidate="txtFindPayorEndorseDateLow" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindPayorEndorseDateHigh" runat="server" />
-<asp:CompareValidator ID="cmpEndorseDateHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpEndorseDateHigh" runat="server" ControlToValidate="txtFindPayorEndorseDateHigh" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindPayorEndorseDateSortBy" runat="server" />
 <asp:Button ID="btnFindPayorSeqNum" runat="server" OnClick="btnFindPayorSeqNum_Click" Text="FindPayorSeqNum" />
 <asp:TextBox ID="txtFindPayorSeqNumLow" runat="server" />
-<asp:CompareValidator ID="cmpPayorSeqNumLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpPayorSeqNumLow" runat="server" ControlToValidate="txtFindPayorSeqNumLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindPayorSeqNumHigh" runat="server" />
-<asp:CompareValidator ID="cmpPayorSeqNumHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpPayorSeqNumHigh" runat="server" ControlToValidate="txtFindPayorSeqNumHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindPayorSeqNumSortBy" runat="server" />
 <table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
 <asp:Button ID="Button1" runat="server" Text="Button1" />
@@ -50,40 +50,40 @@
 <asp:CheckBox ID="cbxFindCheckNumSortBy" runat="server" />
 <asp:Button ID="btnFindAmount" runat="server" OnClick="btnFindAmount_Click" Text="FindAmount" />
 <asp:TextBox ID="txtFindAmountLow" runat="server" />
-<asp:CompareValidator ID="cmpFindAmountLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindAmountLow" runat="server" ControlToValidate="txtFindAmountLow" Operator="DataTypeCheck" Type="Currency" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindAmountHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindAmountHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindAmountHigh" runat="server" ControlToValidate="txtFindAmountHigh" Operator="DataTypeCheck" Type="Currency" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindAmountSortBy" runat="server" />
 <asp:Button ID="btnFindFRBDIN" runat="server" OnClick="btnFindFRBDIN_Click" Text="FindFRBDIN" />
 <asp:TextBox ID="txtFindFRBDINLow" runat="server" />
-<asp:CompareValidator ID="cmpFindFRBDINLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindFRBDINLow" runat="server" ControlToValidate="txtFindFRBDINLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindFRBDINHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindFRBDINHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindFRBDINHigh" runat="server" ControlToValidate="txtFindFRBDINHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFRBDINSortBy" runat="server" />
 <asp:Button ID="btnFindFRBDINDate" runat="server" OnClick="btnFindFRBDINDate_Click" Text="FindFRBDINDate" />
 <asp:TextBox ID="txtFindFRBDINDateLow" runat="server" />
-<asp:CompareValidator ID="cmpFindFRBDINDateLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindFRBDINDateLow" runat="server" ControlToValidate="txtFindFRBDINDateLow" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindFRBDINDateHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindFRBDINDateHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
-<asp:CompareValidator ID="cmpFindFRBDINDate" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindFRBDINDateHigh" runat="server" ControlToValidate="txtFindFRBDINDateHigh" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindFRBDINDate" runat="server" ControlToValidate="txtFindFRBDINDateLow" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFRBDINDateSortBy" runat="server" />
 <asp:Button ID="btnFindDate" runat="server" OnClick="btnFindDate_Click" Text="FindDate" />
 <asp:TextBox ID="txtFindDateLow" runat="server" />
-<asp:CompareValidator ID="cmpValidDateLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpValidDateLow" runat="server" ControlToValidate="txtFindDateLow" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindDateHigh" runat="server" />
-<asp:CompareValidator ID="cmpValidDateHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpValidDateHigh" runat="server" ControlToValidate="txtFindDateHigh" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindDateSortBy" runat="server" />
 <asp:Button ID="btnFindRoutingNum" runat="server" OnClick="btnFindRoutingNum_Click" Text="FindRoutingNum" />
 <asp:TextBox ID="txtFindRoutingNumLow" runat="server" />
-<asp:CompareValidator ID="cmpRoutingNumLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpRoutingNumLow" runat="server" ControlToValidate="txtFindRoutingNumLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindRoutingNumHigh" runat="server" />
-<asp:CompareValidator ID="cmpRoutingNumHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpRoutingNumHigh" runat="server" ControlToValidate="txtFindRoutingNumHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindRoutingNumSortBy" runat="server" />
 <asp:Button ID="btnFindSeqNum" runat="server" OnClick="btnFindSeqNum_Click" Text="FindSeqNum" />
 <asp:TextBox ID="txtFindSeqNumLow" runat="server" />
-<asp:CompareValidator ID="cmpFindSeqNumLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindSeqNumLow" runat="server" ControlToValidate="txtFindSeqNumLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindSeqNumHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindSeqNumHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindSeqNumHigh" runat="server" ControlToValidate="txtFindSeqNumHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindSeqNumSortBy" runat="server" />
 <asp:Button ID="btnFindUser" runat="server" OnClick="btnFindUser_Click" Text="FindUser" />
 <asp:DropDownList ID="ddlFindUserType" runat="server" />
@@ -103,9 +103,9 @@
 <asp:Button ID="btnFindId" runat="server" OnClick="btnFindId_Click" Text="FindId" />
 <asp:DropDownList ID="ddlFindIdType" runat="server" />
 <asp:TextBox ID="txtFindIdLow" runat="server" />
-<asp:CompareValidator ID="cmpFindIdLow" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindIdLow" runat="server" ControlToValidate="txtFindIdLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindIdHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindIdHigh" runat="server" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindIdHigh" runat="server" ControlToValidate="txtFindIdHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxIdSortBy" runat="server" />
 <asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
 <asp:Button ID="btnClearSearch" runat="server" OnClick="btnClearSearch_Click" Text="ClearSearch" />

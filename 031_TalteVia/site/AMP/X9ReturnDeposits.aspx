@@ -13,8 +13,8 @@
     <table><tr id="rowDateHeader" runat="server"><td></td></tr></table>
     <table><tr id="rowDateHeaderSpacer" runat="server"><td></td></tr></table>
 </ItemTemplate></asp:Repeater>
-<asp:ObjectDataSource ID="odsActiveCashLetters" runat="server" OnSelected="odsActiveCashLetters_OnSelected" OnSelecting="odsActiveCashLetters_Selecting" TypeName="X9Wrapper" />
-<asp:ObjectDataSource ID="odsBundles" runat="server" OnSelecting="odsBundles_Selecting" TypeName="X9Wrapper" />
+<asp:ObjectDataSource ID="odsActiveCashLetters" runat="server" SelectMethod="SummaryByCashLetter" OnSelected="odsActiveCashLetters_OnSelected" OnSelecting="odsActiveCashLetters_Selecting" TypeName="X9Wrapper" ><SelectParameters><asp:Parameter Name="pageCount" Direction="Output" Type="Int32" /></SelectParameters></asp:ObjectDataSource>
+<asp:ObjectDataSource ID="odsBundles" runat="server" SelectMethod="SummaryByBundle" OnSelecting="odsBundles_Selecting" TypeName="X9Wrapper" />
 <asp:ObjectDataSource ID="odsActiveCashLettersSummary" runat="server" TypeName="X9Wrapper" />
 <asp:ObjectDataSource ID="odsItemCategories" runat="server" TypeName="X9Wrapper" />
 <asp:Repeater ID="rptPager" runat="server"><ItemTemplate></ItemTemplate></asp:Repeater>
