@@ -440,6 +440,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 }
                 break;
 
+            case BrowseEventArgs.BrowseAction.SelectShow:
             case BrowseEventArgs.BrowseAction.ShowFilesForDateRange:
                 c.Day = BEA.Day;
                 c.FileID = -1;
@@ -452,6 +453,8 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 ucBreadCrumb1.Setup(c);
                 break;
 
+            case BrowseEventArgs.BrowseAction.SelectFile:
+            case BrowseEventArgs.BrowseAction.SetCurrentFileID:
             case BrowseEventArgs.BrowseAction.ShowCashLetters:
                 c.Day = BEA.Day;
                 c.FileID = BEA.SelectedID;
@@ -464,6 +467,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 ucBreadCrumb1.Setup(c);
                 break;
 
+            case BrowseEventArgs.BrowseAction.SelectCashLetter:
             case BrowseEventArgs.BrowseAction.ShowBundles:
                 c.Day = BEA.Day;
                 c.CashLetterID = BEA.SelectedID;
@@ -475,6 +479,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 ucBreadCrumb1.Setup(c);
                 break;
 
+            case BrowseEventArgs.BrowseAction.SelectBundle:
             case BrowseEventArgs.BrowseAction.ShowItems:
                 c.Day = BEA.Day;
                 c.BundleID = BEA.SelectedID;
@@ -485,6 +490,8 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 ucBreadCrumb1.Setup(c);
                 break;
 
+            case BrowseEventArgs.BrowseAction.SelectFileDuplicates:
+            case BrowseEventArgs.BrowseAction.ShowDuplicateChecks:
             case BrowseEventArgs.BrowseAction.ViewDups:
                 switch (BEA.Level)
                 {
@@ -526,6 +533,8 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 ucBreadCrumb1.Setup(c);
                 break;
 
+            case BrowseEventArgs.BrowseAction.Selected:
+            case BrowseEventArgs.BrowseAction.ItemSelectedAction:
             case BrowseEventArgs.BrowseAction.ViewItemDetail:
                 c.ItemID = BEA.SelectedID;
                 c.ReturnItemID = BEA.ReturnItemID;

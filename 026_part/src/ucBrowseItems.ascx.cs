@@ -19,7 +19,8 @@ public partial class ucBrowseItems : UserControl
 
     private int? _ItemCount;
     private List<ReturnReasonItem> _ReturnReasons;
-    private EItemType _showItemType = EItemType.ForwardItem;
+    // All: the file, cash letter or bundle criteria decide between forward and return items (the "_atm" types).
+    private EItemType _showItemType = EItemType.All;
 
     #endregion
 
@@ -115,8 +116,8 @@ public partial class ucBrowseItems : UserControl
     }
 
     /// <summary>
-    /// The setter also chooses which item type the list and count queries use, so this property
-    /// must be set before the first bind.
+    /// The list and count queries take any item type: the file, cash letter or bundle in the
+    /// criteria decides between forward and return items.
     /// </summary>
     public bool ShowReturnFiles
     {
@@ -124,7 +125,7 @@ public partial class ucBrowseItems : UserControl
         set
         {
             _showReturnFiles = value;
-            _showItemType = value ? EItemType.ReturnItem : EItemType.ForwardItem;
+            _showItemType = EItemType.All;
         }
     }
 

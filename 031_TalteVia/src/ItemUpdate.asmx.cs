@@ -45,7 +45,7 @@ public class ItemUpdate : System.Web.Services.WebService
 
     [WebMethod]
     public bool UpdateItemAll(int itemID, string status, string sReason, string routingNum) {
-        ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, itemID);
+        ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, itemID);
 
         return UpdateItemAll2(iid, status, sReason, routingNum);
     }

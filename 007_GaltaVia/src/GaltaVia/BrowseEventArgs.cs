@@ -19,24 +19,24 @@ namespace GaltaVia
 			Bundle,
 			Item,
 			Day,
-			// levels the browse pages and controls name
+			// levels the browse pages and controls name; the plural and list names are the levels above
 			None,
-			Days,
-			Files,
 			Date,
 			Daily,
-			Items,
-			BrowseItems,
-			BrowseBundles,
-			Bundles,
-			BundleList,
-			FileCashLetter,
 			Categories,
 			Institution,
 			Agent,
 			Lockbox,
 			BalanceSummary,
 			DuplicateDetail,
+			Days = Day,
+			Files = File,
+			Items = Item,
+			BrowseItems = Item,
+			BrowseBundles = Bundle,
+			Bundles = Bundle,
+			BundleList = Bundle,
+			FileCashLetter = CashLetter,
 		}
 		/// <summary>
 		/// Values 0 to 5 are local; the deposit members take their numbers from EItemStatus, so
