@@ -100,6 +100,26 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void ItemDetailSavesTheItemMarkedForReturn()
+        {
+            WebSite.Exec("UPDATE _X937_25_Item SET ItemStatus = 0, MarkedForReturnReason = NULL WHERE ItemID IN (9101, 9102)");
+            var w = OpenFileList();
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFile", FileName));
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylCashLetter", "CL9101"));
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylBundle", "B9101"));
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.PostBackTarget("grdMatches", "Select$0"), null, "Select$0");
+            Assert.Contains(FileName, w.Text);
+            var itemId = long.Parse(System.Text.RegularExpressions.Regex.Match(w.Text, "Item ID\\s+(\\d+)").Groups[1].Value);
+            var reason = w.FirstOption("ddlReturnReason");
+            w.PostBack("AMP/X9BrowseDocument.aspx", "", new Dictionary<string, string>
+            {
+                { w.Name("hdnStatus"), "1" }, { w.Name("ddlReturnReason"), reason }, { w.Name("txtRouting"), "123456789" }, { w.Name("btnAccept"), "Save" }
+            });
+            Assert.Equal(1, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = @p0", itemId)));
+            Assert.Equal("123456789", WebSite.Scalar("SELECT ManualReturnRoutingNum FROM _X937_25_Item WHERE ItemID = @p0", itemId));
+        }
+
+        [Fact]
         public void ActivityLogShowsTheSelectedUsersEntries()
         {
             new WebSite("X9DOMAIN\\guest", "guest").Open("Default.aspx");

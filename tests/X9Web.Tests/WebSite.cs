@@ -96,7 +96,7 @@ namespace X9Web.Tests
         }
 
         /// <summary>Posts the current page back as the browser would: its fields, the given changes, and the event target.</summary>
-        public string PostBack(string path, string eventTarget, IDictionary<string, string> changes = null)
+        public string PostBack(string path, string eventTarget, IDictionary<string, string> changes = null, string eventArgument = "")
         {
             var form = new Dictionary<string, string>();
             foreach (Match m in Regex.Matches(Html, "<input[^>]*>"))
@@ -115,7 +115,7 @@ namespace X9Web.Tests
                 if (sel.Success || first.Success) form[HttpUtility.HtmlDecode(m.Groups[1].Value)] = HttpUtility.HtmlDecode((sel.Success ? sel : first).Groups[1].Value);
             }
             form["__EVENTTARGET"] = eventTarget ?? "";
-            form["__EVENTARGUMENT"] = "";
+            form["__EVENTARGUMENT"] = eventArgument;
             if (changes != null) foreach (var c in changes) { if (c.Value == null) form.Remove(c.Key); else form[c.Key] = c.Value; }
             return Open(path, form);
         }
@@ -126,6 +126,21 @@ namespace X9Web.Tests
             foreach (Match m in Regex.Matches(Html, "<a[^>]*href=\"javascript:__doPostBack\\(&#39;([^&]*" + idEnd + ")&#39;[^>]*>([^<]*)</a>"))
                 if (text == null || m.Groups[2].Value.Contains(text)) return m.Groups[1].Value;
             throw new Exception("No link " + idEnd + " " + text + " in the page");
+        }
+
+        /// <summary>The control that posts the given argument back (a grid's Select$0).</summary>
+        public string PostBackTarget(string idEnd, string argument)
+        {
+            var m = Regex.Match(Html, "__doPostBack\\(&#39;([^&]*" + idEnd + ")&#39;,&#39;" + Regex.Escape(argument) + "&#39;\\)");
+            if (!m.Success) throw new Exception("No postback " + idEnd + " " + argument + " in the page");
+            return m.Groups[1].Value;
+        }
+
+        /// <summary>The value of the first option of a drop-down list other than the empty one.</summary>
+        public string FirstOption(string idEnd)
+        {
+            var list = Regex.Match(Html, "<select[^>]*name=\"[^\"]*" + Regex.Escape(idEnd) + "\"[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups[1].Value;
+            return Regex.Matches(list, "value=\"([^\"]+)\"").Cast<Match>().First().Groups[1].Value;
         }
 
         /// <summary>The form name of the first control whose name ends in the given ID.</summary>
