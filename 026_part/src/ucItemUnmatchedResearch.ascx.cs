@@ -9,7 +9,6 @@ using System.Web.UI.WebControls.WebParts;
 using GaltaVia;
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Query;
-using GaltaVia.Common;
 using System.Data.SqlClient;
 using System.IO;
 
@@ -20,9 +19,9 @@ public partial class ucItemUnmatchedResearch : System.Web.UI.UserControl
         get { return (System.Web.Profile.DefaultProfile)this.Context.Profile; }
     }
 
-    protected ASP.global_asax ApplicationInstance
+    protected X9Web.global_asax ApplicationInstance
     {
-        get { return (ASP.global_asax)this.Context.ApplicationInstance; }
+        get { return (X9Web.global_asax)this.Context.ApplicationInstance; }
     }
 
     public string ValidationGroup
@@ -260,7 +259,7 @@ public partial class ucItemUnmatchedResearch : System.Web.UI.UserControl
             return;
 
         // ItemDetail is assumed to be set here. If it is null, this line throws.
-        bool isUnmatched = ItemDetail.MatchType == EMatchType.NoMatch;
+        bool isUnmatched = ItemDetail.MatchType == EMatchType.Unmatched;
 
         if (IsReadOnlyGeneral)
         {
