@@ -772,10 +772,21 @@ BEGIN
          count(*) FILTER (WHERE g.mt = 99), coalesce(sum(g.itemamt) FILTER (WHERE g.mt = 99), 0)
     FROM g GROUP BY g.groupby, g.groupid;
   GET DIAGNOSTICS rows_affected = ROW_COUNT;
-  INSERT INTO _itemcategorysummary (summaryid, itemcategoryid, totalcount, totalamount, subcount, subamount)
+  -- subcount1..8 count the statuses of _dbversion's eight sub-category slots (the business queues' sub queues)
+  INSERT INTO _itemcategorysummary (summaryid, itemcategoryid, totalcount, totalamount, subcount, subamount,
+    subcount1, subamount1, subcount2, subamount2, subcount3, subamount3, subcount4, subamount4,
+    subcount5, subamount5, subcount6, subamount6, subcount7, subamount7, subcount8, subamount8)
   SELECT s.summaryid, a.itemcategoryid, count(*), coalesce(sum(a.itemamt), 0), count(*) FILTER (WHERE a.itemstatus = 3),
-         coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = 3), 0)
-    FROM _itemsummary s JOIN _allitems a ON a.fileid = s.fileid
+         coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = 3), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus1), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus1), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus2), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus2), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus3), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus3), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus4), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus4), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus5), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus5), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus6), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus6), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus7), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus7), 0),
+         count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus8), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus8), 0)
+    FROM _itemsummary s CROSS JOIN (SELECT * FROM _dbversion WHERE id = 1) v JOIN _allitems a ON a.fileid = s.fileid
      AND ((s.groupby = 1) OR (s.groupby = 2 AND a.bundleid = s.groupid) OR (s.groupby = 3 AND a.clid = s.groupid))
    WHERE s.fileid = $1 AND a.itemcategoryid IS NOT NULL GROUP BY s.summaryid, a.itemcategoryid;
 END $$;

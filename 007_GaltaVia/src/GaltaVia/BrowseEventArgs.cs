@@ -26,17 +26,18 @@ namespace GaltaVia
 			Date,
 			Daily,
 			Items,
-			BrowseItems,
-			BrowseBundles,
-			Bundles,
 			BundleList,
 			FileCashLetter,
-			Categories,
 			Institution,
 			Agent,
 			Lockbox,
 			BalanceSummary,
 			DuplicateDetail,
+			// the return-deposit pages' names of the cash-letter and bundle levels (X9Wrapper switches on those)
+			BrowseBundles = CashLetter,
+			Categories = CashLetter,
+			BrowseItems = Bundle,
+			Bundles = Bundle,
 		}
 		/// <summary>
 		/// Values 0 to 5 are local; the deposit members take their numbers from EItemStatus, so

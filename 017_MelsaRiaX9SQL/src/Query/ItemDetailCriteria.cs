@@ -216,6 +216,7 @@ namespace MelsaRia.X9SQL.Query {
 					case EItemDetailField.FlagForDeletion:
 					case EItemDetailField.FileName:
 					case EItemDetailField.IsIncoming:
+					case EItemDetailField.FileExported:
 						eTable = EDbTable.File;
 						break;
 					// CashLetter
