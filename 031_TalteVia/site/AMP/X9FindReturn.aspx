@@ -6,9 +6,13 @@
 <asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
 <asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
 <asp:DropDownList ID="ddlFindFile" runat="server" />
-<asp:DropDownList ID="ddlLimitSearch" runat="server" />
+<asp:DropDownList ID="ddlLimitSearch" runat="server">
+  <asp:ListItem Value="100" /><asp:ListItem Value="500" Selected="True" /><asp:ListItem Value="1000" /><asp:ListItem Value="5000" />
+</asp:DropDownList>
 <table><tr id="statusFilter" runat="server"><td></td></tr></table>
-<asp:RadioButtonList ID="rblStatus" runat="server" />
+<asp:RadioButtonList ID="rblStatus" runat="server" RepeatDirection="Horizontal">
+  <asp:ListItem Value="5" Text="All" Selected="True" /><asp:ListItem Value="3" Text="Waiting Review" /><asp:ListItem Value="1" Text="Marked For Return" /><asp:ListItem Value="2" Text="Returned" />
+</asp:RadioButtonList>
 <table><tr id="rowByReturnReferenceNumber" runat="server"><td></td></tr></table>
 <asp:Button ID="btnFindReturnReferenceNumber" runat="server" OnClick="btnFindReturnReferenceNumber_Click" Text="FindReturnReferenceNumber" />
 <asp:TextBox ID="txtReturnReferenceNumberLow" runat="server" />
@@ -50,9 +54,9 @@
 <asp:CheckBox ID="cbxFindCheckNumSortBy" runat="server" />
 <asp:Button ID="btnFindAmount" runat="server" OnClick="btnFindAmount_Click" Text="FindAmount" />
 <asp:TextBox ID="txtFindAmountLow" runat="server" />
-<asp:CompareValidator ID="cmpFindAmountLow" runat="server" ControlToValidate="txtFindAmountLow" Operator="DataTypeCheck" Type="Currency" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindAmountLow" runat="server" ControlToValidate="txtFindAmountLow" Operator="DataTypeCheck" Type="Currency" ErrorMessage="Amount must be a number" Display="Dynamic" />
 <asp:TextBox ID="txtFindAmountHigh" runat="server" />
-<asp:CompareValidator ID="cmpFindAmountHigh" runat="server" ControlToValidate="txtFindAmountHigh" Operator="DataTypeCheck" Type="Currency" ErrorMessage="*" Display="Dynamic" />
+<asp:CompareValidator ID="cmpFindAmountHigh" runat="server" ControlToValidate="txtFindAmountHigh" Operator="DataTypeCheck" Type="Currency" ErrorMessage="Amount must be a number" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindAmountSortBy" runat="server" />
 <asp:Button ID="btnFindFRBDIN" runat="server" OnClick="btnFindFRBDIN_Click" Text="FindFRBDIN" />
 <asp:TextBox ID="txtFindFRBDINLow" runat="server" />
@@ -112,7 +116,7 @@
 <asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
 <asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
 <uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
-<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" />
+<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" ShowReturnFiles="true" />
 <asp:Panel ID="pnlSelectedItem" runat="server"></asp:Panel>
 <asp:Button ID="ButtonReturnToList" runat="server" OnClick="ButtonReturnToList_Click" Text="ButtonReturnToList" />
 <asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />

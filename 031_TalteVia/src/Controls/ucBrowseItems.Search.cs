@@ -12,7 +12,7 @@ public partial class ucBrowseItems
     /// </summary>
     public void DisplayItems(List<ItemDetailCriteria> cList, int limitSearch)
     {
-        long count = Globals.NewX9Query().CountItemDetail(new QueryOptions(), cList, EItemType.ForwardItem);
+        long count = Globals.NewX9Query().CountItemDetail(new QueryOptions(), cList, _showItemType);
         DisplayItems(cList, (int)count, null, null);
     }
 }
