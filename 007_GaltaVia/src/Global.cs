@@ -63,7 +63,9 @@ public class Global : System.Web.HttpApplication
 
     protected void Application_BeginRequest(Object sender, EventArgs e)
     {
-
+        // Mono's WCF client (Globals.GetService) leaves an ambient transaction on its thread; a request
+        // must not start inside it, or its database connections try to enlist.
+        System.Transactions.Transaction.Current = null;
     }
 
     protected void Application_EndRequest(Object sender, EventArgs e)

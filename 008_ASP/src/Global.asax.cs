@@ -51,9 +51,6 @@ namespace X9Web
 		}
 		private void Application_BeginRequest(object sender, EventArgs e)
 		{
-			// Mono's WCF client (Globals.GetService) leaves an ambient transaction on its thread; a request
-			// must not start inside it, or its database connections try to enlist.
-			System.Transactions.Transaction.Current = null;
 			// Each step has its own try so a failure adding the header still lets the report
 			// rewrite run.
 			try

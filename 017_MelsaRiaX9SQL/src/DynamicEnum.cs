@@ -22,11 +22,13 @@ public abstract class DynamicEnum {
         m_ById = new Dictionary<int, Item>();
     }
     public void Clear() {
-        // The typed wrapper list filled by AddToList is not cleared here, so after Clear and
-        // reloading the same ids it still enumerates the old wrappers as well as the new ones.
         m_ById.Clear();
         m_ByValue.Clear();
+        ClearList();
     }
+
+    /// <summary>Empties the typed wrapper list AddToList fills, so a reload does not enumerate old wrappers.</summary>
+    protected abstract void ClearList();
 
     public int Count() => m_ById.Count();
     
@@ -303,6 +305,7 @@ public abstract class DynamicEnum {
     //use them.
     public class DynItemStatuses : DynamicEnum, IEnumerable<DynItemStatus> {
         List<DynItemStatus> dynItems = new List<DynItemStatus>();
+        protected override void ClearList() => dynItems.Clear();
         /// <summary>
         /// Called after the item is in m_ById, so GetItem returns the stored item; the typed list
         /// then grows in registration order, which is the enumeration order.
@@ -349,6 +352,7 @@ public abstract class DynamicEnum {
 
     public class DynCloseStatuses : DynamicEnum, IEnumerable<DynCloseStatus> {
         List<DynCloseStatus> dynItems = new List<DynCloseStatus>();
+        protected override void ClearList() => dynItems.Clear();
         protected override void AddToList(int id) {
             var item = GetItem(id);
             var s = new DynCloseStatus();
@@ -365,6 +369,7 @@ public abstract class DynamicEnum {
     
     public class DynOverdrawnStatuses : DynamicEnum, IEnumerable<DynOverdrawnStatus> {
         List<DynOverdrawnStatus> dynItems = new List<DynOverdrawnStatus>();
+        protected override void ClearList() => dynItems.Clear();
         protected override void AddToList(int id) {
             var item = GetItem(id);
             var s = new DynOverdrawnStatus();
@@ -381,6 +386,7 @@ public abstract class DynamicEnum {
 
     public class DynReviewActions : DynamicEnum, IEnumerable<DynReviewAction> {
         List<DynReviewAction> dynItems = new List<DynReviewAction>();
+        protected override void ClearList() => dynItems.Clear();
         protected override void AddToList(int id) {
             var item = GetItem(id);
             var s = new DynReviewAction();

@@ -48,5 +48,20 @@ namespace X9Web.Tests
             var w = FindAmount(" ", "");
             Assert.Contains("At least one search field is required", w.Text);
         }
+    
+
+        [Fact]
+        public void InformationNoteAddedToAnItemIsStored()
+        {
+            const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=3";
+            var w = ReturnsSite.Admin();
+            w.Open(page);
+            w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemInformationNotes$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
+            w.PostBack(page, null, new Dictionary<string, string>
+            {
+                { w.Name("txtInformationNote"), "Called the payee" }, { w.Name("btnAddInformationNote"), "Add" }
+            });
+            Assert.Equal(1L, System.Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _ItemNote WHERE ReturnItemID = 9202 AND Note = @p0", "Called the payee")));
+        }
     }
 }

@@ -10,7 +10,7 @@
 <%@ Register TagPrefix="uc" TagName="ucItemReturnsResearch" Src="~/UserControls/ucItemReturnsResearch.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemUnmatchedResearch" Src="~/UserControls/ucItemUnmatchedResearch.ascx" %>
 <asp:Button ID="btnSubmitAction" runat="server" OnClick="btnSubmitAction_OnClick" Text="SubmitAction" />
-<asp:DropDownList ID="ddlActions" runat="server" />
+<asp:DropDownList ID="ddlActions" runat="server" DataTextField="DisplayText" />
 <asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ErrorMessage="*" Display="Dynamic" />
 <asp:UpdatePanel ID="pnlActions" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
 <asp:Button ID="btnNext" runat="server" OnClick="btnNext_OnClick" Text="Next" />
