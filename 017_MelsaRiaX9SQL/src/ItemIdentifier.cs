@@ -25,6 +25,7 @@ namespace MelsaRia.X9SQL
 
         public long CreditItemIDAsNeg1 { get { return AsNeg1(_CreditItemID); } }
 
+        [System.Xml.Serialization.XmlIgnore] // set by the ID setters (Init); its internal setter stops the web service serializer
         public EItemType ItemType { get; internal set; }
 
         public long IDAsNeg1 { get { return AsNeg1(ID); } }

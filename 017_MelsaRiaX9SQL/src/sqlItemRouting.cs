@@ -257,6 +257,9 @@ namespace MelsaRia.X9SQL
         && (this.IsImageDuplicate == null)
         && (this.FrontImageDataLength == null)
         && (this.RearImageDataLength == null)
+        && (this.MarkedForReturnReason == null)
+        && (this.ManualReturnRoutingNum == null)
+        && (string.IsNullOrEmpty( this.VendorIdentifier ))
         )
       {
         return false;
