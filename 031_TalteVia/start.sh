@@ -15,7 +15,7 @@ if [ "${WEB_SKIP_BUILD:-}" != 1 ]; then dotnet build "$here/X9Web.csproj" -c Rel
 for d in DropImport DropImportRecovery ReturnICL Reports Posting PaperCapture PaperCaptureArchive ScannerUpload; do
   mkdir -p "$site/App_Data/$d"
 done
-mkdir -p "$site/Temp"
+mkdir -p "$site/Temp" "$site/TempDir"
 
 user=""; [ "$(id -u)" = 0 ] && user="user root;"
 cat > "$run/nginx.conf" <<EOF
@@ -48,7 +48,7 @@ http {
 EOF
 
 cd "$site"
-MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:"$fport" /loglevels=Standard,Error \
+LD_LIBRARY_PATH="$site/bin${LD_LIBRARY_PATH:+:$LD_LIBRARY_PATH}" MONO_IOMAP=all nohup fastcgi-mono-server4 /applications=/:"$site" /socket=tcp:127.0.0.1:"$fport" /loglevels=Standard,Error \
   > "$run/fastcgi.log" 2>&1 &
 echo $! > "$run/fastcgi.pid"
 nginx -c "$run/nginx.conf" -p "$run"

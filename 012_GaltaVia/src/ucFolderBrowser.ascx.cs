@@ -34,8 +34,8 @@ public partial class ucFolderBrowser : System.Web.UI.UserControl
 
     protected string SortExpression
     {
-        // With no stored value the grid sorts by Name ascending.
-        get { return (ViewState["SortExpression"] == null) ? "Name" : (string)ViewState["SortExpression"]; }
+        // With no stored value the grid sorts by FileName ascending.
+        get { return (ViewState["SortExpression"] == null) ? "FileName" : (string)ViewState["SortExpression"]; }
         set { ViewState["SortExpression"] = value; }
     }
 

@@ -63,5 +63,44 @@ namespace X9Web.Tests
             });
             Assert.Equal(1L, System.Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _ItemNote WHERE ReturnItemID = 9202 AND Note = @p0", "Called the payee")));
         }
+    
+
+        /// <summary>A one-page PDF (a 6 x 3 inch page with a black frame), as a scanner would leave one.</summary>
+        private static byte[] Pdf()
+        {
+            var objs = new[] { "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
+                "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 432 216] /Contents 4 0 R >>", "<< /Length 26 >>\nstream\n8 w 20 20 392 176 re S\nendstream" };
+            var sb = new System.Text.StringBuilder("%PDF-1.4\n");
+            var offsets = new List<int>();
+            for (var i = 0; i < objs.Length; i++) { offsets.Add(sb.Length); sb.Append(i + 1).Append(" 0 obj\n").Append(objs[i]).Append("\nendobj\n"); }
+            var xref = sb.Length;
+            sb.Append("xref\n0 5\n0000000000 65535 f \n");
+            foreach (var o in offsets) sb.Append(o.ToString("D10")).Append(" 00000 n \n");
+            sb.Append("trailer\n<< /Size 5 /Root 1 0 R >>\nstartxref\n").Append(xref).Append("\n%%EOF\n");
+            return System.Text.Encoding.ASCII.GetBytes(sb.ToString());
+        }
+
+        [Fact]
+        public void PaperCaptureFromAPdfAddsAPaperItem()
+        {
+            const string page = "AMP/DALSANOCapture.aspx";
+            var shared = System.IO.Path.Combine(WebSite.SiteFolder, WebSite.AppSetting("PaperCaptureSharedFolder"));
+            System.IO.File.WriteAllBytes(System.IO.Path.Combine(shared, "web9401.pdf"), Pdf());
+            var w = ReturnsSite.Admin();
+            w.Open(page);
+            w.PostBack(page, w.LinkTarget("lnkSelectFile", "web9401.pdf"));
+            var rrn = System.Text.RegularExpressions.Regex.Match(w.Text, @"Return reference number: (\d+)").Groups[1].Value;
+            Assert.NotEqual("", rrn);
+            foreach (var side in new[] { "btnSetFrontImage", "btnSetRearImage" })
+                w.PostBack(page, null, new Dictionary<string, string> { { w.Name("hdnSelectedRegion"), "{\"X\":40,\"Y\":40,\"Width\":1500,\"Height\":600}" }, { w.Name(side), "Set" } });
+            w.PostBack(page, null, new Dictionary<string, string> { { w.Name("btnSelectImagesNext"), "Next" } });
+            w.PostBack(page, null, new Dictionary<string, string>
+            {
+                { w.Name("txtRoutingNum"), "12345678" }, { w.Name("txtOnUs"), "555777/" }, { w.Name("txtItemAmountNoDecimal"), "42.10" },
+                { w.Name("ddlReturnReason"), "A" }, { w.Name("ddlActions"), "LookupAccountAndTransferToResearch" }, { w.Name("btnSubmit"), "Submit" }
+            });
+            Assert.Equal(42.10m, System.Convert.ToDecimal(WebSite.Scalar("SELECT ItemAmt FROM _X937_31_ReturnItem WHERE ReturnRef = @p0", long.Parse(rrn))));
+            Assert.True(System.IO.File.Exists(System.IO.Path.Combine(WebSite.SiteFolder, WebSite.AppSetting("PaperCaptureArchiveFolder"), "web9401.pdf")));
+        }
     }
 }
