@@ -38,6 +38,11 @@ namespace X9Web.Tests
             X9Settings.ConnectionString = WebSite.Conn;
             X9Settings.ConfigDir = Path.Combine(WebSite.SiteFolder, "App_Data", "config");
             X9Settings.LoadSettingsFromDb();
+            // the service's archive folder, where StartMe's settings put paper items' images
+            var archive = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "archive");
+            Directory.CreateDirectory(archive);
+            MelsaRia.X9SQL.ICL.X9Archive.SystemArchiveDir = archive;
+            X9SQL.Service.ServiceSettings.m_LoadOptions.FinalFileRestingDirectory = archive;
             var address = XDocument.Load(Path.Combine(WebSite.SiteFolder, "web.config")).Descendants("endpoint").First().Attribute("address").Value;
             _host = new ServiceHost(typeof(X9SQL.WcfService.X9ImageClearing));
             _host.AddServiceEndpoint(typeof(X9SQL.WcfService.IX9ImageClearing), new NetTcpBinding(SecurityMode.None) { MaxReceivedMessageSize = 67108864 }, address);

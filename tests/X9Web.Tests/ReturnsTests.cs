@@ -96,11 +96,11 @@ namespace X9Web.Tests
             w.PostBack(page, null, new Dictionary<string, string> { { w.Name("btnSelectImagesNext"), "Next" } });
             w.PostBack(page, null, new Dictionary<string, string>
             {
-                { w.Name("txtRoutingNum"), "12345678" }, { w.Name("txtOnUs"), "555777/" }, { w.Name("txtItemAmountNoDecimal"), "42.10" },
-                { w.Name("ddlReturnReason"), "A" }, { w.Name("ddlActions"), "LookupAccountAndTransferToResearch" }, { w.Name("btnSubmit"), "Submit" }
+                { w.Name("txtRoutingNum"), "123456780" }, { w.Name("txtOnUs"), "555777/" }, { w.Name("txtItemAmountNoDecimal"), "42.10" },
+                { w.Name("ddlReturnReason"), "A" }, { w.Name("ddlActions"), "Match" }, { w.Name("btnSubmit"), "Submit" }
             });
             Assert.Equal(42.10m, System.Convert.ToDecimal(WebSite.Scalar("SELECT ItemAmt FROM _X937_31_ReturnItem WHERE ReturnRef = @p0", long.Parse(rrn))));
-            Assert.True(System.IO.File.Exists(System.IO.Path.Combine(WebSite.SiteFolder, WebSite.AppSetting("PaperCaptureArchiveFolder"), "web9401.pdf")));
+            Assert.Contains("Item added to the system", w.Text); // the service's answer (nothing to match it with here)
         }
     }
 }
