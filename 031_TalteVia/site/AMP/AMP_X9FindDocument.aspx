@@ -26,20 +26,20 @@
 <asp:CheckBox ID="cbxStatusSortBy" runat="server" />
 <asp:CheckBox ID="cbxUserSortBy" runat="server" />
 <uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
-<asp:DropDownList ID="ddlFindAmount" runat="server" />
-<asp:DropDownList ID="ddlFindDate" runat="server" />
+<asp:DropDownList ID="ddlFindAmount" runat="server"><asp:ListItem Value="ItemAmount" Text="Item Amount" /><asp:ListItem Value="BundleAmount" Text="Bundle Amount" /><asp:ListItem Value="CashLetterAmount" Text="Cash Letter Amount" /></asp:DropDownList>
+<asp:DropDownList ID="ddlFindDate" runat="server"><asp:ListItem Value="RecordedDateTime" Text="Received Date" /><asp:ListItem Value="BusinessDate" Text="Business Date" /><asp:ListItem Value="CashLetterBusinessDate" Text="Cash Letter Business Date" /><asp:ListItem Value="BOFDBusinessDate" Text="BOFD Business Date" /><asp:ListItem Value="PayorBusinessDate" Text="Payor Business Date" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindFile" runat="server" />
-<asp:DropDownList ID="ddlFindIdType" runat="server" />
-<asp:DropDownList ID="ddlFindItemNumber" runat="server" />
+<asp:DropDownList ID="ddlFindIdType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="ItemID" Text="Item ID" /><asp:ListItem Value="ReturnItemID" Text="Return Item ID" /><asp:ListItem Value="FileID" Text="File ID" /><asp:ListItem Value="FileReference" Text="File Reference" /></asp:DropDownList>
+<asp:DropDownList ID="ddlFindItemNumber" runat="server"><asp:ListItem Value="SequenceNum" Text="Sequence #" /><asp:ListItem Value="PayorSequenceNum" Text="Payor Sequence #" /><asp:ListItem Value="FRBSequenceNum" Text="FRB Sequence #" /><asp:ListItem Value="BOFDSequenceNum" Text="BOFD Sequence #" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindReturnCode" runat="server" />
-<asp:DropDownList ID="ddlFindReturnCodeType" runat="server" />
-<asp:DropDownList ID="ddlFindRouting1" runat="server" />
-<asp:DropDownList ID="ddlFindRouting2" runat="server" />
+<asp:DropDownList ID="ddlFindReturnCodeType" runat="server"><asp:ListItem Value="ReturnReason" Text="Return Reason" /><asp:ListItem Value="MarkedForReturnReason" Text="Marked For Return Reason" /></asp:DropDownList>
+<asp:DropDownList ID="ddlFindRouting1" runat="server"><asp:ListItem Value="RoutingNum" Text="Routing #" /><asp:ListItem Value="PayorRoutingNum" Text="Payor Routing #" /><asp:ListItem Value="BOFDRoutingNum" Text="BOFD Routing #" /><asp:ListItem Value="FRBRoutingNum" Text="FRB Routing #" /><asp:ListItem Value="ECEInstitutionRoutingNum" Text="ECE Institution Routing #" /></asp:DropDownList>
+<asp:DropDownList ID="ddlFindRouting2" runat="server"><asp:ListItem Value="AccountNum" Text="Account #" /><asp:ListItem Value="CheckNum" Text="Check #" /><asp:ListItem Value="OnUs" Text="On-Us" /><asp:ListItem Value="AuxOnUs" Text="Aux On-Us" /><asp:ListItem Value="BOFDDepositAccount" Text="BOFD Deposit Account" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindStatus" runat="server" />
 <asp:DropDownList ID="ddlFindStatusType" runat="server" OnSelectedIndexChanged="ddlFindStatusType_OnSelectedIndexChanged" AutoPostBack="true" />
 <asp:DropDownList ID="ddlFindUser" runat="server" />
-<asp:DropDownList ID="ddlFindUserType" runat="server" />
-<asp:DropDownList ID="ddlLimitSearch" runat="server" />
+<asp:DropDownList ID="ddlFindUserType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Reserved By" /><asp:ListItem Value="AuditUser" Text="Audited By" /></asp:DropDownList>
+<asp:DropDownList ID="ddlLimitSearch" runat="server"><asp:ListItem Value="100" Text="100" /><asp:ListItem Value="500" Text="500" /><asp:ListItem Value="1000" Text="1000" /><asp:ListItem Value="5000" Text="5000" /></asp:DropDownList>
 <uc:ucItemDetail ID="itemDetailControl" runat="server" />
 <asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
 <asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
