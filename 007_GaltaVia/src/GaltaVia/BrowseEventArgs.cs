@@ -23,7 +23,6 @@ namespace GaltaVia
 			None,
 			Date,
 			Daily,
-			Categories,
 			Institution,
 			Agent,
 			Lockbox,
@@ -32,11 +31,13 @@ namespace GaltaVia
 			Days = Day,
 			Files = File,
 			Items = Item,
-			BrowseItems = Item,
-			BrowseBundles = Bundle,
-			Bundles = Bundle,
 			BundleList = Bundle,
 			FileCashLetter = CashLetter,
+			// the return-deposit pages' names of the cash-letter and bundle levels (X9Wrapper switches on those)
+			BrowseBundles = CashLetter,
+			Categories = CashLetter,
+			BrowseItems = Bundle,
+			Bundles = Bundle,
 		}
 		/// <summary>
 		/// Values 0 to 5 are local; the deposit members take their numbers from EItemStatus, so
