@@ -40,6 +40,8 @@ namespace Microsoft.Reporting.WebForms
         public ReportDataSource(string name) { Name = name; }
         public ReportDataSource(string name, object dataSourceValue) { Name = name; Value = dataSourceValue; }
         public string Name { get; set; }
+        /// <summary>The ID of a data source control on the page (markup); the viewer selects its data at render.</summary>
+        public string DataSourceId { get; set; }
         /// <summary>A DataTable, DataView or enumerable of objects whose properties are the fields.</summary>
         public object Value { get; set; }
     }
@@ -56,6 +58,7 @@ namespace Microsoft.Reporting.WebForms
 
         public string ReportPath { get; set; }
         public bool EnableHyperlinks { get; set; }
+        [PersistenceMode(PersistenceMode.InnerProperty)]
         public ReportDataSourceCollection DataSources { get; } = new ReportDataSourceCollection();
 
         private RdlcReport LoadDefinition()
@@ -112,10 +115,17 @@ namespace Microsoft.Reporting.WebForms
         public ProcessingMode ProcessingMode { get; set; }
 
         [PersistenceMode(PersistenceMode.InnerProperty)]
-        public LocalReport LocalReport { get; private set; }
+        public LocalReport LocalReport { get; set; }
 
         protected override void Render(HtmlTextWriter writer)
         {
+            // Data sources named by DataSourceId in markup are selected from the page's data source controls.
+            foreach (var ds in LocalReport.DataSources.Where(d => !string.IsNullOrEmpty(d.DataSourceId)))
+            {
+                var source = (NamingContainer?.FindControl(ds.DataSourceId) ?? Page?.FindControl(ds.DataSourceId)) as IDataSource;
+                if (source == null) throw new InvalidOperationException($"The data source '{ds.DataSourceId}' was not found");
+                source.GetView(string.Empty).Select(DataSourceSelectArguments.Empty, data => ds.Value = data);
+            }
             var pdf = LocalReport.Render("PDF");
             writer.AddAttribute(HtmlTextWriterAttribute.Id, ClientID);
             writer.AddAttribute("type", "application/pdf");

@@ -17,6 +17,7 @@ namespace TalteVia
     using MelsaRia.X9SQL;
     using MelsaRia.X9SQL.Export;
     using MelsaRia.X9SQL.Maintain;
+    using MelsaRia.X9SQL.Query;
 
     using GaltaVia;
     #endregion
@@ -50,8 +51,8 @@ namespace TalteVia
         }
 
         /// <summary>
-        /// Parses the chosen day count and switches the page to its success state; no retry work is
-        /// queued here, so the panel appears without anything being scheduled.
+        /// Queues the retries of posting notes, holds and member adjustments that failed, for each
+        /// file received on the chosen day, then switches the page to its success state.
         /// </summary>
         protected void btnConfirm_Click(object sender, EventArgs e)
         {
@@ -60,6 +61,14 @@ namespace TalteVia
                 // Throws on a non-numeric selection, which lands in the catch below and leaves the
                 // form visible.
                 int daysAgo = Convert.ToInt32(this.ddlDaysAgo.SelectedValue);
+
+                DateTime day = DateTime.Today.AddDays(-daysAgo);
+                foreach (ItemSummary file in new X9Wrapper().SummaryByFile(new QueryOptions(), day, day, false, true, X9Settings.X9Returns_InForwards_OutReturns))
+                {
+                    X9Queue.QueueRetryPostingNoteFailures(file.FileID.Value);
+                    X9Queue.QueueRetryHoldFailures(file.FileID.Value);
+                    X9Queue.QueueRetryMemberAdjustFailures(file.FileID.Value);
+                }
 
                 pnlSuccess.Visible = true;
                 btnConfirm.Visible = false;
