@@ -63,7 +63,9 @@ public class Global : System.Web.HttpApplication
 
     protected void Application_BeginRequest(Object sender, EventArgs e)
     {
-
+        // Under Mono the WCF client leaves an ambient transaction on the pool threads it uses;
+        // a request served by such a thread would enlist its SQL connections in it.
+        System.Transactions.Transaction.Current = null;
     }
 
     protected void Application_EndRequest(Object sender, EventArgs e)

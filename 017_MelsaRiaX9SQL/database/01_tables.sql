@@ -459,7 +459,10 @@ CREATE TABLE _itemcategorysummary (
   subcount int NOT NULL DEFAULT 0, subamount numeric(19,4) NOT NULL DEFAULT 0,
   subcount1 int NOT NULL DEFAULT 0, subcount2 int NOT NULL DEFAULT 0, subcount3 int NOT NULL DEFAULT 0,
   subcount4 int NOT NULL DEFAULT 0, subcount5 int NOT NULL DEFAULT 0, subcount6 int NOT NULL DEFAULT 0,
-  subcount7 int NOT NULL DEFAULT 0,
+  subcount7 int NOT NULL DEFAULT 0, subcount8 int NOT NULL DEFAULT 0,
+  subamount1 numeric(19,4) NOT NULL DEFAULT 0, subamount2 numeric(19,4) NOT NULL DEFAULT 0, subamount3 numeric(19,4) NOT NULL DEFAULT 0,
+  subamount4 numeric(19,4) NOT NULL DEFAULT 0, subamount5 numeric(19,4) NOT NULL DEFAULT 0, subamount6 numeric(19,4) NOT NULL DEFAULT 0,
+  subamount7 numeric(19,4) NOT NULL DEFAULT 0, subamount8 numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (summaryid, itemcategoryid));
 
 -- Files seen by the pre-load checks, by the name they were received under.

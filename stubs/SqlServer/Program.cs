@@ -656,12 +656,17 @@ namespace SqlServerStandIn
             w.Done(TdsWriter.DoneMore | TdsWriter.DoneCount, 0xC1, rs.Rows.Count, (byte)(inProc ? 0xFF : 0xFD));
         }
 
+        // A tinyint column selected under another name ("R.ItemStatus as ItemStatusID") keeps its type.
+        bool TinyintAlias(string name) => current != null && System.Text.RegularExpressions.Regex.Matches(current.CommandText,
+            @"(\w+)\s+as\s+" + System.Text.RegularExpressions.Regex.Escape(name) + @"\b", System.Text.RegularExpressions.RegexOptions.IgnoreCase)
+            .Cast<System.Text.RegularExpressions.Match>().Any(m => tinyints.Contains(m.Groups[1].Value.ToLowerInvariant()));
+
         TdsType TypeFor(Type clr, string pgType, string name, List<object[]> rows, int col)
         {
             if (pgType == "xml") return TdsType.Xml;
             if (clr == typeof(int)) return TdsType.Int(4);
             if (clr == typeof(long)) return TdsType.Int(8);
-            if (clr == typeof(short)) return TdsType.Int(tinyints.Contains(name.ToLowerInvariant()) ? 1 : 2);
+            if (clr == typeof(short)) return TdsType.Int(tinyints.Contains(name.ToLowerInvariant()) || TinyintAlias(name) ? 1 : 2);
             if (clr == typeof(byte)) return TdsType.Int(1);
             if (clr == typeof(bool)) return TdsType.Bit;
             if (clr == typeof(float)) return TdsType.Float(4);

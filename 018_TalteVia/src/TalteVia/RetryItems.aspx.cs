@@ -63,7 +63,7 @@ namespace TalteVia
                 int daysAgo = Convert.ToInt32(this.ddlDaysAgo.SelectedValue);
 
                 DateTime day = DateTime.Today.AddDays(-daysAgo);
-                foreach (ItemSummary file in new X9Wrapper().SummaryByFile(new QueryOptions(), day, day, false, true, X9Settings.X9Returns_InForwards_OutReturns))
+                foreach (ItemSummary file in new X9Wrapper().SummaryByFile(new QueryOptions(), day, day.AddDays(1).AddSeconds(-1), false, true, X9Settings.X9Returns_InForwards_OutReturns))
                 {
                     X9Queue.QueueRetryPostingNoteFailures(file.FileID.Value);
                     X9Queue.QueueRetryHoldFailures(file.FileID.Value);
