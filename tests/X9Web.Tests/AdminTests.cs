@@ -115,6 +115,20 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void RecalcIsRefusedDuringMaintenance()
+        {
+            WebSite.Exec("UPDATE _DBVersion SET DoingMaintenance = 1");
+            try
+            {
+                Assert.Contains("System is doing maintenance", Click(Admin(), "TalteVia/Recalc.aspx", "btnConfirm").Text);
+            }
+            finally
+            {
+                WebSite.Exec("UPDATE _DBVersion SET DoingMaintenance = 0");
+            }
+        }
+
+        [Fact]
         public void SettingsReloadThroughTheServiceAndRefuseOtherUsers()
         {
             var address = XDocument.Load(Path.Combine(WebSite.SiteFolder, "web.config")).Descendants("endpoint").First().Attribute("address").Value;
