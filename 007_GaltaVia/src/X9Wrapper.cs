@@ -116,6 +116,11 @@ public class X9Wrapper
             return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, EFileDirection.Incoming, EItemType.ReturnItem, ascending);
         return this.X9Qy.GetItemSummaryByFile(o, StartDate, EndDate, isReturnFile, excludeReturnFiles ? EFileDirection.Incoming : EFileDirection.All, excludeReturnFiles ? EItemType.CreditItem : EItemType.All, ascending);
     }
+    /// <summary>Items and amounts per vendor of the files received in the range (the vendor report's data source).</summary>
+    public List<ItemSummary> SummaryByVendor(QueryOptions o, DateTime StartDate, DateTime EndDate)
+    {
+        return this.X9Qy.GetItemSummaryByVendor(o, StartDate, EndDate, false, true);
+    }
     public List<ItemSummary> SummaryByDay(QueryOptions o, DateTime StartDate , DateTime EndDate, bool ascending, EItemType itemType, EFileDirection fileDir)
     {
         List<ItemSummary> retValue = this.X9Qy.GetItemSummaryByDay(o, StartDate, EndDate, ascending, itemType, fileDir);
