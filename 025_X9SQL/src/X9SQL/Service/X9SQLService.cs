@@ -219,6 +219,9 @@ namespace X9SQL.Service
                     var t = typeof(X9ImageClearing);
                     m_host = new ServiceHost(t);
                     m_host.Open();
+                    // Mono's ServiceHost.Open leaves an ambient transaction on this thread, in which
+                    // every later database call of the start would try to enlist.
+                    System.Transactions.Transaction.Current = null;
                     ServiceEndpointCollection sec = m_host.Description.Endpoints;
                     if (sec.Count > 0)
                     {
