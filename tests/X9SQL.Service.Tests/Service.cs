@@ -1,4 +1,5 @@
 using System;
+using System.Configuration;
 using System.Data.SqlClient;
 using System.IO;
 using System.Linq;
@@ -43,6 +44,11 @@ namespace X9SQL.Service.Tests
             user.SetServiceUser(user.GetCurrentUserID());
             X9Settings.LoadSettingsFromDb();
             X9Calendar.LoadBusinessDays(true, DateTime.Now);
+            if (!X9TaskQueue.IsServiceBrokerEnabled(ServiceSettings.m_strDBConnection))
+                X9TaskQueue.EnableServiceBroker(ServiceSettings.m_strDBConnection);
+            foreach (string key in ConfigurationManager.AppSettings.AllKeys)
+                if (ConfigurationManager.AppSettings[key].StartsWith("data/"))
+                    Directory.CreateDirectory(ConfigurationManager.AppSettings[key]);
             s_mode = mode;
         }
 
@@ -57,6 +63,32 @@ namespace X9SQL.Service.Tests
                 conn.Open();
                 return (int)cmd.ExecuteScalar() > 0;
             }
+        }
+
+        /// <summary>The first column of the first row of a query with parameters @p0, @p1, ...</summary>
+        public static object Scalar(string sql, params object[] args)
+        {
+            using (var conn = new SqlConnection(X9Settings.ConnectionString))
+            using (var cmd = new SqlCommand(sql, conn))
+            {
+                for (int i = 0; i < args.Length; i++)
+                    cmd.Parameters.AddWithValue("@p" + i, args[i]);
+                conn.Open();
+                return cmd.ExecuteScalar();
+            }
+        }
+
+        /// <summary>Waits up to the given seconds for the condition.</summary>
+        public static bool WaitFor(Func<bool> condition, int seconds = 60)
+        {
+            DateTime end = DateTime.Now.AddSeconds(seconds);
+            while (DateTime.Now < end)
+            {
+                if (condition())
+                    return true;
+                System.Threading.Thread.Sleep(500);
+            }
+            return condition();
         }
 
         /// <summary>A fresh folder under the run folder.</summary>
@@ -79,7 +111,8 @@ namespace X9SQL.Service.Tests
         {
             try
             {
-                return target.GetType().GetMethod(method, BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic).Invoke(target, args);
+                return target.GetType().GetMethods(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)
+                    .Single(m => m.Name == method && m.GetParameters().Length == args.Length).Invoke(target, args);
             }
             catch (TargetInvocationException ex)
             {
