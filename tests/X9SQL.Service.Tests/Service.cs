@@ -111,8 +111,13 @@ namespace X9SQL.Service.Tests
         {
             try
             {
-                return target.GetType().GetMethods(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic)
-                    .Single(m => m.Name == method && m.GetParameters().Length == args.Length).Invoke(target, args);
+                for (Type t = target.GetType(); ; t = t.BaseType)
+                {
+                    MethodInfo m = t.GetMethods(BindingFlags.Instance | BindingFlags.Public | BindingFlags.NonPublic | BindingFlags.DeclaredOnly)
+                        .SingleOrDefault(x => x.Name == method && x.GetParameters().Length == args.Length);
+                    if (m != null)
+                        return m.Invoke(target, args);
+                }
             }
             catch (TargetInvocationException ex)
             {
