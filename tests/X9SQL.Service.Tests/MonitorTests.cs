@@ -25,5 +25,19 @@ namespace X9SQL.Service.Tests
                 Assert.Contains("Log Monitor Found", sink.Message.Result);
             }
         }
+
+        /// <summary>S10: the daily purge the purge timer runs removes log rows older than the days to keep.</summary>
+        [Fact]
+        public void PurgeRemovesAgedRows()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            string aged = "S10 aged " + Guid.NewGuid(), fresh = "S10 fresh " + Guid.NewGuid();
+            new DBLogger("Test").LogErrorMessage(aged);
+            new DBLogger("Test").LogErrorMessage(fresh);
+            Service.Scalar("UPDATE _DBLog SET LogDateTime = @p0 WHERE Message = @p1", DateTime.Now.AddDays(-40), aged);
+            MelsaRia.X9SQL.Maintain.X9Maintain.Purge(ServiceSettings.PurgeOptions);
+            Assert.False(Service.Logged(aged, new DateTime(2000, 1, 1)));
+            Assert.True(Service.Logged(fresh, new DateTime(2000, 1, 1)));
+        }
     }
 }
