@@ -41,9 +41,21 @@ namespace X9SQL.Service.Tests
         public void FileLoadStoresTheIcl()
         {
             Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
-            string folder = Service.Folder("s3");
-            string file = Path.Combine(folder, "s3_" + DateTime.Now.Ticks + ".937");
+            X9File icl = Load("s3");
+            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_25_Item i JOIN _X937_20_Bundle b ON b.BundleID = i.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", icl.FileID)));
+        }
+
+        /// <summary>S3's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
+        internal static X9File Load(string name)
+        {
+            string folder = Service.Folder(name);
+            string file = Path.Combine(folder, name + "_" + DateTime.Now.Ticks + ".937");
             File.Move(MelsaRia.IRDPrint.Tests.X937Maker.Write(folder), file);
+            // A creation time of its own (record 01, bytes 35-38), so the duplicate-file check sees a new file.
+            byte[] bytes = File.ReadAllBytes(file);
+            var rnd = new Random();
+            System.Text.Encoding.ASCII.GetBytes(string.Format("{0:00}{1:00}", rnd.Next(24), rnd.Next(60))).CopyTo(bytes, 35);
+            File.WriteAllBytes(file, bytes);
             var o = ServiceSettings.m_LoadOptions;
             o.SourceFileName = file;
             o.ChannelID = 1;
@@ -57,7 +69,27 @@ namespace X9SQL.Service.Tests
             };
             Assert.True((bool)Service.Call(icl, "ProcessChannelInFileName", o));
             Assert.Equal(ResultCode.Success, Service.Call(icl, "LoadFileToDB", o));
-            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_25_Item i JOIN _X937_20_Bundle b ON b.BundleID = i.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", icl.FileID)));
+            return icl;
+        }
+
+        /// <summary>
+        /// S6: the export worker's return-ICL task, entered behind X9Export's licence check with the worker's options:
+        /// the items marked for return become a return file in the database and are marked returned.
+        /// </summary>
+        [Fact]
+        public void ReturnIclTaskBuildsTheReturnFile()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            X9File icl = Load("s6");
+            Service.Scalar("UPDATE _X937_25_Item SET ItemStatus = @p0, MarkedForReturnReason = 'A' WHERE BundleID IN " +
+                "(SELECT b.BundleID FROM _X937_20_Bundle b JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p1)",
+                (int)EItemStatus.MarkedForReturn, icl.FileID);
+            var o = new MelsaRia.X9SQL.Export.ExportOptions(ServiceSettings.ExportOptions) { DaysAgo = -1, GeneratingReturn = true, ConvertToECP = false };
+            Type x9Return = typeof(X9File).Assembly.GetType("MelsaRia.X9SQL.X9Return");
+            var args = new object[] { new ConnectionInfo(X9Settings.ConnectionString), o, new DBLogger("Test"), true, null };
+            long returnFileID = (long)x9Return.GetMethod("GenerateReturnICLFileInDB", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).Invoke(null, args);
+            Assert.NotEqual(-1L, returnFileID);
+            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem r JOIN _X937_20_Bundle b ON b.BundleID = r.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", returnFileID)));
         }
     }
 }
