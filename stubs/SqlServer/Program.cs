@@ -73,7 +73,7 @@ namespace SqlServerStandIn
     }
     sealed class ReturnSignal : Exception { }
 
-    sealed class Var { public object Value; public string PgType; public TdsType Tds; public bool Output; public int Ordinal; public string Name; }
+    sealed class Var { public object Value; public string PgType; public TdsType Tds; public bool Output; public int Ordinal; public string Name; public string Table; }
     sealed class Ctx { public Dictionary<string, Var> Vars = new Dictionary<string, Var>(StringComparer.OrdinalIgnoreCase); public bool InProc; public object Return; }
     sealed class ResultSet { public List<string> Names = new List<string>(), PgTypes = new List<string>(); public List<TdsType> Types = new List<TdsType>(); public List<object[]> Rows = new List<object[]>(); }
     sealed class FuncInfo
@@ -83,7 +83,7 @@ namespace SqlServerStandIn
         public bool HasCursor => RetType == "refcursor" || Args.Any(a => a.Mode != 'i' && a.Type == "refcursor");
         public bool HasOutCols => Args.Any(a => a.Mode == 'o' || a.Mode == 'b' || a.Mode == 't');
     }
-    sealed class ProcResult { public Dictionary<string, object> Outputs = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase); public object Return; public bool IsUdf; }
+    sealed class ProcResult { public Dictionary<string, object> Outputs = new Dictionary<string, object>(StringComparer.OrdinalIgnoreCase); public object Return; public bool IsUdf; public TdsType ReturnType; }
 
     sealed class Session
     {
@@ -299,8 +299,8 @@ namespace SqlServerStandIn
                 ProcResult res = null;
                 try { res = CallProc(proc, args, true); }
                 catch (Exception e) { WriteError(e, proc); ok = false; }
-                if (res != null && res.IsUdf && res.Return != null)
-                    w.ReturnValue(0, "", 2, TypeForValue(res.Return), res.Return);
+                if (res != null && res.IsUdf) // a scalar function's NULL is a NULL of its type, as SQL Server returns it
+                    w.ReturnValue(0, "", 2, res.Return != null ? TypeForValue(res.Return) : ForReturn(res.ReturnType), res.Return);
                 else
                     w.ReturnStatus(res?.Return == null ? (ok ? 0 : -6) : Convert.ToInt32(res.Return, Inv));
                 foreach (var a in args.Where(a => a.Output))
@@ -388,7 +388,7 @@ namespace SqlServerStandIn
                     }
                 }
                 else if (fi.RetType == "refcursor") { if (main.Rows.Count > 0 && main.Rows[0][0] != null) cursors.Add((string)main.Rows[0][0]); }
-                else if (fi.RetType != "void" && main.Rows.Count > 0) { res.Return = main.Rows[0][0]; res.IsUdf = true; }
+                else if (fi.RetType != "void" && main.Rows.Count > 0) { res.Return = main.Rows[0][0]; res.IsUdf = true; res.ReturnType = main.Types[0]; }
                 foreach (var c in cursors)
                 {
                     ResultSet set = null;
@@ -471,7 +471,14 @@ namespace SqlServerStandIn
                 if (i < t.Count && t[i].Is("AS")) i++;
                 int st = i, d = 0;
                 while (i < t.Count && !(d == 0 && (t[i].IsOp("=") || t[i].IsOp(",")))) { if (t[i].IsOp("(")) d++; else if (t[i].IsOp(")")) d--; i++; }
-                if (st < t.Count && t[st].Is("TABLE")) throw new TsqlError(50000, "Table variables are not supported by the stand-in.");
+                if (st < t.Count && t[st].Is("TABLE"))
+                {   // a table variable: a temporary table of the connection, made anew by each DECLARE
+                    var tv = ctx.Vars[name] = new Var { Name = name, Table = "tv_" + name.ToLowerInvariant() };
+                    RunCommand("DROP TABLE IF EXISTS " + tv.Table, new List<NpgsqlParameter>(), r => { }, "DROP");
+                    RunCommand("CREATE TEMP TABLE " + tv.Table + " " + Translator.Translate(t.GetRange(st + 1, i - st - 1), x => x, null), new List<NpgsqlParameter>(), r => { }, "CREATE");
+                    if (i < t.Count && t[i].IsOp(",")) i++;
+                    continue;
+                }
                 ctx.Vars[name] = new Var { Name = name };
                 if (i < t.Count && t[i].IsOp("="))
                 {
@@ -586,6 +593,7 @@ namespace SqlServerStandIn
                 throw new TsqlError(137, $"@{name} is not supported by the stand-in.");
             }
             if (!ctx.Vars.TryGetValue(name, out var v)) throw new TsqlError(137, $"Must declare the scalar variable \"@{name}\".");
+            if (v.Table != null) return v.Table;
             ps.Add(MakeParam(v.Value is List<object[]> rows ? CompositeArray(rows) : v.Value, v.PgType));
             return "$" + ps.Count.ToString(Inv);
         }
