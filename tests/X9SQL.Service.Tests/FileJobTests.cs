@@ -73,23 +73,26 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S6: the export worker's return-ICL task, entered behind X9Export's licence check with the worker's options:
-        /// the items marked for return become a return file in the database and are marked returned.
+        /// S6: the scheduler's return-ICL task is received by the export worker and handed to X9Export, which stops at
+        /// its licence check (the return file built behind the check is X9SQL.Tests' ReturnTests).
         /// </summary>
         [Fact]
-        public void ReturnIclTaskBuildsTheReturnFile()
+        public void ExportWorkerRunsTheReturnIclTask()
         {
             Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
-            X9File icl = Load("s6");
-            Service.Scalar("UPDATE _X937_25_Item SET ItemStatus = @p0, MarkedForReturnReason = 'A' WHERE BundleID IN " +
-                "(SELECT b.BundleID FROM _X937_20_Bundle b JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p1)",
-                (int)EItemStatus.MarkedForReturn, icl.FileID);
-            var o = new MelsaRia.X9SQL.Export.ExportOptions(ServiceSettings.ExportOptions) { DaysAgo = -1, GeneratingReturn = true, ConvertToECP = false };
-            Type x9Return = typeof(X9File).Assembly.GetType("MelsaRia.X9SQL.X9Return");
-            var args = new object[] { new ConnectionInfo(X9Settings.ConnectionString), o, new DBLogger("Test"), true, null };
-            long returnFileID = (long)x9Return.GetMethod("GenerateReturnICLFileInDB", System.Reflection.BindingFlags.Static | System.Reflection.BindingFlags.NonPublic).Invoke(null, args);
-            Assert.NotEqual(-1L, returnFileID);
-            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem r JOIN _X937_20_Bundle b ON b.BundleID = r.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", returnFileID)));
+            DateTime since = DateTime.Now.AddSeconds(-1);
+            var worker = new ExportTaskWorker { ExportOptions = ServiceSettings.ExportOptions };
+            new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueGenerateReturnICLFile();
+            worker.Start(1);
+            try
+            {
+                Assert.True(Service.WaitFor(() => Service.Logged("Received Generate Return ICL File", since)));
+                Assert.True(Service.WaitFor(() => Service.Logged("The current MelsaRia license does not include AMPSQL.", since)));
+            }
+            finally
+            {
+                worker.Stop();
+            }
         }
     }
 }

@@ -14,6 +14,7 @@ namespace X9SQL.Service.Tests
             Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
             string error = "S12 error " + Guid.NewGuid();
             new DBLogger("Test").LogErrorMessage(error);
+            System.Threading.Thread.Sleep(1100); // the monitor reads up to now, to the second
             using (var sink = new SmtpSink())
             {
                 object monitor = Service.Create("LogMonitor");
