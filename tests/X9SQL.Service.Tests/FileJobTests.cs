@@ -51,6 +51,11 @@ namespace X9SQL.Service.Tests
             string folder = Service.Folder(name);
             string file = Path.Combine(folder, name + "_" + DateTime.Now.Ticks + ".937");
             File.Move(MelsaRia.IRDPrint.Tests.X937Maker.Write(folder), file);
+            return LoadFile(file);
+        }
+
+        internal static X9File LoadFile(string file)
+        {
             // A creation time of its own (record 01, bytes 35-38), so the duplicate-file check sees a new file.
             byte[] bytes = File.ReadAllBytes(file);
             var rnd = new Random();

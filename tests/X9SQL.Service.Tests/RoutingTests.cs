@@ -1,0 +1,47 @@
+using System;
+using System.IO;
+using MelsaRia.X9SQL;
+using Xunit;
+
+namespace X9SQL.Service.Tests
+{
+    public class RoutingTests
+    {
+        /// <summary>
+        /// S8: the routing worker routes a loaded return whose account was entered by hand, looking the account up in the
+        /// core-banking SOA (the stand-in): the member's accounts and access number are stored with the item, which has no
+        /// clearing history and so goes to the unmatched queue.
+        /// </summary>
+        [Fact(Skip = "needs the X9ImageClearing database's _ItemEx_GetRoutingItems to return the item's RRN (ReturnRef); it returns NULL, so routing stops with 'RRN is null' before the SOA lookup")]
+        public void RoutingWorkerRoutesAReturnWithTheSoa()
+        {
+            Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff");
+            string file = X9SQL.Tests.X9FileGen.WriteFile(Service.Folder("s8"), "s8_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 8), true, (seq, 4200)));
+            Assert.Equal(ResultCode.Success, FileJobTests.LoadFile(file).LastOperationResult);
+            long id = Convert.ToInt64(Service.Scalar("SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0", seq));
+            X9Update.UpdateItem(new ConnectionInfo(X9Settings.ConnectionString), new ItemUpdateInfo
+            {
+                ItemIdentifier = new ItemIdentifier(EItemType.ReturnItem, id),
+                MatchAccountNum = "1234567890",
+                MatchType = EMatchType.ManualMatchAccountManuallyEntered,
+                ItemStatus = EItemStatus.Unmatched,
+                Reservation = EReservation.RequireNoReservation,
+            });
+            Service.Scalar("UPDATE _X937_31_ReturnItem SET ReturnRef = ReturnItemID + 5000 WHERE ReturnItemID = @p0", id); // its return reference (RRN)
+            X9ServerGlobals.AccountingServiceConfig = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SOA_Dll_Blast_Config.config");
+            X9Settings.EnableSOA = true;
+            try
+            {
+                Service.Call(Service.Create("RoutingWorker"), "DoWork");
+                Assert.Equal(3L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _ItemMemberAccount WHERE ReturnItemID = @p0", id)));
+                Assert.Equal("700100", Service.Scalar("SELECT AccessNumber FROM _ItemAccount WHERE ReturnItemID = @p0", id));
+                Assert.Equal(X9Settings.RoutingRules.UnmatchedItemCategoryID, Convert.ToInt32(Service.Scalar("SELECT ItemCategoryID FROM _X937_31_ReturnItem WHERE ReturnItemID = @p0", id)));
+            }
+            finally
+            {
+                X9Settings.EnableSOA = false;
+            }
+        }
+    }
+}
