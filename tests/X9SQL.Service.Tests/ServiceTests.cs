@@ -52,7 +52,7 @@ namespace X9SQL.Service.Tests
             Assert.True(Service.Logged("The current MelsaRia license does not include AMPSQL.", since));
         }
 
-        /// <summary>S13: the WCF service hosted as StartMe hosts it (from app.config), called through the 013 client.</summary>
+        /// <summary>S13: the WCF service hosted as StartMe hosts it (from app.config), called through the 013 client: status, an image, a review action.</summary>
         [Fact]
         public void WcfServiceAnswersThroughTheClient()
         {
@@ -65,6 +65,9 @@ namespace X9SQL.Service.Tests
                 fs.Write(new byte[100], 0, 100);
                 fs.Write(tiff, 0, tiff.Length);
             }
+
+            long itemID = Convert.ToInt64(Service.Scalar("SELECT MIN(i.ItemID) FROM _X937_25_Item i JOIN _X937_20_Bundle b ON b.BundleID = i.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0",
+                FileJobTests.Load("s13").FileID));
 
             var host = new ServiceHost(typeof(X9SQL.WcfService.X9ImageClearing));
             host.Open();
@@ -82,6 +85,9 @@ namespace X9SQL.Service.Tests
                 {
                     Assert.Equal(ImageFormat.Png, img.RawFormat);
                 }
+                Ref.ClrResult skipped = client.DoActionItem((int)EReviewAction.Skip, null, new Ref.ClrUser { UserID = 1 },
+                    new Ref.ClrItemIdentifier { ForwardItemID = itemID }, new Ref.ClrUpdateInfo { ItemCategoryID = 1 });
+                Assert.True(skipped.ReturnCode == Ref.ClrReturnCode.Success, skipped.Message);
                 client.Close();
             }
             finally
