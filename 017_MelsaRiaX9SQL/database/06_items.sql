@@ -206,7 +206,7 @@ BEGIN
   SELECT r.itemcategoryid, r.primaryitemcategoryid, r.returnitemid, r.routingrule, r.matchtype, r.returnstatus,
          r.matchaccountnum, r.matchfirstitemid, a32.bofddepaccountnum, r.itemamt, r.routingnum, r.checkdigit, r.checknum,
          x.checkdate, r.accountnum, r.returnreason, a33.payorbankname, a32.payeename, r.sequencenum, a32.bofdsequencenum,
-         ia.accessnumber, r.returnref AS refurnref, NULL::varchar AS rrn, fi.businessdt AS originalcashletterdate,
+         ia.accessnumber, r.returnref AS refurnref, r.returnref::varchar AS rrn, fi.businessdt AS originalcashletterdate,
          fi.routingnum AS originalroutingnum, fi.itemamt AS originalitemamount, r.itemchannelid,
          ch.shortname AS itemchannelshortname, coalesce(ia.debitamount, r.itemamt) AS currentitemamount,
          ia.accountnum AS currentaccountnum, ia.itemaccountid AS currentitemaccountid, ia.accounttype AS currentaccounttype,

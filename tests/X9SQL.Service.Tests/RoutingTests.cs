@@ -12,7 +12,7 @@ namespace X9SQL.Service.Tests
         /// core-banking SOA (the stand-in): the member's accounts and access number are stored with the item, which has no
         /// clearing history and so goes to the unmatched queue.
         /// </summary>
-        [Fact(Skip = "needs the X9ImageClearing database's _ItemEx_GetRoutingItems to return the item's RRN (ReturnRef); it returns NULL, so routing stops with 'RRN is null' before the SOA lookup")]
+        [Fact]
         public void RoutingWorkerRoutesAReturnWithTheSoa()
         {
             Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
