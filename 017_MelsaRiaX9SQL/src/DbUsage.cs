@@ -86,7 +86,7 @@ namespace MelsaRia.X9SQL
 
             try
             {
-				// The SQL text comes from the resource file and must declare and use @StartDate.
+				// The SQL text comes from the resource file and uses @StartDate, which the parameter below declares.
 				string sql = Database.DbQueries.UsageByQuarter;
 
                 using (SqlConnection conn = new SqlConnection(o.ConnectionString))
