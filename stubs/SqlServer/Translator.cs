@@ -244,6 +244,7 @@ namespace SqlServerStandIn
                 t.Add(k);
             }
             StatementRewrites(t);
+            UnionOrderBy(t);
             ExpressionRewrites(t);
             return Emit(t, varRef);
         }
@@ -330,6 +331,33 @@ namespace SqlServerStandIn
                 r.AddRange(sub); r.Add(O(")"));
             }
             t.Clear(); t.AddRange(r);
+        }
+
+        static bool SetOp(Tok x) => x.Is("UNION") || x.Is("EXCEPT") || x.Is("INTERSECT");
+
+        // SELECT a.x AS y ... UNION SELECT ... ORDER BY a.x: SQL Server finds a.x among the first select's
+        // columns; PostgreSQL sorts a union by its output names, so a.x becomes y (or x).
+        static void UnionOrderBy(List<Tok> t)
+        {
+            int u = FindTop(t, 0, t.Count, SetOp), sel = FindTop(t, 0, t.Count, x => x.Is("SELECT"));
+            int ord = u < 0 ? -1 : FindTop(t, u, t.Count, x => x.Is("ORDER"));
+            if (ord < 0 || sel < 0 || sel > u) return;
+            int from = FindTop(t, sel + 1, u, x => x.Is("FROM")); if (from < 0) from = u;
+            var names = new Dictionary<string, string>(StringComparer.OrdinalIgnoreCase);
+            for (int s = sel + 1; s < from;)
+            {
+                int e = FindTop(t, s, from, x => x.IsOp(",")); if (e < 0) e = from;
+                int n = e - s;
+                if (n == 5 && t[e - 2].Is("AS") && t[s + 1].IsOp(".")) names.TryAdd(t[s].Text + "." + t[s + 2].Text, t[e - 1].Text);
+                else if (n == 3 && t[s + 1].IsOp(".")) names.TryAdd(t[s].Text + "." + t[s + 2].Text, t[s + 2].Text);
+                s = e + 1;
+            }
+            for (int i = ord + 2; i + 2 < t.Count; i++)
+                if (t[i].IsName && t[i + 1].IsOp(".") && t[i + 2].IsName && (t[i - 1].IsOp(",") || t[i - 1].Is("BY")))
+                {
+                    var col = names.TryGetValue(t[i].Text + "." + t[i + 2].Text, out var a) ? a : t[i + 2].Text;
+                    t.RemoveRange(i, 3); t.Insert(i, new Tok(K.Quoted, col));
+                }
         }
 
         static readonly HashSet<string> Keywords = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
@@ -419,7 +447,8 @@ namespace SqlServerStandIn
                     }
                 }
             }
-            // SELECT [DISTINCT] TOP (n) ... -> SELECT [DISTINCT] ... LIMIT n (at the end of that query's scope)
+            // SELECT [DISTINCT] TOP (n) ... -> SELECT [DISTINCT] ... LIMIT n (at the end of that query's scope);
+            // a member of a UNION/EXCEPT/INTERSECT -> (SELECT ... LIMIT n), its TOP limiting that select alone
             for (int i = 0; i < t.Count; i++)
             {
                 if (!t[i].Is("SELECT")) continue;
@@ -432,11 +461,23 @@ namespace SqlServerStandIn
                 if (e + 1 < t.Count && t[e + 1].Is("PERCENT")) cut++;
                 t.RemoveRange(p, cut);
                 // end of scope: the ")" closing the parenthesis this SELECT sits in, or the end
-                int d = 0, end = t.Count;
+                int d = 0, end = t.Count, start = 0;
                 for (int j = i; j < t.Count; j++)
                 {
                     if (t[j].IsOp("(")) d++;
                     else if (t[j].IsOp(")") && --d < 0) { end = j; break; }
+                }
+                for (int j = i - 1, bd = 0; j >= 0; j--)
+                {
+                    if (t[j].IsOp(")")) bd++;
+                    else if (t[j].IsOp("(") && bd-- == 0) { start = j + 1; break; }
+                }
+                if (FindTop(t, start, end, SetOp) >= 0)
+                {   // the member ends at the next set operator, or (the last member) at the ORDER BY of the whole
+                    int next = FindTop(t, i + 1, end, x => SetOp(x) || x.Is("ORDER"));
+                    end = next < 0 ? end : next;
+                    t.Insert(end, O(")")); t.InsertRange(end, new[] { W("LIMIT") }.Concat(lim)); t.Insert(i, O("("));
+                    continue;
                 }
                 t.InsertRange(end, new[] { W("LIMIT") }.Concat(lim));
             }
