@@ -302,7 +302,8 @@ namespace X9SQL.Tests
         [Fact]
         public void AdjustmentFileBalancesDebitsAndCredits()
         {
-            // A balanced pair to the redeposit GL (batch 074) and an adjustment queued for redeposit, which the report lists after that batch.
+            // Other tests' queued adjustments (a routed return's batch debit) as an earlier file run leaves them; then a balanced pair to the redeposit GL (batch 074) and an adjustment queued for redeposit, which the report lists after that batch.
+            Exec("UPDATE _ItemAdjustment SET AdjStatus = 3 WHERE AdjStatus IN (1, 2) AND COALESCE(ReturnItemID, 0) NOT IN (7001, 7002)");
             foreach (var debit in new[] { true, false })
                 Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, GLAccount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7002, @p1, 10, '555000', 'REDEPOSIT GL', 1, 0, @p0)", DateTime.Now, debit);
             Exec("INSERT INTO _ItemAdjustment (ReturnItemID, IsDebit, Amount, AccountName, AdjStatus, AdjType, LastUpdated) VALUES (7002, @p1, 60.25, 'QUEUED MEMBER', 4, 0, @p0)", DateTime.Now, true);
