@@ -1,0 +1,103 @@
+using System;
+using System.IO;
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.ICL;
+using Xunit;
+
+namespace X9SQL.Service.Tests
+{
+    public class FileJobTests
+    {
+        /// <summary>S1: an ICL dropped into the watch folder is picked up and pre-loaded into a load task.</summary>
+        [Fact]
+        public void DroppedIclIsPreLoadedIntoALoadTask()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            string source = MelsaRia.IRDPrint.Tests.X937Maker.Write(Service.Folder("s1"));
+            long queued = Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _taskqueue_fileload"));
+            object watcher = Service.Create("X9FileWorker");
+            object worker = Service.Create("PreFileLoadTaskWorker");
+            Assert.True((bool)Service.Call(watcher, "InitializeWatchDirectories"));
+            Service.Call(worker, "Start", 1);
+            try
+            {
+                string dropped = Path.Combine(ServiceSettings.m_strInboundX937WatchDir, "s1_" + DateTime.Now.Ticks + ".937");
+                File.Copy(source, dropped);
+                Assert.True(Service.WaitFor(() => !File.Exists(dropped)));
+                Assert.True(Service.WaitFor(() => Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _taskqueue_fileload")) > queued));
+            }
+            finally
+            {
+                Service.Call(watcher, "ReleaseWatchDirectories");
+                Service.Call(worker, "Stop");
+            }
+        }
+
+        /// <summary>
+        /// S3: the FileLoad worker's load, entered behind X9Loader's licence check (what LoadFileToDB runs
+        /// after it, with the worker's load options), stores the ICL's file and items.
+        /// </summary>
+        [Fact]
+        public void FileLoadStoresTheIcl()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            X9File icl = Load("s3");
+            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_25_Item i JOIN _X937_20_Bundle b ON b.BundleID = i.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", icl.FileID)));
+        }
+
+        /// <summary>S3's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
+        internal static X9File Load(string name)
+        {
+            string folder = Service.Folder(name);
+            string file = Path.Combine(folder, name + "_" + DateTime.Now.Ticks + ".937");
+            File.Move(MelsaRia.IRDPrint.Tests.X937Maker.Write(folder), file);
+            return LoadFile(file);
+        }
+
+        internal static X9File LoadFile(string file)
+        {
+            // A creation time of its own (record 01, bytes 35-38), so the duplicate-file check sees a new file.
+            byte[] bytes = File.ReadAllBytes(file);
+            var rnd = new Random();
+            System.Text.Encoding.ASCII.GetBytes(string.Format("{0:00}{1:00}", rnd.Next(24), rnd.Next(60))).CopyTo(bytes, 35);
+            File.WriteAllBytes(file, bytes);
+            var o = ServiceSettings.m_LoadOptions;
+            o.SourceFileName = file;
+            o.ChannelID = 1;
+            o.FileRef = 0;
+            o.ReturnDepositMode = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards;
+            var icl = new X9File(new ConnectionInfo(X9Settings.ConnectionString))
+            {
+                FinalFileRestingDirectory = o.FinalFileRestingDirectory,
+                FileName = file,
+                FileRef = o.FileRef,
+            };
+            Assert.True((bool)Service.Call(icl, "ProcessChannelInFileName", o));
+            Assert.Equal(ResultCode.Success, Service.Call(icl, "LoadFileToDB", o));
+            return icl;
+        }
+
+        /// <summary>
+        /// S6: the scheduler's return-ICL task is received by the export worker and handed to X9Export, which stops at
+        /// its licence check (the return file built behind the check is X9SQL.Tests' ReturnTests).
+        /// </summary>
+        [Fact]
+        public void ExportWorkerRunsTheReturnIclTask()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            DateTime since = DateTime.Now.AddSeconds(-1);
+            var worker = new ExportTaskWorker { ExportOptions = ServiceSettings.ExportOptions };
+            new MelsaRia.X9SQL.Export.X9Queue(X9Settings.ConnectionString).QueueGenerateReturnICLFile();
+            worker.Start(1);
+            try
+            {
+                Assert.True(Service.WaitFor(() => Service.Logged("Received Generate Return ICL File", since)));
+                Assert.True(Service.WaitFor(() => Service.Logged("The current MelsaRia license does not include AMPSQL.", since)));
+            }
+            finally
+            {
+                worker.Stop();
+            }
+        }
+    }
+}
