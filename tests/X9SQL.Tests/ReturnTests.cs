@@ -25,6 +25,7 @@ namespace X9SQL.Tests
             Assert.Equal(ResultCode.Success, f.LastOperationResult);
             var id = Convert.ToInt64(Db.Scalar("SELECT ItemID FROM _X937_25_Item WHERE SequenceNum = @p0", s1));
             var conn = new ConnectionInfo(Db.Conn);
+            Db.Scalar("UPDATE _X937_25_Item SET ItemStatus = 0 WHERE ItemStatus IN (1, 4)"); // other tests' items marked (or invalid) for return, which the job would take too
             X9Update.UpdateItem(conn, new ItemUpdateInfo { ItemIdentifier = new ItemIdentifier(EItemType.ForwardItem, id), ItemStatus = EItemStatus.MarkedForReturn, MarkedForReturnReason = 'A', Reservation = EReservation.RequireNoReservation });
 
             var o = new ExportOptions { CreateDateTime = DateTime.Now, GeneratingReturn = true, DaysAgo = -1, StartDate = DateTime.Today.AddDays(-1), EndDate = DateTime.Today.AddDays(1), WorkFolder = LoadTests.Dir, CompletedFolder = LoadTests.Dir };
