@@ -119,6 +119,13 @@ namespace Microsoft.Reporting.WebForms
 
         protected override void Render(HtmlTextWriter writer)
         {
+            // As the report viewer does, a processing error is shown in the viewer's area, not thrown to the page.
+            try { RenderReport(writer); }
+            catch (Exception ex) { writer.AddAttribute(HtmlTextWriterAttribute.Id, ClientID); writer.RenderBeginTag(HtmlTextWriterTag.Div); writer.WriteEncodedText(ex.GetBaseException().Message); writer.RenderEndTag(); }
+        }
+
+        private void RenderReport(HtmlTextWriter writer)
+        {
             // Data sources named by DataSourceId in markup are selected from the page's data source controls.
             foreach (var ds in LocalReport.DataSources.Where(d => !string.IsNullOrEmpty(d.DataSourceId)))
             {
