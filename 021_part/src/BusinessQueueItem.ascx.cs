@@ -938,7 +938,8 @@ public class ucBusinessQueueItem : UserControl
             EItemDetailField.MicrConf,
             EItemDetailField.MicrConf,
             EItemDetailField.MicrConf,
-            EItemDetailField.ItemAmount
+            EItemDetailField.ItemAmount,
+            EItemDetailField.ItemChannelID // with ItemChannelShortName, the channel ucItemAccounts sends with an account (AddItemAccount)
         };
 
         options.AuditType = EAuditType.Navigation;

@@ -262,9 +262,9 @@ public partial class ucItemAccounts : UserControl
         if (account.IsNew)
         {
           var result = ws.AddItemAccount(user, itemIdentifier, accountInfo);
-          // NothingUpdated counts as success. A resend with unchanged data therefore does not stop
-          // the loop.
-          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.NotAdjusted)
+          // SuccessButReportMessage (the service's answer to an added or updated account) counts as
+          // success.
+          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.SuccessButReportMessage)
           {
             account.IsNew = false;
           }
@@ -283,7 +283,7 @@ public partial class ucItemAccounts : UserControl
           accountInfo.ChangeAccountNum = account.OriginalAccountNumber != account.AccountNumber;
 
           var result = ws.UpdateItemAccount(user, itemIdentifier, accountInfo);
-          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.NotAdjusted)
+          if (result.ReturnCode == ClrReturnCode.Success || result.ReturnCode == ClrReturnCode.SuccessButReportMessage)
           {
             account.IsNew = false;
           }

@@ -1136,6 +1136,10 @@ namespace GaltaVia
               {
                   Benchmark benchmark4 = new Benchmark();
                   client = new X9ImageClearingRef.X9ImageClearingClient();
+                  // Mono's net.tcp channel factory leaves a TransactionScope of its own as the thread's ambient
+                  // transaction when it opens; the page's database connections after a call must not enlist in it.
+                  ((X9ImageClearingRef.X9ImageClearingClient)client).ChannelFactory.Open();
+                  System.Transactions.Transaction.Current = null;
                   if (X9Settings.TraceSQL)
                   {
                       dbl.Benchmark = benchmark4.Duration;

@@ -9,10 +9,11 @@
 <%@ Register TagPrefix="uc" TagName="ucItemPostingNotes" Src="~/UserControls/ucItemPostingNotes.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemReturnsResearch" Src="~/UserControls/ucItemReturnsResearch.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemUnmatchedResearch" Src="~/UserControls/ucItemUnmatchedResearch.ascx" %>
-<asp:Button ID="btnSubmitAction" runat="server" OnClick="btnSubmitAction_OnClick" Text="SubmitAction" />
+<asp:UpdatePanel ID="pnlActions" runat="server" UpdateMode="Conditional"><ContentTemplate>
 <asp:DropDownList ID="ddlActions" runat="server" DataTextField="DisplayText" />
-<asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ErrorMessage="*" Display="Dynamic" />
-<asp:UpdatePanel ID="pnlActions" runat="server" UpdateMode="Conditional"><ContentTemplate></ContentTemplate></asp:UpdatePanel>
+<asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ValidationGroup="Action" ErrorMessage="Choose an action" Display="Dynamic" />
+<asp:Button ID="btnSubmitAction" runat="server" OnClick="btnSubmitAction_OnClick" Text="Submit" CausesValidation="false" />
+</ContentTemplate></asp:UpdatePanel>
 <asp:Button ID="btnNext" runat="server" OnClick="btnNext_OnClick" Text="Next" />
 <asp:Button ID="btnUnlockItem" runat="server" OnClick="btnUnlockItem_OnClick" Text="UnlockItem" />
 <asp:Button ID="btnSave" runat="server" OnClick="btnSave_OnClick" Text="Save" />

@@ -5,3 +5,14 @@ function itemAccounts_updateTotal(totalId) {
   var total = document.getElementById(totalId);
   if (total) total.value = sum.toFixed(2);
 }
+// An account picked from the combo's list carries its type and sub-type into the row's hidden fields.
+function itemAccounts_setType(combo) {
+  var list = document.getElementById(combo.id + '_list'), row = combo.parentNode;
+  if (!list) return;
+  for (var i = 0; i < list.options.length; i++) {
+    var o = list.options[i];
+    if (o.value !== combo.value) continue;
+    row.querySelector('input[id$="hdnAccountType"]').value = o.getAttribute('AccountType') || '';
+    row.querySelector('input[id$="hdnAccountSubType"]').value = o.getAttribute('AccountSubType') || '';
+  }
+}
