@@ -53,19 +53,21 @@ namespace X9Web.Tests
             Assert.Contains("GenerateReturnICLFile", TaskReceive(1));
         }
 
-        [Fact]
-        public void ImportedFileLandsInTheDropFolder()
+        [Theory]
+        [InlineData("AMP/AMP_X9ImportICL.aspx", "DropImportFolder")]
+        [InlineData("AMP/X9ImportICLForRecovery.aspx", "DropImportRecoveryFolder")] // the recovery variant: its own page and folder
+        public void ImportedFileLandsInTheDropFolder(string page, string folder)
         {
-            var target = Path.Combine(WebSite.SiteFolder, WebSite.AppSetting("DropImportFolder"), "web9301upload.x937");
+            var target = Path.Combine(WebSite.SiteFolder, WebSite.AppSetting(folder), "web9301upload.x937");
             File.Delete(target);
             var w = new WebSite("X9DOMAIN\\admin", "admin");
-            w.Open("AMP/AMP_X9ImportICL.aspx");
+            w.Open(page);
             var body = new System.Text.StringBuilder();
             foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(w.Html, "<input type=\"hidden\" name=\"([^\"]*)\"[^>]*value=\"([^\"]*)\""))
                 body.Append("--B\r\nContent-Disposition: form-data; name=\"" + m.Groups[1].Value + "\"\r\n\r\n" + System.Web.HttpUtility.HtmlDecode(m.Groups[2].Value) + "\r\n");
             body.Append("--B\r\nContent-Disposition: form-data; name=\"" + w.Name("fupImport") + "\"; filename=\"web9301upload.x937\"\r\nContent-Type: application/octet-stream\r\n\r\n0101T123456780\r\n");
             body.Append("--B\r\nContent-Disposition: form-data; name=\"" + w.Name("btnUpload") + "\"\r\n\r\nUpload\r\n--B--\r\n");
-            w.Open("AMP/AMP_X9ImportICL.aspx", null, "multipart/form-data; boundary=B", body.ToString());
+            w.Open(page, null, "multipart/form-data; boundary=B", body.ToString());
             Assert.StartsWith("0101T123456780", File.ReadAllText(target));
         }
 
