@@ -27,6 +27,7 @@ namespace X9Web.Tests
             soa.StandardOutput.ReadLine(); // "SOA stand-in on ..." once it listens
             var config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "soa-web.config");
             File.WriteAllText(config, $"<configuration><appSettings><add key=\"SOAUrl\" value=\"http://127.0.0.1:{port}/soa\" /></appSettings></configuration>");
+            var (oldConfig, oldRunning) = (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning);
             X9ServerGlobals.AccountingServiceConfig = config;
             X9Settings.EnableSOA = true;
             X9ServerGlobals.IsAccountingServiceRunning = true;
@@ -54,7 +55,8 @@ namespace X9Web.Tests
             finally
             {
                 X9Settings.EnableSOA = false;
-                X9ServerGlobals.IsAccountingServiceRunning = false;
+                (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning) = (oldConfig, oldRunning);
+                typeof(X9ServerGlobals).GetField("m_AccountingService", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null); // the other tests' service has no SOA
                 soa.Kill();
             }
         }

@@ -79,6 +79,17 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void DuplicatesOfTheFileAreListed()
+        {
+            WebSite.Exec("UPDATE _X937_25_Item SET IXRoutingNum = 12345678, IXOnUs = 555123, IsMicrDuplicate = @p0 WHERE ItemID IN (9101, 9102)", false);
+            WebSite.Exec("UPDATE _X937_25_Item SET IsMicrDuplicate = @p0 WHERE ItemID = 9102", true);
+            WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9101");
+            var w = OpenFileList();
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFileDuplicates"));
+            Assert.Contains("$60.25", w.Text);
+        }
+
+        [Fact]
         public void ItemMarkedForReturnShowsAsMarkedAndCanBeUnmarked()
         {
             var w = Admin();
