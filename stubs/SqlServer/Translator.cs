@@ -249,16 +249,6 @@ namespace SqlServerStandIn
             return Emit(t, varRef);
         }
 
-        /// <summary>The ORDER BY of a UNION names the result's columns: SQL Server matches a qualified
-        /// I.ItemID to the column ItemID, PostgreSQL takes the column name alone.</summary>
-        static void UnionOrderBy(List<Tok> t)
-        {
-            int u = FindTop(t, 0, t.Count, x => x.Is("UNION"));
-            int o = u < 0 ? -1 : FindTop(t, u, t.Count, x => x.Is("ORDER"));
-            for (int i = o + 1; o > 0 && i + 2 < t.Count; i++)
-                if (t[i].IsName && t[i + 1].IsOp(".") && t[i + 2].IsName) t.RemoveRange(i, 2);
-        }
-
         static void StatementRewrites(List<Tok> t)
         {
             if (t.Count == 0) return;
