@@ -747,8 +747,8 @@ CREATE FUNCTION _fnalreadyinfilechecklist(receivedfilename varchar DEFAULT NULL,
      AND ($2 IS NULL OR f.receiveddatetime >= now() - make_interval(mins => $2))) $$;
 
 -- ---------------------------------------------------------------- summaries
--- Recounts the summary rows of a file (GroupBy 1 file, 2 bundle, 3 cash letter; the code's
--- EGroupBy) and the per-category counts below them.
+-- Recounts the summary rows of a file (GroupBy 1 file, 2 bundle, 3 cash letter, 4 vendor: the file's
+-- VendorIdentifier in GroupAltID; the code's EGroupBy) and the per-category counts below them.
 CREATE FUNCTION _itemsummary_recalcfile(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
@@ -759,12 +759,14 @@ BEGIN
                 FROM _allitems a LEFT JOIN _x937_25_item i ON i.itemid = a.itemid
                 LEFT JOIN _x937_31_returnitem r ON r.returnitemid = a.returnitemid WHERE a.fileid = $1),
        g AS (SELECT 1 AS groupby, it.fileid AS groupid, it.* FROM it
-             UNION ALL SELECT 2, it.bundleid, it.* FROM it UNION ALL SELECT 3, it.clid, it.* FROM it)
-  INSERT INTO _itemsummary (fileid, groupby, groupid, calcstatus, calcdttm, isreturnfile, numitems, numbundles, numcashletters,
+             UNION ALL SELECT 2, it.bundleid, it.* FROM it UNION ALL SELECT 3, it.clid, it.* FROM it
+             UNION ALL SELECT 4, it.fileid, it.* FROM it)
+  INSERT INTO _itemsummary (fileid, groupby, groupid, groupaltid, calcstatus, calcdttm, isreturnfile, numitems, numbundles, numcashletters,
     numfiles, numitemsmarkedforreturn, numitemsreturned, numduplicateitemsdetected, totalitemamount,
     totalmarkedforreturnitemamount, totalreturneditemamount, totalduplicateitemamount, numitemswaitingreview,
     totalwaitingreviewitemamount, numitemscomplete, totalcompleteitemamount, numitemsunmatched, totalunmatcheditemamount)
-  SELECT $1, g.groupby, g.groupid, 1, now(), _fnisreturnfile($1), count(*), count(DISTINCT g.bundleid), count(DISTINCT g.clid), 1,
+  SELECT $1, g.groupby, g.groupid, CASE WHEN g.groupby = 4 THEN (SELECT f.vendoridentifier FROM _x937_01_file f WHERE f.fileid = $1) END,
+         1, now(), _fnisreturnfile($1), count(*), count(DISTINCT g.bundleid), count(DISTINCT g.clid), 1,
          count(*) FILTER (WHERE g.itemstatus = 1), count(*) FILTER (WHERE g.itemstatus = 2), count(*) FILTER (WHERE g.isdup),
          coalesce(sum(g.itemamt), 0), coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 1), 0),
          coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 2), 0), coalesce(sum(g.itemamt) FILTER (WHERE g.isdup), 0),

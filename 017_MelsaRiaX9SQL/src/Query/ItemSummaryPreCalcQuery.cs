@@ -532,7 +532,8 @@ namespace MelsaRia.X9SQL.Query
         {
             Parms parms = new Parms();
             parms.eBy = EGroupBy.ByVendor;
-            parms.IncludeItemCategories = true;
+            parms.IncludeItemCategories = false;
+            parms.IncludeNullSummaries = true;
 
             // At least one date is required.
             if (dtTo == null && dtFrom == null)
@@ -548,6 +549,8 @@ namespace MelsaRia.X9SQL.Query
                 GetSumSubSelect(parms, false, dtFrom, dtTo, null, null, null));
             m_SQL.AppendWithNoComma("ORDER BY RS.GroupAltID ASC ", ref sb);
 
+            // The vendor rows carry no SummaryID, so ExecuteQuery keeps each of them as it is.
+            SqlParms = parms;
             List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByVendor");
 
             SetVendorInfo(ref iss);
@@ -592,7 +595,8 @@ namespace MelsaRia.X9SQL.Query
         {
             Parms parms = new Parms();
             parms.eBy = EGroupBy.ByVendor;
-            parms.IncludeItemCategories = true;
+            parms.IncludeItemCategories = false;
+            parms.IncludeNullSummaries = true;
 
             X9Calc.RecalcItemSummary(ConnectionString, EGroupBy.ByVendor, inBackground, false);
 
@@ -604,6 +608,7 @@ namespace MelsaRia.X9SQL.Query
                 GetSumSubSelect(parms, false, null, null, nFileID, null, null));
             m_SQL.AppendWithNoComma("ORDER BY RS.GroupAltID ASC ", ref sb);
 
+            SqlParms = parms;
             List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByVendorForFile");
             
             SetVendorInfo(ref iss);
@@ -917,7 +922,6 @@ namespace MelsaRia.X9SQL.Query
             m_SQL.AppendWithComma("SUM(S.NumBundles) AS NumBundles", ref sb);
             m_SQL.AppendWithComma("SUM(S.NumCashletters) AS NumCashletters", ref sb);
             m_SQL.AppendWithComma("SUM(S.NumDuplicateItemsDetected) AS NumDuplicateItemsDetected", ref sb);
-            m_SQL.AppendWithComma("SUM(S.TotalDuplicateItemAmount) AS TotalDuplicateItemAmount", ref sb);
             m_SQL.AppendWithComma("SUM(S.TotalItemAmount) AS TotalItemAmount", ref sb);
             m_SQL.AppendWithComma("SUM(FC.FileTotalAmt) AS ControlAmount", ref sb);
             m_SQL.AppendWithComma("SUM(S.NumItemsWaitingReview) AS NumItemsWaitingReview", ref sb);
@@ -944,12 +948,6 @@ namespace MelsaRia.X9SQL.Query
 
             if( X9Settings.VendorMode )
             {
-                if( e == EGroupBy.ByVendor )
-                {
-                    m_SQL.AppendWithComma("SUM(S.NumItems) AS NumItems", ref sb);
-                    m_SQL.AppendWithComma("SUM(S.NumFiles) AS NumFiles", ref sb);
-                    m_SQL.AppendWithNoComma("SUM(S.TotalItemAmount) AS TotalItemAmount", ref sb);
-                }
                 if (e == EGroupBy.ByFile)
                 {
                     m_SQL.AppendWithComma("SUM(S.NumItems) AS NumItemsInReturnFile", ref sb);
@@ -964,12 +962,10 @@ namespace MelsaRia.X9SQL.Query
                 if( bIsReturn != null && bIsReturn == true )
                 {
                     // Cool, we have vendor specific stuff to fetch...
-                    sb.Append(",");
                     m_SQL.AppendWithComma("SUM(S.NumItemsMarkedForReturn) AS NumItemsMarkedForReturn", ref sb);
                     m_SQL.AppendWithComma("SUM(S.NumItemsReturned) AS NumItemsReturned", ref sb);
                     m_SQL.AppendWithComma("SUM(S.TotalReturnedItemAmount) AS TotalReturnedItemAmount", ref sb);
                     m_SQL.AppendWithComma("SUM(S.TotalMarkedForReturnItemAmount) AS TotalMarkedForReturnItemAmount", ref sb);
-                    m_SQL.AppendWithComma("SUM(S.TotalDuplicateItemAmount) AS TotalDuplicateItemAmount", ref sb);
                     m_SQL.AppendWithComma("SUM(S.NumItemsVendorComplete) AS NumItemsVendorComplete", ref sb);
                     m_SQL.AppendWithComma("SUM(S.TotalVendorCompleteItemAmount) AS TotalVendorCompleteItemAmount", ref sb);
                     m_SQL.AppendWithComma("SUM(S.NumItemsVendorIncomplete) AS NumItemsVendorIncomplete", ref sb);
