@@ -49,7 +49,7 @@ namespace ElroRia.ImageAnalysis
 
             _analyzeOptions = analyzeOptions;
 
-            _micrParser = new MicrParser(_logger);
+            _micrParser = new MicrParser(_logger, analyzeOptions.X9LibWorkingPath);
 
             // Parsed once from the configured options. Mixed-mode changes per image do not affect
             // it.

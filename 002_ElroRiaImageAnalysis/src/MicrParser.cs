@@ -24,10 +24,10 @@ namespace ElroRia.ImageAnalysis
         private const int MinimumCharacterConfidence = 80;
         private X9Lib _x9Lib;
 
-        public MicrParser(IElroRiaLogger logger = null)
+        public MicrParser(IElroRiaLogger logger = null, string x9LibWorkingPath = null)
         {
             _logger = Logger.Create(logger, AuditType.CaptureImages);
-            _x9Lib = new X9Lib();
+            _x9Lib = new X9Lib { WorkingDirectory = x9LibWorkingPath };
         }
 
         /// <summary>
