@@ -932,7 +932,7 @@ namespace MelsaRia.X9SQL.Query
                 m_SQL.AppendWithComma("SUM(S.NumItemsMicrSuspectWaitingReview) AS NumItemsMicrSuspectWaitingReview", ref sb);
                 m_SQL.AppendWithComma("SUM(S.NumItemsAmountSuspectWaitingReview) AS NumItemsAmountSuspectWaitingReview", ref sb);
                 m_SQL.AppendWithComma("SUM(S.NumItemsIqaSuspectWaitingReview) AS NumItemsIqaSuspectWaitingReview", ref sb);
-                m_SQL.AppendWithNoComma("SUM(S.NumItemsBofdSuspectWaitingReview) AS NumItemsBofdSuspectWaitingReview", ref sb);
+                m_SQL.AppendWithComma("SUM(S.NumItemsBofdSuspectWaitingReview) AS NumItemsBofdSuspectWaitingReview", ref sb);
             }
 
             if (p.IncludeItemCategories)
@@ -954,9 +954,9 @@ namespace MelsaRia.X9SQL.Query
                     m_SQL.AppendWithComma("SUM(S.NumFiles) AS NumReturnFiles", ref sb);
                     m_SQL.AppendWithComma("SUM(S.TotalItemAmount) AS TotalItemAmountInReturnFile", ref sb);
 
-                    m_SQL.AppendWithComma("SUM(FS.NumFiles) AS NumFiles", ref sb);
-                    m_SQL.AppendWithComma("SUM(FS.NumItems) AS NumItems", ref sb);
-                    m_SQL.AppendWithNoComma("SUM(FS.TotalItemAmount) AS TotalItemAmount", ref sb);
+                    m_SQL.AppendWithComma("SUM(S.NumFiles) AS NumFiles", ref sb);
+                    m_SQL.AppendWithComma("SUM(S.NumItems) AS NumItems", ref sb);
+                    m_SQL.AppendWithComma("SUM(S.TotalItemAmount) AS TotalItemAmount", ref sb);
                 }
 
                 if( bIsReturn != null && bIsReturn == true )
@@ -1113,7 +1113,7 @@ namespace MelsaRia.X9SQL.Query
                 m_SQL.AppendWithComma("S.NumItemsMicrSuspectWaitingReview", ref sb);
                 m_SQL.AppendWithComma("S.NumItemsAmountSuspectWaitingReview", ref sb);
                 m_SQL.AppendWithComma("S.NumItemsIqaSuspectWaitingReview", ref sb);
-                m_SQL.AppendWithNoComma("S.NumItemsBofdSuspectWaitingReview", ref sb);
+                m_SQL.AppendWithComma("S.NumItemsBofdSuspectWaitingReview", ref sb);
             }
 
             if (X9Settings.VendorMode)

@@ -1,0 +1,39 @@
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Query;
+using System;
+using System.Linq;
+using Xunit;
+
+namespace X9SQL.Tests
+{
+    /// <summary>The item summaries the browse pages show (X9Wrapper.SummaryByFile with return files shown), in the MultiSuspect system mode.</summary>
+    public class SummaryTests
+    {
+        public SummaryTests() { Db.Init(); }
+
+        [Fact]
+        public void MultiSuspectSummaryByFileCountsTheLoadedItems()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "summ" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+
+            var mode = Convert.ToInt32(Db.Scalar("SELECT SystemMode FROM _DBVersion"));
+            Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", (int)ESystemMode.MultiSuspect);
+            X9Settings.LoadSettingsFromDb();
+            try
+            {
+                var s = new X9Query(Db.Conn).GetItemSummaryByFile(new QueryOptions(), DateTime.Today.AddDays(-1), DateTime.Today.AddDays(1), null, EFileDirection.All, EItemType.All, false)
+                    .Single(i => i.FileID == f.FileID);
+                Assert.Equal(2, s.NumItems);
+                Assert.Equal(52.50m, s.TotalItemAmount);
+                Assert.True(s.IsBalanced); // the file control's total and count, read in MultiSuspect mode only
+            }
+            finally
+            {
+                Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
+    }
+}
