@@ -49,6 +49,11 @@ CREATE FUNCTION datediff(text, timestamp, timestamp) RETURNS int LANGUAGE sql IM
   WHEN 'second' THEN extract(epoch FROM date_trunc('second', $3) - date_trunc('second', $2))
   WHEN 'millisecond' THEN extract(epoch FROM date_trunc('milliseconds', $3) - date_trunc('milliseconds', $2)) * 1000
   ELSE $3::date - $2::date END)::int $$;
+-- a number in place of a date is that many days after 1900-01-01 (DATEADD(DAY, 0, DATEDIFF(DAY, 0, d)) truncates d)
+CREATE FUNCTION datediff(text, integer, timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS
+$$ SELECT datediff($1, timestamp '1900-01-01' + make_interval(days => $2), $3) $$;
+CREATE FUNCTION dateadd(text, numeric, integer) RETURNS timestamp LANGUAGE sql IMMUTABLE AS
+$$ SELECT dateadd($1, $2, timestamp '1900-01-01' + make_interval(days => $3)) $$;
 CREATE FUNCTION datepart(text, timestamp) RETURNS int LANGUAGE sql IMMUTABLE AS $$
  SELECT CASE tsql_datepart_name($1)
   WHEN 'weekday' THEN extract(dow FROM $2)::int + 1 WHEN 'dayofyear' THEN extract(doy FROM $2)::int
