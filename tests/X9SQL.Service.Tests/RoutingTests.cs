@@ -1,5 +1,7 @@
 using System;
+using System.Configuration;
 using System.IO;
+using System.Reflection;
 using MelsaRia.X9SQL;
 using Xunit;
 
@@ -31,6 +33,9 @@ namespace X9SQL.Service.Tests
             Service.Scalar("UPDATE _X937_31_ReturnItem SET ReturnRef = ReturnItemID + 5000 WHERE ReturnItemID = @p0", id); // its return reference (RRN)
             X9ServerGlobals.AccountingServiceConfig = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SOA_Dll_Blast_Config.config");
             X9Settings.EnableSOA = true;
+            // Mono's SOAP client swaps in System.Web's configuration system (no app.config for later tests): put it back.
+            FieldInfo config = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
+            object system = config.GetValue(null);
             try
             {
                 Service.Call(Service.Create("RoutingWorker"), "DoWork");
@@ -41,6 +46,7 @@ namespace X9SQL.Service.Tests
             finally
             {
                 X9Settings.EnableSOA = false;
+                config.SetValue(null, system);
             }
         }
     }
