@@ -49,8 +49,7 @@ namespace ElroRia.Data
     internal enum LogMonitorMessageType
     {
         Ignore,
-        Expect,
-        Error = Ignore
+        Expect
     }
 
     /// <summary>

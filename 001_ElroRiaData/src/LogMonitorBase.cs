@@ -137,10 +137,10 @@ namespace ElroRia.Data
                     {
                         var isMatch = false;
 
-                        // Only Error entries from the monitor list are compared, without regard to
+                        // Only Ignore entries from the monitor list are compared, without regard to
                         // case; the first match stops the search.
                         foreach (var m in MonitorList)
-                            if (m.MessageType == LogMonitorMessageType.Error)
+                            if (m.MessageType == LogMonitorMessageType.Ignore)
                             {
                                 var msgToMatch = e.Message.ToUpper();
                                 var msgInList = m.Message.ToUpper();
