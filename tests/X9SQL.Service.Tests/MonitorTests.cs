@@ -27,7 +27,10 @@ namespace X9SQL.Service.Tests
             }
         }
 
-        /// <summary>S10: the daily purge the purge timer runs removes log rows older than the days to keep.</summary>
+        /// <summary>
+        /// S10: the daily purge's log step removes log rows older than the days to keep (its other steps would purge the
+        /// calendar and ICL files the other test assemblies on this database rely on).
+        /// </summary>
         [Fact]
         public void PurgeRemovesAgedRows()
         {
@@ -36,7 +39,7 @@ namespace X9SQL.Service.Tests
             new DBLogger("Test").LogErrorMessage(aged);
             new DBLogger("Test").LogErrorMessage(fresh);
             Service.Scalar("UPDATE _DBLog SET LogDateTime = @p0 WHERE Message = @p1", DateTime.Now.AddDays(-40), aged);
-            MelsaRia.X9SQL.Maintain.X9Maintain.Purge(ServiceSettings.PurgeOptions);
+            MelsaRia.X9SQL.Maintain.X9Maintain.PurgeLog(ServiceSettings.PurgeOptions);
             Assert.False(Service.Logged(aged, new DateTime(2000, 1, 1)));
             Assert.True(Service.Logged(fresh, new DateTime(2000, 1, 1)));
         }
