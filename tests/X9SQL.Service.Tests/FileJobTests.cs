@@ -18,6 +18,8 @@ namespace X9SQL.Service.Tests
             object watcher = Service.Create("X9FileWorker");
             object worker = Service.Create("PreFileLoadTaskWorker");
             Assert.True((bool)Service.Call(watcher, "InitializeWatchDirectories"));
+            int tries = X9Settings.CompleteFileTries;
+            X9Settings.CompleteFileTries = 10; // the worker's wait for a file it cannot open ends within the test's (Stop joins it)
             Service.Call(worker, "Start", 1);
             try
             {
@@ -30,6 +32,7 @@ namespace X9SQL.Service.Tests
             {
                 Service.Call(watcher, "ReleaseWatchDirectories");
                 Service.Call(worker, "Stop");
+                X9Settings.CompleteFileTries = tries;
             }
         }
 

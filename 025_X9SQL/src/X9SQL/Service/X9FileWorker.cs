@@ -67,6 +67,7 @@ namespace X9SQL.Service
                     m_fswInboundX9WatchFolder.EnableRaisingEvents = false; ;
                     m_fswInboundX9WatchFolder.Dispose();
                     m_fswInboundX9WatchFolder = null;
+                    m_InboundTimer.Dispose(); // made again with the inbound watcher
                 }
 
                 //
