@@ -224,7 +224,7 @@ namespace X9SQL.Service
         {
             try
             {
-                Enqueue(e.FullPath, true);
+                Enqueue(Path.Combine(((FileSystemWatcher)sender).Path, e.Name), true);
             }
             catch (Exception ex)
             {
@@ -413,7 +413,7 @@ namespace X9SQL.Service
         /// </summary>
         private void NewOutboundX9FileEvent(object source, FileSystemEventArgs e)
         {
-            string sFileName = e.FullPath;
+            string sFileName = Path.Combine(((FileSystemWatcher)source).Path, e.Name);
             m_DBLog.Subject = e.FullPath;
 
             try
@@ -530,7 +530,9 @@ namespace X9SQL.Service
         {
             try
             {
-                Enqueue(e.FullPath, false);
+                // Mono's polling watcher (used when no inotify instance is left) names the file by its full path, which
+                // FullPath puts after the folder again; combined with the folder, either name gives the file.
+                Enqueue(Path.Combine(((FileSystemWatcher)source).Path, e.Name), false);
             }
             catch (Exception ex)
             {
