@@ -8,14 +8,15 @@ using System.Text;
 namespace MelsaRia.IRDPrint.Tests
 {
     /// <summary>
-    /// Writes a small X9.37 file: one cash letter, one bundle, checks with addenda 26/28 and a
-    /// front and back image (records 50/52); each record after its 4-byte big-endian length.
+    /// Writes a small X9.37 file: one cash letter, one bundle, checks (two unless told; sequence
+    /// numbers 101, 102, ...) with addenda 26/28 and a front and back image (records 50/52; the
+    /// fronts made by front(item index) when given); each record after its 4-byte big-endian length.
     /// </summary>
     internal static class X937Maker
     {
         public static readonly string[] Sequences = { "000000000000101", "000000000000102" };
 
-        public static string Write(string folder, bool ebcdic = false)
+        public static string Write(string folder, bool ebcdic = false, int count = 2, Func<int, byte[]> front = null)
         {
             Encoding enc = ebcdic ? Encoding.GetEncoding(37) : Encoding.ASCII;
             string path = Path.Combine(folder, "two.x9");
@@ -32,16 +33,17 @@ namespace MelsaRia.IRDPrint.Tests
                 rec(F("0103T", 5) + "123456780" + "987654321" + "20240102" + "1200" + "N" + F("DEST BANK", 18) + F("ORIGIN BANK", 18) + "A" + "US" + F("", 5), null);
                 rec(F("1001123456780987654321202401022024010212001I00000001", 80), null);
                 rec(F("2001123456780987654321202401022024010200000000010001", 80), null);
-                for (int i = 0; i < Sequences.Length; i++)
+                for (int i = 0; i < count; i++)
                 {
-                    rec("25" + F("", 15) + "1" + "12345678" + "0" + F("" + (1001 + i) + "/", 20, true) + (12345 + i).ToString("D10") + Sequences[i] + "G" + "9" + "1" + "Y" + "02" + "0" + "B", null);
-                    rec(F("261" + "123456780" + "20240102" + Sequences[i] + F("55501234", 18) + "00001" + F("PAYEE", 15) + "N" + "2" + "0" + " ", 80), null);
+                    string seq = (101 + i).ToString("D15");
+                    rec("25" + F("", 15) + "1" + "12345678" + "0" + F("" + (1001 + i) + "/", 20, true) + (12345 + i).ToString("D10") + seq + "G" + "9" + "1" + "Y" + "02" + "0" + "B", null);
+                    rec(F("261" + "123456780" + "20240102" + seq + F("55501234", 18) + "00001" + F("PAYEE", 15) + "N" + "2" + "0" + " ", 80), null);
                     rec(F("2801" + "987654321" + "20240103" + "000000000009999" + "N2" + "0", 80), null);
                     for (int side = 0; side < 2; side++)
                     {
-                        byte[] img = Image(side == 0 ? "FRONT " + (i + 1) : "BACK " + (i + 1));
+                        byte[] img = side == 0 && front != null ? front(i) : Image(side == 0 ? "FRONT " + (i + 1) : "BACK " + (i + 1));
                         rec(F("501123456780202401020000" + img.Length.ToString("D7") + side + "00", 80), null);
-                        rec("52" + "123456780" + "20240102" + "01" + Sequences[i] + F("", 48) + "0" + F("", 16) + "0000" + "00000" + img.Length.ToString("D7"), img);
+                        rec("52" + "123456780" + "20240102" + "01" + seq + F("", 48) + "0" + F("", 16) + "0000" + "00000" + img.Length.ToString("D7"), img);
                     }
                 }
                 rec(F("70" + "0002" + (24691).ToString("D12") + "000000000000" + "0004", 80), null);

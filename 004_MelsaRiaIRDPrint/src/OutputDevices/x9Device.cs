@@ -243,7 +243,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 CreateVoidIrds();
 
                 // C r e a t e    TIF  (i n t e r m e d i a t e)
-                x9IRD tempIRD = new x9IRD(ird.File);
+                // Of the requested kind: the TIF pass draws a CRD or images-only page by the type.
+                x9IRD tempIRD = ird is x9CRD ? new x9CRD(ird.File) : ird is x9Images ? new x9Images(ird.File) : new x9IRD(ird.File);
                 x9Device tif = new x9TIF_File();
 
                 tempIRD.OutputToFileDestination = Path.Combine(ird.WorkDirectory, "IRDs_" + System.Guid.NewGuid().ToString());
@@ -289,8 +290,11 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 }
 
                 // Only front files, named *_F, are listed. The back image is presumably reached
-                // from each front name.
-                m_images = Directory.GetFiles(tempIRD.OutputToFileDestination, "*_F.*");
+                // from each front name. The pages follow the file's item order, the numbers
+                // {bundle}_{item}_ that start each name (a folder is listed in no set order).
+                m_images = Directory.GetFiles(tempIRD.OutputToFileDestination, "*_F.*")
+                    .OrderBy(f => int.Parse(Path.GetFileName(f).Split('_')[0]))
+                    .ThenBy(f => int.Parse(Path.GetFileName(f).Split('_')[1])).ToArray();
 
                 m_isPageSide1 = true;
                 m_imageIndex = 0;

@@ -93,7 +93,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                             System.Drawing.Image image = System.Drawing.Image.FromFile(text);
                             if (image != null)
                             {
-                                e.Graphics.DrawImage(image, point);
+                                DrawAtSize(e.Graphics, image, point);
                                 image.Dispose();
                             }
                         }
@@ -106,7 +106,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     point.Y += num * 2f;
                     // On the back side nothing is drawn above, so the IRD still lands two slots
                     // down.
-                    e.Graphics.DrawImage(ird, point);
+                    DrawAtSize(e.Graphics, ird, point);
                     ird.Dispose();
                     return;
                 }
@@ -279,7 +279,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 {
                     if (image != null)
                     {
-                        g.DrawImage(image, loc);
+                        DrawAtSize(g, image, loc);
                         image.Dispose();
                     }
                 }
@@ -288,6 +288,14 @@ namespace MelsaRia.IRDPrint.OutputDevices
             {
                 HandleException(innerException, "Unable to draw image", true);
             }
+        }
+
+        // Draws the image at its own size in the page's hundredths of an inch (a 2550-pixel IRD at
+        // 300 dpi is 850 wide), as DrawImage(image, point) does on Windows; libgdiplus ignores the
+        // image's resolution there and draws one hundredth of an inch a pixel.
+        private static void DrawAtSize(System.Drawing.Graphics g, System.Drawing.Image image, System.Drawing.PointF loc)
+        {
+            g.DrawImage(image, loc.X, loc.Y, image.Width * 100f / image.HorizontalResolution, image.Height * 100f / image.VerticalResolution);
         }
 
         //
