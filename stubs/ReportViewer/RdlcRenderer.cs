@@ -176,14 +176,17 @@ namespace Microsoft.Reporting.WebForms
                 bmp.SetResolution(_dpiX, _dpiY);
                 var g = Graphics.FromImage(bmp);
                 g.Clear(Color.White);
-                g.PageUnit = GraphicsUnit.Point;
+                // Points through the world transform: libgdiplus draws text with no regard to a
+                // page unit (it put the text at one pixel a point, small at the top left).
+                g.ScaleTransform(_dpiX / 72, _dpiY / 72);
                 _pages.Add(bmp);
                 _graphics.Add(g);
             }
             return _graphics[i];
         }
 
-        private static Font Font(FontSpec f) => new Font(f.Family, (float)f.Size, f.Bold ? FontStyle.Bold : FontStyle.Regular, GraphicsUnit.Point);
+        // Sized in world units, which are points here.
+        private static Font Font(FontSpec f) => new Font(f.Family, (float)f.Size, f.Bold ? FontStyle.Bold : FontStyle.Regular, GraphicsUnit.Pixel);
 
         public override double Measure(string text, FontSpec font)
         {
