@@ -33,11 +33,10 @@ public partial class BELTALIA_X9Reports : AuthorizedPageBase
                 parms.Add(new ReportParameter("BankName", bankName));
 
                 ReportViewer1.LocalReport.SetParameters(parms);
-
-                // Subscribed only on the first load, so filter changes on later postbacks do not
-                // call this handler.
-                ucDateRangeFilter1.NotifyParentHandler += new EventHandler(ucDateRangeFilter1_NotifyParentHandler);
             }
+            // Subscribed on every load: the filter changes on postbacks, and event subscriptions
+            // are not kept across them.
+            ucDateRangeFilter1.NotifyParentHandler += new EventHandler(ucDateRangeFilter1_NotifyParentHandler);
         }
         catch (Exception exc)
         {

@@ -1,6 +1,7 @@
 // Stand-in for Microsoft.Reporting.WebForms (ReportViewer, LocalReport, ReportDataSource, ReportParameter):
 // the members the library's reports and the web pages call, rendering local RDLC definitions through RdlcRenderer.
 using System;
+using System.Collections;
 using System.Collections.Generic;
 using System.Collections.ObjectModel;
 using System.IO;
@@ -83,6 +84,14 @@ namespace Microsoft.Reporting.WebForms
 
         public void SetParameters(ReportParameter parameter) { SetParameters(new[] { parameter }); }
 
+        /// <summary>The parameters set, each as its name followed by its values (kept by the viewer across postbacks).</summary>
+        internal ArrayList SavedParameters() => new ArrayList(_parameters.Values.Select(p => new[] { p.Name }.Concat(p.Values).ToArray()).ToArray());
+
+        internal void LoadParameters(ArrayList saved)
+        {
+            foreach (string[] p in saved) _parameters[p[0]] = new ReportParameter(p[0], p.Skip(1).ToArray());
+        }
+
         /// <summary>Renders "PDF" or "IMAGE" (TIFF; DeviceInfo DpiX/DpiY, StartPage/EndPage).</summary>
         public byte[] Render(string format, string deviceInfo, out string mimeType, out string encoding, out string fileNameExtension, out string[] streams, out Warning[] warnings)
         {
@@ -116,6 +125,17 @@ namespace Microsoft.Reporting.WebForms
 
         [PersistenceMode(PersistenceMode.InnerProperty)]
         public LocalReport LocalReport { get; set; }
+
+        // As the report viewer does, the report's parameters are kept in the view state: a page sets them
+        // on its first load and they still hold on its postbacks.
+        protected override object SaveViewState() => new Pair(base.SaveViewState(), LocalReport.SavedParameters());
+
+        protected override void LoadViewState(object savedState)
+        {
+            var state = (Pair)savedState;
+            base.LoadViewState(state.First);
+            LocalReport.LoadParameters((ArrayList)state.Second);
+        }
 
         protected override void Render(HtmlTextWriter writer)
         {
