@@ -89,7 +89,7 @@ public class X9Wrapper
             EItemDetailField.AuxOnUs,
             EItemDetailField.ItemID,
             EItemDetailField.ItemAmount,
-            EItemDetailField.ItemCategoryID,
+            EItemDetailField.ReturnItemID,
             EItemDetailField.HasImageInFile,
             EItemDetailField.ItemStatus,
             EItemDetailField.FileURL,
@@ -437,7 +437,15 @@ public class X9Wrapper
             EItemDetailField.VendorIdentifier,
             EItemDetailField.VendorIdentifier,
             EItemDetailField.PayeeName,
-            EItemDetailField.RoutingNum
+            EItemDetailField.RoutingNum,
+            // the keys and columns of the business queue's grid
+            EItemDetailField.ReturnItemID,
+            EItemDetailField.CreditItemID,
+            EItemDetailField.AccountNum,
+            EItemDetailField.CheckNum,
+            EItemDetailField.SequenceNum,
+            EItemDetailField.PayorSequenceNum,
+            EItemDetailField.ReservedUserName
         };
         o.AuditType = EAuditType.Navigation;
         // Item type follows the routing setting, and credits are always excluded.

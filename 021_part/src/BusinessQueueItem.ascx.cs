@@ -1044,7 +1044,8 @@ public class ucBusinessQueueItem : UserControl
 
             #region Close and Assign Actions
 
-            var isInReviewSubQueue = X9Settings.AllReviewActions.GetSubQueues((int) EReviewAction.Research).Contains(ItemDetail.ItemStatus);
+            // The review sub-queue is Research, this version's name of the Review sub-queue (as in the moved-item test in DisplayItem).
+            var isInReviewSubQueue = ItemDetail.ItemStatus == EItemStatus.Research;
             var isInReassignable = X9Settings.AllReviewActions.GetSubQueues((int) EReviewAction.Reassign).Contains(ItemDetail.ItemStatus);
 
             if (isInReviewSubQueue)

@@ -588,6 +588,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
                 RemoveFile(BEA.SelectedID);
                 break;
 
+            case BrowseEventArgs.BrowseAction.PrintFile:
             case BrowseEventArgs.BrowseAction.RePrintLettersByFile:
                 RePrintLettersByFile(BEA.SelectedID);
                 break;

@@ -118,6 +118,7 @@ public class ItemUpdate : System.Web.Services.WebService
             updateInfo.ItemIdentifier.ReturnItemID = returnItemID;
             updateInfo.ItemStatus = MelsaRia.X9SQL.EItemStatus.WaitingReview;
             updateInfo.VendorIdentifier = vendor;
+            updateInfo.Reservation = MelsaRia.X9SQL.EReservation.NoRequirement; // nothing here reserves the item (the default requires it: ItemNotReserved)
             X9Update.UpdateItem(connectionInfo, updateInfo);
             return true;
         }
@@ -136,7 +137,7 @@ public class ItemUpdate : System.Web.Services.WebService
             var dynStatus = new DynItemStatus();
             if(status == "Marked For Return")
             {
-                dynStatus.EItemStatus = EItemStatus.WaitingReview;
+                dynStatus.EItemStatus = EItemStatus.MarkedForReturn;
             }
             else
             {

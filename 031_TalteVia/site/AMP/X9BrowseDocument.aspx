@@ -37,7 +37,7 @@
     <asp:Button ID="btnSkip" runat="server" OnClick="btnSkip_Click" Text="Skip" />
     <asp:Button ID="btnPrint" runat="server" OnClick="btnPrint_Click" Text="Print" />
     <uc:ucItemDetail ID="ucItemDetail1" runat="server" />
-    <uc:ucBusinessQueueItem ID="ucBusinessQueueItem1" runat="server" />
+    <uc:ucBusinessQueueItem ID="ucBusinessQueueItem1" runat="server" OnNavigateBack="btnBack_Click" />
   </asp:View>
 </asp:MultiView>
 <asp:Button ID="btnBackHome" runat="server" OnClick="btnBackHome_Click" Text="Home" Visible="false" />

@@ -9,6 +9,7 @@
 <%@ Register TagPrefix="uc" TagName="ucItemPostingNotes" Src="~/UserControls/ucItemPostingNotes.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemReturnsResearch" Src="~/UserControls/ucItemReturnsResearch.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemUnmatchedResearch" Src="~/UserControls/ucItemUnmatchedResearch.ascx" %>
+<asp:Panel ID="pnlItemDetails" runat="server">
 <asp:UpdatePanel ID="pnlActions" runat="server" UpdateMode="Conditional"><ContentTemplate>
 <asp:DropDownList ID="ddlActions" runat="server" DataTextField="DisplayText" />
 <asp:RequiredFieldValidator ID="rfvAction" runat="server" ControlToValidate="ddlActions" ValidationGroup="Action" ErrorMessage="Choose an action" Display="Dynamic" />
@@ -17,16 +18,17 @@
 <asp:Button ID="btnNext" runat="server" OnClick="btnNext_OnClick" Text="Next" />
 <asp:Button ID="btnUnlockItem" runat="server" OnClick="btnUnlockItem_OnClick" Text="UnlockItem" />
 <asp:Button ID="btnSave" runat="server" OnClick="btnSave_OnClick" Text="Save" />
-<asp:Button ID="btnBack" runat="server" OnClick="btnBack_OnClick" Text="Back" />
+<asp:Button ID="btnBack" runat="server" OnClick="btnBack_OnClick" Text='<%# BackButtonText ?? "Back" %>' />
 <uc:ucItemImageAndMicr ID="ucItemImageAndMicr" runat="server" />
 <uc:ucItemUnmatchedResearch ID="ucItemUnmatchedResearch" runat="server" />
-<uc:ucItemReturnsResearch ID="ucItemReturnsResearch" runat="server" />
+<uc:ucItemReturnsResearch ID="ucItemReturnsResearch" runat="server" OnReturnReferenceNumberClicked="OnReturnReferenceNumberClicked" />
 <uc:ucItemPostingNotes ID="ucItemPostingNotes" runat="server" />
 <uc:ucItemInformationNotes ID="ucItemInformationNotes" runat="server" />
 <uc:ucItemAccounts ID="ucItemAccounts" runat="server" OnAccountsUpdated="ucItemAccounts_OnAccountsUpdated" OnCloseClicked="ucItemAccounts_OnCloseClicked" />
-<uc:ucItemIclInformation ID="ucItemIclInformation" runat="server" />
+<uc:ucItemIclInformation ID="ucItemIclInformation" runat="server" OnReturnReferenceNumberClicked="OnReturnReferenceNumberClicked" />
 <uc:ucItemAddendums ID="ucItemAddendums" runat="server" />
 <uc:ucItemClearingHistory ID="ucItemClearingHistory" runat="server" />
-<asp:Panel ID="pnlItemDetails" runat="server"></asp:Panel>
+</asp:Panel>
+<asp:Panel ID="pnlItemLog" runat="server" Visible="false">
 <uc:ucDBLogDisplay ID="ucDBLogDisplay" runat="server" OnBackClicked="ucDBLogDisplay_OnBackClicked" />
-<asp:Panel ID="pnlItemLog" runat="server"></asp:Panel>
+</asp:Panel>

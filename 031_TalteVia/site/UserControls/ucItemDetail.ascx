@@ -1,7 +1,7 @@
 <%@ Control Language="C#" Inherits="ucItemDetail" %>
 <%@ Register TagPrefix="uc" TagName="ucItemImageView" Src="~/UserControls/ucItemImageView.ascx" %>
 <script type="text/javascript" src="<%= ResolveUrl("~/js/ItemRows.js") %>"></script>
-<uc:ucItemImageView ID="ucItemImageView" runat="server" />
+<uc:ucItemImageView ID="ucItemImageView" runat="server" OnControlErrorHandler="ucItemImageView_OnControlErrorHandler" />
 <asp:Panel ID="pnlReturnInfo" runat="server">
   <table>
     <tr><td>Status</td><td><input type="button" id="btnStatus" runat="server" /><input type="hidden" id="hdnStatus" runat="server" /></td></tr>

@@ -5,7 +5,8 @@
 <ContentTemplate>
 <div id="divNoPostingNotes" runat="server"></div>
 <asp:Repeater ID="rptPostingNotes" runat="server"><ItemTemplate>
-    <asp:TextBox ID="txtPostingNote" runat="server" />
+    <asp:TextBox ID="txtPostingNote" runat="server" Text='<%# Eval("Note") %>' />
+    <asp:CustomValidator ID="cvPostingNote" runat="server" ControlToValidate="txtPostingNote" ValidationGroup="PostingNote" OnServerValidate="SqlSafeField_OnServerValidate" ErrorMessage="The note holds text that is not allowed" Display="Dynamic" />
 </ItemTemplate></asp:Repeater>
 <asp:LinkButton ID="btnEditPostingNotes" runat="server" OnClick="btnEditPostingNotes_OnClick" Text="EditPostingNotes" />
 <asp:Panel ID="pnlEditPostingNotesContainer" runat="server"></asp:Panel>

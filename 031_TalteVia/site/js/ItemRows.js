@@ -7,14 +7,18 @@ function ReasonSelected(ddlId, imgId, saveId) {
   if (i) i.style.visibility = d && d.value ? 'hidden' : 'visible';
   MarkChange(saveId);
 }
+// The error images are the code's: errorIcon.gif where a value is refused, Clear.gif where it is not; the
+// routing number is refused as the server refuses it (DbItem.ValidateRoutingNumber: 8 or 9 digits).
 function ValidateRow(id, ddlId, rtId, imgReasonId, imgRoutingId, which, show) {
   var d = $id(ddlId), t = $id(rtId), ok = true;
   if (which === 0 && d && !d.value) ok = false;
-  if (which === 1 && t && t.value && !/^\d{9}$/.test(t.value)) ok = false;
+  if (which === 1 && t && t.value && !/^\d{8,9}$/.test(t.value)) ok = false;
   var img = $id(which === 0 ? imgReasonId : imgRoutingId);
-  if (img && show) img.style.visibility = ok ? 'hidden' : 'visible';
+  if (img && show) img.src = img.src.replace(/[^\/]*$/, ok ? 'Clear.gif' : 'errorIcon.gif');
   return ok;
 }
+// The item detail's routing box: Enter does not submit the form.
+function KeyPress(e, ddl) { return (e.keyCode || e.which) !== 13; }
 function ChangeStatusLabel(hdnId, btnId, ddlId, rtId, imgReasonId, imgRoutingId, canEdit, saveId, late, scheduled) {
   var b = $id(btnId), h = $id(hdnId);
   var marked = b.value === 'Presented';

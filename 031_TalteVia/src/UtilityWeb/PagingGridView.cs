@@ -20,22 +20,25 @@ namespace UtilityWeb
         protected override int CreateChildControls(IEnumerable dataSource, bool dataBinding)
         {
             if (AllowPaging && VirtualItemCount >= 0 && dataSource != null)
-                dataSource = new PageInVirtualList(dataSource, PageIndex * PageSize, VirtualItemCount);
+                dataSource = new PageInVirtualList(dataSource, PageIndex * PageSize, VirtualItemCount, PageSize);
             return base.CreateChildControls(dataSource, dataBinding);
         }
 
-        /// <summary>A list of VirtualItemCount rows whose rows from Start on are the page's rows.</summary>
+        /// <summary>
+        /// A list of VirtualItemCount rows whose rows from Start on are the page's rows. A page with fewer rows
+        /// than the page size is the last one (the query has no rows after it), whatever the count said.
+        /// </summary>
         private class PageInVirtualList : ICollection
         {
             private readonly ArrayList _page = new ArrayList();
             private readonly int _start;
             private readonly int _count;
 
-            public PageInVirtualList(IEnumerable page, int start, int count)
+            public PageInVirtualList(IEnumerable page, int start, int count, int pageSize)
             {
                 foreach (object o in page) _page.Add(o);
                 _start = start;
-                _count = Math.Max(count, start + _page.Count);
+                _count = _page.Count < pageSize ? start + _page.Count : Math.Max(count, start + _page.Count);
             }
 
             public int Count { get { return _count; } }
