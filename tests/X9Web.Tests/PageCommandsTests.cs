@@ -1,0 +1,195 @@
+using System;
+using System.Collections.Generic;
+using System.Text.RegularExpressions;
+using Xunit;
+
+namespace X9Web.Tests
+{
+    /// <summary>
+    /// X9 Returns mode: the home page's file-row commands, an item detail whose images can't be read, a return item
+    /// opened from its file's bundle, and the ItemUpdate web service. File 9751 holds forward items 9751-9752 (their
+    /// images in a file that is missing), return file 9752 return item 9751; both loaded by the test.
+    /// </summary>
+    public class PageCommandsTests
+    {
+
+        static PageCommandsTests()
+        {
+            WebSite.Exec("DELETE FROM _X937_01_File WHERE FileID IN (9751, 9752)");
+            foreach (var f in new[] { 9751, 9752 })
+            {
+                WebSite.Exec("INSERT INTO _X937_01_File (FileID, FileName, RecdDttm, IsIncoming, FileReleased, FileExists, FileRef, FileURL) VALUES (@p0, @p1, @p2, 1, 0, 1, @p0, '/nonexistent')", f, "web" + f + ".icl", DateTime.Now.AddMinutes(-5));
+                WebSite.Exec("INSERT INTO _x937_99_FileControl (FileID, CashLetterCount, TotalItemCount, FileTotalAmt) VALUES (@p0, 1, 2, 35.02)", f);
+                WebSite.Exec("INSERT INTO _X937_10_CashLetter (CLID, FileID, BusinessDt, CashLetterID) VALUES (@p0, @p0, @p1, @p2)", f, DateTime.Today, "CL" + f);
+                WebSite.Exec("INSERT INTO _X937_20_Bundle (BundleID, CLID, BusinessDt, X937BundleID) VALUES (@p0, @p0, @p1, @p2)", f, DateTime.Today, "B" + f);
+            }
+            foreach (var i in new[] { 9751, 9752 })
+                WebSite.Exec("INSERT INTO _X937_25_Item (ItemID, BundleID, RoutingNum, CheckDigit, OnUs, ItemAmt, SequenceNum, AccountNum, CheckNum, ItemStatus, ItemCategoryID, RecordedDateTime, " +
+                             "FrontImageDataIndex, FrontImageDataLength, RearImageDataIndex, RearImageDataLength) VALUES (@p0, 9751, '12345678', '0', '555123/', 17.51, @p0, '555123', @p0, 0, 1, @p1, 100, 100, 200, 100)", i, DateTime.Now);
+            WebSite.Exec("INSERT INTO _X937_31_ReturnItem (ReturnItemID, BundleID, RoutingNum, CheckDigit, OnUs, ItemAmt, SequenceNum, AccountNum, CheckNum, ItemStatus, ItemCategoryID, ReturnReason, ReturnRef, RecordedDateTime) " +
+                         "VALUES (9751, 9752, '12345678', '0', '555123/', 97.52, '8751', '555123', '8751', 11, 2, 'A', 9751, @p0)", DateTime.Now);
+            foreach (var f in new[] { 9751, 9752 })
+                WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = @p0", f);
+        }
+
+        private static WebSite Admin() { return new WebSite("X9DOMAIN\\admin", "admin"); }
+
+        /// <summary>Posts a command link of the loaded file's row on the home page.</summary>
+        private static WebSite HomeFileCommand(string command)
+        {
+            const string page = "AMP/X9BrowseDocument.aspx?M=Home";
+            var w = Admin();
+            w.Open(page);
+            w.PostBack(page, w.LinkTarget("hylFile", "web9751.icl") + command);
+            return w;
+        }
+
+        [Fact]
+        public void HomePageExportIclQueuesTheFileAndKeepsTheList()
+        {
+            WebSite.Exec("DELETE FROM _TaskQueue_Export WHERE MessageXML LIKE @p0", "%FileID=\"9751\"%");
+            var w = HomeFileCommand("ExportICL");
+            Assert.Contains("Started Export ICL process.", w.Text);
+            Assert.Contains("web9751.icl", w.Text);
+            Assert.Equal(1L, Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _TaskQueue_Export WHERE MessageXML LIKE @p0", "%GenerateICLFile%FileID=\"9751\"%")));
+        }
+
+        [Fact]
+        public void HomePagePrintFileQueuesTheFilesLetters()
+        {
+            WebSite.Exec("DELETE FROM _TaskQueue_Letter WHERE MessageXML LIKE @p0", "%FileID=\"9751\"%");
+            var w = HomeFileCommand("Print");
+            Assert.Contains("Queued print notification letters for the file.", w.Text);
+            Assert.Equal(1L, Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _TaskQueue_Letter WHERE MessageXML LIKE @p0", "%FileID=\"9751\"%PrintLetters=\"True\"%")));
+        }
+
+        /// <summary>The browse page down to the bundle's items (returns mode lists the return files).</summary>
+        private static WebSite OpenBundle(string page, int file)
+        {
+            var w = Admin();
+            w.Open(page);
+            var range = w.Name("ddlRange");
+            w.PostBack(page, range, new Dictionary<string, string> { { range, "Month To Date" } });
+            w.PostBack(page, w.LinkTarget("hylFile", "web" + file + ".icl"));
+            w.PostBack(page, w.LinkTarget("hylCashLetter", "CL" + file));
+            w.PostBack(page, w.LinkTarget("hylBundle", "B" + file));
+            w.PostBack(page, w.PostBackTarget("grdMatches", "Select$0"), null, "Select$0");
+            return w;
+        }
+
+        [Fact]
+        public void ItemDetailShowsTheImageViewsErrorOnTheScreen()
+        {
+            var w = OpenBundle("AMP/X9BrowseDocument.aspx", 9751);
+            Assert.Contains("Item ID 9751", Regex.Replace(w.Text, "\\s+", " "));
+            Assert.Contains("Unable to retrieve front image from the server.", w.Text);
+        }
+
+        [Fact]
+        public void ReturnItemOpensFromItsBundleInReturnsMode()
+        {
+            var w = OpenBundle("AMP/X9BrowseDocument.aspx?M=InReturns", 9752);
+            Assert.Contains("Return Item ID 9751", Regex.Replace(w.Text, "\\s+", " "));
+            Assert.DoesNotContain("Returned item not found.", w.Text);
+        }
+
+        [Fact]
+        public void ItemUpdateMarksAnItemForReturn()
+        {
+            var w = Admin();
+            w.Open("ItemUpdate.asmx/UpdateItemStatus", null, "application/json; charset=utf-8", "{\"itemID\":9752,\"status\":\"Marked For Return\"}");
+            Assert.Contains("true", w.Html);
+            Assert.Equal(1, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = 9752")));
+        }
+
+        [Fact]
+        public void ItemUpdateVendorUpdatesTheReturnItem()
+        {
+            var w = Admin();
+            w.Open("ItemUpdate.asmx/UpdateVendor", null, "application/json; charset=utf-8", "{\"returnItemID\":9751,\"vendor\":\"V1\"}");
+            Assert.Contains("true", w.Html);
+            Assert.Equal(3, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_31_ReturnItem WHERE ReturnItemID = 9751")));
+        }
+    }
+
+    /// <summary>
+    /// Return-deposits routing mode (return items 9201-9202 of ReturnsSite): the business queue's grid and the work on
+    /// one item (actions, returns research, posting notes, the item's log, Back).
+    /// </summary>
+    public class BusinessQueuePageTests : IClassFixture<ReturnsSite>
+    {
+        private const string Queue = "AMP/X9BusinessQueue.aspx?BrowseLevel=BrowseBundles&CLID=9201&CashLetterName=CL9201&ItemCategoryId=2";
+        private const string Item = "AMP/X9BusinessQueueItem.aspx?itemId=-1&returnItemId=9202&creditItemId=-1&CLID=9201&itemCategoryId=2&subQueueId=3&ReturnUrl=%7e%2fAMP%2fX9ReturnDeposits.aspx";
+
+        [Fact]
+        public void QueueWithFewerRowsThanItsCountOpensAndReleasesTheReturnItem()
+        {
+            // 9201 leaves the sub-queue without a recalculation: the sub-queue still counts two items
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 12, ItemCategoryID = 6 WHERE ReturnItemID = 9201");
+            var w = ReturnsSite.Admin();
+            w.Open(Queue);
+            Assert.Equal(System.Net.HttpStatusCode.OK, w.Status);
+            Assert.Contains("60.25", w.Text);
+            w.PostBack(Queue, w.PostBackTarget("grdBusinessQueue", "Select$0"), null, "Select$0");
+            Assert.Contains("returnItemId=9202&", w.Location);
+
+            ReturnsSite.Admin().Open(w.Location); // the item page reserves the item
+            w.Open(Queue);
+            Assert.Contains("admin", Regex.Match(w.Text, "9202.*").Value);
+            w.PostBack(Queue, w.PostBackTarget("grdBusinessQueue", "Release$0"), null, "Release$0");
+            Assert.Equal(0L, Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _InUse WHERE ReturnItemID = 9202")));
+        }
+
+        [Fact]
+        public void ItemInWaitingReviewOffersCloseOnce()
+        {
+            var w = ReturnsSite.Admin();
+            w.Open(Item);
+            var actions = Regex.Match(w.Html, "<select[^>]*ddlActions[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups[1].Value;
+            Assert.Single(Regex.Matches(actions, ">Close</option>"));
+            Assert.Contains(">Research</option>", actions);
+        }
+
+        private static WebSite ShowPanel(string panel)
+        {
+            var w = ReturnsSite.Admin();
+            w.Open(Item);
+            w.PostBack(Item, null, new Dictionary<string, string> { { w.Name(panel + "$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
+            return w;
+        }
+
+        [Fact]
+        public void ReturnsResearchSavesThePayee()
+        {
+            var w = ShowPanel("ucItemReturnsResearch");
+            w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("txtPayeeName"), "Jane Payee" }, { w.Name("btnSave"), "Save" } });
+            Assert.Equal("Jane Payee", WebSite.Scalar("SELECT PayeeName FROM _ItemEx WHERE ReturnItemID = 9202"));
+            Assert.Contains("value=\"Jane Payee\"", w.Html);
+        }
+
+        [Fact]
+        public void PostingNoteShowsItsTextAndKeepsItWhenSaved()
+        {
+            WebSite.Exec("INSERT INTO _ItemAccount (ReturnItemID, AccountNum, AccountType, FullName) VALUES (9202, '1234567890', 'DDA', 'JANE Q MEMBER')");
+            WebSite.Exec("INSERT INTO _AccountNote (ItemAccountID, Note, PostingNoteStatus) SELECT ItemAccountID, 'Memo from member', 0 FROM _ItemAccount WHERE ReturnItemID = 9202");
+            var w = ShowPanel("ucItemPostingNotes");
+            Assert.Contains("value=\"Memo from member\"", w.Html);
+            w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("btnSavePostingNotes"), "Save" } });
+            Assert.Equal("Memo from member", WebSite.Scalar("SELECT Note FROM _AccountNote N JOIN _ItemAccount A ON A.ItemAccountID = N.ItemAccountID WHERE A.ReturnItemID = 9202"));
+        }
+
+        [Fact]
+        public void ReturnReferenceNumberShowsTheItemsLogAndBackReturns()
+        {
+            var w = ShowPanel("ucItemIclInformation");
+            w.PostBack(Item, w.LinkTarget("lnkReturnReferenceNumber", "9202"));
+            var log = Regex.Match(w.Html, "<table[^>]*gvwDBLog.*?</table>", RegexOptions.Singleline).Value;
+            Assert.Contains("Viewing Item.", log);
+            Assert.DoesNotContain("Loaded settings from database", log); // the item's entries, not the whole log
+            Assert.Matches("pnlItemDetails\"[^>]*display:none", w.Html);
+            w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("itemDetailControl$btnBack"), "Back" } });
+            Assert.EndsWith("/AMP/X9ReturnDeposits.aspx", w.Location);
+            Assert.Equal(0L, Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _InUse WHERE ReturnItemID = 9202")));
+        }
+    }
+}
