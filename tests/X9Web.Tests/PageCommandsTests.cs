@@ -86,6 +86,17 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void ItemDetailShowsAndKeepsTheItemsReturnMarking()
+        {
+            WebSite.Exec("UPDATE _X937_25_Item SET ItemStatus = 1, MarkedForReturnReason = 'A', ManualReturnRoutingNum = '123456780' WHERE ItemID = 9751");
+            var w = OpenBundle("AMP/X9BrowseDocument.aspx", 9751);
+            Assert.Matches("btnStatus\"[^>]*value=\"Marked For Return\"", w.Html);
+            w.PostBack("AMP/X9BrowseDocument.aspx", "", new Dictionary<string, string> { { w.Name("btnAccept"), "Save" } });
+            Assert.Equal(1, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = 9751")));
+            Assert.Equal("123456780", WebSite.Scalar("SELECT ManualReturnRoutingNum FROM _X937_25_Item WHERE ItemID = 9751"));
+        }
+
+        [Fact]
         public void ReturnItemOpensFromItsBundleInReturnsMode()
         {
             var w = OpenBundle("AMP/X9BrowseDocument.aspx?M=InReturns", 9752);

@@ -14,7 +14,7 @@
     <ItemTemplate>
       <table class="detail">
         <tr><td>Item ID</td><td><%# Eval("ItemID") %></td><td>Return Item ID</td><td><%# Eval("ReturnItemID") %></td></tr>
-        <tr><td>Status</td><td><%# Eval("ItemStatusText") %></td><td>Amount</td><td><%# Eval("ItemAmount", "{0:C}") %></td></tr>
+        <tr><td>Recorded</td><td><%# Eval("RecordedDateTime") %></td><td>Amount</td><td><%# Eval("ItemAmount", "{0:C}") %></td></tr>
         <tr><td>Routing</td><td><%# Eval("RoutingNum") %></td><td>Account</td><td><%# Eval("AccountNumber") %></td></tr>
         <tr><td>Check #</td><td><%# Eval("CheckNumber") %></td><td>On Us</td><td><%# Eval("OnUs") %></td></tr>
         <tr><td>Aux On Us</td><td><%# Eval("AuxOnUs") %></td><td>EPC</td><td><%# Eval("EPC") %></td></tr>

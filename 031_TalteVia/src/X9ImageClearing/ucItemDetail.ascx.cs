@@ -385,7 +385,11 @@ using MelsaRia.Tools;
                     EItemDetailField.PayorRoutingNum,
                     EItemDetailField.RoutingNum,
                     EItemDetailField.CLID,
-                    EItemDetailField.BundleID
+                    EItemDetailField.BundleID,
+                    // what the return info below reads
+                    EItemDetailField.ItemStatus,
+                    EItemDetailField.ReturnReasonChar,
+                    EItemDetailField.ReturnRoutingNum
                 };
 
             qo.AuditType = EAuditType.Navigation;
