@@ -1,7 +1,7 @@
 <%@ Control Language="C#" Inherits="ucItemDetail" %>
 <%@ Register TagPrefix="uc" TagName="ucItemImageView" Src="~/UserControls/ucItemImageView.ascx" %>
 <script type="text/javascript" src="<%= ResolveUrl("~/js/ItemRows.js") %>"></script>
-<uc:ucItemImageView ID="ucItemImageView" runat="server" />
+<uc:ucItemImageView ID="ucItemImageView" runat="server" OnControlErrorHandler="ucItemImageView_OnControlErrorHandler" />
 <asp:Panel ID="pnlReturnInfo" runat="server">
   <table>
     <tr><td>Status</td><td><input type="button" id="btnStatus" runat="server" /><input type="hidden" id="hdnStatus" runat="server" /></td></tr>
@@ -14,7 +14,7 @@
     <ItemTemplate>
       <table class="detail">
         <tr><td>Item ID</td><td><%# Eval("ItemID") %></td><td>Return Item ID</td><td><%# Eval("ReturnItemID") %></td></tr>
-        <tr><td>Status</td><td><%# Eval("ItemStatusText") %></td><td>Amount</td><td><%# Eval("ItemAmount", "{0:C}") %></td></tr>
+        <tr><td>Recorded</td><td><%# Eval("RecordedDateTime") %></td><td>Amount</td><td><%# Eval("ItemAmount", "{0:C}") %></td></tr>
         <tr><td>Routing</td><td><%# Eval("RoutingNum") %></td><td>Account</td><td><%# Eval("AccountNumber") %></td></tr>
         <tr><td>Check #</td><td><%# Eval("CheckNumber") %></td><td>On Us</td><td><%# Eval("OnUs") %></td></tr>
         <tr><td>Aux On Us</td><td><%# Eval("AuxOnUs") %></td><td>EPC</td><td><%# Eval("EPC") %></td></tr>
