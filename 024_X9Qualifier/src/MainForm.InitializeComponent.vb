@@ -1513,9 +1513,11 @@ Partial Public Class MainForm
         Me.Label92.Name = "Label92"
         Me.Label93.Name = "Label93"
         Me.Label70.Name = "Label70"
-        Me.C_Encoding.Items.AddRange(New Object() {"ASCII", "EBCDIC"})
-        Me.C_ByteOrder.Items.AddRange(New Object() {"No Preference", "Intel", "Motorola"})
-        Me.C_TIFFByteOrder.Items.AddRange(New Object() {"Same As Source", "No Preference", "Intel", "Motorola"})
+        ' In the order of the values Correct All passes: index + 1 is X9CharType / X9ByteOrder; a TIFF
+        ' byte order of index 1 goes as True (-1, Intel), any other as 0 (the source's).
+        Me.C_Encoding.Items.AddRange(New Object() {"EBCDIC", "ASCII"})
+        Me.C_ByteOrder.Items.AddRange(New Object() {"Intel", "Motorola", "No Preference"})
+        Me.C_TIFFByteOrder.Items.AddRange(New Object() {"Same As Source", "Intel"})
         Me.AutoScaleBaseSize = New System.Drawing.Size(5, 13)
         Me.ClientSize = New System.Drawing.Size(700, 580)
         Me.Controls.Add(Me.MainX9QTab)

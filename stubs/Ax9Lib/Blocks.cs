@@ -59,7 +59,13 @@ namespace Ax9Lib
         public int nUsageMask, nUsageMaskIqa, nTestDecompression, nPickCount, nIrdMicrMatchOnly, nMinMicrConfidence;
         public int nTestAllItems, nTestMicrUpSideDown, nDepositSlipAsPC, nNotOriginallyPaperThreshold, nConvertOptions;
         public int nToleranceMask, nNonConformingCount, nItemCount;
-        // the image quality thresholds follow; the stand-in measures no image quality
+        // dimensions, compressed sizes, darkness and MICR confidences: the stand-in measures none
+        public fixed double dimensions[10];
+        public fixed int compressedSizes[4];
+        public fixed double darkness[4];
+        public fixed int confidences[4];
+        public int eShouldBeByte, eShouldBeChar;
+        // the image quality thresholds follow
     }
 
     /// <summary>Reads and writes the fixed text buffers (Mono marshals ANSI text as UTF-8).</summary>

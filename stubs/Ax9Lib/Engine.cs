@@ -22,6 +22,10 @@ namespace Ax9Lib
         public X9YesNoOrDefault AddCreditImages;
         public string DepositorRouting = "", DepositorName = "", DepositorDate = "";
         public int FixedTextType;
+        /// <summary>The qualification's tests (Ttp bits) and the file type it expects (Unknown: not tested).</summary>
+        public int Tests;
+        public X9CharType ShouldBeChar;
+        public X9ByteOrder ShouldBeByte;
         public Func<int, int, string, bool> Progress = (t, c, s) => true;
         /// <summary>Text handed back in szData, and the count handed back in nDataLength.</summary>
         public string OutData;
@@ -39,6 +43,19 @@ namespace Ax9Lib
         public X9Exception(X9Result result, string message) : base(message) { Result = result; }
     }
 
+    /// <summary>The qualifier's test bits (X9Qualifier's TTP_ constants) that the stand-in's qualification runs.</summary>
+    static class Ttp
+    {
+        public const int Compression = 0x1, Resolution = 0x2, ImageMissing = 0x8, RecordFormat = 0x10, SubFile = 0x80,
+            CompressionG4 = 0x100, MultiStrip = 0x200, Resolution200 = 0x400, Fill = 0x800, Bitonal = 0x4000,
+            TagsMissing = 0x8000, NotTiff = 0x80000, PhotoInterp = 0x200000, Decompression = 0x400000,
+            MicrMismatch = 0x1000000, Balance = 0x4000000, Darkness = 0x8000000, FileType = 0x10000000;
+        /// <summary>The X9.100-181 TIFF rules (200 or 240 dpi).</summary>
+        public const int Rules181 = Compression | Resolution | SubFile | CompressionG4 | MultiStrip | Fill | Bitonal | TagsMissing | NotTiff | PhotoInterp;
+        /// <summary>Tests that read the images' content (MICR, image quality): the imaging licence's.</summary>
+        public const int Imaging = MicrMismatch | Darkness;
+    }
+
     static class Engine
     {
         public static string WorkDir = "";
@@ -48,9 +65,10 @@ namespace Ax9Lib
 
         /// <summary>
         /// Runs a job: a failure gives its result code and its text in ax9lib.err in the work folder;
-        /// a job on an input file logs its result in the work folder's &lt;input name without extension&gt;.log.
+        /// a job on an input file logs its result in the work folder's &lt;input name without extension&gt;.log,
+        /// a conversion (keepExtension) in &lt;input name with extension&gt;.log.
         /// </summary>
-        public static int Run(string what, Func<X9Result> job, string source = null)
+        public static int Run(string what, Func<X9Result> job, string source = null, bool keepExtension = false)
         {
             X9Result rc;
             string message = null;
@@ -75,7 +93,7 @@ namespace Ax9Lib
                 catch (IOException) { }
             }
             if (!string.IsNullOrEmpty(source) && Directory.Exists(WorkDir))
-                try { File.AppendAllText(Path.Combine(WorkDir, Path.GetFileNameWithoutExtension(source) + ".log"), $"{DateTime.Now:s} {what}: {(int)rc} {rc}\n{(message != null ? message + "\n" : "")}"); } catch (IOException) { }
+                try { File.AppendAllText(Path.Combine(WorkDir, (keepExtension ? Path.GetFileName(source) : Path.GetFileNameWithoutExtension(source)) + ".log"), $"{DateTime.Now:s} {what}: {(int)rc} {rc}\n{(message != null ? message + "\n" : "")}"); } catch (IOException) { }
             return (int)rc;
         }
 
@@ -398,7 +416,7 @@ namespace Ax9Lib
             return X9Result.Success;
         }
 
-        /// <summary>Pick lists: one item a line, "cash letter,bundle,item" (1-based).</summary>
+        /// <summary>Pick lists: one item a line, "cash letter,bundle,item" (1-based); other lines (the qualification's first, the file's name) are skipped.</summary>
         public static HashSet<(int, int, int)> ReadPick(string file)
         {
             if (!File.Exists(file)) throw new FileNotFoundException("List file not found: " + file, file);
@@ -461,15 +479,18 @@ namespace Ax9Lib
         }
 
         /// <summary>
-        /// The exchange test of each item: record order, field content (numeric fields, bad
-        /// characters), the item's images (TIFF tags) and the file's totals. Non-conforming items go
-        /// to the pick list, the findings to the report.
+        /// The exchange test of the tests the caller selects (j.Tests, Ttp bits): record order and
+        /// field content (numeric fields, bad characters), the items' images (missing, decoding,
+        /// TIFF tags), the file's totals and its type (encoding, byte order). Non-conforming items go
+        /// to the pick list (after a first line naming the file), the findings to the report.
         /// </summary>
         public static X9Result Qualify(Job j, out int nonConforming, out int items)
         {
+            bool On(int bit) => (j.Tests & bit) != 0;
+            if (On(Ttp.Imaging)) throw new X9Exception(X9Result.LicenseRequired, "MICR match and image darkness read the images: the imaging licence is required");
             var f = Load(j.Source);
             var report = new StringBuilder();
-            var pick = new List<string>();
+            var pick = new List<string> { Path.GetFullPath(j.Source) };
             bool badChars = false;
             string last = null;
             var order = new Dictionary<string, string[]>
@@ -480,17 +501,26 @@ namespace Ax9Lib
             };
             var numeric = new Dictionary<string, int[]> { ["25"] = new[] { 4, 7 }, ["70"] = new[] { 2, 3, 5 }, ["90"] = new[] { 2, 3, 4, 5 }, ["99"] = new[] { 2, 3, 4, 5 }, ["01"] = new[] { 4, 5, 6 } };
             var badItems = new HashSet<(int, int, int)>();
+            var withImage = f.Walk().Where(w => w.rec.Type == "52" && w.rec.Image.Length > 0).Select(w => (w.cl, w.bu, w.item)).ToHashSet();
             items = 0;
             foreach (var w in f.Walk())
             {
                 var r = w.rec;
                 var problems = new List<string>();
-                if (order.TryGetValue(r.Type, out var before) && !before.Contains(last)) problems.Add($"record {r.Type} after {last ?? "start of file"}");
-                if (r.Type is "25" or "31" && last != null && !(Fields.ItemLevel(last) || last == "20")) problems.Add($"item record {r.Type} after {last}");
-                if (numeric.TryGetValue(r.Type, out var nums))
-                    foreach (var n in nums.Where(n => !(r.Get(n) ?? "").All(char.IsDigit))) problems.Add($"field {r.Type}.{n} is not numeric");
-                if (r.Text.Any(Bad)) { badChars = true; problems.Add($"record {r.Type} has invalid characters"); }
-                if (r.Type == "52") problems.AddRange(Tiff.Check(r.Image).Select(p => "image: " + p));
+                if (On(Ttp.RecordFormat))
+                {
+                    if (order.TryGetValue(r.Type, out var before) && !before.Contains(last)) problems.Add($"record {r.Type} after {last ?? "start of file"}");
+                    if (r.Type is "25" or "31" && last != null && !(Fields.ItemLevel(last) || last == "20")) problems.Add($"item record {r.Type} after {last}");
+                    if (numeric.TryGetValue(r.Type, out var nums))
+                        foreach (var n in nums.Where(n => !(r.Get(n) ?? "").All(char.IsDigit))) problems.Add($"field {r.Type}.{n} is not numeric");
+                    if (r.Text.Any(Bad)) { badChars = true; problems.Add($"record {r.Type} has invalid characters"); }
+                }
+                if (r.Type is "25" or "31" && On(Ttp.ImageMissing) && !withImage.Contains((w.cl, w.bu, w.item))) problems.Add("no image");
+                if (r.Type == "52" && r.Image.Length > 0)
+                {
+                    problems.AddRange(Tiff.Check(r.Image, j.Tests).Select(p => "image: " + p));
+                    if (On(Ttp.Decompression) && !Tiff.Readable(r.Image)) problems.Add("image: can't be decompressed");
+                }
                 if (r.Type is "25" or "31") items++;
                 if (problems.Count > 0)
                 {
@@ -499,25 +529,35 @@ namespace Ax9Lib
                 }
                 last = r.Type;
             }
-            bool balanced = Balance(f, j, false);
+            bool balanced = !On(Ttp.Balance) || Balance(f, j, false);
             if (!balanced) report.AppendLine("The file does not balance (70/90/99 totals).");
+            string wrongType = null;
+            if (On(Ttp.FileType) && j.ShouldBeChar is X9CharType.Ebcdic or X9CharType.Ascii && f.Ebcdic != (j.ShouldBeChar == X9CharType.Ebcdic))
+                wrongType = $"The file is {(f.Ebcdic ? "EBCDIC" : "ASCII")}, not {j.ShouldBeChar}.";
+            if (On(Ttp.FileType) && j.ShouldBeByte is X9ByteOrder.Intel or X9ByteOrder.Motorola && f.BigEndian != (j.ShouldBeByte == X9ByteOrder.Motorola))
+                wrongType += $"The record lengths are {(f.BigEndian ? "Motorola" : "Intel")}, not {j.ShouldBeByte}.";
+            if (wrongType != null) report.AppendLine(wrongType);
             nonConforming = badItems.Count;
-            report.Insert(0, $"{items} items tested, {nonConforming} non-conforming{(balanced ? "" : ", file does not balance")}\n");
+            report.Insert(0, $"{items} items tested, {nonConforming} non-conforming{(balanced ? "" : ", file does not balance")}{(wrongType != null ? ", wrong file type" : "")}\n");
             if (j.Pick.Length > 0) File.WriteAllLines(j.Pick, pick);
             if (j.Report.Length > 0) File.WriteAllText(j.Report, report.ToString());
             j.OutData = report.ToString();
             if (badChars) return X9Result.InvalidCharsInSourceFile;
+            if (wrongType != null) return X9Result.WrongFileType;
             if (nonConforming > 0) return X9Result.NonConforming;
             return balanced ? X9Result.Success : X9Result.X91_conversion_error_unable_to_balance_and_incomplete;
         }
 
-        /// <summary>Items whose images can't be read as TIFF: re-encoding can't mend them.</summary>
+        /// <summary>Of the items in a qualification's pick list, those whose images can't be read as TIFF: re-encoding can't mend them.</summary>
         public static X9Result NotCorrectable(Job j)
         {
-            var f = Load(j.Source);
-            var pick = f.Walk().Where(w => w.rec.Type == "52" && !Tiff.Readable(w.rec.Image)).Select(w => $"{w.cl},{w.bu},{w.item}").Distinct().ToList();
+            var listed = ReadPick(j.Source);
+            var x9 = File.ReadLines(j.Source).FirstOrDefault() ?? "";
+            if (!File.Exists(x9)) throw new X9Exception(X9Result.InvalidArgument, "The pick list names no X9 file: " + j.Source);
+            var f = Load(x9);
+            var pick = f.Walk().Where(w => w.rec.Type == "52" && listed.Contains((w.cl, w.bu, w.item)) && !Tiff.Readable(w.rec.Image)).Select(w => $"{w.cl},{w.bu},{w.item}").Distinct().Prepend(x9).ToList();
             File.WriteAllLines(j.Pick.Length > 0 ? j.Pick : j.Output(".pick"), pick);
-            j.OutCount = pick.Count;
+            j.OutCount = pick.Count - 1;
             return X9Result.Success;
         }
 

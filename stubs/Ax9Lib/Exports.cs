@@ -65,13 +65,14 @@ namespace Ax9Lib
             {
                 j.ToChar = (X9CharType)c->convertToChar;
                 j.ToByte = (X9ByteOrder)c->convertToByte;
-                j.TiffByte = (X9ByteOrder)c->convertTiffToByte;
+                // X9Qualifier passes its TIFF byte order as a Boolean: True (-1) is Intel
+                j.TiffByte = c->convertTiffToByte == -1 ? X9ByteOrder.Intel : (X9ByteOrder)c->convertTiffToByte;
             }
             return j;
         }
 
-        /// <summary>Runs the job and hands its text and count back in szData and nDataLength.</summary>
-        static int Do(string what, Params* p, Job j, Func<X9Result> job)
+        /// <summary>Runs the job and hands its text and count back in szData and nDataLength; keepExtension: see Engine.Run.</summary>
+        static int Do(string what, Params* p, Job j, Func<X9Result> job, bool keepExtension = false)
         {
             int rc = Engine.Run(what + " " + j.Source, () =>
             {
@@ -79,12 +80,10 @@ namespace Ax9Lib
                 var r = job();
                 j.Progress(1, 1, what);
                 return r;
-            }, j.Source);
-            if (j.OutData != null)
-            {
-                Ansi.Set(p->szData, 3072, j.OutData);
-                p->nDataLength = j.OutCount >= 0 ? j.OutCount : j.OutData.Length;
-            }
+            }, j.Source, keepExtension);
+            // a job without text hands back an empty szData (the caller reads it, e.g. as Correct All's error list)
+            Ansi.Set(p->szData, 3072, j.OutData ?? "");
+            p->nDataLength = j.OutCount >= 0 ? j.OutCount : (j.OutData ?? "").Length;
             return rc;
         }
 
@@ -293,7 +292,7 @@ namespace Ax9Lib
             var j = Read(file, p, p2, c);
             // format 15 with EBCDIC, big-endian records and little-endian images is the UCD conversion
             bool ucd = j.Version61Dest == 15 && j.ToChar == X9CharType.Ebcdic && j.ToByte == X9ByteOrder.Motorola && j.TiffByte == X9ByteOrder.Intel && !j.ConvertImages && !j.CorrectMicr;
-            return Do("Convert937", p, j, () => ucd ? Engine.ConvertToUcd(j) : Engine.Convert937(j));
+            return Do("Convert937", p, j, () => ucd ? Engine.ConvertToUcd(j) : Engine.Convert937(j), true);
         }
 
         [UnmanagedCallersOnly(EntryPoint = "ax9Read937Write937LimitBU")]
@@ -392,20 +391,26 @@ namespace Ax9Lib
 
         // ---------------------------------------------------------------- qualification, correction
 
+        /// <summary>Without a usage mask: the record format, the X9.100-181 image rules, missing images and the balance.</summary>
         [UnmanagedCallersOnly(EntryPoint = "ax9ExchangeReady3")]
         static int ExchangeReady(IntPtr file, Params* p, Params2* p2)
         {
             var j = Read(file, p, p2);
+            j.Tests = Ttp.RecordFormat | Ttp.Rules181 | Ttp.ImageMissing | Ttp.Balance;
             return Do("ExchangeReady", p, j, () => Engine.Qualify(j, out _, out _));
         }
 
+        /// <summary>The tests of the usage mask; the image quality (IQA) mask needs the imaging licence.</summary>
         [UnmanagedCallersOnly(EntryPoint = "ax9ExchangeReady4")]
         static int ExchangeReadyEx(IntPtr file, Params* p, Params2* p2, Exchange* e)
         {
             var j = Read(file, p, p2);
-            if (e->nUsageMaskIqa != 0) return (int)X9Result.LicenseRequired;
+            j.Tests = e->nUsageMask;
+            j.ShouldBeChar = (X9CharType)e->eShouldBeChar;
+            j.ShouldBeByte = (X9ByteOrder)e->eShouldBeByte;
             return Do("ExchangeReady", p, j, () =>
             {
+                if (e->nUsageMaskIqa != 0) throw new X9Exception(X9Result.LicenseRequired, "The image quality tests need the imaging licence");
                 var rc = Engine.Qualify(j, out var bad, out var items);
                 e->nNonConformingCount = bad;
                 e->nItemCount = items;
@@ -445,6 +450,21 @@ namespace Ax9Lib
             Ansi.Set(check, 20, c);
             Ansi.Set(transcode, 120, t);
             return Success;
+        }
+
+        /// <summary>The account of the on-us field by the layout in szData; the on-us and aux on-us buffers stay as given.</summary>
+        [UnmanagedCallersOnly(EntryPoint = "ax9AccountParse")]
+        static int AccountParse(Params* p, byte* onus, int nOnus, byte* aux, int nAux, byte* account, int nAccount, byte* notAccount, int nNotAccount, int* type, int nType)
+        {
+            var layout = Ansi.Get(p->szData, 3072);
+            var onusText = Ansi.Get(onus, nOnus);
+            return Engine.Run("AccountParse " + onusText, () =>
+            {
+                Micr.AccountParse(layout, onusText, out var a, out var n);
+                Ansi.Set(account, nAccount, a);
+                Ansi.Set(notAccount, nNotAccount, n);
+                return X9Result.Success;
+            });
         }
 
         [UnmanagedCallersOnly(EntryPoint = "ax9EBCDIC_to_ASCII")]
@@ -526,6 +546,5 @@ namespace Ax9Lib
         [UnmanagedCallersOnly(EntryPoint = "ax9Verify937WriteNsfBlob")] static int Verify(IntPtr f, int m, int n, IntPtr p) => NotAvailable("ax9Verify937WriteNsfBlob");
         [UnmanagedCallersOnly(EntryPoint = "ax9DupFileTest")] static int DupTest(IntPtr f, IntPtr h, IntPtr p) => NotAvailable("ax9DupFileTest");
         [UnmanagedCallersOnly(EntryPoint = "ax9DupFileTestAdd")] static int DupTestAdd(IntPtr f, IntPtr h, IntPtr p) => NotAvailable("ax9DupFileTestAdd");
-        [UnmanagedCallersOnly(EntryPoint = "ax9AccountParse")] static int AccountParse(IntPtr p, IntPtr a, int na, IntPtr b, int nb, IntPtr c, int nc, IntPtr d, int nd, IntPtr t, int nt) => NotAvailable("ax9AccountParse");
     }
 }

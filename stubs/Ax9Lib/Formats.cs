@@ -101,6 +101,8 @@ namespace Ax9Lib
                     }
                     else data = image.Length == 0 ? new byte[0] : File.ReadAllBytes(Path.Combine(folder, image));
                     if (j.TiffByte is X9ByteOrder.Intel or X9ByteOrder.Motorola && data.Length > 0) data = Tiff.Reencode(data, false, j.TiffByte);
+                    // the image view detail (50) before it gives the size of the image written
+                    if (f.Records.Count > 0 && f.Records[^1].Type == "50") f.Records[^1].Set(7, data.Length.ToString("0000000"));
                     f.Records.Add(new Rec(string.Concat(fields.Take(18)), data));
                 }
                 else f.Records.Add(new Rec(string.Concat(fields)));

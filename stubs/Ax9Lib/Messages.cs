@@ -32,6 +32,7 @@ namespace Ax9Lib
             [X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding] = "A value is not legal for the encoding; the file may not conform",
             [X9Result.X91_conversion_error_unable_to_balance_and_incomplete] = "The file does not balance",
             [X9Result.InvalidCharsInSourceFile] = "Invalid characters in the source file",
+            [X9Result.WrongFileType] = "The file's encoding or byte order is not the expected one",
         };
 
         public static string Text(int code) => Texts.TryGetValue((X9Result)code, out var t) ? t : null;

@@ -1,4 +1,5 @@
-// Stands in for the native Ax9Lib64.dll: MICR line text (E13B) into its fields. Canonical
+// Stands in for the native Ax9Lib64.dll: MICR line text (E13B) into its fields, and the account
+// of an on-us field. Canonical
 // symbols: A transit, B amount, C on-us, D dash. The translator starts with the characters the
 // source uses for "0123456789ABCD" in that order; spaces and rejects (*) stay as they are.
 using System;
@@ -46,6 +47,32 @@ namespace Ax9Lib
         }
 
         static string Symbols(string s) => s.Replace('C', '/').Replace('D', '-').Trim().Trim('/').Trim();
+
+        /// <summary>
+        /// The account of an on-us field by a layout, the first comma-separated part of the caller's
+        /// layout string (e.g. "1-2-3/,13,2,0,0,0,0,1"): the account is up to as many groups, joined
+        /// by dashes, as the layout names ("1-2-3": three), and a '/' in the layout ends it at the
+        /// field's first on-us symbol ('/'). What follows the account is the not-account part (the
+        /// check number of a personal check, or the transcode). Blanks and on-us symbols round either
+        /// part are dropped. The stand-in reads no other part of the layout string.
+        /// </summary>
+        public static void AccountParse(string layout, string onus, out string account, out string notAccount)
+        {
+            var pattern = (layout ?? "").Split(',')[0].Trim();
+            var s = (onus ?? "").Trim().Trim('/').Trim();
+            int end = pattern.EndsWith("/") ? s.IndexOf('/') : -1;
+            account = end < 0 ? s : s.Substring(0, end);
+            notAccount = end < 0 ? "" : s.Substring(end + 1);
+            var groups = account.Split('-');
+            int allowed = Math.Max(1, pattern.TrimEnd('/').Split('-').Length);
+            if (groups.Length > allowed)
+            {
+                account = string.Join("-", groups.Take(allowed));
+                notAccount = string.Join("-", groups.Skip(allowed)) + (notAccount.Length > 0 ? "/" + notAccount : "");
+            }
+            account = account.Trim(' ', '/', '-');
+            notAccount = notAccount.Trim(' ', '/', '-');
+        }
 
         /// <summary>
         /// On-us "account/check" or "account/transcode": with an aux on-us (the check number of a

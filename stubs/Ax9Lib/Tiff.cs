@@ -10,8 +10,9 @@ namespace Ax9Lib
 {
     static class Tiff
     {
+        /// <summary>Opens the image for reading as it is stored ("c": an uncompressed strip is not chopped into strips).</summary>
         static BitMiracle.LibTiff.Classic.Tiff Open(byte[] image) =>
-            image == null || image.Length < 8 ? null : BitMiracle.LibTiff.Classic.Tiff.ClientOpen("image", "r", new MemoryStream(image), new TiffStream());
+            image == null || image.Length < 8 ? null : BitMiracle.LibTiff.Classic.Tiff.ClientOpen("image", "rc", new MemoryStream(image), new TiffStream());
 
         static int Tag(BitMiracle.LibTiff.Classic.Tiff t, TiffTag tag, int missing = -1)
         {
@@ -33,23 +34,25 @@ namespace Ax9Lib
             return raster.Length > 0 && t.ReadRGBAImage(Tag(t, TiffTag.IMAGEWIDTH), Tag(t, TiffTag.IMAGELENGTH), raster);
         }
 
-        /// <summary>The image's departures from the X9.100-181 TIFF rules; none when it conforms.</summary>
-        public static List<string> Check(byte[] image)
+        /// <summary>The image's departures from the TIFF rules of the given tests (Ttp bits); none when it conforms.</summary>
+        public static List<string> Check(byte[] image, int tests = Ttp.Rules181)
         {
+            bool On(int bit) => (tests & bit) != 0;
             var problems = new List<string>();
             using var t = Open(image);
-            if (t == null) { problems.Add("not a TIFF image"); return problems; }
-            if (t.NumberOfDirectories() != 1) problems.Add("more than one page");
-            if (Tag(t, TiffTag.IMAGEWIDTH) <= 0 || Tag(t, TiffTag.IMAGELENGTH) <= 0) problems.Add("no image width or length");
-            if (Tag(t, TiffTag.COMPRESSION) != (int)Compression.CCITTFAX4) problems.Add("compression is not CCITT G4");
-            if (Tag(t, TiffTag.PHOTOMETRIC) != (int)Photometric.MINISWHITE) problems.Add("photometric interpretation is not white-is-zero");
-            if (Tag(t, TiffTag.BITSPERSAMPLE, 1) != 1 || Tag(t, TiffTag.SAMPLESPERPIXEL, 1) != 1) problems.Add("not bitonal");
-            if (Tag(t, TiffTag.FILLORDER, 1) != 1) problems.Add("fill order is not 1");
-            if (Tag(t, TiffTag.RESOLUTIONUNIT, 2) != 2) problems.Add("resolution unit is not inch");
+            if (t == null) { if (On(Ttp.NotTiff)) problems.Add("not a TIFF image"); return problems; }
+            if (On(Ttp.SubFile) && t.NumberOfDirectories() != 1) problems.Add("more than one page");
+            if (On(Ttp.TagsMissing) && (Tag(t, TiffTag.IMAGEWIDTH) <= 0 || Tag(t, TiffTag.IMAGELENGTH) <= 0)) problems.Add("no image width or length");
+            if (On(Ttp.Compression | Ttp.CompressionG4) && Tag(t, TiffTag.COMPRESSION) != (int)Compression.CCITTFAX4) problems.Add("compression is not CCITT G4");
+            if (On(Ttp.PhotoInterp) && Tag(t, TiffTag.PHOTOMETRIC) != (int)Photometric.MINISWHITE) problems.Add("photometric interpretation is not white-is-zero");
+            if (On(Ttp.Bitonal) && (Tag(t, TiffTag.BITSPERSAMPLE, 1) != 1 || Tag(t, TiffTag.SAMPLESPERPIXEL, 1) != 1)) problems.Add("not bitonal");
+            if (On(Ttp.Fill) && Tag(t, TiffTag.FILLORDER, 1) != 1) problems.Add("fill order is not 1");
+            if (On(Ttp.Resolution | Ttp.Resolution200) && Tag(t, TiffTag.RESOLUTIONUNIT, 2) != 2) problems.Add("resolution unit is not inch");
             var x = Res(t, TiffTag.XRESOLUTION); var y = Res(t, TiffTag.YRESOLUTION);
-            if ((x != 200 && x != 240) || y != x) problems.Add($"resolution {x}x{y} is not 200 or 240 dpi");
-            if (t.NumberOfStrips() != 1) problems.Add("more than one strip");
-            if (Tag(t, TiffTag.SUBFILETYPE, 0) != 0) problems.Add("new subfile type is not 0");
+            if (On(Ttp.Resolution200) && (x != 200 || y != x)) problems.Add($"resolution {x}x{y} is not 200 dpi");
+            else if (On(Ttp.Resolution) && ((x != 200 && x != 240) || y != x)) problems.Add($"resolution {x}x{y} is not 200 or 240 dpi");
+            if (On(Ttp.MultiStrip) && t.NumberOfStrips() != 1) problems.Add("more than one strip");
+            if (On(Ttp.SubFile) && Tag(t, TiffTag.SUBFILETYPE, 0) != 0) problems.Add("new subfile type is not 0");
             return problems;
         }
 

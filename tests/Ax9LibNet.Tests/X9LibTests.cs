@@ -14,6 +14,9 @@ namespace Ax9LibNet.Tests
 
         X9Lib Lib() => new X9Lib { WorkingDirectory = dir };
 
+        /// <summary>The qualifier's X9.37 record format test (TTP_X937FORMAT).</summary>
+        const int RecordFormat = 0x10;
+
         [Fact]
         public void CsvRoundTripGivesTheSameFile()
         {
@@ -86,16 +89,16 @@ namespace Ax9LibNet.Tests
             records[3] = records[3].Substring(0, 40) + "\u0001" + records[3].Substring(41);
             var file = X9Maker.Write(Path.Combine(dir, "bad.x9"), records, ebcdic: false);
             var q = new X9qLib { WorkingDirectory = dir, PickFile = Path.Combine(dir, "bad.pick") };
-            Assert.Equal(X9Result.InvalidCharsInSourceFile, q.TestExchangeReadyEx(file, 0, 0, 0, out var nonConforming, out var report, out var items));
+            Assert.Equal(X9Result.InvalidCharsInSourceFile, q.TestExchangeReadyEx(file, 0, RecordFormat, 0, out var nonConforming, out var report, out var items));
             Assert.Equal((1, 2), (nonConforming, items));
             Assert.Contains("invalid characters", report);
-            Assert.Equal("1,1,1", File.ReadAllLines(q.PickFile).Single());
+            Assert.Equal(new[] { file, "1,1,1" }, File.ReadAllLines(q.PickFile));
 
             q.DestinationFile = Path.Combine(dir, "fixed.x9");
             Assert.Equal(X9Result.InvalidCharsInSourceFile, q.BadCharCorrection(file));
             Assert.Equal('*', X9Maker.Read(q.DestinationFile, ebcdic: false)[3][40]);
             q.PickFile = "";
-            Assert.Equal(X9Result.Success, q.TestExchangeReadyEx(q.DestinationFile, 0, 0, 0, out nonConforming, out _, out _));
+            Assert.Equal(X9Result.Success, q.TestExchangeReadyEx(q.DestinationFile, 0, RecordFormat, 0, out nonConforming, out _, out _));
             Assert.Equal(0, nonConforming);
         }
 
@@ -106,7 +109,7 @@ namespace Ax9LibNet.Tests
             records.RemoveAt(2);
             var file = X9Maker.Write(Path.Combine(dir, "order.x9"), records);
             var q = new X9qLib { WorkingDirectory = dir };
-            Assert.Equal(X9Result.NonConforming, q.TestExchangeReadyEx(file, 0, 0, 0, out var nonConforming, out var report, out _));
+            Assert.Equal(X9Result.NonConforming, q.TestExchangeReadyEx(file, 0, RecordFormat, 0, out var nonConforming, out var report, out _));
             Assert.Contains("item record 25 after 10", report);
         }
 

@@ -16,7 +16,13 @@ Public Module Harness
         Dim closer As New Timer With {.Interval = 200}
         AddHandler closer.Tick, Sub()
                                     For Each f As System.Windows.Forms.Form In Application.OpenForms.Cast(Of System.Windows.Forms.Form)().ToList()
-                                        If Not TypeOf f Is MainForm AndAlso f.Visible AndAlso f.Modal Then Dialogs.Add(f.GetType().Name & ":" & f.Text) : f.Close()
+                                        If Not TypeOf f Is MainForm AndAlso f.Visible AndAlso f.Modal Then
+                                            Dialogs.Add(f.GetType().Name & ":" & f.Text)
+                                            For Each box In f.Controls.OfType(Of RichTextBox)()
+                                                Console.WriteLine(f.Text & " text=" & box.Text.Replace(vbLf, "|"))
+                                            Next
+                                            f.Close()
+                                        End If
                                     Next
                                 End Sub
         closer.Start()
@@ -40,6 +46,16 @@ Public Module Harness
                 Handler("QualifierGo_Click_1", Nothing)
                 Ctl("T_CorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
                 Handler("CorrectorGoAll_Click", Nothing)
+            Case "tiffcorrect"
+                Form.g_nActiveLicenseFlag = 1
+                Form.g_nAMPLibLicenseFlag = 16
+                Ctl("T_TIFFCorrectorSource").Text = file
+                Ctl("T_TIFFCorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
+                Handler("TIFFCorrectFiles_Click", Nothing)
+            Case "diagnostics"
+                Handler("MenuDiagnostics_Click", Nothing)
+            Case "license"
+                Handler("MenuItemLicAgreement_Click", Nothing)
         End Select
         Console.WriteLine("dialogs=" & String.Join("|", Dialogs))
         For Each name In {"MenuPresetIQA", "MenuPresetBalance", "B_OpCompG4", "B_OpBalance", "B_OpDecompression"}

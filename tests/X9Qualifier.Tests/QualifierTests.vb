@@ -103,11 +103,14 @@ Public Class QualifierTests
 
     <Fact>
     Public Sub CorrectAllWritesTheCorrectedFile()
-        Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
+        ' Test File finds the grey images non-conforming, so Correct All first lists the non-correctable items.
+        Dim grey = X9Maker.Write(Path.Combine(dir, "grey.x9"), False, X9Maker.GreyTiff())
         Dim dest = Path.Combine(dir, "corrected.x9")
-        Dim output = Run("X9Qualifier.Tests.dll", "correctall", good, dest).Item2
+        Dim output = Run("X9Qualifier.Tests.dll", "correctall", grey, dest).Item2
         Assert.Contains("status=Conversion was successful.", output)
-        ' Written as the Correct Options default to: EBCDIC records with Intel (little-endian) length words.
+        ' Written as the Correct Options default to: EBCDIC records with Intel (little-endian) length words,
+        ' the images in Intel TIFF byte order (re-encoded bitonal G4, so much smaller).
         Assert.Equal(New Byte() {80, 0, 0, 0, &HF0, &HF1}, File.ReadAllBytes(dest).Take(6).ToArray())
+        Assert.True(New FileInfo(dest).Length < New FileInfo(grey).Length \ 10, output)
     End Sub
 End Class

@@ -61,6 +61,8 @@ namespace MelsaRia.X9Lib
         X91_conversion_error_unable_to_balance_and_incomplete = 152,
         InvalidCharsInSourceFile = 156,
         MinorWarning_Last = 159,
+        /// <summary>The qualification's file type test: the encoding or byte order is not the one expected.</summary>
+        WrongFileType = 161,
     }
 
     /// <summary>Qualifier correction results (the X91 results by their correction names).</summary>
@@ -72,19 +74,21 @@ namespace MelsaRia.X9Lib
         x9CorrectNotBalance = 152,
     }
 
+    /// <summary>The numbers X9Qualifier passes (CommandLineMode: EBCDIC 1, anything else 2).</summary>
     public enum X9CharType
     {
         Unknown = 0, unknown = 0,
-        Ascii = 1, ascii = 1, X9Ascii = 1, IOP_FIELD_ASCII = 1,
-        Ebcdic = 2, EBCDIC = 2, IOP_FIELD_EBCDIC = 2,
+        Ebcdic = 1, EBCDIC = 1, IOP_FIELD_EBCDIC = 1,
+        Ascii = 2, ascii = 2, X9Ascii = 2, IOP_FIELD_ASCII = 2,
     }
 
+    /// <summary>The numbers X9Qualifier passes (CommandLineMode: Intel 1, anything else 2).</summary>
     public enum X9ByteOrder
     {
         Unknown = 0, unknown = 0,
-        NoPreference = 1,
-        Intel = 2, LittleEndian = 2, IOP_INTEL = 2,
-        Motorola = 3, MSB = 3, BigEndian = 3, IOP_MOTOROLA = 3,
+        Intel = 1, LittleEndian = 1, IOP_INTEL = 1,
+        Motorola = 2, MSB = 2, BigEndian = 2, IOP_MOTOROLA = 2,
+        NoPreference = 3,
     }
 
     public enum X9TotalingScheme { Default = 0, Include = 1, Exclude = 2, Auto_Man = 3, Man_Auto = 4 }

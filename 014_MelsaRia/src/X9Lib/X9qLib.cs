@@ -77,12 +77,10 @@ namespace MelsaRia.X9Lib
             return rc;
         }
 
-        /// <summary>Rewrites an X9 file with every image re-encoded to conform (X9.100-181 TIFF).</summary>
+        /// <summary>The TIFF tab's Correct: an image file rewritten as X9.100-181 wants it (TIFFImageCorrect is its Repair).</summary>
         public X9Result TIFFCorrect(string fileName, string destinationFile, int repair)
         {
-            DestinationFile = destinationFile;
-            RepairImages = repair == 1;
-            return ConvertFrom937(fileName, X9CharType.Unknown, X9ByteOrder.Unknown, X9ByteOrder.Unknown, true, false);
+            return TIFFImageCorrect(fileName, destinationFile, repair);
         }
 
         /// <summary>Rewrites one TIFF image as X9.100-181 wants it: one bitonal CCITT G4 page, white is zero, 200 or 240 dpi.</summary>
@@ -223,11 +221,11 @@ namespace MelsaRia.X9Lib
             qa.nBackSpotsPerInch = backDensity;
         }
 
-        /// <summary>The qualifier's codes: byte order 1 Intel, else Motorola; encoding 1 EBCDIC, else ASCII.</summary>
+        /// <summary>The qualifier's codes: byte order 1 Intel, 2 Motorola; encoding 1 EBCDIC, 2 ASCII; 0 neither (not tested).</summary>
         public void SetQATypeParams(int byteOrder, int encoding)
         {
-            qa.eShouldBeByte = byteOrder == 1 ? X9ByteOrder.Intel : X9ByteOrder.Motorola;
-            qa.eShouldBeChar = encoding == 1 ? X9CharType.Ebcdic : X9CharType.Ascii;
+            qa.eShouldBeByte = (X9ByteOrder)byteOrder;
+            qa.eShouldBeChar = (X9CharType)encoding;
         }
     }
 }

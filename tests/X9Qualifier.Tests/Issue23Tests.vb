@@ -1,0 +1,60 @@
+Imports BitMiracle.LibTiff.Classic
+
+''' <summary>
+''' The INI's encoding and byte order, the conversion's log, the selected tests, the TIFF tab, Correct
+''' All on grey images and the Help menu's Diagnostics and License Agreement.
+''' </summary>
+Partial Public Class QualifierTests
+
+    <Fact>
+    Public Sub CommandLineCorrectFileWritesTheIniEncodingAndCopiesItsLog()
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & "Encoding=ASCII" & vbLf & "ByteOrder=Motorola" & vbLf)
+        Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
+        Dim dest = Path.Combine(dir, "out.x9")
+        Assert.Equal(0, Run("X9Qualifier.exe CorrectFile """ & good & """ """ & dest & """" & Switches()).Item1)
+        ' ASCII records after big-endian (Motorola) length words
+        Assert.Equal(New Byte() {0, 0, 0, 80, AscW("0"c), AscW("1"c)}, File.ReadAllBytes(dest).Take(6).ToArray())
+        Assert.True(File.Exists(Path.Combine(dir, "results", "good.x9.log")))
+        Assert.DoesNotContain("problem copying the log file", QLog())
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineTestFileRunsOnlyTheSelectedTests()
+        ' The file type test alone: the bad character (a record format finding) is not looked for.
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & "OpX937Format=No" & vbLf & "OpMissingImage=No" & vbLf & "OpType=Yes" & vbLf & "OpTypeEncoding=EBCDIC" & vbLf)
+        Assert.Equal(161, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
+        Assert.Contains("Fail - File is wrong type.", QLog())
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineCorrectMicrRunsTheMicrMatchTest()
+        ' MICR match reads the MICR line from the images: the imaging licence's, refused here.
+        Dim dest = Path.Combine(dir, "micr.x9")
+        Assert.Equal(26, Run("X9Qualifier.exe CorrectMICR """ & bad & """ """ & dest & """" & Switches()).Item1)
+        Assert.False(File.Exists(dest))
+    End Sub
+
+    <Fact>
+    Public Sub TiffTabCorrectsAGreyTiff()
+        Dim grey = Path.Combine(dir, "grey.tif")
+        File.WriteAllBytes(grey, X9Maker.GreyTiff())
+        Dim dest = Path.Combine(dir, "fixed.tif")
+        Dim output = Run("X9Qualifier.Tests.dll", "tiffcorrect", grey, dest).Item2
+        Assert.Contains("status=Conversion was successful.", output)
+        Using t = Tiff.Open(dest, "r")
+            Assert.Equal(CInt(Compression.CCITTFAX4), t.GetField(TiffTag.COMPRESSION)(0).ToInt())
+        End Using
+    End Sub
+
+    <Fact>
+    Public Sub HelpDiagnosticsListsTheModulesWithTheirPaths()
+        Dim output = Run("X9Qualifier.Tests.dll", "diagnostics").Item2
+        Assert.Contains("RtfForm:Diagnostics", output)
+        Assert.Contains(Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "libAx9Lib64.so"), output)
+    End Sub
+
+    <Fact>
+    Public Sub HelpLicenseAgreementOpensTheShippedFile()
+        Assert.Contains("RtfForm:X9 Qualifier License", Run("X9Qualifier.Tests.dll", "license").Item2)
+    End Sub
+End Class
