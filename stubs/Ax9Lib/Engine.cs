@@ -533,10 +533,10 @@ namespace Ax9Lib
             if (!balanced) report.AppendLine("The file does not balance (70/90/99 totals).");
             string wrongType = null;
             if (On(Ttp.FileType) && j.ShouldBeChar is X9CharType.Ebcdic or X9CharType.Ascii && f.Ebcdic != (j.ShouldBeChar == X9CharType.Ebcdic))
-                wrongType = $"The file is {(f.Ebcdic ? "EBCDIC" : "ASCII")}, not {j.ShouldBeChar}.";
+                wrongType = $"The file is {(f.Ebcdic ? "EBCDIC" : "ASCII")}, not {(f.Ebcdic ? "ASCII" : "EBCDIC")}. ";
             if (On(Ttp.FileType) && j.ShouldBeByte is X9ByteOrder.Intel or X9ByteOrder.Motorola && f.BigEndian != (j.ShouldBeByte == X9ByteOrder.Motorola))
-                wrongType += $"The record lengths are {(f.BigEndian ? "Motorola" : "Intel")}, not {j.ShouldBeByte}.";
-            if (wrongType != null) report.AppendLine(wrongType);
+                wrongType += $"The record lengths are {(f.BigEndian ? "Motorola" : "Intel")}, not {(f.BigEndian ? "Intel" : "Motorola")}.";
+            if (wrongType != null) report.AppendLine(wrongType.TrimEnd());
             nonConforming = badItems.Count;
             report.Insert(0, $"{items} items tested, {nonConforming} non-conforming{(balanced ? "" : ", file does not balance")}{(wrongType != null ? ", wrong file type" : "")}\n");
             if (j.Pick.Length > 0) File.WriteAllLines(j.Pick, pick);
