@@ -50,7 +50,7 @@ namespace AmpLib
         [UnmanagedCallersOnly(EntryPoint = "ampCreateGrayWorkImage")]
         public static int ampCreateGrayWorkImage(IntPtr* pWorkImage, int maxWidth, int maxHeight)
         {
-            *pWorkImage = GCHandle.ToIntPtr(GCHandle.Alloc(new Img()));
+            *pWorkImage = GCHandle.ToIntPtr(GCHandle.Alloc(new Img { GrayWork = true }));
             return R(SUCCESS);
         }
 

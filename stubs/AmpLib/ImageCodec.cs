@@ -10,11 +10,12 @@ using static AmpLib.Exports;
 
 namespace AmpLib
 {
-    /// <summary>A work image: C = 1 (grey or 1-bit, 0 black .. 255 white) or 3 (RGB) bytes a pixel.</summary>
+    /// <summary>A work image: C = 1 (grey or 1-bit, 0 black .. 255 white) or 3 (RGB) bytes a pixel. A grey work
+    /// image (ampCreateGrayWorkImage) holds 1-bit or 8-bit grey only: colour put into it becomes grey.</summary>
     public sealed class Img
     {
         public int W, H, C = 1, XRes = 200, YRes = 200;
-        public bool Bitonal;
+        public bool Bitonal, GrayWork;
         public byte[] Px = Array.Empty<byte>();
 
         public Img() { }
@@ -26,7 +27,11 @@ namespace AmpLib
 
         public Img Clone() => new Img(W, H, C, this) { Px = (byte[])Px.Clone() };
 
-        public void Set(Img o) { W = o.W; H = o.H; C = o.C; XRes = o.XRes; YRes = o.YRes; Bitonal = o.Bitonal; Px = o.Px; }
+        public void Set(Img o)
+        {
+            if (GrayWork && o.C == 3) o = ImageOps.ToGray(o);
+            W = o.W; H = o.H; C = o.C; XRes = o.XRes; YRes = o.YRes; Bitonal = o.Bitonal; Px = o.Px;
+        }
 
         /// <summary>Grey level of a pixel (luma for RGB).</summary>
         public int Gray(int i) => C == 1 ? Px[i] : (Px[3 * i] * 299 + Px[3 * i + 1] * 587 + Px[3 * i + 2] * 114) / 1000;
