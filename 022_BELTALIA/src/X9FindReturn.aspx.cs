@@ -769,7 +769,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         }
         if (sof == SearchOnField.All || sof == SearchOnField.DepositAccountNum)
         {
-            detailField = EItemDetailField.BOFDDepAccountNum;
+            detailField = EItemDetailField.BOFDDepositAccount;
             s1 = txtFindDepositAccountNumLow.Text.Trim();
             s2 = txtFindDepositAccountNumHigh.Text.Trim();
             if (SearchValuesPresent(s1, s2))
@@ -920,7 +920,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         }
         if (sof == SearchOnField.All || sof == SearchOnField.SplitItems)
         {
-            detailField = EItemDetailField.DuplicateItemID;
+            detailField = EItemDetailField.IsSplit;
             if (cbxFindSplitItems.Checked)
             {
                 CriteriaList.Add(NewCriteria(detailField, "1", string.Empty, EFieldCompareMethod.Full, false));
@@ -1139,6 +1139,7 @@ public partial class X9FindReturn : AuthorizedPageBase
         switch (BEA.Action)
         {
             case BrowseEventArgs.BrowseAction.SelectionMade:
+            case BrowseEventArgs.BrowseAction.ItemSelectedAction:
                 ShowData(BEA.SelectedID, BEA.ReturnItemID, BEA.CreditItemID);
                 break;
             default:

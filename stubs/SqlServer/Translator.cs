@@ -2,7 +2,7 @@
 // included) and rewrites each statement for PostgreSQL. Only the T-SQL that the project's code and
 // Mono's LINQ to SQL send is handled: [brackets], dbo., N'', TOP (n), DELETE TOP, UPDATE/DELETE
 // with FROM/JOIN, CONVERT/CAST types, DATEADD/DATEDIFF/DATEPART, ISNULL, COUNT (int), SUM/AVG,
-// LIKE (case-insensitive), table hints, NEXT VALUE FOR, @@IDENTITY/@@ROWCOUNT and @variables.
+// LIKE (case-insensitive, its left side as text), table hints, NEXT VALUE FOR, @@IDENTITY/@@ROWCOUNT and @variables.
 using System;
 using System.Collections.Generic;
 using System.Linq;
@@ -426,7 +426,14 @@ namespace SqlServerStandIn
                 if (call && k.Is("SUM")) { t[i] = W("tsum"); continue; }
                 if (call && k.Is("AVG")) { t[i] = W("tavg"); continue; }
                 if (call && k.Is("NEWID")) { t[i] = W("gen_random_uuid"); continue; }
-                if (k.Is("LIKE")) { t[i] = W("ILIKE"); continue; }
+                if (k.Is("LIKE"))
+                {
+                    // SQL Server converts a number on the left of LIKE to a string; PostgreSQL's LIKE takes text only
+                    int left = i > 0 && t[i - 1].Is("NOT") ? i - 1 : i;
+                    t[i] = W("ILIKE");
+                    if (left > 0) { t.Insert(left, W("text")); t.Insert(left, O("::")); i += 2; }
+                    continue;
+                }
                 if (k.Kind == K.Var && k.Text.Equals("@IDENTITY", StringComparison.OrdinalIgnoreCase))
                 { t[i] = W("scope_identity"); t.Insert(i + 1, O("(")); t.Insert(i + 2, O(")")); continue; }
                 if (k.Is("NEXT") && i + 3 < t.Count && t[i + 1].Is("VALUE") && t[i + 2].Is("FOR"))

@@ -1670,7 +1670,7 @@ namespace MelsaRia.X9SQL.Query
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN _X937_35_ReturnAddendumD AS FRB ON FRB.RetAddendDID = FindFRB.RetAddendDID", ref SQL);
                 }
 
-                if (IncludeSelectFields(new List<EItemDetailField>() { EItemDetailField.BOFDSequenceNum, EItemDetailField.BOFDRoutingNum, EItemDetailField.BOFDBusinessDate, EItemDetailField.BOFDDepAccountNum }))
+                if (IncludeSelectFields(new List<EItemDetailField>() { EItemDetailField.BOFDSequenceNum, EItemDetailField.BOFDRoutingNum, EItemDetailField.BOFDBusinessDate, EItemDetailField.BOFDDepAccountNum, EItemDetailField.BOFDDepositAccount }))
                 {
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN (SELECT MAX(RetAddendAID) AS RetAddendAID, ReturnItemID AS ReturnItemID FROM _X937_32_ReturnAddendumA GROUP BY ReturnItemId) AS FindI32 ON FindI32.ReturnItemID = I.ReturnItemID", ref SQL);
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN (SELECT RetAddendAID, BOFDSequenceNum, BOFDRoutingNum, CAST(BOFDBusinessDate AS DateTime) AS BOFDBusinessDate, BOFDDepAccountNum  FROM _X937_32_ReturnAddendumA) AS BOFD ON BOFD.RetAddendAID = FindI32.RetAddendAID", ref SQL);
@@ -1774,11 +1774,10 @@ namespace MelsaRia.X9SQL.Query
 
                 }))
                 {
-                    // IU reads INUSE.UserID, so this join needs the INUSE join above. That join is
-                    // added only when a reserved field is selected, although a plain user field
-                    // also triggers this block.
                     m_SQL.AppendWithNoComma("LEFT OUTER JOIN _User AS U ON U.UserID = I.UserID", ref SQL);
-                    m_SQL.AppendWithNoComma("LEFT OUTER JOIN _User AS IU ON IU.UserID = INUSE.UserID", ref SQL);
+                    // IU reads INUSE.UserID: only with the INUSE join above, which a reserved field brings
+                    if (IncludeSelectFields(new List<EItemDetailField>() { EItemDetailField.ReservedUserID, EItemDetailField.ReservedUserName, EItemDetailField.IsReserved }))
+                        m_SQL.AppendWithNoComma("LEFT OUTER JOIN _User AS IU ON IU.UserID = INUSE.UserID", ref SQL);
                 }
             }
 

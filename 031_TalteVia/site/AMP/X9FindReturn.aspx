@@ -90,7 +90,9 @@
 <asp:CompareValidator ID="cmpFindSeqNumHigh" runat="server" ControlToValidate="txtFindSeqNumHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindSeqNumSortBy" runat="server" />
 <asp:Button ID="btnFindUser" runat="server" OnClick="btnFindUser_Click" Text="FindUser" />
-<asp:DropDownList ID="ddlFindUserType" runat="server" />
+<asp:DropDownList ID="ddlFindUserType" runat="server">
+  <asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Item User" /><asp:ListItem Value="AuditUser" Text="Audit User" />
+</asp:DropDownList>
 <asp:DropDownList ID="ddlFindUser" runat="server" />
 <asp:CheckBox ID="cbxUserSortBy" runat="server" />
 <asp:Button ID="btnFindReservedItems" runat="server" OnClick="btnFindReservedItems_Click" Text="FindReservedItems" />
@@ -105,7 +107,9 @@
 <asp:CheckBox ID="cbxStatusSortBy" runat="server" />
 <table><tr id="rowFindById" runat="server"><td></td></tr></table>
 <asp:Button ID="btnFindId" runat="server" OnClick="btnFindId_Click" Text="FindId" />
-<asp:DropDownList ID="ddlFindIdType" runat="server" />
+<asp:DropDownList ID="ddlFindIdType" runat="server">
+  <asp:ListItem Value="" Text="" /><asp:ListItem Value="FileID" Text="File ID" /><asp:ListItem Value="FileReference" Text="File Reference" /><asp:ListItem Value="ItemID" Text="Item ID" /><asp:ListItem Value="ReturnItemID" Text="Return Item ID" />
+</asp:DropDownList>
 <asp:TextBox ID="txtFindIdLow" runat="server" />
 <asp:CompareValidator ID="cmpFindIdLow" runat="server" ControlToValidate="txtFindIdLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindIdHigh" runat="server" />
