@@ -66,7 +66,7 @@ namespace X9Web.Tests
     
 
         /// <summary>A one-page PDF (a 6 x 3 inch page with a black frame), as a scanner would leave one.</summary>
-        private static byte[] Pdf()
+        internal static byte[] Pdf()
         {
             var objs = new[] { "<< /Type /Catalog /Pages 2 0 R >>", "<< /Type /Pages /Kids [3 0 R] /Count 1 >>",
                 "<< /Type /Page /Parent 2 0 R /MediaBox [0 0 432 216] /Contents 4 0 R >>", "<< /Length 26 >>\nstream\n8 w 20 20 392 176 re S\nendstream" };
