@@ -465,11 +465,12 @@ CREATE TABLE _itemcategorysummary (
   subamount7 numeric(19,4) NOT NULL DEFAULT 0, subamount8 numeric(19,4) NOT NULL DEFAULT 0,
   PRIMARY KEY (summaryid, itemcategoryid));
 
--- Files seen by the pre-load checks, by the name they were received under.
+-- Files seen by the pre-load checks, one row a received file: its name without the folder and its file
+-- reference (FileCheckListQuery finds a file's row by the reference under the name FileID).
 CREATE TABLE _filechecklist (
   filechecklistid bigserial PRIMARY KEY,
   receivedfilename varchar(400) NOT NULL UNIQUE, receiveddatetime timestamp NOT NULL DEFAULT now(),
-  fileref bigint, fileid bigint,
+  fileref bigint, fileid bigint GENERATED ALWAYS AS (fileref) STORED,
   micriqapass int, micriqapassfilename varchar(400), micriqapassdatetime timestamp,
   tiffpass int, tiffpassfilename1 varchar(400), tiffpassfilename2 varchar(400), tiffpassdatetime timestamp,
   carpass int, carpassdatetime timestamp, routingpass int, routingpassdatetime timestamp,
@@ -494,12 +495,13 @@ CREATE INDEX ix_dblog_returnitemid ON _dblog (returnitemid);
 CREATE INDEX ix_dblog_itemid ON _dblog (itemid);
 
 -- The task queue: one table per EQueueType value (Export=1, FileLoad=2, Letter=3,
--- Validation/SuspectLoad=4, PreFileLoad/CAR=5), read first in, first out (see 04_queue.sql).
+-- Validation=4, PreFileLoad/CAR=5, SuspectLoad=6), read first in, first out (see 04_queue.sql).
 CREATE TABLE _taskqueue_export (taskid bigserial PRIMARY KEY, messagexml text NOT NULL, queueddttm timestamp NOT NULL DEFAULT now());
 CREATE TABLE _taskqueue_fileload (LIKE _taskqueue_export INCLUDING ALL);
 CREATE TABLE _taskqueue_letter (LIKE _taskqueue_export INCLUDING ALL);
 CREATE TABLE _taskqueue_validation (LIKE _taskqueue_export INCLUDING ALL);
 CREATE TABLE _taskqueue_prefileload (LIKE _taskqueue_export INCLUDING ALL);
+CREATE TABLE _taskqueue_suspectload (LIKE _taskqueue_export INCLUDING ALL);
 
 -- The Oracle push of X9ToOracle (020): the requests, kept here (see 03_procs.sql).
 CREATE TABLE _x9tooraclerequest (

@@ -10,7 +10,8 @@ CREATE FUNCTION _taskqueue_table(nqueue int) RETURNS text LANGUAGE plpgsql IMMUT
 #variable_conflict use_column
 BEGIN
   RETURN CASE nqueue WHEN 1 THEN '_taskqueue_export' WHEN 2 THEN '_taskqueue_fileload' WHEN 3 THEN '_taskqueue_letter'
-                     WHEN 4 THEN '_taskqueue_validation' WHEN 5 THEN '_taskqueue_prefileload' END;
+                     WHEN 4 THEN '_taskqueue_validation' WHEN 5 THEN '_taskqueue_prefileload'
+                     WHEN 6 THEN '_taskqueue_suspectload' END;
 END $$;
 
 -- Puts a task message on queue @nQueue; RETURN 0 when it is queued.

@@ -717,15 +717,25 @@ CREATE FUNCTION _x937_68_billertrace_select(itemid bigint DEFAULT NULL, returnit
     FROM _x937_68_billertrace b WHERE b.itemid = $1 OR b.returnitemid = $2 ORDER BY b.billertraceid $$;
 
 -- ---------------------------------------------------------------- file check list
+-- The row of a received file is found by its name when one is given (the pre-load gives the bare name, the
+-- validation passes the path in their work folder: the name is kept without the folder) and by @FileRef
+-- otherwise (the load, the validation and suspect passes, routing); a name not seen yet makes the row.
 CREATE FUNCTION _filechecklist_update(fileref bigint DEFAULT NULL, receivedfilename varchar DEFAULT NULL,
   tiffpassfilename1 varchar DEFAULT NULL, tiffpassfilename2 varchar DEFAULT NULL, micriqapassfilename varchar DEFAULT NULL,
   staleminutes int DEFAULT NULL, convertto187 int DEFAULT NULL, tiffpass int DEFAULT NULL, micriqapass int DEFAULT NULL,
   carpass int DEFAULT NULL, databaseload int DEFAULT NULL, endorsepass int DEFAULT NULL, routingpass int DEFAULT NULL,
   OUT nerr int, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
+DECLARE nm varchar := nullif(regexp_replace(receivedfilename, '^.*[\\/]', ''), '');
+        id bigint;
 BEGIN
-  INSERT INTO _filechecklist AS f (receivedfilename, fileref) VALUES (receivedfilename, fileref)
-  ON CONFLICT ON CONSTRAINT _filechecklist_receivedfilename_key DO NOTHING;
+  SELECT f.filechecklistid INTO id FROM _filechecklist f WHERE f.receivedfilename = nm;
+  IF id IS NULL THEN
+    SELECT f.filechecklistid INTO id FROM _filechecklist f WHERE f.fileref = fileref ORDER BY f.filechecklistid DESC LIMIT 1;
+  END IF;
+  IF id IS NULL AND nm IS NOT NULL THEN
+    INSERT INTO _filechecklist AS f (receivedfilename, fileref) VALUES (nm, fileref) RETURNING f.filechecklistid INTO id;
+  END IF;
   UPDATE _filechecklist f SET fileref = coalesce(fileref, f.fileref),
     tiffpassfilename1 = coalesce(tiffpassfilename1, f.tiffpassfilename1), tiffpassfilename2 = coalesce(tiffpassfilename2, f.tiffpassfilename2),
     micriqapassfilename = coalesce(micriqapassfilename, f.micriqapassfilename),
@@ -736,7 +746,7 @@ BEGIN
     databaseload = coalesce(databaseload, f.databaseload), datebaseloaddatetime = CASE WHEN databaseload IS NULL THEN f.datebaseloaddatetime ELSE now() END,
     endorsepass = coalesce(endorsepass, f.endorsepass), endorsepassdatetime = CASE WHEN endorsepass IS NULL THEN f.endorsepassdatetime ELSE now() END,
     routingpass = coalesce(routingpass, f.routingpass), routingpassdatetime = CASE WHEN routingpass IS NULL THEN f.routingpassdatetime ELSE now() END
-  WHERE f.receivedfilename = receivedfilename;
+  WHERE f.filechecklistid = id;
   GET DIAGNOSTICS rows_affected = ROW_COUNT;
   nerr := 0;
 END $$;

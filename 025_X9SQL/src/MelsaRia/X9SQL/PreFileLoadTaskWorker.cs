@@ -341,15 +341,16 @@ namespace MelsaRia.X9SQL
 				FileCheckList checkList = new FileCheckList();
 				checkList.FileRef = fileRef;
 				checkList.ReceivedFileName = Path.GetFileName(outboundFilename);
-				// Checks this path does not run are marked notrun; the steps it does run, or that
-				// run after it for this channel, are marked pass in advance.
-				checkList.ConvertTo187 = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
-				checkList.DatabaseLoad = ECheckListStatus.Success;
-				checkList.RoutingPass = ECheckListStatus.Success;
+				// The received file's row starts here: checks this path does not run are marked
+				// DoNotRun, the steps it does run, or that run after it for this channel, are marked
+				// WaitingToRun; each step then records its own outcome.
+				checkList.ConvertTo187 = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
+				checkList.DatabaseLoad = ECheckListStatus.WaitingToRun;
+				checkList.RoutingPass = ECheckListStatus.WaitingToRun;
 				checkList.EndorsePass = ECheckListStatus.DoNotRun;
-				checkList.MicrIqaPass = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
-				checkList.TiffPass = channel.ConvertTo187 ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
-				checkList.CarPass = channel.AmountVerification ? ECheckListStatus.Success : ECheckListStatus.DoNotRun;
+				checkList.MicrIqaPass = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
+				checkList.TiffPass = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
+				checkList.CarPass = channel.AmountVerification ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
 				ResultCode resultList = qry.UpdateFileCheckList(checkList);
 
 				if (resultList != ResultCode.Success)

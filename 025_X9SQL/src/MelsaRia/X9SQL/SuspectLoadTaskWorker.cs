@@ -15,7 +15,7 @@ namespace MelsaRia.X9SQL
             : base()
         {
             DBConnection = global::X9SQL.Service.ServiceSettings.m_strDBConnection;
-            TaskQueueType = EQueueType.localFileQueue;
+            TaskQueueType = EQueueType.SuspectLoad;
             WorkerName = "Suspect Load Task Worker";
             TaskDescription = "Suspect Load Task";
         }
@@ -111,10 +111,11 @@ namespace MelsaRia.X9SQL
                 if (success)
                 {
                     // Suspects can only be imported after the file is loaded. Marking the mode
-                    // Waiting records the hold, but this worker does not requeue the task itself.
+                    // WaitingFor187Load records the hold; this worker does not requeue the task
+                    // itself, the service's monitor does once the file is loaded.
                     if (fcl.DatabaseLoad != ECheckListStatus.Success)
                     {
-                        SetStatusForMode(Task.Mode, ECheckListStatus.WaitingToRun, ref fcl);
+                        SetStatusForMode(Task.Mode, ECheckListStatus.WaitingFor187Load, ref fcl);
                         if (query.UpdateFileCheckList(fcl) == ResultCode.Success)
                         {
                             success = false;

@@ -691,15 +691,16 @@ namespace X9SQL.Service
                     }
                 }
 
-                // Scans every file on the checklist on each tick. Only files whose database load
-                // is in progress are considered, and each ready pass is sent as its own task.
+                // Scans every file on the checklist on each tick. Only loaded files are considered,
+                // and each pass whose suspect load waited for the database load is sent again as
+                // its own task.
                 if (X9Settings.MultiSuspectMode) 
                 {
                     var oQ = new X9Query(ServiceSettings.m_strDBConnection);
                     var rFCLs = oQ.GetFileCheckList();
                     foreach (var oFCL in rFCLs)
                     {
-                        if (oFCL.DatabaseLoad == ECheckListStatus.WaitingToLoad) 
+                        if (oFCL.DatabaseLoad == ECheckListStatus.Success) 
                         {
                             var oLoad = new SuspectLoadTaskWorker();
                             // One task object is reused for the three passes; Mode and PickList
@@ -709,7 +710,7 @@ namespace X9SQL.Service
                             oTask.FileRef = oFCL.FileRef;
                             oLogger.Subject = Path.GetFileName(oFCL.ReceivedFileName);
 
-                            if (oFCL.TiffPass == ECheckListStatus.WaitingToLoad)
+                            if (oFCL.TiffPass == ECheckListStatus.WaitingFor187Load)
                             {
                                 oTask.Mode = EValidationMode.Tiff;
                                 oTask.PickList = oFCL.TiffPassFileName2;
@@ -722,7 +723,7 @@ namespace X9SQL.Service
                                 }
                             }
 
-                            if (oFCL.MicrIqaPass == ECheckListStatus.WaitingToLoad)
+                            if (oFCL.MicrIqaPass == ECheckListStatus.WaitingFor187Load)
                             {
                                 oTask.Mode = EValidationMode.MicrAndIqa;
                                 oTask.PickList = oFCL.MicrIqaPassFileName;
@@ -734,7 +735,7 @@ namespace X9SQL.Service
                                 }
                             }
 
-                            if (oFCL.CarPass == ECheckListStatus.WaitingToLoad)
+                            if (oFCL.CarPass == ECheckListStatus.WaitingFor187Load)
                             {
                                 oTask.Mode = EValidationMode.CAR;
                                 // The CAR pass reuses the first-pass TIFF file name as its pick

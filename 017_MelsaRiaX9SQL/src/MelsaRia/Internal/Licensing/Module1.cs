@@ -782,15 +782,16 @@ namespace MelsaRia.X9SQL
 		SuspectLoadQueue = 4,
 		Queue5 = 5,
 		/// <summary>
-		/// The names the service's workers use. FILELOAD is the pre-file-load worker's queue and
-		/// localFileQueue the validation and suspect-load workers'.
+		/// The names the service's workers use. FILELOAD is the pre-file-load worker's queue,
+		/// localFileQueue the validation worker's and SuspectLoad the suspect-load worker's own
+		/// (on a shared queue each worker would take and drop the other's tasks).
 		/// </summary>
 		Export = 1,
 		FileLoad = 2,
 		Letter = 3,
 		LetterTask = 3,
 		Validation = 4,
-		SuspectLoad = 4,
+		SuspectLoad = 6,
 		localFileQueue = 4,
 		PreFileLoad = 5,
 		CAR = 5,
