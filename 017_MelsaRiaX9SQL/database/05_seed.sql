@@ -25,8 +25,9 @@ INSERT INTO _returncodes (code, description, shortdescription, catalystcode) VAL
   ('O', 'Unable to Process', 'Unable', NULL), ('P', 'Item Exceeds Dollar Limit', 'Exceeds Limit', NULL),
   ('Q', 'Not Authorized', 'Not Authorized', NULL);
 
+-- The default channel names the validation pass's X9Qualifier settings (025_X9SQL/data/Ini/IQA.QPR in the service's IniDir).
 INSERT INTO _channel (channelid, shortname, longname, keypattern, priority, qualiferinifile)
-VALUES (1, 'DEFAULT', 'Default channel', '*', 0, '');
+VALUES (1, 'DEFAULT', 'Default channel', '*', 0, 'IQA.QPR');
 
 INSERT INTO _calendar ("day", isbusinessday, isverified)
 SELECT d, extract(isodow FROM d) < 6, false

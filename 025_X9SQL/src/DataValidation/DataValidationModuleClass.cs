@@ -165,14 +165,16 @@ namespace DataValidation
             strWorkingICLFile = inputfile;
 
             // If WorkingDirectory is empty, strWorkingDir and strResultsDir are left unassigned
-            // (null on the first call). The pick and report paths then start with "\" and the
-            // later Directory.Delete calls fail.
+            // (null on the first call), and building the pick and report paths below throws.
             if (WorkingDirectory.Length > 0)
             {
                 // Working Directories are passed as argument, view point working directory system
-                strWorkingDir = WorkingDirectory + @"\" + Path.GetFileName(strWorkingICLFile) + @"\" + @"image";
-                strX9LibWorkingDir = strWorkingDir + @"\" + @"x9libworking";
-                strResultsDir = WorkingDirectory + @"\" + Path.GetFileName(strWorkingICLFile) + @"\" + @"results";
+                // (paths here are joined with the system's separator: under Mono, MONO_IOMAP does not
+                // map the backslashes for Directory.CreateDirectory, File.Exists, File.Move or
+                // Directory.GetFiles)
+                strWorkingDir = Path.Combine(WorkingDirectory, Path.GetFileName(strWorkingICLFile), "image");
+                strX9LibWorkingDir = Path.Combine(strWorkingDir, "x9libworking");
+                strResultsDir = Path.Combine(WorkingDirectory, Path.GetFileName(strWorkingICLFile), "results");
                 try
                 {
                     // Create Working Directories
@@ -205,16 +207,16 @@ namespace DataValidation
 
             // Create the Pick List File and Check File Names
             string strICLFileName = Path.GetFileName(strWorkingICLFile);
-            strPickFile = strResultsDir + @"\" + strICLFileName + ".lst";
-            strReportFile = strResultsDir + @"\" + strICLFileName + ".log";
-            strAnalysisFile = strResultsDir + @"\" + strICLFileName + ".ana";
+            strPickFile = Path.Combine(strResultsDir, strICLFileName + ".lst");
+            strReportFile = Path.Combine(strResultsDir, strICLFileName + ".log");
+            strAnalysisFile = Path.Combine(strResultsDir, strICLFileName + ".ana");
 
             // Create the destination PDS file names for corrected and convert
-            strCorrectedFile = WorkingDirectory + @"\" + strICLFileName + ".corrected";
-            str187File = WorkingDirectory + @"\" + strICLFileName + ".187";
-            strCorrectedNullFile = WorkingDirectory + @"\" + strICLFileName + ".nullcorrected";
-            strGenerate61File = WorkingDirectory + @"\" + strICLFileName + ".creditgenerated";
-            strConvertCredit25to61File = WorkingDirectory + @"\" + strICLFileName + ".creditconverted";
+            strCorrectedFile = Path.Combine(WorkingDirectory, strICLFileName + ".corrected");
+            str187File = Path.Combine(WorkingDirectory, strICLFileName + ".187");
+            strCorrectedNullFile = Path.Combine(WorkingDirectory, strICLFileName + ".nullcorrected");
+            strGenerate61File = Path.Combine(WorkingDirectory, strICLFileName + ".creditgenerated");
+            strConvertCredit25to61File = Path.Combine(WorkingDirectory, strICLFileName + ".creditconverted");
 
             // Validate Flaggs and do correction process if turned on
             if (TIFFTestandCorrect)
@@ -259,11 +261,11 @@ namespace DataValidation
                     }
                     // Copies with overwrite set, so a rerun for the same FileID replaces the
                     // earlier suspect list.
-                    File.Copy(strPickFile, outputdirectory + @"\" + FileID + ".allsuspects", true);
+                    File.Copy(strPickFile, Path.Combine(outputdirectory, FileID + ".allsuspects"), true);
                     string[] testfiles = Directory.GetFiles(strWorkingDir, "*.log");
                     foreach (string file in testfiles)
                     {
-                        File.Copy(file, reportdirectory + @"\" + Path.GetFileNameWithoutExtension(file) + ".alltestlog", true);
+                        File.Copy(file, Path.Combine(reportdirectory, Path.GetFileNameWithoutExtension(file) + ".alltestlog"), true);
                     }
                 }
                 catch (Exception e)
@@ -354,7 +356,7 @@ namespace DataValidation
                 string[] testfiles = Directory.GetFiles(strWorkingDir, "*.log");
                 foreach (string file in testfiles)
                 {
-                    File.Copy(file, reportdirectory + @"\" + Path.GetFileNameWithoutExtension(file) + ".Tifftestlog", true);
+                    File.Copy(file, Path.Combine(reportdirectory, Path.GetFileNameWithoutExtension(file) + ".Tifftestlog"), true);
                 }
             }
             catch (Exception e)
@@ -436,7 +438,7 @@ namespace DataValidation
                 string[] testfiles = Directory.GetFiles(strWorkingDir, "*.log");
                 foreach (string file in testfiles)
                 {
-                    File.Copy(file, reportdirectory + @"\" + Path.GetFileNameWithoutExtension(file) + ".correctlog", true);
+                    File.Copy(file, Path.Combine(reportdirectory, Path.GetFileNameWithoutExtension(file) + ".correctlog"), true);
                 }
             }
             catch (Exception e)
@@ -527,8 +529,8 @@ namespace DataValidation
             int iRetValue = 0;
 
             x9libobj.WorkingDirectory = strX9LibWorkingDir;
-            string strTempCsv = strX9LibWorkingDir + @"\" + Path.GetFileName(strWorkingICLFile) + ".csv";
-            string strCreditCsv = strX9LibWorkingDir + @"\" + Path.GetFileName(strWorkingICLFile) + ".converted.csv";
+            string strTempCsv = Path.Combine(strX9LibWorkingDir, Path.GetFileName(strWorkingICLFile) + ".csv");
+            string strCreditCsv = Path.Combine(strX9LibWorkingDir, Path.GetFileName(strWorkingICLFile) + ".converted.csv");
 
             // Have x9lib convert to csv format
             x9libobj.DestinationFile = strTempCsv;

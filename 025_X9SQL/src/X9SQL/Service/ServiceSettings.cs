@@ -725,7 +725,9 @@ namespace X9SQL.Service
 
 			X9Settings.CleanupIncomingFiles = axConfig.GetConfigValueAsBool("CleanupIncomingFiles", false);
 
-			X9Settings.QualifierEXE = axConfig.GetConfigValue("QualifierEXE", @"C:\Program Files\MelsaRia\X9Qualifier\Bin\X9Qualifier.exe");
+			// A relative path is taken from the service's folder, as for ConfigDir (Mono starts a program
+			// named by a relative path only when it has the execute bit).
+			X9Settings.QualifierEXE = axConfig.GetConfigValueAsAbsolutePath("QualifierEXE", @"C:\Program Files\MelsaRia\X9Qualifier\Bin\X9Qualifier.exe");
 			X9Settings.QualifierGoodErrors = axConfig.GetConfigValue("QualifierGoodErrors", "0 151 156");
 
 			X9Settings.EnableIncomingICLUpdater = axConfig.GetConfigValueAsBool("EnableIncomingICLUpdater", false);
