@@ -12,8 +12,8 @@ namespace X9SQL.Service.Tests
 {
     public class ServiceTests
     {
-        /// <summary>A white bitonal G4 TIFF, as check images are.</summary>
-        private static byte[] Tiff1Bit(int w, int h)
+        /// <summary>A white bitonal G4 TIFF, as check images are (at 200 dpi unless told).</summary>
+        internal static byte[] Tiff1Bit(int w, int h, double dpi = 200.0)
         {
             var ms = new MemoryStream();
             using (Tiff t = Tiff.ClientOpen("check", "w", ms, new TiffStream()))
@@ -25,8 +25,8 @@ namespace X9SQL.Service.Tests
                 t.SetField(TiffTag.PHOTOMETRIC, Photometric.MINISWHITE);
                 t.SetField(TiffTag.COMPRESSION, Compression.CCITTFAX4);
                 t.SetField(TiffTag.ROWSPERSTRIP, h);
-                t.SetField(TiffTag.XRESOLUTION, 200.0);
-                t.SetField(TiffTag.YRESOLUTION, 200.0);
+                t.SetField(TiffTag.XRESOLUTION, dpi);
+                t.SetField(TiffTag.YRESOLUTION, dpi);
                 t.SetField(TiffTag.RESOLUTIONUNIT, ResUnit.INCH);
                 byte[] row = new byte[(w + 7) / 8];
                 for (int y = 0; y < h; y++)
