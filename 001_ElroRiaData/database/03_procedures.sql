@@ -1,7 +1,8 @@
 -- ElroRia database: the stored procedures and the two functions that ElroRia.Data calls, as PostgreSQL functions
 -- in the SQL Server stand-in's convention (stubs/SqlServer): procedure spX(@A, @B OUTPUT) is function spx(a, INOUT b),
 -- parameters named as in the code without '@' and defaulting to NULL; a result set is the function's rows; rows plus
--- OUTPUT parameters (spLogGet) come through an OUT refcursor; a procedure's RETURN value is OUT return_value; a scalar
+-- OUTPUT parameters (spLogGet) come through an OUT refcursor; a procedure's RETURN value is OUT return_value; the row
+-- count a caller reads from ExecuteNonQuery is OUT rows_affected (the rows the procedure changed); a scalar
 -- function's value is its result; a table-valued parameter of type T is an array of the composite type T.
 -- Written from the parameters and result columns the repositories use.
 SET search_path = dbo, public;
@@ -401,10 +402,10 @@ CREATE FUNCTION spInUseGetReservation(ItemId bigint DEFAULT NULL) RETURNS SETOF 
 SELECT r.DateInUse, u.Name, r.UserId FROM InUse r LEFT JOIN Users u ON u.Id = r.UserId WHERE r.ItemId = $1
 $$;
 
-CREATE FUNCTION spInUseAdd(UserId int DEFAULT NULL, ItemId bigint DEFAULT NULL, INOUT Id bigint DEFAULT NULL) LANGUAGE plpgsql AS $$
+CREATE FUNCTION spInUseAdd(UserId int DEFAULT NULL, ItemId bigint DEFAULT NULL, INOUT Id bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- INSERT INTO InUse (UserId, ItemId, DateInUse) VALUES ($1, $2, now()) RETURNING InUse.Id INTO Id;
+ INSERT INTO InUse (UserId, ItemId, DateInUse) VALUES ($1, $2, now()) RETURNING InUse.Id INTO Id; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -438,10 +439,10 @@ CREATE FUNCTION spInUseIsIdle(OldDateTime timestamp DEFAULT NULL) RETURNS SETOF 
 SELECT r.DateInUse, r.ItemId, u.Name, r.UserId FROM InUse r LEFT JOIN Users u ON u.Id = r.UserId WHERE r.DateInUse < $1 ORDER BY r.Id
 $$;
 
-CREATE FUNCTION spInUseDeleteStale(OldDateTime timestamp DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spInUseDeleteStale(OldDateTime timestamp DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- DELETE FROM InUse WHERE DateInUse < $1;
+ DELETE FROM InUse WHERE DateInUse < $1; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -709,10 +710,11 @@ BEGIN
 END
 $$;
 
-CREATE FUNCTION spItemUpdate(itemList ItemTableType[] DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spItemUpdate(itemList ItemTableType[] DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
  UPDATE Item SET BatchId = n.BatchId, SectionId = n.SectionId, ItemDate = n.ItemDate, ItemDateConf = n.ItemDateConf, DateAdded = n.DateAdded, Sequence = n.Sequence, FrontImagePath = n.FrontImagePath, FrontImageIndex = n.FrontImageIndex, RearImagePath = n.RearImagePath, RearImageIndex = n.RearImageIndex, MicrLine = n.MicrLine, ScannerMicrLine = n.ScannerMicrLine, AmpLibMicrLineConf = n.AmpLibMicrLineConf, AmpLibMicrOk = n.AmpLibMicrOk, AmpLibImagesOk = n.AmpLibImagesOk, AmpLibImagesTooDark = n.AmpLibImagesTooDark, AmpLibImagesTooLight = n.AmpLibImagesTooLight, AmpLibImagesNotSize = n.AmpLibImagesNotSize, AmpLibImageRearMissing = n.AmpLibImageRearMissing, AmpLibImageFrontMissing = n.AmpLibImageFrontMissing, Amount = n.Amount, RoutingNumber = n.RoutingNumber, Account = n.Account, CheckNumber = n.CheckNumber, AuxOnUs = n.AuxOnUs, OnUs = n.OnUs, Epc = n.Epc, ItemType = n.ItemType, ItemStatus = n.ItemStatus, ItemStatusReason = n.ItemStatusReason, ReviewDateTime = n.ReviewDateTime, Branch = n.Branch, VerifyMicrLine = n.VerifyMicrLine, VerifyMicrLineConf = n.VerifyMicrLineConf, CAR = n.CAR, CARConf = n.CARConf, LAR = n.LAR, LARConf = n.LARConf, Serial = n.Serial, SerialConf = n.SerialConf, SignatureExists = n.SignatureExists, SignatureExistsConf = n.SignatureExistsConf, PayeeName = n.PayeeName, PayeeNameConf = n.PayeeNameConf, PayorName = n.PayorName, PayorNameConf = n.PayorNameConf, ReviewUserId = n.ReviewUserId, LastAccessUserId = n.LastAccessUserId, ImageFocus = n.ImageFocus, MicrFocus = n.MicrFocus, AmountFocus = n.AmountFocus, ErrorFocus = n.ErrorFocus, DuplicateId = n.DuplicateId, PayeeAccount = n.PayeeAccount, CouponItemId = n.CouponItemId, InputFrontImagePath = n.InputFrontImagePath, InputRearImagePath = n.InputRearImagePath, DepositAccountId = n.DepositAccountId, CustomReference = n.CustomReference, ItemIdentifier = n.ItemIdentifier, TransactionId = n.TransactionId, CashEquivalentType = n.CashEquivalentType, IsForeign = n.IsForeign, IsSendBack = n.IsSendBack, FrontImageExtractPath = n.FrontImageExtractPath, RearImageExtractPath = n.RearImageExtractPath, FileId = n.FileId, Currency = n.Currency, Transcode = n.Transcode, CustomString1 = n.CustomString1, CustomString2 = n.CustomString2, CustomString3 = n.CustomString3, CustomString4 = n.CustomString4, CustomAmount1 = n.CustomAmount1, CustomAmount2 = n.CustomAmount2, CustomBool1 = n.CustomBool1, CustomBool2 = n.CustomBool2, CustomInteger1 = n.CustomInteger1, CustomInteger2 = n.CustomInteger2, CustomDateTime1 = n.CustomDateTime1, CustomDateTime2 = n.CustomDateTime2 FROM unnest($1) n WHERE Item.Id = n.Id;
+ GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -748,10 +750,10 @@ BEGIN
 END
 $$;
 
-CREATE FUNCTION spLogDelete(OldDate timestamp DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spLogDelete(OldDate timestamp DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- DELETE FROM Log WHERE LogDateTime < $1;
+ DELETE FROM Log WHERE LogDateTime < $1; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 

@@ -12,7 +12,8 @@ VALUES (1, '1.0.0.0', false, 1, false, 0, 1, 2, 3, 'X9SQL', false, 80);
 
 INSERT INTO _itemcategory (itemcategoryid, fullname, shortname, active, listorder) VALUES
   (1, 'Complete', 'CMP', true, 0), (2, 'Unmatched', 'UNM', true, 1), (3, 'Matched Only', 'MTO', true, 2),
-  (4, 'Waiting', 'WAIT', true, 3), (5, 'Redeposit', 'RDP', true, 4), (6, 'Research', 'RES', true, 5);
+  (4, 'Waiting', 'WAIT', true, 3), (5, 'Redeposit', 'RDP', true, 4), (6, 'Research', 'RES', true, 5),
+  (7, 'Loan Collection', 'LCR', true, 6);
 
 INSERT INTO _returncodes (code, description, shortdescription, catalystcode) VALUES
   ('A', 'Insufficient Funds', 'NSF', NULL), ('B', 'Uncollected Funds Hold', 'Uncollected', NULL),

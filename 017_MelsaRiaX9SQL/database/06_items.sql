@@ -277,8 +277,8 @@ BEGIN
       routingrule = coalesce(%L::int, routingrule), itemstatus = coalesce(%L::int, itemstatus), lastupdated = now()', $1, $6, $7, $8));
 END $$;
 
--- The next item of the queue the reviewer looks at (after the current one, in review order),
--- skipping items another user has reserved.
+-- The next item of the queue the reviewer looks at (after the current one, in review order, then ID),
+-- skipping items another user has reserved; item status 5 (EItemStatus.All) is any status.
 CREATE FUNCTION _getnextitem(userid int DEFAULT NULL, reservation int DEFAULT NULL, curritemid bigint DEFAULT NULL,
   currreturnitemid bigint DEFAULT NULL, currcredititemid bigint DEFAULT NULL, itemstatus int DEFAULT NULL,
   duplicatesonly boolean DEFAULT NULL, fileid bigint DEFAULT NULL, clid bigint DEFAULT NULL, bundleid bigint DEFAULT NULL,
@@ -286,18 +286,20 @@ CREATE FUNCTION _getnextitem(userid int DEFAULT NULL, reservation int DEFAULT NU
   enddate timestamp DEFAULT NULL, isincoming boolean DEFAULT NULL, INOUT nextitemid bigint DEFAULT NULL,
   INOUT nextreturnitemid bigint DEFAULT NULL, INOUT nextcredititemid bigint DEFAULT NULL) LANGUAGE plpgsql AS $$
 #variable_conflict use_variable
+DECLARE currid bigint := coalesce(curritemid, currreturnitemid, currcredititemid); currorder bigint;
 BEGIN
+  SELECT coalesce(max(x.revieworder), 0) INTO currorder FROM _itemex x
+   WHERE x.itemid = curritemid OR x.returnitemid = currreturnitemid OR x.credititemid = currcredititemid;
   SELECT a.itemid, a.returnitemid, a.credititemid INTO nextitemid, nextreturnitemid, nextcredititemid
     FROM _allitems a
     LEFT JOIN _itemex x ON x.itemid = a.itemid OR x.returnitemid = a.returnitemid OR x.credititemid = a.credititemid
-   WHERE (itemstatus IS NULL OR a.itemstatus = itemstatus) AND (itemcategoryid IS NULL OR a.itemcategoryid = itemcategoryid)
+   WHERE (itemstatus IS NULL OR itemstatus = 5 OR a.itemstatus = itemstatus) AND (itemcategoryid IS NULL OR a.itemcategoryid = itemcategoryid)
      AND (fileid IS NULL OR a.fileid = fileid) AND (clid IS NULL OR a.clid = clid) AND (bundleid IS NULL OR a.bundleid = bundleid)
      AND (startdate IS NULL OR a.recordeddatetime >= startdate) AND (enddate IS NULL OR a.recordeddatetime <= enddate)
      AND (isincoming IS NULL OR a.isincoming = isincoming)
      AND (NOT coalesce(duplicatesonly, false) OR EXISTS (SELECT 1 FROM _x937_25_item d WHERE d.itemid = a.itemid
           AND (coalesce(d.ismicrduplicate, false) OR coalesce(d.isimageduplicate, false))))
-     AND a.itemid IS DISTINCT FROM curritemid AND a.returnitemid IS DISTINCT FROM currreturnitemid
-     AND a.credititemid IS DISTINCT FROM currcredititemid
+     AND (currid IS NULL OR (coalesce(x.revieworder, 0), coalesce(a.itemid, a.returnitemid, a.credititemid)) > (currorder, currid))
      AND (lastrevieworder IS NULL OR coalesce(x.revieworder, 0) >= lastrevieworder)
      AND NOT EXISTS (SELECT 1 FROM _inuse u WHERE u.userid <> coalesce(userid, -1)
           AND (u.itemid = a.itemid OR u.returnitemid = a.returnitemid OR u.credititemid = a.credititemid))
@@ -505,8 +507,9 @@ CREATE FUNCTION _itemnote_update(itemnoteid bigint DEFAULT NULL, userid int DEFA
   WITH x AS (UPDATE _itemnote n SET note = $4, userid = coalesce($2, n.userid), lastupdated = now() WHERE n.itemnoteid = $1 RETURNING 1)
   SELECT count(*)::int FROM x $$;
 CREATE FUNCTION _itemnote_select(itemid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL, credititemid bigint DEFAULT NULL)
- RETURNS TABLE (itemnoteid bigint, note varchar, lastupdated timestamp, userid int) LANGUAGE sql STABLE AS $$
-  SELECT n.itemnoteid, n.note, n.lastupdated, n.userid FROM _itemnote n
+ RETURNS TABLE (itemnoteid bigint, note varchar, lastupdated timestamp, userid int, itemid bigint, returnitemid bigint,
+  credititemid bigint) LANGUAGE sql STABLE AS $$
+  SELECT n.itemnoteid, n.note, n.lastupdated, n.userid, n.itemid, n.returnitemid, n.credititemid FROM _itemnote n
    WHERE n.itemid = $1 OR n.returnitemid = $2 OR n.credititemid = $3 ORDER BY n.itemnoteid $$;
 
 CREATE FUNCTION _accountnote_select(itemaccountid bigint DEFAULT NULL)
@@ -570,8 +573,8 @@ CREATE FUNCTION _accountletter_delete(accountletterid bigint DEFAULT NULL, retur
   WITH x AS (DELETE FROM _accountletter l WHERE l.accountletterid = $1
      OR ($1 IS NULL AND l.itemaccountid IN (SELECT a.itemaccountid FROM _itemaccount a WHERE a.returnitemid = $2)) RETURNING 1)
   SELECT count(*)::int FROM x $$;
--- Letters of the types and statuses given (table-valued parameters), with the account and
--- item data the letters print.
+-- Letters of the types and statuses given (table-valued parameters; an empty list, as a redo by
+-- file, by return item or of all letters sends, means any), with the account and item data the letters print.
 CREATE FUNCTION _accountletter_select_byletterstatus(lettertypes _inttabletype[] DEFAULT NULL,
   letterstatuses _inttabletype[] DEFAULT NULL, startdate timestamp DEFAULT NULL, enddate timestamp DEFAULT NULL,
   fileid bigint DEFAULT NULL, returnitemid bigint DEFAULT NULL) RETURNS SETOF refcursor LANGUAGE plpgsql AS $$
@@ -587,8 +590,8 @@ BEGIN
     JOIN _x937_31_returnitem r ON r.returnitemid = a.returnitemid
     JOIN _allitems i ON i.returnitemid = r.returnitemid JOIN _x937_01_file f ON f.fileid = i.fileid
     LEFT JOIN _itemex x ON x.returnitemid = r.returnitemid
-   WHERE (lettertypes IS NULL OR l.lettertype IN (SELECT t.id FROM unnest(lettertypes) t))
-     AND (letterstatuses IS NULL OR l.letterstatus IN (SELECT t.id FROM unnest(letterstatuses) t))
+   WHERE (coalesce(cardinality(lettertypes), 0) = 0 OR l.lettertype IN (SELECT t.id FROM unnest(lettertypes) t))
+     AND (coalesce(cardinality(letterstatuses), 0) = 0 OR l.letterstatus IN (SELECT t.id FROM unnest(letterstatuses) t))
      AND (startdate IS NULL OR l.submitdatetime >= startdate) AND (enddate IS NULL OR l.submitdatetime <= enddate)
      AND (_accountletter_select_byletterstatus.fileid IS NULL OR i.fileid = _accountletter_select_byletterstatus.fileid)
      AND (_accountletter_select_byletterstatus.returnitemid IS NULL OR r.returnitemid = _accountletter_select_byletterstatus.returnitemid)
@@ -748,11 +751,13 @@ CREATE FUNCTION _fnalreadyinfilechecklist(receivedfilename varchar DEFAULT NULL,
 
 -- ---------------------------------------------------------------- summaries
 -- Recounts the summary rows of a file (GroupBy 1 file, 2 bundle, 3 cash letter, 4 vendor: the file's
--- VendorIdentifier in GroupAltID; the code's EGroupBy) and the per-category counts below them.
-CREATE FUNCTION _itemsummary_recalcfile(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
+-- VendorIdentifier in GroupAltID; the code's EGroupBy), or only those of the grouping given, and the
+-- per-category counts below them; the rows it writes are calculated (CalcStatus 0, ECalcStatus).
+CREATE FUNCTION _itemsummary_recalcfile(fileid bigint DEFAULT NULL, groupby int DEFAULT NULL, OUT rows_affected int)
+ LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
-  DELETE FROM _itemsummary s WHERE s.fileid = $1;
+  DELETE FROM _itemsummary s WHERE s.fileid = $1 AND ($2 IS NULL OR s.groupby = $2);
   WITH it AS (SELECT a.*, coalesce(i.markedforreturnreason, r.markedforreturnreason) AS mfr,
                      coalesce(i.ismicrduplicate, false) OR coalesce(i.isimageduplicate, false) AS isdup,
                      coalesce(r.matchtype, i.matchtype) AS mt
@@ -766,14 +771,14 @@ BEGIN
     totalmarkedforreturnitemamount, totalreturneditemamount, totalduplicateitemamount, numitemswaitingreview,
     totalwaitingreviewitemamount, numitemscomplete, totalcompleteitemamount, numitemsunmatched, totalunmatcheditemamount)
   SELECT $1, g.groupby, g.groupid, CASE WHEN g.groupby = 4 THEN (SELECT f.vendoridentifier FROM _x937_01_file f WHERE f.fileid = $1) END,
-         1, now(), _fnisreturnfile($1), count(*), count(DISTINCT g.bundleid), count(DISTINCT g.clid), 1,
+         0, now(), _fnisreturnfile($1), count(*), count(DISTINCT g.bundleid), count(DISTINCT g.clid), 1,
          count(*) FILTER (WHERE g.itemstatus = 1), count(*) FILTER (WHERE g.itemstatus = 2), count(*) FILTER (WHERE g.isdup),
          coalesce(sum(g.itemamt), 0), coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 1), 0),
          coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 2), 0), coalesce(sum(g.itemamt) FILTER (WHERE g.isdup), 0),
          count(*) FILTER (WHERE g.itemstatus = 3), coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 3), 0),
          count(*) FILTER (WHERE g.itemstatus = 10), coalesce(sum(g.itemamt) FILTER (WHERE g.itemstatus = 10), 0),
          count(*) FILTER (WHERE g.mt = 99), coalesce(sum(g.itemamt) FILTER (WHERE g.mt = 99), 0)
-    FROM g GROUP BY g.groupby, g.groupid;
+    FROM g WHERE $2 IS NULL OR g.groupby = $2 GROUP BY g.groupby, g.groupid;
   GET DIAGNOSTICS rows_affected = ROW_COUNT;
   -- subcount1..8 count the statuses of _dbversion's eight sub-category slots (the business queues' sub queues)
   INSERT INTO _itemcategorysummary (summaryid, itemcategoryid, totalcount, totalamount, subcount, subamount,
@@ -791,33 +796,36 @@ BEGIN
          count(*) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus8), coalesce(sum(a.itemamt) FILTER (WHERE a.itemstatus = v.subcategoryitemstatus8), 0)
     FROM _itemsummary s CROSS JOIN (SELECT * FROM _dbversion WHERE id = 1) v JOIN _allitems a ON a.fileid = s.fileid
      AND ((s.groupby = 1) OR (s.groupby = 2 AND a.bundleid = s.groupid) OR (s.groupby = 3 AND a.clid = s.groupid))
-   WHERE s.fileid = $1 AND a.itemcategoryid IS NOT NULL GROUP BY s.summaryid, a.itemcategoryid;
+   WHERE s.fileid = $1 AND ($2 IS NULL OR s.groupby = $2) AND a.itemcategoryid IS NOT NULL GROUP BY s.summaryid, a.itemcategoryid;
 END $$;
--- Recounts the files received today (or the one file given).
-CREATE FUNCTION _itemsummary_recalctoday(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
-#variable_conflict use_column
-DECLARE f bigint;
-BEGIN
-  rows_affected := 0;
-  FOR f IN SELECT z.fileid FROM _x937_01_file z WHERE ($1 IS NULL AND z.recddttm >= date_trunc('day', now())) OR z.fileid = $1 LOOP
-    rows_affected := rows_affected + _itemsummary_recalcfile(f);
-  END LOOP;
-END $$;
--- Counts the files not counted yet (at most @MaxPreCalcCount of them); @PreCalcCount is how many.
+-- Marks the summaries of the files received today (or of the one file given) for recounting
+-- (CalcStatus 1); each grouping's _ItemSummary_Calc then recounts them.
+CREATE FUNCTION _itemsummary_recalctoday(fileid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE sql AS $$
+  WITH x AS (UPDATE _itemsummary s SET calcstatus = 1 FROM _x937_01_file z
+              WHERE z.fileid = s.fileid AND (($1 IS NULL AND z.recddttm >= date_trunc('day', now())) OR z.fileid = $1) RETURNING 1)
+  SELECT count(*)::int FROM x $$;
+-- Recounts the summary rows of the grouping given (0 or none: all) of the files that have none yet
+-- or whose rows are marked for recounting (at most @MaxPreCalcCount files, the newest first), or of the one file given;
+-- the row count is the summary rows written, @PreCalcCount the files still waiting.
 CREATE FUNCTION _itemsummary_calc(groupby int DEFAULT NULL, maxprecalccount int DEFAULT NULL, fileid bigint DEFAULT NULL,
   INOUT precalccount int DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
-DECLARE f bigint;
+DECLARE f bigint; g int := nullif($1, 0);
 BEGIN
-  precalccount := 0; rows_affected := 0;
+  rows_affected := 0;
   FOR f IN SELECT z.fileid FROM _x937_01_file z
-            WHERE ($3 IS NULL OR z.fileid = $3) AND NOT z.flagfordeletion
-              AND ($3 IS NOT NULL OR NOT EXISTS (SELECT 1 FROM _itemsummary s WHERE s.fileid = z.fileid))
-            ORDER BY z.fileid LIMIT coalesce($2, 100) LOOP
-    rows_affected := rows_affected + _itemsummary_recalcfile(f);
-    precalccount := precalccount + 1;
+            WHERE ($3 IS NULL OR z.fileid = $3) AND NOT z.flagfordeletion AND ($3 IS NOT NULL OR _itemsummary_waiting(z.fileid, g))
+            ORDER BY z.recddttm DESC, z.fileid DESC LIMIT coalesce($2, 100) LOOP
+    rows_affected := rows_affected + _itemsummary_recalcfile(f, g);
   END LOOP;
+  SELECT count(*)::int INTO precalccount FROM _x937_01_file z WHERE NOT z.flagfordeletion AND _itemsummary_waiting(z.fileid, g);
 END $$;
+-- Whether a file's summary rows of a grouping (null: any) are marked for recounting, or missing
+-- while the file holds items.
+CREATE FUNCTION _itemsummary_waiting(fileid bigint, groupby int) RETURNS boolean LANGUAGE sql STABLE AS $$
+  SELECT (NOT EXISTS (SELECT 1 FROM _itemsummary s WHERE s.fileid = $1 AND ($2 IS NULL OR s.groupby = $2))
+          AND EXISTS (SELECT 1 FROM _allitems a WHERE a.fileid = $1))
+      OR EXISTS (SELECT 1 FROM _itemsummary s WHERE s.fileid = $1 AND ($2 IS NULL OR s.groupby = $2) AND s.calcstatus <> 0) $$;
 CREATE FUNCTION _updateitemsummary(bundleid bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE sql AS $$
   SELECT _itemsummary_recalcfile((SELECT c.fileid FROM _x937_20_bundle b JOIN _x937_10_cashletter c ON c.clid = b.clid
                                    WHERE b.bundleid = $1)) $$;

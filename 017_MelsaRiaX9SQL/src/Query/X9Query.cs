@@ -294,11 +294,11 @@ namespace MelsaRia.X9SQL.Query
                     }
             };
 
-            // The item key column depends on the item type. Types other than forward and return
-            // add no item ID field.
+            // The item key column depends on the item type: ItemID for forward items, ReturnItemID
+            // (the column ItemDetailQuery.CountItemDetail counts) for every other type.
             if(eItemType == EItemType.ForwardItem)
                 Query.Fields.Add(EItemDetailField.ItemID);
-            if(eItemType == EItemType.ReturnItem)
+            else
                 Query.Fields.Add(EItemDetailField.ReturnItemID);
 
             return Query.CountItemDetail(Conn, o, criteria, eItemType, false);
