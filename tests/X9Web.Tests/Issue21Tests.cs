@@ -66,6 +66,7 @@ namespace X9Web.Tests
         {
             WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9501");
             WebSite.Exec("UPDATE _X937_25_Item SET ItemAmt = 52.20 WHERE ItemID = 9502");
+            WebSite.Exec("UPDATE _X937_01_File SET RecdDtTm = @p0 WHERE FileID = 9501", DateTime.Now); // the newest, recounted first
             var w = Admin();
             w.Open("TalteVia/Recalc.aspx");
             w.PostBack("TalteVia/Recalc.aspx", null, new Dictionary<string, string> { { w.Name("btnConfirm"), "Confirm" } });
