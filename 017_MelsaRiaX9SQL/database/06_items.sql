@@ -816,7 +816,8 @@ BEGIN
   FOR f IN SELECT z.fileid FROM _x937_01_file z
             WHERE ($3 IS NULL OR z.fileid = $3) AND NOT z.flagfordeletion AND ($3 IS NOT NULL OR _itemsummary_waiting(z.fileid, g))
             ORDER BY z.recddttm DESC, z.fileid DESC LIMIT coalesce($2, 100) LOOP
-    rows_affected := rows_affected + _itemsummary_recalcfile(f, g);
+    -- a file with no summary yet gets the rows of every grouping
+    rows_affected := rows_affected + _itemsummary_recalcfile(f, CASE WHEN EXISTS (SELECT 1 FROM _itemsummary s WHERE s.fileid = f) THEN g END);
   END LOOP;
   SELECT count(*)::int INTO precalccount FROM _x937_01_file z WHERE NOT z.flagfordeletion AND _itemsummary_waiting(z.fileid, g);
 END $$;
