@@ -1,7 +1,8 @@
 -- ElroRia database: the stored procedures and the two functions that ElroRia.Data calls, as PostgreSQL functions
 -- in the SQL Server stand-in's convention (stubs/SqlServer): procedure spX(@A, @B OUTPUT) is function spx(a, INOUT b),
 -- parameters named as in the code without '@' and defaulting to NULL; a result set is the function's rows; rows plus
--- OUTPUT parameters (spLogGet) come through an OUT refcursor; a procedure's RETURN value is OUT return_value; a scalar
+-- OUTPUT parameters (spLogGet) come through an OUT refcursor; a procedure's RETURN value is OUT return_value; the row
+-- count a caller reads from ExecuteNonQuery is OUT rows_affected (the rows the procedure changed); a scalar
 -- function's value is its result; a table-valued parameter of type T is an array of the composite type T.
 -- Written from the parameters and result columns the repositories use.
 SET search_path = dbo, public;
@@ -147,10 +148,13 @@ CREATE FUNCTION spCashLetterFormatGet(Id int DEFAULT NULL, Name varchar DEFAULT 
 SELECT * FROM CashLetterFormat WHERE ($1 IS NULL OR Id = $1) AND ($2 IS NULL OR Name = $2) AND ($3 IS NULL OR IclFormatType = $3) ORDER BY Id
 $$;
 
+-- Updates the format of the Id given or, when no format has that Id (the standard ICL format import saves
+-- without one), the format of that name; adds it when neither is found.
 CREATE FUNCTION spCashLetterFormatAddOrUpdate(INOUT Id int DEFAULT NULL, Name varchar DEFAULT NULL, DestinationRT varchar DEFAULT NULL, DestinationName varchar DEFAULT NULL, OriginRT varchar DEFAULT NULL, OriginName varchar DEFAULT NULL, DestinationFormat int DEFAULT NULL, DeleteRecords varchar DEFAULT NULL, IsEnabled boolean DEFAULT NULL, IsEnabledCreditRecord boolean DEFAULT NULL, CreditAccountOnUs varchar DEFAULT NULL, CreditRT varchar DEFAULT NULL, CreditAccountName varchar DEFAULT NULL, CreditSequenceNumber varchar DEFAULT NULL, CreditMICRSerial varchar DEFAULT NULL, CreditFrontImage varchar DEFAULT NULL, CreditBackImage varchar DEFAULT NULL, UpdateCreditImage boolean DEFAULT NULL, IncludeMICRCodeline boolean DEFAULT NULL, IncludeCreditItem boolean DEFAULT NULL, IncludeCreditAmount boolean DEFAULT NULL, IncludeCreditImage boolean DEFAULT NULL, IncludeRecord26 boolean DEFAULT NULL, IncludeRecord28 boolean DEFAULT NULL, IsCanadian boolean DEFAULT NULL, InstitutionRT varchar DEFAULT NULL, PayeeName varchar DEFAULT NULL, PayeeAccountNumber varchar DEFAULT NULL, Branch varchar DEFAULT NULL, Bank varchar DEFAULT NULL, RemittanceCouponRoutingNumber varchar DEFAULT NULL, BaseOutputName varchar DEFAULT NULL, IclExtension varchar DEFAULT NULL, IclFolder varchar DEFAULT NULL, ShortName varchar DEFAULT NULL, BundleLimit int DEFAULT NULL, AddNonCheck boolean DEFAULT NULL, AutoConvertIcl boolean DEFAULT NULL, CreateICLTestFile boolean DEFAULT NULL, IncludePayeeEndorsement boolean DEFAULT NULL, IclFormatType int DEFAULT NULL, CreateEOF boolean DEFAULT NULL, CreateBlankIcl boolean DEFAULT NULL, CreateIclIfNoItems boolean DEFAULT NULL, ByDepositAccount boolean DEFAULT NULL) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- UPDATE CashLetterFormat SET Name = $2, DestinationRT = $3, DestinationName = $4, OriginRT = $5, OriginName = $6, DestinationFormat = $7, DeleteRecords = $8, IsEnabled = $9, IsEnabledCreditRecord = $10, CreditAccountOnUs = $11, CreditRT = $12, CreditAccountName = $13, CreditSequenceNumber = $14, CreditMICRSerial = $15, CreditFrontImage = $16, CreditBackImage = $17, UpdateCreditImage = $18, IncludeMICRCodeline = $19, IncludeCreditItem = $20, IncludeCreditAmount = $21, IncludeCreditImage = $22, IncludeRecord26 = $23, IncludeRecord28 = $24, IsCanadian = $25, InstitutionRT = $26, PayeeName = $27, PayeeAccountNumber = $28, Branch = $29, Bank = $30, RemittanceCouponRoutingNumber = $31, BaseOutputName = $32, IclExtension = $33, IclFolder = $34, ShortName = $35, BundleLimit = $36, AddNonCheck = $37, AutoConvertIcl = $38, CreateICLTestFile = $39, IncludePayeeEndorsement = $40, IclFormatType = $41, CreateEOF = $42, CreateBlankIcl = $43, CreateIclIfNoItems = $44, ByDepositAccount = $45 WHERE CashLetterFormat.Id = $1;
+ UPDATE CashLetterFormat SET Name = $2, DestinationRT = $3, DestinationName = $4, OriginRT = $5, OriginName = $6, DestinationFormat = $7, DeleteRecords = $8, IsEnabled = $9, IsEnabledCreditRecord = $10, CreditAccountOnUs = $11, CreditRT = $12, CreditAccountName = $13, CreditSequenceNumber = $14, CreditMICRSerial = $15, CreditFrontImage = $16, CreditBackImage = $17, UpdateCreditImage = $18, IncludeMICRCodeline = $19, IncludeCreditItem = $20, IncludeCreditAmount = $21, IncludeCreditImage = $22, IncludeRecord26 = $23, IncludeRecord28 = $24, IsCanadian = $25, InstitutionRT = $26, PayeeName = $27, PayeeAccountNumber = $28, Branch = $29, Bank = $30, RemittanceCouponRoutingNumber = $31, BaseOutputName = $32, IclExtension = $33, IclFolder = $34, ShortName = $35, BundleLimit = $36, AddNonCheck = $37, AutoConvertIcl = $38, CreateICLTestFile = $39, IncludePayeeEndorsement = $40, IclFormatType = $41, CreateEOF = $42, CreateBlankIcl = $43, CreateIclIfNoItems = $44, ByDepositAccount = $45 WHERE CashLetterFormat.Id = $1
+  OR (CashLetterFormat.Name = $2 AND NOT EXISTS (SELECT 1 FROM CashLetterFormat c WHERE c.Id = $1)) RETURNING CashLetterFormat.Id INTO Id;
  IF NOT FOUND THEN INSERT INTO CashLetterFormat (Name, DestinationRT, DestinationName, OriginRT, OriginName, DestinationFormat, DeleteRecords, IsEnabled, IsEnabledCreditRecord, CreditAccountOnUs, CreditRT, CreditAccountName, CreditSequenceNumber, CreditMICRSerial, CreditFrontImage, CreditBackImage, UpdateCreditImage, IncludeMICRCodeline, IncludeCreditItem, IncludeCreditAmount, IncludeCreditImage, IncludeRecord26, IncludeRecord28, IsCanadian, InstitutionRT, PayeeName, PayeeAccountNumber, Branch, Bank, RemittanceCouponRoutingNumber, BaseOutputName, IclExtension, IclFolder, ShortName, BundleLimit, AddNonCheck, AutoConvertIcl, CreateICLTestFile, IncludePayeeEndorsement, IclFormatType, CreateEOF, CreateBlankIcl, CreateIclIfNoItems, ByDepositAccount) VALUES ($2, $3, $4, $5, $6, $7, $8, $9, $10, $11, $12, $13, $14, $15, $16, $17, $18, $19, $20, $21, $22, $23, $24, $25, $26, $27, $28, $29, $30, $31, $32, $33, $34, $35, $36, $37, $38, $39, $40, $41, $42, $43, $44, $45) RETURNING CashLetterFormat.Id INTO Id; END IF;
 END
 $$;
@@ -401,10 +405,10 @@ CREATE FUNCTION spInUseGetReservation(ItemId bigint DEFAULT NULL) RETURNS SETOF 
 SELECT r.DateInUse, u.Name, r.UserId FROM InUse r LEFT JOIN Users u ON u.Id = r.UserId WHERE r.ItemId = $1
 $$;
 
-CREATE FUNCTION spInUseAdd(UserId int DEFAULT NULL, ItemId bigint DEFAULT NULL, INOUT Id bigint DEFAULT NULL) LANGUAGE plpgsql AS $$
+CREATE FUNCTION spInUseAdd(UserId int DEFAULT NULL, ItemId bigint DEFAULT NULL, INOUT Id bigint DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- INSERT INTO InUse (UserId, ItemId, DateInUse) VALUES ($1, $2, now()) RETURNING InUse.Id INTO Id;
+ INSERT INTO InUse (UserId, ItemId, DateInUse) VALUES ($1, $2, now()) RETURNING InUse.Id INTO Id; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -438,10 +442,10 @@ CREATE FUNCTION spInUseIsIdle(OldDateTime timestamp DEFAULT NULL) RETURNS SETOF 
 SELECT r.DateInUse, r.ItemId, u.Name, r.UserId FROM InUse r LEFT JOIN Users u ON u.Id = r.UserId WHERE r.DateInUse < $1 ORDER BY r.Id
 $$;
 
-CREATE FUNCTION spInUseDeleteStale(OldDateTime timestamp DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spInUseDeleteStale(OldDateTime timestamp DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- DELETE FROM InUse WHERE DateInUse < $1;
+ DELETE FROM InUse WHERE DateInUse < $1; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -709,10 +713,11 @@ BEGIN
 END
 $$;
 
-CREATE FUNCTION spItemUpdate(itemList ItemTableType[] DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spItemUpdate(itemList ItemTableType[] DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
  UPDATE Item SET BatchId = n.BatchId, SectionId = n.SectionId, ItemDate = n.ItemDate, ItemDateConf = n.ItemDateConf, DateAdded = n.DateAdded, Sequence = n.Sequence, FrontImagePath = n.FrontImagePath, FrontImageIndex = n.FrontImageIndex, RearImagePath = n.RearImagePath, RearImageIndex = n.RearImageIndex, MicrLine = n.MicrLine, ScannerMicrLine = n.ScannerMicrLine, AmpLibMicrLineConf = n.AmpLibMicrLineConf, AmpLibMicrOk = n.AmpLibMicrOk, AmpLibImagesOk = n.AmpLibImagesOk, AmpLibImagesTooDark = n.AmpLibImagesTooDark, AmpLibImagesTooLight = n.AmpLibImagesTooLight, AmpLibImagesNotSize = n.AmpLibImagesNotSize, AmpLibImageRearMissing = n.AmpLibImageRearMissing, AmpLibImageFrontMissing = n.AmpLibImageFrontMissing, Amount = n.Amount, RoutingNumber = n.RoutingNumber, Account = n.Account, CheckNumber = n.CheckNumber, AuxOnUs = n.AuxOnUs, OnUs = n.OnUs, Epc = n.Epc, ItemType = n.ItemType, ItemStatus = n.ItemStatus, ItemStatusReason = n.ItemStatusReason, ReviewDateTime = n.ReviewDateTime, Branch = n.Branch, VerifyMicrLine = n.VerifyMicrLine, VerifyMicrLineConf = n.VerifyMicrLineConf, CAR = n.CAR, CARConf = n.CARConf, LAR = n.LAR, LARConf = n.LARConf, Serial = n.Serial, SerialConf = n.SerialConf, SignatureExists = n.SignatureExists, SignatureExistsConf = n.SignatureExistsConf, PayeeName = n.PayeeName, PayeeNameConf = n.PayeeNameConf, PayorName = n.PayorName, PayorNameConf = n.PayorNameConf, ReviewUserId = n.ReviewUserId, LastAccessUserId = n.LastAccessUserId, ImageFocus = n.ImageFocus, MicrFocus = n.MicrFocus, AmountFocus = n.AmountFocus, ErrorFocus = n.ErrorFocus, DuplicateId = n.DuplicateId, PayeeAccount = n.PayeeAccount, CouponItemId = n.CouponItemId, InputFrontImagePath = n.InputFrontImagePath, InputRearImagePath = n.InputRearImagePath, DepositAccountId = n.DepositAccountId, CustomReference = n.CustomReference, ItemIdentifier = n.ItemIdentifier, TransactionId = n.TransactionId, CashEquivalentType = n.CashEquivalentType, IsForeign = n.IsForeign, IsSendBack = n.IsSendBack, FrontImageExtractPath = n.FrontImageExtractPath, RearImageExtractPath = n.RearImageExtractPath, FileId = n.FileId, Currency = n.Currency, Transcode = n.Transcode, CustomString1 = n.CustomString1, CustomString2 = n.CustomString2, CustomString3 = n.CustomString3, CustomString4 = n.CustomString4, CustomAmount1 = n.CustomAmount1, CustomAmount2 = n.CustomAmount2, CustomBool1 = n.CustomBool1, CustomBool2 = n.CustomBool2, CustomInteger1 = n.CustomInteger1, CustomInteger2 = n.CustomInteger2, CustomDateTime1 = n.CustomDateTime1, CustomDateTime2 = n.CustomDateTime2 FROM unnest($1) n WHERE Item.Id = n.Id;
+ GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
@@ -748,10 +753,10 @@ BEGIN
 END
 $$;
 
-CREATE FUNCTION spLogDelete(OldDate timestamp DEFAULT NULL) RETURNS void LANGUAGE plpgsql AS $$
+CREATE FUNCTION spLogDelete(OldDate timestamp DEFAULT NULL, OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
- DELETE FROM Log WHERE LogDateTime < $1;
+ DELETE FROM Log WHERE LogDateTime < $1; GET DIAGNOSTICS rows_affected = ROW_COUNT;
 END
 $$;
 
