@@ -160,8 +160,8 @@ namespace MelsaRia.X9SQL
                 foreach (KeyValuePair<int, Channel> item in m_channels)
                 {
                     // The key pattern is compared as a whole name without regard to case, not as a
-                    // pattern.
-                    if (item.Value.KeyPattern.ToUpper() == channelName.ToUpper())
+                    // pattern. A channel without one (as GetChannelIDWithSequenceNum adds them) matches none.
+                    if (item.Value.KeyPattern != null && item.Value.KeyPattern.ToUpper() == channelName.ToUpper())
                     {
                         channel = item.Value;
                         break;

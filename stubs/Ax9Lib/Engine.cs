@@ -4,6 +4,7 @@ using System.Collections.Generic;
 using System.IO;
 using System.Linq;
 using System.Text;
+using System.Xml.Linq;
 using MelsaRia.X9Lib;
 
 namespace Ax9Lib
@@ -242,6 +243,9 @@ namespace Ax9Lib
         public static X9Result Convert937(Job j)
         {
             var f = Load(j.Source);
+            bool images = j.ConvertImages || j.TiffByte is X9ByteOrder.Intel or X9ByteOrder.Motorola;
+            var findings = f.Walk().Where(w => images && w.rec.Type == "52" && w.rec.Image.Length > 0)
+                .SelectMany(w => Tiff.Check(w.rec.Image).Select(p => (w.cl, w.bu, w.item, $"Record {w.index + 1}: image: {p}"))).ToList();
             var drop = (j.Data ?? "").Split(new[] { ',', ' ', ';' }, StringSplitOptions.RemoveEmptyEntries).ToHashSet();
             var removed = f.Records.Where(r => drop.Contains(r.Type)).ToList();
             f.Records.RemoveAll(r => drop.Contains(r.Type) && !Structure.Contains(r.Type));
@@ -250,13 +254,14 @@ namespace Ax9Lib
                 j.OutData = string.Join("\n", removed.Select(r => r.Text.TrimEnd()));
                 j.OutCount = removed.Count;
             }
-            if (j.CorrectMicr) CorrectMicr(f, j.Aux);
+            if (j.CorrectMicr) findings.AddRange(CorrectMicr(f, j.Aux).Select(w => (w.cl, w.bu, w.item, $"Record {w.index + 1}: MICR fields corrected")));
             if (j.Version61Dest != 0 && j.Account.Length > 0 && !f.Records.Any(r => r.Type == "61")) AddCredits(f, j);
-            if (j.ConvertImages || j.TiffByte is X9ByteOrder.Intel or X9ByteOrder.Motorola)
+            if (images)
                 foreach (var r in f.Records.Where(r => r.Type == "52" && r.Image.Length > 0))
                     r.Image = Tiff.Reencode(r.Image, j.ConvertImages, j.TiffByte);
             Balance(f, j, true);
             Save(f, j.Output(), j);
+            WriteReport(j, "Convert937", f, findings);
             return X9Result.Success;
         }
 
@@ -416,17 +421,47 @@ namespace Ax9Lib
             return X9Result.Success;
         }
 
-        /// <summary>Pick lists: one item a line, "cash letter,bundle,item" (1-based); other lines (the qualification's first, the file's name) are skipped.</summary>
+        /// <summary>
+        /// Pick lists: one item a line, "cash letter,bundle,item,aux on-us,routing,on-us,amount": its 1-based
+        /// position (the first three columns, as the suspect import reads them), then its MICR fields as they stand
+        /// (the layout the MICR correction reads its list in; a 31 has no aux on-us); lines of only the position are
+        /// read too; other lines (the qualification's first, the file's name) are skipped.
+        /// </summary>
         public static HashSet<(int, int, int)> ReadPick(string file)
         {
             if (!File.Exists(file)) throw new FileNotFoundException("List file not found: " + file, file);
-            var set = new HashSet<(int, int, int)>();
-            foreach (var line in File.ReadAllLines(file))
-            {
-                var p = line.Split(',');
-                if (p.Length >= 3 && int.TryParse(p[0], out var c) && int.TryParse(p[1], out var b) && int.TryParse(p[2], out var i)) set.Add((c, b, i));
-            }
-            return set;
+            return File.ReadAllLines(file).Select(PickItem).Where(k => k != null).Select(k => k.Value).ToHashSet();
+        }
+
+        static (int, int, int)? PickItem(string line)
+        {
+            var p = line.Split(',');
+            return p.Length >= 3 && int.TryParse(p[0], out var c) && int.TryParse(p[1], out var b) && int.TryParse(p[2], out var i) ? (c, b, i) : null;
+        }
+
+        /// <summary>An item's pick-list line (see ReadPick) from its 25, 31 or 61.</summary>
+        static string PickLine(Rec r, int cl, int bu, int item) => $"{cl},{bu},{item}," + r.Type switch
+        {
+            "25" => $"{r.Get(2)},{r.Get(4)}{r.Get(5)},{r.Get(6)},{r.Get(7)}",
+            "31" => $",{r.Get(2)}{r.Get(3)},{r.Get(4)},{r.Get(5)}",
+            _ => $"{r.Get(2)},{r.Get(4)},{r.Get(5)},{r.Get(6)}",
+        };
+
+        /// <summary>
+        /// The report the caller names in szReportFileName (X9Qualifier's command line: &lt;work&gt;\&lt;input name&gt;.xml,
+        /// read back by the X9SQL Service's clean-up): the job, the file, its items (FileItems), one NonConformingItem
+        /// per item with findings (its cash letter, bundle, item and findings) and the findings outside an item.
+        /// </summary>
+        static void WriteReport(Job j, string what, X9File f, IEnumerable<(int cl, int bu, int item, string finding)> findings)
+        {
+            if (j.Report.Length == 0) return;
+            var report = new XElement("X9Report", new XElement("Function", what), new XElement("FileName", Path.GetFullPath(j.Source)),
+                new XElement("FileItems", f.Records.Count(r => r.Type is "25" or "31")));
+            foreach (var g in findings.GroupBy(x => (x.cl, x.bu, x.item)))
+                if (g.Key.item == 0) report.Add(g.Select(x => new XElement("Finding", x.finding)));
+                else report.Add(new XElement("NonConformingItem", new XElement("CashLetter", g.Key.cl), new XElement("Bundle", g.Key.bu),
+                    new XElement("Item", g.Key.item), g.Select(x => new XElement("Finding", x.finding))));
+            report.Save(j.Report);
         }
 
         /// <summary>Keeps (copy) or drops (delete) the listed items; headers and controls stay, totals are balanced.</summary>
@@ -472,8 +507,10 @@ namespace Ax9Lib
         public static X9Result BadCharCorrection(Job j)
         {
             var f = Load(j.Source);
+            var findings = f.Walk().Where(w => w.rec.Text.Any(Bad)).Select(w => (w.cl, w.bu, w.item, $"Record {w.index + 1}: record {w.rec.Type} has invalid characters")).ToList();
             int n = Correct(f, '*');
             Save(f, j.Output(), j);
+            WriteReport(j, "BadCharCorrection", f, findings);
             j.OutCount = n;
             return n > 0 ? X9Result.InvalidCharsInSourceFile : X9Result.Success;
         }
@@ -482,7 +519,8 @@ namespace Ax9Lib
         /// The exchange test of the tests the caller selects (j.Tests, Ttp bits): record order and
         /// field content (numeric fields, bad characters), the items' images (missing, decoding,
         /// TIFF tags), the file's totals and its type (encoding, byte order). Non-conforming items go
-        /// to the pick list (after a first line naming the file), the findings to the report.
+        /// to the pick list (after a first line naming the file), the findings to the report (text in
+        /// szData, XML in the report file).
         /// </summary>
         public static X9Result Qualify(Job j, out int nonConforming, out int items)
         {
@@ -501,11 +539,14 @@ namespace Ax9Lib
             };
             var numeric = new Dictionary<string, int[]> { ["25"] = new[] { 4, 7 }, ["70"] = new[] { 2, 3, 5 }, ["90"] = new[] { 2, 3, 4, 5 }, ["99"] = new[] { 2, 3, 4, 5 }, ["01"] = new[] { 4, 5, 6 } };
             var badItems = new HashSet<(int, int, int)>();
+            var findings = new List<(int, int, int, string)>();
+            Rec itemRec = null;
             var withImage = f.Walk().Where(w => w.rec.Type == "52" && w.rec.Image.Length > 0).Select(w => (w.cl, w.bu, w.item)).ToHashSet();
             items = 0;
             foreach (var w in f.Walk())
             {
                 var r = w.rec;
+                if (r.Type is "25" or "31" or "61") itemRec = r;
                 var problems = new List<string>();
                 if (On(Ttp.RecordFormat))
                 {
@@ -524,23 +565,29 @@ namespace Ax9Lib
                 if (r.Type is "25" or "31") items++;
                 if (problems.Count > 0)
                 {
-                    foreach (var p in problems) report.AppendLine($"Record {w.index + 1} (cash letter {w.cl}, bundle {w.bu}, item {w.item}): {p}");
-                    if (w.item > 0 && badItems.Add((w.cl, w.bu, w.item))) pick.Add($"{w.cl},{w.bu},{w.item}");
+                    foreach (var p in problems)
+                    {
+                        report.AppendLine($"Record {w.index + 1} (cash letter {w.cl}, bundle {w.bu}, item {w.item}): {p}");
+                        findings.Add((w.cl, w.bu, w.item, $"Record {w.index + 1}: {p}"));
+                    }
+                    if (w.item > 0 && badItems.Add((w.cl, w.bu, w.item))) pick.Add(PickLine(itemRec, w.cl, w.bu, w.item));
                 }
                 last = r.Type;
             }
             bool balanced = !On(Ttp.Balance) || Balance(f, j, false);
             if (!balanced) report.AppendLine("The file does not balance (70/90/99 totals).");
+            if (!balanced) findings.Add((0, 0, 0, "The file does not balance (70/90/99 totals)."));
             string wrongType = null;
             if (On(Ttp.FileType) && j.ShouldBeChar is X9CharType.Ebcdic or X9CharType.Ascii && f.Ebcdic != (j.ShouldBeChar == X9CharType.Ebcdic))
                 wrongType = $"The file is {(f.Ebcdic ? "EBCDIC" : "ASCII")}, not {(f.Ebcdic ? "ASCII" : "EBCDIC")}. ";
             if (On(Ttp.FileType) && j.ShouldBeByte is X9ByteOrder.Intel or X9ByteOrder.Motorola && f.BigEndian != (j.ShouldBeByte == X9ByteOrder.Motorola))
                 wrongType += $"The record lengths are {(f.BigEndian ? "Motorola" : "Intel")}, not {(f.BigEndian ? "Intel" : "Motorola")}.";
             if (wrongType != null) report.AppendLine(wrongType.TrimEnd());
+            if (wrongType != null) findings.Add((0, 0, 0, wrongType.TrimEnd()));
             nonConforming = badItems.Count;
             report.Insert(0, $"{items} items tested, {nonConforming} non-conforming{(balanced ? "" : ", file does not balance")}{(wrongType != null ? ", wrong file type" : "")}\n");
             if (j.Pick.Length > 0) File.WriteAllLines(j.Pick, pick);
-            if (j.Report.Length > 0) File.WriteAllText(j.Report, report.ToString());
+            WriteReport(j, "ExchangeReady", f, findings);
             j.OutData = report.ToString();
             if (badChars) return X9Result.InvalidCharsInSourceFile;
             if (wrongType != null) return X9Result.WrongFileType;
@@ -548,33 +595,42 @@ namespace Ax9Lib
             return balanced ? X9Result.Success : X9Result.X91_conversion_error_unable_to_balance_and_incomplete;
         }
 
-        /// <summary>Of the items in a qualification's pick list, those whose images can't be read as TIFF: re-encoding can't mend them.</summary>
+        /// <summary>
+        /// Of the items in a qualification's pick list (its first line names the X9 file), those whose images can't be
+        /// read as TIFF, re-encoding can't mend them: their lines, and nothing else (an empty list: none).
+        /// </summary>
         public static X9Result NotCorrectable(Job j)
         {
-            var listed = ReadPick(j.Source);
-            var x9 = File.ReadLines(j.Source).FirstOrDefault() ?? "";
+            if (!File.Exists(j.Source)) throw new FileNotFoundException("List file not found: " + j.Source, j.Source);
+            var lines = File.ReadAllLines(j.Source);
+            var x9 = lines.FirstOrDefault() ?? "";
             if (!File.Exists(x9)) throw new X9Exception(X9Result.InvalidArgument, "The pick list names no X9 file: " + j.Source);
             var f = Load(x9);
-            var pick = f.Walk().Where(w => w.rec.Type == "52" && listed.Contains((w.cl, w.bu, w.item)) && !Tiff.Readable(w.rec.Image)).Select(w => $"{w.cl},{w.bu},{w.item}").Distinct().Prepend(x9).ToList();
+            var broken = f.Walk().Where(w => w.rec.Type == "52" && !Tiff.Readable(w.rec.Image)).Select(w => (w.cl, w.bu, w.item)).ToHashSet();
+            var pick = lines.Skip(1).Where(l => PickItem(l) is var k && k != null && broken.Contains(k.Value)).Distinct().ToList();
             File.WriteAllLines(j.Pick.Length > 0 ? j.Pick : j.Output(".pick"), pick);
-            j.OutCount = pick.Count - 1;
+            j.OutCount = pick.Count;
             return X9Result.Success;
         }
 
-        /// <summary>MICR fields from a correction file: lines "cash letter,bundle,item,aux on-us,routing,on-us,amount".</summary>
-        static void CorrectMicr(X9File f, string aux)
+        /// <summary>MICR fields from a correction file: lines "cash letter,bundle,item,aux on-us,routing,on-us,amount"; the checks whose fields it changed.</summary>
+        static List<(Rec rec, int cl, int bu, int item, int index)> CorrectMicr(X9File f, string aux)
         {
             if (!File.Exists(aux)) throw new X9Exception(X9Result.AuxillaryFileNotSet, "MICR correction file not found: " + aux);
             var fixes = File.ReadAllLines(aux).Select(l => l.Split(',')).Where(p => p.Length >= 7).ToList();
+            var changed = new List<(Rec rec, int cl, int bu, int item, int index)>();
             foreach (var w in f.Walk().Where(w => w.rec.Type == "25").ToList())
             {
                 var p = fixes.FirstOrDefault(x => x[0] == w.cl.ToString() && x[1] == w.bu.ToString() && x[2] == w.item.ToString());
                 if (p == null) continue;
+                var before = w.rec.Text;
                 w.rec.Set(2, p[3]);
                 if (p[4].Length == 9) { w.rec.Set(4, p[4].Substring(0, 8)); w.rec.Set(5, p[4].Substring(8)); }
                 w.rec.Set(6, p[5]);
                 w.rec.Set(7, p[6]);
+                if (w.rec.Text != before) changed.Add(w);
             }
+            return changed;
         }
 
         #endregion

@@ -92,7 +92,9 @@ namespace Ax9LibNet.Tests
             Assert.Equal(X9Result.InvalidCharsInSourceFile, q.TestExchangeReadyEx(file, 0, RecordFormat, 0, out var nonConforming, out var report, out var items));
             Assert.Equal((1, 2), (nonConforming, items));
             Assert.Contains("invalid characters", report);
-            Assert.Equal(new[] { file, "1,1,1" }, File.ReadAllLines(q.PickFile));
+            // the file, then the item's position and its MICR fields as they stand (aux on-us, routing, on-us, amount)
+            var check = records[3];
+            Assert.Equal(new[] { file, string.Join(",", "1,1,1", check.Substring(2, 15), check.Substring(18, 9), check.Substring(27, 20), check.Substring(47, 10)) }, File.ReadAllLines(q.PickFile));
 
             q.DestinationFile = Path.Combine(dir, "fixed.x9");
             Assert.Equal(X9Result.InvalidCharsInSourceFile, q.BadCharCorrection(file));
