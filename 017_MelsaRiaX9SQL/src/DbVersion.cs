@@ -258,18 +258,19 @@ namespace MelsaRia.X9SQL
                         cmd.Parameters.Add(SqlParameterEx.CreateAsInt("@SQLMonitorPercentOfTimeout", p.SQLMonitorPercentOfTimeout, ParameterDirection.Input));
                         cmd.Parameters.Add(SqlParameterEx.CreateAsMoney("@FeeAmount", p.FeeAmount, ParameterDirection.Input));
 
-                        // Only this mode sends fixed sub-category statuses 1 to 7, taken from the
-                        // enum rather than from p. In other modes the procedure receives no
-                        // sub-category parameters, and slot 8 is never sent.
+                        // Only this mode sends fixed sub-category statuses 1 to 7, the routing statuses
+                        // Completed to LateReturns in their order, taken from the enum rather than from p.
+                        // In other modes the procedure receives no sub-category parameters, and slot 8 is
+                        // never sent.
                         if (p.SystemMode == ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards)
                         {
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus1", (int)EItemStatus.InReturnsPendingRouting, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus2", (int)EItemStatus.OutForwardsCompleted, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus3", (int)EItemStatus.OutForwardsPendingRouting1, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus4", (int)EItemStatus.OutForwardsPendingRouting2, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus5", (int)EItemStatus.OutForwardsPendingRouting3, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus6", (int)EItemStatus.OutForwardsPendingRouting4, ParameterDirection.Input));
-                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus7", (int)EItemStatus.OutForwardsPendingRouting5, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus1", (int)EItemStatus.Completed, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus2", (int)EItemStatus.Unmatched, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus3", (int)EItemStatus.Research, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus4", (int)EItemStatus.Hold, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus5", (int)EItemStatus.Exceptions, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus6", (int)EItemStatus.Redeposits, ParameterDirection.Input));
+                            cmd.Parameters.Add(SqlParameterEx.CreateAsTinyInt("@SubCategoryItemStatus7", (int)EItemStatus.LateReturns, ParameterDirection.Input));
                         }
 
                         cmd.Parameters.Add(SqlParameterEx.CreateAsVarChar("@SystemShortName", p.SystemShortName, 10, ParameterDirection.Input));

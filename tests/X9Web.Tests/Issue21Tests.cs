@@ -97,7 +97,7 @@ namespace X9Web.Tests
         public void ItemWithANoteOpensWithItsNote()
         {
             WebSite.Exec("INSERT INTO _ItemNote (ReturnItemID, UserID, Note) VALUES (9202, 1, 'Left a message for the maker')");
-            var w = OpenItem(9202, 3);
+            var w = OpenItem(9202, 11);
             Assert.Equal(System.Net.HttpStatusCode.OK, w.Status);
             Assert.Contains("Left a message for the maker", w.Text);
         }
@@ -105,7 +105,6 @@ namespace X9Web.Tests
         [Fact]
         public void ItemRoutingLeftUnmatchedOpens()
         {
-            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11 WHERE ReturnItemID = 9201");
             var w = OpenItem(9201, 11);
             Assert.Equal(System.Net.HttpStatusCode.OK, w.Status);
             Assert.DoesNotContain("Error loading content", w.Text);

@@ -130,7 +130,7 @@ namespace X9Web.Tests
     public class BusinessQueuePageTests : IClassFixture<ReturnsSite>
     {
         private const string Queue = "AMP/X9BusinessQueue.aspx?BrowseLevel=BrowseBundles&CLID=9201&CashLetterName=CL9201&ItemCategoryId=2";
-        private const string Item = "AMP/X9BusinessQueueItem.aspx?itemId=-1&returnItemId=9202&creditItemId=-1&CLID=9201&itemCategoryId=2&subQueueId=3&ReturnUrl=%7e%2fAMP%2fX9ReturnDeposits.aspx";
+        private const string Item = "AMP/X9BusinessQueueItem.aspx?itemId=-1&returnItemId=9202&creditItemId=-1&CLID=9201&itemCategoryId=2&subQueueId=11&ReturnUrl=%7e%2fAMP%2fX9ReturnDeposits.aspx";
 
         [Fact]
         public void QueueWithFewerRowsThanItsCountOpensAndReleasesTheReturnItem()
@@ -151,14 +151,17 @@ namespace X9Web.Tests
             Assert.Equal(0L, Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _InUse WHERE ReturnItemID = 9202")));
         }
 
-        [Fact]
-        public void ItemInWaitingReviewOffersCloseOnce()
+        [Theory]
+        [InlineData(9202, 2, 11, ">Research</option>")] // Unmatched: the unit's Close
+        [InlineData(9201, 6, 12, ">Close - Closed</option>")] // Research, the review sub-queue: the code's own Close
+        public void ItemOffersCloseOnce(long returnItemId, int itemCategoryId, int subQueueId, string other)
         {
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0, ItemCategoryID = @p1 WHERE ReturnItemID = @p2", subQueueId, itemCategoryId, returnItemId);
             var w = ReturnsSite.Admin();
-            w.Open(Item);
+            w.Open($"AMP/X9BusinessQueueItem.aspx?itemId=-1&returnItemId={returnItemId}&creditItemId=-1&CLID=9201&itemCategoryId={itemCategoryId}&subQueueId={subQueueId}");
             var actions = Regex.Match(w.Html, "<select[^>]*ddlActions[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups[1].Value;
             Assert.Single(Regex.Matches(actions, ">Close</option>"));
-            Assert.Contains(">Research</option>", actions);
+            Assert.Contains(other, actions);
         }
 
         private static WebSite ShowPanel(string panel)

@@ -66,7 +66,7 @@ namespace X9Web.Tests
         public void AuditUserSearchFindsTheItemTheUserWorked()
         {
             var w = ReturnsSite.Admin();
-            w.Open("AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9201&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=3"); // logs the viewing for admin
+            w.Open("AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9201&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11"); // logs the viewing for admin
             // with the Id criterion, which narrows every search: the item's log rows, not other items', fill the page
             w = Find("btnFindUser", new Dictionary<string, string> { { "ddlFindUserType", "AuditUser" }, { "ddlFindUser", AdminID.ToString() }, { "ddlFindIdType", "ReturnItemID" }, { "txtFindIdLow", "9201" } });
             Assert.Contains("240.50", w.Text);
@@ -86,11 +86,14 @@ namespace X9Web.Tests
         [Fact]
         public void ClearingHistoryIsBuiltForTheEndorsingBank()
         {
-            const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=3";
+            const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11";
             var w = ReturnsSite.Admin();
             w.Open(page);
             w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemClearingHistory$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
             Assert.Equal(WebSite.AppSetting("EndorsingBankRoutingNum"), WebSite.Scalar("SELECT BankRT FROM _ItemHistory WHERE ReturnItemID = 9202 AND MatchItemID = 9501"));
+            // routing mode reads the history with its biller-trace (68) columns: the grid shows the deposit's row
+            var grid = System.Text.RegularExpressions.Regex.Match(w.Html, "<table[^>]*grdClearingHistory.*?</table>", System.Text.RegularExpressions.RegexOptions.Singleline).Value;
+            Assert.Contains("<td>9501</td>", grid);
         }
 
         [Fact]

@@ -11,9 +11,9 @@ namespace X9Web.Tests
     /// <summary>
     /// The site in return-deposits (routing) mode with the WCF service hosted in the test process, as the
     /// service's tests host it, at the endpoint the site's web.config names. Loads return file 9201 (cash letter,
-    /// bundle, return items 9201-9202 in the Unmatched queue, sub-queue Waiting Review), then puts the
-    /// database in routing mode with the business units of 017's config and has the site reload its settings;
-    /// Dispose puts the X9 Returns mode back.
+    /// bundle, return items 9201-9202 where routing leaves unmatched returns: Unmatched queue and sub-queue), then
+    /// saves the shipped settings in routing mode as the service does at its start and has the site reload its
+    /// settings; Dispose puts the X9 Returns mode back.
     /// </summary>
     public class ReturnsSite : IDisposable
     {
@@ -28,15 +28,12 @@ namespace X9Web.Tests
             WebSite.Exec("INSERT INTO _X937_20_Bundle (BundleID, CLID, BusinessDt, X937BundleID) VALUES (9201, 9201, @p0, 'B9201')", DateTime.Today);
             foreach (var i in new[] { new object[] { 9201, 240.50m, "2001" }, new object[] { 9202, 60.25m, "2002" } })
                 WebSite.Exec("INSERT INTO _X937_31_ReturnItem (ReturnItemID, BundleID, RoutingNum, CheckDigit, OnUs, ItemAmt, SequenceNum, AccountNum, CheckNum, ItemStatus, ItemCategoryID, ReturnReason, ReturnRef, RecordedDateTime) " +
-                             "VALUES (@p0, 9201, '12345678', '0', '555123/', @p1, @p2, '555123', @p2, 3, 2, 'A', @p0, @p3)", i[0], i[1], i[2], DateTime.Now);
-
-            var units = XDocument.Load(Path.Combine(WebSite.SiteFolder, "App_Data", "config", "BusinessUnits.xml")).ToString();
-            WebSite.Exec("UPDATE _DBVersion SET SystemMode = @p0, BusinessUnits = @p1, SubCategoryItemStatus1 = @p2, SubCategoryItemStatus2 = @p3, SubCategoryItemStatus3 = @p4, SubCategoryItemStatus4 = @p5",
-                (int)ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards, units, (int)EItemStatus.Completed, (int)EItemStatus.WaitingReview, (int)EItemStatus.Research, (int)EItemStatus.Hold);
-            WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9201");
+                             "VALUES (@p0, 9201, '12345678', '0', '555123/', @p1, @p2, '555123', @p2, 11, 2, 'A', @p0, @p3)", i[0], i[1], i[2], DateTime.Now);
 
             X9Settings.ConnectionString = WebSite.Conn;
-            X9Settings.ConfigDir = Path.Combine(WebSite.SiteFolder, "App_Data", "config");
+            X9Settings.ConfigDir = X9Settings.XsdDir = Path.Combine(WebSite.SiteFolder, "App_Data", "config");
+            X9Settings.SaveSettingsToDb(X9Settings.ConfigDir, new VersionAndSettings { SystemMode = ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards, DoingMaintenance = false });
+            WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9201");
             X9Settings.LoadSettingsFromDb();
             // the service's archive folder, where StartMe's settings put paper items' images
             var archive = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "data", "archive");

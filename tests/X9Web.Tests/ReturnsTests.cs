@@ -18,7 +18,7 @@ namespace X9Web.Tests
             w.PostBack("AMP/X9ReturnDeposits.aspx", w.LinkTarget("hylItemCategory", "2"));
             Assert.Contains("/AMP/X9BusinessQueue.aspx?BrowseLevel=", w.Location);
             w.Open(w.Location);
-            Assert.Contains("Waiting Review", w.Text);
+            Assert.Matches("lblType\">Unmatched<", w.Html); // the sub-queue routing left the items in
             Assert.Contains("240.50", w.Text);
             Assert.Contains("60.25", w.Text);
         }
@@ -53,7 +53,7 @@ namespace X9Web.Tests
         [Fact]
         public void InformationNoteAddedToAnItemIsStored()
         {
-            const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=3";
+            const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11";
             var w = ReturnsSite.Admin();
             w.Open(page);
             w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemInformationNotes$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });

@@ -629,16 +629,10 @@ namespace MelsaRia.X9SQL
 		Manager = 23,
 		ValidationComplete = 24,
 		/// <summary>
-		/// The sub-category statuses of the routing mode (DbVersion sends them as slots 1 to 7) and
-		/// the statuses given to items loaded straight into the complete and redeposit categories.
+		/// The status the returns search offers in the routing mode and the statuses given to items
+		/// loaded straight into the complete and redeposit categories.
 		/// </summary>
-		InReturnsPendingRouting = 30,
 		OutForwardsCompleted = 31,
-		OutForwardsPendingRouting1 = 32,
-		OutForwardsPendingRouting2 = 33,
-		OutForwardsPendingRouting3 = 34,
-		OutForwardsPendingRouting4 = 35,
-		OutForwardsPendingRouting5 = 36,
 		CompleteLoaded = 37,
 		RedepositLoaded = 38
 	}
