@@ -111,6 +111,7 @@ namespace X9Web.Tests
             w.Open("ItemUpdate.asmx/UpdateItemStatus", null, "application/json; charset=utf-8", "{\"itemID\":9752,\"status\":\"Marked For Return\"}");
             Assert.Contains("true", w.Html);
             Assert.Equal(1, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = 9752")));
+            WebSite.Exec("UPDATE _X937_25_Item SET ItemStatus = 0 WHERE ItemID = 9752"); // marked with no reason, it would hold up the return ICL of ReturnFileTests
         }
 
         [Fact]
