@@ -10,8 +10,9 @@ namespace X9Web.Tests
 {
     /// <summary>
     /// The site in return-deposits (routing) mode with the WCF service hosted in the test process, as the
-    /// service's tests host it, at the endpoint the site's web.config names. Loads return file 9201 (cash letter,
-    /// bundle, return items 9201-9202 where routing leaves unmatched returns: Unmatched queue and sub-queue), then
+    /// service's tests host it, at the endpoint the site's web.config names. Loads return file 9201 (marked exported:
+    /// the business-queue grid lists items of exported files only; cash letter, bundle, return items 9201-9202 where
+    /// routing leaves unmatched returns: Unmatched queue and sub-queue), then
     /// saves the shipped settings in routing mode as the service does at its start and has the site reload its
     /// settings; Dispose puts the X9 Returns mode back.
     /// </summary>
