@@ -1590,8 +1590,9 @@ namespace MelsaRia.X9SQL.Query
             // Add Item/Return/Credit and subsequent INNER JOINS fot Cash Letters and File
             SQL.Append("FROM ");
             // The base table, I, is chosen by item kind, together with its inner joins to the cash
-            // letter and file tables.
-            SQL.Append(this.m_SQL.GetItemTableAndInnerJoins(sqlParms.IsForReturns, sqlParms.IsForCredits, sqlParms.IsForImageDuplicates, sqlParms.IsForItemDuplicates, true));
+            // letter and file tables, and in multi-suspect mode the suspect tables (ISUS aliases)
+            // whose status GetSelectFields reads whenever IsForSuspects is set.
+            SQL.Append(this.m_SQL.GetItemTableAndInnerJoins(sqlParms.IsForReturns, sqlParms.IsForCredits, sqlParms.IsForImageDuplicates, sqlParms.IsForSuspects, true));
 
             //
             // =================================== ==========================================================

@@ -1405,8 +1405,9 @@ namespace MelsaRia.X9SQL.Query
 
             var result = new StringBuilder();
             result.Append("FROM ");
+            // In multi-suspect mode the suspect tables come with IsForSuspects, as the select's suspect status reads them.
             result.Append(m_SQL.GetItemTableAndInnerJoins(sqlOptions.IsForReturns, sqlOptions.IsForCredits, 
-                sqlOptions.IsForImageDuplicates, sqlOptions.IsForItemDuplicates, true));
+                sqlOptions.IsForImageDuplicates, sqlOptions.IsForSuspects, true));
 
             if (sqlOptions.IsForItemDuplicates)
             {

@@ -1,0 +1,52 @@
+using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.ICL;
+using MelsaRia.X9SQL.Import;
+using MelsaRia.X9SQL.Query;
+using System;
+using System.IO;
+using System.Linq;
+using System.Reflection;
+using Xunit;
+
+namespace X9SQL.Tests
+{
+    /// <summary>The item query the web's item pages use (X9Query.GetItemDetailP), in the MultiSuspect system mode.</summary>
+    public class MultiSuspectItemTests
+    {
+        public MultiSuspectItemTests() { Db.Init(); }
+
+        /// <summary>
+        /// A loaded file whose second item the TIFF pass picked (cash letter 1, bundle 1, item 2) gets its suspect imported
+        /// as the suspect worker imports it; the item query with all fields, filtered on the IQA suspect status waiting
+        /// for review (the browse page's scanning errors), finds that item alone.
+        /// </summary>
+        [Fact]
+        public void ItemQueryFindsAnImportedSuspect()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            string path = X9FileGen.WriteFile(LoadTests.Dir, "susp" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000)));
+            // loaded as X9Loader does after its licence check, with the file reference the suspect passes name
+            var f = new X9File(new ConnectionInfo(Db.Conn)) { FileName = path, ChannelID = 1, FileRef = long.Parse(s1) };
+            Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
+            string pickList = Path.Combine(LoadTests.Dir, "susp" + s1 + ".txt");
+            File.WriteAllText(pickList, $"1,1,2,,{X9FileGen.Rt},5555/,4000\r\n");
+
+            var mode = Convert.ToInt32(Db.Scalar("SELECT SystemMode FROM _DBVersion"));
+            Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", (int)ESystemMode.MultiSuspect);
+            X9Settings.LoadSettingsFromDb();
+            try
+            {
+                Assert.Equal(ResultCode.Success, new X9Suspect(Db.Conn).ImportSuspects(pickList, null, f.FileRef, EValidationMode.Tiff));
+                var items = new X9Query(Db.Conn).GetItemDetailP(new QueryOptions(), new[] {
+                    new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()),
+                    new ItemDetailCriteria(EItemDetailField.IqaSuspectStatus, ((int)ESuspectStatus.WaitingForReview).ToString()) }.ToList(), null, EItemType.ForwardItem);
+                Assert.Equal(s2, Assert.Single(items).SequenceNum);
+            }
+            finally
+            {
+                Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
+    }
+}
