@@ -1305,12 +1305,14 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
     // Event handler for incoming messages from the ucBrowseItems control
     protected void BrowseActionHandler(Object sender, BrowseEventArgs BEA)
     {
-        // ShowDetail is the only action handled. Other browse actions are ignored here.
+        // Showing an item (ShowDetail, or ItemSelectedAction, which ucBrowseItems sends for a
+        // selected row) is the only action handled. Other browse actions are ignored here.
         BrowseEventArgs.BrowseAction ReceivedAction = BEA.Action;
 
         switch (ReceivedAction)
         {
             case BrowseEventArgs.BrowseAction.ShowDetail:
+            case BrowseEventArgs.BrowseAction.ItemSelectedAction:
                 ShowData(BEA.SelectedID, BEA.ReturnItemID, BEA.CreditItemID);
                 break;
         }

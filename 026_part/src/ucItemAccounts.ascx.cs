@@ -596,8 +596,10 @@ public partial class ucItemAccounts : UserControl
     if (CachedAccounts == null || CachedAccounts.Count <= 1)
       return false;
     
-    return ItemDetail.CurrentAccount.AccountNum.Equals(account.AccountNumber) &&
-           ItemDetail.CurrentAccount.AccountType.Equals(account.AccountType);
+    // ItemDetail is the one shown when the item was opened: an item opened with no accounts has a
+    // blank CurrentAccount (no number, no type) until it is opened again.
+    return ItemDetail.CurrentAccount.AccountNum == account.AccountNumber &&
+           ItemDetail.CurrentAccount.AccountType == account.AccountType;
   }
   protected bool CanDispositionAccount(AccountDto account)
   {

@@ -39,6 +39,23 @@ namespace AjaxControlToolkit
             get { return _items; }
         }
 
+        /// <summary>The typed or picked text; an item marked Selected (as a list control selects it) is the picked one.</summary>
+        public override string Text
+        {
+            get
+            {
+                foreach (ListItem item in _items)
+                    if (item.Selected) return item.Value;
+                return base.Text;
+            }
+            set
+            {
+                foreach (ListItem item in _items)
+                    item.Selected = false;
+                base.Text = value;
+            }
+        }
+
         public int SelectedIndex
         {
             get

@@ -40,7 +40,8 @@
 <asp:DropDownList ID="ddlFindUser" runat="server" />
 <asp:DropDownList ID="ddlFindUserType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Reserved By" /><asp:ListItem Value="AuditUser" Text="Audited By" /></asp:DropDownList>
 <asp:DropDownList ID="ddlLimitSearch" runat="server"><asp:ListItem Value="100" Text="100" /><asp:ListItem Value="500" Text="500" /><asp:ListItem Value="1000" Text="1000" /><asp:ListItem Value="5000" Text="5000" /></asp:DropDownList>
-<uc:ucItemDetail ID="itemDetailControl" runat="server" />
+<asp:Button ID="btnPrint" runat="server" Text="Print" />
+<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
 <asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
 <asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
 <asp:Panel ID="pnlSelectedItem" runat="server"></asp:Panel>

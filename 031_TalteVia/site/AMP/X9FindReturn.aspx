@@ -125,7 +125,7 @@
 <asp:Button ID="ButtonReturnToList" runat="server" OnClick="ButtonReturnToList_Click" Text="ButtonReturnToList" />
 <asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
 <asp:Button ID="btnPrint" runat="server" Text="Print" />
-<uc:ucItemDetail ID="itemDetailControl" runat="server" />
+<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
 <uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
 <asp:DropDownList ID="ddlFindReturnCode" runat="server" />
 <table><tr id="rowByFRBDIN" runat="server"><td></td></tr></table>

@@ -551,7 +551,11 @@ using MelsaRia.Tools;
                 {
                     string status = this.hdnStatus.Value == "1" ? "Marked For Return" : "Presented";
                     string sRouting = this.txtRouting.Value;
-                    return itemUpdate.UpdateItemAll2(iid, status, this.ddlReturnReason.SelectedValue, sRouting);
+                    // UpdateItemAll2 logs why an update is refused (a bad routing number) and answers false.
+                    if (itemUpdate.UpdateItemAll2(iid, status, this.ddlReturnReason.SelectedValue, sRouting))
+                        return true;
+                    ShowMessage("Error saving changes.");
+                    return false;
                 }
                 return true;
             }
