@@ -49,9 +49,10 @@ public partial class X9GenReturnICL : AuthorizedPageBase
             // register event handler for BrowseAction events
             ucBrowseItems1.NotifyParentHandler += new ucBrowseItems.BrowseEventHandler(BrowseActionHandler);
 
-            // Runs on every load, so the list is rebuilt from the database each time. This also
-            // happens before click handlers that change the list.
-            DisplayItems();
+            // Built on the first load only: a postback keeps the list that Test or ShowList last
+            // showed, so a row selected in it opens that row's item.
+            if (!Page.IsPostBack)
+                DisplayItems();
         }
         catch (Exception ex)
         {
@@ -163,6 +164,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         switch (o)
         {
             case BrowseEventArgs.BrowseAction.Edit:
+            case BrowseEventArgs.BrowseAction.ItemSelectedAction:
                 // Display item controls
                 ucItemDetail1.DisplayItem(new ItemIdentifier(BEA.SelectedID, BEA.ReturnItemID, BEA.CreditItemID),
                     BEA.ItemStatusFromAction, BEA.DuplicatesOnlyFromAction);
