@@ -114,7 +114,7 @@ namespace X9Web.Tests
             try
             {
                 WebSite.Exec("DELETE FROM _ItemAccount WHERE ReturnItemID = 9202");
-                const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=3";
+                const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11";
                 var w = ReturnsSite.Admin();
                 w.Open(page);
                 w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemAccounts$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
