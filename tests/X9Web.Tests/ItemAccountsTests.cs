@@ -18,20 +18,7 @@ namespace X9Web.Tests
         [Fact]
         public void AccountAddedIsStoredAndAssignActionMovesTheItem()
         {
-            var repo = Path.GetFullPath(Path.Combine(WebSite.SiteFolder, "..", ".."));
-            var l = new TcpListener(System.Net.IPAddress.Loopback, 0);
-            l.Start();
-            var port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            var soa = Process.Start(new ProcessStartInfo("dotnet", $"\"{Path.Combine(repo, "stubs", "SOA", "bin", "Release", "SOA.dll")}\" --port={port}") { UseShellExecute = false, RedirectStandardOutput = true });
-            soa.StandardOutput.ReadLine(); // "SOA stand-in on ..." once it listens
-            var config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "soa-web.config");
-            File.WriteAllText(config, $"<configuration><appSettings><add key=\"SOAUrl\" value=\"http://127.0.0.1:{port}/soa\" /></appSettings></configuration>");
-            var (oldConfig, oldRunning) = (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning);
-            X9ServerGlobals.AccountingServiceConfig = config;
-            X9Settings.EnableSOA = true;
-            X9ServerGlobals.IsAccountingServiceRunning = true;
-            try
+            WithSoaStandIn(() =>
             {
                 const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9201&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11";
                 var w = ReturnsSite.Admin();
@@ -51,6 +38,28 @@ namespace X9Web.Tests
                     { w.Name("ddlActions"), "Assign - Research" }, { w.Name("btnSubmitAction"), "Submit" }
                 });
                 Assert.Equal(6, Convert.ToInt32(WebSite.Scalar("SELECT ItemCategoryID FROM _X937_31_ReturnItem WHERE ReturnItemID = 9201")));
+            });
+        }
+
+        /// <summary>Runs the test's steps with the site's WCF service looking accounts up in an SOA stand-in of its own.</summary>
+        internal static void WithSoaStandIn(Action steps)
+        {
+            var repo = Path.GetFullPath(Path.Combine(WebSite.SiteFolder, "..", ".."));
+            var l = new TcpListener(System.Net.IPAddress.Loopback, 0);
+            l.Start();
+            var port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
+            l.Stop();
+            var soa = Process.Start(new ProcessStartInfo("dotnet", $"\"{Path.Combine(repo, "stubs", "SOA", "bin", "Release", "SOA.dll")}\" --port={port}") { UseShellExecute = false, RedirectStandardOutput = true });
+            soa.StandardOutput.ReadLine(); // "SOA stand-in on ..." once it listens
+            var config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "soa-web.config");
+            File.WriteAllText(config, $"<configuration><appSettings><add key=\"SOAUrl\" value=\"http://127.0.0.1:{port}/soa\" /></appSettings></configuration>");
+            var (oldConfig, oldRunning) = (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning);
+            X9ServerGlobals.AccountingServiceConfig = config;
+            X9Settings.EnableSOA = true;
+            X9ServerGlobals.IsAccountingServiceRunning = true;
+            try
+            {
+                steps();
             }
             finally
             {

@@ -98,20 +98,7 @@ namespace X9Web.Tests
         [Fact]
         public void TwoAccountsAddedInOneEditAreStoredAndShown()
         {
-            var repo = Path.GetFullPath(Path.Combine(WebSite.SiteFolder, "..", ".."));
-            var l = new TcpListener(System.Net.IPAddress.Loopback, 0);
-            l.Start();
-            var port = ((System.Net.IPEndPoint)l.LocalEndpoint).Port;
-            l.Stop();
-            var soa = Process.Start(new ProcessStartInfo("dotnet", $"\"{Path.Combine(repo, "stubs", "SOA", "bin", "Release", "SOA.dll")}\" --port={port}") { UseShellExecute = false, RedirectStandardOutput = true });
-            soa.StandardOutput.ReadLine();
-            var config = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "soa-split.config");
-            File.WriteAllText(config, $"<configuration><appSettings><add key=\"SOAUrl\" value=\"http://127.0.0.1:{port}/soa\" /></appSettings></configuration>");
-            var (oldConfig, oldRunning) = (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning);
-            X9ServerGlobals.AccountingServiceConfig = config;
-            X9Settings.EnableSOA = true;
-            X9ServerGlobals.IsAccountingServiceRunning = true;
-            try
+            ItemAccountsTests.WithSoaStandIn(() =>
             {
                 WebSite.Exec("DELETE FROM _ItemAccount WHERE ReturnItemID = 9202");
                 const string page = "AMP/X9BusinessQueueItem.aspx?itemId=0&returnItemId=9202&creditItemId=0&CLID=9201&itemCategoryId=2&subQueueId=11";
@@ -133,14 +120,7 @@ namespace X9Web.Tests
                 Assert.Contains("value=\"1234567890\"", w.Html);
                 Assert.Contains("value=\"1234567891\"", w.Html);
                 Assert.Equal(60.25m, Convert.ToDecimal(WebSite.Scalar("SELECT SUM(DebitAmount) FROM _ItemAccount WHERE ReturnItemID = 9202 AND AccountNum IN ('1234567890', '1234567891')")));
-            }
-            finally
-            {
-                X9Settings.EnableSOA = false;
-                (X9ServerGlobals.AccountingServiceConfig, X9ServerGlobals.IsAccountingServiceRunning) = (oldConfig, oldRunning);
-                typeof(X9ServerGlobals).GetField("m_AccountingService", System.Reflection.BindingFlags.NonPublic | System.Reflection.BindingFlags.Static).SetValue(null, null);
-                soa.Kill();
-            }
+            });
         }
     }
 }
