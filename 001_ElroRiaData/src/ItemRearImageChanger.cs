@@ -174,6 +174,12 @@ namespace ElroRia.Data
                         currentItem.FrontImageIndex = currentItem.RearImageIndex;
                         currentItem.InputFrontImagePath = currentItem.InputRearImagePath;
                         currentItem.FrontImageExtractPath = currentItem.RearImageExtractPath;
+
+                        //clear rear edge code - the next shifted item's front fills it, the last one keeps none
+                        currentItem.RearImagePath = string.Empty;
+                        currentItem.RearImageIndex = 0;
+                        currentItem.InputRearImagePath = string.Empty;
+                        currentItem.RearImageExtractPath = string.Empty;
                     }
                     lastItem = currentItem;
                 }

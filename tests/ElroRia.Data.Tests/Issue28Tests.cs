@@ -26,6 +26,19 @@ namespace ElroRia.Data.Tests
 
             Assert.Equal("rear2.tif", new ItemRepository().Get(items[0].Id).RearImagePath);
             Assert.True(string.IsNullOrEmpty(new ItemRepository().Get(items[1].Id).RearImagePath));
+
+            // In a transaction of pages p1 / p2-p3 / p4-p5, p2 moved to item 1's rear shifts the later pages back by one.
+            var transaction = new Transaction { Id = -1, BatchId = batch.Id, Name = "T1", Filename = "p1.tif" };
+            new TransactionRepository().Save(transaction, TimeZoneInfo.Utc);
+            Func<int, int?, Item> paged = (front, rear) => new Item { BatchId = batch.Id, ItemType = (int)ItemType.Check, Sequence = front, DateAdded = DateTime.Now, ItemIdentifier = Guid.NewGuid().ToString(),
+                TransactionId = transaction.Id, FrontImagePath = "p" + front + ".tif", FrontImageIndex = front, RearImagePath = rear == null ? null : "p" + rear + ".tif", RearImageIndex = rear };
+            var pages = new List<Item> { paged(1, null), paged(2, 3), paged(4, 5) };
+            new ItemRepository().Insert(pages);
+
+            new ItemRearImageChanger().MoveRearImage(pages[0].Id, pages[1].Id, true, out to, out from);
+
+            var stored = new ItemRepository().Get(pages.ConvertAll(i => i.Id));
+            Assert.Equal(new[] { "p1.tif p2.tif", "p3.tif p4.tif", "p5.tif " }, pages.ConvertAll(i => stored.Find(s => s.Id == i.Id)).ConvertAll(s => s.FrontImagePath + " " + s.RearImagePath));
         }
     }
 }
