@@ -464,7 +464,7 @@ namespace Ax9Lib
             report.Save(j.Report);
         }
 
-        /// <summary>Keeps (copy) or drops (delete) the listed items; headers and controls stay, totals are balanced.</summary>
+        /// <summary>Keeps (copy) or drops (delete) the listed items into &lt;work&gt;/&lt;input name&gt;_COPY.937 (X9Qualifier's Correct All reads it there); headers and controls stay, totals are balanced.</summary>
         public static X9Result Select(Job j, HashSet<(int, int, int)> items, bool keep)
         {
             var f = Load(j.Source);
@@ -480,8 +480,7 @@ namespace Ax9Lib
             if (found.Count == 0) throw new X9Exception(X9Result.ItemNotFound, "None of the listed items is in " + j.Source);
             f.Records = result;
             Balance(f, j, true);
-            Save(f, j.Output(), j);
-            j.OutData = j.Output();
+            Save(f, j.OutData = j.Output("_COPY.937"), j);
             return X9Result.Success;
         }
 

@@ -365,7 +365,7 @@ namespace Ax9Lib
         {
             var j = Read(file, p);
             int rc = Do(what, p, j, () => Engine.Select(j, list ? Engine.ReadPick(j.Aux) : new() { (j.CashLetter, j.Bundle, j.Item) }, keep));
-            if (rc == Success && !list) Ansi.Set(p->szAuxFileName, 512, j.Output());
+            if (rc == Success && !list) Ansi.Set(p->szAuxFileName, 512, j.OutData);
             return rc;
         }
 

@@ -21,7 +21,8 @@ Public Module Harness
                                             For Each box In f.Controls.OfType(Of RichTextBox)()
                                                 Console.WriteLine(f.Text & " text=" & box.Text.Replace(vbLf, "|"))
                                             Next
-                                            f.Close()
+                                            ' Yes to Correct All's question whether to drop the items it can't correct.
+                                            If f.Text = "X9.37 Correct All" Then f.DialogResult = DialogResult.Yes Else f.Close()
                                         End If
                                     Next
                                 End Sub
@@ -42,6 +43,8 @@ Public Module Harness
                 ' Behind the licence checks: the form as a licensed run with full imaging sets them.
                 Form.g_nActiveLicenseFlag = 1
                 Form.g_nAMPLibLicenseFlag = 16
+                ' In debug mode (X9Qualifier.exe s), as the form's start sets it.
+                vbg.g_DebugMode = 1
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
                 Ctl("T_CorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")

@@ -47,6 +47,12 @@ Partial Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub TiffTabReportsAnX9FileAsAnError()
+        Dim output = Run("X9Qualifier.Tests.dll", "tiffcorrect", bad, Path.Combine(dir, "fixed.tif")).Item2
+        Assert.Contains("status=Conversion failed with an error of: ImageFailsX9ConformanceRule (30)", output)
+    End Sub
+
+    <Fact>
     Public Sub HelpDiagnosticsListsTheModulesWithTheirPaths()
         Dim output = Run("X9Qualifier.Tests.dll", "diagnostics").Item2
         Assert.Contains("RtfForm:Diagnostics", output)

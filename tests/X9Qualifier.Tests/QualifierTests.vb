@@ -113,4 +113,17 @@ Public Class QualifierTests
         Assert.Equal(New Byte() {80, 0, 0, 0, &HF0, &HF1}, File.ReadAllBytes(dest).Take(6).ToArray())
         Assert.True(New FileInfo(dest).Length < New FileInfo(grey).Length \ 10, output)
     End Sub
+
+    <Fact>
+    Public Sub CorrectAllInDebugModeDropsTheItemsItCannotCorrect()
+        ' Item 2's back image is no TIFF: re-encoding can't mend it, so Yes drops it to <dest>_del.
+        Dim data = X9Maker.GreyTiff()
+        Dim broken = File.ReadAllBytes(X9Maker.Write(Path.Combine(dir, "broken.x9"), False, data))
+        ' its header, before the 70, 90 and 99 (84 bytes each)
+        Array.Clear(broken, broken.Length - 3 * 84 - data.Length, 4)
+        File.WriteAllBytes(Path.Combine(dir, "broken.x9"), broken)
+        Dim output = Run("X9Qualifier.Tests.dll", "correctall", Path.Combine(dir, "broken.x9"), Path.Combine(dir, "corrected.x9")).Item2
+        Assert.Contains("status=Conversion was successful.", output)
+        Assert.True(File.Exists(Path.Combine(dir, "corrected_del.x9")), output)
+    End Sub
 End Class

@@ -87,12 +87,12 @@ namespace MelsaRia.X9Lib
         public X9Result TIFFImageCorrect(string imageFile, string destinationFile, int repair)
         {
             var rc = X9Result.Success;
-            if (!File.Exists(imageFile))
-            {
-                return X9Result.ImageNotFound;
-            }
             try
             {
+                if (!File.Exists(imageFile))
+                {
+                    return rc = X9Result.ImageNotFound;
+                }
                 int width, height;
                 float dpi;
                 int[] raster;
@@ -100,14 +100,14 @@ namespace MelsaRia.X9Lib
                 {
                     if (input == null)
                     {
-                        return X9Result.ImageFailsX9ConformanceRule;
+                        return rc = X9Result.ImageFailsX9ConformanceRule;
                     }
                     width = input.GetField(TiffTag.IMAGEWIDTH)[0].ToInt();
                     height = input.GetField(TiffTag.IMAGELENGTH)[0].ToInt();
                     raster = new int[width * height];
                     if (!input.ReadRGBAImageOriented(width, height, raster, Orientation.TOPLEFT))
                     {
-                        return X9Result.ImageFailsX9ConformanceRule;
+                        return rc = X9Result.ImageFailsX9ConformanceRule;
                     }
                     var resolution = input.GetField(TiffTag.XRESOLUTION);
                     dpi = resolution == null ? 200 : resolution[0].ToFloat();
@@ -147,6 +147,11 @@ namespace MelsaRia.X9Lib
             catch (Exception ex)
             {
                 HandleException(ex, ref rc);
+            }
+            finally
+            {
+                // The result and message the TIFF tab shows on a failure.
+                Finish(imageFile, ref rc);
             }
             return rc;
         }
