@@ -116,11 +116,12 @@ namespace MelsaRia.IRDPrint.Tests
         public void DirectPrinter_DrawsEachIrdAtItsSize()
         {
             // The CUPS printer "PDF" (cups-pdf) writes each job as a PDF into ~/PDF; this job is the
-            // new one of six pages (three items).
+            // new one of four pages (three items two up: the last sheet's second slot is void).
             string spool = Path.Combine(Environment.GetEnvironmentVariable("HOME"), "PDF");
             DateTime start = DateTime.Now.AddSeconds(-1);
             x9IRD ird = Job(new x9IRD(X937Maker.Write(m_dir, false, 3)), "unused");
             ird.PrinterName = "PDF";
+            ird.nUp = 2;
 
             Assert.True(x9Device.DirectPrinter("PDF").Print(ird).Success);
 
@@ -133,7 +134,7 @@ namespace MelsaRia.IRDPrint.Tests
                     try
                     {
                         PdfDocument d = File.GetLastWriteTime(f) >= start ? PdfReader.Open(f, PdfDocumentOpenMode.Import) : null;
-                        pdf = d != null && d.PageCount == 6 ? d : pdf;
+                        pdf = d != null && d.PageCount == 4 ? d : pdf;
                     }
                     catch (Exception)
                     {

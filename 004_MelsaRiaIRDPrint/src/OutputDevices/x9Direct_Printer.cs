@@ -292,9 +292,15 @@ namespace MelsaRia.IRDPrint.OutputDevices
 
         // Draws the image at its own size in the page's hundredths of an inch (a 2550-pixel IRD at
         // 300 dpi is 850 wide), as DrawImage(image, point) does on Windows; libgdiplus ignores the
-        // image's resolution there and draws one hundredth of an inch a pixel.
+        // image's resolution there and draws one hundredth of an inch a pixel. The void IRDs that
+        // x9Device makes, sized in hundredths, read back with no resolution: they are drawn so.
         private static void DrawAtSize(System.Drawing.Graphics g, System.Drawing.Image image, System.Drawing.PointF loc)
         {
+            if (image.HorizontalResolution <= 0 || image.VerticalResolution <= 0)
+            {
+                g.DrawImage(image, loc);
+                return;
+            }
             g.DrawImage(image, loc.X, loc.Y, image.Width * 100f / image.HorizontalResolution, image.Height * 100f / image.VerticalResolution);
         }
 
