@@ -296,7 +296,10 @@ namespace X9SQL.Tests
             var info = new NotificationLetterInfo { ReturnItemID = 7001, ReturnRef = 7001, ItemCategoryID = 1, LetterType = ELetterType.RedepositLetter };
             Assert.Equal(ELetterStatus.Prepared, Call(new X9Letters(Conn), "LetterToPdf", info, "", new ExportOptions(_o), "hold7001", LetterData("7001")));
             using (var pdf = PdfDocument.Open(Path.Combine(_dir, "redeposit", "hold7001.PDF")))
+            {
                 Assert.Contains("PAT MEMBER", string.Concat(pdf.GetPages().Select(p => p.Text)));
+                Assert.Contains("available on the fifth business day.", string.Concat(pdf.GetPages().Select(p => p.Text)));
+            }
         }
 
         [Fact]
