@@ -157,7 +157,8 @@ namespace Ax9Lib
             foreach (var r in f.Records.Where(r => r.TypeNo == j.Record))
                 if (r.Set(j.Field, j.Data)) n++;
             j.OutCount = n;
-            return n > 0 ? X9Result.Success : X9Result.eX9FileRecordsNotFound;
+            // A file without the record has nothing to change: done, none changed.
+            return n > 0 || !f.Records.Any(r => r.TypeNo == j.Record) ? X9Result.Success : X9Result.eX9FileRecordsNotFound;
         }
 
         public static long LoadToc(string file, out int count)

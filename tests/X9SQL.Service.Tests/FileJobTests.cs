@@ -27,6 +27,8 @@ namespace X9SQL.Service.Tests
                 File.Copy(source, dropped);
                 Assert.True(Service.WaitFor(() => !File.Exists(dropped)));
                 Assert.True(Service.WaitFor(() => Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _taskqueue_fileload")) > queued));
+                // this mode does not route: the check list's routing step does not wait
+                Assert.Equal((int)ECheckListStatus.DoNotRun, Service.Scalar("SELECT RoutingPass FROM _FileCheckList WHERE ReceivedFileName = @p0", Path.GetFileName(dropped)));
             }
             finally
             {
@@ -57,7 +59,8 @@ namespace X9SQL.Service.Tests
             return LoadFile(file);
         }
 
-        internal static X9File LoadFile(string file)
+        /// <summary>The load behind the check, then the account numbers' removal the worker runs after a load.</summary>
+        internal static X9File LoadFile(string file, long fileRef = 0)
         {
             // A creation time of its own (record 01, bytes 35-38), so the duplicate-file check sees a new file.
             byte[] bytes = File.ReadAllBytes(file);
@@ -67,7 +70,7 @@ namespace X9SQL.Service.Tests
             var o = ServiceSettings.m_LoadOptions;
             o.SourceFileName = file;
             o.ChannelID = 1;
-            o.FileRef = 0;
+            o.FileRef = fileRef;
             o.ReturnDepositMode = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards;
             var icl = new X9File(new ConnectionInfo(X9Settings.ConnectionString))
             {
@@ -77,6 +80,7 @@ namespace X9SQL.Service.Tests
             };
             Assert.True((bool)Service.Call(icl, "ProcessChannelInFileName", o));
             Assert.Equal(ResultCode.Success, Service.Call(icl, "LoadFileToDB", o));
+            Assert.True(MelsaRia.X9SQL.Import.X9Loader.RemoveAccountNums(o, file));
             return icl;
         }
 

@@ -12,7 +12,8 @@ namespace X9SQL.Service.Tests
         /// <summary>
         /// S8: the routing worker routes a loaded return whose account was entered by hand, looking the account up in the
         /// core-banking SOA (the stand-in): the member's accounts and access number are stored with the item, which has no
-        /// clearing history and so goes to the unmatched queue.
+        /// clearing history and so goes to the unmatched queue. A later pass, with nothing left to route, completes the
+        /// file's routing step on its check list.
         /// </summary>
         [Fact]
         public void RoutingWorkerRoutesAReturnWithTheSoa()
@@ -20,7 +21,10 @@ namespace X9SQL.Service.Tests
             Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
             string seq = DateTime.Now.ToString("yyMMddHHmmssfff");
             string file = X9SQL.Tests.X9FileGen.WriteFile(Service.Folder("s8"), "s8_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 8), true, (seq, 4200)));
-            Assert.Equal(ResultCode.Success, FileJobTests.LoadFile(file).LastOperationResult);
+            long fileRef = long.Parse(seq);
+            new MelsaRia.X9SQL.Query.X9Query(X9Settings.ConnectionString).UpdateFileCheckList(new MelsaRia.X9SQL.Query.FileCheckList
+                { FileRef = fileRef, ReceivedFileName = Path.GetFileName(file), DatabaseLoad = ECheckListStatus.Success, RoutingPass = ECheckListStatus.WaitingToRun });
+            Assert.Equal(ResultCode.Success, FileJobTests.LoadFile(file, fileRef).LastOperationResult);
             long id = Convert.ToInt64(Service.Scalar("SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0", seq));
             X9Update.UpdateItem(new ConnectionInfo(X9Settings.ConnectionString), new ItemUpdateInfo
             {
@@ -38,10 +42,12 @@ namespace X9SQL.Service.Tests
             object system = config.GetValue(null);
             try
             {
-                Service.Call(Service.Create("RoutingWorker"), "DoWork");
+                object worker = Service.Create("RoutingWorker");
+                Service.Call(worker, "DoWork");
                 Assert.Equal(3L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _ItemMemberAccount WHERE ReturnItemID = @p0", id)));
                 Assert.Equal("700100", Service.Scalar("SELECT AccessNumber FROM _ItemAccount WHERE ReturnItemID = @p0", id));
                 Assert.Equal(X9Settings.RoutingRules.UnmatchedItemCategoryID, Convert.ToInt32(Service.Scalar("SELECT ItemCategoryID FROM _X937_31_ReturnItem WHERE ReturnItemID = @p0", id)));
+                Assert.True(Service.WaitFor(() => Service.Call(worker, "DoWork") is bool && (int)Service.Scalar("SELECT RoutingPass FROM _FileCheckList WHERE FileRef = @p0", fileRef) == (int)ECheckListStatus.Success));
             }
             finally
             {

@@ -160,7 +160,7 @@ namespace MelsaRia.X9SQL.Query
         }
 
         /// <summary>
-        /// Files whose routing step is recorded as failed are the ones treated as still routing.
+        /// Files whose routing step is still waiting to run.
         /// </summary>
         public List<FileCheckList> GetFilesStillRouting()
         {
@@ -170,7 +170,7 @@ namespace MelsaRia.X9SQL.Query
             sb.Append("\n");
             sb.Append(GetFromClause(parms));
             sb.Append("\n");
-            sb.AppendFormat("WHERE FCL.RoutingPass = {0}", (int) ECheckListStatus.Fail);
+            sb.AppendFormat("WHERE FCL.RoutingPass = {0}", (int) ECheckListStatus.WaitingToRun);
             // Reuses the query name of the unfiltered list.
             return ExecuteQuery(sb.ToString(), "FileCheckListAll");
         }

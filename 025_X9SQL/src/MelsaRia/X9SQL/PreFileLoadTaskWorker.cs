@@ -346,7 +346,7 @@ namespace MelsaRia.X9SQL
 				// WaitingToRun; each step then records its own outcome.
 				checkList.ConvertTo187 = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
 				checkList.DatabaseLoad = ECheckListStatus.WaitingToRun;
-				checkList.RoutingPass = ECheckListStatus.WaitingToRun;
+				checkList.RoutingPass = X9Settings.BusinessQueuesAndRouting ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
 				checkList.EndorsePass = ECheckListStatus.DoNotRun;
 				checkList.MicrIqaPass = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
 				checkList.TiffPass = channel.ConvertTo187 ? ECheckListStatus.WaitingToRun : ECheckListStatus.DoNotRun;
