@@ -683,15 +683,15 @@ BEGIN
    WHERE r.returnitemid = $2;
   SELECT count(*)::int INTO rows_affected FROM _itemhistory h WHERE h.returnitemid = $2;
 END $$;
--- The stored clearing history of a return, newest first; with @Include68 also the first biller trace (68) of each
--- row's matched item, the columns DbBillerTrace.Read reads (its ReturnItemID is the row's).
+-- The stored clearing history of a return, newest first, a missing match as -1 (X9Query's "none"); with @Include68 also
+-- the first biller trace (68) of each row's matched item, the columns DbBillerTrace.Read reads (its ReturnItemID is the row's).
 CREATE FUNCTION _itemhistory_select(returnitemid bigint DEFAULT NULL, include68 boolean DEFAULT NULL)
  RETURNS TABLE (returnitemid bigint, matchitemid bigint, matchreturnitemid bigint, sequencenum varchar, recordeddatetime timestamp,
   itemamount numeric(19,4), itemchannelid int, bofddepaccountnum varchar, bofdbusinessdate timestamp, bofdaddendcount int,
   returnref bigint, billertraceid bigint, itemid bigint, fileid bigint, bundleid bigint, clid bigint, userdata varchar,
   owneridentifier varchar, earlywarningcode1 varchar, earlywarningcode2 varchar, earlywarningcode3 varchar, membertier varchar,
   memberscore varchar) LANGUAGE sql STABLE AS $$
-  SELECT h.returnitemid, h.matchitemid, h.matchreturnitemid, h.sequencenum, h.recordeddatetime, h.itemamount, h.itemchannelid,
+  SELECT h.returnitemid, coalesce(h.matchitemid, -1), coalesce(h.matchreturnitemid, -1), h.sequencenum, h.recordeddatetime, h.itemamount, h.itemchannelid,
          h.matchaccountnum, h.bofdbusinessdate, h.bofdaddendcount, h.matchreturnref, b.billertraceid, b.itemid, b.fileid,
          b.bundleid, b.clid, b.userdata, b.owneridentifier, b.earlywarningcode1, b.earlywarningcode2, b.earlywarningcode3,
          b.membertier, b.memberscore

@@ -645,7 +645,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
     }
 
     /// <summary>
-    /// Keys are lowercase display names with spaces; an empty string maps to Custom.
+    /// Keys are lowercase display names with spaces, and "alltodate"; an empty string maps to Custom.
     /// </summary>
     private DateRange DateRangeFromString(string DRValue)
     {
@@ -655,6 +655,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
             case "all":
                 return DateRange.All;
             case "all to date":
+            case "alltodate": // the list's value, which Reset selects
                 return DateRange.AllToDate;
             case "today":
                 return DateRange.Today;

@@ -94,6 +94,7 @@ namespace X9Web.Tests
             // routing mode reads the history with its biller-trace (68) columns: the grid shows the deposit's row
             var grid = System.Text.RegularExpressions.Regex.Match(w.Html, "<table[^>]*grdClearingHistory.*?</table>", System.Text.RegularExpressions.RegexOptions.Singleline).Value;
             Assert.Contains("<td>9501</td>", grid);
+            Assert.Contains("<td>Deposit</td>", grid); // the forward item's row, which has no return match
         }
 
         [Fact]
