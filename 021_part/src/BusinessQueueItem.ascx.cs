@@ -1403,15 +1403,15 @@ public class ucBusinessQueueItem : UserControl
 
             #endregion
 
-            // PointOfPostingNotOpened counts as success. It only adds a message to the screen.
+            // SuccessButReportMessage counts as success. It only adds a message to the screen.
             if (finalResult.ReturnCode != ClrReturnCode.Success
-                && finalResult.ReturnCode != ClrReturnCode.AccountSystemIsDown)
+                && finalResult.ReturnCode != ClrReturnCode.SuccessButReportMessage)
             {
                 ShowError("Error performing action: " + finalResult.Message);
                 return;
             }
 
-            if (finalResult.ReturnCode == ClrReturnCode.AccountSystemIsDown)
+            if (finalResult.ReturnCode == ClrReturnCode.SuccessButReportMessage)
             {
                 if (string.IsNullOrWhiteSpace(finalResult.Message))
                     ShowError("Successfully performed action.");

@@ -164,6 +164,37 @@ namespace X9Web.Tests
             var actions = Regex.Match(w.Html, "<select[^>]*ddlActions[^>]*>(.*?)</select>", RegexOptions.Singleline).Groups[1].Value;
             Assert.Single(Regex.Matches(actions, ">Close</option>"));
             Assert.Contains(other, actions);
+            Assert.DoesNotMatch(">(Reassign|Return)</option>", actions); // no target queue, no MarkedForReturn sub-queue: they can't run
+        }
+
+        [Fact]
+        public void PlainCloseClosesTheItemWithItsUnitsCloseStatus()
+        {
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11, ItemCategoryID = 2 WHERE ReturnItemID = 9202; DELETE FROM _ItemAccount WHERE ReturnItemID = 9202");
+            try
+            {
+                ItemAccountsTests.WithSoaStandIn(() =>
+                {
+                    var w = ReturnsSite.Admin();
+                    w.Open(Item);
+                    w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("ddlActions"), "Close" }, { w.Name("btnSubmitAction"), "Submit" } });
+                });
+                Assert.Equal(10, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_31_ReturnItem WHERE ReturnItemID = 9202")));
+                Assert.Equal((int)MelsaRia.X9SQL.ECloseStatus.Close, Convert.ToInt32(WebSite.Scalar("SELECT CloseStatus FROM _ItemEx WHERE ReturnItemID = 9202")));
+            }
+            finally
+            {
+                WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11 WHERE ReturnItemID = 9202; UPDATE _ItemEx SET CloseStatus = 0 WHERE ReturnItemID = 9202");
+            }
+        }
+
+        [Fact]
+        public void SaveShowsTheServicesMessageAsSuccess()
+        {
+            var w = ReturnsSite.Admin();
+            w.Open(Item);
+            w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("btnSave"), "Save" } });
+            Assert.Contains("Success. Saved item", w.Text);
         }
 
         private static WebSite ShowPanel(string panel)

@@ -11,6 +11,7 @@ using System;
 using System.Collections.Generic;
 using System.Drawing.Imaging;
 using System.IO;
+using System.Linq;
 using System.ServiceModel;
 using System.Text;
 using X9SQL.Service;
@@ -559,9 +560,9 @@ namespace X9SQL.WcfService
                                 iuiExTo.ManuallyProcessed = true;
                                 if (notAccountSelected || altClosingStatus || detail.NumAccounts == 0 || isSplitClosing)
                                 {
-                                    // old behavior, but taking into account that the user may choose a close status
+                                    // old behavior, but taking into account that the user may choose a close status (a plain Close: the business unit's first)
                                     iuiTo.ItemStatus = EItemStatus.Completed;
-                                    iuiExTo.CloseStatus = (ECloseStatus)CloseStatusID.Value;
+                                    iuiExTo.CloseStatus = (ECloseStatus)(CloseStatusID ?? buTo.CloseStatuses.First().id).Value;
                                     item.Update(iuiTo, iuiExTo);
                                     ret.ReturnCode = ClrReturnCode.Success;
                                     ret.Message = "Closed item " + iuiExTo.CloseStatus.ToString();
