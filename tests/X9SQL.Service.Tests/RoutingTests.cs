@@ -55,5 +55,39 @@ namespace X9SQL.Service.Tests
                 config.SetValue(null, system);
             }
         }
+
+        /// <summary>
+        /// S9: the routing worker routes two returns that the load matched to one forward item (its deposit account in
+        /// record 26): they leave the Matched Only category's load status for a sub-queue of the business unit that
+        /// serves that queue (the shipped settings had none: "Business unit is not found", stuck in Research).
+        /// </summary>
+        [Fact]
+        public void RoutingWorkerRoutesMatchedReturnsInTheirQueue()
+        {
+            Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s9");
+            var forward = X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 8), false, (seq, 4300));
+            forward[forward.FindIndex(r => r.Type == MelsaRia.X9SQL.ICL.X937RecordType.X937Record26)] = X9SQL.Tests.X9FileGen.Rec("26", "@AddendRecordNum", "1",
+                "@BOFDRoutingNum", X9SQL.Tests.X9FileGen.Rt9, "@BOFDBusinessDt", X9SQL.Tests.X9FileGen.Day, "@BOFDSeqNum", seq, "@BOFDDepAccntNum", "1234567890");
+            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9f_" + seq + ".icl", forward));
+            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9r_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 7) + "1", true, (seq, 4300), (seq, 4300))));
+            X9ServerGlobals.AccountingServiceConfig = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SOA_Dll_Blast_Config.config");
+            X9Settings.EnableSOA = true;
+            FieldInfo config = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
+            object system = config.GetValue(null);
+            try
+            {
+                Service.Call(Service.Create("RoutingWorker"), "DoWork");
+            }
+            finally
+            {
+                X9Settings.EnableSOA = false;
+                config.SetValue(null, system);
+            }
+            BusinessUnit unit = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.MatchedOnlyItemCategoryID);
+            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND MatchType = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
+                seq, (int)EMatchType.MatchedWithFullMicr, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions)));
+            Assert.True(unit != null && unit.SubQueues.Contains((int)EItemStatus.Exceptions));
+        }
     }
 }
