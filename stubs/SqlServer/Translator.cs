@@ -336,7 +336,8 @@ namespace SqlServerStandIn
         static bool SetOp(Tok x) => x.Is("UNION") || x.Is("EXCEPT") || x.Is("INTERSECT");
 
         // SELECT a.x AS y ... UNION SELECT ... ORDER BY a.x: SQL Server finds a.x among the first select's
-        // columns; PostgreSQL sorts a union by its output names, so a.x becomes y (or x).
+        // columns; PostgreSQL sorts a union by its output names, so a.x becomes y (or x). So does an
+        // ORDER BY item that is one of the first select's expressions (f(a.x) AS y).
         static void UnionOrderBy(List<Tok> t)
         {
             int u = FindTop(t, 0, t.Count, SetOp), sel = FindTop(t, 0, t.Count, x => x.Is("SELECT"));
@@ -350,15 +351,25 @@ namespace SqlServerStandIn
                 int n = e - s;
                 if (n == 5 && t[e - 2].Is("AS") && t[s + 1].IsOp(".")) names.TryAdd(t[s].Text + "." + t[s + 2].Text, t[e - 1].Text);
                 else if (n == 3 && t[s + 1].IsOp(".")) names.TryAdd(t[s].Text + "." + t[s + 2].Text, t[s + 2].Text);
+                else if (n > 3 && t[e - 2].Is("AS")) names.TryAdd(Text(t, s, n - 2), t[e - 1].Text);
                 s = e + 1;
             }
             for (int i = ord + 2; i + 2 < t.Count; i++)
-                if (t[i].IsName && t[i + 1].IsOp(".") && t[i + 2].IsName && (t[i - 1].IsOp(",") || t[i - 1].Is("BY")))
+            {
+                int e = FindTop(t, i, t.Count, x => x.IsOp(",") || x.Is("ASC") || x.Is("DESC")); if (e < 0) e = t.Count;
+                if ((t[i - 1].IsOp(",") || t[i - 1].Is("BY")) && e - i > 3 && names.TryGetValue(Text(t, i, e - i), out var y))
+                {
+                    t.RemoveRange(i, e - i); t.Insert(i, new Tok(K.Quoted, y));
+                }
+                else if (t[i].IsName && t[i + 1].IsOp(".") && t[i + 2].IsName && (t[i - 1].IsOp(",") || t[i - 1].Is("BY")))
                 {
                     var col = names.TryGetValue(t[i].Text + "." + t[i + 2].Text, out var a) ? a : t[i + 2].Text;
                     t.RemoveRange(i, 3); t.Insert(i, new Tok(K.Quoted, col));
                 }
+            }
         }
+
+        static string Text(List<Tok> t, int from, int n) => string.Join(" ", t.GetRange(from, n).Select(k => k.Text));
 
         static readonly HashSet<string> Keywords = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
         { "NULL", "CASE", "WHEN", "THEN", "ELSE", "END", "AND", "OR", "NOT", "IS", "IN", "AS", "LIKE", "BETWEEN" };

@@ -50,6 +50,36 @@ namespace X9SQL.Service.Tests
             Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_25_Item i JOIN _X937_20_Bundle b ON b.BundleID = i.BundleID JOIN _X937_10_CashLetter c ON c.CLID = b.CLID WHERE c.FileID = @p0", icl.FileID)));
         }
 
+        /// <summary>
+        /// S3 in routing mode: after the load the worker writes the duplicate report (ExportItemDuplicates); an item
+        /// loaded again lists its original. The files are deleted and the X9 Returns mode put back after.
+        /// </summary>
+        [Fact]
+        public void DuplicateReportIsWrittenAfterALoadInRoutingMode()
+        {
+            Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s3dup");
+            var o = ServiceSettings.m_LoadOptions;
+            bool items = o.CheckForDuplicateItems, micr = o.CheckForDuplicateMicr;
+            o.CheckForDuplicateItems = o.CheckForDuplicateMicr = true;
+            var ids = new System.Collections.Generic.List<long>();
+            try
+            {
+                foreach (string cl in new[] { "A", "B" })
+                    ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, cl + seq + ".icl", X9SQL.Tests.X9FileGen.File(cl + seq.Substring(seq.Length - 7), false, (seq, 4200)))).FileID);
+                string report = Path.Combine(folder, "B" + seq + "_DUP_.xml");
+                new MelsaRia.X9SQL.Export.X9Export(X9Settings.ConnectionString).ExportItemDuplicates(report, ids[1]);
+                Assert.Contains("<OriginalItem", File.ReadAllText(report));
+            }
+            finally
+            {
+                o.CheckForDuplicateItems = items;
+                o.CheckForDuplicateMicr = micr;
+                ids.ForEach(id => MelsaRia.X9SQL.Maintain.X9Maintain.DeleteFile(new ConnectionInfo(X9Settings.ConnectionString), id, true));
+                Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            }
+        }
+
         /// <summary>S3's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
         internal static X9File Load(string name)
         {
