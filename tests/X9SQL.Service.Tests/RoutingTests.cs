@@ -53,6 +53,7 @@ namespace X9SQL.Service.Tests
             {
                 X9Settings.EnableSOA = false;
                 config.SetValue(null, system);
+                Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
             }
         }
 
@@ -78,16 +79,17 @@ namespace X9SQL.Service.Tests
             try
             {
                 Service.Call(Service.Create("RoutingWorker"), "DoWork");
+                BusinessUnit unit = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.MatchedOnlyItemCategoryID);
+                Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND MatchType = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
+                    seq, (int)EMatchType.MatchedWithFullMicr, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions)));
+                Assert.True(unit != null && unit.SubQueues.Contains((int)EItemStatus.Exceptions));
             }
             finally
             {
                 X9Settings.EnableSOA = false;
                 config.SetValue(null, system);
+                Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
             }
-            BusinessUnit unit = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.MatchedOnlyItemCategoryID);
-            Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND MatchType = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
-                seq, (int)EMatchType.MatchedWithFullMicr, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions)));
-            Assert.True(unit != null && unit.SubQueues.Contains((int)EItemStatus.Exceptions));
         }
     }
 }
