@@ -80,6 +80,25 @@ namespace MelsaRia.IRDPrint.Tests
             }
         }
 
+        [Fact]
+        public void IrdsToPdf_VoidSlotShowsTheWholeVoidImage()
+        {
+            // One item two up: the second slot is the void IRD, 8.5 inches (612 points) wide, whose
+            // 5.75-inch void image starts 2.5 inches in, so its frame ends at pixel 825 of 850.
+            x9IRD ird = Job(new x9IRD(X937Maker.Write(m_dir, false, 1)), "void.pdf");
+            ird.nUp = 2;
+
+            Assert.True(new x9PDF_File().Print(ird).Success);
+
+            using (PdfDocument pdf = PdfReader.Open(ird.OutputToFileDestination, PdfDocumentOpenMode.Import))
+            {
+                PdfPage front = pdf.Pages[0];
+                Assert.Matches(@"612\.00\d* 0 0 263\.52\d* 0 [\d.]+ cm /I1 Do", string.Concat(Enumerable.Range(0, front.Contents.Elements.Count).Select(i => Encoding.ASCII.GetString(front.Contents.Elements.GetDictionary(i).Stream.UnfilteredValue))));
+                byte[] rgb = ((PdfDictionary)((PdfReference)front.Resources.Elements.GetDictionary("/XObject").Elements["/I1"]).Value).Stream.UnfilteredValue;
+                Assert.InRange(Enumerable.Range(0, rgb.Length / 3).Where(i => rgb[3 * i] < 128).Max(i => i % 850), 820, 830);
+            }
+        }
+
         private class Lines : TraceListener
         {
             public readonly StringBuilder Text = new StringBuilder();

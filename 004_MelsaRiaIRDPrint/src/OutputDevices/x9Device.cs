@@ -384,7 +384,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                                 PointF micrPoint = new PointF(250f, 25f);
                                 // voidImg is disposed in finally, so it must be fully drawn before
                                 // leaving this block.
-                                g.DrawImage(voidImg, micrPoint);
+                                x9Direct_Printer.DrawAtSize(g, voidImg, micrPoint);
 
 
                                 float posX = x9Device.XMicrPosInchesX100(43);   // Where to start positioning micr characters

@@ -294,7 +294,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
         // 300 dpi is 850 wide), as DrawImage(image, point) does on Windows; libgdiplus ignores the
         // image's resolution there and draws one hundredth of an inch a pixel. The void IRDs that
         // x9Device makes, sized in hundredths, read back with no resolution: they are drawn so.
-        private static void DrawAtSize(System.Drawing.Graphics g, System.Drawing.Image image, System.Drawing.PointF loc)
+        internal static void DrawAtSize(System.Drawing.Graphics g, System.Drawing.Image image, System.Drawing.PointF loc)
         {
             if (image.HorizontalResolution <= 0 || image.VerticalResolution <= 0)
             {

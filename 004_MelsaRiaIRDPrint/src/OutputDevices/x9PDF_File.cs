@@ -311,7 +311,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
         }
 
         // PDFsharp's netstandard build reads no TIFF: the image is handed to it as BMP, with the
-        // image's own resolution put in its header (pixels per metre; libgdiplus writes 96 dpi).
+        // image's own resolution put in its header (pixels per metre; libgdiplus writes 96 dpi). The
+        // void IRDs x9Device makes, sized in hundredths of an inch, read back with none: 100 dpi.
         private static XImage FromFile(string path)
         {
             MemoryStream bmp = new MemoryStream();
@@ -319,8 +320,9 @@ namespace MelsaRia.IRDPrint.OutputDevices
             {
                 image.Save(bmp, System.Drawing.Imaging.ImageFormat.Bmp);
                 bmp.Position = 38;
-                bmp.Write(BitConverter.GetBytes((int)Math.Round(image.HorizontalResolution / 0.0254)), 0, 4);
-                bmp.Write(BitConverter.GetBytes((int)Math.Round(image.VerticalResolution / 0.0254)), 0, 4);
+                bool none = image.HorizontalResolution <= 0 || image.VerticalResolution <= 0;
+                bmp.Write(BitConverter.GetBytes((int)Math.Round((none ? 100 : image.HorizontalResolution) / 0.0254)), 0, 4);
+                bmp.Write(BitConverter.GetBytes((int)Math.Round((none ? 100 : image.VerticalResolution) / 0.0254)), 0, 4);
             }
             bmp.Position = 0;
             return XImage.FromStream(bmp);
