@@ -286,7 +286,7 @@ public class X9Wrapper
         if (itemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
         { status = EItemStatus.Completed; }
         else if (itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
-        { status = EItemStatus.MarkedForReturn; }
+        { status = X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemStatus.Redeposits : EItemStatus.Returned; }
 
         if (status != null)
         {
@@ -336,7 +336,7 @@ public class X9Wrapper
         }
         else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
         {
-            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)EItemStatus.MarkedForReturn).ToString()));       
+            criteria.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((Int32)(X9Settings.ReturnDeposits_Routing_InReturns_OutForwards ? EItemStatus.Redeposits : EItemStatus.Returned)).ToString()));       
         }
         else if (X9Settings.RoutingRules != null && itemCategoryId == X9Settings.RoutingRules.WaitingItemCategoryID)
         {

@@ -509,8 +509,9 @@ public class ucBusinessQueueItem : UserControl
                     #region Checks to see if Item was Moved
 
                     // A changed business queue makes the item read-only unless it now sits in the
-                    // Review or UnbalItem subqueue.
-                    if (itemCategoryID != null)
+                    // Review or UnbalItem subqueue. The redeposit queue lists its items by status in
+                    // their own categories, so there only the subqueue check below applies.
+                    if (itemCategoryID != null && itemCategoryID != X9Settings.RoutingRules.RedepositOrReturnItemCategoryID)
                     {
                         if (details.ItemCategoryID != itemCategoryID)
                         {

@@ -189,6 +189,37 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void RedepositedItemIsListedInTheRedepositQueueAndCloses()
+        {
+            const string research = "AMP/X9BusinessQueueItem.aspx?itemId=-1&returnItemId=9201&creditItemId=-1&CLID=9201&itemCategoryId=6&subQueueId=12";
+            const string queue = "AMP/X9BusinessQueue.aspx?BrowseLevel=BrowseBundles&CLID=9201&CashLetterName=CL9201&ItemCategoryId=5";
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 12, ItemCategoryID = 6 WHERE ReturnItemID = 9201; DELETE FROM _ItemAccount WHERE ReturnItemID = 9201");
+            WebSite.Exec("INSERT INTO _ItemAccount (ReturnItemID, AccountNum, AccountType, FullName, DebitAmount) VALUES (9201, '1234567890', 'DDA', 'JANE Q MEMBER', 240.50)");
+            try
+            {
+                ItemAccountsTests.WithSoaStandIn(() =>
+                {
+                    var w = ReturnsSite.Admin();
+                    w.Open(research); // the Research unit offers Redeposit
+                    w.PostBack(research, null, new Dictionary<string, string> { { w.Name("ddlActions"), "Redeposit" }, { w.Name("btnSubmitAction"), "Submit" } });
+                    Assert.Equal((int)MelsaRia.X9SQL.EItemStatus.Redeposits, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_31_ReturnItem WHERE ReturnItemID = 9201")));
+                    WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9201");
+                    w.Open(queue);
+                    Assert.Contains("240.50", Regex.Match(w.Html, "<table[^>]*grdBusinessQueue.*?</table>", RegexOptions.Singleline).Value);
+                    w.PostBack(queue, w.PostBackTarget("grdBusinessQueue", "Select$0"), null, "Select$0");
+                    var item = w.Location;
+                    w.Open(item); // opened from the Redeposit queue, the item (still in Research) is not read-only
+                    w.PostBack(item, null, new Dictionary<string, string> { { w.Name("ddlActions"), "Close" }, { w.Name("btnSubmitAction"), "Submit" } });
+                });
+                Assert.Equal(10, Convert.ToInt32(WebSite.Scalar("SELECT ItemStatus FROM _X937_31_ReturnItem WHERE ReturnItemID = 9201")));
+            }
+            finally
+            {
+                WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11, ItemCategoryID = 2 WHERE ReturnItemID = 9201; DELETE FROM _ItemAccount WHERE ReturnItemID = 9201; DELETE FROM _ItemAdjustment WHERE ReturnItemID = 9201; UPDATE _ItemEx SET CloseStatus = 0 WHERE ReturnItemID = 9201");
+            }
+        }
+
+        [Fact]
         public void SaveShowsTheServicesMessageAsSuccess()
         {
             var w = ReturnsSite.Admin();
