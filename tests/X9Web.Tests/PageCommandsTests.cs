@@ -156,6 +156,8 @@ namespace X9Web.Tests
         [Theory]
         [InlineData(9202, 2, 11, ">Research</option>")] // Unmatched: the unit's Close
         [InlineData(9201, 6, 12, ">Close - Closed</option>")] // Research, the review sub-queue: the code's own Close
+        [InlineData(9201, 2, 12, ">Close - Closed</option>")] // Unmatched unit, Research sub-queue: no Research
+        [InlineData(9201, 6, 13, ">Assign - ")] // Research unit, Hold sub-queue: no Hold
         public void ItemOffersCloseOnce(long returnItemId, int itemCategoryId, int subQueueId, string other)
         {
             WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0, ItemCategoryID = @p1 WHERE ReturnItemID = @p2", subQueueId, itemCategoryId, returnItemId);
@@ -165,6 +167,7 @@ namespace X9Web.Tests
             Assert.Single(Regex.Matches(actions, ">Close</option>"));
             Assert.Contains(other, actions);
             Assert.DoesNotMatch(">(Reassign|Return)</option>", actions); // no target queue, no MarkedForReturn sub-queue: they can't run
+            Assert.DoesNotContain($">{(MelsaRia.X9SQL.EItemStatus)subQueueId}</option>", actions); // the item is already there
         }
 
         [Fact]
