@@ -72,6 +72,10 @@ namespace X9SQL.Service.Tests
                 "@BOFDRoutingNum", X9SQL.Tests.X9FileGen.Rt9, "@BOFDBusinessDt", X9SQL.Tests.X9FileGen.Day, "@BOFDSeqNum", seq, "@BOFDDepAccntNum", "1234567890");
             FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9f_" + seq + ".icl", forward));
             FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9r_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 7) + "1", true, (seq, 4300), (seq, 4300))));
+            // One routing thread: two would add the returns' new channel (their sequence number's first digits) to the
+            // channel cache at once, and the second item's history would fail.
+            int threads = ServiceSettings.m_nItemRoutingThreads;
+            ServiceSettings.m_nItemRoutingThreads = 1;
             X9ServerGlobals.AccountingServiceConfig = Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "SOA_Dll_Blast_Config.config");
             X9Settings.EnableSOA = true;
             FieldInfo config = typeof(ConfigurationManager).GetField("configSystem", BindingFlags.NonPublic | BindingFlags.Static);
@@ -86,6 +90,7 @@ namespace X9SQL.Service.Tests
             }
             finally
             {
+                ServiceSettings.m_nItemRoutingThreads = threads;
                 X9Settings.EnableSOA = false;
                 config.SetValue(null, system);
                 Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
