@@ -658,7 +658,7 @@ CREATE FUNCTION _itemadjustment_retrymemberfailures(fileid bigint DEFAULT NULL, 
 
 -- ---------------------------------------------------------------- history, benchmark, biller trace
 -- Builds the stored clearing history of a return (kept until @Redo): the forward item it matched,
--- with its BOFD addendum (26), and every other return of that item with its first addendum A (32).
+-- with its BOFD addendum (26), and every return of that item, this one included, with its first addendum A (32).
 CREATE FUNCTION _itemhistory_update(bankrt varchar DEFAULT NULL, returnitemid bigint DEFAULT NULL, redo boolean DEFAULT NULL,
   OUT rows_affected int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
@@ -678,7 +678,7 @@ BEGIN
   SELECT $2, o.returnitemid, o.sequencenum, o.recordeddatetime, o.itemamt, o.itemchannelid, coalesce(o.matchaccountnum, a.bofddepaccountnum),
          to_timestamp(nullif(trim(a.bofdbusinessdate), ''), 'YYYYMMDD')::timestamp,
          (SELECT count(*)::int FROM _x937_32_returnaddenduma z WHERE z.returnitemid = o.returnitemid), o.returnref, $1
-    FROM _x937_31_returnitem r JOIN _x937_31_returnitem o ON o.matchitemid = r.matchitemid AND o.returnitemid <> r.returnitemid
+    FROM _x937_31_returnitem r JOIN _x937_31_returnitem o ON o.matchitemid = r.matchitemid
     LEFT JOIN LATERAL (SELECT * FROM _x937_32_returnaddenduma z WHERE z.returnitemid = o.returnitemid ORDER BY z.retaddendaid LIMIT 1) a ON true
    WHERE r.returnitemid = $2;
   SELECT count(*)::int INTO rows_affected FROM _itemhistory h WHERE h.returnitemid = $2;
