@@ -396,7 +396,7 @@ CREATE TABLE _accountletter (
   prepdatetime timestamp, printdatetime timestamp, prepfilename varchar(512), userid int);
 
 -- The clearing history of a return, stored by _ItemHistory_UPDATE: one row per earlier event of the
--- same check (the forward item it matched, MatchItemID; every other return of it, MatchReturnItemID).
+-- same check (the forward item it matched, MatchItemID; every return of it, this one included, MatchReturnItemID).
 CREATE TABLE _itemhistory (
   itemhistoryid bigserial PRIMARY KEY,
   returnitemid bigint NOT NULL REFERENCES _x937_31_returnitem (returnitemid) ON DELETE CASCADE,
