@@ -59,19 +59,53 @@ namespace X9SQL.Service.Tests
 
         /// <summary>
         /// S9: the routing worker routes two returns that the load matched to one forward item (its deposit account in
-        /// record 26): they leave the Matched Only category's load status for a sub-queue of the business unit that
-        /// serves that queue (the shipped settings had none: "Business unit is not found", stuck in Research).
+        /// record 26). Each one's clearing history holds the deposit and both returns: the first counts two returns (Second)
+        /// and leaves the Matched Only category's load status for a sub-queue of the business unit that serves that queue
+        /// (the shipped settings had none: "Business unit is not found", stuck in Research); the second is the newest row of
+        /// its own history with the other return, not a deposit, next: a return duplicate, whose clearing status the routing
+        /// leaves Unknown (Unmatched, Research).
         /// </summary>
         [Fact]
         public void RoutingWorkerRoutesMatchedReturnsInTheirQueue()
         {
+            RouteMatchedReturns("s9", 2, seq =>
+            {
+                BusinessUnit unit = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.MatchedOnlyItemCategoryID);
+                Assert.Equal(1L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND MatchType = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3 AND ReturnStatus = @p4",
+                    seq, (int)EMatchType.MatchedWithFullMicr, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions, (int)EReturnClearingStatus.Second)));
+                Assert.Equal(1L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND IsReturnDuplicate = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
+                    seq, true, X9Settings.RoutingRules.UnmatchedItemCategoryID, (int)EItemStatus.Research)));
+                Assert.True(unit != null && unit.SubQueues.Contains((int)EItemStatus.Exceptions));
+            });
+        }
+
+        /// <summary>
+        /// #40: a single return matched to a forward item is routed as a first return: its clearing history holds its own
+        /// row besides the deposit's, one return (First), so it is not sent to Unmatched / Research as an unknown history.
+        /// </summary>
+        [Fact]
+        public void RoutingWorkerRoutesASingleMatchedReturnAsFirst()
+        {
+            RouteMatchedReturns("s9one", 1, seq => Assert.Equal(1L, Convert.ToInt64(Service.Scalar(
+                "SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND ReturnStatus = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
+                seq, (int)EReturnClearingStatus.First, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions))));
+        }
+
+        /// <summary>
+        /// Loads a forward file of one item with its deposit account in record 26 and a return file returning it the given
+        /// number of times, runs the routing worker once and checks the returns (by their sequence number) in routing mode.
+        /// </summary>
+        private static void RouteMatchedReturns(string name, int returns, Action<string> check)
+        {
             Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
-            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s9");
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder(name);
             var forward = X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 8), false, (seq, 4300));
             forward[forward.FindIndex(r => r.Type == MelsaRia.X9SQL.ICL.X937RecordType.X937Record26)] = X9SQL.Tests.X9FileGen.Rec("26", "@AddendRecordNum", "1",
                 "@BOFDRoutingNum", X9SQL.Tests.X9FileGen.Rt9, "@BOFDBusinessDt", X9SQL.Tests.X9FileGen.Day, "@BOFDSeqNum", seq, "@BOFDDepAccntNum", "1234567890");
-            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9f_" + seq + ".icl", forward));
-            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "s9r_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 7) + "1", true, (seq, 4300), (seq, 4300))));
+            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, name + "f_" + seq + ".icl", forward));
+            var items = new (string, long)[returns];
+            for (int i = 0; i < returns; i++) items[i] = (seq, 4300);
+            FileJobTests.LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, name + "r_" + seq + ".icl", X9SQL.Tests.X9FileGen.File(seq.Substring(seq.Length - 7) + "1", true, items)));
             // One routing thread: two would add the returns' new channel (their sequence number's first digits) to the
             // channel cache at once, and the second item's history would fail.
             int threads = ServiceSettings.m_nItemRoutingThreads;
@@ -83,10 +117,7 @@ namespace X9SQL.Service.Tests
             try
             {
                 Service.Call(Service.Create("RoutingWorker"), "DoWork");
-                BusinessUnit unit = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.MatchedOnlyItemCategoryID);
-                Assert.Equal(2L, Convert.ToInt64(Service.Scalar("SELECT COUNT(*) FROM _X937_31_ReturnItem WHERE SequenceNum = @p0 AND MatchType = @p1 AND ItemCategoryID = @p2 AND ItemStatus = @p3",
-                    seq, (int)EMatchType.MatchedWithFullMicr, X9Settings.RoutingRules.MatchedOnlyItemCategoryID, (int)EItemStatus.Exceptions)));
-                Assert.True(unit != null && unit.SubQueues.Contains((int)EItemStatus.Exceptions));
+                check(seq);
             }
             finally
             {

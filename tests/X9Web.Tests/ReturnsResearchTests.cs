@@ -91,10 +91,11 @@ namespace X9Web.Tests
             w.Open(page);
             w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemClearingHistory$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
             Assert.Equal(WebSite.AppSetting("EndorsingBankRoutingNum"), WebSite.Scalar("SELECT BankRT FROM _ItemHistory WHERE ReturnItemID = 9202 AND MatchItemID = 9501"));
-            // routing mode reads the history with its biller-trace (68) columns: the grid shows the deposit's row
+            // routing mode reads the history with its biller-trace (68) columns: the grid shows the deposit's row and the return's own
             var grid = System.Text.RegularExpressions.Regex.Match(w.Html, "<table[^>]*grdClearingHistory.*?</table>", System.Text.RegularExpressions.RegexOptions.Singleline).Value;
             Assert.Contains("<td>9501</td>", grid);
             Assert.Contains("<td>Deposit</td>", grid); // the forward item's row, which has no return match
+            Assert.Contains("<td>Return*</td>", grid); // the viewed return's own row, marked as the one viewed
         }
 
         [Fact]
