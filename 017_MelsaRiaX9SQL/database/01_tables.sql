@@ -395,7 +395,7 @@ CREATE TABLE _accountletter (
   lettertype int, letterstatus int, submitdatetime timestamp NOT NULL DEFAULT now(),
   prepdatetime timestamp, printdatetime timestamp, prepfilename varchar(512), userid int);
 
--- The clearing history of a return, stored by _ItemHistory_UPDATE: one row per earlier event of the
+-- The clearing history of a return, stored by _ItemHistory_UPDATE: one row per event of the
 -- same check (the forward item it matched, MatchItemID; every return of it, this one included, MatchReturnItemID).
 CREATE TABLE _itemhistory (
   itemhistoryid bigserial PRIMARY KEY,
