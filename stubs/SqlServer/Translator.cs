@@ -241,13 +241,25 @@ namespace SqlServerStandIn
                 if (k.IsName && i + 1 < src.Count && src[i + 1].IsOp(".") && k.Text.Equals("dbo", StringComparison.OrdinalIgnoreCase)) { i++; continue; }
                 if (k.IsName && i + 2 < src.Count && src[i + 1].IsOp(".") && src[i + 2].IsOp(".")) { i += 2; continue; }
                 if (k.IsName && spellings != null) spellings.TryAdd(k.Text.ToLowerInvariant(), k.Text);
-                t.Add(k);
+                t.Add(k.Kind == K.Word && PgReserved.Contains(k.Text) && !Paging(src, i) ? new Tok(K.Quoted, k.Text) : k);
             }
             StatementRewrites(t);
             UnionOrderBy(t);
             ExpressionRewrites(t);
             return Emit(t, varRef);
         }
+
+        // Words PostgreSQL 15 reserves (pg_get_keywords() catcode R and T) that T-SQL does not reserve nor use itself
+        // (CAST, USING, ISNULL, BINARY): where the T-SQL names something with one (a derived table "Both") it goes quoted
+        static readonly HashSet<string> PgReserved = new HashSet<string>(StringComparer.OrdinalIgnoreCase)
+        { "ANALYSE", "ANALYZE", "ARRAY", "ASYMMETRIC", "BOTH", "CURRENT_CATALOG", "CURRENT_ROLE", "DEFERRABLE", "DO", "FALSE", "INITIALLY",
+          "LATERAL", "LEADING", "LIMIT", "LOCALTIME", "LOCALTIMESTAMP", "OFFSET", "ONLY", "PLACING", "RETURNING", "SYMMETRIC", "TRAILING",
+          "TRUE", "VARIADIC", "WINDOW", "COLLATION", "CONCURRENTLY", "CURRENT_SCHEMA", "FREEZE", "ILIKE", "NATURAL", "NOTNULL", "OVERLAPS",
+          "SIMILAR", "VERBOSE" };
+
+        // ORDER BY ... OFFSET n ROWS FETCH NEXT n ROWS ONLY: T-SQL's own OFFSET and ONLY, which PostgreSQL takes as they are
+        static bool Paging(List<Tok> t, int i) => t[i].Is("ONLY") ? i > 0 && (t[i - 1].Is("ROWS") || t[i - 1].Is("ROW"))
+            : t[i].Is("OFFSET") && i + 2 < t.Count && (t[i + 1].IsOp("(") ? Close(t, i + 1) + 1 : i + 2) is var r && r < t.Count && (t[r].Is("ROWS") || t[r].Is("ROW"));
 
         static void StatementRewrites(List<Tok> t)
         {
@@ -280,17 +292,17 @@ namespace SqlServerStandIn
             var fromClause = t.GetRange(from + 1, fromEnd - from - 1);
             string target = t[tgt].Text;
             // find the target among the FROM tables: "<table> [AS] <alias>" where alias or table matches
-            Tok table = null; string alias = null;
+            Tok table = null, alias = null;
             for (int i = 0; i < fromClause.Count; i++)
             {
                 if (!fromClause[i].IsName) continue;
                 if (i > 0 && fromClause[i - 1].IsOp(".")) continue;
                 int a = i + 1; if (a < fromClause.Count && fromClause[a].Is("AS")) a++;
-                string al = a < fromClause.Count && fromClause[a].IsName && !IsClauseWord(fromClause[a]) ? fromClause[a].Text : null;
+                Tok al = a < fromClause.Count && fromClause[a].IsName && !IsClauseWord(fromClause[a]) ? fromClause[a] : null;
                 bool prevOk = i == 0 || fromClause[i - 1].Is("JOIN") || fromClause[i - 1].IsOp(",") || fromClause[i - 1].Is("FROM");
                 if (!prevOk) continue;
-                if (string.Equals(fromClause[i].Text, target, StringComparison.OrdinalIgnoreCase) || string.Equals(al, target, StringComparison.OrdinalIgnoreCase))
-                { table = fromClause[i]; alias = al ?? fromClause[i].Text; break; }
+                if (string.Equals(fromClause[i].Text, target, StringComparison.OrdinalIgnoreCase) || string.Equals(al?.Text, target, StringComparison.OrdinalIgnoreCase))
+                { table = fromClause[i]; alias = al ?? fromClause[i]; break; }
             }
             if (table == null) return;
             // The FROM clause runs in a subquery, so unqualified names resolve among its tables alone
@@ -298,8 +310,7 @@ namespace SqlServerStandIn
             // UPDATE t AS tsql_target SET c = tsql_src.tsql_v1 FROM (SELECT alias.ctid AS tsql_ctid,
             // <expr> AS tsql_v1 FROM <from> WHERE c) AS tsql_src WHERE tsql_target.ctid = tsql_src.tsql_ctid.
             // Values that name no column stay in the SET, where they take the column's type.
-            var aliasRef = new Tok(table.Kind == K.Quoted && alias == table.Text ? K.Quoted : K.Word, alias);
-            var sub = new List<Tok> { W("SELECT"), aliasRef, O("."), W("ctid"), W("AS"), W("tsql_ctid") };
+            var sub = new List<Tok> { W("SELECT"), alias, O("."), W("ctid"), W("AS"), W("tsql_ctid") };
             var r = new List<Tok>();
             if (upd)
             {
