@@ -80,6 +80,41 @@ namespace X9SQL.Service.Tests
             }
         }
 
+        /// <summary>
+        /// S3 with the duplicate-item checks on, then the duplicates page's count (X9Wrapper.DuplicatesListCount) of the
+        /// second file, its cash letter and its bundle: the pairs the duplicate list shows, the item loaded again with its
+        /// original and with itself (MICR and image pairs, those found by both once).
+        /// </summary>
+        [Fact]
+        public void DuplicateCountIsThePairsListedAfterALoad()
+        {
+            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s3dupcount");
+            var o = ServiceSettings.m_LoadOptions;
+            bool items = o.CheckForDuplicateItems, micr = o.CheckForDuplicateMicr;
+            o.CheckForDuplicateItems = o.CheckForDuplicateMicr = true;
+            var ids = new System.Collections.Generic.List<long>();
+            try
+            {
+                ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "A" + seq + ".icl", X9SQL.Tests.X9FileGen.File("A" + seq.Substring(8), false, (seq, 4200)))).FileID);
+                ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "B" + seq + ".icl", X9SQL.Tests.X9FileGen.File("B" + seq.Substring(8), false, (seq, 4200), ("9" + seq.Substring(1), 4300)))).FileID);
+                long clid = Convert.ToInt64(Service.Scalar("SELECT CLID FROM _X937_10_CashLetter WHERE FileID = @p0", ids[1]));
+                long bundle = Convert.ToInt64(Service.Scalar("SELECT BundleID FROM _X937_20_Bundle WHERE CLID = @p0", clid));
+                var q = new MelsaRia.X9SQL.Query.X9Query(X9Settings.ConnectionString);
+                foreach (var (by, id) in new[] { (EByID.FileID, ids[1]), (EByID.CLID, clid), (EByID.BundleID, bundle) })
+                {
+                    Assert.Equal(2, q.GetDuplicateItemDetail(new MelsaRia.X9SQL.Query.QueryOptions(), by, id, false, null).Count);
+                    Assert.Equal(2L, q.CountDuplicateItemDetail(new MelsaRia.X9SQL.Query.QueryOptions(), by, id, null));
+                }
+            }
+            finally
+            {
+                o.CheckForDuplicateItems = items;
+                o.CheckForDuplicateMicr = micr;
+                ids.ForEach(id => MelsaRia.X9SQL.Maintain.X9Maintain.DeleteFile(new ConnectionInfo(X9Settings.ConnectionString), id, true));
+            }
+        }
+
         /// <summary>S3's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
         internal static X9File Load(string name)
         {
