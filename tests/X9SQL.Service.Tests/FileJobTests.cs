@@ -83,7 +83,7 @@ namespace X9SQL.Service.Tests
         /// <summary>
         /// S3 with the duplicate-item checks on, then the duplicates page's count (X9Wrapper.DuplicatesListCount) of the
         /// second file, its cash letter and its bundle: the pairs the duplicate list shows, the item loaded again with its
-        /// original and with itself (MICR and image pairs, those found by both once).
+        /// original and with itself (the MICR pairs: the load flags no image duplicates).
         /// </summary>
         [Fact]
         public void DuplicateCountIsThePairsListedAfterALoad()
