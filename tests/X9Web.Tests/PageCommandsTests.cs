@@ -223,6 +223,20 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void DepositedItemOpens()
+        {
+            // Deposited: the status the redeposit file job (X9Redeposits) leaves on a redeposited return
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0 WHERE ReturnItemID = 9202", (int)MelsaRia.X9SQL.EItemStatus.Deposited);
+            try
+            {
+                var w = ReturnsSite.Admin();
+                w.Open(Item);
+                Assert.DoesNotContain("Error displaying item", w.Text);
+            }
+            finally { WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11 WHERE ReturnItemID = 9202"); }
+        }
+
+        [Fact]
         public void SaveShowsTheServicesMessageAsSuccess()
         {
             var w = ReturnsSite.Admin();
