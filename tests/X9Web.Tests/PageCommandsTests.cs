@@ -222,18 +222,30 @@ namespace X9Web.Tests
             }
         }
 
-        [Fact]
-        public void DepositedItemOpens()
+        /// <summary>
+        /// The item page opens a return in the Deposited status that the redeposit file job (X9Redeposits) leaves on it,
+        /// and in X9 Returns mode, where the information notes' panel is made bold.
+        /// </summary>
+        [Theory]
+        [InlineData(MelsaRia.X9SQL.EItemStatus.Deposited, MelsaRia.X9SQL.ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards)]
+        [InlineData(MelsaRia.X9SQL.EItemStatus.Unmatched, MelsaRia.X9SQL.ESystemMode.X9Returns_InForwards_OutReturns)]
+        public void ItemOpens(MelsaRia.X9SQL.EItemStatus status, MelsaRia.X9SQL.ESystemMode mode)
         {
-            // Deposited: the status the redeposit file job (X9Redeposits) leaves on a redeposited return
-            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0 WHERE ReturnItemID = 9202", (int)MelsaRia.X9SQL.EItemStatus.Deposited);
+            WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0 WHERE ReturnItemID = 9202", (int)status);
+            WebSite.Exec("UPDATE _DBVersion SET SystemMode = @p0", (int)mode);
             try
             {
+                ReturnsSite.Reload();
                 var w = ReturnsSite.Admin();
                 w.Open(Item);
                 Assert.DoesNotContain("Error displaying item", w.Text);
             }
-            finally { WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11 WHERE ReturnItemID = 9202"); }
+            finally
+            {
+                WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = 11 WHERE ReturnItemID = 9202");
+                WebSite.Exec("UPDATE _DBVersion SET SystemMode = @p0", (int)MelsaRia.X9SQL.ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
+                ReturnsSite.Reload();
+            }
         }
 
         [Fact]

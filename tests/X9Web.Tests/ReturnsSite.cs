@@ -50,7 +50,7 @@ namespace X9Web.Tests
         }
 
         /// <summary>The admin settings page's Reload Configuration: the service, then the site, reload from the database.</summary>
-        private static void Reload()
+        internal static void Reload()
         {
             var w = Admin();
             w.Open("TalteVia/X9Settings.aspx");

@@ -1,5 +1,6 @@
 <%@ Control Language="C#" Inherits="ucItemInformationNotes" %>
 <%@ Register TagPrefix="uc" TagName="ucAjaxCollapsiblePanel" Src="~/UserControls/ucAjaxCollapsiblePanel.ascx" %>
+<asp:Panel ID="panelInfoNotesText" runat="server">
 <uc:ucAjaxCollapsiblePanel ID="ucAjaxCollapsiblePanel" runat="server" OnLoadContent="ucAjaxCollapsiblePanel_OnLoadContent">
 <HeaderTemplate>Information Notes</HeaderTemplate>
 <ContentTemplate>
@@ -14,6 +15,6 @@
 <asp:CustomValidator ID="cvInformationNote" runat="server" ControlToValidate="txtInformationNote" ValidationGroup="InformationNote" OnServerValidate="SqlSafeField_OnServerValidate" ErrorMessage="The note holds text that is not allowed" Display="Dynamic" />
 <asp:Button ID="btnAddInformationNote" runat="server" OnClick="btnAddInformationNote_OnClick" Text="Add Note" ValidationGroup="InformationNote" />
 <asp:Button ID="btnCancelAddInformationNote" runat="server" OnClick="btnCancelAddInformationNote_OnClick" Text="Cancel" CausesValidation="false" />
-<asp:Panel ID="panelInfoNotesText" runat="server"></asp:Panel>
 </ContentTemplate>
 </uc:ucAjaxCollapsiblePanel>
+</asp:Panel>
