@@ -57,27 +57,14 @@ namespace X9SQL.Service.Tests
         [Fact]
         public void DuplicateReportIsWrittenAfterALoadInRoutingMode()
         {
-            Service.Setup(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards);
-            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s3dup");
-            var o = ServiceSettings.m_LoadOptions;
-            bool items = o.CheckForDuplicateItems, micr = o.CheckForDuplicateMicr;
-            o.CheckForDuplicateItems = o.CheckForDuplicateMicr = true;
-            var ids = new System.Collections.Generic.List<long>();
-            try
+            WithDuplicateChecks(ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards, "s3dup", (seq, folder, ids) =>
             {
                 foreach (string cl in new[] { "A", "B" })
                     ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, cl + seq + ".icl", X9SQL.Tests.X9FileGen.File(cl + seq.Substring(seq.Length - 7), false, (seq, 4200)))).FileID);
                 string report = Path.Combine(folder, "B" + seq + "_DUP_.xml");
                 new MelsaRia.X9SQL.Export.X9Export(X9Settings.ConnectionString).ExportItemDuplicates(report, ids[1]);
                 Assert.Contains("<OriginalItem", File.ReadAllText(report));
-            }
-            finally
-            {
-                o.CheckForDuplicateItems = items;
-                o.CheckForDuplicateMicr = micr;
-                ids.ForEach(id => MelsaRia.X9SQL.Maintain.X9Maintain.DeleteFile(new ConnectionInfo(X9Settings.ConnectionString), id, true));
-                Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
-            }
+            });
         }
 
         /// <summary>
@@ -88,13 +75,7 @@ namespace X9SQL.Service.Tests
         [Fact]
         public void DuplicateCountIsThePairsListedAfterALoad()
         {
-            Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
-            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder("s3dupcount");
-            var o = ServiceSettings.m_LoadOptions;
-            bool items = o.CheckForDuplicateItems, micr = o.CheckForDuplicateMicr;
-            o.CheckForDuplicateItems = o.CheckForDuplicateMicr = true;
-            var ids = new System.Collections.Generic.List<long>();
-            try
+            WithDuplicateChecks(ESystemMode.X9Returns_InForwards_OutReturns, "s3dupcount", (seq, folder, ids) =>
             {
                 ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "A" + seq + ".icl", X9SQL.Tests.X9FileGen.File("A" + seq.Substring(8), false, (seq, 4200)))).FileID);
                 ids.Add(LoadFile(X9SQL.Tests.X9FileGen.WriteFile(folder, "B" + seq + ".icl", X9SQL.Tests.X9FileGen.File("B" + seq.Substring(8), false, (seq, 4200), ("9" + seq.Substring(1), 4300)))).FileID);
@@ -106,12 +87,31 @@ namespace X9SQL.Service.Tests
                     Assert.Equal(2, q.GetDuplicateItemDetail(new MelsaRia.X9SQL.Query.QueryOptions(), by, id, false, null).Count);
                     Assert.Equal(2L, q.CountDuplicateItemDetail(new MelsaRia.X9SQL.Query.QueryOptions(), by, id, null));
                 }
+            });
+        }
+
+        /// <summary>
+        /// Runs a test in the given mode with the duplicate-item checks on (a fresh folder and a time stamp for its files,
+        /// the ids of the files it loads); then puts the checks back, deletes the files and goes back to X9 Returns mode.
+        /// </summary>
+        private static void WithDuplicateChecks(ESystemMode mode, string name, Action<string, string, System.Collections.Generic.List<long>> test)
+        {
+            Service.Setup(mode);
+            string seq = DateTime.Now.ToString("yyMMddHHmmssfff"), folder = Service.Folder(name);
+            var o = ServiceSettings.m_LoadOptions;
+            bool items = o.CheckForDuplicateItems, micr = o.CheckForDuplicateMicr;
+            o.CheckForDuplicateItems = o.CheckForDuplicateMicr = true;
+            var ids = new System.Collections.Generic.List<long>();
+            try
+            {
+                test(seq, folder, ids);
             }
             finally
             {
                 o.CheckForDuplicateItems = items;
                 o.CheckForDuplicateMicr = micr;
                 ids.ForEach(id => MelsaRia.X9SQL.Maintain.X9Maintain.DeleteFile(new ConnectionInfo(X9Settings.ConnectionString), id, true));
+                Service.Setup(ESystemMode.X9Returns_InForwards_OutReturns);
             }
         }
 
