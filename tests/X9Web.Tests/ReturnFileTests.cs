@@ -62,6 +62,7 @@ namespace X9Web.Tests
             File.Delete(target);
             var w = new WebSite("X9DOMAIN\\admin", "admin");
             w.Open(page);
+            Assert.DoesNotContain("btnReturn", w.Html); // the file choice first, without the log step
             var body = new System.Text.StringBuilder();
             foreach (System.Text.RegularExpressions.Match m in System.Text.RegularExpressions.Regex.Matches(w.Html, "<input type=\"hidden\" name=\"([^\"]*)\"[^>]*value=\"([^\"]*)\""))
                 body.Append("--B\r\nContent-Disposition: form-data; name=\"" + m.Groups[1].Value + "\"\r\n\r\n" + System.Web.HttpUtility.HtmlDecode(m.Groups[2].Value) + "\r\n");
@@ -69,6 +70,8 @@ namespace X9Web.Tests
             body.Append("--B\r\nContent-Disposition: form-data; name=\"" + w.Name("btnUpload") + "\"\r\n\r\nUpload\r\n--B--\r\n");
             w.Open(page, null, "multipart/form-data; boundary=B", body.ToString());
             Assert.StartsWith("0101T123456780", File.ReadAllText(target));
+            Assert.Contains("btnReturn", w.Html); // then the log step, without the file choice
+            Assert.DoesNotContain("fupImport", w.Html);
         }
 
         [Fact]
