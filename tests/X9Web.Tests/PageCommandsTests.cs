@@ -223,13 +223,14 @@ namespace X9Web.Tests
         }
 
         /// <summary>
-        /// The item page opens a return in the Deposited status that the redeposit file job (X9Redeposits) leaves on it,
-        /// and in X9 Returns mode, where the information notes' panel is made bold.
+        /// The item page opens a return in the Deposited status that the redeposit file job (X9Redeposits) leaves on it
+        /// (read-only from the Unmatched sub-queue: no add-note link), and in X9 Returns mode, where the information notes'
+        /// panel is made bold (editable: the link shows the note box).
         /// </summary>
         [Theory]
-        [InlineData(MelsaRia.X9SQL.EItemStatus.Deposited, MelsaRia.X9SQL.ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards)]
-        [InlineData(MelsaRia.X9SQL.EItemStatus.Unmatched, MelsaRia.X9SQL.ESystemMode.X9Returns_InForwards_OutReturns)]
-        public void ItemOpens(MelsaRia.X9SQL.EItemStatus status, MelsaRia.X9SQL.ESystemMode mode)
+        [InlineData(MelsaRia.X9SQL.EItemStatus.Deposited, MelsaRia.X9SQL.ESystemMode.ReturnDeposits_Routing_InReturns_OutForwards, false)]
+        [InlineData(MelsaRia.X9SQL.EItemStatus.Unmatched, MelsaRia.X9SQL.ESystemMode.X9Returns_InForwards_OutReturns, true)]
+        public void ItemOpens(MelsaRia.X9SQL.EItemStatus status, MelsaRia.X9SQL.ESystemMode mode, bool editable)
         {
             WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0 WHERE ReturnItemID = 9202", (int)status);
             WebSite.Exec("UPDATE _DBVersion SET SystemMode = @p0", (int)mode);
@@ -239,6 +240,14 @@ namespace X9Web.Tests
                 var w = ReturnsSite.Admin();
                 w.Open(Item);
                 Assert.DoesNotContain("Error displaying item", w.Text);
+                w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("ucItemInformationNotes$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
+                Assert.DoesNotContain("txtInformationNote", w.Html);
+                Assert.Equal(editable, w.Html.Contains("btnShowAddInformationNote"));
+                if (editable)
+                {
+                    w.PostBack(Item, w.LinkTarget("btnShowAddInformationNote"));
+                    Assert.Contains("txtInformationNote", w.Html);
+                }
             }
             finally
             {
@@ -281,6 +290,8 @@ namespace X9Web.Tests
             WebSite.Exec("INSERT INTO _AccountNote (ItemAccountID, Note, PostingNoteStatus) SELECT ItemAccountID, 'Memo from member', 0 FROM _ItemAccount WHERE ReturnItemID = 9202");
             var w = ShowPanel("ucItemPostingNotes");
             Assert.Contains("value=\"Memo from member\"", w.Html);
+            Assert.DoesNotContain("btnSavePostingNotes", w.Html); // offered after Edit
+            w.PostBack(Item, w.LinkTarget("btnEditPostingNotes"));
             w.PostBack(Item, null, new Dictionary<string, string> { { w.Name("btnSavePostingNotes"), "Save" } });
             Assert.Equal("Memo from member", WebSite.Scalar("SELECT Note FROM _AccountNote N JOIN _ItemAccount A ON A.ItemAccountID = N.ItemAccountID WHERE A.ReturnItemID = 9202"));
         }

@@ -57,6 +57,7 @@ namespace X9Web.Tests
             var w = ReturnsSite.Admin();
             w.Open(page);
             w.PostBack(page, null, new Dictionary<string, string> { { w.Name("ucItemInformationNotes$ucAjaxCollapsiblePanel$btnShowContent"), "Show" } });
+            w.PostBack(page, w.LinkTarget("btnShowAddInformationNote"));
             w.PostBack(page, null, new Dictionary<string, string>
             {
                 { w.Name("txtInformationNote"), "Called the payee" }, { w.Name("btnAddInformationNote"), "Add" }
