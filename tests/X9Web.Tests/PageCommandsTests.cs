@@ -154,11 +154,12 @@ namespace X9Web.Tests
         }
 
         [Theory]
-        [InlineData(9202, 2, 11, ">Research</option>")] // Unmatched: the unit's Close
-        [InlineData(9201, 6, 12, ">Close - Closed</option>")] // Research, the review sub-queue: the code's own Close
-        [InlineData(9201, 2, 12, ">Close - Closed</option>")] // Unmatched unit, Research sub-queue: no Research
-        [InlineData(9201, 6, 13, ">Assign - ")] // Research unit, Hold sub-queue: no Hold
-        public void ItemOffersCloseOnce(long returnItemId, int itemCategoryId, int subQueueId, string other)
+        [InlineData(9202, 2, 11, ">Research</option>", false)] // Unmatched: the unit's Close
+        [InlineData(9201, 6, 12, ">Close - Closed</option>", true)] // Research, the review sub-queue: the code's own Close
+        [InlineData(9201, 2, 12, ">Close - Closed</option>", false)] // Unmatched unit, Research sub-queue: no Research
+        [InlineData(9201, 6, 13, ">Assign - ", true)] // Research unit, Hold sub-queue: no Hold
+        [InlineData(9201, 6, 18, ">Hold</option>", false)] // Research unit, Deposited by the redeposit file job: no Redeposit
+        public void ItemOffersCloseOnce(long returnItemId, int itemCategoryId, int subQueueId, string other, bool redeposit)
         {
             WebSite.Exec("UPDATE _X937_31_ReturnItem SET ItemStatus = @p0, ItemCategoryID = @p1 WHERE ReturnItemID = @p2", subQueueId, itemCategoryId, returnItemId);
             var w = ReturnsSite.Admin();
@@ -168,6 +169,7 @@ namespace X9Web.Tests
             Assert.Contains(other, actions);
             Assert.DoesNotMatch(">(Reassign|Return)</option>", actions); // no target queue, no MarkedForReturn sub-queue: they can't run
             Assert.DoesNotContain($">{(MelsaRia.X9SQL.EItemStatus)subQueueId}</option>", actions); // the item is already there
+            Assert.Equal(redeposit, actions.Contains(">Redeposit</option>"));
         }
 
         [Fact]
