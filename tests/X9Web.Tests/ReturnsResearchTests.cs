@@ -6,8 +6,9 @@ namespace X9Web.Tests
 {
     /// <summary>
     /// Returns research (X9FindReturn) on return file 9201 of ReturnsSite: each search type finds item 9201 (240.50) and
-    /// not 9202 (60.25); a found item opens; the clearing history of 9202, matched to forward item 9501, is built for the
-    /// endorsing bank; paper capture shows the images it hands to the imaging library.
+    /// not 9202 (60.25); the search, its matches and a found item show one at a time; the clearing history of 9202,
+    /// matched to forward item 9501, is built for the endorsing bank; paper capture shows the images it hands to the
+    /// imaging library.
     /// </summary>
     public class ReturnsResearchTests : IClassFixture<ReturnsSite>
     {
@@ -73,13 +74,19 @@ namespace X9Web.Tests
         }
 
         [Fact]
-        public void SelectingAResultOpensTheItem()
+        public void SearchThenMatchesThenTheSelectedItemOpens()
         {
-            var w = Find("btnFindAmount", new Dictionary<string, string> { { "txtFindAmountLow", "240.50" } });
+            var w = ReturnsSite.Admin();
+            w.Open(Page);
+            Assert.DoesNotContain("btnSearchMatchesBack", w.Html); // the search alone, its status filter hidden outside X9 Returns mode
+            Assert.DoesNotContain("ContentPlaceHolder1$rblStatus", w.Html);
+            w = Find("btnFindAmount", new Dictionary<string, string> { { "txtFindAmountLow", "240.50" } });
+            Assert.DoesNotContain("txtFindAmountLow", w.Html); // the matches alone
             Func<long> views = () => Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE ReturnItemID = 9201 AND Message LIKE 'Viewing Item%'"));
             var before = views();
             w.PostBack(Page, w.PostBackTarget("grdMatches", "Select$0"), null, "Select$0");
-            Assert.Contains("Assign - Research", w.Text); // the opened item's actions
+            Assert.Contains("Assign - Research", w.Text); // the opened item's actions, without the matches
+            Assert.DoesNotContain("grdMatches", w.Html);
             Assert.Equal(before + 1, views());
         }
 

@@ -4,11 +4,7 @@
 <%@ Register TagPrefix="uc" TagName="ucCriteriaSummary" Src="~/UserControls/ucCriteriaSummary.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemDetail" Src="~/UserControls/ucItemDetail.ascx" %>
 <asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
-<asp:Button ID="ButtonBackToList" runat="server" OnClick="ButtonBackToList_Click" Text="ButtonBackToList" />
-<asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
-<asp:Button ID="btnNext" runat="server" Text="Next" />
-<asp:Button ID="btnPrev" runat="server" Text="Prev" />
-<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+<asp:Panel ID="pnlSearch" runat="server">
 <asp:CheckBox ID="cbxFRBDINDateSortBy" runat="server" />
 <asp:CheckBox ID="cbxFRBDINSortBy" runat="server" />
 <asp:CheckBox ID="cbxFindAccountNumSortBy" runat="server" />
@@ -25,7 +21,6 @@
 <asp:CheckBox ID="cbxReturnCodeSortBy" runat="server" />
 <asp:CheckBox ID="cbxStatusSortBy" runat="server" />
 <asp:CheckBox ID="cbxUserSortBy" runat="server" />
-<uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
 <asp:DropDownList ID="ddlFindAmount" runat="server"><asp:ListItem Value="ItemAmount" Text="Item Amount" /><asp:ListItem Value="BundleAmount" Text="Bundle Amount" /><asp:ListItem Value="CashLetterAmount" Text="Cash Letter Amount" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindDate" runat="server"><asp:ListItem Value="RecordedDateTime" Text="Received Date" /><asp:ListItem Value="BusinessDate" Text="Business Date" /><asp:ListItem Value="CashLetterBusinessDate" Text="Cash Letter Business Date" /><asp:ListItem Value="BOFDBusinessDate" Text="BOFD Business Date" /><asp:ListItem Value="PayorBusinessDate" Text="Payor Business Date" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindFile" runat="server" />
@@ -40,11 +35,6 @@
 <asp:DropDownList ID="ddlFindUser" runat="server" />
 <asp:DropDownList ID="ddlFindUserType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Reserved By" /><asp:ListItem Value="AuditUser" Text="Audited By" /></asp:DropDownList>
 <asp:DropDownList ID="ddlLimitSearch" runat="server"><asp:ListItem Value="100" Text="100" /><asp:ListItem Value="500" Text="500" /><asp:ListItem Value="1000" Text="1000" /><asp:ListItem Value="5000" Text="5000" /></asp:DropDownList>
-<asp:Button ID="btnPrint" runat="server" Text="Print" />
-<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
-<asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
-<asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
-<asp:Panel ID="pnlSelectedItem" runat="server"></asp:Panel>
 <asp:RadioButtonList ID="rblStatus" runat="server" />
 <table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
 <table><tr id="rowByStatus" runat="server"><td></td></tr></table>
@@ -70,7 +60,6 @@
 <asp:TextBox ID="txtFindRouting1Low" runat="server" />
 <asp:TextBox ID="txtFindRouting2High" runat="server" />
 <asp:TextBox ID="txtFindRouting2Low" runat="server" />
-<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" />
 <asp:Button ID="btnClearSearch" runat="server" OnClick="btnClearSearch_Click" Text="ClearSearch" />
 <asp:Button ID="btnFindAccountNum" runat="server" OnClick="btnFindAccountNum_Click" Text="FindAccountNum" />
 <asp:Button ID="btnFindAccount" runat="server" OnClick="btnFindAccount_Click" Text="FindAccount" />
@@ -89,6 +78,20 @@
 <asp:Button ID="btnFindRouting2" runat="server" OnClick="btnFindRouting2_Click" Text="FindRouting2" />
 <asp:Button ID="btnFindStatus" runat="server" OnClick="btnFindStatus_Click" Text="FindStatus" />
 <asp:Button ID="btnFindUser" runat="server" OnClick="btnFindUser_Click" Text="FindUser" />
-<asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
 <asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
+</asp:Panel>
+<asp:Panel ID="pnlMatches" runat="server">
+<uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
+<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" />
+<asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
+</asp:Panel>
+<asp:Panel ID="pnlSelectedItem" runat="server">
+<asp:Button ID="ButtonBackToList" runat="server" OnClick="ButtonBackToList_Click" Text="ButtonBackToList" />
+<asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
+<asp:Button ID="btnNext" runat="server" Text="Next" />
+<asp:Button ID="btnPrev" runat="server" Text="Prev" />
+<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+<asp:Button ID="btnPrint" runat="server" Text="Print" />
+<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
+</asp:Panel>
 </asp:Content>

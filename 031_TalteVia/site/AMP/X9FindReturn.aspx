@@ -4,15 +4,15 @@
 <%@ Register TagPrefix="uc" TagName="ucCriteriaSummary" Src="~/UserControls/ucCriteriaSummary.ascx" %>
 <%@ Register TagPrefix="uc" TagName="ucItemDetail" Src="~/UserControls/ucItemDetail.ascx" %>
 <asp:Content ContentPlaceHolderID="ContentPlaceHolder1" runat="server">
-<asp:Panel ID="pnlSearch" runat="server"></asp:Panel>
+<asp:Panel ID="pnlSearch" runat="server">
 <asp:DropDownList ID="ddlFindFile" runat="server" />
 <asp:DropDownList ID="ddlLimitSearch" runat="server">
   <asp:ListItem Value="100" /><asp:ListItem Value="500" Selected="True" /><asp:ListItem Value="1000" /><asp:ListItem Value="5000" />
 </asp:DropDownList>
-<table><tr id="statusFilter" runat="server"><td></td></tr></table>
+<table><tr id="statusFilter" runat="server"><td>
 <asp:RadioButtonList ID="rblStatus" runat="server" RepeatDirection="Horizontal">
   <asp:ListItem Value="5" Text="All" Selected="True" /><asp:ListItem Value="3" Text="Waiting Review" /><asp:ListItem Value="1" Text="Marked For Return" /><asp:ListItem Value="2" Text="Returned" />
-</asp:RadioButtonList>
+</asp:RadioButtonList></td></tr></table>
 <table><tr id="rowByReturnReferenceNumber" runat="server"><td></td></tr></table>
 <asp:Button ID="btnFindReturnReferenceNumber" runat="server" OnClick="btnFindReturnReferenceNumber_Click" Text="FindReturnReferenceNumber" />
 <asp:TextBox ID="txtReturnReferenceNumberLow" runat="server" />
@@ -117,19 +117,22 @@
 <asp:CheckBox ID="cbxIdSortBy" runat="server" />
 <asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
 <asp:Button ID="btnClearSearch" runat="server" OnClick="btnClearSearch_Click" Text="ClearSearch" />
-<asp:Panel ID="pnlMatches" runat="server"></asp:Panel>
-<asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
-<uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
-<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" ShowReturnFiles="true" />
-<asp:Panel ID="pnlSelectedItem" runat="server"></asp:Panel>
-<asp:Button ID="ButtonReturnToList" runat="server" OnClick="ButtonReturnToList_Click" Text="ButtonReturnToList" />
-<asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
-<asp:Button ID="btnPrint" runat="server" Text="Print" />
-<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
-<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
 <asp:DropDownList ID="ddlFindReturnCode" runat="server" />
 <table><tr id="rowByFRBDIN" runat="server"><td></td></tr></table>
 <table><tr id="rowByFRBDINDate" runat="server"><td></td></tr></table>
 <table><tr><td id="tdPayorSequenceNum" runat="server"></td></tr></table>
 <asp:Button ID="btnFindDepositAccountNum" runat="server" OnClick="btnFindDepositAccountNum_Click" Text="FindDepositAccountNum" />
+</asp:Panel>
+<asp:Panel ID="pnlMatches" runat="server">
+<asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
+<uc:ucCriteriaSummary ID="criteriaSummary" runat="server" />
+<uc:ucBrowseItems ID="ucBrowseItems1" runat="server" ShowReturnFiles="true" />
+</asp:Panel>
+<asp:Panel ID="pnlSelectedItem" runat="server">
+<asp:Button ID="ButtonReturnToList" runat="server" OnClick="ButtonReturnToList_Click" Text="ButtonReturnToList" />
+<asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
+<asp:Button ID="btnPrint" runat="server" Text="Print" />
+<uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
+<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+</asp:Panel>
 </asp:Content>
