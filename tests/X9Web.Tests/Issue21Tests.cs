@@ -59,6 +59,7 @@ namespace X9Web.Tests
             Assert.Equal(System.Net.HttpStatusCode.OK, w.Status);
             Assert.Contains("42.20", w.Text);
             Assert.DoesNotContain("31.17", w.Text);
+            Assert.DoesNotContain("txtFindAmountLow", w.Html); // the matches without the search
         }
 
         [Fact]

@@ -35,7 +35,7 @@
 <asp:DropDownList ID="ddlFindUser" runat="server" />
 <asp:DropDownList ID="ddlFindUserType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Reserved By" /><asp:ListItem Value="AuditUser" Text="Audited By" /></asp:DropDownList>
 <asp:DropDownList ID="ddlLimitSearch" runat="server"><asp:ListItem Value="100" Text="100" /><asp:ListItem Value="500" Text="500" /><asp:ListItem Value="1000" Text="1000" /><asp:ListItem Value="5000" Text="5000" /></asp:DropDownList>
-<asp:RadioButtonList ID="rblStatus" runat="server" />
+<table><tr id="statusFilter" runat="server"><td><asp:RadioButtonList ID="rblStatus" runat="server" /></td></tr></table>
 <table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
 <table><tr id="rowByStatus" runat="server"><td></td></tr></table>
 <asp:TextBox ID="txtFindAccountNumHigh" runat="server" />
