@@ -52,6 +52,7 @@ namespace X9Web.Tests
             const string page = "AMP/AMP_X9FindDocument.aspx";
             var w = Admin();
             w.Open(page);
+            Assert.DoesNotContain("btnFindStatus", w.Html); // the status search row, shown only in routing mode
             w.PostBack(page, null, new Dictionary<string, string>
             {
                 { w.Name("txtFindAmountLow"), "42.20" }, { w.Name("txtFindAmountHigh"), "42.20" }, { w.Name("btnFindAmount"), "Find" }

@@ -39,12 +39,24 @@ namespace X9Web.Tests
 
         private static WebSite Find(string button, IDictionary<string, string> fields)
         {
-            var w = ReturnsSite.Admin();
-            w.Open(Page);
-            var form = new Dictionary<string, string> { { w.Name(button), "Find" } };
-            foreach (var f in fields) form[w.Name(f.Key)] = f.Value;
-            w.PostBack(Page, null, form);
-            return w;
+            var byId = fields.ContainsKey("ddlFindIdType"); // the Id search row shows only while SQL tracing is on
+            if (byId) TraceSQL(true);
+            try
+            {
+                var w = ReturnsSite.Admin();
+                w.Open(Page);
+                var form = new Dictionary<string, string> { { w.Name(button), "Find" } };
+                foreach (var f in fields) form[w.Name(f.Key)] = f.Value;
+                w.PostBack(Page, null, form);
+                return w;
+            }
+            finally { if (byId) TraceSQL(false); }
+        }
+
+        private static void TraceSQL(bool on)
+        {
+            WebSite.Exec("UPDATE _DBVersion SET TraceSQL = @p0", on);
+            ReturnsSite.Reload();
         }
 
         [Theory]
@@ -80,6 +92,7 @@ namespace X9Web.Tests
             w.Open(Page);
             Assert.DoesNotContain("btnSearchMatchesBack", w.Html); // the search alone, its status filter hidden outside X9 Returns mode
             Assert.DoesNotContain("ContentPlaceHolder1$rblStatus", w.Html);
+            Assert.DoesNotContain("txtFindIdLow", w.Html); // the Id search row, shown only while SQL tracing is on
             w = Find("btnFindAmount", new Dictionary<string, string> { { "txtFindAmountLow", "240.50" } });
             Assert.DoesNotContain("txtFindAmountLow", w.Html); // the matches alone
             Func<long> views = () => Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE ReturnItemID = 9201 AND Message LIKE 'Viewing Item%'"));

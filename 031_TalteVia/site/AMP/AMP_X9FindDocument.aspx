@@ -11,7 +11,6 @@
 <asp:CheckBox ID="cbxFindAmountSortBy" runat="server" />
 <asp:CheckBox ID="cbxFindCheckNumSortBy" runat="server" />
 <asp:CheckBox ID="cbxFindDateSortBy" runat="server" />
-<asp:CheckBox ID="cbxFindDepositAccountSortBy" runat="server" />
 <asp:CheckBox ID="cbxFindItemNumberSortBy" runat="server" />
 <asp:CheckBox ID="cbxFindReservedItems" runat="server" />
 <asp:CheckBox ID="cbxFindRouting1SortBy" runat="server" />
@@ -19,7 +18,6 @@
 <asp:CheckBox ID="cbxIdSortBy" runat="server" />
 <asp:CheckBox ID="cbxReservedItemsSortBy" runat="server" />
 <asp:CheckBox ID="cbxReturnCodeSortBy" runat="server" />
-<asp:CheckBox ID="cbxStatusSortBy" runat="server" />
 <asp:CheckBox ID="cbxUserSortBy" runat="server" />
 <asp:DropDownList ID="ddlFindAmount" runat="server"><asp:ListItem Value="ItemAmount" Text="Item Amount" /><asp:ListItem Value="BundleAmount" Text="Bundle Amount" /><asp:ListItem Value="CashLetterAmount" Text="Cash Letter Amount" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindDate" runat="server"><asp:ListItem Value="RecordedDateTime" Text="Received Date" /><asp:ListItem Value="BusinessDate" Text="Business Date" /><asp:ListItem Value="CashLetterBusinessDate" Text="Cash Letter Business Date" /><asp:ListItem Value="BOFDBusinessDate" Text="BOFD Business Date" /><asp:ListItem Value="PayorBusinessDate" Text="Payor Business Date" /></asp:DropDownList>
@@ -30,14 +28,20 @@
 <asp:DropDownList ID="ddlFindReturnCodeType" runat="server"><asp:ListItem Value="ReturnReason" Text="Return Reason" /><asp:ListItem Value="MarkedForReturnReason" Text="Marked For Return Reason" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindRouting1" runat="server"><asp:ListItem Value="RoutingNum" Text="Routing #" /><asp:ListItem Value="PayorRoutingNum" Text="Payor Routing #" /><asp:ListItem Value="BOFDRoutingNum" Text="BOFD Routing #" /><asp:ListItem Value="FRBRoutingNum" Text="FRB Routing #" /><asp:ListItem Value="ECEInstitutionRoutingNum" Text="ECE Institution Routing #" /></asp:DropDownList>
 <asp:DropDownList ID="ddlFindRouting2" runat="server"><asp:ListItem Value="AccountNum" Text="Account #" /><asp:ListItem Value="CheckNum" Text="Check #" /><asp:ListItem Value="OnUs" Text="On-Us" /><asp:ListItem Value="AuxOnUs" Text="Aux On-Us" /><asp:ListItem Value="BOFDDepositAccount" Text="BOFD Deposit Account" /></asp:DropDownList>
-<asp:DropDownList ID="ddlFindStatus" runat="server" />
-<asp:DropDownList ID="ddlFindStatusType" runat="server" OnSelectedIndexChanged="ddlFindStatusType_OnSelectedIndexChanged" AutoPostBack="true" />
 <asp:DropDownList ID="ddlFindUser" runat="server" />
 <asp:DropDownList ID="ddlFindUserType" runat="server"><asp:ListItem Value="" Text="" /><asp:ListItem Value="User" Text="Reserved By" /><asp:ListItem Value="AuditUser" Text="Audited By" /></asp:DropDownList>
 <asp:DropDownList ID="ddlLimitSearch" runat="server"><asp:ListItem Value="100" Text="100" /><asp:ListItem Value="500" Text="500" /><asp:ListItem Value="1000" Text="1000" /><asp:ListItem Value="5000" Text="5000" /></asp:DropDownList>
 <table><tr id="statusFilter" runat="server"><td><asp:RadioButtonList ID="rblStatus" runat="server" /></td></tr></table>
-<table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
-<table><tr id="rowByStatus" runat="server"><td></td></tr></table>
+<table><tr id="rowByDepositAccountNumber" runat="server"><td>
+<asp:Button ID="btnFindDepositAccount" runat="server" OnClick="btnFindDepositAccount_Click" Text="FindDepositAccount" />
+<asp:TextBox ID="txtFindDepositAccountLow" runat="server" />
+<asp:TextBox ID="txtFindDepositAccountHigh" runat="server" />
+<asp:CheckBox ID="cbxFindDepositAccountSortBy" runat="server" /></td></tr></table>
+<table><tr id="rowByStatus" runat="server"><td>
+<asp:Button ID="btnFindStatus" runat="server" OnClick="btnFindStatus_Click" Text="FindStatus" />
+<asp:DropDownList ID="ddlFindStatusType" runat="server" OnSelectedIndexChanged="ddlFindStatusType_OnSelectedIndexChanged" AutoPostBack="true" />
+<asp:DropDownList ID="ddlFindStatus" runat="server" />
+<asp:CheckBox ID="cbxStatusSortBy" runat="server" /></td></tr></table>
 <asp:TextBox ID="txtFindAccountNumHigh" runat="server" />
 <asp:TextBox ID="txtFindAccountNumLow" runat="server" />
 <asp:TextBox ID="txtFindAmountHigh" runat="server" />
@@ -46,8 +50,6 @@
 <asp:TextBox ID="txtFindCheckNumLow" runat="server" />
 <asp:TextBox ID="txtFindDateHigh" runat="server" />
 <asp:TextBox ID="txtFindDateLow" runat="server" />
-<asp:TextBox ID="txtFindDepositAccountHigh" runat="server" />
-<asp:TextBox ID="txtFindDepositAccountLow" runat="server" />
 <asp:TextBox ID="txtFindFRBDINDateHigh" runat="server" />
 <asp:TextBox ID="txtFindFRBDINDateLow" runat="server" />
 <asp:TextBox ID="txtFindFRBDINHigh" runat="server" />
@@ -67,7 +69,6 @@
 <asp:Button ID="btnFindCheckNum" runat="server" OnClick="btnFindCheckNum_Click" Text="FindCheckNum" />
 <asp:Button ID="btnFindCheck" runat="server" OnClick="btnFindCheck_Click" Text="FindCheck" />
 <asp:Button ID="btnFindDate" runat="server" OnClick="btnFindDate_Click" Text="FindDate" />
-<asp:Button ID="btnFindDepositAccount" runat="server" OnClick="btnFindDepositAccount_Click" Text="FindDepositAccount" />
 <asp:Button ID="btnFindFRBDINDate" runat="server" OnClick="btnFindFRBDINDate_Click" Text="FindFRBDINDate" />
 <asp:Button ID="btnFindFRBDIN" runat="server" OnClick="btnFindFRBDIN_Click" Text="FindFRBDIN" />
 <asp:Button ID="btnFindId" runat="server" OnClick="btnFindId_Click" Text="FindId" />
@@ -76,7 +77,6 @@
 <asp:Button ID="btnFindReturnCode" runat="server" OnClick="btnFindReturnCode_Click" Text="FindReturnCode" />
 <asp:Button ID="btnFindRouting1" runat="server" OnClick="btnFindRouting1_Click" Text="FindRouting1" />
 <asp:Button ID="btnFindRouting2" runat="server" OnClick="btnFindRouting2_Click" Text="FindRouting2" />
-<asp:Button ID="btnFindStatus" runat="server" OnClick="btnFindStatus_Click" Text="FindStatus" />
 <asp:Button ID="btnFindUser" runat="server" OnClick="btnFindUser_Click" Text="FindUser" />
 <asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
 </asp:Panel>

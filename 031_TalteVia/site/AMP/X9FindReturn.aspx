@@ -13,18 +13,18 @@
 <asp:RadioButtonList ID="rblStatus" runat="server" RepeatDirection="Horizontal">
   <asp:ListItem Value="5" Text="All" Selected="True" /><asp:ListItem Value="3" Text="Waiting Review" /><asp:ListItem Value="1" Text="Marked For Return" /><asp:ListItem Value="2" Text="Returned" />
 </asp:RadioButtonList></td></tr></table>
-<table><tr id="rowByReturnReferenceNumber" runat="server"><td></td></tr></table>
+<table><tr id="rowByReturnReferenceNumber" runat="server"><td>
 <asp:Button ID="btnFindReturnReferenceNumber" runat="server" OnClick="btnFindReturnReferenceNumber_Click" Text="FindReturnReferenceNumber" />
 <asp:TextBox ID="txtReturnReferenceNumberLow" runat="server" />
 <asp:TextBox ID="txtReturnReferenceNumberHigh" runat="server" />
-<asp:CheckBox ID="cbxReturnReferenceNumberSortBy" runat="server" />
+<asp:CheckBox ID="cbxReturnReferenceNumberSortBy" runat="server" /></td></tr></table>
 <asp:Button ID="btnFindReturnCode" runat="server" OnClick="btnFindReturnCode_Click" Text="FindReturnCode" />
 <asp:TextBox ID="txtReturnCodeLow" runat="server" />
 <asp:CheckBox ID="cbxReturnCodeSortBy" runat="server" />
-<table><tr id="rowByDepositChannel" runat="server"><td></td></tr></table>
+<table><tr id="rowByDepositChannel" runat="server"><td>
 <asp:Button ID="btnFindDepositChannel" runat="server" OnClick="btnFindDepositChannel_Click" Text="FindDepositChannel" />
 <asp:DropDownList ID="ddlFindDepositChannel" runat="server" />
-<asp:CheckBox ID="cbxDepositChannelSortBy" runat="server" />
+<asp:CheckBox ID="cbxDepositChannelSortBy" runat="server" /></td></tr></table>
 <asp:Button ID="btnFindPayorEndorseDate" runat="server" OnClick="btnFindPayorEndorseDate_Click" Text="FindPayorEndorseDate" />
 <asp:TextBox ID="txtFindPayorEndorseDateLow" runat="server" />
 <asp:CompareValidator ID="cmpEndorseDateLow" runat="server" ControlToValidate="txtFindPayorEndorseDateLow" Operator="DataTypeCheck" Type="Date" ErrorMessage="*" Display="Dynamic" />
@@ -37,11 +37,12 @@
 <asp:TextBox ID="txtFindPayorSeqNumHigh" runat="server" />
 <asp:CompareValidator ID="cmpPayorSeqNumHigh" runat="server" ControlToValidate="txtFindPayorSeqNumHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:CheckBox ID="cbxFindPayorSeqNumSortBy" runat="server" />
-<table><tr id="rowByDepositAccountNumber" runat="server"><td></td></tr></table>
-<asp:Button ID="Button1" runat="server" Text="Button1" />
+<table><tr id="rowByDepositAccountNumber" runat="server"><td>
+<asp:Button ID="btnFindDepositAccountNum" runat="server" OnClick="btnFindDepositAccountNum_Click" Text="FindDepositAccountNum" />
 <asp:TextBox ID="txtFindDepositAccountNumLow" runat="server" />
 <asp:TextBox ID="txtFindDepositAccountNumHigh" runat="server" />
-<asp:CheckBox ID="cbxFindDepositAccountNumSortBy" runat="server" />
+<asp:CheckBox ID="cbxFindDepositAccountNumSortBy" runat="server" /></td></tr></table>
+<asp:Button ID="Button1" runat="server" Text="Button1" />
 <table><tr id="rowByCheckAccountNumber" runat="server"><td></td></tr></table>
 <asp:Button ID="btnFindAccountNum" runat="server" OnClick="btnFindAccountNum_Click" Text="FindAccountNum" />
 <table><tr><td id="tdCheckAccountNumber" runat="server"></td></tr></table>
@@ -97,15 +98,15 @@
 <asp:CheckBox ID="cbxUserSortBy" runat="server" />
 <asp:Button ID="btnFindReservedItems" runat="server" OnClick="btnFindReservedItems_Click" Text="FindReservedItems" />
 <asp:CheckBox ID="cbxFindReservedItems" runat="server" />
-<table><tr id="rowBySplitItems" runat="server"><td></td></tr></table>
+<table><tr id="rowBySplitItems" runat="server"><td>
 <asp:Button ID="btnFindSplitItems" runat="server" OnClick="btnFindSplitItems_Click" Text="FindSplitItems" />
-<asp:CheckBox ID="cbxFindSplitItems" runat="server" />
-<table><tr id="rowByStatus" runat="server"><td></td></tr></table>
+<asp:CheckBox ID="cbxFindSplitItems" runat="server" /></td></tr></table>
+<table><tr id="rowByStatus" runat="server"><td>
 <asp:Button ID="btnFindStatus" runat="server" OnClick="btnFindStatus_Click" Text="FindStatus" />
 <asp:DropDownList ID="ddlFindStatusType" runat="server" OnSelectedIndexChanged="ddlFindStatusType_OnSelectedIndexChanged" AutoPostBack="true" />
 <asp:DropDownList ID="ddlFindStatus" runat="server" />
-<asp:CheckBox ID="cbxStatusSortBy" runat="server" />
-<table><tr id="rowFindById" runat="server"><td></td></tr></table>
+<asp:CheckBox ID="cbxStatusSortBy" runat="server" /></td></tr></table>
+<table><tr id="rowFindById" runat="server"><td>
 <asp:Button ID="btnFindId" runat="server" OnClick="btnFindId_Click" Text="FindId" />
 <asp:DropDownList ID="ddlFindIdType" runat="server">
   <asp:ListItem Value="" Text="" /><asp:ListItem Value="FileID" Text="File ID" /><asp:ListItem Value="FileReference" Text="File Reference" /><asp:ListItem Value="ItemID" Text="Item ID" /><asp:ListItem Value="ReturnItemID" Text="Return Item ID" />
@@ -114,14 +115,13 @@
 <asp:CompareValidator ID="cmpFindIdLow" runat="server" ControlToValidate="txtFindIdLow" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
 <asp:TextBox ID="txtFindIdHigh" runat="server" />
 <asp:CompareValidator ID="cmpFindIdHigh" runat="server" ControlToValidate="txtFindIdHigh" Operator="DataTypeCheck" Type="Double" ErrorMessage="*" Display="Dynamic" />
-<asp:CheckBox ID="cbxIdSortBy" runat="server" />
+<asp:CheckBox ID="cbxIdSortBy" runat="server" /></td></tr></table>
 <asp:Button ID="btnSearch" runat="server" OnClick="btnSearch_Click" Text="Search" />
 <asp:Button ID="btnClearSearch" runat="server" OnClick="btnClearSearch_Click" Text="ClearSearch" />
 <asp:DropDownList ID="ddlFindReturnCode" runat="server" />
 <table><tr id="rowByFRBDIN" runat="server"><td></td></tr></table>
 <table><tr id="rowByFRBDINDate" runat="server"><td></td></tr></table>
 <table><tr><td id="tdPayorSequenceNum" runat="server"></td></tr></table>
-<asp:Button ID="btnFindDepositAccountNum" runat="server" OnClick="btnFindDepositAccountNum_Click" Text="FindDepositAccountNum" />
 </asp:Panel>
 <asp:Panel ID="pnlMatches" runat="server">
 <asp:Button ID="btnSearchMatchesBack" runat="server" OnClick="btnSearchMatchesBack_Click" Text="SearchMatchesBack" />
