@@ -90,7 +90,7 @@
 <asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
 <asp:Button ID="btnNext" runat="server" Text="Next" />
 <asp:Button ID="btnPrev" runat="server" Text="Prev" />
-<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" OnNavigateBack="ButtonBackToList_Click" />
 <asp:Button ID="btnPrint" runat="server" Text="Print" />
 <uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
 </asp:Panel>

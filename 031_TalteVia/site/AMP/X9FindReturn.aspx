@@ -133,6 +133,6 @@
 <asp:Button ID="btnAccept" runat="server" OnClick="btnAccept_Click" Text="Accept" />
 <asp:Button ID="btnPrint" runat="server" Text="Print" />
 <uc:ucItemDetail ID="itemDetailControl" runat="server" OnControlErrorHandler="OnControlErrorHandler" />
-<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" />
+<uc:ucBusinessQueueItem ID="businessQueueItemControl" runat="server" OnNavigateBack="ButtonReturnToList_Click" />
 </asp:Panel>
 </asp:Content>
