@@ -6,9 +6,9 @@ namespace X9Web.Tests
 {
     /// <summary>
     /// Returns research (X9FindReturn) on return file 9201 of ReturnsSite: each search type finds item 9201 (240.50) and
-    /// not 9202 (60.25); the search, its matches and a found item show one at a time; the clearing history of 9202,
-    /// matched to forward item 9501, is built for the endorsing bank; paper capture shows the images it hands to the
-    /// imaging library.
+    /// not 9202 (60.25); the search, its matches and a found item show one at a time, the item's Back returning to the
+    /// matches (Find Document's too); the clearing history of 9202, matched to forward item 9501, is built for the
+    /// endorsing bank; paper capture shows the images it hands to the imaging library.
     /// </summary>
     public class ReturnsResearchTests : IClassFixture<ReturnsSite>
     {
@@ -101,6 +101,21 @@ namespace X9Web.Tests
             Assert.Contains("Assign - Research", w.Text); // the opened item's actions, without the matches
             Assert.DoesNotContain("grdMatches", w.Html);
             Assert.Equal(before + 1, views());
+            Func<long> reserved = () => Convert.ToInt64(WebSite.Scalar("SELECT COUNT(*) FROM _InUse WHERE ReturnItemID = 9201"));
+            Assert.Equal(1L, reserved());
+            w.PostBack(Page, null, new Dictionary<string, string> { { w.Name("businessQueueItemControl$btnBack"), "Back" } }); // the item control's Back
+            Assert.Contains("grdMatches", w.Html); // the matches again, the item released
+            Assert.DoesNotContain("Assign - Research", w.Text);
+            Assert.Equal(0L, reserved());
+            // Find Document opens the item in the same control; its Back returns to its matches (it does not release the item)
+            const string doc = "AMP/AMP_X9FindDocument.aspx";
+            w.Open(doc);
+            w.PostBack(doc, null, new Dictionary<string, string> { { w.Name("txtFindAmountLow"), "240.50" }, { w.Name("txtFindAmountHigh"), "240.50" }, { w.Name("btnFindAmount"), "Find" } });
+            w.PostBack(doc, w.PostBackTarget("grdMatches", "Select$0"), null, "Select$0");
+            Assert.Contains("Assign - Research", w.Text);
+            w.PostBack(doc, null, new Dictionary<string, string> { { w.Name("businessQueueItemControl$btnBack"), "Back" } });
+            Assert.Contains("grdMatches", w.Html);
+            Assert.DoesNotContain("Assign - Research", w.Text);
         }
 
         [Fact]
