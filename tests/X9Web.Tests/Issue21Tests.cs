@@ -34,7 +34,7 @@ namespace X9Web.Tests
             var w = Admin();
             w.Open(page);
             var range = w.Name("ddlRange");
-            w.PostBack(page, range, new Dictionary<string, string> { { range, "Month To Date" } });
+            w.PostBack(page, range, new Dictionary<string, string> { { range, "This Month" } }); // Month To Date ends at this second, before a file stamped within it
             w.PostBack(page, w.LinkTarget("hylFile", FileName));
             w.PostBack(page, w.LinkTarget("hylCashLetter", "CL9501"));
             w.PostBack(page, w.LinkTarget("hylBundle", "B9501"));

@@ -15,6 +15,7 @@ namespace X9Web.Tests
 
         static PageCommandsTests()
         {
+            MelsaRia.X9SQL.X9TaskQueue.EnableServiceBroker(WebSite.Conn); // as the service does at its start
             WebSite.Exec("DELETE FROM _X937_01_File WHERE FileID IN (9751, 9752)");
             foreach (var f in new[] { 9751, 9752 })
             {
