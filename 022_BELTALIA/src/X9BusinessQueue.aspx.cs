@@ -223,7 +223,7 @@ public partial class X9BusinessQueue : AuthorizedPageBase
     // swallowed so it is not treated as an error.
     try
     {
-      Response.Redirect(detailsUrl);
+      Response.Redirect(detailsUrl, false); // no thread abort: see X9ReturnDeposits.OnItemCategoryCommand
     }
     catch (System.Threading.ThreadAbortException)
     {
@@ -303,7 +303,7 @@ public partial class X9BusinessQueue : AuthorizedPageBase
   {
     try
     {
-      Response.Redirect("~/AMP/X9ReturnDeposits.aspx?NavigatingBack=True");
+      Response.Redirect("~/AMP/X9ReturnDeposits.aspx?NavigatingBack=True", false);
     }
     catch (System.Threading.ThreadAbortException)
     {
@@ -316,7 +316,7 @@ public partial class X9BusinessQueue : AuthorizedPageBase
     {
       string url = String.Format("~/AMP/X9ReturnDeposits.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&ItemCategoryId={3}", 
                           GaltaVia.BrowseEventArgs.BrowseLevel.Categories, this.CLID, Server.UrlEncode (this.CashLetterName), this.ItemCategoryId);
-      Response.Redirect(url);
+      Response.Redirect(url, false);
     }
     catch (System.Threading.ThreadAbortException)
     {

@@ -105,7 +105,7 @@ public class X9BusinessQueueItem : AuthorizedPageBase, System.Web.SessionState.I
 			itemDetailControl.ReleaseItem();
 			// Response.Redirect ends the request by throwing ThreadAbortException, which is
 			// swallowed below.
-			Response.Redirect(ReturnUrl);
+			Response.Redirect(ReturnUrl, false); // no thread abort: see X9ReturnDeposits.OnItemCategoryCommand
 		} catch (System.Threading.ThreadAbortException) {
 			// Catching an exception here so the web page doesn't complain.
 		}

@@ -291,11 +291,11 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
             destination = string.Format("~/AMP/X9BusinessQueue.aspx?BrowseLevel={0}&CLID={1}&CashLetterName={2}&BundleId={3}&BundleName={4}&ItemCategoryId={5}",
                 BrowseEventArgs.BrowseLevel.BrowseItems, this.CLID, Server.UrlEncode(this.CashLetterName), recordId, Server.UrlEncode(recordName), itemCategoryId);
 
-        // Response.Redirect aborts the thread; the empty catch keeps that abort from bubbling up
-        // as an error.
+        // No thread abort (endResponse false): under Mono the abort swallowed here was raised again
+        // in a later request of the same worker thread, which then failed with HTTP 500.
         try
         {
-            Response.Redirect(destination);
+            Response.Redirect(destination, false);
         }
         catch (System.Threading.ThreadAbortException)
         {
