@@ -219,8 +219,6 @@ public partial class X9BusinessQueue : AuthorizedPageBase
                         this.BrowseLevel, this.CLID, Server.UrlEncode (this.CashLetterName), this.BundleId, Server.UrlEncode (this.BundleName), this.ItemCategoryId, this.SubQueueId);
     var detailsUrl = String.Format("~/AMP/X9BusinessQueueItem.aspx?itemId={0}&returnItemId={1}&creditItemId={2}&CLID={3}&BundleId={4}&ReturnUrl={5}&itemCategoryId={6}&subQueueId={7}",
                         itemId, returnItemId, creditItemId, this.CLID, this.BundleId, Server.UrlEncode (returnUrl), this.ItemCategoryId, this.SubQueueId);
-    // Response.Redirect ends the request by throwing ThreadAbortException. The exception is
-    // swallowed so it is not treated as an error.
     try
     {
       Response.Redirect(detailsUrl, false); // no thread abort: see X9ReturnDeposits.OnItemCategoryCommand

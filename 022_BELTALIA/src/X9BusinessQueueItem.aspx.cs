@@ -103,8 +103,6 @@ public class X9BusinessQueueItem : AuthorizedPageBase, System.Web.SessionState.I
 			// The item is released before redirecting, so it is no longer held even if the
 			// redirect fails.
 			itemDetailControl.ReleaseItem();
-			// Response.Redirect ends the request by throwing ThreadAbortException, which is
-			// swallowed below.
 			Response.Redirect(ReturnUrl, false); // no thread abort: see X9ReturnDeposits.OnItemCategoryCommand
 		} catch (System.Threading.ThreadAbortException) {
 			// Catching an exception here so the web page doesn't complain.
