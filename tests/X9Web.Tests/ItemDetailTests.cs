@@ -53,7 +53,7 @@ namespace X9Web.Tests
             var address = XDocument.Load(Path.Combine(WebSite.SiteFolder, "web.config")).Descendants("endpoint").First().Attribute("address").Value;
             X9Settings.ConnectionString = WebSite.Conn;
             var host = new ServiceHost(typeof(X9SQL.WcfService.X9ImageClearing));
-            host.AddServiceEndpoint(typeof(X9SQL.WcfService.IX9ImageClearing), new NetTcpBinding(SecurityMode.None) { MaxReceivedMessageSize = 67108864 }, address);
+            host.AddServiceEndpoint(typeof(X9SQL.WcfService.IX9ImageClearing), WebSite.ServiceBinding(), address);
             host.Open();
             System.Transactions.Transaction.Current = null;
             try

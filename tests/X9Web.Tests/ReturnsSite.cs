@@ -43,7 +43,7 @@ namespace X9Web.Tests
             X9SQL.Service.ServiceSettings.m_LoadOptions.FinalFileRestingDirectory = archive;
             var address = XDocument.Load(Path.Combine(WebSite.SiteFolder, "web.config")).Descendants("endpoint").First().Attribute("address").Value;
             _host = new ServiceHost(typeof(X9SQL.WcfService.X9ImageClearing));
-            _host.AddServiceEndpoint(typeof(X9SQL.WcfService.IX9ImageClearing), new NetTcpBinding(SecurityMode.None) { MaxReceivedMessageSize = 67108864 }, address);
+            _host.AddServiceEndpoint(typeof(X9SQL.WcfService.IX9ImageClearing), WebSite.ServiceBinding(), address);
             _host.Open();
             System.Transactions.Transaction.Current = null; // Mono's ServiceHost.Open leaves one on this thread
             Reload();

@@ -27,6 +27,19 @@ namespace X9Web.Tests
             }
         }
 
+        /// <summary>
+        /// The binding of the tests' in-process WCF hosts: the site's net.tcp without security, less the transaction-flow
+        /// element, with a 5 s receive timeout. Mono's net.tcp listener now and then misses the wake-up of a connection that
+        /// comes in as it starts waiting for the next one, and serves it only when that wait ends (the receive timeout; a
+        /// fixed 10 minutes with the transaction-flow element) or another connection comes in, so nginx answered 504.
+        /// </summary>
+        public static System.ServiceModel.Channels.Binding ServiceBinding()
+        {
+            var binding = new System.ServiceModel.Channels.CustomBinding(new System.ServiceModel.NetTcpBinding(System.ServiceModel.SecurityMode.None) { MaxReceivedMessageSize = 67108864 }) { ReceiveTimeout = TimeSpan.FromSeconds(5) };
+            binding.Elements.Remove<System.ServiceModel.Channels.TransactionFlowBindingElement>();
+            return binding;
+        }
+
         public static string AppSetting(string key)
         {
             return XDocument.Load(Path.Combine(SiteFolder, "web.config")).Descendants("add")
