@@ -81,6 +81,7 @@ namespace ElroRia.Data
             // columnToFieldMap. Columns with unmapped headers are skipped in data rows.
             var columnFieldMap = new Dictionary<int, string>();
             var itemColleaction = new List<Item>();
+            ColumnNames.Clear();
 
             using (var parser = new TextFieldParser(_csvFilename))
             {
