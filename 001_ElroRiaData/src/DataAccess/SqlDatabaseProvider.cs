@@ -239,11 +239,11 @@ namespace ElroRia.Data.DataAccess
 
         public long? OutputAsLong(string param)
         {
-            // The string indexer on SqlParameterCollection throws for an unknown name rather than
-            // returning null. A DBNull output value also fails the cast.
-            IDataParameter output = (IDataParameter)this.Command.Parameters[param];
+            // The string indexer on SqlParameterCollection throws for an unknown name, so the name
+            // is looked up first. A DBNull output value is treated as no value.
+            IDataParameter output = this.Command.Parameters.Contains(param) ? (IDataParameter)this.Command.Parameters[param] : null;
 
-            if (output == null)
+            if (output == null || output.Value == DBNull.Value)
             {
                 return null;
             }
@@ -256,9 +256,9 @@ namespace ElroRia.Data.DataAccess
 
         public long OutputAsLong(string param, long defaultValue)
         {
-            IDataParameter output = (IDataParameter)this.Command.Parameters[param];
+            IDataParameter output = this.Command.Parameters.Contains(param) ? (IDataParameter)this.Command.Parameters[param] : null;
 
-            if (output == null)
+            if (output == null || output.Value == DBNull.Value)
             {
                 return defaultValue;
             }
@@ -269,9 +269,9 @@ namespace ElroRia.Data.DataAccess
 
         public int? OutputAsInt(string param)
         {
-            IDataParameter output = (IDataParameter)this.Command.Parameters[param];
+            IDataParameter output = this.Command.Parameters.Contains(param) ? (IDataParameter)this.Command.Parameters[param] : null;
 
-            if (output == null)
+            if (output == null || output.Value == DBNull.Value)
             {
                 return null;
             }
@@ -282,9 +282,9 @@ namespace ElroRia.Data.DataAccess
 
         public int OutputAsInt(string param, int defaultValue)
         {
-            IDataParameter output = (IDataParameter)this.Command.Parameters[param];
+            IDataParameter output = this.Command.Parameters.Contains(param) ? (IDataParameter)this.Command.Parameters[param] : null;
 
-            if (output == null)
+            if (output == null || output.Value == DBNull.Value)
             {
                 return defaultValue;
             }
@@ -355,9 +355,11 @@ namespace ElroRia.Data.DataAccess
                     {
                         if (this.Command.Connection.State == ConnectionState.Closed)
                         {
-                            // Log is used here without checking LogOn, so this line throws when
-                            // LogOn is false, Log is null and the connection has closed.
-                            this.Log.LogTechyMessage("Reopening connection");
+                            // Log is only used when LogOn is set, since Log may be null otherwise.
+                            if (this.LogOn)
+                            {
+                                this.Log.LogTechyMessage("Reopening connection");
+                            }
                             this.Command.Connection.Open();
                         }
 
@@ -443,19 +445,15 @@ namespace ElroRia.Data.DataAccess
                 {
                     try
                     {
-                        // The reader is only executed on the first pass, so a busy error on that
-                        // pass is never retried. The later passes just break with rdr still null.
-                        if (i == 0)
-                        {
-                            rdr = Command.ExecuteReader();
-                        }
+                        // The reader is executed on each pass until it succeeds or the tries run out.
+                        rdr = Command.ExecuteReader();
                         break;
                     }
                     catch (Exception ex)
                     {
                         if (DatabaseIsBusy(ex))
                         {
-                            if (i > NumberOfTries - 1)
+                            if (i >= NumberOfTries - 1)
                             {
                                 throw;
                             }
@@ -499,9 +497,6 @@ namespace ElroRia.Data.DataAccess
 
             try
             {
-                // Overwrites any timeout passed to CreateCommand with the configured default.
-                this.Command.CommandTimeout = SqlDatabaseProvider.DatabaseCommandTimeout;
-
                 for (int i = 0; i < NumberOfTries; i++)
                 {
                     try
