@@ -43,7 +43,7 @@ namespace ElroRia.Data
         public static string GetUniqueFoldername(string path, string newFolder, TimeZoneInfo displayTimeZone,
             int numberOfTries = 10)
         {
-            for (var i = 0; Directory.Exists(Path.Combine(path, newFolder)) || i > numberOfTries; i++)
+            for (var i = 0; Directory.Exists(Path.Combine(path, newFolder)) && i < numberOfTries; i++)
             {
                 newFolder =
                     $"{Path.GetFileNameWithoutExtension(newFolder)}_{DateTimeEx.NowInTimeZone(displayTimeZone).ToString("HHmmss")}";
