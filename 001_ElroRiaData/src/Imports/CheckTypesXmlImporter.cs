@@ -142,8 +142,9 @@ namespace ElroRia.Data.Imports
             try
             {
 
-                // Reads unqualified names, so the elements match only if the file does not put
-                // them in a namespace. Missing inactive or isagent elements default to false.
+                // Element names are reduced to their local names, so a namespace declared in the
+                // file does not stop them matching. Missing inactive or isagent elements default to false.
+                foreach (var element in xDocCheckTypes.Descendants().ToList()) element.Name = element.Name.LocalName;
                 importedCheckTypes = xDocCheckTypes.Descendants("checktypes").Descendants("checktype")
                 .Select(x => new CheckTypes()
                 {
