@@ -95,8 +95,6 @@ namespace ElroRia.Data.Imports
                         {
                             addedCount++;
                         }
-                        // Reset on every success, so the result reflects only the last save.
-                        wasSuccessful = true;
                     }
                     catch (Exception e)
                     {
