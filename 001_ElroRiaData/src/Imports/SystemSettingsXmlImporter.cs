@@ -48,9 +48,8 @@ namespace ElroRia.Data.Imports
 
             try
             {
-                // ImportXml logs and returns an empty list when parsing fails. With an empty list
-                // the lookup below is skipped, so xmlSetting stays null and every existing
-                // database setting is deleted.
+                // ImportXml logs and rethrows when parsing fails, so the import stops here before
+                // any existing database setting is deleted.
                 xmlSystemSettings = ImportXml();
 
                 //Remove system setting in Db if it does not exist in the list to import.
@@ -169,6 +168,7 @@ namespace ElroRia.Data.Imports
             catch (Exception e)
             {
                 Log.LogErrorMessage(e, "Cannot import SystemSettings xml file " + FileToImport);
+                throw;
             }
             return systemSettingsFromXml;
         }
