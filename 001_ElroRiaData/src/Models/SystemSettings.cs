@@ -262,7 +262,7 @@ namespace ElroRia.Data.Models {
       EnableBatchControlTotals = Setting("EnableBatchControlTotals", EnableBatchControlTotals);
       // A missing or empty value falls back on EnableSections, which was loaded a few lines above
       // and must stay before this line.
-      DefaultSectionAccess = Setting("DefaultSectionAccess", DefaultSectionAccess) ?? (EnableSections ? SectionAccess.Isolated : SectionAccess.Lockout);
+      DefaultSectionAccess = Setting("DefaultSectionAccess", (SectionAccess?)null) ?? (EnableSections ? SectionAccess.Isolated : SectionAccess.Lockout);
 
       OrboUrl = Setting("OrboUrl", OrboUrl);
       OrboEnableStaticCredentials = Setting("OrboEnableStaticCredentials", OrboEnableStaticCredentials);
