@@ -48,6 +48,7 @@ namespace ElroRia.Data.Models {
       var result = true;
       if (BatchId <= 0) {
         ErrorMessage = "Batch must be specified for transaction. ";
+        result = false;
       }
 
       if (string.IsNullOrWhiteSpace(Name)) {
