@@ -99,7 +99,7 @@ namespace ElroRia.Data.Persistence
                 databaseProvider.CreateCommand(UpdateProcedure, CommandType.StoredProcedure);
                 if (databaseProvider.Command != null)
                 {
-                    // @Id is InputOutput for an add-or-update, but its output value is not read
+                    // @Id is InputOutput for an add-or-update, and its output value is read
                     // back into alias.Id after the call.
                     databaseProvider.AddParameter("@Id", DbType.Int32, alias.Id, ParameterDirection.InputOutput);
                     databaseProvider.AddParameter("@AliasName", DbType.String, alias.AliasName, ParameterDirection.Input);
@@ -121,6 +121,12 @@ namespace ElroRia.Data.Persistence
 
                     // A failed call throws from ExecuteNonQuery, and no return status is checked.
                     databaseProvider.Command.ExecuteNonQuery();
+
+                    object idValue = ((IDataParameter)databaseProvider.Command.Parameters["@Id"]).Value;
+                    if (idValue != null && idValue != DBNull.Value)
+                    {
+                        alias.Id = Convert.ToInt32(idValue);
+                    }
                 }
             }
         }
