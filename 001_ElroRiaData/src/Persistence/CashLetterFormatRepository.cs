@@ -567,9 +567,9 @@ namespace ElroRia.Data.Persistence
                 // call however many formats are selected. An empty list sends an empty table.
                 var idListTable = new IntegerTableType(idList);
 
-                // This provider is created without the repository's connection string, unlike
-                // every other call in this class.
-                using (var database = new SqlDatabaseProvider())
+                // This provider is created with the repository's connection string, like every
+                // other call in this class.
+                using (var database = new SqlDatabaseProvider(ConnectionString))
                 {
                     database.CreateCommand(GetForExportProcedure, CommandType.StoredProcedure);
 
@@ -616,7 +616,7 @@ namespace ElroRia.Data.Persistence
                 int formatId = 0;
                 int newFormatId = 0;
                 var rowCount = 0;
-                var cashLetterRecordFieldRepository = new CashLetterRecordFieldRepository();
+                var cashLetterRecordFieldRepository = new CashLetterRecordFieldRepository(ConnectionString);
                 foreach (CashLetterFormatExport.CashLetterExportTableRow cashLetterExportRow in format.CashLetterExportTable.Rows)
                 {
                     try
