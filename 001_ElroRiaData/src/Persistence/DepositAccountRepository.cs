@@ -100,13 +100,13 @@ namespace ElroRia.Data.Persistence
                 // An account that already names a customer is not given a second one.
                 if (!depositAccount.CustomerId.HasValue)
                 {
-                    var customerRepo = new CustomerRepository();
+                    var customerRepo = new CustomerRepository(ConnectionString);
                     // Any Customer object already attached is reused and saved. Its
                     // CustomerIdentifier is overwritten with the account number.
                     if (depositAccount.Customer == null) depositAccount.Customer = new Customer();
                     depositAccount.Customer.CustomerIdentifier = depositAccount.Account;
-                    // This repository is built with the default constructor, not with this
-                    // repository's ConnectionString. The customer and the account are also saved
+                    // This repository is built with this repository's ConnectionString. The
+                    // customer and the account are saved
                     // on separate connections, so a failure in the account save leaves the new
                     // customer in place.
                     customerRepo.Save(depositAccount.Customer);
