@@ -349,7 +349,7 @@ namespace ElroRia.Data.Persistence
             // here.
             if (itemIdList.Count <= 0) return output;
             var idTable = new BigIntegerTableType(itemIdList);
-            using (var adapter = new SqlDatabaseProvider())
+            using (var adapter = new SqlDatabaseProvider(ConnectionString, "System.Data.SqlClient"))
             {
                 adapter.CreateCommand(GetPolicyAccountsConcatenatedByItemProcedure, CommandType.StoredProcedure);
                 if (adapter.Command == null) return output;
