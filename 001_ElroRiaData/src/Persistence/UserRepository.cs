@@ -188,8 +188,8 @@ namespace ElroRia.Data.Persistence {
       // A new user starts with no access, and the creation and last-login dates share one
       // timestamp. Id -1 is replaced by the id that Save reads back.
       var user = new User { Id = -1, InstanceId = instanceConfigId, SectionId = sectionId, Name = userName, AllowAccess = false, DateCreated = date, DateLastLogin = date, CashLetterFormatId = cashLetterFormatId };
-      // Passes true for forceNullSectionId.
-      Save(user, true);
+      // Passes true for forceNullSectionId only when no positive section id is given.
+      Save(user, !(sectionId > 0));
       return user;
     }
 
