@@ -163,12 +163,13 @@ namespace ElroRia.Data
             foreach (var item in items)
             {
                 var reservation = ItemManager.GetReservation(item.Id);
-                // An item nobody holds is reserved for this user first; the check below still
-                // reads the reservation fetched before that attempt.
+                // An item nobody holds is reserved for this user first; the check below then
+                // reads the reservation fetched after that attempt.
                 if (reservation != null && !reservation.Reserved && reservation.UserId == null)
                 {
                     if (!ItemManager.ReserveItem(item.Id, userId))
                         throw new InvalidOperationException("Item is not reserved by another user, and cannot be reserved by current user (check log for details). Cannot move transaction unless all its items are reserved.");
+                    reservation = ItemManager.GetReservation(item.Id);
                 }
 
                 // Every item must end up reserved by this user, otherwise the whole move stops
@@ -299,9 +300,10 @@ namespace ElroRia.Data
             {
                 var calculatedStatus = GetStatus(itemList, id);
 
-                // The status is saved onto each transaction fetched by id, so every id here is
-                // expected to exist.
+                // The status is saved onto each transaction fetched by id; ids with no
+                // transaction are skipped.
                 var transaction = _transactionRepository.Get(id);
+                if (transaction == null) continue;
                 transaction.Status = (int)calculatedStatus;
                 _transactionRepository.Save(transaction, _displayTimeZone);
             }
