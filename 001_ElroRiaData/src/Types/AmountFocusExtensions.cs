@@ -18,21 +18,21 @@ namespace ElroRia.Data.Types
         {
             string returnValue = string.Empty;
 
-            // None is returned as its name and gets no trailing period.
-            if (amountFocus == AmountFocus.None)
+            // The zero value is returned as its name and gets no trailing period.
+            if (amountFocus == AmountFocus.Passed)
             {
                 return amountFocus.ToString();
             }
             else
             {
                 int len = 0;
-                //  Strip out any None flags.
+                //  Strip out any zero-valued flags.
                 var amountFocusFlags = Enum.GetValues(typeof(AmountFocus)).Cast<AmountFocus>();
                 foreach (AmountFocus amountFocusFlag in amountFocusFlags)
                 {
-                    // None is skipped because HasFlag is true for a zero-valued flag on every
+                    // The zero value is skipped because HasFlag is true for a zero-valued flag on every
                     // value.
-                    if (amountFocusFlag != AmountFocus.None)
+                    if (amountFocusFlag != AmountFocus.Passed)
                     {
                         if (amountFocus.HasFlag(amountFocusFlag))
                         {
