@@ -215,7 +215,7 @@ namespace ElroRia.Data
         public User GetOrCreateUser(string userName = null, string instanceName = null)
         {
             User user = null;
-            var userRepository = new UserRepository();
+            var userRepository = new UserRepository(ConnectionString);
 
             //  Get the current user
             if (String.IsNullOrWhiteSpace(userName))
@@ -239,7 +239,7 @@ namespace ElroRia.Data
                 if (String.IsNullOrWhiteSpace(instanceName) == false)
                 {
                     //  Get the instance id
-                    var instanceRepository = new InstanceConfigRepository();
+                    var instanceRepository = new InstanceConfigRepository(ConnectionString);
 
                     // Throws if no instance has this name, since Id is read from the lookup
                     // directly.
