@@ -1,6 +1,7 @@
 using System;
 using System.Collections.Generic;
 using System.Text;
+using System.Text.RegularExpressions;
 using ElroRia.Data;
 using AmpLibNetClasses;
 using System.Configuration;
@@ -230,10 +231,13 @@ namespace ElroRia.ImageAnalysis
                                 }
                                 // This result replaces the front paste result. Only the last paste
                                 // decides the job error state below.
-                                amplibtaskresult = _ampLibNet.PasteImageFromBuffer(3);
-                                if (amplibtaskresult == 0)
+                                if (rearwriteBuffer != -1)
                                 {
-                                    writeRearImageOk = _imageReaderWriter.SaveImage(imageAnalysisData.RearImageOutPath, "B=1", "TIF", imageAnalysisData.Item.RearImagePath, _ampLibNet);
+                                    amplibtaskresult = _ampLibNet.PasteImageFromBuffer(3);
+                                    if (amplibtaskresult == 0)
+                                    {
+                                        writeRearImageOk = _imageReaderWriter.SaveImage(imageAnalysisData.RearImageOutPath, "B=1", "TIF", imageAnalysisData.Item.RearImagePath, _ampLibNet);
+                                    }
                                 }
                             }
                             else
@@ -770,7 +774,7 @@ namespace ElroRia.ImageAnalysis
                 colon = recoOptions.IndexOf("Q=");
             }
             int iq;
-            if (colon >= 3 && Int32.TryParse(recoOptions.Substring(colon, 3), out iq))
+            if (colon >= 0 && Int32.TryParse(Regex.Match(recoOptions.Substring(colon + 2), @"^-?\d+").Value, out iq))
             {
                 Quality = iq;
             }
@@ -1199,7 +1203,8 @@ namespace ElroRia.ImageAnalysis
                     // Tries three characters first so a negative value such as "-20" is read
                     // whole. Two characters are tried next, so "Q=-5," still yields -5 when the
                     // third character is not a digit.
-                    if (int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfY + 2, 3), out resolutionResult))
+                    if (_analyzeOptions.RecognitionOptionString.Length >= indexOfY + 5 &&
+                        int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfY + 2, 3), out resolutionResult))
                     {
                         resolution = resolutionResult;
                     }
