@@ -28,7 +28,8 @@ namespace ElroRia.ImageAnalysis
 		public int CarRequests;
 		private const int MaximumPermittedThreads = 64;
 		/// <summary>
-		/// This is measured from the last result received for any item, not per item. After 90
+		/// This is measured from the last result received for any item, or from when items are
+		/// sent with none pending, not per item. After 90
 		/// seconds with no result at all, every item still waiting is moved to the completed queue.
 		/// </summary>
 		private const int MaxCarDelay = 90; //seconds
@@ -445,6 +446,10 @@ namespace ElroRia.ImageAnalysis
 							// The context is recorded so CancelVerifyJobs can cancel the batch on
 							// the server later.
 							vcontext.AddContextToItemBatchList(ref _contextItemBatchList);
+							if (_verifyStack.Count == 0)
+							{
+								_lastResultTime = DateTime.Now;
+							}
 							_verifyStack.Enqueue(imageAnalysisResult);
 						}
 						else
