@@ -208,11 +208,10 @@ namespace ElroRia.ImageAnalysis
                 item.AuxOnUs = toAuxOnUs;
                 anyChange = true;
             }
-            // The stored on-us value is normalised before it is compared with the edited value as
-            // given, so the edited value must already be in normalised form or it will always
-            // count as a change.
+            // The stored and edited on-us values are both normalised before they are compared,
+            // so a change in separators alone does not count as a change.
             if (!StringEx.BothNullOrEmpty(item.OnUs, toOnUs) &&
-                StringEx.MicrSlashesAndDashes(item.OnUs, false) != toOnUs)
+                StringEx.MicrSlashesAndDashes(item.OnUs) != StringEx.MicrSlashesAndDashes(toOnUs))
             {
                 item.OnUs = toOnUs;
                 anyChange = true;
