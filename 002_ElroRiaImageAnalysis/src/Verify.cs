@@ -246,9 +246,9 @@ namespace ElroRia.ImageAnalysis
         // A null CAR value converts to zero rather than throwing, so CAR is 0 when the service
         // returned no amount.
         imageAnalysisData.Item.CAR = Convert.ToDecimal(verifyResult.CAR.ValueOrNull);
-        // Only an amount of exactly zero is replaced by the read CAR value; a null amount is left
-        // as it is, and any existing positive amount is kept.
-        if (imageAnalysisData.Item.Amount == Decimal.Zero)
+        // Only a null or zero amount is replaced by the read CAR value; any existing positive
+        // amount is kept.
+        if (imageAnalysisData.Item.Amount.GetValueOrDefault() == Decimal.Zero)
           imageAnalysisData.Item.Amount = imageAnalysisData.Item.CAR;
         imageAnalysisData.Item.ItemDate = verifyResult.CheckDate.ValueOrNull;
         imageAnalysisData.Item.ItemDateConf = verifyResult.CheckDate.Confidence;
