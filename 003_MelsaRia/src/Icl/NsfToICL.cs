@@ -161,6 +161,7 @@ namespace MelsaRia.Icl
                     HandleResult(result, "Error deleting 54 records. " + LogKey);
                     UpdateLogMs(bench);
                     HandleResult(result, "Error setting fields and balancing", "Set fields and balanced", $"Pass {Pass} " + LogKey);
+                    Source937 = Path.Combine(PassDirectory, Path.GetFileName(Source937));
                     bench.Start();
                 }
 
