@@ -240,6 +240,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
 
                 // The void images must exist before the TIF pass, which may use them when Void is
                 // set.
+                m_isQualifiedReturn = ird.IsQualifiedReturn;
                 CreateVoidIrds();
 
                 // C r e a t e    TIF  (i n t e r m e d i a t e)
@@ -275,8 +276,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     throw new Exception(string.Format("Error {0}. {1} with file {2}", result.ErrorCode, result.Message, tempIRD.File));
                 }
 
-                // Fields are copied only after the TIF pass succeeds, so a failure leaves the
-                // earlier state untouched.
+                // The other fields are copied only after the TIF pass succeeds, so a failure leaves
+                // their earlier state untouched.
                 m_reverseFrontAndBack = ird.ReverseFrontAndBack;
                 m_isRNL = ird.IsRNL;
                 m_PaperType = ird.PaperType;
