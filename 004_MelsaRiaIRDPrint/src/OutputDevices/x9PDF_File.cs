@@ -165,7 +165,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 x9Result = ((ird.IsRNL) ? PrintRNL(ird) : PrintIRD(ird));
                 CleanUp(ird);
             }
-            catch (System.x9Exception ex)
+            catch (x9Exception ex)
             {
                 HandleException(ex, "Error printing to PDF file", false);
                 x9Result = ex.Result;
