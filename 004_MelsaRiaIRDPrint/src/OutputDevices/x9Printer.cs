@@ -354,12 +354,12 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 IntPtr hDC = CreateDC("WINSPOOL", PrinterName, Port, IntPtr.Zero);
                 if (hDC != IntPtr.Zero)
                 {
-                    // 112 and 113 are the physical offsets and 88 and 90 the physical page size,
+                    // 112 and 113 are the physical offsets and 110 and 111 the physical page size,
                     // all in device pixels.
                     int LeftX = GetDeviceCaps(hDC, 112);
-                    int PhyW = GetDeviceCaps(hDC, 88);
+                    int PhyW = GetDeviceCaps(hDC, 110);
                     int TopY = GetDeviceCaps(hDC, 113);
-                    int PhyH = GetDeviceCaps(hDC, 90);
+                    int PhyH = GetDeviceCaps(hDC, 111);
 
                     // Margins are stored as fractions of page size, e.g. 100 of 5100 pixels gives
                     // about 0.0196, independent of the printer's resolution.
