@@ -132,7 +132,7 @@ namespace MelsaRia.WebServices.Verify
 
   public class VerifyResult
   {
-    public bool ResultsFound { get { return RawResult != ""; } }
+    public bool ResultsFound { get { return !string.IsNullOrEmpty(RawResult); } }
     //assume ok at start
     public VerifyReturnCode ReturnCode { get; set; }
     //my friendly error message
