@@ -296,8 +296,8 @@ namespace GaltaVia
 		{
 			get
 			{
-				// StatusFilter wins when it names a concrete status; All, MarkedForDeposit and
-				// InvalidForDeposit are not matched here and fall through to the action.
+				// StatusFilter wins when it names a concrete status; only All is not matched here
+				// and falls through to the action.
 				switch(StatusFilter)
 				{
 					case BrowseStatus.MarkedForReturn:
@@ -312,6 +312,10 @@ namespace GaltaVia
 						return EItemStatus.InvalidForReturn;
 					case BrowseStatus.Deposited:
 						return EItemStatus.Deposited;
+					case BrowseStatus.MarkedForDeposit:
+						return EItemStatus.MarkedForDeposit;
+					case BrowseStatus.InvalidForDeposit:
+						return EItemStatus.InvalidForDeposit;
  				}
 				// For example, StatusFilter All with Action ShowMarkedReturn yields MarkedReturn,
 				// and with ShowFiles yields Presented.
