@@ -624,10 +624,9 @@ namespace GaltaVia
            
           
           
-          // GetFileNameWithoutExtension drops a "DOMAIN\" prefix, since the backslash counts as a
-          // path separator, and also drops anything after the last dot, so "DOM\j.smith" looks up
-          // "j".
-          var result = new X9User(ConnectionString).GetUserByName(Path.GetFileNameWithoutExtension(name));
+          // GetFileName drops a "DOMAIN\" prefix, since the backslash counts as a path separator,
+          // and keeps any dots, so "DOM\j.smith" looks up "j.smith".
+          var result = new X9User(ConnectionString).GetUserByName(Path.GetFileName(name));
           return result;
         }
 
