@@ -104,14 +104,26 @@ public class WebExceptionHandler
 
         // Ip / host addresses
         string host = ctx.Request.ServerVariables["LOCAL_ADDR"];
-        // GetHostEntry performs a DNS lookup for each address. A failed lookup throws out of this
-        // method.
-        string hostName = System.Net.Dns.GetHostEntry(host).HostName;
+        // GetHostEntry performs a DNS lookup for each address. A failed lookup falls back to the
+        // address itself.
+        string hostName = LookupHostName(host);
         string client = ctx.Request.UserHostAddress;
-        string clientName = System.Net.Dns.GetHostEntry(client).HostName;
+        string clientName = LookupHostName(client);
 
         errorText.Append("Host Address: " + hostName + " [" + host + "]" + NewLine);
         errorText.Append("Client Address: " + clientName + " [" + client + "]" + NewLine + NewLine);
+    }
+
+    private string LookupHostName(string address)
+    {
+        try
+        {
+            return System.Net.Dns.GetHostEntry(address).HostName;
+        }
+        catch (System.Net.Sockets.SocketException)
+        {
+            return address;
+        }
     }
 
     #endregion
