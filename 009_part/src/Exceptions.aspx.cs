@@ -52,9 +52,9 @@ public partial class Exceptions : System.Web.UI.Page
         }
         catch (Exception ex)
         {
-            // A failure during logging lands here and replaces any friendly message with the raw
-            // details.
-            LabelMessage.Text = "Unable to log error.  " + ex.Message + " Stack: " + ex.StackTrace;
+            // A failure during logging lands here and replaces any friendly message with a generic
+            // notice.
+            LabelMessage.Text = "Unable to log error.";
         }
     }
 }
