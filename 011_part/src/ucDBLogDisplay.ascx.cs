@@ -106,6 +106,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
     protected void OnFilterChanged(object sender, EventArgs e)
     {
+        this.gvwDBLog.PageIndex = 0; // a changed filter may yield fewer pages, so restart at the first
         this.Filter();
     }
 
@@ -171,7 +172,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
         // The grid uses a virtual item count, so the new index must be stored and the data fetched
         // again for that page.
         this.gvwDBLog.PageIndex = e.NewPageIndex; // set the selected page index
-        this.OnFilterChanged(sender, e); // call the default filter handler
+        this.Filter(); // fetch the data for the selected page
     }
 
 
