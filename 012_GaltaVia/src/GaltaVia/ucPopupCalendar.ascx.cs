@@ -133,8 +133,11 @@ namespace GaltaVia
             // update the calendar control reflect th new datetime or today if the text is not parsable
             DateTime date = DateTime.Now;
             // TryParse sets date to DateTime.MinValue on failure, overwriting the DateTime.Now set
-            // above. The calendar then opens at that date.
-            DateTime.TryParse(TextBoxDate.Text, out date );
+            // above. Today's date is then restored before the calendar opens.
+            if (!DateTime.TryParse(TextBoxDate.Text, out date ))
+            {
+                date = DateTime.Now;
+            }
             this.Calendar.VisibleDate = date;
             this.Calendar.SelectedDate = date;
 
