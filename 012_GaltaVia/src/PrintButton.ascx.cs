@@ -92,11 +92,11 @@ public partial class PrintButton : System.Web.UI.UserControl
     public void AddParameter(string ParameterName, string ParameterValue)
     {
         // Each call appends "&name=value" to the query string, so AddParameter("Id","5") then
-        // AddParameter("Y","2") gives "&Id=5&Y=2". Values are not URL-encoded, and there is no way
+        // AddParameter("Y","2") gives "&Id=5&Y=2". Values are URL-encoded, and there is no way
         // to remove a parameter.
         this.WebReportParameters = string.Format("{0}&{1}={2}",
             this.WebReportParameters,
             ParameterName,
-            ParameterValue);
+            HttpUtility.UrlEncode(ParameterValue ?? string.Empty).Replace("'", "%27"));
     }
 }
