@@ -507,13 +507,14 @@ public partial class ucItemImageView : UserControl
     protected void btnZoomIn_OnClick(object sender, ImageClickEventArgs e)
     {
         // The zoom changes without a refresh. It only reaches the image through ZoomedImageWidth
-        // in OnPreRender, and nothing stops it from falling to zero or below.
+        // in OnPreRender, and zooming out stops before it would fall to zero or below.
         this.Zoom = this.Zoom + 0.1f;
     }
 
     protected void btnZoomOut_OnClick(object sender, ImageClickEventArgs e)
     {
-        this.Zoom = this.Zoom - 0.1f;
+        if (this.Zoom - 0.1f > 0f)
+            this.Zoom = this.Zoom - 0.1f;
     }
 
     protected void btnResetImage_OnClick(object sender, ImageClickEventArgs e)
