@@ -126,7 +126,11 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
         string croppedImagePhysicalPath = Server.MapPath(croppedImageWwwPath);
         
         // Extract the selected region from the source image.
-        ExtractSelectionImageOnBackgroundThread(selRectSource, imagePhysicalPath, croppedImagePhysicalPath);
+        ImageRegionResult extractResult = ExtractSelectionImageOnBackgroundThread(selRectSource, imagePhysicalPath, croppedImagePhysicalPath);
+        if (!extractResult.Saved)
+        {
+            throw new Exception(extractResult.Message);
+        }
 
         return croppedImageWwwPath;
     }
