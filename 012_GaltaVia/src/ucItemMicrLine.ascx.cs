@@ -162,7 +162,7 @@ public class ucItemMicrLine : System.Web.UI.UserControl
         ItemDetail.ItemAmount = itemAmount;
         if (frmMicr != null)
         {
-            TextBox txtItemAmt = FindControl("txtItemAmountNoDecimal") as TextBox;
+            TextBox txtItemAmt = frmMicr.FindControl("txtItemAmountNoDecimal") as TextBox;
             if (txtItemAmt != null)
             {
                 txtItemAmt.Text = itemAmount.HasValue ? itemAmount.Value.ToString() : "";
