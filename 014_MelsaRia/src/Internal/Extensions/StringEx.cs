@@ -211,7 +211,7 @@ namespace MelsaRia.Internal.Extensions
                 return null;
             }
 
-            return Path.GetFileNameWithoutExtension(s);
+            return Path.GetFileName(s);
         }
 
         // Replaces CR, LF, TAB with linear space (single)
@@ -424,7 +424,10 @@ namespace MelsaRia.Internal.Extensions
 
             decimal result;
 
-            decimal.TryParse(s, out result);
+            if (!decimal.TryParse(s, out result))
+            {
+                return null;
+            }
             return result;
         }
 
@@ -448,7 +451,10 @@ namespace MelsaRia.Internal.Extensions
             }
 
             long result = 0;
-            long.TryParse(s, out result);
+            if (!long.TryParse(s, out result))
+            {
+                return null;
+            }
             return result;
         }
 
@@ -483,7 +489,10 @@ namespace MelsaRia.Internal.Extensions
 
             try
             {
-                bool.TryParse(s, out result);
+                if (!bool.TryParse(s, out result))
+                {
+                    return null;
+                }
             }
             catch (Exception ex)
             {
