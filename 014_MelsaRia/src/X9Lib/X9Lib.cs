@@ -889,7 +889,10 @@ namespace MelsaRia.X9Lib
                         }
                         // Any exception from the application callback is traced and then ignored,
                         // so it never ends the native operation.
-                        this.ProgressCallback(totalItems, currentItems, "");
+                        if ((X9ProgressStatus)this.ProgressCallback(totalItems, currentItems, stageDescription) == X9ProgressStatus.Stop)
+                        {
+                            this.ProgressStatus = X9ProgressStatus.Stop;
+                        }
                     }
                 }
                 catch (Exception ex)
@@ -903,6 +906,10 @@ namespace MelsaRia.X9Lib
                     return (int)this.ProgressStatus;
                 }
 
+                if (formProgress == null)
+                {
+                    formProgress = new FormProgress();
+                }
                 formProgress.progressBarItems.Minimum = 0;
                 formProgress.progressBarItems.Maximum = totalItems;
                 //Don't increment when value is set to Max or the progress bar will crash
