@@ -2855,9 +2855,9 @@ namespace MelsaRia.X9Lib
                 X9ParametersExtra extra = new X9ParametersExtra();
                 CopyIfExists(SourcePickFile, ref extra.szPickFileTwo);
 
-                // When disableAmount is true the amount is included in the duplicate check, and
-                // when it is false the amount is left out; the name says the opposite.
-                if (disableAmount)
+                // When disableAmount is false the amount is included in the duplicate check, and
+                // when it is true the amount is left out.
+                if (!disableAmount)
                 {
                     LogX9Parameters(fileName, param);
                     LogX9ParametersExtra(fileName, extra);
@@ -4383,6 +4383,7 @@ namespace MelsaRia.X9Lib
             {
                 rc = X9Result.CsvSourceFormatError;
                 HandleException(ex, ref rc);
+                throw;
             }
 
             return newLines.ToArray();
