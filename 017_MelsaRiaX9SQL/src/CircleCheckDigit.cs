@@ -86,11 +86,11 @@ namespace MelsaRia.X9SQL
 			SqlCommand result;
 			if (conn.InTransaction)
 			{
-				result = new SqlCommand(conn.ConnectionString, conn.SqlConn, conn.SqlTrans);
+				result = new SqlCommand(string.Empty, conn.SqlConn, conn.SqlTrans);
 			}
 			else
 			{
-				result = new SqlCommand(conn.ConnectionString, conn.SqlConn);
+				result = new SqlCommand(string.Empty, conn.SqlConn);
 			}
 			return result;
 		}
@@ -208,7 +208,7 @@ namespace MelsaRia.X9SQL
 					{
 						if (SqlCommandEx.DatabaseIsBusy(ex, o))
 						{
-							if (i > o.NumberOfTries - 1)
+							if (i >= o.NumberOfTries - 1)
 							{
 								throw;
 							}
@@ -283,7 +283,10 @@ namespace MelsaRia.X9SQL
 					{
 						if (cmd.Connection.State == ConnectionState.Closed)
 						{
-							o.Log.LogTechyMessage("Reopening connection in ExecuteReaderWithRetry");
+							if (o.Log != null)
+							{
+								o.Log.LogTechyMessage("Reopening connection in ExecuteReaderWithRetry");
+							}
 							cmd.Connection.Open();
 						}
 						Benchmark benchmark = new Benchmark();
@@ -368,7 +371,7 @@ namespace MelsaRia.X9SQL
 						{
 							throw;
 						}
-						if (i > o.NumberOfTries - 1)
+						if (i >= o.NumberOfTries - 1)
 						{
 							throw;
 						}
