@@ -57,10 +57,13 @@ namespace MelsaRia.X9SQL
           }
         }
 
-        // Open is called on the shared connection; an exception here is caught below and rethrown
-        // with only its message.
-        cn.Open();
-        SqlOptions o = new SqlOptions( conn );
+        // Open is called on the shared connection only when it is closed; an exception here is
+        // caught below and rethrown with only its message.
+        if( cn.State == ConnectionState.Closed )
+        {
+          cn.Open();
+        }
+        SqlOptions o = new SqlOptions( conn, new DBLogger() );
         sqlDR = cmd.ExecuteReaderWithRetry( o );
       }
       catch( Exception ex )
@@ -146,20 +149,25 @@ namespace MelsaRia.X9SQL
         cmd.Parameters.Add( sqlParamItem );
       }
 
-      sqlConn.Open();
+      try
+      {
+        sqlConn.Open();
 
-      // Retry the command if it times out (like if the db is busy)
-      cmd.ExecuteNonQueryWithRetry( DbCommon.GetOptions( strConn ) );
+        // Retry the command if it times out (like if the db is busy)
+        cmd.ExecuteNonQueryWithRetry( DbCommon.GetOptions( strConn ) );
 
-      // The cast throws if the procedure leaves the output parameter NULL, since a DBNull value
-      // cannot be unboxed to int.
-      nRetval = (int)cmd.Parameters[strOutputParamName].Value; 
-
-      // The caller's parameters are cleared from the command so they can be attached to another
-      // command; on an exception none of this cleanup runs.
-      cmd.Parameters.Clear();
-      cmd.Dispose();
-      sqlConn.Dispose();
+        // The cast throws if the procedure leaves the output parameter NULL, since a DBNull value
+        // cannot be unboxed to int.
+        nRetval = (int)cmd.Parameters[strOutputParamName].Value; 
+      }
+      finally
+      {
+        // The caller's parameters are cleared from the command so they can be attached to another
+        // command; this cleanup also runs on an exception.
+        cmd.Parameters.Clear();
+        cmd.Dispose();
+        sqlConn.Dispose();
+      }
 
       return nRetval;
     }
