@@ -582,7 +582,7 @@ CREATE FUNCTION _accountletter_select_byletterstatus(lettertypes _inttabletype[]
 DECLARE c refcursor := 'letters';
 BEGIN
   OPEN c FOR
-  SELECT l.*, r.returnitemid, f.filename, r.returnref, r.itemcategoryid, r.checknum AS checknumaschecknumber, x.holddatetime, a.debitamount, a.accounttype, a.accountsubtype,
+  SELECT l.*, r.returnitemid, f.fileid, f.filename, r.returnref, r.itemcategoryid, r.checknum AS checknumaschecknumber, x.holddatetime, a.debitamount, a.accounttype, a.accountsubtype,
          a.closingbalance, a.accountnum, a.accessnumber, a.fullname, a.address1, a.address2, a.address3, a.address4,
          a.city, a.stateprovince, a.postalcode, a.countrycode, a.feeamount, r.returnreason AS returnreasonchar,
          r.recordeddatetime, x.depositdate

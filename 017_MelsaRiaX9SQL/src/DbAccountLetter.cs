@@ -118,9 +118,9 @@ namespace MelsaRia.X9SQL
                             Read(rdr, info);
 
                             info.ReturnItemID = rdr.GetLongOrNull("ReturnItemID");
-                            // FileID is read from the ReturnItemID column, so it holds the return
-                            // item id and not the FileName row's file id.
-                            info.FileID = rdr.GetLongOrNull("ReturnItemID");
+                            // FileID is read from the FileID column, so it holds the FileName
+                            // row's file id.
+                            info.FileID = rdr.GetLongOrNull("FileID");
                             info.FileName = rdr.GetString("FileName");
                             info.ReturnRef = rdr.GetLongOrNull("ReturnRef");
                             info.ItemCategoryID = rdr.GetIntOrNull("ItemCategoryID");
@@ -166,7 +166,7 @@ namespace MelsaRia.X9SQL
         /// </summary>
         static public bool Update(SqlOptions o, AccountLetterInfo info)
         {
-            bool ret = true;
+            bool ret = false;
 
             try
             {
@@ -201,8 +201,8 @@ namespace MelsaRia.X9SQL
                     if (info.LetterType.HasValue)
                         cmd.Parameters.Add(SqlParameterEx.CreateAsInt("@LetterType", (int)info.LetterType.Value, ParameterDirection.Input));
 
-                    // A null or other count than 1 gives false, but an exception leaves ret at its
-                    // initial true.
+                    // A null or other count than 1 gives false, and an exception leaves ret at its
+                    // initial false.
                     int? rc = cmd.ExecuteNonQueryWithRetry(o);
                     if (rc == 1)
                         ret = true;
