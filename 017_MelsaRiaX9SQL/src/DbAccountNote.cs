@@ -132,7 +132,7 @@ namespace MelsaRia.X9SQL
         /// </summary>
         static public bool Update(SqlOptions o, AccountNoteUpdateInfo info)
         {
-            bool ret = true;
+            bool ret = false;
 
             try
             {
