@@ -240,6 +240,10 @@ namespace MelsaRia.X9SQL
             {
               throw new X9Exception( ResultCode.TooManyItemsUpdated );
             }
+            else if( lResult < 0 )
+            {
+              bSuccess = false;
+            }
           }
         }
       }
@@ -323,7 +327,7 @@ namespace MelsaRia.X9SQL
                                   // 0        1         2         3         4         5         6         7         8         9        10        11       12
         string strSQL = ""
           + "SELECT "
-          + "  InUseID, IU.UserID, UserName, ItemID, ReturnItemID, FileID, CLID, BundleID, InUseDateTime "
+          + "  InUseID, IU.UserID, UserName, ItemID, ReturnItemID, CreditItemID, FileID, CLID, BundleID, InUseDateTime "
           + "FROM "
           + "  _InUse IU LEFT OUTER JOIN "
           + "  _User U ON U.UserID = IU.UserID "
@@ -351,8 +355,7 @@ namespace MelsaRia.X9SQL
 
                 ri.Item.ForwardItemID = sqlDr.GetLongOrNull( "ItemID" );
                 ri.Item.ReturnItemID = sqlDr.GetLongOrNull( "ReturnItemID" );
-                // CreditItemID is not in the SELECT list, so this lookup depends on how the reader
-                // extension handles a missing column.
+                // CreditItemID is read from the SELECT list like the other item IDs.
                 ri.Item.CreditItemID = sqlDr.GetLongOrNull( "CreditItemID" );
 
                 ri.FileID = sqlDr.GetLongOrNull( "FileID" );
