@@ -1886,7 +1886,7 @@ namespace MelsaRia.X9SQL
             {
                 string sql = "SELECT A.ReturnItemID FROM _X937_31_ReturnItem R " +
                              "LEFT OUTER JOIN _ItemAdjustment AS A ON R.ReturnItemID = A.ReturnItemID " +
-                             "WHERE A.ReturnItemID = @ReturnItemID AND ((((A.AdjStatus = 1 " +
+                             "WHERE R.ReturnItemID = @ReturnItemID AND ((((A.AdjStatus = 1 " +
                              " OR A.AdjStatus = 2) AND (DATEDIFF(MINUTE, A.LastUpdated, GETDATE()) <= 5)) AND A.IsBatch=0) OR R.ItemCategoryID = 13 ) ";
                 using (SqlConnection cn = new SqlConnection(o.ConnectionString))
                 {
