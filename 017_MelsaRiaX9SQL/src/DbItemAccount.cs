@@ -169,8 +169,8 @@ namespace MelsaRia.X9SQL
 		}
 
 		/// <summary>
-		/// Saves the account row and then any pending letter and note changes. The result reflects
-		/// the last step that ran. When only the letter or the note is flagged, the account row is
+		/// Saves the account row and then any pending letter and note changes. The result is false
+		/// if any step that ran failed. When only the letter or the note is flagged, the account row is
 		/// not touched.
 		/// </summary>
 		public static bool Update(SqlOptions o, ItemAccountInfo info)
@@ -263,19 +263,19 @@ namespace MelsaRia.X9SQL
 						b = (rowsAffected >= 1);
 					}
 				}
-				// The letter and note steps run only for a positive ID. Each one replaces b, so a
-				// failed account update can still report true if a later step succeeds. The flag
+				// The letter and note steps run only for a positive ID. Each one is combined with b,
+				// so any failed step leaves the result false. The flag
 				// is cleared only after its update call returns.
 				if (letterUpdated)
 				if (info.ItemAccountID > 0)
 				{
-					b = DbAccountLetter.Update(o, info.UpdateLetterInfo);
+					b = DbAccountLetter.Update(o, info.UpdateLetterInfo) && b;
 					info.LetterUpdated = false;
 				}
 				if (noteUpdated)
 				if (info.ItemAccountID > 0)
 				{
-					b = DbAccountNote.Update(o, info.UpdateNoteInfo);
+					b = DbAccountNote.Update(o, info.UpdateNoteInfo) && b;
 					info.NoteUpdated = false;
 				}
 			}
