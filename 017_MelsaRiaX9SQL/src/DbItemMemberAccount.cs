@@ -46,9 +46,9 @@ namespace MelsaRia.X9SQL
     {
         public static bool Add(SqlOptions o, ItemMemberAccountInfo info)
         {
-            // Starts true, so a validation failure or exception that HandleException does not
-            // rethrow still reports success.
-            bool bAdded = true;
+            // Starts false, so a validation failure or exception that HandleException does not
+            // rethrow reports failure.
+            bool bAdded = false;
             try
             {
                 // An empty account number or unset item id is rejected before any connection is
