@@ -85,9 +85,9 @@ namespace MelsaRia.X9SQL
     {
         public static bool Add(SqlOptions o, ItemNoteInfo info)
         {
-            // Starts true, so an exception swallowed by HandleException still reports the note as
+            // Starts false, so an exception swallowed by HandleException reports the note as not
             // added.
-            bool bAdded = true;
+            bool bAdded = false;
             try
             {
                 using (var con = new SqlConnection(o.ConnectionString))
@@ -118,8 +118,8 @@ namespace MelsaRia.X9SQL
 
         public static bool Update(SqlOptions o, ItemNoteInfo info)
         {
-            // Starts true, so a handled exception still reports success.
-            bool bUpdated = true;
+            // Starts false, so a handled exception reports failure.
+            bool bUpdated = false;
             try
             {
                 using (var con = new SqlConnection(o.ConnectionString))
