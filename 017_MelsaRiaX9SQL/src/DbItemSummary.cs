@@ -157,9 +157,8 @@ namespace MelsaRia.X9SQL
 
                     SqlCommandEx.ExecuteScalarWithRetry(cmd, o);
 
-                    // A database null comes back as DBNull, and this cast relies on the value
-                    // being either a date or null.
-                    fromDate = (DateTime?)cmd.Parameters["@Return"].Value;
+                    // A database null comes back as DBNull, which is read here as null.
+                    fromDate = cmd.Parameters["@Return"].Value as DateTime?;
                 }
             }
             catch (Exception ex)
