@@ -92,9 +92,8 @@ namespace MelsaRia.X9SQL
                 using (SqlConnection conn = new SqlConnection(o.ConnectionString))
                 using (SqlCommand cmd = new SqlCommand(sql, conn))
                 {
-                    // A null start date is handed to AddWithValue unchanged and is not turned into
-                    // DBNull here.
-                    cmd.Parameters.AddWithValue("@StartDate", startDate);
+                    // A null start date is turned into DBNull here so the parameter is still sent.
+                    cmd.Parameters.AddWithValue("@StartDate", startDate.HasValue ? (object)startDate.Value : DBNull.Value);
 
                     conn.Open();
 					using (SqlDataReader rdr = SqlCommandEx.ExecuteReaderWithRetry(cmd, o))
