@@ -123,9 +123,8 @@ namespace MelsaRia.X9SQL
                     cmd.Parameters.Add(SqlParameterEx.ErrParam());
 
                     SqlCommandEx.ExecuteScalarWithRetry(cmd, o);
-                    // The cast expects null or an int, so a DBNull output would throw here and be
-                    // passed to HandleException.
-                    nID = (int?)cmd.Parameters["@nID"].Value;
+                    // A DBNull output means no user matched and yields null.
+                    nID = SqlCommandEx.OutputAsInt(cmd, "@nID");
                 }
             }
             catch (Exception ex)
@@ -250,7 +249,7 @@ namespace MelsaRia.X9SQL
                     cmd.CommandType = CommandType.StoredProcedure;
 
                     conn.Open();
-                    cmd.Parameters.Add(SqlParameterEx.CreateAsVarChar("@UserName", userName, 50, ParameterDirection.Input));
+                    cmd.Parameters.Add(SqlParameterEx.CreateAsVarChar("@UserName", info.UserName, 50, ParameterDirection.Input));
 
                     cmd.Parameters.Add(SqlParameterEx.CreateAsXml("@ItemOptions", optionsAsXml, ParameterDirection.InputOutput));
                     cmd.Parameters.Add(SqlParameterEx.CreateAsVarChar("@ScannerAddress", scannerAddress, 250, ParameterDirection.InputOutput));
