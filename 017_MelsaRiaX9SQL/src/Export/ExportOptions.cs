@@ -258,6 +258,7 @@ namespace MelsaRia.X9SQL.Export
             CreditAccountCad = o.CreditAccountCad;
             CreditRouting = o.CreditRouting;
             InstitutionRouting = o.InstitutionRouting;
+            InstitutionRoutingCad = o.InstitutionRoutingCad;
             IsTestFile = o.IsTestFile;
         }
 
