@@ -37,8 +37,11 @@ namespace MelsaRia.X9SQL
         public static string GetFullFileName(long _FileID, ConnectionInfo conn, ref DBLogger _Log)
         {
             DbFileInfo fileInfo = DbFile.GetFile(new SqlOptions(conn) { Log = _Log }, _FileID);
-            // This overload has no null check, so a missing URL or name makes Path.Combine throw
-            // ArgumentNullException.
+            // A missing URL or name returns null instead of letting Path.Combine throw on null.
+            if (fileInfo.FileURL == null || fileInfo.FileName == null)
+            {
+                return null;
+            }
             return System.IO.Path.Combine(fileInfo.FileURL, fileInfo.FileName);
         }
 
