@@ -34,7 +34,7 @@ namespace MelsaRia.X9SQL.Forms
                     pictureBox1.Image = ImageVal;
                     pictureBox1.Width = ImageVal.Size.Width;
                     pictureBox1.Height = ImageVal.Size.Height;
-                    ms1.Dispose();
+                    this.Disposed += (s, a) => ms1.Dispose();
                 }
             }
             catch (Exception ex)
