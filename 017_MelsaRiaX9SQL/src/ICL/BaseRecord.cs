@@ -755,7 +755,7 @@ namespace MelsaRia.X9SQL.ICL
 					comm.Dispose();
 				}
 
-				if (conn != null)
+				if (conn != null && bUsingCommonTrans == false)
 				{
 					conn.Dispose();
 				}
