@@ -187,7 +187,8 @@ namespace MelsaRia.X9SQL.ICL
                 }
                 log.Subject = info.EndoringSeqNum;
                 var dt = System.DateTime.Now;
-                GetPaperIDs(info, out var fileID, out var clID, out var bundleID, out var fn, out var bd);
+                if (!GetPaperIDs(info, out var fileID, out var clID, out var bundleID, out var fn, out var bd))
+                    throw new System.Exception("Paper file IDs could not be obtained");
                 var x25 = new MelsaRia.X9SQL.X937Record25();
                 x25.DBConnectionString = X9Settings.ConnectionString;
                 x25.LoadOptions = lo;
@@ -318,7 +319,8 @@ namespace MelsaRia.X9SQL.ICL
                     // Files created here are always marked as test files that are not resends.
                     x01.TestFileIndicator = "T";
                     x01.ResendIndicator = "N";
-                    x01.Save();
+                    if (!x01.Save())
+                        throw new System.Exception("Paper file could not be saved");
 
                     /* Create CashLetter */
                     var x10 = new MelsaRia.X9SQL.X937Record10();
@@ -331,7 +333,8 @@ namespace MelsaRia.X9SQL.ICL
                     x10.CashLetterCreationTime = x01.FileCreationTime;
                     x10.CashLetterRecordTypeIndicator = "I";
                     x10.CashLetterDocumentationTypeIndicator = "G";
-                    x10.Save();
+                    if (!x10.Save())
+                        throw new System.Exception("Paper cash letter could not be saved");
 
                     /* Create Bundle */
                     var x20 = new MelsaRia.X9SQL.X937Record20();
@@ -341,7 +344,8 @@ namespace MelsaRia.X9SQL.ICL
                     x20.BundleID = bundleIDOnly;
                     x20.BundleBusinessDate = x01.FileCreationDate;
                     x20.BundleCreationDate = x01.FileCreationDate;
-                    x20.Save();
+                    if (!x20.Save())
+                        throw new System.Exception("Paper bundle could not be saved");
                     // The bundle control (70) is keyed to the bundle, and the cash letter control
                     // (90) is keyed to the cash letter.
                     var x2x = new MelsaRia.X9SQL.X937Record70();
