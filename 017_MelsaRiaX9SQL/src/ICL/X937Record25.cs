@@ -451,7 +451,7 @@ namespace MelsaRia.X9SQL.ICL
         internal override string[] FieldData { get { return m_arFieldData; } }
         internal override string[] MiscData { get { return m_arMiscData; } }
 
-        public bool IsImageDuplicate { get; set; }
+        public bool IsImageDuplicate { get { string s = m_arFieldData[(int)Field.IsImageDuplicate]; return s == "1" || string.Equals(s, "True", StringComparison.OrdinalIgnoreCase); } set { m_arFieldData[(int)Field.IsImageDuplicate] = value ? "1" : "0"; } }
         // end Exchange duplicate fields
 
         public string BundleID { get { return m_arFieldData[(int)Field.BundleID]; } set { m_arFieldData[(int)Field.BundleID] = value; } }
