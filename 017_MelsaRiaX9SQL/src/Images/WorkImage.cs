@@ -613,7 +613,7 @@ namespace MelsaRia.X9SQL.Images
             }
             catch
             {
-
+                throw;
             }
         }
         public void SaveImageEx(string filename, string opts, string ftype, int kdy)
@@ -629,7 +629,7 @@ namespace MelsaRia.X9SQL.Images
             }
             catch
             {
-
+                throw;
             }
         }
         //the destination is a stream here
