@@ -162,7 +162,7 @@ namespace MelsaRia.X9SQL.Import
                                 // One digit fewer is taken from the counter to leave room for the
                                 // flag, e.g. 42 with CCCCCC gives "0" plus "00042".
                                 extractedCounter = Counter.Substring(Counter.Length - (charRepeatCtr-1), charRepeatCtr-1); // strip off the leading digit
-                                if (Convert.ToInt64(extractedCounter) == 0)
+                                if (extractedCounter.Length == 0 || Convert.ToInt64(extractedCounter) == 0)
                                 {
                                     strID.Append("1");
                                 }
@@ -185,6 +185,14 @@ namespace MelsaRia.X9SQL.Import
 
                 }
 
+                if (ch != lastChar && (i >= this.Format.Length - 1 || i >= this.MaxFormatLength - 1))
+                {
+                    // The last character starts a run of its own; process it again so it is emitted too.
+                    lastChar = ch;
+                    charRepeatCtr = 0;
+                    i--;
+                    continue;
+                }
                 lastChar = ch;
                 // Stops after the 15th character so longer formats are truncated to
                 // MaxFormatLength.
