@@ -120,12 +120,13 @@ namespace MelsaRia.X9SQL.Linq
                 {
                     try
                     {
-                        // Runs inside the loop, so on a retry the same parameters are added to the
-                        // command a second time.
+                        // Runs inside the loop, so the parameters are cleared before a retry adds
+                        // them again.
                         cm.CommandType = eType;
 
                         if (arParams != null)
                         {
+                            cm.Parameters.Clear();
 
                             foreach (SqlParameter p in arParams)
                             {
@@ -134,7 +135,10 @@ namespace MelsaRia.X9SQL.Linq
 
                         }
 
-                        cn.Open();
+                        if (cn.State != ConnectionState.Open)
+                        {
+                            cn.Open();
+                        }
                         reader = cm.ExecuteReader(CommandBehavior.CloseConnection);
                         break;
                         
