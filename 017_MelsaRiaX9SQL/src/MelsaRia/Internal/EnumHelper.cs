@@ -118,13 +118,12 @@ namespace MelsaRia.Internal
             var dictionary = new Dictionary<string, int>();
             // count is a position in the value list, used only in the error text.
             int count = 1;
-            foreach (int value in Enum.GetValues(enumerationType))
+            foreach (string name in Enum.GetNames(enumerationType))
             {
+                int value = (int)Enum.Parse(enumerationType, name);
                 try
                 {
-                    var name = Enum.GetName(enumerationType, value);
-                    // Aliases give the same name back for a shared value, so Add throws on the
-                    // duplicate key.
+                    // Each member name is its own key, so aliases sharing a value are all listed.
                     dictionary.Add(name, value);
                     count++;
                 }
