@@ -1,4 +1,5 @@
 using System;
+using System.Linq;
 using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.Internal
@@ -59,7 +60,7 @@ namespace MelsaRia.Internal
 
             if (rn != null)
             {
-                if (rn.Length == 9)
+                if (rn.Length == 9 && rn.All(c => c >= '0' && c <= '9'))
                 {
                     int sum = ((rn[0] - '0') * 3 + (rn[1] - '0') * 7 + (rn[2] - '0') + (rn[3] - '0') * 3 + (rn[4] - '0') * 7 + (rn[5] - '0') + (rn[6] - '0') * 3 + (rn[7] - '0') * 7 + (rn[8] - '0'));
 
@@ -153,9 +154,8 @@ namespace MelsaRia.Internal
             try
             {
                 var s = GetIXAccountNumText(v);
-                // An empty string left after cleaning makes Convert.ToInt64 throw, and it is
-                // rethrown wrapped.
-                if (s != null) { r = Convert.ToInt64(s); }
+                // An empty string left after cleaning gives null.
+                if (!string.IsNullOrEmpty(s)) { r = Convert.ToInt64(s); }
             }
             catch (Exception ex)
             {
@@ -177,7 +177,7 @@ namespace MelsaRia.Internal
             {
                 var s = GetIXCheckNumText(v);
                 // A check number longer than 19 digits overflows Int64 and is rethrown wrapped.
-                if (s != null) { r = Convert.ToInt64(s); }
+                if (!string.IsNullOrEmpty(s)) { r = Convert.ToInt64(s); }
             }
             catch (Exception ex)
             {
