@@ -102,6 +102,10 @@ namespace MelsaRia.Internal
                         {
                             throw;
                         }
+                        if (waitBetweenRetriesMs > 0)
+                        {
+                            Thread.Sleep(waitBetweenRetriesMs);
+                        }
                     }
                 }
             }
@@ -494,16 +498,23 @@ namespace MelsaRia.Internal
                        .ToUpperInvariant();
         }
         /// <summary>
-        /// Only a prefix is compared, ignoring case. The result is always true, and a failed check
-        /// throws instead.
+        /// The full path must lie inside the root folder, ignoring case. The result is always true,
+        /// and a failed check throws instead.
         /// </summary>
         public static bool ValidateSafePath(string path, string expectedRootpath)
         {
-            if (!path.ToLower().StartsWith(expectedRootpath.ToLower()))
+            if (!IsUnderRoot(path, expectedRootpath))
             {
                 throw new Exception("Path " + path + " is not safe. Not in " + expectedRootpath);
             }
             return true;
+        }
+
+        private static bool IsUnderRoot(string path, string rootPath)
+        {
+            string fullPath = Path.GetFullPath(path);
+            string fullRoot = Path.GetFullPath(rootPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
+            return fullPath.StartsWith(fullRoot, StringComparison.OrdinalIgnoreCase);
         }
 
         /// <summary>  
@@ -518,8 +529,8 @@ namespace MelsaRia.Internal
         /// </returns>  
         public static byte[] SafeReadAllBytes(string path, string expectedRootPath)
         {
-            // Same prefix rule as ValidateSafePath, checked inline.
-            if (path.ToLower().StartsWith(expectedRootPath.ToLower()))
+            // Same rule as ValidateSafePath.
+            if (IsUnderRoot(path, expectedRootPath))
             {
                 return File.ReadAllBytes(path);
             }
