@@ -84,21 +84,21 @@ namespace MelsaRia.X9SQL.Query
         }
         public string AfterBundleItemAmountText { get { return AfterBundleItemAmount.ToMoney("N/A", true); } set { } }
         /// <summary>
-        /// This takes its value from the all-items neighbour set (_SurroundingItems), even though
-        /// the bundle amounts use the bundle set.
+        /// This takes its value from the bundle neighbour set (_SurroundingBundleItems), like
+        /// the bundle amounts.
         /// </summary>
         public long? AfterBundleItemID
         {
             get
             {
-                if (_SurroundingItems == null)
+                if (_SurroundingBundleItems == null)
                 {
                     SqlOptions options = DbCommon.GetOptions(X9Settings.ConnectionString);
-                    _SurroundingItems = DbItem.GetSurroundingItems(options, ItemIdentifier);
+                    _SurroundingBundleItems = DbItem.GetSurroundingBundleItems(options, ItemIdentifier);
                 }
-                if (_SurroundingItems != null)
+                if (_SurroundingBundleItems != null)
                 {
-                    return _SurroundingItems.AfterBundleItemID;
+                    return _SurroundingBundleItems.AfterBundleItemID;
                 }
                 return null;
             }
