@@ -124,8 +124,10 @@ namespace MelsaRia.X9SQL.Query
 
             ItemSummary _GrandItemSummary = new ItemSummaryPreCalcQuery() { QueryOptions = QueryOptions, Conn = Conn }.GetGrandItemSummary(null, null, bReleased, bActiveOnly);
             // NumReturnFiles is forced to 0 when unset, so callers can read it without a null
-            // check. This overload does not guard against a null summary, unlike the date-range
+            // check. A missing summary becomes an empty ItemSummary, as in the date-range
             // overload below.
+            if (_GrandItemSummary == null)
+                _GrandItemSummary = new ItemSummary();
             if (!_GrandItemSummary.NumReturnFiles.HasValue)
                 _GrandItemSummary.NumReturnFiles = 0;
             return _GrandItemSummary;
