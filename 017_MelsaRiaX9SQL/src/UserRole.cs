@@ -130,7 +130,7 @@ namespace MelsaRia.X9SQL
                         List<string> members = new List<string>();
                         foreach (Principal p in results)
                         {
-                            members.Add(p.Name);
+                            members.Add(p.SamAccountName);
                         }
                         m_RoleMembers.Add(role, members.ToArray());
                     }
