@@ -96,18 +96,18 @@ namespace MelsaRia.X9SQL
                             _LastLoad = DateTime.Now;
                         }
 
-                        //Get the accounting service...the server will keep the accounting service current with holidays
-                        AccountingServicesWithRetry accountingService = null;
-                        if (X9Settings.EnableSOA)
-                        {
-                            accountingService = X9ServerGlobals.AccountingService;
-                            if (accountingService == null)
-                                throw new Exception("Accounting services not available");
-                        }
-
                         //Go a few weeks into the future and past and load any missing or unverified days
                         try
                         {
+                            //Get the accounting service...the server will keep the accounting service current with holidays
+                            AccountingServicesWithRetry accountingService = null;
+                            if (X9Settings.EnableSOA)
+                            {
+                                accountingService = X9ServerGlobals.AccountingService;
+                                if (accountingService == null)
+                                    throw new Exception("Accounting services not available");
+                            }
+
                             //Fix the CalendarMarginDays
                             if (CalendarMarginDays <= 0)
                                 CalendarMarginDays = 12;
@@ -381,7 +381,8 @@ namespace MelsaRia.X9SQL
                 if (X9Settings.UseLINQForBusinessDay)
                 {
                     //See how many days from beginning
-                    result = BusinessDays.FindIndex(a => a.Day== dt.AtMidnight()) - day;
+                    int baseIndex = BusinessDays.FindIndex(a => a.Day <= dt.AtMidnight());
+                    result = baseIndex < 0 ? (int?)null : baseIndex - day;
 
                     //Reindex
                     if(result==null || result <= 0)
