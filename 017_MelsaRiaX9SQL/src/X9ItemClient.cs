@@ -54,7 +54,7 @@ namespace MelsaRia.X9SQL
             DBLogger log = new DBLogger();
             try
             {
-                bReturnVal = DbItem.IsProcessing(DbCommon.GetOptions(), this.ItemIdentifier);
+                bReturnVal = DbItem.IsProcessing(DbCommon.GetOptions(this.Conn), this.ItemIdentifier);
             }
             catch (Exception ex)
             {
@@ -341,7 +341,7 @@ namespace MelsaRia.X9SQL
                 AccountNoteUpdateInfo info = new AccountNoteUpdateInfo();
                 info.AccountNoteID = accountNoteID;
                 info.Note = note;
-                bRetVal = DbAccountNote.Update(DbCommon.GetOptions(), info);
+                bRetVal = DbAccountNote.Update(DbCommon.GetOptions(this.Conn), info);
                 if (bRetVal)
                 {
                     l.LogItemInformationMessage(this.ItemIdentifier, MelsaRia.X9SQL.EAuditType.GeneralItem, null, "Successfully updated posting note.");
@@ -473,7 +473,7 @@ namespace MelsaRia.X9SQL
             DBLogger l = new DBLogger();
             try
             {
-                DbItem.ClearFieldsForRematch(DbCommon.GetOptions(), this.ItemIdentifier);
+                DbItem.ClearFieldsForRematch(DbCommon.GetOptions(this.Conn), iid);
             }
             catch (Exception ex)
             {
