@@ -32,9 +32,15 @@ namespace MelsaRia.X9SQL
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, nReturnItemID);
             X9Reserve.ReserveItem(conn, iid);
-            X9Update.UpdateItem(conn, info);
-            // ReleaseItem releases all of this user's reservations, not only iid.
-            X9Reserve.ReleaseItem(conn, iid);
+            try
+            {
+                X9Update.UpdateItem(conn, info);
+            }
+            finally
+            {
+                // ReleaseItem releases all of this user's reservations, not only iid.
+                X9Reserve.ReleaseItem(conn, iid);
+            }
 
         }
 
@@ -48,8 +54,14 @@ namespace MelsaRia.X9SQL
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
             X9Reserve.ReserveItem(conn, iid);
-            X9Update.UpdateItem(conn, info);
-            X9Reserve.ReleaseItem(conn, iid);
+            try
+            {
+                X9Update.UpdateItem(conn, info);
+            }
+            finally
+            {
+                X9Reserve.ReleaseItem(conn, iid);
+            }
         }
 
         public static void UpdateItemReturnReason(string strConn, long nItemID, char code, string catcode)
@@ -63,8 +75,14 @@ namespace MelsaRia.X9SQL
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
             X9Reserve.ReserveItem(conn, iid);
-            X9Update.UpdateItem(conn, info);
-            X9Reserve.ReleaseItem(conn, iid);
+            try
+            {
+                X9Update.UpdateItem(conn, info);
+            }
+            finally
+            {
+                X9Reserve.ReleaseItem(conn, iid);
+            }
         }
 
         public static void UpdateManualReturnRoutingNum(string strConn, long nItemID, string rt)
@@ -77,8 +95,14 @@ namespace MelsaRia.X9SQL
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
             X9Reserve.ReserveItem(conn, iid);
-            X9Update.UpdateItem(conn, info);
-            X9Reserve.ReleaseItem(conn, iid);
+            try
+            {
+                X9Update.UpdateItem(conn, info);
+            }
+            finally
+            {
+                X9Reserve.ReleaseItem(conn, iid);
+            }
         }
 
         public static bool MarkItemForReturn(string strConn, long nItemID, char code, string catcode, string rt)
@@ -106,9 +130,15 @@ namespace MelsaRia.X9SQL
                 // a warning and returns false.
                 if (X9Reserve.ReserveItem(conn, iid) == true)
                 {
-                    X9Update.UpdateItem(conn, info);
-                    l.LogItemInformationMessage(l.Item, MelsaRia.X9SQL.EAuditType.GeneralItem, null, "Successfully marked item for return");
-                    X9Reserve.ReleaseItem(conn, iid);
+                    try
+                    {
+                        X9Update.UpdateItem(conn, info);
+                        l.LogItemInformationMessage(l.Item, MelsaRia.X9SQL.EAuditType.GeneralItem, null, "Successfully marked item for return");
+                    }
+                    finally
+                    {
+                        X9Reserve.ReleaseItem(conn, iid);
+                    }
                 }
                 else
                 {
@@ -171,9 +201,15 @@ namespace MelsaRia.X9SQL
 
                 if (X9Reserve.ReserveItem(conn, iid) == true)
                 {
-                    X9Update.UpdateItem(conn, info);
-                    l.LogItemInformationMessage(l.Item, MelsaRia.X9SQL.EAuditType.GeneralItem, null, "Successfully unmarked item for return");
-                    X9Reserve.ReleaseItem(conn, iid);
+                    try
+                    {
+                        X9Update.UpdateItem(conn, info);
+                        l.LogItemInformationMessage(l.Item, MelsaRia.X9SQL.EAuditType.GeneralItem, null, "Successfully unmarked item for return");
+                    }
+                    finally
+                    {
+                        X9Reserve.ReleaseItem(conn, iid);
+                    }
                 }
                 else
                 {
