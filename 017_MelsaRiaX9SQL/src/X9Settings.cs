@@ -622,7 +622,7 @@ namespace MelsaRia.X9SQL
 				if (TraceSQL != vs.TraceSQL)
 					TraceSQL = (vs.TraceSQL != null) ? (bool)vs.TraceSQL : false;
 				if (SQLMonitorPercentOfTimeout != vs.SQLMonitorPercentOfTimeout)
-					SQLMonitorPercentOfTimeout = (vs.SQLMonitorPercentOfTimeout != null ? (int)vs.SQLMonitorPercentOfTimeout : 5);
+					SQLMonitorPercentOfTimeout = (vs.SQLMonitorPercentOfTimeout != null ? (int)vs.SQLMonitorPercentOfTimeout : 50);
 
 				if (ReturnDeposits_Routing_InReturns_OutForwards) {
 					var lastBUchange = XmlCommon.GetFileDate(ConfigDir, "BusinessUnits");
