@@ -644,7 +644,7 @@ namespace MelsaRia.X9SQL
 
         /// <summary>
         /// Validates the file against its schema, then stores the XML text in the database. It then
-        /// nulls the static map, so BusinessUnits reads empty until the next LoadFromDb.
+        /// empties the static map, so BusinessUnits reads empty until the next LoadFromDb.
         /// </summary>
         public static void SaveToDb(string value)
         {
@@ -657,7 +657,7 @@ namespace MelsaRia.X9SQL
                 VersionAndSettings version = new VersionAndSettings();
                 version.BusinessUnits = doc.ToString();
                 DbVersion.UpdateBusinessUnits(options, version);
-                m_BusinessUnits = null;
+                m_BusinessUnits = new Dictionary<int, BusinessUnit>();
             }
             catch (Exception ex)
             {
