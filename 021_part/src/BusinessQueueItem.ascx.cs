@@ -317,7 +317,7 @@ public class ucBusinessQueueItem : UserControl
         // values again.
         ItemDetail = LoadItemDetail(ItemID, ReturnItemID, CreditItemID);
         ucItemImageAndMicr.DisplayImageAndMicr(ItemDetail, !CanEditField(FieldType.Micr));
-        ucItemReturnsResearch.DisplayReturnsResearch(ItemDetail, !CanEditField(FieldType.Micr));
+        ucItemReturnsResearch.DisplayReturnsResearch(ItemDetail, !CanEditField(FieldType.General));
         ucItemPostingNotes.DisplayPostingNotes(X9Item, ItemDetail, !CanEditField(FieldType.General));
     }
     #region More Changes  (FB# 18135528)
