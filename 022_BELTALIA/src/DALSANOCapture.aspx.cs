@@ -495,8 +495,11 @@ public partial class DALSANOCapture : AuthorizedPageBase {
 		}
 	}
 
+	private bool paperItemInfoIncomplete;
+
 	private ClrPaperItemInfo BuildPaperItemInfoFromUserInput() {
 		var paperItemInfo = new ClrPaperItemInfo();
+		paperItemInfoIncomplete = false;
 
 		try {
 			// All of these reads share one try. If any of them throws, for example because the
@@ -524,6 +527,7 @@ public partial class DALSANOCapture : AuthorizedPageBase {
 		} catch (Exception ex) {
 			var logger = new DBLogger();
 			logger.LogErrorMessage(ex, "Error populating item info. Processing will continue.");
+			paperItemInfoIncomplete = true;
 		}
 
 		return paperItemInfo;
@@ -572,6 +576,10 @@ public partial class DALSANOCapture : AuthorizedPageBase {
 			};
 
 			ClrPaperItemInfo paperItemInfo = BuildPaperItemInfoFromUserInput();
+			if (paperItemInfoIncomplete) {
+				ShowError("Error performing action: the item details could not be read completely.");
+				return;
+			}
 
 			String originalDestinationPath = Path.Combine(Globals.PaperCaptureArchiveFolder, PdfDocument.OriginalFilename);
 			// Name clashes in the archive get a timestamp accurate to the second. If that name
