@@ -170,14 +170,8 @@ public partial class X9BrowseDocument : AuthorizedPageBase
             X9Settings.EnableServiceBroker = Globals.EnableServiceBroker;
             X9Settings.DefaultIclFormat = Globals.DefaultIclFormat;
 
-            //If this is the call back from informational linkbuttons, don't re-int     
-            string eventTarget = Request["__EVENTTARGET"];
-            // A postback from a file hyperlink, or a first request, rebuilds the per-day lists;
-            // other postbacks skip the rebuild so the existing dynamic controls keep their state.
-            if (string.IsNullOrEmpty(eventTarget) || eventTarget.IndexOf("hylFile") >= 0 || eventTarget.IndexOf("$hyl") >= 0 )
-            {
-                SetupAsHomePage();
-            }
+            // Every request rebuilds the per-day lists, so the dynamic controls and their events exist.
+            SetupAsHomePage();
         }
         else
         {
@@ -419,7 +413,7 @@ public partial class X9BrowseDocument : AuthorizedPageBase
         }
 
         //Dups
-        c.DuplicatesOnly = BEA.DuplicatesOnlyFromAction || c.DuplicatesOnly;              
+        c.DuplicatesOnly = BEA.DuplicatesOnlyFromAction || (mviewRecordTypes.ActiveViewIndex == ViewIndex.Duplicates && c.DuplicatesOnly);
 
 
 
