@@ -157,8 +157,9 @@ public partial class X9BusinessQueue : AuthorizedPageBase
       this.SetupSubQueue();
 
       // hide sub-queue section for these categories (we only have a single sub-queue for them)
-      if (ItemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID ||
-          ItemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID)
+      if (X9Settings.RoutingRules != null &&
+          (ItemCategoryId == X9Settings.RoutingRules.RedepositOrReturnItemCategoryID ||
+          ItemCategoryId == X9Settings.RoutingRules.CompleteItemCategoryID))
         rptSubQueues.Visible = false;
     }
     else
