@@ -188,6 +188,8 @@ public partial class X9GenReturnICL : AuthorizedPageBase
 
         // X9-62 If selected, show screen that identifies any item that is not ready for scanning (no R/T or missing RR)
         List<MelsaRia.X9SQL.Query.ItemDetail> l = GetMarkedList();
+        if (l == null)
+            return;
 
         List<MelsaRia.X9SQL.Query.ItemDetail> ld = new List<MelsaRia.X9SQL.Query.ItemDetail>();
 
@@ -228,13 +230,14 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         var l = new List<MelsaRia.X9SQL.Query.ItemDetail>();
         try
         {
-            // The cast assumes the query returns a List; any error leaves an empty list, which
-            // makes btnTest_Click call Generate.
+            // The cast assumes the query returns a List; any error returns null, so btnTest_Click
+            // does not call Generate.
             l = (List<MelsaRia.X9SQL.Query.ItemDetail>)q.GetItemDetailP(qo, sl, null, MelsaRia.X9SQL.EItemType.ForwardItem, true);
         }
         catch (Exception ex)
         {
             ShowMessage("Error getting marked list", ex);
+            l = null;
         }
 
         return l;
