@@ -178,12 +178,15 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         else
         {
             int idx = e.Item.ItemIndex;
+            ItemSummary isData = (ItemSummary)e.Item.DataItem;
+            DateTime dt = isData.RecordedDateTime.GetValueOrDefault();
+
+            if (!_oldestRecordedDateTime.HasValue || dt < _oldestRecordedDateTime)
+                _oldestRecordedDateTime = dt;
+
             // The first row always keeps its date header; there is no earlier row to compare with.
             if (idx <= 0)
                 return;
-
-            ItemSummary isData = (ItemSummary)e.Item.DataItem;
-            DateTime dt = isData.RecordedDateTime.GetValueOrDefault();
 
             // Reads the previous row's date from its hidden field, so rows must come back sorted
             // by date for one header per day.
@@ -195,11 +198,6 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
                 rowSpacer.Visible = false;
                 rowHeader.Visible = false;
             }
-
-            // The first row returns early and never reaches this, so its date is left out of the
-            // oldest value.
-            if (!_oldestRecordedDateTime.HasValue || dt < _oldestRecordedDateTime)
-                _oldestRecordedDateTime = dt;
         }
     }
 
