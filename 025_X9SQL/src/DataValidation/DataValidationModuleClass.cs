@@ -1017,9 +1017,9 @@ namespace DataValidation
                 DimMaxHeightDelta = Convert.ToDouble(ini.T_DimMaxHeightDelta);
                 DimMaxWidthDelta = Convert.ToDouble(ini.T_DimMaxWidthDelta);
             }
-            catch (FormatException)   // Bail out of this sub
+            catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric dimension value in INI file: " + X9QualifierINI);
             }
             // Compression size params
             try
@@ -1031,7 +1031,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric compression size value in INI file: " + X9QualifierINI);
             }
             // Darkness params
             try
@@ -1043,7 +1043,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric darkness value in INI file: " + X9QualifierINI);
             }
             // Confidence params
             try
@@ -1055,7 +1055,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric confidence value in INI file: " + X9QualifierINI);
             }
             try
             {
@@ -1063,7 +1063,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric MICR confidence value in INI file: " + X9QualifierINI);
             }
 
             // Manual params section
@@ -1074,7 +1074,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric skew value in INI file: " + X9QualifierINI);
             }
             // Front Corner Params
             try
@@ -1086,7 +1086,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric front corner value in INI file: " + X9QualifierINI);
             }
             // Back Corner Params
             try
@@ -1098,7 +1098,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric back corner value in INI file: " + X9QualifierINI);
             }
             // Spot noise params
             try
@@ -1109,7 +1109,7 @@ namespace DataValidation
             }
             catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric front spot value in INI file: " + X9QualifierINI);
             }
             try
             {
@@ -1117,9 +1117,9 @@ namespace DataValidation
                 BackSpotHeight = Convert.ToInt32(ini.T_BackSpotHeight);
                 BackSpotDensity = Convert.ToInt32(ini.T_BackSpotDensity);
             }
-            catch (FormatException)   // Bail out of this sub
+            catch (FormatException)
             {
-                return;
+                throw new Exception("DataValidation TIFFTest: Non-numeric back spot value in INI file: " + X9QualifierINI);
             }
 
             // The fractional part is truncated. Example: 85.9 becomes 85.
