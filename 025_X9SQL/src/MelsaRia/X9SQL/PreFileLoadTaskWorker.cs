@@ -76,6 +76,7 @@ namespace MelsaRia.X9SQL
 
 		static private int m_FileCount = 0;
 		static object m_LockX9Lib = new object();
+		static object m_LockFileCount = new object();
 
 		private void ProcessInboundFile(PreFileLoadTask task)
 		{
@@ -322,17 +323,23 @@ namespace MelsaRia.X9SQL
 					}
 				}
 
-				// The counter is shared across worker threads; the increment is atomic but the
-				// wrap check and reset below are separate steps. Values run 1 to 9999 and reset to
+				// The counter is shared across worker threads; the increment, wrap check and reset
+				// run together under one lock. Values run 1 to 9999 and reset to
 				// 1 on reaching 10000, and each value is turned into the file reference.
-				Interlocked.Increment(ref m_FileCount);
-
-				if (m_FileCount >= 10000)
+				int nFileCount;
+				lock (m_LockFileCount)
 				{
-					m_FileCount = 1;
+					Interlocked.Increment(ref m_FileCount);
+
+					if (m_FileCount >= 10000)
+					{
+						m_FileCount = 1;
+					}
+
+					nFileCount = m_FileCount;
 				}
 
-				long fileRef = X9File.CalcFileRef(m_FileCount);
+				long fileRef = X9File.CalcFileRef(nFileCount);
 
 				auditInfo.FileRef = fileRef;
 
@@ -914,6 +921,7 @@ namespace MelsaRia.X9SQL
 								}
 								catch (Exception ex)
 								{
+									result = false;
 									auditInfo.LogWarningMessage(string.Format("Error with removing 68 records. {0}. Retrying...", ex.Message));
 								}
 							}
@@ -963,6 +971,7 @@ namespace MelsaRia.X9SQL
 							}
 							catch (Exception ex)
 							{
+								result = false;
 								auditInfo.LogWarningMessage(string.Format("Error with removing account numbers. {0}. Retrying...", ex.Message));
 							}
 						}
