@@ -202,7 +202,7 @@ namespace X9SQL.Service
 
             try
             {
-                fIn = new FileStream(LocalINI, FileMode.Open);
+                fIn = new FileStream(LocalINI, FileMode.Open, FileAccess.Read);
                 fReadIn = new StreamReader(fIn);
             }
             catch (FileNotFoundException)
