@@ -414,6 +414,7 @@ namespace X9SQL.Service
 
 
 			//defaults to X9REturns
+			SystemMode = ESystemMode.X9Returns_InForwards_OutReturns;
 			if (axConfig.GetConfigValueAsBool("Item25ReturnMode", false))
 			{
 				SystemMode = ESystemMode.X9Returns_InForwards_OutReturns;
@@ -429,7 +430,7 @@ namespace X9SQL.Service
 			string sysString = "";
 			try
 			{
-				sysString = axConfig.GetConfigValue("SystemMode", "Item25Return");
+				sysString = axConfig.GetConfigValue("SystemMode", "");
 				if (!string.IsNullOrEmpty(sysString))
 				{
 					// as a special case, can set system mode to an incomplete ESystemMode, it will assume Item25
