@@ -224,7 +224,7 @@ namespace X9SQL.Service
         {
             try
             {
-                Enqueue(Path.Combine(((FileSystemWatcher)sender).Path, e.Name), true);
+                Enqueue(Path.Combine(((FileSystemWatcher)sender).Path, e.Name), true, true);
             }
             catch (Exception ex)
             {
@@ -532,7 +532,7 @@ namespace X9SQL.Service
             {
                 // Mono's polling watcher (used when no inotify instance is left) names the file by its full path, which
                 // FullPath puts after the folder again; combined with the folder, either name gives the file.
-                Enqueue(Path.Combine(((FileSystemWatcher)source).Path, e.Name), false);
+                Enqueue(Path.Combine(((FileSystemWatcher)source).Path, e.Name), false, true);
             }
             catch (Exception ex)
             {
@@ -542,9 +542,10 @@ namespace X9SQL.Service
 
         /// <summary>
         /// Returns false only when the task cannot be sent or an error occurs. A path already in
-        /// the waiting list is treated as queued and returns true.
+        /// the waiting list is treated as queued and returns true, unless the watcher reports it as
+        /// newly created: then the listed entry was an earlier file of that name.
         /// </summary>
-        private bool Enqueue(string fileName, bool forRecovery)
+        private bool Enqueue(string fileName, bool forRecovery, bool created = false)
         {
             bool retVal = true;
             try
@@ -554,6 +555,8 @@ namespace X9SQL.Service
                 bool bQueue = false;
                 lock (m_LockWaitingFiles)
                 {
+                    if (created)
+                        m_WaitingFiles.Remove(fileName);
                     if (!m_WaitingFiles.Contains(fileName))
                     {
                         m_WaitingFiles.Add(fileName);
