@@ -106,6 +106,7 @@ namespace X9SQL.WcfService
                 {
                     ret.Message = "The system is doing maintenance.  Please try again in a few minutes.";
                     ret.ReturnCode = ClrReturnCode.DatabaseIsDown;
+                    return ret;
                 }
 
                 if (needsAccounting)
@@ -223,7 +224,7 @@ namespace X9SQL.WcfService
                     updateAccountInfo.UpdateNoteInfo.Note = CreatePostingNote(item, detail, detail.PrimaryAccount, detail.ItemStatus, info.DepositDate ?? detail.DepositDate);
                 }
                 ItemAdjustmentInfo iai = null;
-                if (needsAccounting && needsDetail)
+                if (needsDetail && (needsAccounting || ActionID == (int)EReviewAction.Fraud || ActionID == (int)EReviewAction.Redeposit))
                 {
                     iai = new ItemAdjustmentInfo();
                     iai.MemberAccount = info.OverrideDepositAccount == null ? detail.PrimaryAccount.AccountNum : info.OverrideDepositAccount;
@@ -1435,7 +1436,7 @@ namespace X9SQL.WcfService
                     iai.ItemAccountID = accountFrom.ItemAccountID;
                     foreach (DynCloseStatus cs in buFrom.CloseStatuses)
                     {
-                        if (cs.id == (int)accountFrom.TargetCloseStatus)
+                        if (accountFrom.TargetCloseStatus.HasValue && cs.id == (int)accountFrom.TargetCloseStatus.Value)
                         {
                             adjust = cs.Adjust;
                             break;
@@ -1589,7 +1590,7 @@ namespace X9SQL.WcfService
                 foreach (var acct in accounts)
                 {
                     string acctString = $"{acct.AccountNum}({acct.SplitCloseStatus ?? ECloseStatus.NotClosed}) ";
-                    if (acct.SplitCloseStatus == ECloseStatus.NotClosed)
+                    if ((acct.SplitCloseStatus ?? ECloseStatus.NotClosed) == ECloseStatus.NotClosed)
                     {
                         numOpenAccounts += 1;
                         openAccountListString.Append(acctString);
