@@ -42,6 +42,12 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
     public delegate void MarkCompletedDelegate(string msg);
 
     private object markLock = new object();
+    private System.Web.SessionState.HttpSessionState markSession = null;
+    private int markUserID = 0;
+    private new System.Web.SessionState.HttpSessionState Session
+    {
+        get { return markSession ?? base.Session; }
+    }
     private List<GaltaVia.ReturnReasonItem> _ReturnReasons = null;
     private List<GaltaVia.ReturnReasonItem> ReturnReasons
     {
@@ -454,7 +460,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
         try
         {
             progressCallback(method + "ing...");
-            int UserID = GaltaVia.Globals.CurrentUser.UserID;
+            int UserID = markUserID;
             logger.UserID = UserID;
             List<string> statuses = new List<string>();
             // Unmarking only considers items that are currently Marked. Marking also takes
@@ -681,6 +687,8 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
     protected void btnMark_Click(object sender, EventArgs e)
     {
         EnableProgress(true);
+        markSession = base.Session;
+        markUserID = GaltaVia.Globals.CurrentUser.UserID;
 
         // The work runs on its own thread so the click returns at once. Results reach the user
         // only through the Session values that the timer's panel postbacks read.
@@ -694,6 +702,8 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
     protected void btnUnMark_Click(object sender, EventArgs e)
     {
         EnableProgress(true);
+        markSession = base.Session;
+        markUserID = GaltaVia.Globals.CurrentUser.UserID;
 
         Thread t = new Thread(() =>
         {
