@@ -27,10 +27,10 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         // The dropdown value is matched case-insensitively against display names such as "month to
         // date"; any value not listed there reads back as Custom.
         get { return this.DateRangeFromString(this.ddlRange.SelectedValue.ToString()); }
-        // Assigns the enum name (for example "MonthToDate") as the dropdown value; this only
-        // rereads as the same range if the dropdown items use values DateRangeFromString maps
-        // back.
-        set { ddlRange.SelectedValue = value.ToString(); }
+        // Assigns the enum name with spaces between words (for example "Month To Date") as the
+        // dropdown value, matching the values DateRangeFromString maps back; the list's All To
+        // Date item has the value AllToDate, the value Reset selects.
+        set { ddlRange.SelectedValue = value == DateRange.AllToDate ? value.ToString() : System.Text.RegularExpressions.Regex.Replace(value.ToString(), "\\B([A-Z])", " $1"); }
     }
 
     /// <summary>
@@ -634,10 +634,9 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
         }
 
-        // TimeSpan.Days truncates, so a From later than To by less than a full day is not
-        // reported.
+        // Any From later than To is reported, even by less than a full day.
         TimeSpan aDay = vDateTo.Subtract(vDateFrom);
-        if (aDay.Days < 0)
+        if (aDay.Ticks < 0)
         {
             _ErrorMessage = "FROM Date is after TO Date";
         }
