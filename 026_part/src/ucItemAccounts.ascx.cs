@@ -207,10 +207,9 @@ public partial class ucItemAccounts : UserControl
 
       foreach (var account in CachedAccounts)
       {
-        // An account is sent to the service only when its chosen disposition differs from its
-        // split close status. Rows whose two statuses match are skipped, even if their amounts
-        // were edited.
-        if (account.TargetCloseStatus == account.SplitCloseStatus)
+        // An existing account is sent to the service only when its chosen disposition differs from
+        // its split close status; the service reopens the split of any account sent with one.
+        if (!account.IsNew && account.TargetCloseStatus == account.SplitCloseStatus)
           continue;
 
         var ws = Globals.GetService();
@@ -308,9 +307,8 @@ public partial class ucItemAccounts : UserControl
           AccountsUpdated(this, EventArgs.Empty);
       }
 
-      // This returns true even after a service failure. Only validation failures and exceptions
-      // return false, so callers cannot use the result to learn whether the service call failed.
-      return true;
+      // Validation failures, service failures and exceptions return false.
+      return success;
     }
     catch (Exception ex)
     {
