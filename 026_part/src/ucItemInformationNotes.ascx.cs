@@ -115,13 +115,13 @@ public partial class ucItemInformationNotes : System.Web.UI.UserControl
     }
 
     /// <summary>
-    /// Logs against the current item's identifier, so X9Item must already be set before any error
-    /// is reported.
+    /// Logs against the current item's identifier when X9Item is set.
     /// </summary>
     private void OnError(string message, Exception ex = null)
     {
         DBLogger logger = new DBLogger("Information Note");
-        logger.Item = X9Item.ItemIdentifier;
+        if (X9Item != null)
+            logger.Item = X9Item.ItemIdentifier;
         if (ex != null)
         {
             logger.LogErrorMessage(ex, message);
