@@ -146,11 +146,13 @@ public class ucItemPostingNotes : System.Web.UI.UserControl {
 
     /// <summary>
     /// Logs under the "Information Note" category tagged with the item identifier, then shows the
-    /// message in the panel. This reads X9Item, so it assumes an item was stored.
+    /// message in the panel. The item identifier is only set when an item was stored.
     /// </summary>
     private void OnError(string message, Exception ex = null) {
         DBLogger logger = new DBLogger("Information Note");
-        logger.Item = X9Item.ItemIdentifier;
+        if (X9Item != null) {
+            logger.Item = X9Item.ItemIdentifier;
+        }
         if (ex != null) {
             logger.LogErrorMessage(ex, message);
         }
