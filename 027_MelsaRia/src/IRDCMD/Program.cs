@@ -163,10 +163,10 @@ namespace IRDCMD
                                 Console.WriteLine(string.Format("PaperType of {0} is invalid", commandOptions.PaperType));
                             }
                         }
-                        // Full int ranges select every cash letter, bundle and item.
-                        fo.CashLetterRange = new System.Range(int.MinValue, int.MaxValue);
-                        fo.BundleRange = new System.Range(int.MinValue, int.MaxValue);
-                        fo.ItemRange = new System.Range(int.MinValue, int.MaxValue);
+                        // Ranges from zero to int.MaxValue select every cash letter, bundle and item.
+                        fo.CashLetterRange = new System.Range(0, int.MaxValue);
+                        fo.BundleRange = new System.Range(0, int.MaxValue);
+                        fo.ItemRange = new System.Range(0, int.MaxValue);
 
                         string path = System.IO.Path.GetTempPath();
                         // A new GUID plus the process id gives each run its own work folder under
