@@ -133,7 +133,7 @@ namespace UtilityWeb
                 {
                     TC = new TableCell();
 
-                    TC.Text = data.Rows[j][k].ToString();
+                    TC.Text = HttpUtility.HtmlEncode(data.Rows[j][k].ToString());
 
                     TR.Cells.Add(TC);
                 }
