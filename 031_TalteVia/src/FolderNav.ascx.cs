@@ -143,8 +143,8 @@ public partial class ucFolderNav : System.Web.UI.UserControl
             }
 
             // The icon is chosen by extension, looked up as Images\<ext>.gif; a file with no
-            // extension has an empty Extension, so Substring(1) throws here.
-            if (CheckExtensionExists(f.Extension.Substring(1)))
+            // extension has an empty Extension and gets the spacer instead.
+            if (f.Extension.Length > 0 && CheckExtensionExists(f.Extension.Substring(1)))
             {
                  ImageFileIcon = new Image();
                  ImageFileIcon.ImageUrl = string.Format(@"~/Images/{0}.gif",  f.Extension.Substring(1));
@@ -164,8 +164,7 @@ public partial class ucFolderNav : System.Web.UI.UserControl
             String FileName = f.Name;
             if (!ShowExtension)
             {
-                // Strips the extension from the displayed name; the same stripped name is also
-                // used in the URL-based link below.
+                // Strips the extension from the displayed name; links below use the full name.
                 FileName = FileName.Substring(0,FileName.Length - f.Extension.Length );
             }
             
@@ -179,14 +178,13 @@ public partial class ucFolderNav : System.Web.UI.UserControl
                 string realurl = this.WebRoot + @"/" + Path.Replace(@"\", @"/") + @"/" + f.Name;
 
                 string fromfile = Page.ResolveUrl(realurl);
-                HyperLinkFileName.Attributes.Add("OnMouseDown", string.Format("window.open('{0}');", fromfile));
+                HyperLinkFileName.Attributes.Add("OnMouseDown", string.Format("window.open('{0}');", HttpUtility.JavaScriptStringEncode(fromfile)));
                 HyperLinkFileName.NavigateUrl = Page.ResolveUrl(realurl);
             }
             else
             {
-                // This link joins URL, Path and the name with a backslash and leaves out the
-                // extension whenever ShowExtension is false.
-                HyperLinkFileName.NavigateUrl = URL + Path + @"\" + FileName;
+                // This link joins URL, Path and the full file name with a backslash.
+                HyperLinkFileName.NavigateUrl = URL + Path + @"\" + f.Name;
             }
 
             TableCell.Controls.Add(HyperLinkFileName);
