@@ -25,10 +25,10 @@ namespace GaltaVia
 
         /// <summary>
         /// Guards the session-backed progress, cancel and completion values shared between the
-        /// request thread and the background mark/unmark thread. It is per control instance, so two
-        /// requests never share it.
+        /// request thread and the background mark/unmark thread. It is static, so every request and
+        /// every background thread share it.
         /// </summary>
-        private object markLock = new object();
+        private static readonly object markLock = new object();
         private List<ReturnReasonItem> _ReturnReasons;
 
         /// <summary>
