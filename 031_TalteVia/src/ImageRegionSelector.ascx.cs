@@ -118,9 +118,10 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
         // output file.
         var CroppedImageWwwPath = VirtualPathUtility.ToAbsolute(string.Format("~/TempDir/{0}{1}", Guid.NewGuid(), ".tif"));
         var CroppedImagePhysicalPath = Server.MapPath(CroppedImageWwwPath);
-        // The returned result is not checked; failures are only logged, and the path is still
-        // returned.
+        // A failed crop is logged and raised as an exception instead of returning the path.
         var result = ExtractSelectionImageOnBackgroundThread(selectionRect, ImagePhysicalPath, CroppedImagePhysicalPath);
+        if (!result.Saved)
+            throw new Exception(result.Message);
         return CroppedImageWwwPath;
     }
    
@@ -225,6 +226,7 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
                 // The benchmark covers loading, cropping and writing the file.
                 l.Benchmark = stop.Duration;
                 l.LogTechyMessage("Successfully created cropped image " + croppedImagePhysicalPath);
+                result.Saved = true;
 
             }
         }
