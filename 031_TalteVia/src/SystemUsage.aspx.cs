@@ -16,10 +16,10 @@ public partial class SystemUsage : AuthorizedPageBase
     }
 
     /// <summary>
-    /// Stays true until the first load has set the default dates, so the date filter's
+    /// True only while the first load sets the default dates, so the date filter's
     /// notifications raised by that setup do not reload the grid.
     /// </summary>
-    private bool InSetup = true;
+    private bool InSetup = false;
 
     private void InitializeComponent()
     {
@@ -46,6 +46,7 @@ public partial class SystemUsage : AuthorizedPageBase
             // gives a start of the 1st of the same 31-day month.
             DateTime lastmonth = today.AddDays(-30);
 
+            this.InSetup = true;
             this.ucDateRangeFilter1.Reset();
             this.ucDateRangeFilter1.ToDate = today.ToShortDateString();
             this.ucDateRangeFilter1.FromDate = lastmonth.ToShortDateString();
