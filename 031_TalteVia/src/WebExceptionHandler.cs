@@ -4,6 +4,7 @@ using System.Configuration;
 using System.Linq;
 using System.Net;
 using System.Net.Mail;
+using System.Net.Sockets;
 using System.Text;
 using System.Web;
 using MelsaRia.X9SQL;
@@ -89,7 +90,15 @@ public class WebExceptionHandler
         string strHostName = Dns.GetHostEntry(strHostAddress).HostName;
 
         string strClientAddress = ctx.Request.UserHostAddress;
-        string strClientName = Dns.GetHostEntry(strClientAddress).HostName;
+        string strClientName;
+        try
+        {
+            strClientName = Dns.GetHostEntry(strClientAddress).HostName;
+        }
+        catch (SocketException)
+        {
+            strClientName = strClientAddress;
+        }
 
         errorText.Append("Host Address: " + strHostName + " [" + strHostAddress + "]" + NewLine);
         errorText.Append("Client Address: " + strClientName + " [" + strClientAddress + "]" + NewLine + NewLine);
