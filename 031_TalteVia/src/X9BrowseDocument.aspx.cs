@@ -299,8 +299,10 @@ public partial class X9BrowseDocument : AuthorizedPageBase
             currentCrumb.ItemStatus = BEA.ItemStatusFromAction.HasValue
                 ? BEA.ItemStatusFromAction.Value
                 : currentCrumb.ItemStatus;
-        // Once set, DuplicatesOnly stays true; no action here ever clears it.
-        currentCrumb.DuplicatesOnly = BEA.DuplicatesOnlyFromAction || currentCrumb.DuplicatesOnly;
+        // DuplicatesOnly holds only while the action comes from, or leads to, the duplicates view.
+        currentCrumb.DuplicatesOnly = BEA.DuplicatesOnlyFromAction
+            || BEA.Action == BrowseEventArgs.BrowseAction.ShowDuplicates
+            || mviewRecordTypes.ActiveViewIndex == ViewIndex.Duplicates;
 
         switch (BEA.Action)
         {
