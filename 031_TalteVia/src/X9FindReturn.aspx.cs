@@ -531,9 +531,9 @@ public partial class X9FindReturn : AuthorizedPageBase
 		{
 			l_SearchItemDetailField = EItemDetailField.ItemDate;
 			try { l_txtLowValue = DateTime.Parse(this.txtFindDateLow.Text.Trim()).ToShortDateString(); }
-			catch { l_txtLowValue = ""; }
+			catch { l_txtLowValue = ""; if (this.txtFindDateLow.Text.Trim().Length > 0) { PostMessage("The low date is not a valid date"); return null; } }
 			try { l_txtHighValue = DateTime.Parse(this.txtFindDateHigh.Text.Trim()).ToShortDateString(); }
-			catch { l_txtHighValue = ""; }
+			catch { l_txtHighValue = ""; if (this.txtFindDateHigh.Text.Trim().Length > 0) { PostMessage("The high date is not a valid date"); return null; } }
 			if (SearchValuesPresent(l_txtLowValue, l_txtHighValue))
 			{
 				l_SearchCriteria.Add(NewCriteria(l_SearchItemDetailField, l_txtLowValue, l_txtHighValue, EFieldCompareMethod.Equals, this.cbxFindDateSortBy.Checked));
