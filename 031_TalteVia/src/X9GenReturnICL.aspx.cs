@@ -149,6 +149,10 @@ public partial class X9GenReturnICL : AuthorizedPageBase
     protected void btnTest_Click(object sender, EventArgs e)
     {
         List<ItemDetail> items = GetMarkedList();
+        if (items == null)
+        {
+            return;
+        }
         List<ItemDetail> errorItems = new List<ItemDetail>();
         foreach (ItemDetail detail in items)
         {
@@ -194,6 +198,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         catch (Exception e)
         {
             ShowMessage("Error getting marked list", e);
+            return null;
         }
 
         return returnList;
