@@ -178,7 +178,7 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
             case BrowseEventArgs.BrowseLevel.CashLetter:
                 parentMasterPage.PageTitle = "Return Deposits: View Bundles";
                 pnlBreadCrumb.Visible = true;
-                ltlCashLetterName.Text = CashLetterName;
+                ltlCashLetterName.Text = HttpUtility.HtmlEncode(CashLetterName);
                 rptMainGrid.DataSource = odsBundles;
                 break;
         }
@@ -237,16 +237,21 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
                 default:
                     int itemIndex = e.Item.ItemIndex;
 
-                    if (itemIndex <= 0)
-                    {
-                        break;
-                    }
-
                     // Keep track of the oldest Item.RecordedDateTime in the row, and save it for later.
                     // Also make sure the oldest RecordedDateTime is set up.
                     ItemSummary itemSummary = (ItemSummary)e.Item.DataItem;
 
                     DateTime itemRecordedDateTime = itemSummary.RecordedDateTime ?? default(DateTime);
+
+                    if (_oldestRecordedDateTime == null || (itemRecordedDateTime < _oldestRecordedDateTime))
+                    {
+                        _oldestRecordedDateTime = itemRecordedDateTime;
+                    }
+
+                    if (itemIndex <= 0)
+                    {
+                        break;
+                    }
                     
                     // At this point, we know for certain that this control's
                     // parent is a repeater, so we really do not need to null check before cast.
@@ -261,11 +266,6 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
                         rowDateHeader.Visible = false;
                     }
                     
-                    if (_oldestRecordedDateTime == null || (itemRecordedDateTime < _oldestRecordedDateTime))
-                    {
-                        _oldestRecordedDateTime = itemRecordedDateTime;
-                    }
-
                     break;
             }
         }
