@@ -22,6 +22,8 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
     public void DisplayLog(long? returnReferenceNumber = null, string backButtonText = null, string din = null)
     {
         ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.Today);
+        txtRrnHigh.Text = txtRrnLow.Text = string.Empty;
+        txtDinHigh.Text = txtDinLow.Text = string.Empty;
 
         RefreshUsers();
         RefreshAuditTypes();
@@ -91,7 +93,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
         // This handler is attached on every request, postbacks included, so date-range changes
         // always run Filter.
-        ucDateRangeFilter1.NotifyParentHandler += (s1, e1) => Filter();
+        ucDateRangeFilter1.NotifyParentHandler += (s1, e1) => { gvwDBLog.PageIndex = 0; Filter(); };
     }
 
     protected void btnBack_OnClick(object sender, EventArgs e)
@@ -104,6 +106,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
     protected void OnFilterChanged(object sender, EventArgs e)
     {
+        gvwDBLog.PageIndex = 0;
         Filter();
     }
 
@@ -173,7 +176,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
     protected void gvwDBLog_OnPageIndexChanging(object sender, GridViewPageEventArgs e)
     {
         gvwDBLog.PageIndex = e.NewPageIndex;
-        OnFilterChanged(sender, e);
+        Filter();
     }
 
     private void RefreshUsers()
