@@ -5,6 +5,7 @@ using System.Web.UI;
 using System.Web.UI.WebControls;
 using System.Web.UI.WebControls.WebParts;
 using System.Web.UI.HtmlControls;
+using System.Text.RegularExpressions;
 
 
 public partial class ucDateRangeFilter : System.Web.UI.UserControl
@@ -24,8 +25,8 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
     #region "Properties"
     /// <summary>
-    /// Read by mapping the drop-down value through DateRangeFromString. Set by the enum name, which
-    /// must match an item value in the list.
+    /// Read by mapping the drop-down value through DateRangeFromString. Set by the enum name with a
+    /// space before each inner capital, which must match an item value in the list.
     /// </summary>
     public DateRange SelectedDateRange
     {
@@ -35,7 +36,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         }
         set
         {
-            ddlRange.SelectedValue = value.ToString();
+            ddlRange.SelectedValue = Regex.Replace(value.ToString(), "(?<=[a-z])(?=[A-Z])", " ");
         }
     }
 
@@ -286,7 +287,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
                 {
                     txtFromDate.Text = DateTime.Today.AddYears(-10).ToString();
                     txtToDate.Text = DateTime.Now.ToString();
-                    ddlRange.SelectedIndex = ddlRange.Items.IndexOf(ddlRange.Items.FindByValue("AllToDate"));
+                    ddlRange.SelectedIndex = ddlRange.Items.IndexOf(ddlRange.Items.FindByValue("All To Date"));
                     break;
                 }
             case DateRange.ThisMonth:
