@@ -125,10 +125,10 @@ public partial class ucFolderBrowser : System.Web.UI.UserControl
     {
         try
         {
-            // GetFiles with a null filter throws, so this path needs a non-null filterExpression.
+            // A null filterExpression lists all files in the folder.
             // The error is caught and logged below.
             var fileInfoSeq = 
-                new DirectoryInfo(FolderPath).GetFiles(FilterExpression).Select(f => new { Name = Path.GetFileName(f.Name), f.FullName, f.CreationTime, f.LastWriteTime, f.Length });
+                new DirectoryInfo(FolderPath).GetFiles(FilterExpression ?? "*").Select(f => new { Name = Path.GetFileName(f.Name), f.FullName, f.CreationTime, f.LastWriteTime, f.Length });
             
             if (!string.IsNullOrWhiteSpace(SortExpression))
             {
