@@ -434,8 +434,11 @@ public partial class ucItemImageView : System.Web.UI.UserControl
 
   protected void btnZoomOut_OnClick(Object sender, ImageClickEventArgs e)
   {
-    // Nothing stops repeated clicks from making the zoom zero or negative.
+    // A step that would leave the zoomed image with no width or height is undone.
+    var previousZoom = this.Zoom;
     this.Zoom -= .1F;
+    if (ZoomedImageWidth <= 0 || ZoomedImageHeight <= 0)
+      this.Zoom = previousZoom;
   }
 
   protected void btnResetImage_OnClick(Object sender, ImageClickEventArgs e)
