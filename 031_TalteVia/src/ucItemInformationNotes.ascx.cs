@@ -97,9 +97,9 @@ public partial class ucItemInformationNotes : System.Web.UI.UserControl
   private void OnError(string message, Exception ex = null)
   {
     var logger = new DBLogger("Information Note");
-    // The logger reads the item from X9Item, so an error raised while X9Item is null throws again
-    // here.
-    logger.Item = this.X9Item.ItemIdentifier;
+    // The logger reads the item from X9Item when one is set.
+    if (this.X9Item != null)
+      logger.Item = this.X9Item.ItemIdentifier;
 
     if (ex != null)
       logger.LogErrorMessage(ex, message);
