@@ -146,8 +146,12 @@ public partial class ucItemPostingNotes : UserControl
     private void OnError(string message, Exception ex = null)
     {
         var logger = new DBLogger("Information Note");
-        // Reads X9Item, so this throws if the session item is missing.
-        logger.Item = X9Item.ItemIdentifier;
+        // Reads X9Item, so the item is only set when the session item is present.
+        var x9Item = X9Item;
+        if (x9Item != null)
+        {
+            logger.Item = x9Item.ItemIdentifier;
+        }
 
         if (ex != null)
         {
