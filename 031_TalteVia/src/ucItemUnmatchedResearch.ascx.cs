@@ -251,6 +251,11 @@ public partial class ucItemUnmatchedResearch : UserControl
             return;
         }
 
+        if (ItemDetail == null)
+        {
+            return;
+        }
+
         // Allow rematching only if the item has matchtype of NoMicr or NoAcct
         bool allowRematch = ItemDetail.MatchType == MelsaRia.X9SQL.EMatchType.NoMicrNoAcct;
 
