@@ -84,7 +84,11 @@ namespace MelsaRia.IRDPrint.x9Out
             {
                 // Strips a file URI prefix so that Path methods see a plain path.
                 if (s.StartsWith("file://"))
+                {
                     s = s.Substring(7);
+                    if (s.Length > 2 && s[0] == '/' && s[2] == ':')
+                        s = s.Substring(1);
+                }
 
                 // The output folder is the document path without its extension, for example
                 // "C:\\in\\a.x9" becomes "C:\\in\\a".
@@ -334,6 +338,7 @@ namespace MelsaRia.IRDPrint.x9Out
                     catch (Exception e)
                     {
                         x9Trace.WriteLine(e);
+                        throw;
                     }
 
                     if (bVOID)
