@@ -31,7 +31,8 @@ namespace MelsaRia.Internal
             if (bOverwrite)
             {
                 File.Delete(sourceWithTmp);
-                File.Delete(dest);
+                if (dest.ToUpper() != strFileName.ToUpper())
+                    File.Delete(dest);
             }
                
 
@@ -422,7 +423,10 @@ namespace MelsaRia.Internal
                     }
 
                     if (fileStream == null)
+                    {
                         success = false;
+                        break;
+                    }
                     else
                     {
                         success = true;
@@ -602,10 +606,10 @@ namespace MelsaRia.Internal
 
             string fullInputFilePath = Path.GetFullPath(path);
 
-            // The check is an ordinal, case-sensitive prefix test on the full path. A root given
-            // without a trailing separator also matches sibling folders that begin with the same
-            // name.
-            if (!fullInputFilePath.StartsWith(expectedRootpath, StringComparison.Ordinal))
+            // The check is an ordinal, case-sensitive prefix test on the full path, ending at a
+            // folder boundary so sibling folders that begin with the same name do not match.
+            string rootPath = expectedRootpath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+            if (!(fullInputFilePath == rootPath || fullInputFilePath.StartsWith(rootPath + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
                 throw new Exception("Path " + path + " is not safe. Not in " + expectedRootpath);
 
             return true;
