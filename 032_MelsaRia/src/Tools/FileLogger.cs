@@ -321,6 +321,7 @@ namespace MelsaRia.Tools
 
             //reset after use
             Benchmark = "";
+            TechyInfo = "";
 
         }
 
