@@ -102,7 +102,7 @@ namespace MelsaRia.X9SQL
                 // Only perform the SOA health check on the first try.  The Have already failed once and are going to retry
                 bool bHealthy = nRetry == 0 ? IsSOAHealthy(assumeHealthy) : true;
 
-                if (nRetry < NumberOfRetries)
+                if (nRetry < NumberOfRetries - 1)
                 {
                      string strRetried = new System.Diagnostics.StackTrace().GetFrame(2).GetMethod().Name.InsertSpacesBeforeCaps();
 
@@ -398,7 +398,8 @@ namespace MelsaRia.X9SQL
                     if (!result)
                     {
                         // If we cannot access SOA still , assume that SOA is down and retry.
-                        HandleRetry(iid, ref i, "Unable to adjust member account. Checking to see if SOA is down.", assumeHealthy);
+                        if (HandleRetry(iid, ref i, "Unable to adjust member account. Checking to see if SOA is down.", assumeHealthy))
+                            continue;
                     }
                 }
                 catch (System.Web.Services.Protocols.SoapException soapex)
@@ -533,8 +534,8 @@ namespace MelsaRia.X9SQL
                             WaitForSOA();
 
                             result = m_Service.placeHoldrq(account, checkamount, businessDayHoldPeriod);
-                            if (!result)
-                                HandleRetry(iid, ref nRetry, "Unable to post place hold on account. Checking to see if SOA is down.", assumeHealthy);
+                            if (!result && HandleRetry(iid, ref nRetry, "Unable to post place hold on account. Checking to see if SOA is down.", assumeHealthy))
+                                continue;
                             break;
                         }
                         catch (System.Web.Services.Protocols.SoapException soapex)
