@@ -38,8 +38,8 @@ namespace MelsaRia.X9SQL
         
 
         /// <summary>
-        /// Writes the converted file, MCR and CSV into dstPath. Errors are only logged, and dstPath
-        /// is returned even on failure.
+        /// Writes the converted file, MCR and CSV into dstPath. Errors are logged and then
+        /// rethrown to the caller.
         /// </summary>
         private string ConvertToECP(ExportOptions o, string srcFile, string dstPath, X9CharType encoding, X9ByteOrder byteOrder,
             DateTime date, int index)
@@ -145,14 +145,15 @@ namespace MelsaRia.X9SQL
             catch (Exception ex)
             {
                 log.LogErrorMessage(ex, "Error converting to ECP");
+                throw;
             }
 
             return dstPath; //Return the path with the 4 exported files
         }
 
         /// <summary>
-        /// Returns false only for failures raised here; failures inside the inner conversion are
-        /// logged there and still give true.
+        /// Returns false when the conversion fails, including failures inside the inner conversion,
+        /// which are logged there as well.
         /// </summary>
         public bool ConvertToECP(string filename, ExportOptions o)
         {
@@ -180,9 +181,9 @@ namespace MelsaRia.X9SQL
 
                 log.LogInformationMessage("Converting to ECP...");
 
-                // Always reads the source as EBCDIC big-endian; the encoding and byte order
-                // options above are not passed on.
-                string strNewFile = this.ConvertToECP(o, filename, o.ECPDestinationFolder, X9CharType.Ebcdic, X9ByteOrder.BigEndian, dt, nOrder);
+                // Reads the source with the encoding and byte order
+                // options above.
+                string strNewFile = this.ConvertToECP(o, filename, o.ECPDestinationFolder, x9Type, x9ByteOrder, dt, nOrder);
                 log.Benchmark = b.Duration;
                 log.LogInformationMessage(String.Format("Converted to ECP file {0}", strNewFile));
 
