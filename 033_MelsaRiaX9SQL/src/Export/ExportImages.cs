@@ -70,9 +70,9 @@ namespace MelsaRia.X9SQL.Export
                     throw new Exception(string.Format("No files have been exported with the cash letter date of {0}", o.ExtractCashLetterDate.ToShortDateString()));
                 foreach (var file in files)
                 {
-                    // The return value is ignored, so a failed extraction still marks the file
-                    // extracted and deletes its export file.
-                    ExtractImagesFromFile(file.ExportFileName, o);
+                    // A failed extraction leaves the file unflagged and keeps its export file.
+                    if (!ExtractImagesFromFile(file.ExportFileName, o))
+                        continue;
                     //Update file detail record - image extraction complete
                     X9Update.UpdateFile(conn, file.FileID, null, null, null, bImagesExported: true, bIsProcessing: false);
                     // The exported file is removed once its images are out, so a rerun for the
