@@ -227,6 +227,7 @@ namespace MelsaRia.X9SQL.Export
             this.RemoveDuplicates = o.RemoveDuplicates;
             this.RemoveMarkedForReturnItems = o.RemoveMarkedForReturnItems;
             this.RemoveReturnedItems = o.RemoveReturnedItems;
+            this.RemoveRecord68s = o.RemoveRecord68s;
 
             this.DestinationRoutingNum = o.DestinationRoutingNum;
             this.OriginRoutingNum = o.OriginRoutingNum;
@@ -261,6 +262,7 @@ namespace MelsaRia.X9SQL.Export
             this.CreditAccountCad = o.CreditAccountCad;
             this.CreditRouting = o.CreditRouting;
             this.InstitutionRouting = o.InstitutionRouting;
+            this.InstitutionRoutingCad = o.InstitutionRoutingCad;
             this.IsTestFile = o.IsTestFile;
 
         }
