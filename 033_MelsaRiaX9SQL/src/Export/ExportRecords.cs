@@ -1160,12 +1160,12 @@ namespace MelsaRia.X9SQL.Export
                 fsForward = X9File.OpenForRead(_Item.FullFileName);
 
 
-                // An item with both ids loads its return records and its forward records into the
-                // same list. The early return below then keeps both sets unconverted.
+                // An item with both ids loads only its return records. The early return below then
+                // passes them through unconverted.
                 if (_Item.ReturnItemID > 0)
                     ItemHelper.GetReturnItemRecords((int)_Item.ReturnItemID.Value, -1, arForwardRecords, fsForward,true, _DBConnection);
                 
-                if (_Item.ItemID > 0)
+                if (_Item.ItemID > 0 && !(_Item.ReturnItemID > 0))
                 {
                     ItemHelper.GetItemRecords((int)_Item.ItemID, -1, arForwardRecords, fsForward, false, false, true, _ExportOptions.RemoveRecord68s, _DBConnection);
                 }
