@@ -200,6 +200,8 @@ namespace MelsaRia.X9SQL.Export
 
                 X9Settings.ConnectionString = this.Conn.ConnectionString;
 
+                var defaultFolder = o.ReturnICLDestinationFolder;
+
                 foreach (var vendor in X9Settings.Vendors)
                 {
                     // Per-vendor state is reset so ids from the previous vendor are never marked
@@ -207,10 +209,8 @@ namespace MelsaRia.X9SQL.Export
                     nItemIDs.Clear();
                     nReturnFileID = -1;
 
-                    // A vendor with no folder reuses whatever folder the previous vendor set, or
-                    // the caller's folder for the first vendor.
-                    if (!string.IsNullOrEmpty(vendor.Folder))
-                        o.ReturnICLDestinationFolder = vendor.Folder;
+                    // A vendor with no folder uses the caller's folder.
+                    o.ReturnICLDestinationFolder = string.IsNullOrEmpty(vendor.Folder) ? defaultFolder : vendor.Folder;
 
                     o.FileNameRoot = string.Format("{0}_Return_{1}_{2}.x937", vendor.ID, o.CreateDateString, o.CreateTimeString);
 
@@ -914,12 +914,12 @@ namespace MelsaRia.X9SQL.Export
                     // GenerateICLFile always writes its result to ExportDestinationFolder when
                     // GeneratingReturn is false. The file is moved back into the work folder so
                     // the Wells conversion can edit it in place. If the format is not Wells, the
-                    // file stays in the work folder.
-                    File.Move(dest_file, work_file);
+                    // file stays in the destination folder.
 
                     // Wells Fargo deposit file
                     if (X9Settings.DepositFileFormat == EFileFormatType.Wells)
                     {
+                        File.Move(dest_file, work_file);
                         var result = CreateWellsFileFromIcl(work_file, o);
                         if (result != X9Lib.X9Result.Success)
                             throw new Exception(string.Format("Error {0} creating Wells file", result));
