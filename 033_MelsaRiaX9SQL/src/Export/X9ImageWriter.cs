@@ -178,9 +178,8 @@ namespace MelsaRia.X9SQL.Export
                         // The abort callback is not used by GDI+, but GetThumbnailImage requires
                         // the argument, so null is passed.
                         Image.GetThumbnailImageAbort dummyCallBack = null;
-                        // This Save overload picks the encoder from the image's raw format, not
-                        // from imageFormat.
-                        img.GetThumbnailImage(nWidthInPixels, nHeightInPixels, dummyCallBack, System.IntPtr.Zero).Save(strOutputFilePath);
+                        // The thumbnail is saved with the same encoder as the full-size image.
+                        img.GetThumbnailImage(nWidthInPixels, nHeightInPixels, dummyCallBack, System.IntPtr.Zero).Save(strOutputFilePath, imageFormat);
                     }
                 }
                 catch
