@@ -82,7 +82,7 @@ namespace MelsaRia.X9SQL.ICL
 				if (Item.SequenceNum == null) { throw new Exception("ReturnRef or Sequence is not set"); }
 				return string.Format("PAPER_RETURN.{0}.tif", KeyName);
 			} }
-        public string ImageRelativePath { get { return Path.Combine(Storage.SubDirRoot, ImageFileName); } }
+        public string ImageRelativePath { get { return X9Archive.ArchiveScheme == EArchiveScheme.OneFolder ? ImageFileName : Path.Combine(Storage.SubDirRoot, ImageFileName); } }
     }
 
     public class X9Archive
