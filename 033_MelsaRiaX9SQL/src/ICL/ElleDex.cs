@@ -96,6 +96,7 @@ namespace MelsaRia.X9SQL.ICL
 				inf.EndoringSeqNum = t.SequenceNum;
 				// Scanner tasks are handled as returns, so AddPaperItem will require ReturnRef.
 				inf.IsReturn = true;
+				inf.ReturnRef = GetReturnRef();
 				inf.ImagesOnDisk = true;
 				inf.RawFrontImageFileName = ElleDexClient.RawFrontFileName(rawFolder, t);
 				inf.RawRearImageFileName = ElleDexClient.RawRearFileName(rawFolder, t);
@@ -171,7 +172,7 @@ namespace MelsaRia.X9SQL.ICL
 
 				log.Subject = info.EndoringSeqNum;
 
-				iid = info.ItemIdentifier;
+				iid = info.IsReturn ? new ItemIdentifier() : info.ItemIdentifier;
 				busDate = DateTime.Now;
 
 				archive = new X9Archive();
@@ -237,7 +238,7 @@ namespace MelsaRia.X9SQL.ICL
 					X31.PayorBankRoutingNumberCheckDigit = info.RoutingNum.Right(1);
 					// The amount is scaled by 100 into minor units. A missing amount is stored as
 					// 0.
-					X31.ItemAmount = ((info.ItemAmount ?? 0M) * 100M).ToString();
+					X31.ItemAmount = decimal.Truncate((info.ItemAmount ?? 0M) * 100M).ToString();
 					X31.ReturnReason = info.ReturnReason == null ? "" : info.ReturnReason.ToString();
 					X31.ReturnRef = info.ReturnRef ?? -1;
 					X31.CashLetterBusinessDate = forwardDt;
