@@ -523,7 +523,7 @@ namespace MelsaRia.X9SQL.ICL
 		{
 			set
 			{
-				m_arFieldData[24] = value.ToString();
+				m_arFieldData[IsWells(RecordFormat) ? 21 : 24] = value.ToString();
 			}
 		}
 
@@ -533,7 +533,7 @@ namespace MelsaRia.X9SQL.ICL
 			sqlOptions.LogOn = false;
 			// Runs on every Save, so the stored user is whoever is logged on at save time, not the
 			// value set by the caller. LogOn is turned off for this lookup only.
-			m_arFieldData[21] = DbUser.GetUserID(sqlOptions).ToString();
+			m_arFieldData[IsWells(RecordFormat) ? 18 : 21] = DbUser.GetUserID(sqlOptions).ToString();
 		}
 
 		public override bool Save()
