@@ -89,7 +89,7 @@ namespace MelsaRia.X9SQL.ICL
 
 			if(fsX937 != null && Convert.ToInt32(DisplayFormattedData((int)ELoadFieldOrdinal.ImageArchiveSeqNumLength)) > 0)
 			{
-				m_arImageArcSeqNumBuf = X9File.GetVariableLengthDataFromFile(fsX937, Convert.ToInt32(ImageArchiveSequenceNumberIndex), Convert.ToInt32(LengthOfImageArchiveSequence));
+				m_arImageArcSeqNumBuf = X9File.GetVariableLengthDataFromFile(fsX937, Convert.ToInt32(ImageArchiveSequenceNumberIndex), Convert.ToInt32(DisplayFormattedData((int)ELoadFieldOrdinal.ImageArchiveSeqNumLength)));
 				m_strImageArcSeqNum = ConvertToString(m_arImageArcSeqNumBuf);
 			}
 			return ret;
