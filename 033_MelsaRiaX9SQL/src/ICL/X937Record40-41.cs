@@ -31,7 +31,7 @@ namespace MelsaRia.X9SQL.ICL
 			new X9SQLField(18,"N", true, "@LowAccount",SqlDbType.VarChar),  // 3
             new X9SQLField(18, "N", true, "@HighAccount", SqlDbType.VarChar),  // 4
 			new X9SQLField(12, "N", true, "@TotalItemCount", SqlDbType.Int),  // 5
-			new X9SQLField(12, "N", true, "@TotalItemAmt", SqlDbType.Money),  // 6
+			new X9SQLField(14, "N", true, "@TotalItemAmt", SqlDbType.Money),  // 6
             new X9SQLField(4, "ANS", false, "@UserField", SqlDbType.VarChar), // 7
             new X9SQLField(3, "B", false, "@Reserved", SqlDbType.VarChar) };  // 8
 
