@@ -732,9 +732,10 @@ namespace MelsaRia.X9SQL.ICL
 				} // try
 			catch (Exception exc)
 				{
-				// Any write failure is logged and swallowed. The caller is not told, and EndRecord
+				// Any write failure is logged and passed on to the caller, since EndRecord
 				// may not have run.
 				objLog.LogErrorMessage(exc, "Error writing 52 record");
+				throw;
 				}
 			} // Write()
 
