@@ -503,8 +503,8 @@ namespace MelsaRia.X9SQL.ICL
                     if (Convert.ToInt32(this.DisplayFormattedData(5)) > 0)
                     {
                         m_arImageArcSeqNumBuf = X9File.GetVariableLengthDataFromFile(fsX937,
-                                    Convert.ToInt32(this.ImageArchiveSequenceNumberIndex), 
-                                    Convert.ToInt32(this.LengthOfImageArchiveSequence));
+                                    Convert.ToInt32(this.DisplayFormattedData(6)), 
+                                    Convert.ToInt32(this.DisplayFormattedData(5)));
 
                         m_strImageArcSeqNum = ConvertToString(m_arImageArcSeqNumBuf);
                     }
@@ -571,7 +571,7 @@ namespace MelsaRia.X9SQL.ICL
                 // The start position is recorded for every field, including those not read from
                 // buf, so each has a file offset.
                 m_arFields[i].StartPositionInFile = RecordStartPosition + nPosition;
-                if (m_arFields[i].IsX937Field)
+                if (m_arFields[i].IsX937Field || 6 == i)
                 {
                     // The variable data is not copied as text. Only its file offset is kept in
                     // field 6, and its hash goes into field 7.
