@@ -317,12 +317,11 @@ namespace MelsaRia.X9SQL.Maintain
 
             // Now clean up empty folders
             DirectoryInfo directory = new DirectoryInfo(strFolder);
-            // Only the direct subfolders that hold no files are removed, and only their own files
-            // are checked. A folder that still has subfolders makes Delete throw, and this part
-            // sits outside the per-file try block.
+            // Only the direct subfolders that hold no files and no subfolders are removed. This
+            // part sits outside the per-file try block.
             foreach (DirectoryInfo di in directory.EnumerateDirectories())
             {
-                if (di.GetFiles().Length == 0)
+                if (di.GetFiles().Length == 0 && di.GetDirectories().Length == 0)
                     di.Delete();
             }
             return fileDeletedCount;
