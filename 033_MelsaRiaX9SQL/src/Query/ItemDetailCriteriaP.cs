@@ -127,6 +127,7 @@ namespace MelsaRia.X9SQL.Query {
                     break;
                 // ReservedUserName reads UserName through the IU alias, the in-use user.
                 case EItemDetailField.UserName:
+                case EItemDetailField.AuditUserName:
                 case EItemDetailField.ReservedUserName:
                 case EItemDetailField.ProcessUserName:
                 case EItemDetailField.AccessedByUserName:
