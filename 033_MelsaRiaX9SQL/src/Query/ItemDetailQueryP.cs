@@ -152,6 +152,10 @@ namespace MelsaRia.X9SQL.Query
                 if (c.FieldTag == EItemDetailField.ItemID)
                 {
                     bItemCriteriaFound = true;
+                }
+
+                if (c.FieldTag == EItemDetailField.FileID)
+                {
                     if (n > 0)
                     {
                         // A positive ID is looked up to find out whether it belongs to a return
@@ -1077,9 +1081,8 @@ namespace MelsaRia.X9SQL.Query
                 }
                 else
                 {
-                    // CASE x WHEN NULL never matches, since it compares with =. This expression
-                    // therefore gives 0 for every row.
-                    m_SQL.AppendWithComma("CAST((CASE I.ManualReturnRoutingNum WHEN NULL THEN 1 ELSE 0 END) AS bit) AS IsManualReturnRoutingNum", ref rv);
+                    // The flag is 1 when a manual return routing number is present.
+                    m_SQL.AppendWithComma("CAST((CASE WHEN I.ManualReturnRoutingNum IS NOT NULL THEN 1 ELSE 0 END) AS bit) AS IsManualReturnRoutingNum", ref rv);
                 }
             }
             if (IncludeSelectField(EItemDetailField.BusinessDate))
