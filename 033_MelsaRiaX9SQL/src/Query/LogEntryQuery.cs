@@ -27,7 +27,7 @@ namespace MelsaRia.X9SQL.Query
                 // PayorSequenceNum criterion depends on that setting being on.
                 switch (FieldTag)
                 {
-                    case ELogEntryField.IsIncoming:        return "F.IsIncoming";
+                    case ELogEntryField.IsIncoming:        return "CAST(CASE WHEN FL.IsIncoming IS NULL THEN F.IsIncoming ELSE FL.IsIncoming END AS bit)";
                     case ELogEntryField.PayorSequenceNum:  return "Payor.EndorsingSeqNum";
                     default:                    return FieldTag.ToString();
                 }
