@@ -195,8 +195,11 @@ namespace MelsaRia.X9SQL.Reports
             // Must be reset so that a reused instance does not carry the last group value of an
             // earlier run.
             _currentGroupingFieldValue = null;
+            _columnTotals.Clear();
 
             // Columns and flags set by the subclass must exist before any query or output below.
+            _groupHeaderColumns.Clear();
+            _dataColumns.Clear();
             InitReport();
 
             var options = DbCommon.GetOptions(X9Settings.ConnectionString);
@@ -271,6 +274,8 @@ namespace MelsaRia.X9SQL.Reports
                             }
                             else
                             {
+                                var isFirstDataRow = true;
+
                                 while (rdr.Read())
                                 {
                                     // IsNewGroup also fires OnGroupCompleted and stores the new
@@ -289,9 +294,9 @@ namespace MelsaRia.X9SQL.Reports
                                         if (isNewGroup)
                                         {
                                             // Closes the previous group with its totals. This is
-                                            // skipped when no line has yet been counted on the
-                                            // current page.
-                                            if (PageLineCount > 0)
+                                            // skipped on the first data row and when no line has
+                                            // yet been counted on the current page.
+                                            if (PageLineCount > 0 && !isFirstDataRow)
                                             {
                                                 WriteColumnTotals();
                                             }
@@ -344,6 +349,8 @@ namespace MelsaRia.X9SQL.Reports
                                     WriteDataRow(rdr);
 
                                     UpdateColumnTotals(rdr);
+
+                                    isFirstDataRow = false;
                                 }
 
                                 // Closes the last group. OnGroupCompleted receives null as the new
