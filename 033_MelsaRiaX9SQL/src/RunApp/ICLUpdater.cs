@@ -98,6 +98,16 @@ namespace MelsaRia.X9SQL.RunApp
             CrossRefFileError = 105,
             UpdateCsvError = 106
         }
+        private static string EscapeTrailingBackslashes(string s)
+        {
+            if (string.IsNullOrEmpty(s))
+                return s;
+            int n = 0;
+            while (n < s.Length && s[s.Length - 1 - n] == '\\')
+                n++;
+            return s + new string('\\', n);
+        }
+
         static Tools.Extensions.ProcessEx.Result Run(ref DBLogger log, string command, ICLUpdaterOptions o)
         {
             Tools.Benchmark b = new Tools.Benchmark();
@@ -107,12 +117,12 @@ namespace MelsaRia.X9SQL.RunApp
             // All six paths are passed positionally and quoted; the order must match what the
             // external tool expects.
             args.AppendFormat("\"{0}\" \"{1}\" \"{2}\" \"{3}\" \"{4}\" \"{5}\" ",
-                       o.InputFileName,
-                       o.OutputFileName,
-                       o.WorkFolder,
-                       o.AccountTranslationFile,
-                       o.ReportFileName,
-                       o.ExceptionFileName
+                       EscapeTrailingBackslashes(o.InputFileName),
+                       EscapeTrailingBackslashes(o.OutputFileName),
+                       EscapeTrailingBackslashes(o.WorkFolder),
+                       EscapeTrailingBackslashes(o.AccountTranslationFile),
+                       EscapeTrailingBackslashes(o.ReportFileName),
+                       EscapeTrailingBackslashes(o.ExceptionFileName)
                );
 
             log.TechyInfo += " Args:" + args.ToString();
@@ -150,8 +160,9 @@ namespace MelsaRia.X9SQL.RunApp
                 log.ForceTechyInfo = true;
                 if (ok)
                 {
-                    if (GetResults(ref log, o))
+                    if (!GetResults(ref log, o))
                     {
+                        ok = false;
                     }
                 }
                 else
