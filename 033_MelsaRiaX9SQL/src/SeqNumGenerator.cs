@@ -154,8 +154,7 @@ namespace MelsaRia.X9SQL
 
                                     // This mode gives up one counter digit for a leading marker:
                                     // "1" when the kept digits are all zero, "0" otherwise. A
-                                    // single C leaves nothing to convert, and Convert.ToInt64
-                                    // throws on the empty string.
+                                    // single C leaves no digits, which count as all zero.
                                     if (X9Settings.SeqNumFormatAddLeading0or1)
                                     {
                                         strSubCounter = strCounter.Substring(strCounter.Length - (nCountOfPrev - 1));
@@ -163,7 +162,7 @@ namespace MelsaRia.X9SQL
 
                                     if (X9Settings.SeqNumFormatAddLeading0or1)
                                     {
-                                        if (Convert.ToInt64(strSubCounter) == 0)
+                                        if (strSubCounter.Length == 0 || Convert.ToInt64(strSubCounter) == 0)
                                         {
                                             strSeqNum.Append("1");
                                         }
@@ -178,6 +177,15 @@ namespace MelsaRia.X9SQL
                                 break;
                         }
                         nCountOfPrev = 1;
+                    }
+
+                    if (chFormat != chPrev && (i >= Format.Length - 1 || i >= MaxFormatLength - 1))
+                    {
+                        // The final one-letter run still needs writing, so this position runs again.
+                        chPrev = chFormat;
+                        nCountOfPrev = 0;
+                        i--;
+                        continue;
                     }
 
                     chPrev = chFormat;
