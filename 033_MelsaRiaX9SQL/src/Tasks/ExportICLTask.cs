@@ -45,10 +45,9 @@ namespace MelsaRia.X9SQL.Tasks
             set
             {
                 XElement x = value;
-                // FileID is a long but is parsed with Convert.ToInt32, so an id above
-                // Int32.MaxValue serialises fine and then throws OverflowException on read. A
+                // FileID is a long and is parsed with Convert.ToInt64 to match. A
                 // missing attribute throws NullReferenceException.
-                FileID = Convert.ToInt32(x.Attribute(TaskAttribute_FileID).Value);
+                FileID = Convert.ToInt64(x.Attribute(TaskAttribute_FileID).Value);
                 // Convert.ToBoolean accepts "True"/"False" in any case, matching what
                 // bool.ToString writes above.
                 RemoveDuplicateItems = Convert.ToBoolean(x.Attribute(TaskAttribute_RemoveDuplicateItems).Value);
