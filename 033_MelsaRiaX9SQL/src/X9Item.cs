@@ -988,6 +988,10 @@ namespace MelsaRia.X9SQL
                 {
                     okay = AdjustMember(id, out lastItemCategoryID, true);
                 }
+                else
+                {
+                    Conn.EndTransaction(false);
+                }
             }
             catch (Exception ex)
             {
@@ -1023,6 +1027,10 @@ namespace MelsaRia.X9SQL
                 {
                     int? lastItemCategoryID;
                     okay = AdjustMember(id, out lastItemCategoryID, true);
+                }
+                else
+                {
+                    Conn.EndTransaction(false);
                 }
             }
             catch (Exception ex)
