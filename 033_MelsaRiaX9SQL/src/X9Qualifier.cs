@@ -130,18 +130,18 @@ namespace MelsaRia.X9SQL
             // QUALIFIER command sourceFile destFile [-r resultsFile | -i iniFile | 
             //                              -z validationFile | -c checkDigitStyle]
 
-            sb.AppendFormat("{0} {1} {2} -w {3} ", command, o.InputFileName, o.OutputFileName, o.WorkFolder);
+            sb.AppendFormat("{0} {1} {2} -w {3} ", command, QuoteArg(o.InputFileName), QuoteArg(o.OutputFileName), QuoteArg(o.WorkFolder));
 
             if (!string.IsNullOrEmpty(o.ResultsFolder))
             {
-                // Paths are inserted without quotes, so a path containing spaces reaches the tool
-                // as separate arguments.
-                sb.AppendFormat("-r {0} ", o.ResultsFolder);
+                // Paths are inserted in quotes, so a path containing spaces reaches the tool
+                // as a single argument.
+                sb.AppendFormat("-r {0} ", QuoteArg(o.ResultsFolder));
             }
 
             if (!string.IsNullOrEmpty(o.IniFileName))
             {
-                sb.AppendFormat("-i {0} ", o.IniFileName);
+                sb.AppendFormat("-i {0} ", QuoteArg(o.IniFileName));
             }
 
             var process = new Process();
@@ -150,6 +150,18 @@ namespace MelsaRia.X9SQL
             ProcessEx.Result result = ProcessEx.ExecuteConsoleApp(process, X9Settings.QualifierEXE, sb.ToString());
 
             return result;
+        }
+
+        private static string QuoteArg(string s)
+        {
+            if (s == null)
+            {
+                return s;
+            }
+
+            // Trailing backslashes are doubled so they do not escape the closing quote.
+            int trailing = s.Length - s.TrimEnd('\\').Length;
+            return "\"" + s + new string('\\', trailing) + "\"";
         }
 
         /// <summary>
