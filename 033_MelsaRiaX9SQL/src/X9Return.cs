@@ -36,10 +36,10 @@ namespace MelsaRia.X9SQL
             try
             {
                 var b = new MelsaRia.Internal.Benchmark();
-                if (!File.Exists(strFile))
-                    throw new Exception(string.Format("Exception file does not exist. {0}", strFile));
                 if (Log == null)
                     Log = new DBLogger("Exception List " + Path.GetFileName(strFile));
+                if (!File.Exists(strFile))
+                    throw new Exception(string.Format("Exception file does not exist. {0}", strFile));
                 if (ExceptionList == null)
                     ExceptionList = new List<ReturnElfException>();
                 else
@@ -506,7 +506,10 @@ namespace MelsaRia.X9SQL
 
                 var items = GetItemsMarkedForReturn(conn, _ExportOptions);
                 if (items.Count == 0)
+                {
+                    conn.EndTransaction(false);
                     return -1;
+                }
                 int maxCount = 9999;
                 if (items.Count > maxCount)
                 {
@@ -621,6 +624,7 @@ namespace MelsaRia.X9SQL
 
                 conn.BeginTransaction();
                 List<int> forwardIDs = new List<int>();
+                string forwardReason = " ";
                 int i = 0;
                 foreach (ItemDetail item in items)
                 {
@@ -629,6 +633,10 @@ namespace MelsaRia.X9SQL
                         //Record the forward items
                         if (item.ItemID > 0)
                         {
+                            string reason = item.ReturnReasonChar == null ? " " : item.ReturnReasonChar;
+                            if (forwardIDs.Count > 0 && reason != forwardReason)
+                                FlushForwardItems(conn, forwardIDs, forwardReason, bChangeStatus);
+                            forwardReason = reason;
 
                             forwardIDs.Add((int)item.ItemID);
                             itemIDs.Add((int)item.ItemID);
@@ -641,7 +649,7 @@ namespace MelsaRia.X9SQL
 
                                     X9Update.UpdateItemStatus(conn, forwardIDs, EItemStatus.Returned);
                                 }
-                                X9Update.UpdateLastAddendumC(conn, forwardIDs,item.ReturnReasonChar == null ? " " : item.ReturnReasonChar);
+                                X9Update.UpdateLastAddendumC(conn, forwardIDs, forwardReason);
                                 
                                 forwardIDs.Clear();
                             }
@@ -662,6 +670,7 @@ namespace MelsaRia.X9SQL
                     }
                     i++;
                 }
+                FlushForwardItems(conn, forwardIDs, forwardReason, bChangeStatus);
                 conn.EndTransaction(true);
                 
             }
@@ -692,6 +701,15 @@ namespace MelsaRia.X9SQL
             }
             return fileID;
 
+        }
+        private static void FlushForwardItems(ConnectionInfo conn, List<int> forwardIDs, string reason, bool bChangeStatus)
+        {
+            if (forwardIDs.Count == 0)
+                return;
+            if (bChangeStatus)//Doing process temp file - don't mark items yet
+                X9Update.UpdateItemStatus(conn, forwardIDs, EItemStatus.Returned);
+            X9Update.UpdateLastAddendumC(conn, forwardIDs, reason);
+            forwardIDs.Clear();
         }
         public static void LoProcess()
         {
