@@ -1482,7 +1482,7 @@ namespace MelsaRia.X9SQL
 										AdjStatus = EItemAdjustmentStatus.Waiting,
 										IsBatch = false,
 										IsDebit = true,
-										FileID = fc.FileRef
+										FileID = fileID.Value
 									};
 
 									if (xq.GetItemAdjustments(criteria).Count <= 0)
