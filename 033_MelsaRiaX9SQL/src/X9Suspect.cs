@@ -184,6 +184,8 @@ namespace MelsaRia.X9SQL
                 if (FindItem(nFileRef, nPickListRef, ref nBundleID, ref nItemID, ref nReturnItemID, ref nCLID, ref nChannelID, ref nFileID))
                 {
                     InsertSuspect(eType, nBundleID.Value, nItemID, nReturnItemID, nCLID, nFileID, nChannelID, sFields, UserID);
+                    if (eStatus != ESuspectStatus.WaitingForReview)
+                        UpdateSuspectStatus(nItemID, nReturnItemID, eType, eStatus, false);
                 }
                 else
                     rc = ResultCode.ItemNotFound;
