@@ -796,6 +796,11 @@ namespace x9View
         {
             int index = 0;
 
+            if (VirtualListSize == 0)
+            {
+                return;
+            }
+
             if (SelectedIndices.Count > 0)
             {
                 index = SelectedIndices[0] + 1;
@@ -808,7 +813,9 @@ namespace x9View
             SelectedIndices.Clear();
             EnsureVisible (index);
             SelectedIndices.Add (index);
+            m_selectedItem = m_visibleMessages[index];
             EndUpdate();
+            OnSelectedIndexChanged(this, EventArgs.Empty);
         }
 
         /// <summary>
@@ -817,6 +824,11 @@ namespace x9View
         public void SelectPrevious()
         {
             int index = VirtualListSize - 1;
+
+            if (VirtualListSize == 0)
+            {
+                return;
+            }
 
             if (SelectedIndices.Count > 0)
             {
@@ -831,7 +843,9 @@ namespace x9View
             SelectedIndices.Clear();
             EnsureVisible (index);
             SelectedIndices.Add (index);
+            m_selectedItem = m_visibleMessages[index];
             EndUpdate();
+            OnSelectedIndexChanged(this, EventArgs.Empty);
         }
 
         /// <summary>
@@ -1069,6 +1083,10 @@ namespace x9View
             }
             else
             {
+                foreach (ColumnHeader c in Columns)
+                {
+                    m_columns[(int)c.Tag].DisplayIndex = c.DisplayIndex;
+                }
                 m_columns[(int)m.Tag].DisplayIndex = Columns.Count;
                 m.Checked = true;
 
