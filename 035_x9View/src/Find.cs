@@ -265,7 +265,7 @@ namespace x9View
 						sSearchString = s;
 					}
 					if (_findOptions.MatchWhole)
-						sSearchString = "^" + sSearchString + "$";
+						sSearchString = "^(?:" + sSearchString + ")$";
 					if (!_findOptions.MatchCase)
 						options |= RegexOptions.IgnoreCase;
 					try
