@@ -257,7 +257,7 @@ namespace ElroRia.Data.Persistence
                 // cannot tell the two apart.
                 if (da == null || !da.IclFormatType.HasValue) return null;
 
-                CashLetterFormatRepository repo = new CashLetterFormatRepository();
+                CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
                 return repo.Get(da.IclFormatType.Value);
             }
             catch (Exception ex)
@@ -278,7 +278,7 @@ namespace ElroRia.Data.Persistence
                 {
                     return null;
                 }
-                CashLetterFormatRepository repo = new CashLetterFormatRepository();
+                CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
                 // The stored int is cast straight to the IclFormatType enum. A database value with
                 // no matching member still converts and is passed on.
                 return repo.Get((IclFormatType)depostAccount.IclFormatType);
