@@ -781,9 +781,7 @@ namespace ElroRia.Data.Persistence
         {
             bool batchEmpty = false;
 
-            // The count comes from an ItemRepository built with its parameterless constructor, not
-            // from this repository's ConnectionString.
-            if (new ItemRepository().GetItemCountForBatch(batchId) == 0)
+            if (new ItemRepository(ConnectionString).GetItemCountForBatch(batchId) == 0)
                 batchEmpty = true;
 
             return batchEmpty;
