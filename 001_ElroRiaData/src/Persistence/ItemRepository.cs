@@ -251,9 +251,7 @@ namespace ElroRia.Data.Persistence
             if (itemIdList.Count > 0)
             {
                 var itemIdTable = new BigIntegerTableType(itemIdList);
-                // This uses the parameterless provider constructor, not ConnectionString. That
-                // differs from the other methods in this class.
-                using (var sqlDb = new SqlDatabaseProvider())
+                using (var sqlDb = new SqlDatabaseProvider(ConnectionString, "System.Data.SqlClient"))
                 {
                     sqlDb.CreateCommand(GetItemListProcedure, CommandType.StoredProcedure);
                     if (sqlDb.Command != null)
