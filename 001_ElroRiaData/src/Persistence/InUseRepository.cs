@@ -301,7 +301,7 @@ namespace ElroRia.Data.Persistence
                 // The current user is resolved before deletion, so reservations are released for
                 // the caller when no user is given.
                 if (!r.UserId.HasValue)
-                    r.UserId = new UserManager().GetCurrentUserId();
+                    r.UserId = new UserManager(ConnectionString).GetCurrentUserId();
 
                 using (var db = new SqlDatabaseProvider(ConnectionString))
                 {
