@@ -68,8 +68,8 @@ namespace ElroRia.Data
         public void MoveToTransaction(long itemId, long toTransactionId, int userId)
         {
 
-            ItemRepository itemRepository = new ItemRepository();
-            TransactionRepository transactionRepository = new TransactionRepository();
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
+            TransactionRepository transactionRepository = new TransactionRepository(ConnectionString);
 
             // Get the item to move
             var item = itemRepository.Get(itemId);
@@ -131,9 +131,9 @@ namespace ElroRia.Data
 
         public void MoveTransactionToBatch(long transactionId, long targetBatchId, int userId)
         {
-            BatchRepository batchRepository = new BatchRepository();
-            ItemRepository itemRepository = new ItemRepository();
-            TransactionRepository transactionRepository = new TransactionRepository();
+            BatchRepository batchRepository = new BatchRepository(ConnectionString);
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
+            TransactionRepository transactionRepository = new TransactionRepository(ConnectionString);
 
             // Get the item to move
             var transaction = transactionRepository.Get(transactionId);
@@ -204,11 +204,11 @@ namespace ElroRia.Data
             if (targetBatch.CheckTypeId != null)
             {
                 var items2 = new List<long> { transactionId };
-                var itemAccountingRepository = new ItemAccountingRepository();
+                var itemAccountingRepository = new ItemAccountingRepository(ConnectionString);
                 var itemAccountingRecords = itemAccountingRepository.GetForTransactions(items2);
                 if (itemAccountingRecords != null)
                 {
-                    var checkTypesRepository = new CheckTypesRepository();
+                    var checkTypesRepository = new CheckTypesRepository(ConnectionString);
                     int? newCheckTypeId = targetBatch.CheckTypeId;
                     // The target batch has a check type here, so Value cannot throw.
                     var newCheckTypes = checkTypesRepository.Get(newCheckTypeId.Value);
@@ -415,9 +415,9 @@ namespace ElroRia.Data
             // The new name is the old one with ".1" appended, e.g. "Scan7" becomes "Scan7.1".
             transaction.Name = $"{oldtransaction.Name}.1";
 
-            transaction.Id = new TransactionRepository().Save(transaction, _displayTimeZone);
+            transaction.Id = new TransactionRepository(ConnectionString).Save(transaction, _displayTimeZone);
             item.TransactionId = transaction.Id;
-            var itemRepo =  new ItemRepository();
+            var itemRepo =  new ItemRepository(ConnectionString);
             itemRepo.Save(item, ReservationType.NoRequirement);
             // The item's context is reloaded after the save so it matches the new transaction.
             item.Context = itemRepo.GetContext(item.Id);
@@ -442,7 +442,7 @@ namespace ElroRia.Data
 
             bool gotoNextGroup = false;
             List<Item> itemsInNewgroup = new List<Item>();
-            ItemRepository itemRepository = new ItemRepository();
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
 
             //  The original transactionId is the transaction the items are currently assigned to
             long? assignTransactionId = itemList[0].TransactionId;
