@@ -164,6 +164,7 @@ namespace ElroRia.Data.Imports
             catch (Exception ex)
             {
                 Log.LogErrorMessage(ex, "Cannot import Sections xml file " + FileToImport);
+                throw;
             }
             return files;
         }
