@@ -183,9 +183,9 @@ namespace ElroRia.Data.Imports
             }
             catch (Exception e)
             {
-                // A mapping failure is logged and yields an empty list, which then disables every
-                // enabled database format.
+                // A mapping failure is logged and rethrown, so no database format is disabled.
                 Log.LogErrorMessage(e, "Cannot import export types xml file " + FileToImport);
+                throw;
             }
             return cashLetterFormats;
         }
