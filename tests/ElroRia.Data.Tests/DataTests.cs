@@ -120,6 +120,32 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void MoveTransactionToBatchReservesItsUnheldItemsAndMovesThem()
+        {
+            Batch from = NewBatch(), to = NewBatch();
+            var transaction = new Transaction { Id = -1, BatchId = from.Id, Name = "T1", Filename = "in/front1.tif" };
+            new TransactionRepository().Save(transaction, Tz);
+            var items = Insert(NewItem(from, ItemType.Check, ItemStatus.Captured, 1m, 1, transaction.Id), NewItem(from, ItemType.Check, ItemStatus.Captured, 2m, 2, transaction.Id));
+
+            new TransactionManager(Tz).MoveTransactionToBatch(transaction.Id, to.Id, 9);
+
+            Assert.All(new ItemRepository().Get(items.Select(i => i.Id).ToList()), i => Assert.Equal(to.Id, i.BatchId));
+            Assert.Equal(to.Id, new TransactionRepository().Get(transaction.Id).BatchId);
+        }
+
+        [Fact]
+        public void ANewSettingSavedTwiceIsStoredOnce()
+        {
+            var setting = new SystemSetting { Name = "T" + Guid.NewGuid().ToString("N"), Type = SettingDataType.String, Value = "a" };
+            var repository = new SystemSettingsRepository();
+            repository.Save(setting);
+            setting.Value = "b";
+            repository.Save(setting);
+
+            Assert.Equal("b", repository.GetAll().Single(s => s.Name == setting.Name).Value);
+        }
+
+        [Fact]
         public void ActivityLogIsWrittenAndPaged()
         {
             string tag = Guid.NewGuid().ToString("N");
