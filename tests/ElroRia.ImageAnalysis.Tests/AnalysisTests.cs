@@ -2,6 +2,7 @@ using System;
 using System.Diagnostics;
 using System.IO;
 using System.Threading;
+using System.Xml.Linq;
 using ElroRia.Data;
 using ElroRia.Data.Models;
 using ElroRia.Data.Types;
@@ -97,6 +98,20 @@ namespace ElroRia.ImageAnalysis.Tests
             Assert.Equal(0, done.Item.CARConf);
             Assert.Equal((int)ItemStatus.WaitingForReview, done.Item.ItemStatus);
             Assert.Equal((int)AmountFocus.NoAmount, done.Item.AmountFocus & (int)AmountFocus.NoAmount);
+        }
+
+        [Fact]
+        public void CopyVerifyResultsToItem_TakesTheReadAmountForAnItemWithoutOne()
+        {
+            var read = XDocument.Parse("<Result><CAR confidence=\"90\" result=\"12.5\"/></Result>");
+            var result = new VerifyResult { CAR = new VerifyMoneyField(read, "CAR"), LAR = new VerifyMoneyField(read, "LAR"), CheckDate = new VerifyDateField(read, "CheckDate"),
+                Serial = new VerifyTextField(read, "Serial"), SignatureExists = new VerifyBoolField(read, "SignatureExists"), PayeeName = new VerifyTextField(read, "PayeeName") };
+            var data = new ImageAnalysisData { Item = new Item { Id = 12 } };
+
+            new Verify(Options(), Verify.VerifyUrl).CopyVerifyResultsToItem(result, data);
+
+            Assert.Equal(12.5m, data.Item.Amount);
+            Assert.Equal(90, data.Item.CARConf);
         }
 
         [Fact]
