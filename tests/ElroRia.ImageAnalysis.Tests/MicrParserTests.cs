@@ -48,6 +48,11 @@ namespace ElroRia.ImageAnalysis.Tests
             new MicrParser().UpdateMicrFields(item, 130m, "011000028", "123456", "987654321/0042", null, performDuplicateDetection: false);
             Assert.Equal(130m, item.Amount);
             Assert.Equal(0, item.AmountFocus);
+
+            // the same on-us written with other separators is no change: the MICR flag stays
+            item.MicrFocus = (int)MicrFocus.MicrConfidenceTooLow;
+            new MicrParser().UpdateMicrFields(item, 130m, "011000028", "123456", "987654321C0042", null, performDuplicateDetection: false);
+            Assert.Equal((int)MicrFocus.MicrConfidenceTooLow, item.MicrFocus);
         }
     }
 }
