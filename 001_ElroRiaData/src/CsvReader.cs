@@ -80,7 +80,7 @@ namespace ElroRia.Data
             // Maps a column index to a header name, but only for headers that appear in
             // columnToFieldMap. Columns with unmapped headers are skipped in data rows.
             var columnFieldMap = new Dictionary<int, string>();
-            var itemColleaction = new List<Item>();
+            var itemCollection = new List<Item>();
             ColumnNames.Clear();
 
             using (var parser = new TextFieldParser(_csvFilename))
@@ -134,12 +134,12 @@ namespace ElroRia.Data
                     // Every data row yields an Item, even when none of its columns were mapped.
                     if (iRow > 1)
                     {
-                        itemColleaction.Add(item);
+                        itemCollection.Add(item);
                     }
                 }
                 
             }
-            return itemColleaction;
+            return itemCollection;
             
         }
     }
