@@ -22,7 +22,7 @@ namespace ElroRia.Data
 
         public TransactionManager(string connectionString, TimeZoneInfo displayTimeZone): base(connectionString)
         {
-            _transactionRepository = new TransactionRepository((connectionString));
+            _transactionRepository = new TransactionRepository(connectionString);
             _displayTimeZone = displayTimeZone;
         }
 
@@ -203,9 +203,9 @@ namespace ElroRia.Data
             //  Next move the Item Accounting & Checktype data
             if (targetBatch.CheckTypeId != null)
             {
-                var items2 = new List<long> { transactionId };
+                var transactionIds = new List<long> { transactionId };
                 var itemAccountingRepository = new ItemAccountingRepository(ConnectionString);
-                var itemAccountingRecords = itemAccountingRepository.GetForTransactions(items2);
+                var itemAccountingRecords = itemAccountingRepository.GetForTransactions(transactionIds);
                 if (itemAccountingRecords != null)
                 {
                     var checkTypesRepository = new CheckTypesRepository(ConnectionString);
@@ -348,8 +348,8 @@ namespace ElroRia.Data
         {
             // Zero or negative batch ids short-circuit without a database call.
             if (batchId <= 0) return false;
-            var bxnRepo = new TransactionRepository();
-            var getRes = bxnRepo.GetByBatch(batchId);
+            var transactionRepository = new TransactionRepository();
+            var getRes = transactionRepository.GetByBatch(batchId);
             return getRes.Count > 0;
         }
 
