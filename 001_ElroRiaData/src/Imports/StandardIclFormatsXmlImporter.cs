@@ -59,13 +59,13 @@ namespace ElroRia.Data.Imports
                             continue;
                         }
 
-                        CashLetterFormat dbForSection = null;
+                        CashLetterFormat importedFormat = null;
                         // When the import is empty, every enabled format is disabled.
                         if (existingFormats != null && importedFormats.Count > 0)
                         {
-                            dbForSection = importedFormats.FirstOrDefault(i => i.Name == dbFormat.Name);
+                            importedFormat = importedFormats.FirstOrDefault(i => i.Name == dbFormat.Name);
                         }
-                        if (dbForSection == null)
+                        if (importedFormat == null)
                         {
                             dbFormat.IsEnabled = false;
                             repository.Save(dbFormat);
