@@ -273,15 +273,15 @@ namespace ElroRia.Data.Persistence
         {
             try
             {
-                DepositAccount depostAccount = GetByName(account,false);
-                if (depostAccount == null || depostAccount.IclFormatType == null)
+                DepositAccount depositAccount = GetByName(account,false);
+                if (depositAccount == null || depositAccount.IclFormatType == null)
                 {
                     return null;
                 }
                 CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
                 // The stored int is cast straight to the IclFormatType enum. A database value with
                 // no matching member still converts and is passed on.
-                return repo.Get((IclFormatType)depostAccount.IclFormatType);
+                return repo.Get((IclFormatType)depositAccount.IclFormatType);
             }
             catch (Exception ex)
             {
