@@ -766,15 +766,15 @@ namespace ElroRia.ImageAnalysis
             }
             //Special coupon mode for temporary purpose
             int Quality = -1;
-            int colon = -1;
+            int indexOfQ = -1;
             if (recoOptions.Length > 0)
             {
                 // Reads the quality setting from the "Q=" part of the recognition options. If it
                 // cannot be parsed, the quality falls back to 0.
-                colon = recoOptions.IndexOf("Q=");
+                indexOfQ = recoOptions.IndexOf("Q=");
             }
             int iq;
-            if (colon >= 0 && Int32.TryParse(Regex.Match(recoOptions.Substring(colon + 2), @"^-?\d+").Value, out iq))
+            if (indexOfQ >= 0 && Int32.TryParse(Regex.Match(recoOptions.Substring(indexOfQ + 2), @"^-?\d+").Value, out iq))
             {
                 Quality = iq;
             }
@@ -1182,17 +1182,17 @@ namespace ElroRia.ImageAnalysis
             // the dpi from the image".
             int resolution = 0;
             bool firstClause = true;
-            var indexOfY = -1;
+            var indexOfQ = -1;
             if (!string.IsNullOrWhiteSpace(_analyzeOptions.RecognitionOptionString))
             {
-                indexOfY = _analyzeOptions.RecognitionOptionString.IndexOf("Q=", StringComparison.OrdinalIgnoreCase);
+                indexOfQ = _analyzeOptions.RecognitionOptionString.IndexOf("Q=", StringComparison.OrdinalIgnoreCase);
             }
-            if (indexOfY >= 0)
+            if (indexOfQ >= 0)
             {
                 // Only a negative value after "Q=" counts as a resolution. A positive or missing
                 // value leaves the result at 0, and ScaleImage then works the resolution out from
                 // the image width instead.
-                if (_analyzeOptions.RecognitionOptionString.Substring(indexOfY + 2, 1) == "-")
+                if (_analyzeOptions.RecognitionOptionString.Substring(indexOfQ + 2, 1) == "-")
                 {
                     firstClause = false;
                 }
@@ -1203,12 +1203,12 @@ namespace ElroRia.ImageAnalysis
                     // Tries three characters first so a negative value such as "-20" is read
                     // whole. Two characters are tried next, so "Q=-5," still yields -5 when the
                     // third character is not a digit.
-                    if (_analyzeOptions.RecognitionOptionString.Length >= indexOfY + 5 &&
-                        int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfY + 2, 3), out resolutionResult))
+                    if (_analyzeOptions.RecognitionOptionString.Length >= indexOfQ + 5 &&
+                        int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfQ + 2, 3), out resolutionResult))
                     {
                         resolution = resolutionResult;
                     }
-                    else if (int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfY + 2, 2),
+                    else if (int.TryParse(_analyzeOptions.RecognitionOptionString.Substring(indexOfQ + 2, 2),
                         out resolutionResult))
                     {
                         resolution = resolutionResult;
