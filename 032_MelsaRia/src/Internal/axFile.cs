@@ -81,9 +81,8 @@ namespace MelsaRia.Internal
             string sFullPath = null;
             try
             {
-                // The loop runs numberOfRetries+1 times, so 0 means a single attempt. There is no
-                // sleep between failed attempts; the wait only happens inside
-                // PauseUntilFileComplete after a copy succeeds.
+                // The loop runs numberOfRetries+1 times, so 0 means a single attempt. A failed
+                // attempt waits waitBetweenRetriesMs before the next one.
                 for (int i = 0; i <= numberOfRetries; i++)
                 {
                     try
@@ -100,6 +99,8 @@ namespace MelsaRia.Internal
                         // its own event-log entry.
                         if (i >= numberOfRetries)
                             throw;
+                        if (waitBetweenRetriesMs > 0)
+                            Thread.Sleep(waitBetweenRetriesMs);
                     }
                 }
             }
@@ -154,6 +155,8 @@ namespace MelsaRia.Internal
                     {
                         if (i >= numberOfRetries)
                             throw;
+                        if (waitBetweenRetriesMs > 0)
+                            Thread.Sleep(waitBetweenRetriesMs);
                     }
                 }
             }
