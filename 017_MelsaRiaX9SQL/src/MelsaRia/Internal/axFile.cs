@@ -28,7 +28,8 @@ namespace MelsaRia.Internal
             if (bOverwrite)
             {
                 File.Delete(strTempPathAndFileName);
-                File.Delete(strTargetPathAndFileName);
+                if (strTargetPathAndFileName.ToUpper() != strFileName.ToUpper())
+                    File.Delete(strTargetPathAndFileName);
             }
             File.Move(strFileName, strTempPathAndFileName);
             //in case temp and target are in the same folder
@@ -297,8 +298,8 @@ namespace MelsaRia.Internal
             Benchmark fileCheckTime = new Benchmark();
             try
             {
-                // With nConfirmTries = 2, the file is checked three times. The result of the last
-                // pass decides success.
+                // With nConfirmTries = 2, the file is checked up to three times. A failed pass
+                // ends the check.
                 for (int j = 0; j <= nConfirmTries; j++) // confirm only; if we pass on first try, we will be here nConfirmTries+1 times confirming it is still there
                 {
                     Stream stream = null;
@@ -332,6 +333,7 @@ namespace MelsaRia.Internal
                     if (stream == null)
                     {
                         success = false;
+                        break;
                     }
                     else
                     {
