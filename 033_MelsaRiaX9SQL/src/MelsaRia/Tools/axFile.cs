@@ -26,7 +26,8 @@ namespace MelsaRia.Tools
             if(bOverwrite)
             {
                 File.Delete(tmpFromSource);
-                File.Delete(finalFile);
+                if (finalFile.ToUpper() != strFileName.ToUpper())
+                    File.Delete(finalFile);
             }
 
             File.Move(strFileName, tmpFromSource);
@@ -232,8 +233,8 @@ namespace MelsaRia.Tools
             try
             {
                 bool isFileThere = true;
-                // Runs nConfirmTries + 1 passes, so 0 still checks once. Each pass overwrites
-                // bLocked.
+                // Runs up to nConfirmTries + 1 passes, so 0 still checks once. A failed pass ends
+                // the check.
                 for (int ii = 0; ii <= nConfirmTries; ii++)
                 {
                     Stream fs = null;
@@ -268,6 +269,7 @@ namespace MelsaRia.Tools
                     if (fs == null)
                     {
                         bLocked = false;
+                        break;
                     }
                     else
                     {
