@@ -31,5 +31,15 @@ namespace ToolsTests
             Assert.ThrowsAny<IOException>(() => axFile.CopyFileAndRenameWithRetry(Path.Combine(_dir, "missing.937"), target, 2, 10));
             Assert.False(File.Exists(target));
         }
+
+        [Fact]
+        public void MoveFileUsingTempIntoItsOwnFolderKeepsTheFile()
+        {
+            Directory.CreateDirectory(_dir);
+            var source = Path.Combine(_dir, "in.937");
+            File.WriteAllText(source, "data");
+            Assert.Equal(source, axFile.MoveFileUsingTemp(source, _dir, true));
+            Assert.Equal("data", File.ReadAllText(source));
+        }
     }
 }
