@@ -42,6 +42,14 @@ namespace Ax9LibNet.Tests
         }
 
         [Fact]
+        public void AddRecord28FailsOnAShortRecord25AndKeepsTheLines()
+        {
+            var lines = new[] { "01,03,T", "25,1,2", "50,1" };
+            Assert.Equal(X9Result.CsvSourceFormatError, Lib().AddRecord28(ref lines, false, "987654320", Record28Type.Dstu937));
+            Assert.Equal(3, lines.Length);
+        }
+
+        [Fact]
         public void SetFieldThenGetFieldReadsTheNewValue()
         {
             var file = X9Maker.Write(Path.Combine(dir, "f.x9"), X9Maker.Records(new[] { new long[] { 100, 200, 300 } }), ebcdic: false);
