@@ -900,7 +900,7 @@ namespace MelsaRia.X9Lib
                     oNative.x9TraceError("Error in ProcessCallback " + ex.Message);
                 }
 
-                //OWL-804 - show the ProgressBarDialog when an input file exceeds 100 items
+                // Show the ProgressBarDialog when an input file exceeds 100 items
                 if (totalItems <= 100 || !this.ShowProgressDialog || !Environment.UserInteractive)
                 {
                     return (int)this.ProgressStatus;
@@ -919,7 +919,7 @@ namespace MelsaRia.X9Lib
                 }
                 // For example, 150 of 600 items gives 25 and is shown as "25% Complete".
                 double percentComplete = ((double)currentItems / (double)totalItems) * 100.0;
-                //OWL-805 - add a label to show the item count out of total for the progress bar
+                // A label shows the item count out of total for the progress bar
                 formProgress.labelProgress.Text = $"Item {currentItems} of {totalItems} - {percentComplete:0.#}% Complete";
                 formProgress.Show();
                 // Pumps Windows messages so the Cancel button can be pressed during a call on the
@@ -1137,7 +1137,7 @@ namespace MelsaRia.X9Lib
 
                 // Exchange codes 35, 55, 75 and 95 are sent to the native library as 15.
                 p.nVersion61Dest = VersionDestRecord61;
-                // OWL-534, backwards compatibility for Exchange 35, 55, 75, 95
+                // Backwards compatibility for Exchange 35, 55, 75, 95
                 if (p.nVersion61Dest == 35 || p.nVersion61Dest == 55 || p.nVersion61Dest == 75 || p.nVersion61Dest == 95)
                 {
                     p.nVersion61Dest = 15;
