@@ -889,7 +889,7 @@ namespace MelsaRia.X9Lib
                         }
                         // Any exception from the application callback is traced and then ignored,
                         // so it never ends the native operation.
-                        if ((X9ProgressStatus)this.ProgressCallback(totalItems, currentItems, stageDescription) == X9ProgressStatus.Stop)
+                        if (this.ProgressCallback(totalItems, currentItems, stageDescription) == X9ProgressStatus.Stop)
                         {
                             this.ProgressStatus = X9ProgressStatus.Stop;
                         }
