@@ -81,8 +81,8 @@ namespace MelsaRia.X9SQL.Reports
       // destination never holds a partial file.
       var fullpathToCreate = Path.Combine(workFolder, filename);
 
-      // Columns are added on every call, so calling this more than once on one instance repeats
-      // the columns.
+      // Columns are added on every call, so the list is emptied first.
+      _dataColumns.Clear();
       InitReport();
 
       var sqlOptions = DbCommon.GetOptions(X9Settings.ConnectionString);
