@@ -328,16 +328,14 @@ namespace MelsaRia.X9SQL.Update
             try
             {
                 Benchmark benchmark = new Benchmark();
-                if (!File.Exists(strFile))
-                {
-                    throw new Exception(string.Format("Exception file does not exist. {0}", strFile));
-                }
-
-                // The logger is created only after the file exists. A missing file sends a null
-                // Log into the catch below.
                 if (Log == null)
                 {
                     Log = new DBLogger("Exception List " + Path.GetFileName(strFile));
+                }
+
+                if (!File.Exists(strFile))
+                {
+                    throw new Exception(string.Format("Exception file does not exist. {0}", strFile));
                 }
 
                 if (ExceptionList == null)
