@@ -1251,7 +1251,7 @@ namespace MelsaRia.X9SQL.Query
                 if (sqlParms.IsForReturns || sqlParms.IsForCredits)
                     m_SQL.AppendWithComma("CAST(0 AS bit) AS IsManualReturnRoutingNum", ref SQL);
                 else
-                    m_SQL.AppendWithComma("CAST((CASE I.ManualReturnRoutingNum WHEN NULL THEN 1 ELSE 0 END) AS bit) AS IsManualReturnRoutingNum", ref SQL);
+                    m_SQL.AppendWithComma("CAST((CASE WHEN I.ManualReturnRoutingNum IS NOT NULL THEN 1 ELSE 0 END) AS bit) AS IsManualReturnRoutingNum", ref SQL);
             }
 
             //
