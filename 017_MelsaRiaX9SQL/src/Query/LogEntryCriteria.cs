@@ -24,7 +24,7 @@ namespace MelsaRia.X9SQL.Query
                         // otherwise.
                         return "Payor.EndorsingSeqNum";
                     case ELogEntryField.IsIncoming:
-                        return "F.IsIncoming";
+                        return "CAST(CASE WHEN FL.IsIncoming IS NULL THEN F.IsIncoming ELSE FL.IsIncoming END AS bit)";
                 }
                 return this.FieldTag.ToString();
             }
