@@ -129,8 +129,9 @@ namespace MelsaRia.X9SQL.ICL
         {
             get
             {
-                // Always includes the dated subfolder, even under the rollup scheme where
-                // ImageFolder omits it.
+                // Under the rollup scheme ImageFolder has no dated subfolder, so neither has this.
+                if (X9Archive.ArchiveScheme == EArchiveScheme.RollupArchiveDir)
+                    return ImageFileName;
                 return Path.Combine(Storage.SubDirRoot, ImageFileName);
             }
         }
