@@ -380,8 +380,8 @@ namespace MelsaRia.X9SQL.Reports
             }
             catch (Exception ex)
             {
-                // Errors are passed to HandleException with the retry options and are not rethrown
-                // here. The finally block still closes a writer this method opened.
+                // HandleException logs the error and throws it again as an X9Exception. The
+                // finally block still closes a writer this method opened.
                 DbCommon.HandleException(ex, options, "");
             }
             finally
