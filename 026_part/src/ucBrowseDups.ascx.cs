@@ -41,7 +41,7 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
     public delegate void MarkProgressDelegate(string msg);
     public delegate void MarkCompletedDelegate(string msg);
 
-    private object markLock = new object();
+    private static readonly object markLock = new object();
     private System.Web.SessionState.HttpSessionState markSession = null;
     private int markUserID = 0;
     private new System.Web.SessionState.HttpSessionState Session
