@@ -29,6 +29,12 @@ namespace GaltaVia
         /// every background thread share it.
         /// </summary>
         private static readonly object markLock = new object();
+        private System.Web.SessionState.HttpSessionState markSession;
+        private int markUserID;
+        private new System.Web.SessionState.HttpSessionState Session
+        {
+            get { return markSession ?? base.Session; }
+        }
         private List<ReturnReasonItem> _ReturnReasons;
 
         /// <summary>
@@ -459,7 +465,7 @@ namespace GaltaVia
                 // List of Duplicates that are IEL status="IE" = 1 
                 progressCallback(markOrUnmark + "ing...");
 
-                int userID = GaltaVia.Globals.Globals.CurrentUser.UserID;
+                int userID = markUserID;
                 markLogger.UserID = userID;
                 // Duplicate codes to include. Unmarking targets only code 1; marking also takes in
                 // code 0.
@@ -695,6 +701,8 @@ namespace GaltaVia
         protected void btnMark_Click(object sender, EventArgs e)
         {
             EnableProgress(true);
+            markSession = base.Session;
+            markUserID = GaltaVia.Globals.Globals.CurrentUser.UserID;
 
             // The thread is neither tracked nor joined. It keeps a reference to this control and
             // its Session after the request ends.
@@ -709,6 +717,8 @@ namespace GaltaVia
         protected void btnUnMark_Click(object sender, EventArgs e)
         {
             EnableProgress(true);
+            markSession = base.Session;
+            markUserID = GaltaVia.Globals.Globals.CurrentUser.UserID;
 
             System.Threading.Thread childProcess = new System.Threading.Thread(() =>
             {
