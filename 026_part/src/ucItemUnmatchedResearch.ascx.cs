@@ -255,10 +255,9 @@ public partial class ucItemUnmatchedResearch : System.Web.UI.UserControl
         var txtDepositAccountNumber = frmUnmatchedResearch.FindControl("txtDepositAccountNumber") as TextBox;
         var btnEditDepositAccountNum = frmUnmatchedResearch.FindControl("btnEditDepositAccountNumber") as Button;
 
-        if (txtDepositAccountNumber == null || btnEditDepositAccountNum == null)
+        if (txtDepositAccountNumber == null || btnEditDepositAccountNum == null || ItemDetail == null)
             return;
 
-        // ItemDetail is assumed to be set here. If it is null, this line throws.
         bool isUnmatched = ItemDetail.MatchType == EMatchType.Unmatched;
 
         if (IsReadOnlyGeneral)
