@@ -707,21 +707,20 @@ public partial class X9FindReturn : AuthorizedPageBase
         if (sof == SearchOnField.All || sof == SearchOnField.Date)
         {
             detailField = EItemDetailField.RecordedDateTime;
-            // An unparsable date is dropped silently rather than reported. Validation counted the
-            // box as filled, so the search can still run without a date filter. Parsed dates are
-            // normalised to the short date string of the server culture.
+            // An unparsable date is reported and no search runs. Parsed dates are normalised to
+            // the short date string of the server culture.
             try
             {
                 DateTime dt = DateTime.Parse(txtFindDateLow.Text.Trim());
                 s1 = dt.ToShortDateString();
             }
-            catch { s1 = ""; }
+            catch { s1 = ""; if (txtFindDateLow.Text.Trim().Length > 0) { PostMessage("The low date is not a valid date"); return null; } }
             try
             {
                 DateTime dt = DateTime.Parse(txtFindDateHigh.Text.Trim());
                 s2 = dt.ToShortDateString();
             }
-            catch { s2 = ""; }
+            catch { s2 = ""; if (txtFindDateHigh.Text.Trim().Length > 0) { PostMessage("The high date is not a valid date"); return null; } }
             if (SearchValuesPresent(s1, s2))
             {
                 CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFindDateSortBy.Checked));
