@@ -187,26 +187,26 @@ public partial class X9GenReturnICL : AuthorizedPageBase
     {
 
         // X9-62 If selected, show screen that identifies any item that is not ready for scanning (no R/T or missing RR)
-        List<MelsaRia.X9SQL.Query.ItemDetail> l = GetMarkedList();
-        if (l == null)
+        List<MelsaRia.X9SQL.Query.ItemDetail> markedItems = GetMarkedList();
+        if (markedItems == null)
             return;
 
-        List<MelsaRia.X9SQL.Query.ItemDetail> ld = new List<MelsaRia.X9SQL.Query.ItemDetail>();
+        List<MelsaRia.X9SQL.Query.ItemDetail> itemsNeedingAttention = new List<MelsaRia.X9SQL.Query.ItemDetail>();
 
         // Validate for Return Items
-        foreach (var d in l)
+        foreach (var item in markedItems)
         {
             // Only MarkedForReturn items are checked. An item is flagged when its return reason is
             // a blank space or its return routing number, trimmed, is not 9 characters long.
-            if (d.ReturnReasonChar == " " ||
-                d.ReturnRoutingNum.Trim().Length != 9)
-                ld.Add(d);
+            if (item.ReturnReasonChar == " " ||
+                item.ReturnRoutingNum.Trim().Length != 9)
+                itemsNeedingAttention.Add(item);
         }
-        if (ld.Count > 0)
+        if (itemsNeedingAttention.Count > 0)
         {
             btnShowList.Visible = true;
-            ucBrowseItems1.DisplayItems(ld);
-            ShowMessage(String.Format("There are {0} items requiring attention before a return file can be generated.", ld.Count));
+            ucBrowseItems1.DisplayItems(itemsNeedingAttention);
+            ShowMessage(String.Format("There are {0} items requiring attention before a return file can be generated.", itemsNeedingAttention.Count));
         }
         else
             Generate();
@@ -222,25 +222,25 @@ public partial class X9GenReturnICL : AuthorizedPageBase
 
     protected List<MelsaRia.X9SQL.Query.ItemDetail> GetMarkedList()
     {
-        QueryOptions qo = new QueryOptions();
-        var q = GaltaVia.Globals.NewX9Query();
-        var sl = new List<MelsaRia.X9SQL.Query.ItemDetailCriteria>();
-        sl.Add(new MelsaRia.X9SQL.Query.ItemDetailCriteria(MelsaRia.X9SQL.Query.EItemDetailField.ItemStatus, ((int)MelsaRia.X9SQL.EItemStatus.MarkedForReturn).ToString(), MelsaRia.X9SQL.Query.EFieldOrder.NoOrder));
-        qo.QueryRows = MelsaRia.X9SQL.Query.EQueryRows.All;
-        var l = new List<MelsaRia.X9SQL.Query.ItemDetail>();
+        QueryOptions options = new QueryOptions();
+        var query = GaltaVia.Globals.NewX9Query();
+        var criteria = new List<MelsaRia.X9SQL.Query.ItemDetailCriteria>();
+        criteria.Add(new MelsaRia.X9SQL.Query.ItemDetailCriteria(MelsaRia.X9SQL.Query.EItemDetailField.ItemStatus, ((int)MelsaRia.X9SQL.EItemStatus.MarkedForReturn).ToString(), MelsaRia.X9SQL.Query.EFieldOrder.NoOrder));
+        options.QueryRows = MelsaRia.X9SQL.Query.EQueryRows.All;
+        var markedItems = new List<MelsaRia.X9SQL.Query.ItemDetail>();
         try
         {
             // The cast assumes the query returns a List; any error returns null, so btnTest_Click
             // does not call Generate.
-            l = (List<MelsaRia.X9SQL.Query.ItemDetail>)q.GetItemDetailP(qo, sl, null, MelsaRia.X9SQL.EItemType.ForwardItem, true);
+            markedItems = (List<MelsaRia.X9SQL.Query.ItemDetail>)query.GetItemDetailP(options, criteria, null, MelsaRia.X9SQL.EItemType.ForwardItem, true);
         }
         catch (Exception ex)
         {
             ShowMessage("Error getting marked list", ex);
-            l = null;
+            markedItems = null;
         }
 
-        return l;
+        return markedItems;
     }
 
 
