@@ -199,7 +199,7 @@ namespace MelsaRia.X9SQL.Export
         /// <summary>
         /// Copy constructor, but not every field is copied: GeneratingReturn, NBConfigLeftJustify
         /// and the record 31 count settings are reset, and Last28sLeadSeqNumWithSpaces, the Convert
-        /// and Remove flags other than those listed, vendor fields, ExtractCashLetterDate,
+        /// flags other than those listed, vendor fields, ExtractCashLetterDate,
         /// InclearingPostingFileType, IclFormatName and CreateDateTime keep their default values.
         /// </summary>
         public ExportOptions(ExportOptions o)
@@ -224,6 +224,7 @@ namespace MelsaRia.X9SQL.Export
             RemoveDuplicates = o.RemoveDuplicates;
             RemoveMarkedForReturnItems = o.RemoveMarkedForReturnItems;
             RemoveReturnedItems = o.RemoveReturnedItems;
+            RemoveRecord68s = o.RemoveRecord68s;
 
             DestinationRoutingNum = o.DestinationRoutingNum;
             OriginRoutingNum = o.OriginRoutingNum;
