@@ -565,7 +565,6 @@ namespace MelsaRia.X9SQL
 				// Vendors are loaded only when the mode is Vendor and vendor XML is present. A
 				// malformed document throws and fails the whole load.
 				if (m_versionParams.SystemMode == ESystemMode.Vendor && m_versionParams.Vendors != null) {
-					var tmp = new XDocument();
 					XmlVendors.LoadVendors(XDocument.Parse(m_versionParams.Vendors), false);
 				}
 
