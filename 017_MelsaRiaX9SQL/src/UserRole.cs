@@ -350,9 +350,9 @@ namespace MelsaRia.X9SQL
                 // domain user will look like domain\user
                 // local machine user has no domain part, so use Environment.UserDomainName
 
-                string[] tele = user.Identity.Name.Split('\\');
-                string domainName = tele.Length > 1 ? tele[0] : Environment.UserDomainName;
-                string userName = tele.Length >= 2 ? tele[1] : user.Identity.Name;
+                string[] nameParts = user.Identity.Name.Split('\\');
+                string domainName = nameParts.Length > 1 ? nameParts[0] : Environment.UserDomainName;
+                string userName = nameParts.Length >= 2 ? nameParts[1] : user.Identity.Name;
 
                 // The setting picks the cached name comparison over IsInRole. The two paths can
                 // disagree, because the cache compares member names.
