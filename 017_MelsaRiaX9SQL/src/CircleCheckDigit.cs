@@ -96,8 +96,8 @@ namespace MelsaRia.X9SQL
 		}
 		/// <summary>
 		/// Retries only when the database is busy, waiting WaitBetweenRetriesMs between attempts;
-		/// any other error is logged and rethrown. If every attempt is busy the loop ends without
-		/// throwing and null is returned.
+		/// any other error is logged and rethrown. If every attempt is busy the last error is
+		/// rethrown.
 		/// </summary>
 		public static object ExecuteScalarWithRetry(this SqlCommand cmd, SqlOptions o)
 		{
@@ -130,9 +130,7 @@ namespace MelsaRia.X9SQL
 						{
 							throw;
 						}
-						// Inside the loop i never exceeds NumberOfTries - 1, so this branch does
-						// not fire.
-						if (i > o.NumberOfTries - 1)
+						if (i >= o.NumberOfTries - 1)
 						{
 							throw;
 						}
