@@ -187,11 +187,13 @@ namespace MelsaRia.X9SQL
 				{
 					try
 					{
-						// A closed connection is reopened before each attempt; this logs through
-						// o.Log even when LogOn is false, so Log must be set.
+						// A closed connection is reopened before each attempt.
 						if (cmd.Connection.State == ConnectionState.Closed)
 						{
-							o.Log.LogTechyMessage("Reopening connection");
+							if (o.Log != null)
+							{
+								o.Log.LogTechyMessage("Reopening connection");
+							}
 							cmd.Connection.Open();
 						}
 						Benchmark benchmark = new Benchmark();
