@@ -176,7 +176,7 @@ namespace MelsaRia.X9SQL
 			{
 				throw new Exception("Logger object is not set");
 			}
-			int result = -1;
+			int result = (int)ENegResult.Default;
 			try
 			{
 				if (o.CommandTimeout.HasValue)
@@ -240,12 +240,12 @@ namespace MelsaRia.X9SQL
 							// that collides gives -2.
 							if (o.HandleDuplicateKey && SqlCommandEx.IsDuplicateKey(ex))
 							{
-								result = -2;
+								result = (int)ENegResult.DuplicateKey;
 								break;
 							}
 							if (o.HandleForeignKey && SqlCommandEx.IsForeignKey(ex))
 							{
-								result = -3;
+								result = (int)ENegResult.ForeignKey;
 								break;
 							}
 							throw;
