@@ -46,12 +46,12 @@ namespace MelsaRia.X9SQL
 		}
 		public static bool DatabaseIsBusy(Exception ex, SqlOptions o)
 		{
-			bool flag = SqlCommandEx.DatabaseIsBusy(ex);
-			if (flag && X9Settings.TraceSQL)
+			bool isBusy = SqlCommandEx.DatabaseIsBusy(ex);
+			if (isBusy && X9Settings.TraceSQL)
 			{
 				o.Log.LogWarningMessage("Trace why database is busy. " + ex.Message);
 			}
-			return flag;
+			return isBusy;
 		}
 		public static bool DatabaseIsBusy(Exception ex)
 		{
