@@ -98,7 +98,7 @@ namespace MelsaRia.X9SQL.RunApp
             CrossRefFileError = 105,
             UpdateCsvError = 106
         }
-        private static string EscapeTrailingBackslashes(string s)
+        internal static string EscapeTrailingBackslashes(string s)
         {
             if (string.IsNullOrEmpty(s))
                 return s;

@@ -52,12 +52,12 @@ namespace MelsaRia.X9SQL.RunApp
                        command,
                        o.InputFileName,
                        o.OutputFileName,
-                       o.WorkFolder
+                       ICLUpdater.EscapeTrailingBackslashes(o.WorkFolder)
                );
 
             // Results folder and ini file are optional switches, added only when set.
             if (!string.IsNullOrEmpty(o.ResultsFolder))
-                args.AppendFormat("-r \"{0}\" ", o.ResultsFolder);
+                args.AppendFormat("-r \"{0}\" ", ICLUpdater.EscapeTrailingBackslashes(o.ResultsFolder));
 
             if (!string.IsNullOrEmpty(o.IniFileName))
                 args.AppendFormat("-i \"{0}\" ", o.IniFileName);
