@@ -110,8 +110,6 @@ namespace MelsaRia.X9SQL.RunApp
 
         static Tools.Extensions.ProcessEx.Result Run(ref DBLogger log, string command, ICLUpdaterOptions o)
         {
-            Tools.Benchmark b = new Tools.Benchmark();
-
             StringBuilder args = new StringBuilder();
 
             // All six paths are passed positionally and quoted; the order must match what the
