@@ -21,6 +21,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
     public void DisplayLog(long? returnReferenceNumber = null, string backButtonText = null, string din = null)
     {
         this.ucDateRangeFilter1.Reset(ucDateRangeFilter.DateRange.Today);
+        this.txtRrnLow.Text = this.txtRrnHigh.Text = string.Empty;
 
         // populate the dropdown lists with values
         this.RefreshUsers();
@@ -95,7 +96,7 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
 
         // Event subscriptions don't survive a postback, so the date filter handler is attached
         // again on every load, including postbacks.
-        this.ucDateRangeFilter1.NotifyParentHandler += delegate(object s1, EventArgs e1) { this.Filter(); };
+        this.ucDateRangeFilter1.NotifyParentHandler += delegate(object s1, EventArgs e1) { this.gvwDBLog.PageIndex = 0; this.Filter(); };
     }
 
     protected void btnBack_OnClick(object sender, EventArgs e)
