@@ -141,9 +141,8 @@ public partial class ucFolderBrowser : System.Web.UI.UserControl
     {
         try
         {
-            // A null filter would make GetFiles throw, which is caught below and shown as a
-            // message.
-            var query = from f in new DirectoryInfo(FolderPath).GetFiles(FilterExpression)
+            // A null filter lists all files in the folder.
+            var query = from f in new DirectoryInfo(FolderPath).GetFiles(FilterExpression ?? "*")
                         select new
                         {
                             FileName = Path.GetFileName(f.Name),
