@@ -43,7 +43,7 @@ public class Exceptions : System.Web.UI.Page
         }
         catch (Exception lastError)
         {
-            LabelMessage.Text = "Unable to log error.  " + lastError.Message + " Stack: " + lastError.StackTrace;
+            LabelMessage.Text = "Unable to log error.";
         }
     }
 }
