@@ -665,14 +665,15 @@ using MelsaRia.Internal;
 
         protected void btnZoomIn_OnClick(object sender, ImageClickEventArgs e)
         {
-            // Zoom changes only the displayed width in OnPreRender; no image is regenerated. There
-            // is no lower bound, so repeated zoom-out clicks can reach zero or below.
+            // Zoom changes only the displayed width in OnPreRender; no image is regenerated.
+            // Zooming out stops before it would fall to zero or below.
             Zoom += .10F;
         }
 
         protected void btnZoomOut_OnClick(object sender, ImageClickEventArgs e)
         {
-            Zoom -= .10F;
+            if (Zoom - .10F > 0F)
+                Zoom -= .10F;
         }
 
         protected void btnResetImage_OnClick(object sender, ImageClickEventArgs e)
