@@ -38,8 +38,8 @@ public partial class PrintButton : System.Web.UI.UserControl
 
     public void Print()
     {
-        // The values are concatenated into the URL and script without encoding, so values
-        // containing quotes, "&" or "#" change the resulting URL or script.
+        // ReportType and Report are concatenated into the URL and script without encoding, so
+        // values containing quotes, "&" or "#" change the resulting URL or script.
         ScriptManager.RegisterStartupScript(this, GetType(), "LaunchReport",
             string.Format("top.HideProgress();" +
                 "ShowModalIFrame('{0}?Title=Print&Modal=true&ReportType={1}&Export=true&Height=750&Width=900&Report={2}{3}', 900, 750);",
@@ -57,6 +57,6 @@ public partial class PrintButton : System.Web.UI.UserControl
     {
         // Each call appends "&name=value". For example, AddParameter("Id","5") then
         // AddParameter("Day","2") yields "&Id=5&Day=2".
-        WebReportParameters = string.Format("{0}&{1}={2}", WebReportParameters, ParameterName, ParameterValue);
+        WebReportParameters = string.Format("{0}&{1}={2}", WebReportParameters, ParameterName, System.Web.HttpUtility.UrlEncode(ParameterValue ?? string.Empty).Replace("'", "%27"));
     }
 }
