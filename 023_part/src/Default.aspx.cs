@@ -103,15 +103,14 @@ public partial class _Default : System.Web.UI.Page
     {
         try
         {
-            string u = ConfigurationManager.AppSettings["TempDirLogical"];
-            string p = GaltaVia.Globals.GetTempDirPhysical(Server);
-            string[] files = System.IO.Directory.GetFileSystemEntries(p);
-            DateTime n = DateTime.Now;
+            string tempDirPhysical = GaltaVia.Globals.GetTempDirPhysical(Server);
+            string[] files = System.IO.Directory.GetFileSystemEntries(tempDirPhysical);
+            DateTime now = DateTime.Now;
             foreach (string f in files)
             {
                 // Files are deleted when last accessed more than 30 minutes ago; for example, a
                 // file last read at 10:00 is deleted by a login at 10:31 but kept at 10:29.
-                if (File.GetLastAccessTime(f).AddMinutes(30) < n)
+                if (File.GetLastAccessTime(f).AddMinutes(30) < now)
                 {
                     System.IO.File.Delete(f);
                 }
