@@ -22,7 +22,7 @@ namespace ElroRia.Data
 
         public TransactionManager(string connectionString, TimeZoneInfo displayTimeZone): base(connectionString)
         {
-            _transactionRepository = new TransactionRepository((connectionString));
+            _transactionRepository = new TransactionRepository(connectionString);
             _displayTimeZone = displayTimeZone;
         }
 
@@ -68,8 +68,8 @@ namespace ElroRia.Data
         public void MoveToTransaction(long itemId, long toTransactionId, int userId)
         {
 
-            ItemRepository itemRepository = new ItemRepository();
-            TransactionRepository transactionRepository = new TransactionRepository();
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
+            TransactionRepository transactionRepository = new TransactionRepository(ConnectionString);
 
             // Get the item to move
             var item = itemRepository.Get(itemId);
@@ -131,9 +131,9 @@ namespace ElroRia.Data
 
         public void MoveTransactionToBatch(long transactionId, long targetBatchId, int userId)
         {
-            BatchRepository batchRepository = new BatchRepository();
-            ItemRepository itemRepository = new ItemRepository();
-            TransactionRepository transactionRepository = new TransactionRepository();
+            BatchRepository batchRepository = new BatchRepository(ConnectionString);
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
+            TransactionRepository transactionRepository = new TransactionRepository(ConnectionString);
 
             // Get the item to move
             var transaction = transactionRepository.Get(transactionId);
@@ -163,12 +163,13 @@ namespace ElroRia.Data
             foreach (var item in items)
             {
                 var reservation = ItemManager.GetReservation(item.Id);
-                // An item nobody holds is reserved for this user first; the check below still
-                // reads the reservation fetched before that attempt.
+                // An item nobody holds is reserved for this user first; the check below then
+                // reads the reservation fetched after that attempt.
                 if (reservation != null && !reservation.Reserved && reservation.UserId == null)
                 {
                     if (!ItemManager.ReserveItem(item.Id, userId))
                         throw new InvalidOperationException("Item is not reserved by another user, and cannot be reserved by current user (check log for details). Cannot move transaction unless all its items are reserved.");
+                    reservation = ItemManager.GetReservation(item.Id);
                 }
 
                 // Every item must end up reserved by this user, otherwise the whole move stops
@@ -202,12 +203,12 @@ namespace ElroRia.Data
             //  Next move the Item Accounting & Checktype data
             if (targetBatch.CheckTypeId != null)
             {
-                var items2 = new List<long> { transactionId };
-                var itemAccountingRepository = new ItemAccountingRepository();
-                var itemAccountingRecords = itemAccountingRepository.GetForTransactions(items2);
+                var transactionIds = new List<long> { transactionId };
+                var itemAccountingRepository = new ItemAccountingRepository(ConnectionString);
+                var itemAccountingRecords = itemAccountingRepository.GetForTransactions(transactionIds);
                 if (itemAccountingRecords != null)
                 {
-                    var checkTypesRepository = new CheckTypesRepository();
+                    var checkTypesRepository = new CheckTypesRepository(ConnectionString);
                     int? newCheckTypeId = targetBatch.CheckTypeId;
                     // The target batch has a check type here, so Value cannot throw.
                     var newCheckTypes = checkTypesRepository.Get(newCheckTypeId.Value);
@@ -299,9 +300,10 @@ namespace ElroRia.Data
             {
                 var calculatedStatus = GetStatus(itemList, id);
 
-                // The status is saved onto each transaction fetched by id, so every id here is
-                // expected to exist.
+                // The status is saved onto each transaction fetched by id; ids with no
+                // transaction are skipped.
                 var transaction = _transactionRepository.Get(id);
+                if (transaction == null) continue;
                 transaction.Status = (int)calculatedStatus;
                 _transactionRepository.Save(transaction, _displayTimeZone);
             }
@@ -346,8 +348,8 @@ namespace ElroRia.Data
         {
             // Zero or negative batch ids short-circuit without a database call.
             if (batchId <= 0) return false;
-            var bxnRepo = new TransactionRepository();
-            var getRes = bxnRepo.GetByBatch(batchId);
+            var transactionRepository = new TransactionRepository();
+            var getRes = transactionRepository.GetByBatch(batchId);
             return getRes.Count > 0;
         }
 
@@ -413,9 +415,9 @@ namespace ElroRia.Data
             // The new name is the old one with ".1" appended, e.g. "Scan7" becomes "Scan7.1".
             transaction.Name = $"{oldtransaction.Name}.1";
 
-            transaction.Id = new TransactionRepository().Save(transaction, _displayTimeZone);
+            transaction.Id = new TransactionRepository(ConnectionString).Save(transaction, _displayTimeZone);
             item.TransactionId = transaction.Id;
-            var itemRepo =  new ItemRepository();
+            var itemRepo =  new ItemRepository(ConnectionString);
             itemRepo.Save(item, ReservationType.NoRequirement);
             // The item's context is reloaded after the save so it matches the new transaction.
             item.Context = itemRepo.GetContext(item.Id);
@@ -440,7 +442,7 @@ namespace ElroRia.Data
 
             bool gotoNextGroup = false;
             List<Item> itemsInNewgroup = new List<Item>();
-            ItemRepository itemRepository = new ItemRepository();
+            ItemRepository itemRepository = new ItemRepository(ConnectionString);
 
             //  The original transactionId is the transaction the items are currently assigned to
             long? assignTransactionId = itemList[0].TransactionId;

@@ -46,12 +46,12 @@ namespace MelsaRia.X9SQL
 		}
 		public static bool DatabaseIsBusy(Exception ex, SqlOptions o)
 		{
-			bool flag = SqlCommandEx.DatabaseIsBusy(ex);
-			if (flag && X9Settings.TraceSQL)
+			bool isBusy = SqlCommandEx.DatabaseIsBusy(ex);
+			if (isBusy && X9Settings.TraceSQL)
 			{
 				o.Log.LogWarningMessage("Trace why database is busy. " + ex.Message);
 			}
-			return flag;
+			return isBusy;
 		}
 		public static bool DatabaseIsBusy(Exception ex)
 		{
@@ -86,18 +86,18 @@ namespace MelsaRia.X9SQL
 			SqlCommand result;
 			if (conn.InTransaction)
 			{
-				result = new SqlCommand(conn.ConnectionString, conn.SqlConn, conn.SqlTrans);
+				result = new SqlCommand(string.Empty, conn.SqlConn, conn.SqlTrans);
 			}
 			else
 			{
-				result = new SqlCommand(conn.ConnectionString, conn.SqlConn);
+				result = new SqlCommand(string.Empty, conn.SqlConn);
 			}
 			return result;
 		}
 		/// <summary>
 		/// Retries only when the database is busy, waiting WaitBetweenRetriesMs between attempts;
-		/// any other error is logged and rethrown. If every attempt is busy the loop ends without
-		/// throwing and null is returned.
+		/// any other error is logged and rethrown. If every attempt is busy the last error is
+		/// rethrown.
 		/// </summary>
 		public static object ExecuteScalarWithRetry(this SqlCommand cmd, SqlOptions o)
 		{
@@ -130,9 +130,7 @@ namespace MelsaRia.X9SQL
 						{
 							throw;
 						}
-						// Inside the loop i never exceeds NumberOfTries - 1, so this branch does
-						// not fire.
-						if (i > o.NumberOfTries - 1)
+						if (i >= o.NumberOfTries - 1)
 						{
 							throw;
 						}
@@ -178,7 +176,7 @@ namespace MelsaRia.X9SQL
 			{
 				throw new Exception("Logger object is not set");
 			}
-			int result = -1;
+			int result = (int)ENegResult.Default;
 			try
 			{
 				if (o.CommandTimeout.HasValue)
@@ -189,11 +187,13 @@ namespace MelsaRia.X9SQL
 				{
 					try
 					{
-						// A closed connection is reopened before each attempt; this logs through
-						// o.Log even when LogOn is false, so Log must be set.
+						// A closed connection is reopened before each attempt.
 						if (cmd.Connection.State == ConnectionState.Closed)
 						{
-							o.Log.LogTechyMessage("Reopening connection");
+							if (o.Log != null)
+							{
+								o.Log.LogTechyMessage("Reopening connection");
+							}
 							cmd.Connection.Open();
 						}
 						Benchmark benchmark = new Benchmark();
@@ -208,7 +208,7 @@ namespace MelsaRia.X9SQL
 					{
 						if (SqlCommandEx.DatabaseIsBusy(ex, o))
 						{
-							if (i > o.NumberOfTries - 1)
+							if (i >= o.NumberOfTries - 1)
 							{
 								throw;
 							}
@@ -240,12 +240,12 @@ namespace MelsaRia.X9SQL
 							// that collides gives -2.
 							if (o.HandleDuplicateKey && SqlCommandEx.IsDuplicateKey(ex))
 							{
-								result = -2;
+								result = (int)ENegResult.DuplicateKey;
 								break;
 							}
 							if (o.HandleForeignKey && SqlCommandEx.IsForeignKey(ex))
 							{
-								result = -3;
+								result = (int)ENegResult.ForeignKey;
 								break;
 							}
 							throw;
@@ -283,7 +283,10 @@ namespace MelsaRia.X9SQL
 					{
 						if (cmd.Connection.State == ConnectionState.Closed)
 						{
-							o.Log.LogTechyMessage("Reopening connection in ExecuteReaderWithRetry");
+							if (o.Log != null)
+							{
+								o.Log.LogTechyMessage("Reopening connection in ExecuteReaderWithRetry");
+							}
 							cmd.Connection.Open();
 						}
 						Benchmark benchmark = new Benchmark();
@@ -368,7 +371,7 @@ namespace MelsaRia.X9SQL
 						{
 							throw;
 						}
-						if (i > o.NumberOfTries - 1)
+						if (i >= o.NumberOfTries - 1)
 						{
 							throw;
 						}

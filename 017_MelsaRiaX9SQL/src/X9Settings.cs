@@ -565,7 +565,6 @@ namespace MelsaRia.X9SQL
 				// Vendors are loaded only when the mode is Vendor and vendor XML is present. A
 				// malformed document throws and fails the whole load.
 				if (m_versionParams.SystemMode == ESystemMode.Vendor && m_versionParams.Vendors != null) {
-					var tmp = new XDocument();
 					XmlVendors.LoadVendors(XDocument.Parse(m_versionParams.Vendors), false);
 				}
 
@@ -622,7 +621,7 @@ namespace MelsaRia.X9SQL
 				if (TraceSQL != vs.TraceSQL)
 					TraceSQL = (vs.TraceSQL != null) ? (bool)vs.TraceSQL : false;
 				if (SQLMonitorPercentOfTimeout != vs.SQLMonitorPercentOfTimeout)
-					SQLMonitorPercentOfTimeout = (vs.SQLMonitorPercentOfTimeout != null ? (int)vs.SQLMonitorPercentOfTimeout : 5);
+					SQLMonitorPercentOfTimeout = (vs.SQLMonitorPercentOfTimeout != null ? (int)vs.SQLMonitorPercentOfTimeout : 50);
 
 				if (ReturnDeposits_Routing_InReturns_OutForwards) {
 					var lastBUchange = XmlCommon.GetFileDate(ConfigDir, "BusinessUnits");

@@ -59,13 +59,13 @@ namespace ElroRia.Data.Imports
                             continue;
                         }
 
-                        CashLetterFormat dbForSection = null;
+                        CashLetterFormat importedFormat = null;
                         // When the import is empty, every enabled format is disabled.
                         if (existingFormats != null && importedFormats.Count > 0)
                         {
-                            dbForSection = importedFormats.FirstOrDefault(i => i.Name == dbFormat.Name);
+                            importedFormat = importedFormats.FirstOrDefault(i => i.Name == dbFormat.Name);
                         }
-                        if (dbForSection == null)
+                        if (importedFormat == null)
                         {
                             dbFormat.IsEnabled = false;
                             repository.Save(dbFormat);
@@ -95,8 +95,6 @@ namespace ElroRia.Data.Imports
                         {
                             addedCount++;
                         }
-                        // Reset on every success, so the result reflects only the last save.
-                        wasSuccessful = true;
                     }
                     catch (Exception e)
                     {
@@ -185,9 +183,9 @@ namespace ElroRia.Data.Imports
             }
             catch (Exception e)
             {
-                // A mapping failure is logged and yields an empty list, which then disables every
-                // enabled database format.
+                // A mapping failure is logged and rethrown, so no database format is disabled.
                 Log.LogErrorMessage(e, "Cannot import export types xml file " + FileToImport);
+                throw;
             }
             return cashLetterFormats;
         }

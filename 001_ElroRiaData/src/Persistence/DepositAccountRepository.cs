@@ -100,13 +100,13 @@ namespace ElroRia.Data.Persistence
                 // An account that already names a customer is not given a second one.
                 if (!depositAccount.CustomerId.HasValue)
                 {
-                    var customerRepo = new CustomerRepository();
+                    var customerRepo = new CustomerRepository(ConnectionString);
                     // Any Customer object already attached is reused and saved. Its
                     // CustomerIdentifier is overwritten with the account number.
                     if (depositAccount.Customer == null) depositAccount.Customer = new Customer();
                     depositAccount.Customer.CustomerIdentifier = depositAccount.Account;
-                    // This repository is built with the default constructor, not with this
-                    // repository's ConnectionString. The customer and the account are also saved
+                    // This repository is built with this repository's ConnectionString. The
+                    // customer and the account are saved
                     // on separate connections, so a failure in the account save leaves the new
                     // customer in place.
                     customerRepo.Save(depositAccount.Customer);
@@ -257,7 +257,7 @@ namespace ElroRia.Data.Persistence
                 // cannot tell the two apart.
                 if (da == null || !da.IclFormatType.HasValue) return null;
 
-                CashLetterFormatRepository repo = new CashLetterFormatRepository();
+                CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
                 return repo.Get(da.IclFormatType.Value);
             }
             catch (Exception ex)
@@ -273,15 +273,15 @@ namespace ElroRia.Data.Persistence
         {
             try
             {
-                DepositAccount depostAccount = GetByName(account,false);
-                if (depostAccount == null || depostAccount.IclFormatType == null)
+                DepositAccount depositAccount = GetByName(account,false);
+                if (depositAccount == null || depositAccount.IclFormatType == null)
                 {
                     return null;
                 }
-                CashLetterFormatRepository repo = new CashLetterFormatRepository();
+                CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
                 // The stored int is cast straight to the IclFormatType enum. A database value with
                 // no matching member still converts and is passed on.
-                return repo.Get((IclFormatType)depostAccount.IclFormatType);
+                return repo.Get((IclFormatType)depositAccount.IclFormatType);
             }
             catch (Exception ex)
             {

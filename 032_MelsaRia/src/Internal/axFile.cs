@@ -31,7 +31,8 @@ namespace MelsaRia.Internal
             if (bOverwrite)
             {
                 File.Delete(sourceWithTmp);
-                File.Delete(dest);
+                if (dest.ToUpper() != strFileName.ToUpper())
+                    File.Delete(dest);
             }
                
 
@@ -80,9 +81,8 @@ namespace MelsaRia.Internal
             string sFullPath = null;
             try
             {
-                // The loop runs numberOfRetries+1 times, so 0 means a single attempt. There is no
-                // sleep between failed attempts; the wait only happens inside
-                // PauseUntilFileComplete after a copy succeeds.
+                // The loop runs numberOfRetries+1 times, so 0 means a single attempt. A failed
+                // attempt waits waitBetweenRetriesMs before the next one.
                 for (int i = 0; i <= numberOfRetries; i++)
                 {
                     try
@@ -99,6 +99,8 @@ namespace MelsaRia.Internal
                         // its own event-log entry.
                         if (i >= numberOfRetries)
                             throw;
+                        if (waitBetweenRetriesMs > 0)
+                            Thread.Sleep(waitBetweenRetriesMs);
                     }
                 }
             }
@@ -153,6 +155,8 @@ namespace MelsaRia.Internal
                     {
                         if (i >= numberOfRetries)
                             throw;
+                        if (waitBetweenRetriesMs > 0)
+                            Thread.Sleep(waitBetweenRetriesMs);
                     }
                 }
             }
@@ -422,7 +426,10 @@ namespace MelsaRia.Internal
                     }
 
                     if (fileStream == null)
+                    {
                         success = false;
+                        break;
+                    }
                     else
                     {
                         success = true;
@@ -602,10 +609,10 @@ namespace MelsaRia.Internal
 
             string fullInputFilePath = Path.GetFullPath(path);
 
-            // The check is an ordinal, case-sensitive prefix test on the full path. A root given
-            // without a trailing separator also matches sibling folders that begin with the same
-            // name.
-            if (!fullInputFilePath.StartsWith(expectedRootpath, StringComparison.Ordinal))
+            // The check is an ordinal, case-sensitive prefix test on the full path, ending at a
+            // folder boundary so sibling folders that begin with the same name do not match.
+            string rootPath = expectedRootpath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
+            if (!(fullInputFilePath == rootPath || fullInputFilePath.StartsWith(rootPath + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
                 throw new Exception("Path " + path + " is not safe. Not in " + expectedRootpath);
 
             return true;

@@ -28,7 +28,8 @@ namespace MelsaRia.Internal
             if (bOverwrite)
             {
                 File.Delete(strTempPathAndFileName);
-                File.Delete(strTargetPathAndFileName);
+                if (strTargetPathAndFileName.ToUpper() != strFileName.ToUpper())
+                    File.Delete(strTargetPathAndFileName);
             }
             File.Move(strFileName, strTempPathAndFileName);
             //in case temp and target are in the same folder
@@ -101,6 +102,10 @@ namespace MelsaRia.Internal
                         if (i >= numberOfRetries)
                         {
                             throw;
+                        }
+                        if (waitBetweenRetriesMs > 0)
+                        {
+                            Thread.Sleep(waitBetweenRetriesMs);
                         }
                     }
                 }
@@ -293,8 +298,8 @@ namespace MelsaRia.Internal
             Benchmark fileCheckTime = new Benchmark();
             try
             {
-                // With nConfirmTries = 2, the file is checked three times. The result of the last
-                // pass decides success.
+                // With nConfirmTries = 2, the file is checked up to three times. A failed pass
+                // ends the check.
                 for (int j = 0; j <= nConfirmTries; j++) // confirm only; if we pass on first try, we will be here nConfirmTries+1 times confirming it is still there
                 {
                     Stream stream = null;
@@ -328,6 +333,7 @@ namespace MelsaRia.Internal
                     if (stream == null)
                     {
                         success = false;
+                        break;
                     }
                     else
                     {
@@ -494,16 +500,23 @@ namespace MelsaRia.Internal
                        .ToUpperInvariant();
         }
         /// <summary>
-        /// Only a prefix is compared, ignoring case. The result is always true, and a failed check
-        /// throws instead.
+        /// The full path must lie inside the root folder, ignoring case. The result is always true,
+        /// and a failed check throws instead.
         /// </summary>
         public static bool ValidateSafePath(string path, string expectedRootpath)
         {
-            if (!path.ToLower().StartsWith(expectedRootpath.ToLower()))
+            if (!IsUnderRoot(path, expectedRootpath))
             {
                 throw new Exception("Path " + path + " is not safe. Not in " + expectedRootpath);
             }
             return true;
+        }
+
+        private static bool IsUnderRoot(string path, string rootPath)
+        {
+            string fullPath = Path.GetFullPath(path);
+            string fullRoot = Path.GetFullPath(rootPath).TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) + Path.DirectorySeparatorChar;
+            return fullPath.StartsWith(fullRoot, StringComparison.OrdinalIgnoreCase);
         }
 
         /// <summary>  
@@ -518,8 +531,8 @@ namespace MelsaRia.Internal
         /// </returns>  
         public static byte[] SafeReadAllBytes(string path, string expectedRootPath)
         {
-            // Same prefix rule as ValidateSafePath, checked inline.
-            if (path.ToLower().StartsWith(expectedRootPath.ToLower()))
+            // Same rule as ValidateSafePath.
+            if (IsUnderRoot(path, expectedRootPath))
             {
                 return File.ReadAllBytes(path);
             }
