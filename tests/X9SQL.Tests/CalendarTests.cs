@@ -20,5 +20,20 @@ namespace X9SQL.Tests
             Assert.True(X9Calendar.IsBusinessDay(DateTime.Parse(expected)));
             Assert.False(X9Calendar.IsBusinessDay(new DateTime(2024, 1, 7)));
         }
+
+        [Fact]
+        public void LinqBusinessDateRollsAWeekendBackLikeTheLoop()
+        {
+            var useLinq = X9Settings.UseLINQForBusinessDay;
+            try
+            {
+                X9Settings.UseLINQForBusinessDay = true;
+                Assert.Equal(new DateTime(2024, 1, 4), X9Calendar.GetBusinessDate(new DateTime(2024, 1, 6), -1));
+            }
+            finally
+            {
+                X9Settings.UseLINQForBusinessDay = useLinq;
+            }
+        }
     }
 }

@@ -39,5 +39,19 @@ namespace X9SQL.Tests
             var second = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions { QueryRows = EQueryRows.ByStartEnd, Start = 2, End = 3 }, inFile, amount);
             Assert.Equal(new decimal?[] { 2.00m, 1.00m }, second.Select(i => i.ItemAmount));
         }
+
+        [Fact]
+        public void AfterBundleItemIsTheFirstItemOfTheNextBundle()
+        {
+            Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9017");
+            Db.Scalar("INSERT INTO _X937_01_File (FileID, FileName, RecdDtTm) VALUES (9017, 'b9017.icl', @p0)", DateTime.Now);
+            Db.Scalar("INSERT INTO _X937_10_CashLetter (CLID, FileID, BusinessDt) VALUES (9017, 9017, @p0)", DateTime.Today);
+            Db.Scalar("INSERT INTO _X937_20_Bundle (BundleID, CLID) VALUES (9017001, 9017), (9017002, 9017)");
+            Db.Scalar("INSERT INTO _X937_25_Item (ItemID, BundleID, ItemAmt) VALUES (9017001, 9017001, 10.00), (9017002, 9017002, 20.00)");
+
+            var first = new ItemDetail { ItemID = 9017001 };
+            Assert.Equal(9017002L, first.AfterBundleItemID);
+            Assert.Equal(20.00m, first.AfterBundleItemAmount);
+        }
     }
 }

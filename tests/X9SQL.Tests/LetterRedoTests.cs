@@ -7,9 +7,9 @@ using Xunit;
 namespace X9SQL.Tests
 {
     /// <summary>A redo of one return item's letters (X9Letters.GetLetters, as PrepareLetters calls it after its licence check).</summary>
-    public class Issue28Tests
+    public class LetterRedoTests
     {
-        public Issue28Tests() { Db.Init(); }
+        public LetterRedoTests() { Db.Init(); }
 
         [Fact]
         public void RedoByReturnItemFindsItsLetterWhateverItsStatus()

@@ -9,11 +9,11 @@ namespace X9Web.Tests
     /// Item review, find document and recalc over HTTP (X9 Returns mode) on file 9501 with cash letter, bundle and
     /// forward items 9501-9502, loaded by the test.
     /// </summary>
-    public class Issue21Tests
+    public class ItemReviewTests
     {
         private const string FileName = "web9501.icl";
 
-        static Issue21Tests()
+        static ItemReviewTests()
         {
             WebSite.Exec("DELETE FROM _X937_01_File WHERE FileID = 9501 OR FileName = @p0", FileName);
             WebSite.Exec("INSERT INTO _X937_01_File (FileID, FileName, RecdDtTm, IsIncoming, FileReleased, FileExists, FileRef) VALUES (9501, @p0, @p1, 1, 0, 1, 9501)", FileName, DateTime.Now.AddMinutes(-5));
@@ -84,7 +84,7 @@ namespace X9Web.Tests
 namespace X9Web.Tests
 {
     /// <summary>The business-queue item page in routing mode (return items 9201-9202 of ReturnsSite).</summary>
-    public class Issue21ReturnsTests : IClassFixture<ReturnsSite>
+    public class BusinessQueueItemTests : IClassFixture<ReturnsSite>
     {
         private static WebSite OpenItem(long returnItemId, int subQueueId)
         {

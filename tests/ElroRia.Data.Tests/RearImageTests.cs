@@ -8,7 +8,7 @@ using Xunit;
 namespace ElroRia.Data.Tests
 {
     /// <summary>Moving a scanned page to another item as its rear image (ItemRearImageChanger, which saves both items).</summary>
-    public class Issue28Tests
+    public class RearImageTests
     {
         [Fact]
         public void RearImageMovesToTheItemWithoutOne()

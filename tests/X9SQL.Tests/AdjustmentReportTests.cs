@@ -8,9 +8,9 @@ using Xunit;
 namespace X9SQL.Tests
 {
     /// <summary>The GL adjustment report in routing mode on the business units the program ships (config/BusinessUnits.xml).</summary>
-    public class Issue21Tests
+    public class AdjustmentReportTests
     {
-        public Issue21Tests() { Db.Init(); }
+        public AdjustmentReportTests() { Db.Init(); }
 
         [Fact]
         public void AdjustmentReportTakesTheRedepositAndLoanCollectionLedgersOfTheShippedUnits()

@@ -9,7 +9,7 @@ using Xunit;
 namespace ElroRia.Data.Tests
 {
     /// <summary>The activity-log purge's count and the import of the ICL formats X9SQL ships (017 config).</summary>
-    public class Issue21Tests
+    public class LogPurgeAndIclFormatTests
     {
         [Fact]
         public void LogPurgeAnswersTheRowsItDeleted()

@@ -1,0 +1,24 @@
+using MelsaRia.X9SQL;
+using System;
+using Xunit;
+
+namespace X9SQL.Tests
+{
+    /// <summary>Sequence numbers of the X9SQL library.</summary>
+    public class SequenceNumberTests
+    {
+        public SequenceNumberTests() { Db.Init(); }
+
+        [Fact]
+        public void SequenceNumberEndingInOneLetterWritesThatLetter()
+        {
+            var t = typeof(X9Settings).Assembly.GetType("MelsaRia.X9SQL.Import.SeqNumGenerator");
+            var g = Activator.CreateInstance(t);
+            t.GetProperty("Format").SetValue(g, "YYMMDDC");
+            t.GetProperty("ID").SetValue(g, 7L);
+            var id = (string)t.GetMethod("GenerateID").Invoke(g, null);
+            // SeqNumFormatAddLeading0or1 (on by default) turns the lone counter digit into the marker.
+            Assert.Equal(DateTime.Now.ToString("yyMMdd") + "1", id);
+        }
+    }
+}
