@@ -920,9 +920,9 @@ namespace MelsaRia.X9SQL
             if (iai.AdjType == EItemAdjustmentType.FRBandRedeposit || iai.AdjType == EItemAdjustmentType.Bu2Redeposit)
             {
                 // route all debits for redeposits through the redeposit business unit
-                BusinessUnit fTn = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.RedepositOrReturnItemCategoryID);
-                iai.CostCenter = fTn.CostCenter;
-                iai.GLAccount = fTn.GeneralLedgerAccount;
+                BusinessUnit redepositBu = X9Settings.GetBusinessUnit(X9Settings.RoutingRules.RedepositOrReturnItemCategoryID);
+                iai.CostCenter = redepositBu.CostCenter;
+                iai.GLAccount = redepositBu.GeneralLedgerAccount;
             }
             else
             {
