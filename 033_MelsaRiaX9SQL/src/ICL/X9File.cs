@@ -1194,24 +1194,24 @@ namespace MelsaRia.X9SQL.ICL
         /// </summary>
         private static void CopyCLDateToFileCreationDate(List<BaseRecord> arRecList)
         {
-            DateTime? tday = null;
+            DateTime? cashLetterDate = null;
 
             foreach (BaseRecord oRec in arRecList)
             {
                 if (oRec.Type == X937RecordType.X937Record10)
                 {
-                    tday = X9SQLField.ToDateTime(((X937Record10)oRec).CashLetterBusinessDate, true);
+                    cashLetterDate = X9SQLField.ToDateTime(((X937Record10)oRec).CashLetterBusinessDate, true);
                     break;
                 }
             }
-            if (tday != null)
+            if (cashLetterDate != null)
             {
                 foreach (BaseRecord oRec in arRecList)
                 {
                     if (oRec.Type == X937RecordType.X937Record01)
                     {
                         X937Record01 rec01 = (X937Record01)oRec;
-                        rec01.FileCreationDate = X9SQLField.ToYYYYMMDD((DateTime)tday);
+                        rec01.FileCreationDate = X9SQLField.ToYYYYMMDD((DateTime)cashLetterDate);
                         rec01.FileCreationTime = "0";
                         break;
 
