@@ -62,7 +62,7 @@ namespace MelsaRia.X9SQL
                 return null;
 
             // we now need the complete details that has not yet been stored in ItemSuspect
-            List<Query.ItemSuspectDetail> supects = new List<Query.ItemSuspectDetail>();
+            List<Query.ItemSuspectDetail> suspects = new List<Query.ItemSuspectDetail>();
             using (SqlConnection dbConnection = new SqlConnection(DBConnectionString))
             {
                 Query.ItemSuspectDetailQuery detailQuery = new Query.ItemSuspectDetailQuery();
@@ -72,11 +72,11 @@ namespace MelsaRia.X9SQL
                 {
                     Query.ItemSuspectDetail detail = detailQuery.GetItemSuspectDetail(dbConnection, null, suspect.ItemID, suspect.ReturnItemID, eType);
                     if (detail != null)
-                        supects.Add(detail);
+                        suspects.Add(detail);
                 }
             }
 
-            return supects;
+            return suspects;
         }
 
         public Query.ItemSuspectDetail GetItemForReview(int nSeconds, long? nItemID, long? nReturnItemID, ESuspectType eType)
