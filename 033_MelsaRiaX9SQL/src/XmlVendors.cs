@@ -87,12 +87,12 @@ namespace MelsaRia.X9SQL
       }
 
       VersionAndSettings Settings;
-      SqlOptions optionse = new SqlOptions(X9Settings.ConnectionString);
-      optionse.Log = new DBLogger();
+      SqlOptions options = new SqlOptions(X9Settings.ConnectionString);
+      options.Log = new DBLogger();
       Settings = new VersionAndSettings();
       // The whole XML document is stored as the vendor settings, not the parsed list.
       Settings.Vendors = doc.ToString();
-      DbVersion.SetSettings(optionse, Settings);
+      DbVersion.SetSettings(options, Settings);
 
       // The cache is replaced only after the settings are saved, so a failed save leaves the old
       // vendors in place.
