@@ -159,11 +159,11 @@ namespace MelsaRia.X9SQL.Update
             rd.NumberOfRetries = 10;
             rd.WaitBetweenRetriesMs = 100;
             rd.Log = new DBLogger("Update Addendum C");
-            var bechmark   = new Benchmark();
+            var benchmark   = new Benchmark();
 
             rd.ExcuteCommandWithRetry(strSQL, dc);
 
-            DBHelper.TraceSQLBenchmark(conn.ConnectionString, "UpdateLastAddendumC", strSQL, EAuditType.GeneralItem, bechmark);
+            DBHelper.TraceSQLBenchmark(conn.ConnectionString, "UpdateLastAddendumC", strSQL, EAuditType.GeneralItem, benchmark);
 
             dc.Dispose();
             conn.Close();
