@@ -11,7 +11,7 @@ namespace MelsaRia.X9SQL.Reports
     /// </summary>
     public class AdjustmentFile : TableReportBase
     {
-        private readonly List<ReportColumn> _dataColumsAlternate = new List<ReportColumn>();
+        private readonly List<ReportColumn> _dataColumnsAlternate = new List<ReportColumn>();
 
         protected override string GetReportTitle()
         { return "AdjustmentFile"; }
@@ -112,14 +112,14 @@ namespace MelsaRia.X9SQL.Reports
         protected ReportColumn AddAlternateDataColumn(string headerText, string fieldName, ReportColumnDataType dataType, int width)
         {
             var column = new ReportColumn(headerText, fieldName, dataType, width);
-            _dataColumsAlternate.Add(column);
+            _dataColumnsAlternate.Add(column);
             return column;
         }
 
         protected virtual void WriteAlternateDataRow(IDataReader reader)
         {
             // Calls the base overload that takes a column list, not this class's override.
-            WriteDataRow(reader, _dataColumsAlternate);
+            WriteDataRow(reader, _dataColumnsAlternate);
         }
     }
 }
