@@ -859,9 +859,9 @@ namespace MelsaRia.X9SQL
 						if (IsRouting && !iro.IsSplit && buCurrent != null)
 						{
 							// Low-amount redeposits skip Unknown clearing status;
-							// IsLowAmountRedposit also needs First status and a reason code in the
+							// IsLowAmountRedeposit also needs First status and a reason code in the
 							// auto-deposit list.
-							if (iro.ReturnClearingStatus != EReturnClearingStatus.Unknown && X9Routing.IsLowAmountRedposit(iro, buCurrent))
+							if (iro.ReturnClearingStatus != EReturnClearingStatus.Unknown && X9Routing.IsLowAmountRedeposit(iro, buCurrent))
 							{
 								iui.RoutingRule = ERoutingRule.AutoRedeposit;
 								iui.ItemStatus = EItemStatus.Redeposits;
@@ -1355,7 +1355,7 @@ namespace MelsaRia.X9SQL
             }
         }
 
-		internal static bool IsLowAmountRedposit(ItemRoutingObject o, BusinessUnit bu)
+		internal static bool IsLowAmountRedeposit(ItemRoutingObject o, BusinessUnit bu)
 		{
 			bool retv = false;
 
