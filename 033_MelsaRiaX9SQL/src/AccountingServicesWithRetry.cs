@@ -157,12 +157,12 @@ namespace MelsaRia.X9SQL
                 return true;
             
             DBLogger dbLogger = new DBLogger();
-            string strErrorDesription = "";
+            string strErrorDescription = "";
 
             bool bWasRunning = X9ServerGlobals.IsAccountingServiceRunning;
 
             var benchmark = new Benchmark();
-            bool bHealthy = isSOAHealthy(ref strErrorDesription);
+            bool bHealthy = isSOAHealthy(ref strErrorDescription);
             X9ServerGlobals.IsAccountingServiceRunning = bHealthy;
 
             if (bHealthy)
@@ -182,7 +182,7 @@ namespace MelsaRia.X9SQL
             else
             {
                 dbLogger.Benchmark = benchmark.Duration;
-                dbLogger.LogErrorMessage("SOA is not healthy. " + strErrorDesription);
+                dbLogger.LogErrorMessage("SOA is not healthy. " + strErrorDescription);
             }
 
             return bHealthy;
