@@ -583,7 +583,7 @@ namespace MelsaRia.X9SQL.ICL
 				}
 				catch (Exception ex)
 				{
-					((DBLogger)logger).LogErrorMessage(ex, "Unable to analyze item");
+					logger.LogErrorMessage(ex, "Unable to analyze item");
 					// Exceptions from analysis are turned into a GeneralFailure result, so the
 					// item still goes on to review handling instead of aborting here.
 					amcRes.Code = AmcResultCode.GeneralFailure;
@@ -637,7 +637,7 @@ namespace MelsaRia.X9SQL.ICL
 			catch (Exception ex)
 			{
 				success = false;
-				((DBLogger)logger).LogErrorMessage(ex, "Error in prepare check");
+				logger.LogErrorMessage(ex, "Error in prepare check");
 			}
 			return success;
 
