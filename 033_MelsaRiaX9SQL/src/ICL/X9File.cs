@@ -2809,7 +2809,7 @@ namespace MelsaRia.X9SQL.ICL
             {
                 // The total record count is the plain list size. It includes the 26, 27, 28, 75
                 // and 85 records that are skipped by the switch, as well as 01 and 99.
-                int cntRecordsInFile = (int)arRecList.Count;
+                int cntRecordsInFile = arRecList.Count;
                 int cntItemsInFile = 0;
                 double fileTotalAmount = 0;
 
