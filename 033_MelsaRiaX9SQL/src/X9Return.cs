@@ -614,7 +614,7 @@ namespace MelsaRia.X9SQL
                 if (f.LastOperationResult != ResultCode.Success)
                    throw new Exception(string.Format("{0} {1}",f.LastOperationResult,f.ErrorMessage));
                 fileID = f.FileID;
-                DbFile.ClearFileURL(DbCommon.GetOptions(), (long)fileID);
+                DbFile.ClearFileURL(DbCommon.GetOptions(), fileID);
                 if (f.ItemCount != iConvertedCount)
                 {
                     throw new Exception(string.Format("The number of items do not match the number of return items in the database. Items:{0} Stored Items:{1}",
