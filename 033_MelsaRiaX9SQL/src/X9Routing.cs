@@ -1101,7 +1101,7 @@ namespace MelsaRia.X9SQL
 							{
 								// Return reason codes are compared as chars against the configured
 								// code string, one char per code.
-								if ((int?)iro.ReturnReasonCode == c)
+								if (iro.ReturnReasonCode == c)
 								{
 									actuallyAutoClose = true;
 									break;
@@ -1372,7 +1372,7 @@ namespace MelsaRia.X9SQL
 			{
 				foreach (char c in bu.AutoDepositReturnCodes)
 				{
-					if ((int?)o.ReturnReasonCode == c)
+					if (o.ReturnReasonCode == c)
 					{
 						retv = true;
 						break;
