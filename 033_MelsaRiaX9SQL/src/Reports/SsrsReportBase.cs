@@ -31,8 +31,7 @@ namespace MelsaRia.X9SQL.Reports
             // Second resolution only, so two reports with the same id generated within the same
             // second get the same name.
             var dateTime = DateTime.Now.ToString("yyyyMMdd.HH.mm.ss");
-            var filename = $"{reportId}_{dateTime}.{extension}";
-            return filename;
+            return $"{reportId}_{dateTime}.{extension}";
         }
 
         /// <summary>
