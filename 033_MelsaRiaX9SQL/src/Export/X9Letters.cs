@@ -601,18 +601,18 @@ namespace MelsaRia.X9SQL.Export
         private static x9Device Getx9Device(string name)
         {
             var lstDevices = x9Device.Installed;
-            x9Device dtest = null;
+            x9Device printerDevice = null;
             foreach (var device in lstDevices)
             {
                 if (device.Description == name)
                 {
-                    dtest = device;
+                    printerDevice = device;
                     break;
                 };
             }
-            if (dtest == null)
-                dtest = x9Device.DirectPrinter(name);
-            return dtest;
+            if (printerDevice == null)
+                printerDevice = x9Device.DirectPrinter(name);
+            return printerDevice;
         }
 
 
