@@ -348,7 +348,7 @@ namespace MelsaRia.X9SQL.Import
 
             if (m_o99 != null)
             {
-                strDisplay.AppendFormat("Total Amt:\t{0}", m_o99.DisplayFormattedData(5).ToString());
+                strDisplay.AppendFormat("Total Amt:\t{0}", m_o99.DisplayFormattedData((int)X937Record99Field.FileTotalAmount).ToString());
                 strDisplay.Append(Environment.NewLine);
                 // Convert.ToInt32 throws if the count is not numeric, and that exception is not
                 // caught here.
