@@ -500,11 +500,11 @@ namespace MelsaRia.X9SQL.ICL
                 {
                     // A non-numeric length throws here and ends up in the catch below. The record
                     // is still returned, without the variable data.
-                    if (Convert.ToInt32(this.DisplayFormattedData(5)) > 0)
+                    if (Convert.ToInt32(this.DisplayFormattedData((int)X937Record34Field.LengthOfImageArchiveSequence)) > 0)
                     {
                         m_arImageArcSeqNumBuf = X9File.GetVariableLengthDataFromFile(fsX937,
-                                    Convert.ToInt32(this.DisplayFormattedData(6)), 
-                                    Convert.ToInt32(this.DisplayFormattedData(5)));
+                                    Convert.ToInt32(this.DisplayFormattedData((int)X937Record34Field.ImageArchiveSequenceNumberIndex)), 
+                                    Convert.ToInt32(this.DisplayFormattedData((int)X937Record34Field.LengthOfImageArchiveSequence)));
 
                         m_strImageArcSeqNum = ConvertToString(m_arImageArcSeqNumBuf);
                     }
