@@ -865,13 +865,13 @@ namespace MelsaRia.X9SQL.ICL
 				// Fields 21, 18 and 15 are the length fields. Each payload is read only when its
 				// length is above zero. The matching index field holds its byte offset in the
 				// file.
-				if(System.Convert.ToInt32( DisplayFormattedData(21)) > 0)
+				if(System.Convert.ToInt32( DisplayFormattedData((int)X937Record52Field.ImageDataLength)) > 0)
 					m_arImageBuffer = X9File.GetVariableLengthDataFromFile(fsX937, System.Convert.ToInt32(ImageDataIndex), System.Convert.ToInt32(ImageDataLength));
 
-				if(System.Convert.ToInt32( DisplayFormattedData(18)) > 0)
+				if(System.Convert.ToInt32( DisplayFormattedData((int)X937Record52Field.DigitalSignatureLength)) > 0)
 					m_arDigSigBuffer = X9File.GetVariableLengthDataFromFile(fsX937, System.Convert.ToInt32(DigitalSignatureIndex), System.Convert.ToInt32(DigitalSignatureLength));
 
-				if(System.Convert.ToInt32( DisplayFormattedData(15)) > 0)
+				if(System.Convert.ToInt32( DisplayFormattedData((int)X937Record52Field.ImageReferenceKeyLength)) > 0)
 					{
 					m_arImageKeyBuffer = X9File.GetVariableLengthDataFromFile(fsX937, System.Convert.ToInt32(ImageReferenceKeyIndex), System.Convert.ToInt32(ImageReferenceKeyLength));
 					m_strImageKey = ConvertToString(m_arImageKeyBuffer);
