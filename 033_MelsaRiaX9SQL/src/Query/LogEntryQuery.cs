@@ -102,9 +102,7 @@ namespace MelsaRia.X9SQL.Query
                 list.Add(item);
             // The criteria are copied into a list of the base type because the base methods take
             // that element type.
-            List<LogEntry> logEntries = base.GetData(strConnection, list, "LogEntries", false);
-
-            return logEntries;
+            return base.GetData(strConnection, list, "LogEntries", false);
         }//end getlogentries
 
 
