@@ -51,9 +51,7 @@ namespace MelsaRia.X9SQL.Export
                 Fields = new List<EItemDetailField>(requestFields)
             };
 
-            List<ItemDetail> iddList = ridq.GetItemDetail(conn, qo, criList, EItemType.ForwardItem, false);
-
-            return iddList;
+            return ridq.GetItemDetail(conn, qo, criList, EItemType.ForwardItem, false);
         }
 
         /// <summary>
