@@ -859,9 +859,9 @@ namespace MelsaRia.X9SQL
 						if (IsRouting && !iro.IsSplit && buCurrent != null)
 						{
 							// Low-amount redeposits skip Unknown clearing status;
-							// IsLowAmountRedposit also needs First status and a reason code in the
+							// IsLowAmountRedeposit also needs First status and a reason code in the
 							// auto-deposit list.
-							if (iro.ReturnClearingStatus != EReturnClearingStatus.Unknown && X9Routing.IsLowAmountRedposit(iro, buCurrent))
+							if (iro.ReturnClearingStatus != EReturnClearingStatus.Unknown && X9Routing.IsLowAmountRedeposit(iro, buCurrent))
 							{
 								iui.RoutingRule = ERoutingRule.AutoRedeposit;
 								iui.ItemStatus = EItemStatus.Redeposits;
@@ -1101,7 +1101,7 @@ namespace MelsaRia.X9SQL
 							{
 								// Return reason codes are compared as chars against the configured
 								// code string, one char per code.
-								if ((int?)iro.ReturnReasonCode == c)
+								if (iro.ReturnReasonCode == c)
 								{
 									actuallyAutoClose = true;
 									break;
@@ -1355,7 +1355,7 @@ namespace MelsaRia.X9SQL
             }
         }
 
-		internal static bool IsLowAmountRedposit(ItemRoutingObject o, BusinessUnit bu)
+		internal static bool IsLowAmountRedeposit(ItemRoutingObject o, BusinessUnit bu)
 		{
 			bool retv = false;
 
@@ -1372,7 +1372,7 @@ namespace MelsaRia.X9SQL
 			{
 				foreach (char c in bu.AutoDepositReturnCodes)
 				{
-					if ((int?)o.ReturnReasonCode == c)
+					if (o.ReturnReasonCode == c)
 					{
 						retv = true;
 						break;
