@@ -73,12 +73,12 @@ namespace ElroRia.ImageAnalysis
                     if (_traceOn)
                     {
                         // Trace files are written to the application base folder.
-                        string evsioTempHoldFolder = System.AppDomain.CurrentDomain.BaseDirectory;
+                        string traceFolder = System.AppDomain.CurrentDomain.BaseDirectory;
                         
-                        _ampLibNet.debugTraceFile = Path.Combine(evsioTempHoldFolder, "amplibdebug.log");
+                        _ampLibNet.debugTraceFile = Path.Combine(traceFolder, "amplibdebug.log");
                         _ampLibNet.debugTraceEnable = 1;
 
-                        _ampLibNet.traceFile = Path.Combine(evsioTempHoldFolder, "amlibtrace.log");
+                        _ampLibNet.traceFile = Path.Combine(traceFolder, "amlibtrace.log");
                         _ampLibNet.traceEnable = 1;
                     }
                 }
@@ -543,9 +543,9 @@ namespace ElroRia.ImageAnalysis
         private int GetMicrReadResults(ImageAnalysisData imageAnalysisData)
         {
             //arrange
-            string strTemp = string.Empty;
-            string onus = string.Empty;
-            string micrResult = string.Empty;
+            string auxOnUs = string.Empty;
+            string route = string.Empty;
+            string onUs = string.Empty;
             int MicrOk = 0;
             int MicrFieldConf = 0;
             int ImageOk = 0;
@@ -556,25 +556,25 @@ namespace ElroRia.ImageAnalysis
             int ImageDirty = 0;
             int amplibtaskresult;
 
-            amplibtaskresult = _ampLibNet.GetReadCameraResults(ref strTemp, ref onus, ref micrResult, ref MicrOk,
+            amplibtaskresult = _ampLibNet.GetReadCameraResults(ref auxOnUs, ref route, ref onUs, ref MicrOk,
                 ref MicrFieldConf, ref ImageOk, ref ImageTooDark, ref ImageTooLight, ref ImageNotSize,
                 ref ImageDefect, ref ImageDirty);
 
-            if (string.IsNullOrWhiteSpace(strTemp) == false)
+            if (string.IsNullOrWhiteSpace(auxOnUs) == false)
             {
-                imageAnalysisData.Item.AuxOnUs = strTemp.Trim();
+                imageAnalysisData.Item.AuxOnUs = auxOnUs.Trim();
             }
 
-            if (string.IsNullOrWhiteSpace(onus) == false)
+            if (string.IsNullOrWhiteSpace(route) == false)
             {
                 // The second value returned by AmpLib is stored as the routing number after
                 // character replacement. The third is stored as OnUs.
-                imageAnalysisData.Item.RoutingNumber = Item.ReplaceRoutingNumberCharacters(onus);
+                imageAnalysisData.Item.RoutingNumber = Item.ReplaceRoutingNumberCharacters(route);
             }
 
-            if (string.IsNullOrWhiteSpace(micrResult) == false)
+            if (string.IsNullOrWhiteSpace(onUs) == false)
             {
-                imageAnalysisData.Item.OnUs = micrResult.Trim();
+                imageAnalysisData.Item.OnUs = onUs.Trim();
             }
 
             // AmpLib reports these flags as 1 for true. Any other value is read as false.
@@ -599,13 +599,13 @@ namespace ElroRia.ImageAnalysis
             int PixelImageType = 0;
             int CropWidth = 0;
             int CropHeight = 0;
-            int CropSngTooLarge = 0;
-            int CropWidethTooLarge = 0;
+            int CropSizeTooLarge = 0;
+            int CropWidthTooLarge = 0;
             int CropHeightTooLarge = 0;
             // Only the AmpLib return code is used. The extra values are read and then discarded.
             return _ampLibNet.GetMoreReadCameraResults(ref ImageDefect, ref ImageDirty, ref ImageShift, ref ImageParam1
                                             , ref ImageParam2, ref PixelBitDepth, ref PixelImageType,  ref CropWidth
-                                            , ref CropHeight, ref CropSngTooLarge, ref CropWidethTooLarge, ref CropHeightTooLarge);
+                                            , ref CropHeight, ref CropSizeTooLarge, ref CropWidthTooLarge, ref CropHeightTooLarge);
         }
 
         private int GetMicrFields(ImageAnalysisData imageAnalysisData)
@@ -613,11 +613,11 @@ namespace ElroRia.ImageAnalysis
             string amount = string.Empty;
             string account = string.Empty;
             string epc = string.Empty;
-            string auxillaryOn = string.Empty;
+            string auxOnUs = string.Empty;
             string external = string.Empty;
             string transit = string.Empty;
 
-            int amplibtaskresult = _ampLibNet.getMICRFields(ref transit, ref account, ref epc, ref auxillaryOn, ref external, ref amount);
+            int amplibtaskresult = _ampLibNet.getMICRFields(ref transit, ref account, ref epc, ref auxOnUs, ref external, ref amount);
 
             // The transit field supplies the MICR line only when the full read gave none.
             // Otherwise SetMicr would compare it against the whole line.
@@ -643,18 +643,18 @@ namespace ElroRia.ImageAnalysis
 
             SetAmount(imageAnalysisData.Item, amount);
 
-            string checkNumber;
-            string rt;
-            string acct;
+            string parsedAccount;
+            string transcode;
+            string parsedCheckNumber;
             // Only the transcode is kept from the parse. The parsed account and check number are
             // ignored.
             if (_micrParser.ParseAccountAndCheckNumberAndTranscode(imageAnalysisData.Item.AuxOnUs,
                 imageAnalysisData.Item.OnUs,
-                out acct,
-                out checkNumber,
-                out rt))
+                out parsedCheckNumber,
+                out parsedAccount,
+                out transcode))
                 {
-                    imageAnalysisData.Item.Transcode = rt;
+                    imageAnalysisData.Item.Transcode = transcode;
                 }
 
                 return amplibtaskresult;
