@@ -155,7 +155,7 @@ namespace ElroRia.ImageAnalysis
                 int rearWriteGrayBuffer = -1;
                 if (!string.IsNullOrWhiteSpace(imageAnalysisData.Item.RearImagePath))
                 {
-                    rearwriteBuffer = 1;
+                    rearwriteBuffer = (int)AmpLibBuffer.Rear;
                     rearWriteGrayBuffer = 5;
                 }
 
@@ -407,7 +407,7 @@ namespace ElroRia.ImageAnalysis
                 int rearWriteGrayBuffer = -1;
                 if (!string.IsNullOrWhiteSpace(imageAnalysisData.Item.RearImagePath))
                 {
-                    rearwriteBuffer = 1;
+                    rearwriteBuffer = (int)AmpLibBuffer.Rear;
                     rearWriteGrayBuffer = 5;
                 }
 
@@ -454,7 +454,7 @@ namespace ElroRia.ImageAnalysis
                 {
                     // ItemType 0 with no rear index and no rear path is flagged as missing its
                     // rear. Null item types are skipped.
-                    if ((item.ItemType ?? -1) == 0)
+                    if ((item.ItemType ?? -1) == (int)ItemType.Check)
                     {
                         if (item.RearImageIndex <= 0 && string.IsNullOrWhiteSpace(item.RearImagePath))
                         {
