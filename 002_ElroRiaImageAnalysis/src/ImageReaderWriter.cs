@@ -102,12 +102,12 @@ namespace ElroRia.ImageAnalysis
                     // imageData is null for an out-of-range page or failed extraction; the next
                     // line then throws and the outer catch reports the load as failed.
                     ImageData imageData = GetImageFromPdfPage(pageNumber);
-                    byte[] imageData2 = imageData.ImageBytes;
+                    byte[] imageBytes = imageData.ImageBytes;
                     // With TraceAmpLib set, each loaded page is also written beside the source as
                     // TestPage{n}.{format}, e.g. TestPage2.Jpeg.
                     if(_traceOn)
-                        File.WriteAllBytes(Path.Combine(Path.GetDirectoryName(fileName), "TestPage" + pageNumber +"."+imageData.ImageFormat), imageData2);
-                    ampLibStatus = ampLib.LoadImageFromMemory(ref imageData2, "", "", 0);
+                        File.WriteAllBytes(Path.Combine(Path.GetDirectoryName(fileName), "TestPage" + pageNumber +"."+imageData.ImageFormat), imageBytes);
+                    ampLibStatus = ampLib.LoadImageFromMemory(ref imageBytes, "", "", 0);
                 }
                 else
                 {
@@ -163,8 +163,8 @@ namespace ElroRia.ImageAnalysis
                 // through SaveImageEx, which gives PDF pages the 200 dpi output.
                 if (!string.IsNullOrWhiteSpace(fromImageFilename) && fromImageFilename.EndsWith(String.Format(".{0}", "PDF"), StringComparison.OrdinalIgnoreCase))
                 {
-                    var rotationOption = String.Format("B=1 r={0}", 200);
-                    ampStatus = ampLib.SaveImageEx(saveToImageFilename, rotationOption, toFormat, 1);
+                    var saveOptions = String.Format("B=1 r={0}", 200);
+                    ampStatus = ampLib.SaveImageEx(saveToImageFilename, saveOptions, toFormat, 1);
                 }
                 else
                 {
@@ -225,11 +225,11 @@ namespace ElroRia.ImageAnalysis
                 if (fi.Length > MaxImageBytes) // If image is larger than the maximum size, run it through the filter.
                 {
                     var filterCode = "Major";
-                    var adjustedImageFilename = "201";
+                    var filterSubcode = "201";
                     var ulFilterParam1 = 9;
                     // The filter is applied to the image already loaded in ampLib, not reread from
                     // imageFilename; the caller must have that image loaded.
-                    var filterResult = ampLib.FilterImage(filterCode, adjustedImageFilename, ulFilterParam1);
+                    var filterResult = ampLib.FilterImage(filterCode, filterSubcode, ulFilterParam1);
 
                     if (filterResult == 0)
                     {
@@ -256,14 +256,14 @@ namespace ElroRia.ImageAnalysis
             bool writeSuccess = true;
             try
             {
-                var rotationOption = String.Format("B=1 r={0}", resolution);
+                var saveOptions = String.Format("B=1 r={0}", resolution);
                 // create ampReader for save
                 var ampLib = new AmpLibNet();
                 // A failed load leaves writeSuccess true, so this overload reports success when
                 // nothing was written; only a failed save or an exception returns false.
                 if (LoadImage(fromFile, pageIndex, ampLib))
                 {
-                    if (!SaveImage(toFile, rotationOption, "TIF", fromFile, ampLib))
+                    if (!SaveImage(toFile, saveOptions, "TIF", fromFile, ampLib))
                     {
                         writeSuccess = false;
                         _logger.LogErrorMessage(String.Format("Cannot save image {0}.", toFile));
@@ -291,15 +291,15 @@ namespace ElroRia.ImageAnalysis
             bool writeSuccess = true;
             try
             {
-                var rotationOption = String.Format("B=1 r={0}", resolution);
+                var saveOptions = String.Format("B=1 r={0}", resolution);
                 // create ampReader for save
                 var ampLib = new AmpLibNet();
                 // The save options string is also passed as the load options, and pageIndex
                 // selects the frame inside the byte data.
-                var ampStatus = ampLib.LoadImageFromMemory(ref imageBytes, rotationOption, "TIF", pageIndex);
+                var ampStatus = ampLib.LoadImageFromMemory(ref imageBytes, saveOptions, "TIF", pageIndex);
                 if (ampStatus == 0)
                 {
-                    writeSuccess = SaveImage(toImageFilename, rotationOption, "TIF", ampLib);
+                    writeSuccess = SaveImage(toImageFilename, saveOptions, "TIF", ampLib);
                 }
                 else
                 {
@@ -345,8 +345,8 @@ namespace ElroRia.ImageAnalysis
             bool writeSuccess = true;
             try
             {
-                var rotationOption = String.Format("B=1 r={0}", resolution);
-                writeSuccess = SaveImage(toImageFilename, rotationOption, "TIF", amplib);
+                var saveOptions = String.Format("B=1 r={0}", resolution);
+                writeSuccess = SaveImage(toImageFilename, saveOptions, "TIF", amplib);
             }
             catch (Exception ex)
             {
@@ -519,23 +519,23 @@ namespace ElroRia.ImageAnalysis
         /// <summary>
         /// Writes the default front error image to a file
         /// </summary>
-        /// <param name="fromFile">file to write</param>
-        public void WriteErrorImage(string fromFile)
+        /// <param name="imageFilename">file to write</param>
+        public void WriteErrorImage(string imageFilename)
         {
             try
             {
                 // An existing file is removed first through SafeFileDelete, checked against its
                 // own drive root.
-                if (File.Exists(fromFile))
+                if (File.Exists(imageFilename))
                 {
-                    fromFile.SafeFileDelete(Path.GetPathRoot(fromFile));
+                    imageFilename.SafeFileDelete(Path.GetPathRoot(imageFilename));
                 }
 
-                ResourceImages.front_error.Save(fromFile, ImageFormat.Tiff);
+                ResourceImages.front_error.Save(imageFilename, ImageFormat.Tiff);
             }
             catch (Exception ex)
             {
-                _logger.LogWarningMessage(String.Format("Cannot copy the default front error image to {0}. Error {1}", fromFile, ex.Message));
+                _logger.LogWarningMessage(String.Format("Cannot copy the default front error image to {0}. Error {1}", imageFilename, ex.Message));
             }
 
         }
