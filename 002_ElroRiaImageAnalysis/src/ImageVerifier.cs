@@ -517,13 +517,13 @@ namespace ElroRia.ImageAnalysis
 						analysisTaskData.Thread = i;
 						_activeStack.Enqueue(analysisTaskData);
 
-						var location = analysisTaskData;
-						// The closure captures location, a fixed copy of the item, so the thread
+						var jobData = analysisTaskData;
+						// The closure captures jobData, a fixed copy of the item, so the thread
 						// works on the right item even though analysisTaskData is reassigned on
 						// later passes.
 						var myThread = new ParameterizedThreadStart(delegate (object e)
 																		{
-																			analyzerTask.AnalyzeImage(location);
+																			analyzerTask.AnalyzeImage(jobData);
 																		});
 						_thread[i] = new Thread(myThread);
 						_jobStatus[i] = ImageAnalyzerJobStatus.Active;
@@ -943,12 +943,12 @@ namespace ElroRia.ImageAnalysis
 				CopyVerifyDirectResults(jr, ref analysisResult);
 				_verify.DetermineItemAmountStatus(analysisResult, false);
 
-			}catch(Exception op)
+			}catch(Exception ex)
 			{
 				// Errors are recorded on the item rather than thrown, so StartVerifyJob still
 				// queues it as completed.
-				analysisResult.ErrorMessage = "Orbograph service is not responding. " + op.Message;
-				logger.LogErrorMessage(op, "Orbograph service is not responding");
+				analysisResult.ErrorMessage = "Orbograph service is not responding. " + ex.Message;
+				logger.LogErrorMessage(ex, "Orbograph service is not responding");
 				
 			}
 		}
