@@ -135,7 +135,7 @@ namespace ElroRia.ImageAnalysis
           try
           {
             IVerify verifier = CreateVerify(_logger);
-            verifier.Logger = (IVerifyLogger)_logger;
+            verifier.Logger = _logger;
             VerifyItemData verifyItemData = new VerifyItemData();
             verifyItemData.Image = image;
             verifyItemData.ItemIdentifier = imageAnalysisData.ID.ToString();
@@ -266,7 +266,7 @@ namespace ElroRia.ImageAnalysis
           imageAnalysisData.Item.PayorName = verifyResult.Payor.Name.ValueOrNull;
           imageAnalysisData.Item.PayorNameConf = verifyResult.Payor.Name.Confidence;
         }
-        imageAnalysisData.Item.DateAdded = (DateTime?)DateTime.Now;
+        imageAnalysisData.Item.DateAdded = DateTime.Now;
       }
       catch (Exception ex)
       {
@@ -390,7 +390,7 @@ namespace ElroRia.ImageAnalysis
     public static IVerify CreateVerify(IElroRiaLogger logger = null)
     {
       IVerify verifier = new MelsaRia.WebServices.Verify.Verify();
-      verifier.Logger = (IVerifyLogger)Data.Logger.Create(logger, AuditType.General);
+      verifier.Logger = Data.Logger.Create(logger, AuditType.General);
       verifier.ServerUrl = VerifyUrl;
       // Distributed settings are loaded once per process and cached in static fields; later
       // changes to the settings file are not picked up until restart.
