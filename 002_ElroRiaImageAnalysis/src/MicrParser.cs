@@ -350,7 +350,7 @@ namespace ElroRia.ImageAnalysis
 
         private MicrFields FromItem(Item item)
         {
-            var micrFields = new MicrFields()
+            return new MicrFields()
             {
                 Amount = item.Amount.ToString(),
                 AuxOnUs = item.AuxOnUs,
@@ -358,8 +358,6 @@ namespace ElroRia.ImageAnalysis
                 OnUs = item.OnUs,
                 Routing = item.RoutingNumber
             };
-
-            return micrFields;
         }
 
         private void LogResult(MicrMatchResult result, Item item)
@@ -395,15 +393,13 @@ namespace ElroRia.ImageAnalysis
                 routing = 94;
             }
 
-            var fieldsConfidence = new MicrFieldsConfidence()
+            return new MicrFieldsConfidence()
             {
                 Amount = amount,
                 AuxOnUs = auxonus,
                 OnUs = onus,
                 Routing = routing
             };
-
-            return fieldsConfidence;
         }
     }
 }
