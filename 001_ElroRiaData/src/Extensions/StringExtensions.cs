@@ -153,8 +153,8 @@ namespace ElroRia.Data.Extensions
         {
             try
             {
-                string currentExtention = Path.GetExtension(value);
-                if (!currentExtention.IsTiffExtension())
+                string currentExtension = Path.GetExtension(value);
+                if (!currentExtension.IsTiffExtension())
                 {
                     return Path.ChangeExtension(value, toExtension);
                 }
