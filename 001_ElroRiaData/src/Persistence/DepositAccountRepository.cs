@@ -213,8 +213,8 @@ namespace ElroRia.Data.Persistence
         /// <summary>
         /// Get deposit account object from the db by the id
         /// </summary>
-        /// <param name="depostAccountId">deposit account id</param>
-        public DepositAccount Get(long depostAccountId)
+        /// <param name="depositAccountId">deposit account id</param>
+        public DepositAccount Get(long depositAccountId)
         {
             DepositAccount da = null;
             using (var db = new SqlDatabaseProvider(ConnectionString))
@@ -222,7 +222,7 @@ namespace ElroRia.Data.Persistence
                 db.CreateCommand(GetProcedure, CommandType.StoredProcedure);
                 if (db.Command != null)
                 {
-                    db.AddParameter(SqlParameterEx.CreateAsBigInt("@Id", depostAccountId, ParameterDirection.Input));
+                    db.AddParameter(SqlParameterEx.CreateAsBigInt("@Id", depositAccountId, ParameterDirection.Input));
 
                     // Returns null when the procedure yields no row for the id.
                     using (var reader = db.Command.ExecuteReader())
