@@ -75,8 +75,7 @@ namespace ElroRia.Data.Models {
     /// given zone.
     /// </summary>
     public static string CreateName(TimeZoneInfo zone, string prefix = DefaultNamePrefix) {
-      string name = string.Format("{0}{1}", prefix.RemoveSpecialCharacters(), DateTimeEx.NowInTimeZone(zone).Tommssfff());
-      return name;
+      return string.Format("{0}{1}", prefix.RemoveSpecialCharacters(), DateTimeEx.NowInTimeZone(zone).Tommssfff());
     }
 
     /// <summary>
@@ -88,8 +87,7 @@ namespace ElroRia.Data.Models {
         filename = filename.Substring(0, 16);
       }
 
-      string name = string.Format("{0}-{1}", filename, sequenceNumber);
-      return name;
+      return string.Format("{0}-{1}", filename, sequenceNumber);
     }
 
     #endregion
