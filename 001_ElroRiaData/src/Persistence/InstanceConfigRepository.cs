@@ -130,8 +130,7 @@ namespace ElroRia.Data.Persistence
             // Forcing the Id to -1 makes Save always insert, even when the object was loaded from
             // an existing row; the caller's object is changed and ends up holding the new key.
             instanceConfig.Id = -1;
-            var result = Save(instanceConfig);
-            return result;
+            return Save(instanceConfig);
         }
 
         public int Save(InstanceConfig instanceConfig)
