@@ -336,8 +336,7 @@ namespace ElroRia.Data
         public static bool ContainsTransaction(List<Item> itemList)
         {
             if (itemList == null || itemList.Count == 0) return false;
-            bool returnValue = itemList.Any(i => i.TransactionId != null);
-            return returnValue;
+            return itemList.Any(i => i.TransactionId != null);
         }
 
         /// <summary>
