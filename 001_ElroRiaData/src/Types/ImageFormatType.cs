@@ -51,8 +51,7 @@ namespace ElroRia.Data.Types
             // The extension keeps its dot, e.g. ".tif", so the extension helpers receive it
             // dotted.
             var fileExtension = Path.GetExtension(fileName);
-            var imageFormatType = FromFileExtension(fileExtension);
-            return imageFormatType;
+            return FromFileExtension(fileExtension);
         }
 
         /// <summary>
