@@ -714,7 +714,7 @@ namespace ElroRia.Data.Persistence
                         sqlDb.AddParameter("@OrderBy", DbType.Int32, (int)criteria.OrderBy, ParameterDirection.Input);
                         // The explicit bool cast here throws if OrderAsc is a nullable type that
                         // holds no value.
-                        sqlDb.AddParameter("@Asc", DbType.Boolean, (bool)criteria.OrderAsc, ParameterDirection.Input);
+                        sqlDb.AddParameter("@Asc", DbType.Boolean, criteria.OrderAsc, ParameterDirection.Input);
 
                         using (var reader = sqlDb.Command.ExecuteReader(CommandBehavior.CloseConnection))
                         {
@@ -818,7 +818,7 @@ namespace ElroRia.Data.Persistence
                             ParameterDirection.Input);
 
                         sqlDb.AddParameter("@OrderBy", DbType.Int32, (int)criteria.OrderBy, ParameterDirection.Input);
-                        sqlDb.AddParameter("@Asc", DbType.Boolean, (bool)criteria.OrderAsc, ParameterDirection.Input);
+                        sqlDb.AddParameter("@Asc", DbType.Boolean, criteria.OrderAsc, ParameterDirection.Input);
 
                         using (var reader = sqlDb.Command.ExecuteReader(CommandBehavior.CloseConnection))
                         {
