@@ -881,7 +881,7 @@ namespace ElroRia.Data.Models
                 }
                 else
                 {
-                    AmountFocus = Convert.ToInt32((MicrFocus)(object)focus);
+                    AmountFocus = Convert.ToInt32((AmountFocus)(object)focus);
                 }
             }
         }
