@@ -1323,21 +1323,21 @@ namespace ElroRia.ImageAnalysis
                 {
                     // document is not standard resolution
                     double dpi = _ampLibNet.imgWidth / 8;
-                    if (dpi < 220 && dpi > 180)
+                    if (dpi < ConfigurationConstants.DpiHighTolerance && dpi > ConfigurationConstants.DpiLowTolerance)
                     {
                         // use 200 for the resolution (within 10%)
-                        _ampLibNet.xResolution = 200;
-                        _ampLibNet.yResolution = 200;
+                        _ampLibNet.xResolution = ConfigurationConstants.ConformingDpi;
+                        _ampLibNet.yResolution = ConfigurationConstants.ConformingDpi;
                     }
                     else
                     {
                         // Rescales both sides by the same factor toward 200 dpi. For example, 2400
                         // x 1100 at 300 dpi becomes 1600 x 733.
-                        int newWidth = (int)(_ampLibNet.imgWidth * (200 / dpi));
-                        int newHeight = (int)(_ampLibNet.imgHeight * (200 / dpi));
+                        int newWidth = (int)(_ampLibNet.imgWidth * (ConfigurationConstants.ConformingDpi / dpi));
+                        int newHeight = (int)(_ampLibNet.imgHeight * (ConfigurationConstants.ConformingDpi / dpi));
                         amplibtaskresult = _ampLibNet.ScaleImageToBuffer(newWidth, newHeight, bufferIndex);
-                        _ampLibNet.xResolution = 200;
-                        _ampLibNet.yResolution = 200;
+                        _ampLibNet.xResolution = ConfigurationConstants.ConformingDpi;
+                        _ampLibNet.yResolution = ConfigurationConstants.ConformingDpi;
                     }
                 }
             }
