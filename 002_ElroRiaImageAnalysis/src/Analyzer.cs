@@ -1044,7 +1044,7 @@ namespace ElroRia.ImageAnalysis
                 {
                     // A second MICR read that differs from the stored line is flagged rather than
                     // replacing it. The first line on the item always wins.
-                    if (!_micrParser.AreMicrEqual(micrResult, item.MicrLine, "0123456789ABCD* n",
+                    if (!_micrParser.AreMicrEqual(micrResult, item.MicrLine, ConfigurationConstants.AmpLibMicrTranslation,
                         _analyzeOptions.MicrTranslationCharacters))
                     {
                         item.ItemStatus = Convert.ToInt32(ItemStatus.WaitingForReview);
