@@ -286,7 +286,7 @@ namespace ElroRia.ImageAnalysis
         /// A blank line or a nonzero library return gives a MicrFields with its fields unset. The
         /// default translator maps the symbols of the reader's output.
         /// </summary>
-        public MicrFields ParseMicr(string micrLine, string translator = "0123456789ABCD* n")
+        public MicrFields ParseMicr(string micrLine, string translator = ConfigurationConstants.AmpLibMicrTranslation)
         {
             var micrFields = new MicrFields();
             string auxOnUs;
