@@ -744,7 +744,7 @@ namespace ElroRia.ImageAnalysis
                     {
                         result.ErrorMessage = String.Format("{0}{1}The rear image is too wide ({2:N2} in.).", result.ErrorMessage, Environment.NewLine, rearImageSize.Width / 200.0);
                     }
-                    if (rearResolution != 200)
+                    if (rearResolution != ConfigurationConstants.ConformingDpi)
                     {
                         result.ErrorMessage = String.Format("{0}{1}The rear image is not a conforming 200 dpi resolution ({2} dpi.).", result.ErrorMessage, Environment.NewLine, rearResolution);
                     }
@@ -758,7 +758,7 @@ namespace ElroRia.ImageAnalysis
                 {
                     result.ErrorMessage = String.Format("{0}{1}The front image is too wide ({2:N2} in.).", result.ErrorMessage, Environment.NewLine, frontImageSize.Width / 200.0);
                 }
-                if (frontResolution != 200)
+                if (frontResolution != ConfigurationConstants.ConformingDpi)
                 {
                     result.ErrorMessage = String.Format("{0}{1}The front image is not a conforming 200 dpi resolution ({2} dpi.).", result.ErrorMessage, Environment.NewLine, frontResolution);
                 }
