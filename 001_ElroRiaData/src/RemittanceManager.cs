@@ -53,22 +53,22 @@ namespace ElroRia.Data
             
             for (int i = 0; i < itemList.Count; i++)
             {
-                if (itemList[i].ItemType.GetValueOrDefault() == 1)
+                if (itemList[i].ItemType.GetValueOrDefault() == (int)ItemType.Coupon)
                 {
                     itemAmountSumMatches = false;
                     int tempCurItemIndex = 0;
 
                     if (tempIndex == i - 1)
                     {
-                        couponAmountSum = GetSequentialItemTypesAmountTotal(itemList, tempIndex, 1);
+                        couponAmountSum = GetSequentialItemTypesAmountTotal(itemList, tempIndex, (int)ItemType.Coupon);
                         
-                        tempCurItemIndex = itemList.FindIndex(i, item => item.ItemType == 0);
-                        itemAmountSum = GetSequentialItemTypesAmountTotal(itemList, tempCurItemIndex, 0);
+                        tempCurItemIndex = itemList.FindIndex(i, item => item.ItemType == (int)ItemType.Check);
+                        itemAmountSum = GetSequentialItemTypesAmountTotal(itemList, tempCurItemIndex, (int)ItemType.Check);
 
                         if(couponAmountSum != itemAmountSum || itemAmountSum == 0)
                         {
                             itemList[i-1].AddFocus(ErrorFocus.CouponOutOfOrder);
-                            itemList[i-1].ItemStatus = 2;   
+                            itemList[i-1].ItemStatus = (int)ItemStatus.WaitingForReview;   
                         }
                         else
                         {
@@ -79,7 +79,7 @@ namespace ElroRia.Data
                     if (i == itemList.Count - 1)
                     {
                         itemList[i].AddFocus(ErrorFocus.CouponOutOfOrder);
-                        itemList[i].ItemStatus = 2;
+                        itemList[i].ItemStatus = (int)ItemStatus.WaitingForReview;
                     }
 
                     if (itemAmountSumMatches)
@@ -110,7 +110,7 @@ namespace ElroRia.Data
                 item.ResetFocus(AmountFocus.Passed);
                 
                 if (!item.IsFocusFlagSet()) 
-                    item.ItemStatus = 3;
+                    item.ItemStatus = (int)ItemStatus.ReadyForExport;
                 
                 lastCouponAmount = 0;
             }
@@ -133,7 +133,7 @@ namespace ElroRia.Data
                 item.ReviewDateTime = currentDateTime;
                 currentDateTime = currentDateTime.AddSeconds(1);
                 
-                if (item.ItemType.GetValueOrDefault() == 1)
+                if (item.ItemType.GetValueOrDefault() == (int)ItemType.Coupon)
                 {
                     couponAmount = item.Amount.GetValueOrDefault();
                     currentCouponId = item.Id;
@@ -153,7 +153,7 @@ namespace ElroRia.Data
                             item.ResetFocus(AmountFocus.Passed);
                 
                             if (!item.IsFocusFlagSet()) 
-                                item.ItemStatus = 3;
+                                item.ItemStatus = (int)ItemStatus.ReadyForExport;
                         }
                     }
                 }
@@ -182,11 +182,11 @@ namespace ElroRia.Data
                 && coupon.MicrFocus.GetValueOrDefault() == 0
                 && coupon.ErrorFocus.GetValueOrDefault() == 0)
             {
-                coupon.ItemStatus = 3;
+                coupon.ItemStatus = (int)ItemStatus.ReadyForExport;
             }
             else
             {
-                coupon.ItemStatus = 2;
+                coupon.ItemStatus = (int)ItemStatus.WaitingForReview;
             }
         }
     }
