@@ -97,7 +97,7 @@ namespace ElroRia.Data
         private void GetDuplicatesWithinSet(List<Item> itemList)
         {
             var hashedItems =
-                itemList.Where(x => !string.IsNullOrWhiteSpace(x.MicrLine) && x.ItemStatus != 4)
+                itemList.Where(x => !string.IsNullOrWhiteSpace(x.MicrLine) && x.ItemStatus != (int)ItemStatus.Exclusion)
                     .GroupBy(d => new {d.Account, d.Amount, d.RoutingNumber, d.CheckNumber})
                     .ToDictionary(x => x.Key, x => x.ToList());
 
