@@ -846,7 +846,7 @@ namespace ElroRia.Data.Persistence
                 {
                     // Only items whose ItemType is exactly 0 are removed. Items with a null
                     // ItemType stay in the list.
-                    returnList.RemoveAll(i => i.ItemType == 0);
+                    returnList.RemoveAll(i => i.ItemType == (int)ItemType.Check);
                 }
 
                 // Error-focus filtering is applied last, to the list as already reduced.
@@ -2855,7 +2855,7 @@ namespace ElroRia.Data.Persistence
             if (itemList.Count > 0)
             {
                 // Only items with ItemType 0 are looked up, and a null ItemType counts as 0.
-                List<long> itemIds = itemList.Where(i => i.ItemType.GetValueOrDefault() == 0).Select(i => i.Id)
+                List<long> itemIds = itemList.Where(i => i.ItemType.GetValueOrDefault() == (int)ItemType.Check).Select(i => i.Id)
                     .ToList();
 
                 ItemAccountingRepository iar = new ItemAccountingRepository();
