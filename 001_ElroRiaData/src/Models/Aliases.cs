@@ -48,7 +48,7 @@ namespace ElroRia.Data.Models {
         // Action aliases use AliasType numbers offset by 100. For example, a status with value 3
         // uses alias type 103. Because Alias returns an enabled generated alias when none is
         // stored, the switch below is reached only when a stored alias exists but is disabled.
-        Alias aliasInfo = Alias((AliasType)(int)status + 100, true);
+        Alias aliasInfo = Alias((AliasType)(int)status + (int)AliasType.Action_NoStatus, true);
         if (aliasInfo != null && aliasInfo.IsEnabled) {
           return aliasInfo.AliasName;
         }
