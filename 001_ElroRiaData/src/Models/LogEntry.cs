@@ -191,7 +191,7 @@ namespace ElroRia.Data.Models
         {
             get
             {
-                string ss = "";
+                string subject = "";
                 try
                 {
                     // File info is skipped; only the method and type names are needed, which keeps
@@ -219,7 +219,7 @@ namespace ElroRia.Data.Models
                         {
                             // Converts a click handler name into readable words, for example
                             // "buttonSaveBatch_Click" becomes "Save Batch".
-                            ss = MethodName.Replace("button", "").Replace("_Click", "").InsertSpacesBeforeCaps();
+                            subject = MethodName.Replace("button", "").Replace("_Click", "").InsertSpacesBeforeCaps();
                             break;
                         }
                     }
@@ -228,9 +228,9 @@ namespace ElroRia.Data.Models
                 {
                     // On any failure during the stack walk the subject becomes "System"; if no
                     // frame matches, it stays empty.
-                    ss = "System";
+                    subject = "System";
                 }
-                return ss;
+                return subject;
             }
         }
 
