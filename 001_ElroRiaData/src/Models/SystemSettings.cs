@@ -335,12 +335,12 @@ namespace ElroRia.Data.Models {
     /// row, which makes callers use their default.
     /// </summary>
     private SystemSetting Setting(string name) {
-      var temp = RawSettings.Where(s => s.Name == name).ToList();
-      if (temp == null || temp.Count() < 1) {
+      var matches = RawSettings.Where(s => s.Name == name).ToList();
+      if (matches == null || matches.Count() < 1) {
         return null;
       }
 
-      return temp.First();
+      return matches.First();
     }
 
     /// <summary>
