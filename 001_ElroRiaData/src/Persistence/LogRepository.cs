@@ -134,7 +134,7 @@ namespace ElroRia.Data.Persistence
         /// </summary>
         public bool IsIdle(int seconds)
         {
-            var iIsIdle = false;
+            var isIdle = false;
             var lg = new Logger();
             try
             {
@@ -149,14 +149,14 @@ namespace ElroRia.Data.Persistence
                     sd.AddParameter(SqlParameterEx.CreateAsInt("@LogCount", seconds, ParameterDirection.InputOutput));
                     sd.ExecuteNonQuery();
                     var cnt = sd.OutputAsInt("@LogCount");
-                    iIsIdle = (cnt == 0);
+                    isIdle = (cnt == 0);
                 }
             }
             catch (Exception exp)
             {
                 SqlDatabaseProvider.HandleException(exp, lg); 
             }
-            return iIsIdle;
+            return isIdle;
         }
 
         /// <summary>
