@@ -35,7 +35,7 @@ namespace ElroRia.Data.Models
         /// enum name, so the stored text takes the enum's casing. Reading throws if Orientation is
         /// null.
         /// </summary>
-        public Orientation VerticalOrHorizonal
+        public Orientation VerticalOrHorizontal
         {
             get
             {
