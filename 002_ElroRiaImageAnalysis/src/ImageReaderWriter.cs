@@ -895,7 +895,7 @@ namespace ElroRia.ImageAnalysis
                         // non-blank lines, so blank lines move later text up and leave space at
                         // the bottom. Zone values are multiplied by 100, e.g. Y 0.5 and line
                         // height 0.25 put the second printed line at y 75.
-                        decimal lineHeight = (decimal)z.Height / z.EndorsementZoneLines.Count;
+                        decimal lineHeight = z.Height / z.EndorsementZoneLines.Count;
                         x = Convert.ToInt32(z.X * 100);
                         y = Convert.ToInt32((z.Y + (lineHeight * lineIndex)) * 100);
                         w = Convert.ToInt32(z.Width * 100);
