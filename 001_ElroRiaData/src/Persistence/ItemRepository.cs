@@ -714,7 +714,7 @@ namespace ElroRia.Data.Persistence
                         sqlDb.AddParameter("@OrderBy", DbType.Int32, (int)criteria.OrderBy, ParameterDirection.Input);
                         // The explicit bool cast here throws if OrderAsc is a nullable type that
                         // holds no value.
-                        sqlDb.AddParameter("@Asc", DbType.Boolean, (bool)criteria.OrderAsc, ParameterDirection.Input);
+                        sqlDb.AddParameter("@Asc", DbType.Boolean, criteria.OrderAsc, ParameterDirection.Input);
 
                         using (var reader = sqlDb.Command.ExecuteReader(CommandBehavior.CloseConnection))
                         {
@@ -818,7 +818,7 @@ namespace ElroRia.Data.Persistence
                             ParameterDirection.Input);
 
                         sqlDb.AddParameter("@OrderBy", DbType.Int32, (int)criteria.OrderBy, ParameterDirection.Input);
-                        sqlDb.AddParameter("@Asc", DbType.Boolean, (bool)criteria.OrderAsc, ParameterDirection.Input);
+                        sqlDb.AddParameter("@Asc", DbType.Boolean, criteria.OrderAsc, ParameterDirection.Input);
 
                         using (var reader = sqlDb.Command.ExecuteReader(CommandBehavior.CloseConnection))
                         {
@@ -846,7 +846,7 @@ namespace ElroRia.Data.Persistence
                 {
                     // Only items whose ItemType is exactly 0 are removed. Items with a null
                     // ItemType stay in the list.
-                    returnList.RemoveAll(i => i.ItemType == 0);
+                    returnList.RemoveAll(i => i.ItemType == (int)ItemType.Check);
                 }
 
                 // Error-focus filtering is applied last, to the list as already reduced.
@@ -2855,7 +2855,7 @@ namespace ElroRia.Data.Persistence
             if (itemList.Count > 0)
             {
                 // Only items with ItemType 0 are looked up, and a null ItemType counts as 0.
-                List<long> itemIds = itemList.Where(i => i.ItemType.GetValueOrDefault() == 0).Select(i => i.Id)
+                List<long> itemIds = itemList.Where(i => i.ItemType.GetValueOrDefault() == (int)ItemType.Check).Select(i => i.Id)
                     .ToList();
 
                 ItemAccountingRepository iar = new ItemAccountingRepository();
