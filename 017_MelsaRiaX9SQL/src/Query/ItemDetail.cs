@@ -1423,8 +1423,8 @@ namespace MelsaRia.X9SQL.Query
             {
                 // Only an ItemAmount of exactly 369 counts as two transactions. Every other
                 // amount, including null, counts as one.
-                const int ypyjAmount = 369;
-                if (this.ItemAmount == ypyjAmount)
+                const int TwoTransactionAmount = 369;
+                if (this.ItemAmount == TwoTransactionAmount)
                 {
                     return 2;
                 }
@@ -1512,11 +1512,11 @@ namespace MelsaRia.X9SQL.Query
             }
             if (y == null) { return 1; };
             //
-            string xtype = x.ReturnRoutingNum;
-            string ytype = y.ReturnRoutingNum;
-            int compare = xtype.Length.CompareTo(ytype.Length);
+            string xRoutingNum = x.ReturnRoutingNum;
+            string yRoutingNum = y.ReturnRoutingNum;
+            int compare = xRoutingNum.Length.CompareTo(yRoutingNum.Length);
             if (compare != 0) { return compare; }
-            return xtype.CompareTo(ytype);
+            return xRoutingNum.CompareTo(yRoutingNum);
         }
         #endregion
 
