@@ -121,7 +121,7 @@ namespace MelsaRia.X9SQL
 			return value == true;
 		}
 
-		public static bool IsReturnBundle(SqlOptions o, Int64 _BundleD)
+		public static bool IsReturnBundle(SqlOptions o, Int64 _BundleID)
 		{
 			bool? value = false;
 
@@ -129,7 +129,7 @@ namespace MelsaRia.X9SQL
 			{
 				var parms = new List<SqlParameter>();
 
-				parms.Add(SqlParameterEx.CreateAsBigInt("@BundleID", _BundleD, ParameterDirection.Input));
+				parms.Add(SqlParameterEx.CreateAsBigInt("@BundleID", _BundleID, ParameterDirection.Input));
 
 				value = DbCommon.ExecuteFunctionAsBool(o, "_fnIsReturnBundle", parms);
 			}
@@ -529,7 +529,7 @@ namespace MelsaRia.X9SQL
 
 		public static bool UpdateFile(SqlOptions o, long fileID, string baseUpdateSql)
 		{
-			bool flagSuccessfull = false;
+			bool flagSuccessful = false;
 
 			try
 			{
@@ -544,14 +544,14 @@ namespace MelsaRia.X9SQL
 				var recordCount = DbCommon.ExecuteSQL(o, "UpdateFile", sql, parms);
 				// Success means exactly one row changed. A missing FileID gives 0, and any other
 				// count also gives false.
-				flagSuccessfull = recordCount == 1;
+				flagSuccessful = recordCount == 1;
 			}
 			catch (Exception x)
 			{
 				DbCommon.HandleException(x, o);
 			}
 
-			return flagSuccessfull;
+			return flagSuccessful;
 		}
 
 		public static bool FlagForDeletion(SqlOptions o, long fileID)
