@@ -98,8 +98,8 @@ namespace MelsaRia.X9SQL
 
             // Comparing with an object of another type throws on this cast instead of returning
             // false.
-            DynamicEnumItem detest = (DynamicEnumItem)o;
-            if (id == detest.id)
+            DynamicEnumItem other = (DynamicEnumItem)o;
+            if (id == other.id)
                 return true;
             else
                 return false;
