@@ -64,7 +64,7 @@ namespace MelsaRia.X9SQL
                     // startup.
                     for (int loop = 0; loop <= 10; loop++)
                     {
-                        var allRows = from unlreas in dc._Channels select unlreas;
+                        var allRows = from row in dc._Channels select row;
                         if (allRows.Count() > 0)
                         {
                             //Convert the records
