@@ -81,9 +81,9 @@ namespace MelsaRia.X9SQL
         /// null) keeps only ReturnItemID 7, with type ReturnItem. Empty values never clear an ID
         /// that is already set.
         /// </summary>
-        public ItemIdentifier(long? forardItemID, long? returnitemID, long? creditItemID)
+        public ItemIdentifier(long? forwardItemID, long? returnitemID, long? creditItemID)
         {
-            ForwardItemID = forardItemID;
+            ForwardItemID = forwardItemID;
             ReturnItemID = returnitemID;
             CreditItemID = creditItemID;
         }
