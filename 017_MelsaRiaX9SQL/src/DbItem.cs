@@ -1816,7 +1816,7 @@ namespace MelsaRia.X9SQL
                 // higher value also applies to later calls that use the same object.
                 if ((o.CommandTimeout ?? 0) < 150)
                 {
-                    o.CommandTimeout = (int?)150;
+                    o.CommandTimeout = 150;
                 }
 
                 rv.ReturnItemID = returnitemId;
