@@ -88,7 +88,7 @@ namespace MelsaRia.X9SQL
             sqlCMD.Parameters.Add( SqlParameterEx.CreateAsBigInt( "@BundleID", p.BundleID, ParameterDirection.Input ) );
 
             sqlConn.Open();
-            using( SqlDataReader sqlDR = (SqlDataReader)sqlCMD.ExecuteReaderWithRetry( o ) )
+            using( SqlDataReader sqlDR = sqlCMD.ExecuteReaderWithRetry( o ) )
             {
               while( sqlDR.Read() )
               {
@@ -341,7 +341,7 @@ namespace MelsaRia.X9SQL
             sqlCMD.Parameters.Add( SqlParameterEx.CreateAsDateTime( "dtHold", dtHold ) );
 
             sqlConn.Open();
-            using( SqlDataReader sqlDr = (SqlDataReader)sqlCMD.ExecuteReaderWithRetry( o ) )
+            using( SqlDataReader sqlDr = sqlCMD.ExecuteReaderWithRetry( o ) )
             {
               while( sqlDr.Read() )
               {
