@@ -26,15 +26,15 @@ namespace MelsaRia.X9SQL.ICL
             {
                 // Example: 011000015 gives 0+7+1+0+0+0+0+7+5 = 20, and 20 % 10 == 0, so it is
                 // valid.
-                int mod = (int)(rn[0] - '0') * 3 +
-                     (int)(rn[1] - '0') * 7 +
-                     (int)(rn[2] - '0') +
-                     (int)(rn[3] - '0') * 3 +
-                     (int)(rn[4] - '0') * 7 +
-                     (int)(rn[5] - '0') +
-                     (int)(rn[6] - '0') * 3 +
-                     (int)(rn[7] - '0') * 7 +
-                     (int)(rn[8] - '0');
+                int mod = (rn[0] - '0') * 3 +
+                     (rn[1] - '0') * 7 +
+                     (rn[2] - '0') +
+                     (rn[3] - '0') * 3 +
+                     (rn[4] - '0') * 7 +
+                     (rn[5] - '0') +
+                     (rn[6] - '0') * 3 +
+                     (rn[7] - '0') * 7 +
+                     (rn[8] - '0');
                 if ((mod % 10) == 0)
                     s = true;
             }
@@ -65,7 +65,7 @@ namespace MelsaRia.X9SQL.ICL
         /// </summary>
         public static long? GetIXAccountNum(string v)
         {
-            long? r = (long?)null;
+            long? r = null;
             try
             {
                 string s = GetIXAccountNumText(v);
@@ -85,7 +85,7 @@ namespace MelsaRia.X9SQL.ICL
         /// </summary>
         public static long? GetIXCheckNum(string v)
         {
-            long? r = (long?)null;
+            long? r = null;
             try
             {
                 string s = GetIXCheckNumText(v);
