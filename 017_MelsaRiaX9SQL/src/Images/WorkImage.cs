@@ -689,7 +689,7 @@ namespace MelsaRia.X9SQL.Images
                 Bitmap aDest = new Bitmap(DX, DY);
                 if (xDPI > 0 && yDPI > 0)
                 {
-                    aDest.SetResolution((float)xDPI, (float)yDPI);
+                    aDest.SetResolution(xDPI, yDPI);
                 }
                 System.Drawing.Graphics oGraphic = System.Drawing.Graphics.FromImage(aDest);
                 oGraphic.InterpolationMode = System.Drawing.Drawing2D.InterpolationMode.HighQualityBilinear;
