@@ -365,7 +365,7 @@ namespace MelsaRia.X9SQL.ICL
         {
             // Null connection and transaction are passed on to the base Save. How they are
             // resolved is decided there.
-            return Save((SqlConnection)null, (SqlTransaction)null);
+            return Save(null, null);
         }
 
         public override bool Save(SqlConnection sqlConn, SqlTransaction sqlTrans)
