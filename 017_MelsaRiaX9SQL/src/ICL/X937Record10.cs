@@ -246,7 +246,7 @@ namespace MelsaRia.X9SQL.ICL
 
         public override bool Save()
         {
-            return Save((SqlConnection)null, (SqlTransaction)null);
+            return Save(null, null);
         }
 
         public override bool Save(SqlConnection sqlConn, SqlTransaction sqlTrans)
