@@ -214,7 +214,7 @@ namespace MelsaRia.X9SQL.ICL
         // base overrides for save
         public override bool Save()
         {
-            return Save((SqlConnection)null, (SqlTransaction)null);
+            return Save(null, null);
         }
 
         public override bool Save(SqlConnection sqlConn, SqlTransaction sqlTrans)
