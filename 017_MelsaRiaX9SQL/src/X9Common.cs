@@ -339,7 +339,7 @@ namespace MelsaRia.X9SQL
                 fp.Direction = d;
                 // The name must match a user-defined table type on the server; a null list is sent
                 // as DBNull instead of an empty table.
-                fp.TypeName = "_IntTableType";
+                fp.TypeName = IntTableType.TableTypeName;
                 if (value == null)
                     fp.Value = DBNull.Value;
                 else
