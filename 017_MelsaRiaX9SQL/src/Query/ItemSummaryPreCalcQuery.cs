@@ -687,8 +687,7 @@ namespace MelsaRia.X9SQL.Query
             // Assigned before the query runs so that ExecuteQuery sees IncludeNullSummaries =
             // true.
             SqlParms = p;
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalc");
-            return iss;
+            return ExecuteQuery(sb.ToString(), "ItemSummaryPreCalc");
         }
 
         /// <summary>
@@ -767,8 +766,7 @@ namespace MelsaRia.X9SQL.Query
             // Put the the most recenty recd at the top
             sb.Append("ORDER BY RecordedDateTime DESC, F.FileName ASC");
 
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByIncompleteFile");
-            return iss;
+            return ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByIncompleteFile");
         }
 
         /// <summary>
@@ -791,8 +789,7 @@ namespace MelsaRia.X9SQL.Query
             sb.Append("\n");
             sb.Append(string.Format("ORDER BY {0}", X9BundleID));
 
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByBundle", nCLID);
-            return iss;
+            return ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByBundle", nCLID);
         }
 
         public List<ItemSummary> GetItemSummaryByBundle(string strConnection, QueryOptions o, long fileID, string X9BundleID)
@@ -813,8 +810,7 @@ namespace MelsaRia.X9SQL.Query
             parms.Add(X9BundleID);
             parms.Add(fileID);
 
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByBundle2", parms.ToArray());
-            return iss;
+            return ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByBundle2", parms.ToArray());
         }
 
         public List<ItemSummary> GetItemSummaryByCashLetter(long? nFileID, bool? bActiveOnly)
@@ -856,8 +852,7 @@ namespace MelsaRia.X9SQL.Query
             else
                 sb.Append(string.Format("ORDER BY F.FileID ASC, {0}", X9CashLetterID));
 
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByCashLetter");
-            return iss;
+            return ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByCashLetter");
         }
 
         /// <summary>
@@ -878,8 +873,7 @@ namespace MelsaRia.X9SQL.Query
             sb.Append("\n");
             sb.AppendFormat("WHERE F.IsProcessing != 1 AND {0}!=0 AND FC.FileControlID IS NOT NULL", CalcStatus);
 
-            List<ItemSummary> iss = ExecuteQuery(sb.ToString(), string.Format("ItemSummaryForNeedRecalc-{0}", eGroupBy));
-            return iss;
+            return ExecuteQuery(sb.ToString(), string.Format("ItemSummaryForNeedRecalc-{0}", eGroupBy));
         }
 
         /// <summary>
