@@ -401,8 +401,7 @@ namespace MelsaRia.X9SQL.Query
 
         private List<FileDetail> GetFileDetailList(IQueryable<_X937_01_File> linqlist)
         {
-            List<FileDetail> col = new List<FileDetail>();
-            return col;   
+            return new List<FileDetail>();
         }
 
         public FileDetailQuery()
