@@ -562,8 +562,7 @@ namespace MelsaRia.X9SQL.Query
         /// </summary>
         public long? GetFileRef(long? nFileID)
         {
-            long? ret = null;
-            return ret;
+            return null;
         }
 
         public long? GetFileID(long? _FileRef)
