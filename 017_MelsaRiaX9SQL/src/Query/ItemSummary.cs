@@ -324,8 +324,7 @@ namespace MelsaRia.X9SQL.Query
 			{
 				try
 				{
-					TimeSpan? result = RecordedLongDateTime.HasValue ? DatebaseLoadDateTime.HasValue ? new TimeSpan?(DatebaseLoadDateTime.Value - RecordedLongDateTime.Value) : default(TimeSpan?) : default(TimeSpan?);
-					return result;
+					return RecordedLongDateTime.HasValue ? DatebaseLoadDateTime.HasValue ? new TimeSpan?(DatebaseLoadDateTime.Value - RecordedLongDateTime.Value) : default(TimeSpan?) : default(TimeSpan?);
 				}
 				catch (Exception ex)
 				{
@@ -349,8 +348,7 @@ namespace MelsaRia.X9SQL.Query
 			{
 				try
 				{
-					TimeSpan? result = RoutingDateTime.HasValue && DatebaseLoadDateTime.HasValue && RoutingPass == ECheckListStatus.Success ? new TimeSpan?(RoutingDateTime.Value - DatebaseLoadDateTime.Value) : default(TimeSpan?);
-					return result;
+					return RoutingDateTime.HasValue && DatebaseLoadDateTime.HasValue && RoutingPass == ECheckListStatus.Success ? new TimeSpan?(RoutingDateTime.Value - DatebaseLoadDateTime.Value) : default(TimeSpan?);
 				}
 				catch (Exception ex)
 				{
