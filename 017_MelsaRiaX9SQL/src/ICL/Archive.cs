@@ -30,8 +30,7 @@ namespace MelsaRia.X9SQL.ICL
                 // is made.
                 if (X9Archive.ArchiveScheme == EArchiveScheme.RollupArchiveDir)
                 {
-                    var dirAll = X9Archive.SystemArchiveDir;
-                    return dirAll;
+                    return X9Archive.SystemArchiveDir;
                 }
 
                 var dir = Path.Combine(X9Archive.SystemArchiveDir, SubDirRoot);
