@@ -222,12 +222,12 @@ namespace MelsaRia.X9SQL.ICL
                     // they require its ID.
                     iid.ForwardItemID = x25.ID;
 
-                    var z = new X9ItemClient(X9Settings.ConnectionString, iid);
-                    var z1 = new ItemUpdateExInfo();
-                    z1.Reservation = EReservation.NoRequirement;
-                    z1.IsPaperCapture = true;
-                    z1.PaperCaptureUserID = info.User.UserID;
-                    z.Update(z1);
+                    var client = new X9ItemClient(X9Settings.ConnectionString, iid);
+                    var updateInfo = new ItemUpdateExInfo();
+                    updateInfo.Reservation = EReservation.NoRequirement;
+                    updateInfo.IsPaperCapture = true;
+                    updateInfo.PaperCaptureUserID = info.User.UserID;
+                    client.Update(updateInfo);
                 }
             }
             catch (System.Exception ex)
@@ -289,20 +289,20 @@ namespace MelsaRia.X9SQL.ICL
                 // Always false, so only the branch that creates a full file runs.
                 if (use25)
                 {
-                    var x25 = new MelsaRia.X9SQL.X937Record20();
-                    x25.DBConnectionString = X9Settings.ConnectionString;
-                    x25.LoadOptions = lo;
-                    x25.ForeignKeyID = clID.GetValueOrDefault(-1);
-                    x25.BundleID = bundleIDOnly;
-                    x25.BundleBusinessDate = YYYYMMDD;
-                    x25.BundleCreationDate = YYYYMMDD;
-                    x25.Save();
-                    var x2x = new MelsaRia.X9SQL.X937Record70();
-                    x2x.DBConnectionString = X9Settings.ConnectionString;
-                    x2x.LoadOptions = lo;
-                    x2x.ForeignKeyID = x25.ID;
-                    x2x.Save();
-                    bundleID = x25.ID;
+                    var x20 = new MelsaRia.X9SQL.X937Record20();
+                    x20.DBConnectionString = X9Settings.ConnectionString;
+                    x20.LoadOptions = lo;
+                    x20.ForeignKeyID = clID.GetValueOrDefault(-1);
+                    x20.BundleID = bundleIDOnly;
+                    x20.BundleBusinessDate = YYYYMMDD;
+                    x20.BundleCreationDate = YYYYMMDD;
+                    x20.Save();
+                    var x70 = new MelsaRia.X9SQL.X937Record70();
+                    x70.DBConnectionString = X9Settings.ConnectionString;
+                    x70.LoadOptions = lo;
+                    x70.ForeignKeyID = x20.ID;
+                    x70.Save();
+                    bundleID = x20.ID;
                 }
                 else
                 {
@@ -348,11 +348,11 @@ namespace MelsaRia.X9SQL.ICL
                         throw new System.Exception("Paper bundle could not be saved");
                     // The bundle control (70) is keyed to the bundle, and the cash letter control
                     // (90) is keyed to the cash letter.
-                    var x2x = new MelsaRia.X9SQL.X937Record70();
-                    x2x.DBConnectionString = X9Settings.ConnectionString;
-                    x2x.LoadOptions = lo;
-                    x2x.ForeignKeyID = x20.ID;
-                    x2x.Save();
+                    var x70 = new MelsaRia.X9SQL.X937Record70();
+                    x70.DBConnectionString = X9Settings.ConnectionString;
+                    x70.LoadOptions = lo;
+                    x70.ForeignKeyID = x20.ID;
+                    x70.Save();
 
                     /* Create CL Control */
                     var x90 = new MelsaRia.X9SQL.X937Record90();
