@@ -243,7 +243,7 @@ namespace MelsaRia.X9SQL
 		}
 		private void LogMessageInternal()
 		{
-			string text = "";
+			string source = "";
 			try
 			{
 				if (this.Message.StartsWith(". "))
@@ -271,7 +271,7 @@ namespace MelsaRia.X9SQL
 					DBLogger.m_LastMessage = this.Message;
 					DBLogger.m_LastSubject = this.Subject;
 				}
-				text = this.GetSource();
+				source = this.GetSource();
 				int? userID = this.UserID;
 				// A missing or zero user id is looked up once from the database and then kept on
 				// this instance.
@@ -279,10 +279,10 @@ namespace MelsaRia.X9SQL
 				{
 					this.UserID = new int?(new X9User(this.DBConnection).GetCurrentUserID());
 				}
-				string text2 = "";
+				string callerName = "";
 				StackTrace stackTrace = new StackTrace(false);
 				StringBuilder stringBuilder = new StringBuilder();
-				int num = 0;
+				int frameCount = 0;
 				StackFrame[] frames = stackTrace.GetFrames();
 				// Builds a short call path of up to three frames, skipping methods whose names
 				// contain both "Log" and "Message"; the first kept frame name is used as brief
@@ -293,15 +293,15 @@ namespace MelsaRia.X9SQL
 					if (!stackFrame.GetMethod().Name.Contains("Log") || !stackFrame.GetMethod().Name.Contains("Message"))
 					{
 						stringBuilder.AppendFormat("at {0} ", stackFrame.GetMethod().Name);
-						num++;
+						frameCount++;
 					}
-					if (num >= 3)
+					if (frameCount >= 3)
 					{
 						break;
 					}
-					if (num == 1)
+					if (frameCount == 1)
 					{
-						text2 = stackFrame.GetMethod().Name;
+						callerName = stackFrame.GetMethod().Name;
 					}
 				}
 				if (this.Message.Contains("Object reference not set to an instance of an object"))
@@ -325,7 +325,7 @@ namespace MelsaRia.X9SQL
 						AuditType = new EAuditType?(this.AuditType),
 						AuditBefore = this.AuditBefore,
 						AuditAfter = this.AuditAfter,
-						Source = text,
+						Source = source,
 						Item = this.Item
 					};
 					int? itemCategoryID;
@@ -349,7 +349,7 @@ namespace MelsaRia.X9SQL
 					}
 					else
 					{
-						parms.TechyInfo = text2;
+						parms.TechyInfo = callerName;
 					}
 					DbLog.LogInsert(this.DBConnection, parms);
 					// A successful database write clears the shared down flag, which re-enables
@@ -360,19 +360,19 @@ namespace MelsaRia.X9SQL
 				switch (this.LogType)
 				{
 				case ELogType.Information:
-					axLogging.LogInformationMessage(text, string.Format("{0} - {1}", this.Subject, this.Message));
+					axLogging.LogInformationMessage(source, string.Format("{0} - {1}", this.Subject, this.Message));
 					break;
 				case ELogType.Warning:
-					axLogging.LogWarningMessage(text, string.Format("{0} - {1}", this.Subject, this.Message));
+					axLogging.LogWarningMessage(source, string.Format("{0} - {1}", this.Subject, this.Message));
 					break;
 				case ELogType.Techy:
-					axLogging.LogTechyMessage(text, string.Format("{0} - {1}", this.Subject, this.Message));
+					axLogging.LogTechyMessage(source, string.Format("{0} - {1}", this.Subject, this.Message));
 					break;
 				case ELogType.ItemInformation:
-					axLogging.LogInformationMessage(text, string.Format("ITEM {0} - {1}", this.Subject, this.Message));
+					axLogging.LogInformationMessage(source, string.Format("ITEM {0} - {1}", this.Subject, this.Message));
 					break;
 				default:
-					axLogging.LogErrorMessage(text, string.Format("{0} - {1}", this.Subject, this.Message));
+					axLogging.LogErrorMessage(source, string.Format("{0} - {1}", this.Subject, this.Message));
 					break;
 				}
 				// Clearing these after each write means the next call starts with empty message
@@ -390,7 +390,7 @@ namespace MelsaRia.X9SQL
 				// distinct exception message, and not at all while the database is marked down.
 				if (DBLogger.m_LastExceptionMessage != ex.Message && !DBLogger.DatabaseIsDown)
 				{
-					axLogging.LogErrorMessage(text, string.Format("{0} - {1}. {2}", this.Subject, this.Message, ex.Message));
+					axLogging.LogErrorMessage(source, string.Format("{0} - {1}. {2}", this.Subject, this.Message, ex.Message));
 					DBLogger.m_LastExceptionMessage = ex.Message;
 				}
 			}
