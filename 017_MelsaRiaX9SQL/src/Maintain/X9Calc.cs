@@ -55,13 +55,13 @@ namespace MelsaRia.X9SQL.Maintain
 			int fileCount = RecalcItemSummary(_DBConnection, EGroupBy.ByFile, inBackground, fullCalc, fileId);
 			int bundleCount = RecalcItemSummary(_DBConnection, EGroupBy.ByBundle, inBackground, fullCalc, fileId);
 			result = fileCount > 0 && cashLetterCount > 0 && bundleCount > 0;
-			int num2 = 0;
+			int vendorCount = 0;
 			if (X9Settings.VendorMode)
 			{
 				// The vendor pass gets no fileId, so it always covers everything.
-				num2 = RecalcItemSummary(_DBConnection, EGroupBy.ByVendor, inBackground, fullCalc);
+				vendorCount = RecalcItemSummary(_DBConnection, EGroupBy.ByVendor, inBackground, fullCalc);
 			}
-			if (fileCount + cashLetterCount + bundleCount + num2 > 0)
+			if (fileCount + cashLetterCount + bundleCount + vendorCount > 0)
 			{
 				dBLogger.Benchmark = benchmark.Duration;
 				bool traceSQL = X9Settings.TraceSQL;
@@ -102,10 +102,10 @@ namespace MelsaRia.X9SQL.Maintain
 		{
 			DBLogger dBLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
 			Benchmark benchmark = new Benchmark();
-			int num = 0;
+			int rowCount = 0;
 			// Batch size passed to the calculation: 2 interactive, 3 in background, 5 for a full
 			// calculation. The fullCalc settings override the background ones.
-			int num2 = 2;
+			int maxPreCalcCount = 2;
 			try
 			{
 				if (IsDoingMaintenance() & inBackground)
@@ -119,29 +119,29 @@ namespace MelsaRia.X9SQL.Maintain
 				sqlOptions.WaitBetweenRetriesMs = 1000;
 				if (inBackground)
 				{
-					num2 = 3;
+					maxPreCalcCount = 3;
 					sqlOptions.NumberOfTries = 1;
 					sqlOptions.WaitBetweenRetriesMs = 3000;
 				}
 				if (fullCalc)
 				{
-					num2 = 5;
+					maxPreCalcCount = 5;
 					sqlOptions.NumberOfTries = 10;
 					sqlOptions.WaitBetweenRetriesMs = 1000;
 				}
 				int remainingColl = 0;
-				num = DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+				rowCount = DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, maxPreCalcCount, fileId, out remainingColl);
 				if (fullCalc)
 				{
-					int num3 = 0;
+					int extraPasses = 0;
 					// Integer division happens before the decimal cast, so with a batch size of 5
 					// and 9 remaining, 9/5 = 1 and the loop stops. It runs at most 20 extra
 					// passes.
-					while ((decimal)(remainingColl / num2) > 1m && num3 < 20)
+					while ((decimal)(remainingColl / maxPreCalcCount) > 1m && extraPasses < 20)
 					{
-						num3++;
+						extraPasses++;
 						Thread.Sleep(sqlOptions.WaitBetweenRetriesMs);
-						num += DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+						rowCount += DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, maxPreCalcCount, fileId, out remainingColl);
 					}
 				}
 			}
@@ -150,7 +150,7 @@ namespace MelsaRia.X9SQL.Maintain
 				dBLogger.Benchmark = benchmark.Duration;
 				dBLogger.LogErrorMessage(ex);
 			}
-			return num;
+			return rowCount;
 		}
 	}
 }
