@@ -495,24 +495,24 @@ namespace MelsaRia.X9SQL
 			if (string.IsNullOrEmpty(this.TechyInfo))
 			{
 				StringBuilder stringBuilder = new StringBuilder();
-				bool flag = false;
-				string stackTrace2 = ex.StackTrace ?? "";
+				bool inParentheses = false;
+				string stackTrace = ex.StackTrace ?? "";
 				// Drops everything between parentheses in the stack trace, removing parameter
 				// lists to shorten the entry.
-				for (int i = 0; i < stackTrace2.Length; i++)
+				for (int i = 0; i < stackTrace.Length; i++)
 				{
-					char c = stackTrace2[i];
+					char c = stackTrace[i];
 					if (c == '(')
 					{
-						flag = true;
+						inParentheses = true;
 					}
-					if (!flag)
+					if (!inParentheses)
 					{
 						stringBuilder.Append(c);
 					}
 					if (c == ')')
 					{
-						flag = false;
+						inParentheses = false;
 					}
 				}
 				this.TechyInfo = string.Format("Source:{0}\nMethod:{1}\nStack:{2}", ex.Source, ex.TargetSite, stringBuilder.ToString());
