@@ -199,16 +199,16 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				decimal num = default(decimal);
+				decimal total = default(decimal);
 				if (TotalReturnedItemAmount.HasValue)
 				{
-					num += TotalReturnedItemAmount.Value;
+					total += TotalReturnedItemAmount.Value;
 				}
 				if (TotalMarkedForReturnItemAmount.HasValue)
 				{
-					num += TotalMarkedForReturnItemAmount.Value;
+					total += TotalMarkedForReturnItemAmount.Value;
 				}
-				return num;
+				return total;
 			}
 			set { }
 		}
@@ -221,16 +221,16 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				decimal num = default(decimal);
+				decimal total = default(decimal);
 				if (TotalDepositedItemAmount.HasValue)
 				{
-					num += TotalDepositedItemAmount.Value;
+					total += TotalDepositedItemAmount.Value;
 				}
 				if (TotalMarkedForDepositItemAmount.HasValue)
 				{
-					num += TotalMarkedForDepositItemAmount.Value;
+					total += TotalMarkedForDepositItemAmount.Value;
 				}
-				return num;
+				return total;
 			}
 			set { }
 		}
@@ -432,12 +432,12 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				string text = string.Empty;
+				string messages = string.Empty;
 				int? numItems = NumItems;
 				int? controlItems = ControlItems;
 				if (!(numItems.GetValueOrDefault() == controlItems.GetValueOrDefault() && numItems.HasValue == controlItems.HasValue))
 				{
-					text = string.Format(Strings.ItemCountsMismatch, NumItems, ControlItems);
+					messages = string.Format(Strings.ItemCountsMismatch, NumItems, ControlItems);
 				}
 				decimal? totalItemAmount = TotalItemAmount;
 				decimal? controlAmount = ControlAmount;
@@ -445,13 +445,13 @@ namespace MelsaRia.X9SQL.Query
 				{
 					// Puts a blank line between the count message and the amount message only when
 					// both appear.
-					if (!string.IsNullOrWhiteSpace(text))
+					if (!string.IsNullOrWhiteSpace(messages))
 					{
-						text += "\n\n";
+						messages += "\n\n";
 					}
-					text += string.Format(Strings.ItemsAmountMismatch, TotalItemAmount, ControlAmount);
+					messages += string.Format(Strings.ItemsAmountMismatch, TotalItemAmount, ControlAmount);
 				}
-				return text;
+				return messages;
 			}
 			set { }
 		}
