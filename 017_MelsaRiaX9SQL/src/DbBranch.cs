@@ -161,8 +161,8 @@ namespace MelsaRia.X9SQL
         /// </summary>
         public static int? GetDefaultBranchID(SqlOptions o)
         {
-            Branch itb = GetDefaultBranch(o);
-            return itb == null ? null : (int?)itb.BranchID;
+            Branch branch = GetDefaultBranch(o);
+            return branch == null ? null : (int?)branch.BranchID;
         }
 
         /// <summary>
