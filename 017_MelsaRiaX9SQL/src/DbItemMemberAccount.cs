@@ -109,12 +109,12 @@ namespace MelsaRia.X9SQL
                         {
                             while (dr.Read())
                             {
-                                var inot = new ItemMemberAccountInfo();
-                                inot.AccountNum = dr.GetString("AccountNum");
-                                inot.AccountType = dr.GetString("AccountType");
-                                inot.AccountSubType = dr.GetString("AccountSubType");
-                                inot.ItemIdentifier = iid;
-                                list.Add(inot);
+                                var memberAccount = new ItemMemberAccountInfo();
+                                memberAccount.AccountNum = dr.GetString("AccountNum");
+                                memberAccount.AccountType = dr.GetString("AccountType");
+                                memberAccount.AccountSubType = dr.GetString("AccountSubType");
+                                memberAccount.ItemIdentifier = iid;
+                                list.Add(memberAccount);
                             }
                         }//end using(SqlCommand)
                     }//using(SqlCommand..
