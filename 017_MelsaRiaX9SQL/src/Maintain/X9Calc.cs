@@ -46,7 +46,7 @@ namespace MelsaRia.X9SQL.Maintain
 			{
 				return false;
 			}
-			DBLogger dBLogger = new DBLogger("Recalc Item Summary");
+			DBLogger dbLogger = new DBLogger("Recalc Item Summary");
 			Benchmark benchmark = new Benchmark();
 			// Cash letters are calculated before files and bundles. Each call catches and logs its
 			// own errors and returns 0 on failure, so a failure here does not stop the later
@@ -63,7 +63,7 @@ namespace MelsaRia.X9SQL.Maintain
 			}
 			if (fileCount + cashLetterCount + bundleCount + vendorCount > 0)
 			{
-				dBLogger.Benchmark = benchmark.Duration;
+				dbLogger.Benchmark = benchmark.Duration;
 				bool traceSQL = X9Settings.TraceSQL;
 			}
 			return result;
@@ -71,36 +71,36 @@ namespace MelsaRia.X9SQL.Maintain
 
 		public static void RecalcToday()
 		{
-			DBLogger dBLogger = new DBLogger();
+			DBLogger dbLogger = new DBLogger();
 			try
 			{
 				DbItemSummary.ReCalcToday();
-				dBLogger.LogInformationMessage("Recalculated files from today");
+				dbLogger.LogInformationMessage("Recalculated files from today");
 			}
 			catch (Exception ex)
 			{
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.LogErrorMessage(ex);
 			}
 		}
 
 		public static void RecalcFile(long? fileID)
 		{
-			DBLogger dBLogger = new DBLogger();
-			dBLogger.FileID = fileID;
+			DBLogger dbLogger = new DBLogger();
+			dbLogger.FileID = fileID;
 			try
 			{
 				DbItemSummary.ReCalcFile(fileID);
-				dBLogger.LogInformationMessage("Recalculated file");
+				dbLogger.LogInformationMessage("Recalculated file");
 			}
 			catch (Exception ex)
 			{
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.LogErrorMessage(ex);
 			}
 		}
 
 		public static int RecalcItemSummary(string _DBConnection, EGroupBy eGroupBy, bool inBackground, bool fullCalc, long? fileId = null)
 		{
-			DBLogger dBLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
+			DBLogger dbLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
 			Benchmark benchmark = new Benchmark();
 			int rowCount = 0;
 			// Batch size passed to the calculation: 2 interactive, 3 in background, 5 for a full
@@ -113,7 +113,7 @@ namespace MelsaRia.X9SQL.Maintain
 					return 0;
 				}
 				SqlOptions sqlOptions = new SqlOptions(_DBConnection);
-				sqlOptions.Log = dBLogger;
+				sqlOptions.Log = dbLogger;
 				sqlOptions.CommandTimeout = 90;
 				sqlOptions.NumberOfTries = 2;
 				sqlOptions.WaitBetweenRetriesMs = 1000;
@@ -147,8 +147,8 @@ namespace MelsaRia.X9SQL.Maintain
 			}
 			catch (Exception ex)
 			{
-				dBLogger.Benchmark = benchmark.Duration;
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.Benchmark = benchmark.Duration;
+				dbLogger.LogErrorMessage(ex);
 			}
 			return rowCount;
 		}
