@@ -24,15 +24,15 @@ namespace MelsaRia.X9SQL.Maintain
 
 		public static void DeleteFile(ConnectionInfo conn, long _FileID, bool force)
 		{
-			DBLogger dBLogger = new DBLogger("Delete File");
-			dBLogger.AuditType = EAuditType.Purge;
+			DBLogger dbLogger = new DBLogger("Delete File");
+			dbLogger.AuditType = EAuditType.Purge;
 			try
 			{
 				// Sets up the log before the lookup so that any lookup error is still recorded
 				// against the file.
-				SetupLog(ref dBLogger, _FileID, null);
-				FileHelper.GetFileInfo(_FileID, conn, ref dBLogger, out var fileName, out var _);
-				SetupLog(ref dBLogger, _FileID, fileName);
+				SetupLog(ref dbLogger, _FileID, null);
+				FileHelper.GetFileInfo(_FileID, conn, ref dbLogger, out var fileName, out var _);
+				SetupLog(ref dbLogger, _FileID, fileName);
 				Benchmark benchmark = new Benchmark();
 				SqlOptions sqlOptions = new SqlOptions(conn);
 				sqlOptions.CommandTimeout = 5000;
@@ -43,20 +43,20 @@ namespace MelsaRia.X9SQL.Maintain
 				if (X9Settings.BackgroundDelete && !force)
 				{
 					DbFile.FlagForDeletion(sqlOptions, _FileID);
-					dBLogger.Benchmark = benchmark.Duration;
-					dBLogger.LogInformationMessage("Starting to delete file.");
+					dbLogger.Benchmark = benchmark.Duration;
+					dbLogger.LogInformationMessage("Starting to delete file.");
 				}
 				else
 				{
 					DbFile.DeleteFile(sqlOptions, _FileID);
-					dBLogger.Benchmark = benchmark.Duration;
+					dbLogger.Benchmark = benchmark.Duration;
 					if (X9Settings.BackgroundDelete)
 					{
-						dBLogger.LogInformationMessage("Completed deleting file.");
+						dbLogger.LogInformationMessage("Completed deleting file.");
 					}
 					else
 					{
-						dBLogger.LogInformationMessage("Successfully deleted file.");
+						dbLogger.LogInformationMessage("Successfully deleted file.");
 					}
 				}
 			}
@@ -66,11 +66,11 @@ namespace MelsaRia.X9SQL.Maintain
 				// readable message, keeping the raw text in TechyInfo.
 				if (ex.Message.Contains("DELETE statement conflicted"))
 				{
-					dBLogger.TechyInfo = ex.Message;
-					dBLogger.LogErrorMessage("File cannot be deleted because it is linked to another file.");
-					throw new Exception(dBLogger.LastMessage);
+					dbLogger.TechyInfo = ex.Message;
+					dbLogger.LogErrorMessage("File cannot be deleted because it is linked to another file.");
+					throw new Exception(dbLogger.LastMessage);
 				}
-				dBLogger.LogErrorMessage(ex.Message);
+				dbLogger.LogErrorMessage(ex.Message);
 				throw;
 			}
 		}
@@ -82,7 +82,7 @@ namespace MelsaRia.X9SQL.Maintain
 		public static int MoveItemsInFile(long? fileID, int fromCategoryID, int toCategoryID, EItemStatus fromStatus, EItemStatus toStatus, ERoutingRule routingRule)
 		{
 			int? num = 0;
-			DBLogger dBLogger = new DBLogger();
+			DBLogger dbLogger = new DBLogger();
 			try
 			{
 				if (!fileID.HasValue)
@@ -91,11 +91,11 @@ namespace MelsaRia.X9SQL.Maintain
 				}
 				SqlOptions options = DbCommon.GetOptions();
 				num = DbItem.MoveItemsInFile(options, fileID.Value, fromCategoryID, toCategoryID, fromStatus, toStatus, routingRule);
-				dBLogger.LogInformationMessage($"Moved {num} items from {fromStatus} to {toStatus}.");
+				dbLogger.LogInformationMessage($"Moved {num} items from {fromStatus} to {toStatus}.");
 			}
 			catch (Exception ex)
 			{
-				dBLogger.LogErrorMessage(ex, "Unable to move items to the exception subqueue.");
+				dbLogger.LogErrorMessage(ex, "Unable to move items to the exception subqueue.");
 			}
 			return num.GetValueOrDefault();
 		}
