@@ -382,11 +382,11 @@ namespace MelsaRia.X9SQL.Query
 				}
 				catch (Exception ex)
 				{
-					DBLogger dBLogger = new DBLogger
+					DBLogger dbLogger = new DBLogger
 					{
 						FileID = FileID
 					};
-					dBLogger.LogErrorMessage(ex, "Unable to determine average item routing seconds");
+					dbLogger.LogErrorMessage(ex, "Unable to determine average item routing seconds");
 					return default(double?);
 				}
 			}
@@ -413,11 +413,11 @@ namespace MelsaRia.X9SQL.Query
 				}
 				catch (Exception ex)
 				{
-					DBLogger dBLogger = new DBLogger
+					DBLogger dbLogger = new DBLogger
 					{
 						FileID = FileID
 					};
-					dBLogger.LogErrorMessage(ex, "Unable to determine average item database load seconds");
+					dbLogger.LogErrorMessage(ex, "Unable to determine average item database load seconds");
 					return default(double?);
 				}
 			}
