@@ -46,7 +46,7 @@ namespace MelsaRia.X9SQL.Maintain
 			{
 				return false;
 			}
-			DBLogger dBLogger = new DBLogger("Recalc Item Summary");
+			DBLogger dbLogger = new DBLogger("Recalc Item Summary");
 			Benchmark benchmark = new Benchmark();
 			// Cash letters are calculated before files and bundles. Each call catches and logs its
 			// own errors and returns 0 on failure, so a failure here does not stop the later
@@ -55,15 +55,15 @@ namespace MelsaRia.X9SQL.Maintain
 			int fileCount = RecalcItemSummary(_DBConnection, EGroupBy.ByFile, inBackground, fullCalc, fileId);
 			int bundleCount = RecalcItemSummary(_DBConnection, EGroupBy.ByBundle, inBackground, fullCalc, fileId);
 			result = fileCount > 0 && cashLetterCount > 0 && bundleCount > 0;
-			int num2 = 0;
+			int vendorCount = 0;
 			if (X9Settings.VendorMode)
 			{
 				// The vendor pass gets no fileId, so it always covers everything.
-				num2 = RecalcItemSummary(_DBConnection, EGroupBy.ByVendor, inBackground, fullCalc);
+				vendorCount = RecalcItemSummary(_DBConnection, EGroupBy.ByVendor, inBackground, fullCalc);
 			}
-			if (fileCount + cashLetterCount + bundleCount + num2 > 0)
+			if (fileCount + cashLetterCount + bundleCount + vendorCount > 0)
 			{
-				dBLogger.Benchmark = benchmark.Duration;
+				dbLogger.Benchmark = benchmark.Duration;
 				bool traceSQL = X9Settings.TraceSQL;
 			}
 			return result;
@@ -71,41 +71,41 @@ namespace MelsaRia.X9SQL.Maintain
 
 		public static void RecalcToday()
 		{
-			DBLogger dBLogger = new DBLogger();
+			DBLogger dbLogger = new DBLogger();
 			try
 			{
 				DbItemSummary.ReCalcToday();
-				dBLogger.LogInformationMessage("Recalculated files from today");
+				dbLogger.LogInformationMessage("Recalculated files from today");
 			}
 			catch (Exception ex)
 			{
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.LogErrorMessage(ex);
 			}
 		}
 
 		public static void RecalcFile(long? fileID)
 		{
-			DBLogger dBLogger = new DBLogger();
-			dBLogger.FileID = fileID;
+			DBLogger dbLogger = new DBLogger();
+			dbLogger.FileID = fileID;
 			try
 			{
 				DbItemSummary.ReCalcFile(fileID);
-				dBLogger.LogInformationMessage("Recalculated file");
+				dbLogger.LogInformationMessage("Recalculated file");
 			}
 			catch (Exception ex)
 			{
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.LogErrorMessage(ex);
 			}
 		}
 
 		public static int RecalcItemSummary(string _DBConnection, EGroupBy eGroupBy, bool inBackground, bool fullCalc, long? fileId = null)
 		{
-			DBLogger dBLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
+			DBLogger dbLogger = new DBLogger($"Recalc Item Summary {eGroupBy}");
 			Benchmark benchmark = new Benchmark();
-			int num = 0;
+			int rowCount = 0;
 			// Batch size passed to the calculation: 2 interactive, 3 in background, 5 for a full
 			// calculation. The fullCalc settings override the background ones.
-			int num2 = 2;
+			int maxPreCalcCount = 2;
 			try
 			{
 				if (IsDoingMaintenance() & inBackground)
@@ -113,44 +113,44 @@ namespace MelsaRia.X9SQL.Maintain
 					return 0;
 				}
 				SqlOptions sqlOptions = new SqlOptions(_DBConnection);
-				sqlOptions.Log = dBLogger;
+				sqlOptions.Log = dbLogger;
 				sqlOptions.CommandTimeout = 90;
 				sqlOptions.NumberOfTries = 2;
 				sqlOptions.WaitBetweenRetriesMs = 1000;
 				if (inBackground)
 				{
-					num2 = 3;
+					maxPreCalcCount = 3;
 					sqlOptions.NumberOfTries = 1;
 					sqlOptions.WaitBetweenRetriesMs = 3000;
 				}
 				if (fullCalc)
 				{
-					num2 = 5;
+					maxPreCalcCount = 5;
 					sqlOptions.NumberOfTries = 10;
 					sqlOptions.WaitBetweenRetriesMs = 1000;
 				}
 				int remainingColl = 0;
-				num = DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+				rowCount = DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, maxPreCalcCount, fileId, out remainingColl);
 				if (fullCalc)
 				{
-					int num3 = 0;
+					int extraPasses = 0;
 					// Integer division happens before the decimal cast, so with a batch size of 5
 					// and 9 remaining, 9/5 = 1 and the loop stops. It runs at most 20 extra
 					// passes.
-					while ((decimal)(remainingColl / num2) > 1m && num3 < 20)
+					while ((decimal)(remainingColl / maxPreCalcCount) > 1m && extraPasses < 20)
 					{
-						num3++;
+						extraPasses++;
 						Thread.Sleep(sqlOptions.WaitBetweenRetriesMs);
-						num += DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, num2, fileId, out remainingColl);
+						rowCount += DbItemSummary.ItemSummaryCalc(sqlOptions, eGroupBy, maxPreCalcCount, fileId, out remainingColl);
 					}
 				}
 			}
 			catch (Exception ex)
 			{
-				dBLogger.Benchmark = benchmark.Duration;
-				dBLogger.LogErrorMessage(ex);
+				dbLogger.Benchmark = benchmark.Duration;
+				dbLogger.LogErrorMessage(ex);
 			}
-			return num;
+			return rowCount;
 		}
 	}
 }

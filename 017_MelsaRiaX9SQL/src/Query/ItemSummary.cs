@@ -199,16 +199,16 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				decimal num = default(decimal);
+				decimal total = default(decimal);
 				if (TotalReturnedItemAmount.HasValue)
 				{
-					num += TotalReturnedItemAmount.Value;
+					total += TotalReturnedItemAmount.Value;
 				}
 				if (TotalMarkedForReturnItemAmount.HasValue)
 				{
-					num += TotalMarkedForReturnItemAmount.Value;
+					total += TotalMarkedForReturnItemAmount.Value;
 				}
-				return num;
+				return total;
 			}
 			set { }
 		}
@@ -221,16 +221,16 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				decimal num = default(decimal);
+				decimal total = default(decimal);
 				if (TotalDepositedItemAmount.HasValue)
 				{
-					num += TotalDepositedItemAmount.Value;
+					total += TotalDepositedItemAmount.Value;
 				}
 				if (TotalMarkedForDepositItemAmount.HasValue)
 				{
-					num += TotalMarkedForDepositItemAmount.Value;
+					total += TotalMarkedForDepositItemAmount.Value;
 				}
-				return num;
+				return total;
 			}
 			set { }
 		}
@@ -324,8 +324,7 @@ namespace MelsaRia.X9SQL.Query
 			{
 				try
 				{
-					TimeSpan? result = RecordedLongDateTime.HasValue ? DatebaseLoadDateTime.HasValue ? new TimeSpan?(DatebaseLoadDateTime.Value - RecordedLongDateTime.Value) : default(TimeSpan?) : default(TimeSpan?);
-					return result;
+					return RecordedLongDateTime.HasValue ? DatebaseLoadDateTime.HasValue ? new TimeSpan?(DatebaseLoadDateTime.Value - RecordedLongDateTime.Value) : default(TimeSpan?) : default(TimeSpan?);
 				}
 				catch (Exception ex)
 				{
@@ -349,8 +348,7 @@ namespace MelsaRia.X9SQL.Query
 			{
 				try
 				{
-					TimeSpan? result = RoutingDateTime.HasValue && DatebaseLoadDateTime.HasValue && RoutingPass == ECheckListStatus.Success ? new TimeSpan?(RoutingDateTime.Value - DatebaseLoadDateTime.Value) : default(TimeSpan?);
-					return result;
+					return RoutingDateTime.HasValue && DatebaseLoadDateTime.HasValue && RoutingPass == ECheckListStatus.Success ? new TimeSpan?(RoutingDateTime.Value - DatebaseLoadDateTime.Value) : default(TimeSpan?);
 				}
 				catch (Exception ex)
 				{
@@ -384,11 +382,11 @@ namespace MelsaRia.X9SQL.Query
 				}
 				catch (Exception ex)
 				{
-					DBLogger dBLogger = new DBLogger
+					DBLogger dbLogger = new DBLogger
 					{
 						FileID = FileID
 					};
-					dBLogger.LogErrorMessage(ex, "Unable to determine average item routing seconds");
+					dbLogger.LogErrorMessage(ex, "Unable to determine average item routing seconds");
 					return default(double?);
 				}
 			}
@@ -415,11 +413,11 @@ namespace MelsaRia.X9SQL.Query
 				}
 				catch (Exception ex)
 				{
-					DBLogger dBLogger = new DBLogger
+					DBLogger dbLogger = new DBLogger
 					{
 						FileID = FileID
 					};
-					dBLogger.LogErrorMessage(ex, "Unable to determine average item database load seconds");
+					dbLogger.LogErrorMessage(ex, "Unable to determine average item database load seconds");
 					return default(double?);
 				}
 			}
@@ -434,12 +432,12 @@ namespace MelsaRia.X9SQL.Query
 		{
 			get
 			{
-				string text = string.Empty;
+				string messages = string.Empty;
 				int? numItems = NumItems;
 				int? controlItems = ControlItems;
 				if (!(numItems.GetValueOrDefault() == controlItems.GetValueOrDefault() && numItems.HasValue == controlItems.HasValue))
 				{
-					text = string.Format(Strings.ItemCountsMismatch, NumItems, ControlItems);
+					messages = string.Format(Strings.ItemCountsMismatch, NumItems, ControlItems);
 				}
 				decimal? totalItemAmount = TotalItemAmount;
 				decimal? controlAmount = ControlAmount;
@@ -447,13 +445,13 @@ namespace MelsaRia.X9SQL.Query
 				{
 					// Puts a blank line between the count message and the amount message only when
 					// both appear.
-					if (!string.IsNullOrWhiteSpace(text))
+					if (!string.IsNullOrWhiteSpace(messages))
 					{
-						text += "\n\n";
+						messages += "\n\n";
 					}
-					text += string.Format(Strings.ItemsAmountMismatch, TotalItemAmount, ControlAmount);
+					messages += string.Format(Strings.ItemsAmountMismatch, TotalItemAmount, ControlAmount);
 				}
-				return text;
+				return messages;
 			}
 			set { }
 		}
