@@ -216,13 +216,13 @@ Partial Public Class MainForm
         ' The values 256, 512 and 1024 are separate bits, so adding them builds a mask. Selecting
         ' all three gives 1792.
         If B_OpSpotNoise.Checked = True Then
-            ac_test += 512
+            ac_test += TTP_IQASPOTNOISE
         End If
         If B_OpImageSkew.Checked = True Then
-            ac_test += 256
+            ac_test += TTP_IQAIMAGESKEW
         End If
         If B_OpCorners.Checked = True Then
-            ac_test += 1024
+            ac_test += TTP_IQATURNEDCORNERS
         End If
 
         If B_OpIRDMicrMismatch.Checked = True Then
