@@ -976,9 +976,8 @@ Class CommandLineMode
                 IQAoptions = IQAoptions + TTP_IQAIMAGESKEW
             End If
 
-            ' 1024 is the value of TTP_IQATURNEDCORNERS.
             If cl_B_OpCorners = True Then
-                IQAoptions = IQAoptions + 1024
+                IQAoptions = IQAoptions + TTP_IQATURNEDCORNERS
             End If
 
             x9qobj.ConvertOptions = testoptions
