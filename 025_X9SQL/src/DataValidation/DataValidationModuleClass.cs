@@ -983,17 +983,17 @@ namespace DataValidation
             if (ini.T_OpSpotNoise == "Yes")
             {
                 // Adds TTP_IQASPOTNOISE (512), TTP_IQAIMAGESKEW (256) and TTP_IQATURNEDCORNERS
-                // (1024) by literal value. With all three enabled the manual mask is 1792.
-                intManualTestMask = intManualTestMask + 512;
+                // (1024). With all three enabled the manual mask is 1792.
+                intManualTestMask = intManualTestMask + TTP_IQASPOTNOISE;
             }
             if (ini.T_OpImageSkew == "Yes")
             {
-                intManualTestMask = intManualTestMask + 256;
+                intManualTestMask = intManualTestMask + TTP_IQAIMAGESKEW;
             }
 
             if (ini.T_OpCorners == "Yes")
             {
-                intManualTestMask = intManualTestMask + 1024;
+                intManualTestMask = intManualTestMask + TTP_IQATURNEDCORNERS;
             }
             if (ini.T_OpIRDMicrMismatch == "Yes")
             {
