@@ -916,7 +916,7 @@ namespace DataValidation
         {
             int intTestMask;
             int intManualTestMask = 0;
-            int intCrorrectMask = 0;
+            int intCorrectMask = 0;
             int intSuspectCount = 0;
             int intMicrPresent;
             int iRetValue;
@@ -1167,7 +1167,7 @@ namespace DataValidation
 
             // Do the TestExchangeReady
             iRetValue = (int)x9qobj.TestExchangeReadyEx(strWorkingICLFile,
-                                        intCrorrectMask,
+                                        intCorrectMask,
                                         intTestMask,
                                         intManualTestMask,
                                         out intSuspectCount,
