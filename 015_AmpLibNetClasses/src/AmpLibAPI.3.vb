@@ -1605,7 +1605,7 @@ Partial Public Class AmpLibAPI
     ' Each output field gets its own 304-byte block. A field the native code writes must fit in
     ' 303 characters plus the zero terminator.
     Dim outputAddr As IntPtr = Marshal.AllocHGlobal(304)
-    Dim auxoOnUsAddr As IntPtr = Marshal.AllocHGlobal(304)
+    Dim auxOnUsAddr As IntPtr = Marshal.AllocHGlobal(304)
     Dim epcAddr As IntPtr = Marshal.AllocHGlobal(304)
     Dim routeAddr As IntPtr = Marshal.AllocHGlobal(304)
     Dim OnUsAddr As IntPtr = Marshal.AllocHGlobal(304)
@@ -1622,7 +1622,7 @@ Partial Public Class AmpLibAPI
                                               nFilter,
                                               pTranslateAddr,
                                               outputAddr,
-                                              auxoOnUsAddr,
+                                              auxOnUsAddr,
                                               epcAddr,
                                               routeAddr,
                                               OnUsAddr,
@@ -1632,7 +1632,7 @@ Partial Public Class AmpLibAPI
                                               nFilter,
                                               pTranslateAddr,
                                               outputAddr,
-                                              auxoOnUsAddr,
+                                              auxOnUsAddr,
                                               epcAddr,
                                               routeAddr,
                                               OnUsAddr,
@@ -1644,7 +1644,7 @@ Partial Public Class AmpLibAPI
                                            nFilter,
                                            szTranslate,
                                            outputAddr,
-                                           auxoOnUsAddr,
+                                           auxOnUsAddr,
                                            epcAddr,
                                            routeAddr,
                                            OnUsAddr,
@@ -1654,7 +1654,7 @@ Partial Public Class AmpLibAPI
                                            nFilter,
                                            szTranslate,
                                            outputAddr,
-                                           auxoOnUsAddr,
+                                           auxOnUsAddr,
                                            epcAddr,
                                            routeAddr,
                                            OnUsAddr,
@@ -1665,7 +1665,7 @@ Partial Public Class AmpLibAPI
     ' All six strings are copied out before any block is freed. Each string stops at its first
     ' zero byte.
     szOutput = Marshal.PtrToStringAnsi(outputAddr)
-    szAuxOnUs = Marshal.PtrToStringAnsi(auxoOnUsAddr)
+    szAuxOnUs = Marshal.PtrToStringAnsi(auxOnUsAddr)
     szEPC = Marshal.PtrToStringAnsi(epcAddr)
     szRoute = Marshal.PtrToStringAnsi(routeAddr)
     szOnUs = Marshal.PtrToStringAnsi(OnUsAddr)
@@ -1673,7 +1673,7 @@ Partial Public Class AmpLibAPI
     ' The six blocks are freed only here, after the copies above, whatever result the native call
     ' returned.
     Marshal.FreeHGlobal(outputAddr)
-    Marshal.FreeHGlobal(auxoOnUsAddr)
+    Marshal.FreeHGlobal(auxOnUsAddr)
     Marshal.FreeHGlobal(epcAddr)
     Marshal.FreeHGlobal(routeAddr)
     Marshal.FreeHGlobal(OnUsAddr)
