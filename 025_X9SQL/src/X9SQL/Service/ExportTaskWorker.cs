@@ -51,7 +51,7 @@ namespace X9SQL.Service
         /// </summary>
         protected override bool DoWork()
         {
-            bool returninValue = false;
+            bool returnValue = false;
 
             try
             {
@@ -205,7 +205,7 @@ namespace X9SQL.Service
                 // run out, so the worker keeps running for the next cycle.
                 m_Log.LogErrorMessage(ex);
             }
-            return returninValue;
+            return returnValue;
         }
     }
 }
