@@ -382,15 +382,15 @@ namespace X9SQL.Service
                 File.Copy(Path.Combine(baseDir, "X9SQL Service.exe.config"), Path.Combine(X9Settings.ConfigDir, "X9SQL Service.exe.config.bak"), true);
 
                 var oSvcInfo = FileVersionInfo.GetVersionInfo(Path.Combine(baseDir, "X9SQL Service.exe"));
-                var oAssInfo = FileVersionInfo.GetVersionInfo(Path.Combine(baseDir, "X9SQL.dll"));
-                var oAllMyInfo = FileVersionInfo.GetVersionInfo(Path.Combine(baseDir, "Ax9LibNet.dll"));
+                var oX9SqlInfo = FileVersionInfo.GetVersionInfo(Path.Combine(baseDir, "X9SQL.dll"));
+                var oX9LibInfo = FileVersionInfo.GetVersionInfo(Path.Combine(baseDir, "Ax9LibNet.dll"));
 
                 var oQ = new X9Query(ServiceSettings.m_strDBConnection);
-                var something = oQ.GetDBVersion();
+                var dbVersion = oQ.GetDBVersion();
 
-                oLogger.TechyInfo = $"Service:{oSvcInfo.FileVersion} X9SQL:{oAssInfo.FileVersion} X9LIB:{oAllMyInfo.FileVersion}";
+                oLogger.TechyInfo = $"Service:{oSvcInfo.FileVersion} X9SQL:{oX9SqlInfo.FileVersion} X9LIB:{oX9LibInfo.FileVersion}";
                 oLogger.ForceTechyInfo = true;
-                oLogger.LogInformationMessage($"Successfully started v{oAssInfo.FileVersion}.  The system currently has {X9Maintain.ForwardItemCount()} forward items and {X9Maintain.ReturnItemCount()} return items.");
+                oLogger.LogInformationMessage($"Successfully started v{oX9SqlInfo.FileVersion}.  The system currently has {X9Maintain.ForwardItemCount()} forward items and {X9Maintain.ReturnItemCount()} return items.");
 
                 //purge files
                 PurgeFilesOnDisk();
