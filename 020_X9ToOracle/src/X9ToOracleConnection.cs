@@ -58,7 +58,7 @@ namespace X9ToOracle
                 paramFileIDList.Value = oracleArchiveInfo.FileIDList;
                 exportCmd.Parameters.Add(paramFileIDList);
 
-                TimeSpan finish;
+                TimeSpan elapsed;
 
                 try
                 {
@@ -75,8 +75,8 @@ namespace X9ToOracle
                 }
 
                 // Wall-clock time from the first log line, including opening the connection.
-                finish = DateTime.Now - start;
-                dbLogger.LogInformationMessage(String.Format("Oracle archive complete; elapsed time = {0} seconds.", finish.TotalSeconds));
+                elapsed = DateTime.Now - start;
+                dbLogger.LogInformationMessage(String.Format("Oracle archive complete; elapsed time = {0} seconds.", elapsed.TotalSeconds));
             }
         }
 
