@@ -47,7 +47,7 @@ namespace X9SQL.Service
             var criteria = new List<LogEntryCriteria>
             {
                 new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), DateTime.Now.ToString(), EFieldOrder.NoOrder),
-                new LogEntryCriteria(ELogEntryField.LogType, 2.ToString(), EFieldOrder.NoOrder)
+                new LogEntryCriteria(ELogEntryField.LogType, ((int)ELogType.Error).ToString(), EFieldOrder.NoOrder)
             };
 
             var errorEntries = new X9Query(X9Settings.ConnectionString).GetLogEntries(queryOptions, criteria);
@@ -66,8 +66,8 @@ namespace X9SQL.Service
 
             criteria.Add(new LogEntryCriteria(ELogEntryField.LogDateTime, startDateTime.ToString(), endDateTime.ToString(), EFieldOrder.NoOrder));
             var log = new List<string>();
-            log.Add(0.ToString());
-            log.Add(4.ToString());
+            log.Add(((int)ELogType.Information).ToString());
+            log.Add(((int)ELogType.ItemInformation).ToString());
             criteria.Add(new LogEntryCriteria(ELogEntryField.LogType, log, EFieldOrder.NoOrder));
             criteria.Add(new LogEntryCriteria(ELogEntryField.Message, msgPiece, EFieldCompareMethod.Like, EFieldOrder.NoOrder));
 
