@@ -41,17 +41,17 @@ namespace MelsaRia.X9SQL
             switch (mode)
             {
                 case EValidationMode.ConvertTo187:
-                    fcl.ConvertTo187 = (ECheckListStatus?)status;
+                    fcl.ConvertTo187 = status;
                     break;
                 case EValidationMode.Endorse:
-                    fcl.EndorsePass = (ECheckListStatus?)status;
+                    fcl.EndorsePass = status;
                     break;
                 case EValidationMode.MicrAndIqa:
-                    fcl.MicrIqaPass = (ECheckListStatus?)status;
+                    fcl.MicrIqaPass = status;
                     break;
                 case EValidationMode.Tiff:
                 default:
-                    fcl.TiffPass = (ECheckListStatus?)status;
+                    fcl.TiffPass = status;
                     break;
             }
         }
