@@ -371,13 +371,13 @@ namespace MelsaRia.X9SQL
                 // wins over a direct database load.
                 if (channel.ConvertTo187)
 				{
-					ValidationTaskWorker task1 = new ValidationTaskWorker();
+					ValidationTaskWorker validationWorker = new ValidationTaskWorker();
 					ValidationTask vtask = new ValidationTask();
 					vtask.FileRef = fileRef;
 					vtask.FileName = outboundFilename;
 					vtask.Mode = EValidationMode.ConvertTo187;
 
-					if (!task1.TaskSend(vtask))
+					if (!validationWorker.TaskSend(vtask))
 					{
 						auditInfo.LogInformationMessage("Cannot queue file for 187 conversion.");
 						return false;
@@ -385,13 +385,13 @@ namespace MelsaRia.X9SQL
 				}
 				else if (X9Settings.CleanupIncomingFiles)
 				{
-					ValidationTaskWorker task1 = new ValidationTaskWorker();
+					ValidationTaskWorker validationWorker = new ValidationTaskWorker();
 					ValidationTask vtask = new ValidationTask();
 					vtask.FileRef = fileRef;
 					vtask.FileName = outboundFilename;
 					vtask.Mode = EValidationMode.CleanUp;
 
-					if (!task1.TaskSend(vtask))
+					if (!validationWorker.TaskSend(vtask))
 					{
 						auditInfo.LogInformationMessage("Cannot queue file for cleanup");
 						return false;
@@ -399,14 +399,14 @@ namespace MelsaRia.X9SQL
 				}
                 else
 				{
-					FileLoadTaskWorker task2 = new FileLoadTaskWorker();
+					FileLoadTaskWorker fileLoadWorker = new FileLoadTaskWorker();
 					FileLoadTask ftask = new FileLoadTask();
 					ftask.FileName = outboundFilename;
 					ftask.PickList = "";
 					ftask.ChannelID = channel.ChannelID;
 					ftask.FileRef = fileRef;
 
-					if (!task2.TaskSend(ftask))
+					if (!fileLoadWorker.TaskSend(ftask))
 					{
 						auditInfo.LogInformationMessage("Cannot queue file for loading into the database.");
 						return false;
