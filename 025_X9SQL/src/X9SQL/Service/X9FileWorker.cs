@@ -367,14 +367,14 @@ namespace X9SQL.Service
                     // Two passes over the same list: the first queues files starting with
                     // "RDTBOFD" and the second queues the rest, so those files are queued first.
                     // The check is made on the full path as returned by GetFiles.
-                    for (int w = 1; w <= 2; w++)
+                    for (int pass = 1; pass <= 2; pass++)
                     {
                         foreach (string sFile in sFiles)
                         {
                             try
                             {
                                 bool bIsRedepositBOFD = sFile.StartsWith("RDTBOFD");
-                                if (((w == 1) && !bIsRedepositBOFD) || ((w == 2) && bIsRedepositBOFD))
+                                if (((pass == 1) && !bIsRedepositBOFD) || ((pass == 2) && bIsRedepositBOFD))
                                 {
                                     continue;
                                 }
