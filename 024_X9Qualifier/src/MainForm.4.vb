@@ -105,7 +105,7 @@ Partial Public Class MainForm
         '
         ' if we are in the middle of a qualifier don't let them close the app
         '
-        If g_nActiveOperation = 0 Then
+        If g_nActiveOperation = ACT_NONE Then
             If VBG.g_GUIMode > 0 Then
                 ' The flag is cleared after saving, so a second Dispose call does not write the
                 ' settings again.
@@ -123,13 +123,13 @@ Partial Public Class MainForm
                 End If
             End If
             MyBase.Dispose(disposing)
-        ElseIf g_nActiveOperation = 1 Then
+        ElseIf g_nActiveOperation = ACT_QUALIFY Then
             MessageBox.Show("There is a qualify operation in progress. Use Cancel Current Operation under the File menu and then try again.", "X9 Qualifer Exit", MessageBoxButtons.OK, MessageBoxIcon.Question)
-        ElseIf g_nActiveOperation = 2 Then
+        ElseIf g_nActiveOperation = ACT_CORRECT Then
             MessageBox.Show("There is a correction operation in progress. Use Cancel Current Operation under the File menu and then try again.", "X9 Qualifer Exit", MessageBoxButtons.OK, MessageBoxIcon.Question)
-        ElseIf g_nActiveOperation = 3 Then
+        ElseIf g_nActiveOperation = ACT_CONVERT Then
             MessageBox.Show("There is a conversion operation in progress. Use Cancel Current Operation under the File menu and then try again.", "X9 Qualifer Exit", MessageBoxButtons.OK, MessageBoxIcon.Question)
-        ElseIf g_nActiveOperation = 4 Then
+        ElseIf g_nActiveOperation = ACT_ANALYSIS Then
             MessageBox.Show("There is an analysis operation in progress. Use Cancel Current Operation under the File menu and then try again.", "X9 Qualifer Exit", MessageBoxButtons.OK, MessageBoxIcon.Question)
         End If
     End Sub
