@@ -83,7 +83,7 @@ Partial Public Class MainForm
             T_QualifierStatus.Text = ""
             T_QualifierStatus.BackColor = System.Drawing.Color.White
             T_QualifierStatus.ForeColor = System.Drawing.Color.Black
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             Return
         End If
         ' This check comes before the input is added to the recent file list. A positive result
@@ -93,7 +93,7 @@ Partial Public Class MainForm
             Return
         End If
         addToRecentFileList(T_Filename.Text)
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
         x9qobj.ProgressStatus = 0
         ' The license flag is treated as a level, not a bit mask: each feature needs the flag at
         ' or above its own value. A flag of 4 passes the decompression and image QA checks but not
@@ -435,7 +435,7 @@ Partial Public Class MainForm
         CorrectorGoAll.Enabled = False
         CorrectorGoBadChar.Enabled = False
         ' This is 1 only from here to the end of the method; it is set back to 0 on the last line.
-        g_nActiveOperation = 1
+        g_nActiveOperation = ACT_QUALIFY
 
         Marshal.GetHINSTANCE(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0))
         Me.Cursor = Cursors.WaitCursor
@@ -666,7 +666,7 @@ Partial Public Class MainForm
         End If
         ' Every path that reaches this line clears the flag, including the failures reported
         ' above.
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
     End Sub
 
 
