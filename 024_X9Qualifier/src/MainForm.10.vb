@@ -42,7 +42,7 @@ Partial Public Class MainForm
         End If
 
         ' Zero while checking input; it becomes 3 only once every check below has passed.
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
         x9qobj.ProgressStatus = X9ProgressStatus.Unknown
 
         ' Zero selects TIFFCorrect, any other value selects TIFFImageCorrect; only the label and
@@ -67,7 +67,7 @@ Partial Public Class MainForm
             T_QualifierStatus.ForeColor = Color.Black
             g_nActiveCorrectorResult = 0
             g_nActiveQualifierResult = 0
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             TIFFCorrectFiles.Enabled = True
 
             Return
@@ -176,7 +176,7 @@ Partial Public Class MainForm
             Return
         End If
 
-        g_nActiveOperation = 3
+        g_nActiveOperation = ACT_CONVERT
 
         ' The button stays disabled during the run, so DoEvents in the loop cannot start a second
         ' run from it.
@@ -345,7 +345,7 @@ Partial Public Class MainForm
         g_nActiveCorrectTIFFResult = 1
         g_nActiveCorrectorResult = 0
         g_nActiveQualifierResult = 0
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
 
         TIFFCorrectFiles.Enabled = True
 
