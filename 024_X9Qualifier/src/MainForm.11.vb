@@ -69,7 +69,7 @@ Partial Public Class MainForm
 
             ' All result flags are cleared so that no earlier operation's result is taken as
             ' belonging to this conversion.
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             x9qobj.ProgressStatus = X9ProgressStatus.X9_STATUS_UNKNOWN
             g_nActiveCorrectorResult = 0
             g_nActiveQualifierResult = 0
@@ -165,7 +165,7 @@ Partial Public Class MainForm
             CorrectorGoBadChar.Enabled = False
 
             ' Set to 3 while the conversion runs and back to 0 at the end.
-            g_nActiveOperation = 3
+            g_nActiveOperation = ACT_CONVERT
 
             ' If the setter throws, the destination is left empty instead of stopping the
             ' operation.
@@ -277,7 +277,7 @@ Partial Public Class MainForm
                     MessageBox.Show("There was a problem creating the summary file.", "Convert To UCD")
                 End Try
             End If
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
         Catch ex As Exception
             MessageBox.Show("Error. " & ex.Message)
