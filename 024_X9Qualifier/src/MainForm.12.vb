@@ -69,7 +69,7 @@ Partial Public Class MainForm
 
         Try
             If CheckForActivity("Analyze Source") > 0 Then Exit Sub
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
             ' An empty path is reported separately so the user is not told that a blank file name
             ' does not exist.
@@ -195,7 +195,7 @@ Partial Public Class MainForm
 
             nAnalysisStatus = 0        'no action taken yet
             ' 4 marks an analysis in progress and is set back to 0 once the run ends.
-            g_nActiveOperation = 4
+            g_nActiveOperation = ACT_ANALYSIS
 
             ' With the flag at 0 the analyzer runs in-process first. The external x9Cmd.exe is
             ' started only if that did not leave the semaphore file behind.
@@ -281,7 +281,7 @@ Partial Public Class MainForm
                 progress_form.Dispose()
             End If
 
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
             If (nAnalysisStatus = 4) Then          'the analyzer could not be run
                 MessageBox.Show("The X9 Viewer/Format Analyzer application was not available.", "Analyze Source", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -322,7 +322,7 @@ Partial Public Class MainForm
                     End If
                 End If
             End If
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
         Catch ex As Exception
             MessageBox.Show("Error. " + ex.Message)
         End Try
@@ -358,7 +358,7 @@ Partial Public Class MainForm
 
         Try
             If CheckForActivity("Analyze Destination") > 0 Then Exit Sub
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
             If (T_DestinationConvertToUCD.Text.Length = 0) Then
                 MessageBox.Show("A destination file has not been selected.", "Analyze Destination")
@@ -459,7 +459,7 @@ Partial Public Class MainForm
             strViewerCommand = " -a " + Chr(34) + strAnalysisFile + Chr(34) + " -v " + Chr(34) + strICL + Chr(34) + " " + Chr(34) + T_DestinationConvertToUCD.Text + Chr(34)
 
             nAnalysisStatus = 0        'no action taken yet
-            g_nActiveOperation = 4
+            g_nActiveOperation = ACT_ANALYSIS
 
             If (g_nUCDAnalysis_UseCommandLine = 0) Then
                 strViewerGUI = "Accessing X9 Viewer Assembly directly using the following command string: "
@@ -529,7 +529,7 @@ Partial Public Class MainForm
                 progress_form.Dispose()
             End If
 
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
             If (nAnalysisStatus = 4) Then          'the analyzer could not be run
                 MessageBox.Show("The X9 Viewer/Format Analyzer application was not available.", "Analyze Destination", MessageBoxButtons.OK, MessageBoxIcon.Error)
@@ -570,7 +570,7 @@ Partial Public Class MainForm
                 MessageBox.Show("There was a problem generating the analysis file. No error count is available.", "Analyze Destination", MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 Exit Sub
             End If
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
         Catch ex As Exception
             MessageBox.Show("Error. " + ex.Message)
         End Try
