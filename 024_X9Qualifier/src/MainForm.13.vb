@@ -66,16 +66,16 @@ Partial Public Class MainForm
     Private Function CheckForActivity(ByVal strTitle As String) As Integer
         Dim msg As String = ""
 
-        If g_nActiveOperation <> 0 Then
-            If g_nActiveOperation = 1 Then
+        If g_nActiveOperation <> ACT_NONE Then
+            If g_nActiveOperation = ACT_QUALIFY Then
                 msg = "There is already a qualify operation in progress. " + "Please cancel or wait for the operation to complete."
-            ElseIf g_nActiveOperation = 2 Then
+            ElseIf g_nActiveOperation = ACT_CORRECT Then
                 msg = "There is already a correction operation in progress. " + "Please cancel or wait for the operation to complete."
-            ElseIf g_nActiveOperation = 5 Then
+            ElseIf g_nActiveOperation = ACT_CORRECTMICR Then
                 msg = "There is already a MICR correction operation in progress. " + "Please cancel or wait for the operation to complete."
-            ElseIf g_nActiveOperation = 3 Then
+            ElseIf g_nActiveOperation = ACT_CONVERT Then
                 msg = "There is already a conversion operation in progress. " + "Please cancel or wait for the operation to complete."
-            ElseIf g_nActiveOperation = 4 Then
+            ElseIf g_nActiveOperation = ACT_ANALYSIS Then
                 msg = "There is already an analysis operation in progress. " + "Please cancel or wait for the operation to complete."
             Else
                 msg = "There is already an operation in progress. " + "Please cancel or wait for the operation to complete."
@@ -106,7 +106,7 @@ Partial Public Class MainForm
             End If
             Dim workingDirectory, resultsDirectory As String
             Dim result As Integer
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             x9qobj.ProgressStatus = 0
             T_QualifierStatus.Text = ""
             T_QualifierStatus.BackColor = Color.White
@@ -226,7 +226,7 @@ Partial Public Class MainForm
                 ' turn away a second start while the progress dialog keeps the form responsive.
                 ' The three disabled buttons block the same re-entry from the UI. Both are
                 ' restored only after BadCharCorrection returns.
-                g_nActiveOperation = 2
+                g_nActiveOperation = ACT_CORRECT
                 If (VBG.g_ax9resultsDir.Length = 0) Then
                     If (VBG.g_ax9workingDir.Length = 0) Then
                         workingDirectory = Path.GetDirectoryName(T_Filename.Text) & "\Images"
@@ -357,7 +357,7 @@ Partial Public Class MainForm
 
             End If
             ' The active operation is cleared only on the normal path through this handler.
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
         Catch ex As Exception
             MessageBox.Show("Error. " + ex.Message)
         End Try
