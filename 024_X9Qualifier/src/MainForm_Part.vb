@@ -49,7 +49,7 @@ Partial Public Class MainForm
             ' A positive result means another operation is active, so nothing has been changed yet
             ' when this exits.
             If nRetVal > 0 Then Exit Sub
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             x9qobj.ProgressStatus = X9ProgressStatus.InProgress
             'Make sure we have a source and destination file selected
             If T_Filename.Text.Length > 0 And T_CorrectorDest.Text.Length > 0 Then
@@ -150,7 +150,7 @@ Partial Public Class MainForm
 
                 ' 2 marks Correct All as running. It returns to 0 on cancel and on normal
                 ' completion.
-                g_nActiveOperation = 2
+                g_nActiveOperation = ACT_CORRECT
                 'move all non conforming items to a work directory
                 If VBG.g_PickFile <> "" And g_nLastNonConformingCount <> 0 Then
                     If VBG.g_ax9resultsDir.Length = 0 Then
@@ -193,7 +193,7 @@ Partial Public Class MainForm
                             T_QualifierStatus.Text = "Correct All operation canceled"
                             T_QualifierStatus.BackColor = Color.White
                             T_QualifierStatus.ForeColor = Color.Black
-                            g_nActiveOperation = 0
+                            g_nActiveOperation = ACT_NONE
                             CorrectorGoAll.Enabled = True
                             QualifierGo.Enabled = True
                             CorrectorGoBadChar.Enabled = True
@@ -440,7 +440,7 @@ Partial Public Class MainForm
                 T_QualifierStatus.ForeColor = Color.Black
             End If
 
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
         Catch ex As Exception
             MessageBox.Show("Error. " & ex.Message, "X9.37 Correct All")
         End Try
