@@ -38,7 +38,7 @@ Partial Public Class MainForm
             ' Set the active operation state variable
             Retval = CheckForActivity("X9.37 Correct Subset")
             If Retval > 0 Then Exit Sub
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
             x9qobj.ProgressStatus = X9ProgressStatus.x9Uninitialized
 
@@ -245,7 +245,7 @@ Partial Public Class MainForm
             CorrectorGoBadChar.Enabled = False
 
             ' Value 5 marks MICR correction in progress until the reset to 0 at the end.
-            g_nActiveOperation = 5
+            g_nActiveOperation = ACT_CORRECTMICR
 
             ' Cleared so the count from the earlier qualifier run is not reused after correction.
             g_nLastNonConformingCount = 0
@@ -413,7 +413,7 @@ Partial Public Class MainForm
             End If
 
             ' Reset for use by qualifier in case it was changed by MICR correction
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
 
         Catch ex As System.Exception
             ' Process exception by displaying message
