@@ -305,7 +305,7 @@ Partial Public Class MainForm
                 nErrorCount = nGetAnalysisFileErrorCount(strAnalysisFile)
                 ' 1 records that the latest analysis result belongs to the source file. It is set
                 ' only when a log file was produced.
-                g_nActiveAnalysisResult = 1
+                g_nActiveAnalysisResult = ACTIVE_ANALYSIS_SOURCE
 
                 If (nErrorCount = 0) Then
                     MsgBox("Pass - no errors or non-conforming items were found in the ICL file.", MsgBoxStyle.OkOnly, "Analyze Source")
@@ -551,7 +551,7 @@ Partial Public Class MainForm
             If (System.IO.File.Exists(strAnalysisFile)) Then
                 nErrorCount = nGetAnalysisFileErrorCount(strAnalysisFile)
                 ' 2 records that the latest analysis result belongs to the destination file.
-                g_nActiveAnalysisResult = 2
+                g_nActiveAnalysisResult = ACTIVE_ANALYSIS_DEST
                 If (nErrorCount = 0) Then
                     MsgBox("Pass - no errors or non-conforming items were found in the ICL file.", MsgBoxStyle.OkOnly, "Analyze Destination")
                 Else
