@@ -27,7 +27,7 @@ Partial Public Class MainForm
 
             ' A value of 1 selects the source analysis log, and any other nonzero value selects
             ' the destination log. Both are read from the working directory.
-            If (g_nActiveAnalysisResult = 1) Then
+            If (g_nActiveAnalysisResult = ACTIVE_ANALYSIS_SOURCE) Then
                 analysisFile = "sourceanalysis.log"
             Else
                 analysisFile = "destanalysis.log"
