@@ -672,9 +672,9 @@ namespace X9SQL.Service
 			m_nFileThreads = axConfig.GetConfigValueAsInt("NumberOfFileThreads", 1);
 			if (m_nFileThreads < 1 || m_nFileThreads > 100)
 			{
-				int temp = m_nFileThreads;
+				int configured = m_nFileThreads;
 				m_nFileThreads = 1;
-				log.LogWarningMessage(string.Format("Changed Number of Threads from {0} to {1}.", temp, m_nFileThreads));
+				log.LogWarningMessage(string.Format("Changed Number of Threads from {0} to {1}.", configured, m_nFileThreads));
 			}
 
 			// The accepted range is 1 to 100. Anything outside it is reset to 2 and a warning is
@@ -682,9 +682,9 @@ namespace X9SQL.Service
 			m_nItemRoutingThreads = axConfig.GetConfigValueAsInt("NumberOfItemRoutingThreads", 2);
 			if (m_nItemRoutingThreads < 1 || m_nItemRoutingThreads > 100)
 			{
-				int temp = m_nItemRoutingThreads;
+				int configured = m_nItemRoutingThreads;
 				m_nItemRoutingThreads = 2;
-				log.LogWarningMessage(string.Format("Changed Number of Item Routing Threads from {0} to {1}.", temp, m_nItemRoutingThreads));
+				log.LogWarningMessage(string.Format("Changed Number of Item Routing Threads from {0} to {1}.", configured, m_nItemRoutingThreads));
 			}
 
 			// The accepted range is tighter here, 1 to 20. Anything outside it, for example 25, is
@@ -692,18 +692,18 @@ namespace X9SQL.Service
 			m_nPreLoadThreads = axConfig.GetConfigValueAsInt("NumberOfPreLoadFileThreads", 3);
 			if (m_nPreLoadThreads < 1 || m_nPreLoadThreads > 20)
 			{
-				int temp = m_nPreLoadThreads;
+				int configured = m_nPreLoadThreads;
 				m_nPreLoadThreads = 3;
-				log.LogWarningMessage(string.Format("Changed Number of Pre Load Threads from {0} to {1}.", temp, m_nPreLoadThreads));
+				log.LogWarningMessage(string.Format("Changed Number of Pre Load Threads from {0} to {1}.", configured, m_nPreLoadThreads));
 			}
 
 			// Zero or negative values become 1. There is no upper limit.
 			m_nStaleMinutes = axConfig.GetConfigValueAsInt("StaleMinutes", 1);
 			if (m_nStaleMinutes < 1)
 			{
-				int temp = m_nStaleMinutes;
+				int configured = m_nStaleMinutes;
 				m_nStaleMinutes = 1;
-				log.LogWarningMessage(string.Format("Changed Number of Stale Minutes from {0} to {1}.", temp, m_nStaleMinutes));
+				log.LogWarningMessage(string.Format("Changed Number of Stale Minutes from {0} to {1}.", configured, m_nStaleMinutes));
 			}
 
 			// set this as a staic because we need it at some stage where we don't have an instance
