@@ -83,7 +83,7 @@ Partial Public Class MainForm
             T_QualifierStatus.Text = ""
             T_QualifierStatus.BackColor = System.Drawing.Color.White
             T_QualifierStatus.ForeColor = System.Drawing.Color.Black
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             Return
         End If
         ' This check comes before the input is added to the recent file list. A positive result
@@ -93,7 +93,7 @@ Partial Public Class MainForm
             Return
         End If
         addToRecentFileList(T_Filename.Text)
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
         x9qobj.ProgressStatus = 0
         ' The license flag is treated as a level, not a bit mask: each feature needs the flag at
         ' or above its own value. A flag of 4 passes the decompression and image QA checks but not
@@ -216,13 +216,13 @@ Partial Public Class MainForm
         ' The values 256, 512 and 1024 are separate bits, so adding them builds a mask. Selecting
         ' all three gives 1792.
         If B_OpSpotNoise.Checked = True Then
-            ac_test += 512
+            ac_test += TTP_IQASPOTNOISE
         End If
         If B_OpImageSkew.Checked = True Then
-            ac_test += 256
+            ac_test += TTP_IQAIMAGESKEW
         End If
         If B_OpCorners.Checked = True Then
-            ac_test += 1024
+            ac_test += TTP_IQATURNEDCORNERS
         End If
 
         If B_OpIRDMicrMismatch.Checked = True Then
@@ -435,7 +435,7 @@ Partial Public Class MainForm
         CorrectorGoAll.Enabled = False
         CorrectorGoBadChar.Enabled = False
         ' This is 1 only from here to the end of the method; it is set back to 0 on the last line.
-        g_nActiveOperation = 1
+        g_nActiveOperation = ACT_QUALIFY
 
         Marshal.GetHINSTANCE(System.Reflection.Assembly.GetExecutingAssembly.GetModules()(0))
         Me.Cursor = Cursors.WaitCursor
@@ -666,7 +666,7 @@ Partial Public Class MainForm
         End If
         ' Every path that reaches this line clears the flag, including the failures reported
         ' above.
-        g_nActiveOperation = 0
+        g_nActiveOperation = ACT_NONE
     End Sub
 
 
