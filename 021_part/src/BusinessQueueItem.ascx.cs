@@ -286,7 +286,7 @@ public class ucBusinessQueueItem : UserControl
 
     protected void btnBack_OnClick(object sender, EventArgs e)
     {
-        // Update Item Type on exit (FB# 18251644)
+        // Update Item Type on exit
         X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.None, inBackground: false,
             fullCalc: false);
         FireNavigateBack();
@@ -320,7 +320,7 @@ public class ucBusinessQueueItem : UserControl
         ucItemReturnsResearch.DisplayReturnsResearch(ItemDetail, !CanEditField(FieldType.General));
         ucItemPostingNotes.DisplayPostingNotes(X9Item, ItemDetail, !CanEditField(FieldType.General));
     }
-    #region More Changes  (FB# 18135528)
+    #region More Changes
 
     protected void ucItemAccounts_OnAccountsUpdated(object sender, EventArgs e)
     {
@@ -427,7 +427,7 @@ public class ucBusinessQueueItem : UserControl
             ItemStatus = itemStatus;
 
             btnUnlockItem.Visible = false;
-            #region Checking Reserve State of Item  (18239862)
+            #region Checking Reserve State of Item
 
             var itemIdentifier = new ItemIdentifier
             {
