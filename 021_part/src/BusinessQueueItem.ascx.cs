@@ -308,7 +308,7 @@ public class ucBusinessQueueItem : UserControl
     {
         var action = new ResearchAction
         {
-            ActionId = 15,
+            ActionId = (int) EReviewAction.Save,
             DisplayText = "Save"
         };
 
@@ -1198,9 +1198,9 @@ public class ucBusinessQueueItem : UserControl
 
             var isRematch = action.ActionId == (int) EReviewAction.Rematch;
 
-            // Rematch and action 16 both reset the research fields. The stored match fields are
+            // Rematch and LookupAccountAndTransferToResearch both reset the research fields. The stored match fields are
             // cleared only while the item is not closed.
-            if (isRematch || action.ActionId == 16)
+            if (isRematch || action.ActionId == (int) EReviewAction.LookupAccountAndTransferToResearch)
             {
                 if (ItemDetail.ItemStatus != EItemStatus.Completed)
                 {
@@ -1327,9 +1327,9 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            // Action 16 always forces the deposit account override without a rematch, whatever the
+            // LookupAccountAndTransferToResearch always forces the deposit account override without a rematch, whatever the
             // checks above decided.
-            if (action.ActionId == 16)
+            if (action.ActionId == (int) EReviewAction.LookupAccountAndTransferToResearch)
             {
                 updateInfo.ForceOverrideDepositAccount = true;
                 updateInfo.ForceRematch = false;
@@ -1422,8 +1422,8 @@ public class ucBusinessQueueItem : UserControl
 
             #region "Save" Action stays on the item
 
-            // Action 15 (Save) stays on the current item and never moves to the next one.
-            if (action.ActionId == 15)
+            // Save stays on the current item and never moves to the next one.
+            if (action.ActionId == (int) EReviewAction.Save)
             {
                 return;
             }
@@ -1437,10 +1437,10 @@ public class ucBusinessQueueItem : UserControl
             // These actions can move the item to another queue or subqueue. The code reloads the
             // item to decide whether the user keeps working on it.
             if (isRematch
-                || action.ActionId == 2
-                || action.ActionId == 11
+                || action.ActionId == (int) EReviewAction.Research
+                || action.ActionId == (int) EReviewAction.Exception
                 || action.ActionId == (int) EReviewAction.Reassign
-                || action.ActionId == 14)
+                || action.ActionId == (int) EReviewAction.LateReturns)
             {
                 var newItemDetail = LoadItemDetail(X9Item.ItemIdentifier.ForwardItemID.GetValueOrDefault(),
                     X9Item.ItemIdentifier.ReturnItemID.GetValueOrDefault(),
@@ -1519,7 +1519,7 @@ public class ucBusinessQueueItem : UserControl
                 if (ItemDetail.ItemStatus == EItemStatus.Completed && !string.IsNullOrWhiteSpace(finalResult.Message))
                     ShowError("Success. " + finalResult.Message);
             }
-            else if (ItemDetail.ItemStatus == EItemStatus.Completed && action.ActionId != 10
+            else if (ItemDetail.ItemStatus == EItemStatus.Completed && action.ActionId != (int) EReviewAction.Skip
                      && !string.IsNullOrWhiteSpace(finalResult.Message))
             {
                 ShowError("Success. " + finalResult.Message);
