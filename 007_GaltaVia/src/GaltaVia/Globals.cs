@@ -121,8 +121,7 @@ namespace GaltaVia
     {
       get 
       {
-            string text = "Return Deposit";
-        return text;
+            return "Return Deposit";
       }
     }
 
@@ -626,8 +625,7 @@ namespace GaltaVia
           
           // GetFileName drops a "DOMAIN\" prefix, since the backslash counts as a path separator,
           // and keeps any dots, so "DOM\j.smith" looks up "j.smith".
-          var result = new X9User(ConnectionString).GetUserByName(Path.GetFileName(name));
-          return result;
+          return new X9User(ConnectionString).GetUserByName(Path.GetFileName(name));
         }
 
       }
@@ -1133,7 +1131,7 @@ namespace GaltaVia
           {
               if (String.IsNullOrEmpty(Globals.ServiceServerName) || String.IsNullOrEmpty(Globals.ServicePort))
               {
-                  Benchmark benchmark4 = new Benchmark();
+                  Benchmark defaultEndpointBenchmark = new Benchmark();
                   client = new X9ImageClearingRef.X9ImageClearingClient();
                   // Mono's net.tcp channel factory leaves a TransactionScope of its own as the thread's ambient
                   // transaction when it opens; the page's database connections after a call must not enlist in it.
@@ -1141,13 +1139,13 @@ namespace GaltaVia
                   System.Transactions.Transaction.Current = null;
                   if (X9Settings.TraceSQL)
                   {
-                      dbl.Benchmark = benchmark4.Duration;
+                      dbl.Benchmark = defaultEndpointBenchmark.Duration;
                       dbl.LogTechyMessage("Connected to server with default endpoint");
                   }
                   return client;
               }
               Benchmark benchmark = new Benchmark();
-              Benchmark benchmark2 = new Benchmark();
+              Benchmark lookupBenchmark = new Benchmark();
               // Resolution failure throws into the catch below, which falls back to the default
               // client instead of failing the call.
               IPHostEntry hostEntry = Dns.GetHostEntry(Globals.ServiceServerName);
@@ -1161,7 +1159,7 @@ namespace GaltaVia
                   {
                       builder.AppendFormat("{0} ", iPAddress);
                   }
-                  dbl.Benchmark = benchmark2.Duration;
+                  dbl.Benchmark = lookupBenchmark.Duration;
               }
                 
                 // When DNS returns no addresses, client stays null and null is returned, because
@@ -1205,8 +1203,7 @@ namespace GaltaVia
           DBLogger dbl = new DBLogger();
           try
           {
-            string strCnn = ConnectionString;
-            ConnectionInfo ci = new ConnectionInfo(strCnn);
+            ConnectionInfo ci = new ConnectionInfo(ConnectionString);
             X9Reserve.ReleaseItemsForCurrentUser(ci);
           }
           catch (X9Exception ex)
