@@ -661,9 +661,8 @@ namespace GaltaVia
           {
               Result = ConfigurationManager.AppSettings[Keyword];
           }
-          catch (Exception ex)
+          catch (Exception)
           {
-              string x = ex.Message;
           }
           Result = Result == null ? "" : Result;
           if (Result.Length == 0)
