@@ -888,9 +888,9 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         // The status radio filter applies to every search, whichever button was pressed.
         if (rblStatus.SelectedItem.Text.ToUpper() != "ALL")
         {
-            var intstat = (EItemStatus)rblStatus.SelectedValue.ToInteger();
+            var status = (EItemStatus)rblStatus.SelectedValue.ToInteger();
 
-            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((int)intstat).ToString(),
+            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((int)status).ToString(),
                             EFieldOrder.NoOrder));
         }
 
