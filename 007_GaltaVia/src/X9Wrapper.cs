@@ -123,8 +123,7 @@ public class X9Wrapper
     }
     public List<ItemSummary> SummaryByDay(QueryOptions o, DateTime StartDate , DateTime EndDate, bool ascending, EItemType itemType, EFileDirection fileDir)
     {
-        List<ItemSummary> retValue = this.X9Qy.GetItemSummaryByDay(o, StartDate, EndDate, ascending, itemType, fileDir);
-        return retValue;
+        return this.X9Qy.GetItemSummaryByDay(o, StartDate, EndDate, ascending, itemType, fileDir);
     }
 
     public List<ItemSummary> SummaryByCashLetter(QueryOptions o, int? FileID, bool activeOnly)
