@@ -148,8 +148,8 @@ public class X9Wrapper
         // Offset from today back to the culture's first day of week; negative or zero when today
         // is on or after it. Example: Sunday-first culture on a Wednesday gives 0 - 3 = -3, so the
         // first page starts on the preceding Sunday.
-        int currentDay = (int)CultureInfo.CurrentCulture.DateTimeFormat.FirstDayOfWeek - (int)DateTime.Today.DayOfWeek;
-        DateTime firstDayOfPage = DateTime.Today.AddDays(currentDay).Date;
+        int daysToFirstDayOfWeek = (int)CultureInfo.CurrentCulture.DateTimeFormat.FirstDayOfWeek - (int)DateTime.Today.DayOfWeek;
+        DateTime firstDayOfPage = DateTime.Today.AddDays(daysToFirstDayOfWeek).Date;
 
         List<IEnumerable<ItemSummary>> pages = new List<IEnumerable<ItemSummary>>();
         int pagesInSlidingWindow = 10;
@@ -248,16 +248,16 @@ public class X9Wrapper
     }
     public List<SubCount> GetSubQueueCounts(BrowseEventArgs.BrowseLevel ? browseLevel, int? clid, int? bundleId, int itemCategoryId)
     {
-        List<ItemSummary> sm = new List<ItemSummary>();
+        List<ItemSummary> summaries = new List<ItemSummary>();
         if (browseLevel.HasValue)
         { switch (browseLevel.Value)
             {
                 case (BrowseEventArgs.BrowseLevel.CashLetter):
-                    sm = SummaryByCashLetter(new QueryOptions(), null, clid);
+                    summaries = SummaryByCashLetter(new QueryOptions(), null, clid);
                     break;
                 case (BrowseEventArgs.BrowseLevel.Bundle):
                     var similarBundles =  SummaryByBundle(new QueryOptions(), clid);
-                    sm = similarBundles.Where(sum => {
+                    summaries = similarBundles.Where(sum => {
                         var x = sum.BundleID;
                         var y = bundleId;
                         // Matches bundle IDs with null treated as its own value: two nulls match,
@@ -275,7 +275,7 @@ public class X9Wrapper
         {
             // With no browse level the counts come from the grand summary of active cash letters
             // only.
-            sm = GetActiveCashLettersGrandItemSummary();
+            summaries = GetActiveCashLettersGrandItemSummary();
         }
         List<SubCount> subCounts = new List<SubCount>();
 
@@ -291,10 +291,10 @@ public class X9Wrapper
         {
             // Takes sub counts only when the first summary has categories; an empty summary list
             // yields an empty result.
-            if (sm.Count > 0 && sm[0].TotalItemCategories.Count > 0)
+            if (summaries.Count > 0 && summaries[0].TotalItemCategories.Count > 0)
             {
                 // When Complete or RedepositOrReturn, use the ItemCategory(RedepositOrReturnItemCategory) and SQC's to get the Counts for (Complete,ForwardToVault,ClassicIRDStorage)
-                var allSubCounts = sm.SelectMany(s => s.TotalItemCategories).SelectMany(c => c.SubCounts);
+                var allSubCounts = summaries.SelectMany(s => s.TotalItemCategories).SelectMany(c => c.SubCounts);
                 // Groups by status id; a null id becomes status 0 through GetValueOrDefault,
                 // merging with any real status 0.
                 subCounts = allSubCounts.GroupBy(sqc => sqc.ItemStatus.id)
@@ -303,11 +303,11 @@ public class X9Wrapper
                     g.Sum(sqc => sqc.Amount))).ToList();
 
                 // Update the amount for the (Complete || RedepositOrReturn)
-                if (subCounts.Count > 0 && sm.Count > 0 && sm[0].TotalItemCategories.Count > 0)
+                if (subCounts.Count > 0 && summaries.Count > 0 && summaries[0].TotalItemCategories.Count > 0)
                 {
                     // Overwrites the first group's amount with the first category's total; group
                     // order follows first appearance of each status, and a null total becomes 0.
-                    var itemCat = sm[0].TotalItemCategories[0];
+                    var itemCat = summaries[0].TotalItemCategories[0];
                     subCounts[0].Amount = itemCat.TotalAmount == null ? 0 : itemCat.TotalAmount.Value;
                 }
             }
@@ -315,7 +315,7 @@ public class X9Wrapper
         else
         { 
             // Other categories only count sub counts of categories whose ID equals itemCategoryId.
-            var allItemCategories = sm.SelectMany(s => s.TotalItemCategories).Where(c => c.ItemCategoryID == itemCategoryId).SelectMany(c => c.SubCounts);
+            var allItemCategories = summaries.SelectMany(s => s.TotalItemCategories).Where(c => c.ItemCategoryID == itemCategoryId).SelectMany(c => c.SubCounts);
             subCounts = allItemCategories.GroupBy(sqc => sqc.ItemStatus.id)
             .Select(g => new SubCount(new DynItemStatus(g.Key.GetValueOrDefault()),
                 g.Sum(sqc => sqc.Count),
