@@ -133,8 +133,7 @@ public class PdfDocument
         var taskFactory = new TaskFactory<PageImageResult>();
         var task = taskFactory.StartNew(() =>
         {
-            var results = ExtractPageImageDynamicPdf(pageIndex, pdfPath, pageImagePath, convertToFormatType);
-            return results;
+            return ExtractPageImageDynamicPdf(pageIndex, pdfPath, pageImagePath, convertToFormatType);
         });
 
         task.Wait();
