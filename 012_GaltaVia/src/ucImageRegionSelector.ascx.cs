@@ -150,16 +150,13 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
         // ExtractSelectionImage catches its own errors.
         Task<ImageRegionResult> task = new TaskFactory<ImageRegionResult>().StartNew(() =>
         {
-            ImageRegionResult result = ExtractSelectionImage(selectionRect
+            return ExtractSelectionImage(selectionRect
                 , imagePhysicalPath
                 , croppedImagePhysicalPath);
-
-            return result;
         });
 
         task.Wait();
-        ImageRegionResult finalResult = task.Result;
-        return finalResult;
+        return task.Result;
     }
 
 
