@@ -45,8 +45,7 @@ public class X9MasterPage : System.Web.UI.MasterPage
             SessionStateSection sessionState = (SessionStateSection)config.GetSection("system.web/sessionState");
             int time = (int)sessionState.Timeout.TotalMinutes;
             TimeSpan t = TimeSpan.FromMinutes(time);
-            double total = t.TotalSeconds;
-            return total;
+            return t.TotalSeconds;
         }
     }
 
