@@ -148,10 +148,10 @@ public class X9MasterPage : System.Web.UI.MasterPage
             }
             catch
             {
-                bool x = (ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
+                bool showMenu = (ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
                 Session.Remove("ShowPublicMenu");
-                Session.Add("ShowPublicMenu", x);
-                return x;
+                Session.Add("ShowPublicMenu", showMenu);
+                return showMenu;
             }
         }
         set
