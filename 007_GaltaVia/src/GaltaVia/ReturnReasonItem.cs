@@ -6,11 +6,11 @@ namespace GaltaVia
         public string ReturnCode { get; set; }
         public string CatalystReturnCode { get; set; }
 
-        public ReturnReasonItem(string T, string C, string catC)
+        public ReturnReasonItem(string returnText, string returnCode, string catalystReturnCode)
         {
-            ReturnText = T;
-            ReturnCode = C;
-            CatalystReturnCode = catC;
+            ReturnText = returnText;
+            ReturnCode = returnCode;
+            CatalystReturnCode = catalystReturnCode;
         }
 
         public string Key
