@@ -85,10 +85,10 @@ public abstract class BrowseBaseControl : System.Web.UI.UserControl
         if (itemSummary.TotalItemCategories != null)
         {
             // SingleOrDefault throws if two totals share the same ItemCategoryID.
-            var query = itemSummary.TotalItemCategories.SingleOrDefault(c => c.ItemCategoryID == itemCategory.ItemCategoryID);
-            if (query != null)
+            var categoryTotal = itemSummary.TotalItemCategories.SingleOrDefault(c => c.ItemCategoryID == itemCategory.ItemCategoryID);
+            if (categoryTotal != null)
             {
-                cnt = query.TotalCount.GetValueOrDefault();
+                cnt = categoryTotal.TotalCount.GetValueOrDefault();
             }
         }
 
