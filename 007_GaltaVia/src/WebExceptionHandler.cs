@@ -43,7 +43,6 @@ public class WebExceptionHandler
         BuildWebDetail();
 
         // Log the exception
-        string connString = Globals.ConnectionString;
         DBLogger logger = new DBLogger("Website");
         logger.LogMessage(ELogType.Error, baseEx.Message, errorText.ToString());
     }
