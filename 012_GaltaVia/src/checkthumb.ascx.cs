@@ -650,7 +650,7 @@ public partial class ucItemImageView : UserControl
     {
         zoomFactor = 1.0f;
 
-        var X9ImageClearing = Globals.GetService();
+        var imageService = Globals.GetService();
         var modifications = new System.Collections.Generic.List<string>();
 
         if (InvertColors)
@@ -684,7 +684,7 @@ public partial class ucItemImageView : UserControl
             filename = imageDetail.FullFileName;
         }
         // The business date falls back to the current time when it is missing.
-        byte[] buffer = X9ImageClearing.Get(out width, out height, filename, "png", offset, (int)length, String.Join(";", modifications), ZoomedImageWidth, ZoomedImageHeight, imageDetail.BusinessDate ?? DateTime.Now);
+        byte[] buffer = imageService.Get(out width, out height, filename, "png", offset, (int)length, String.Join(";", modifications), ZoomedImageWidth, ZoomedImageHeight, imageDetail.BusinessDate ?? DateTime.Now);
 
         if (MelsaRia.X9SQL.X9Settings.TraceSQL)
         {
