@@ -700,8 +700,8 @@ public partial class X9FindReturn : AuthorizedPageBase
         // If there are more than one criteria, then they need the '......And[1]'
         CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ReturnItemID, EFieldCompareMethod.IsNotNull, EFieldOrder.NoOrder));
 
-        string s1 = "";
-        string s2 = "";
+        string lowValue = "";
+        string highValue = "";
         EItemDetailField detailField;
 
         if (sof == SearchOnField.All || sof == SearchOnField.Date)
@@ -712,116 +712,116 @@ public partial class X9FindReturn : AuthorizedPageBase
             try
             {
                 DateTime dt = DateTime.Parse(txtFindDateLow.Text.Trim());
-                s1 = dt.ToShortDateString();
+                lowValue = dt.ToShortDateString();
             }
-            catch { s1 = ""; if (txtFindDateLow.Text.Trim().Length > 0) { PostMessage("The low date is not a valid date"); return null; } }
+            catch { lowValue = ""; if (txtFindDateLow.Text.Trim().Length > 0) { PostMessage("The low date is not a valid date"); return null; } }
             try
             {
                 DateTime dt = DateTime.Parse(txtFindDateHigh.Text.Trim());
-                s2 = dt.ToShortDateString();
+                highValue = dt.ToShortDateString();
             }
-            catch { s2 = ""; if (txtFindDateHigh.Text.Trim().Length > 0) { PostMessage("The high date is not a valid date"); return null; } }
-            if (SearchValuesPresent(s1, s2))
+            catch { highValue = ""; if (txtFindDateHigh.Text.Trim().Length > 0) { PostMessage("The high date is not a valid date"); return null; } }
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFindDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Date, cbxFindDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.RoutingNum)
         {
             detailField = EItemDetailField.RoutingNum;
-            s1 = txtFindRoutingNumLow.Text.Trim();
-            s2 = txtFindRoutingNumHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindRoutingNumLow.Text.Trim();
+            highValue = txtFindRoutingNumHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindRoutingNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Full, cbxFindRoutingNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.SequenceNum)
         {
             detailField = EItemDetailField.SequenceNum;
-            s1 = txtFindSeqNumLow.Text.Trim();
-            s2 = txtFindSeqNumHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindSeqNumLow.Text.Trim();
+            highValue = txtFindSeqNumHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindSeqNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Numeric, cbxFindSeqNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.PayorBankEndorseDate)
         {
             detailField = EItemDetailField.PayorBusinessDate;
-            s1 = txtFindPayorEndorseDateLow.Text.Trim();
-            s2 = txtFindPayorEndorseDateHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindPayorEndorseDateLow.Text.Trim();
+            highValue = txtFindPayorEndorseDateHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFindPayorEndorseDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Date, cbxFindPayorEndorseDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.PayorBankSequenceNum)
         {
             detailField = EItemDetailField.PayorSequenceNum;
-            s1 = txtFindPayorSeqNumLow.Text.Trim();
-            s2 = txtFindPayorSeqNumHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindPayorSeqNumLow.Text.Trim();
+            highValue = txtFindPayorSeqNumHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindPayorSeqNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Numeric, cbxFindPayorSeqNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.DepositAccountNum)
         {
             detailField = EItemDetailField.BOFDDepositAccount;
-            s1 = txtFindDepositAccountNumLow.Text.Trim();
-            s2 = txtFindDepositAccountNumHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindDepositAccountNumLow.Text.Trim();
+            highValue = txtFindDepositAccountNumHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindDepositAccountNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Full, cbxFindDepositAccountNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.AccountNum)
         {
             detailField = EItemDetailField.AccountNum;
-            s1 = txtFindAccountNumLow.Text.Trim();
-            s2 = txtFindAccountNumHigh.Text.Trim();
+            lowValue = txtFindAccountNumLow.Text.Trim();
+            highValue = txtFindAccountNumHigh.Text.Trim();
             // With only the low box filled, the account number is matched as a suffix. For
             // example, low "1234" and high "" finds accounts ending in 1234. With only the high
-            // box filled, s2 is not blank, so the Equals branch runs and NewCriteria matches
+            // box filled, highValue is not blank, so the Equals branch runs and NewCriteria matches
             // exactly on the high value.
-            if (SearchValuesPresent(s1, s2))
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                if (string.IsNullOrWhiteSpace(s2))
-                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Right, cbxFindAccountNumSortBy.Checked));
+                if (string.IsNullOrWhiteSpace(highValue))
+                    CriteriaList.Add(NewCriteria(detailField, lowValue, EFieldCompareMethod.Right, cbxFindAccountNumSortBy.Checked));
                 else
-                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindAccountNumSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Full, cbxFindAccountNumSortBy.Checked));
 
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.CheckNum)
         {
             detailField = EItemDetailField.CheckNum;
-            s1 = txtFindCheckNumLow.Text.Trim();
-            s2 = txtFindCheckNumHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindCheckNumLow.Text.Trim();
+            highValue = txtFindCheckNumHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFindCheckNumSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Numeric, cbxFindCheckNumSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.Amount)
         {
             detailField = EItemDetailField.ItemAmount;
-            s1 = txtFindAmountLow.Text.Trim();
-            s2 = txtFindAmountHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindAmountLow.Text.Trim();
+            highValue = txtFindAmountHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxFindAmountSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Full, cbxFindAmountSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDIN)
         {
             detailField = EItemDetailField.FRBSequenceNum;
-            s1 = txtFindFRBDINLow.Text.Trim();
-            s2 = txtFindFRBDINHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtFindFRBDINLow.Text.Trim();
+            highValue = txtFindFRBDINHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Numeric, cbxFRBDINSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Numeric, cbxFRBDINSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.FRBDINDate)
@@ -830,19 +830,19 @@ public partial class X9FindReturn : AuthorizedPageBase
             try
             {
                 DateTime dt = DateTime.Parse(txtFindFRBDINDateLow.Text.Trim());
-                s1 = dt.ToShortDateString();
+                lowValue = dt.ToShortDateString();
             }
-            catch { s1 = ""; }
+            catch { lowValue = ""; }
             try
             {
                 DateTime dt = DateTime.Parse(txtFindFRBDINDateHigh.Text.Trim());
-                s2 = dt.ToShortDateString();
+                highValue = dt.ToShortDateString();
             }
-            catch { s2 = ""; }
+            catch { highValue = ""; }
 
-            if (SearchValuesPresent(s1, s2))
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Date, cbxFRBDINDateSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Date, cbxFRBDINDateSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.User)
@@ -867,19 +867,19 @@ public partial class X9FindReturn : AuthorizedPageBase
                 // criterion.
                 if (ddlFindUser.SelectedIndex != 0)
                 {
-                    s1 = ddlFindUser.SelectedValue;
-                    CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Like, cbxUserSortBy.Checked));
+                    lowValue = ddlFindUser.SelectedValue;
+                    CriteriaList.Add(NewCriteria(detailField, lowValue, EFieldCompareMethod.Like, cbxUserSortBy.Checked));
                 }
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.ReturnReferenceNumber)
         {
             detailField = EItemDetailField.ReturnRef;
-            s1 = txtReturnReferenceNumberLow.Text.Trim();
-            s2 = txtReturnReferenceNumberHigh.Text.Trim();
-            if (SearchValuesPresent(s1, s2))
+            lowValue = txtReturnReferenceNumberLow.Text.Trim();
+            highValue = txtReturnReferenceNumberHigh.Text.Trim();
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Like, cbxReturnReferenceNumberSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Like, cbxReturnReferenceNumberSortBy.Checked));
             }
         }
 
@@ -888,8 +888,8 @@ public partial class X9FindReturn : AuthorizedPageBase
             detailField = EItemDetailField.ReturnReason;
             if (ddlFindReturnCode.SelectedIndex > 0)
             {
-                s1 = ddlFindReturnCode.SelectedValue;
-                CriteriaList.Add(NewCriteria(detailField, s1, EFieldCompareMethod.Full, cbxReturnCodeSortBy.Checked));
+                lowValue = ddlFindReturnCode.SelectedValue;
+                CriteriaList.Add(NewCriteria(detailField, lowValue, EFieldCompareMethod.Full, cbxReturnCodeSortBy.Checked));
             }
         }
         if (sof == SearchOnField.All || sof == SearchOnField.DepositChannel)
@@ -900,11 +900,11 @@ public partial class X9FindReturn : AuthorizedPageBase
                 detailField = EItemDetailField.ChannelID;
             else
                 detailField = EItemDetailField.ChannelID;
-            s1 = ddlFindDepositChannel.SelectedValue;
-            s2 = string.Empty;
-            if (SearchValuesPresent(s1, s2))
+            lowValue = ddlFindDepositChannel.SelectedValue;
+            highValue = string.Empty;
+            if (SearchValuesPresent(lowValue, highValue))
             {
-                CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Full, cbxDepositChannelSortBy.Checked));
+                CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Full, cbxDepositChannelSortBy.Checked));
             }
         }
         // Reserved items are those whose MutexLocked field equals "1". These criteria never
@@ -977,11 +977,11 @@ public partial class X9FindReturn : AuthorizedPageBase
                 else
                     throw new InvalidOperationException("Invalid n type specified: " + ddlFindIdType.SelectedValue);
 
-                s1 = txtFindIdLow.Text.Trim();
-                s2 = txtFindIdHigh.Text.Trim();
-                if (SearchValuesPresent(s1, s2))
+                lowValue = txtFindIdLow.Text.Trim();
+                highValue = txtFindIdHigh.Text.Trim();
+                if (SearchValuesPresent(lowValue, highValue))
                 {
-                    CriteriaList.Add(NewCriteria(detailField, s1, s2, EFieldCompareMethod.Like, cbxIdSortBy.Checked));
+                    CriteriaList.Add(NewCriteria(detailField, lowValue, highValue, EFieldCompareMethod.Like, cbxIdSortBy.Checked));
                 }
             }
         }
@@ -992,9 +992,9 @@ public partial class X9FindReturn : AuthorizedPageBase
     /// <summary>
     /// Inputs are expected to be already trimmed and non-null; a null argument would throw.
     /// </summary>
-    private bool SearchValuesPresent(string s1, string s2)
+    private bool SearchValuesPresent(string lowValue, string highValue)
     {
-        return s1.Length + s2.Length > 0;
+        return lowValue.Length + highValue.Length > 0;
     }
 
     /// <summary>
