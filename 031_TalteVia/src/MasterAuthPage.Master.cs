@@ -112,10 +112,10 @@ public class X9MasterAuthPage : System.Web.UI.MasterPage
             }
             catch
             {
-                bool x = (System.Configuration.ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
+                bool showMenu = (System.Configuration.ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
                 Session.Remove("ShowPublicMenu");
-                Session.Add("ShowPublicMenu", x);
-                return x;
+                Session.Add("ShowPublicMenu", showMenu);
+                return showMenu;
             }
         }
         set
