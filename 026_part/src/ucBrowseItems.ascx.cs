@@ -217,8 +217,8 @@ public partial class ucBrowseItems : UserControl
             }
             if (ControlErrorHandler != null)
             {
-                var args1 = new ControlErrorEventArgs(displayedMessage);
-                ControlErrorHandler(this, args1);
+                var args = new ControlErrorEventArgs(displayedMessage);
+                ControlErrorHandler(this, args);
             }
         }
         catch (Exception ex)
@@ -243,19 +243,19 @@ public partial class ucBrowseItems : UserControl
     {
         if (NotifyParentHandler != null)
         {
-            var theItem = new BrowseEventArgs(Action, ItemID, ReturnItemID, CreditItemID, ItemName);
+            var args = new BrowseEventArgs(Action, ItemID, ReturnItemID, CreditItemID, ItemName);
             // The overrides are set only when values are supplied, so null leaves the event args
             // at their defaults.
             if (status != null)
             {
-                theItem.OverrideItemStatus = status.Value;
+                args.OverrideItemStatus = status.Value;
             }
             if (category != null)
             {
-                theItem.OverrideItemCategoryID = category;
+                args.OverrideItemCategoryID = category;
             }
-            theItem.Level = BrowseEventArgs.BrowseLevel.Items;
-            NotifyParentHandler(this, theItem);
+            args.Level = BrowseEventArgs.BrowseLevel.Items;
+            NotifyParentHandler(this, args);
         }
     }
 
@@ -391,32 +391,32 @@ public partial class ucBrowseItems : UserControl
                 break;
         }
 
-        var span = BEA.SelectedID.ToString();
+        var selectedId = BEA.SelectedID.ToString();
         ItemDetailCriteria localCriteria = null;
         switch (BEA.Level)
         {
             case BrowseEventArgs.BrowseLevel.Daily:
                 localCriteria = new ItemDetailCriteria(EItemDetailField.BOFDDepAccountNum,
-                                                       span, EFieldOrder.NoOrder);
+                                                       selectedId, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.BalanceSummary:
                 localCriteria = new ItemDetailCriteria(EItemDetailField.ChannelID,
-                                                       span, EFieldOrder.NoOrder);
+                                                       selectedId, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.Bundle:
                 localCriteria = new ItemDetailCriteria(EItemDetailField.BundleID,
-                                                       span, EFieldOrder.NoOrder);
+                                                       selectedId, EFieldOrder.NoOrder);
                 break;
             case BrowseEventArgs.BrowseLevel.Day:
                 // A Day level with no day adds no date criteria, and the reconciliation-reject
                 // filter is left out as well.
                 if (BEA.Day != null)
                 {
-                    var str = BEA.Day.Value.ToShortDateString();
+                    var day = BEA.Day.Value.ToShortDateString();
 
                     // A range with the same start and end date limits results to that one
                     // processing day.
-                    localCriteria = new ItemDetailCriteria(EItemDetailField.BusinessDate, str, str,
+                    localCriteria = new ItemDetailCriteria(EItemDetailField.BusinessDate, day, day,
                                                            EFieldCompareMethod.Full,
                                                            EFieldOrder.NoOrder);
                     cList.Add(new ItemDetailCriteria(EItemDetailField.IsInvalidMarkedForReturn, "1", EFieldOrder.NoOrder));
