@@ -556,11 +556,11 @@ public partial class ucBrowseItems : UserControl
         if (e.Row.RowType.Equals(DataControlRowType.DataRow))
         {
             // DataItem is expected to be an ItemDetail for every data row.
-            var idtl = e.Row.DataItem as ItemDetail;
-            var id = idtl.ItemID.ToString();
+            var itemDetail = e.Row.DataItem as ItemDetail;
+            var id = itemDetail.ItemID.ToString();
             var txtRoutingNum = (TextBox) e.Row.FindControl("txtRoutingNum");
             var btnStatus = (HtmlInputButton) e.Row.FindControl("btnStatus");
-            btnStatus.Value = Globals.ItemStatusText(idtl.ItemStatus);
+            btnStatus.Value = Globals.ItemStatusText(itemDetail.ItemStatus);
             var btnSave = (HtmlInputButton) e.Row.FindControl("btnSave");
             var hdnID = (TextBox) e.Row.FindControl("hdnID");
             var imgReasonError = (Image) e.Row.FindControl("imgReasonError");
@@ -568,12 +568,12 @@ public partial class ucBrowseItems : UserControl
             var ddlReasons = (DropDownList) e.Row.FindControl("ddlReasons");
             var ddlStatus = (DropDownList) e.Row.FindControl("ddlStatus");
             // Client script reads this hidden flag: "1" means the row is already marked Returned.
-            hdnID.Text = idtl.ItemStatus == EItemStatus.Returned ? "1" : "0";
+            hdnID.Text = itemDetail.ItemStatus == EItemStatus.Returned ? "1" : "0";
             var imgStatus = (Image) e.Row.FindControl("imgStatus");
             imgStatus.AlternateText =
-                imgStatus.ToolTip = string.Format("{0} (Status={1} ID={2})", idtl.ItemStatusText,
-                                                  (int) idtl.ItemStatus, idtl.ItemID);
-            imgStatus.ImageUrl = Globals.GetItemStatusUrl(idtl.ItemStatus);
+                imgStatus.ToolTip = string.Format("{0} (Status={1} ID={2})", itemDetail.ItemStatusText,
+                                                  (int) itemDetail.ItemStatus, itemDetail.ItemID);
+            imgStatus.ImageUrl = Globals.GetItemStatusUrl(itemDetail.ItemStatus);
 
             //Apply role-based access for editing return items
 
@@ -584,22 +584,22 @@ public partial class ucBrowseItems : UserControl
 
             var isEditor = writeExclearingReturnFile && Globals.IsEditUser();
 
-            var isSuperUserCanRouteAnyItems = canSuperUserEditPresented && idtl.ItemStatus == EItemStatus.LateReturns;
+            var isSuperUserCanRouteAnyItems = canSuperUserEditPresented && itemDetail.ItemStatus == EItemStatus.LateReturns;
             // USPS items can be edited only by a super user; items with other statuses are not
             // restricted by this check.
-            var canEditStatus = isSuperUserCanRouteAnyItems || idtl.ItemStatus != EItemStatus.LateReturns;
+            var canEditStatus = isSuperUserCanRouteAnyItems || itemDetail.ItemStatus != EItemStatus.LateReturns;
             // && binds tighter than ||, so vendor mode allows editing regardless of the item ID.
-            var hasItem = X9Settings.X9Returns_InForwards_OutReturns && idtl.ItemID > 0 || X9Settings.VendorMode;
+            var hasItem = X9Settings.X9Returns_InForwards_OutReturns && itemDetail.ItemID > 0 || X9Settings.VendorMode;
 
             // Reserved items are never editable here; they can only be released through the
             // Release command.
-            if (canEditStatus && !idtl.IsReserved.GetValueOrDefault(false) && hasItem && isEditor)
+            if (canEditStatus && !itemDetail.IsReserved.GetValueOrDefault(false) && hasItem && isEditor)
             {
                 ddlReasons.DataValueField = "Key";
                 ddlReasons.DataTextField = "ReturnText";
                 ddlReasons.DataSource = ReturnReasons;
                 ddlReasons.DataBind();
-                var returnCode = X9Settings.GetReturnCode(idtl.ReturnReasonKey);
+                var returnCode = X9Settings.GetReturnCode(itemDetail.ReturnReasonKey);
                 if (returnCode != null)
                 {
                     ddlReasons.SelectedValue = returnCode.Key;
@@ -608,17 +608,17 @@ public partial class ucBrowseItems : UserControl
                 // The client ID values are passed to client script as quoted arguments, so their
                 // format must match what the script functions expect.
                 btnSave.Attributes.Add("onclick",
-                                       "SaveRow('" + id + "', '" + idtl.PayorSequenceNum + "', '" +
+                                       "SaveRow('" + id + "', '" + itemDetail.PayorSequenceNum + "', '" +
                                        btnStatus.ClientID + "', '" + ddlReasons.ClientID + "', '" +
                                        txtRoutingNum.ClientID + "', '" + btnSave.ClientID + "');");
-                var bStatus = idtl.ItemStatus == EItemStatus.LateReturns;
+                var isLateReturn = itemDetail.ItemStatus == EItemStatus.LateReturns;
                 btnStatus.Attributes.Add("onclick",
                                          string.Format(
                                              "ChangeStatusLabel('{0}','{1}','{2}','{3}','{4}','{5}','{6}','{7}','{8}','{9}');",
                                              hdnID.ClientID, btnStatus.ClientID,
                                              ddlReasons.ClientID, txtRoutingNum.ClientID, imgReasonError.ClientID,
                                              imgRoutingError.ClientID, canSuperUserEditPresented, btnSave.ClientID,
-                                             bStatus,
+                                             isLateReturn,
                                              X9Settings.ScheduleReturnICL));
                 ddlReasons.Attributes.Add("onblur",
                                           "ValidateRow('" + id + "', '" + ddlReasons.ClientID + "', '" +
@@ -640,7 +640,7 @@ public partial class ucBrowseItems : UserControl
                 lblStatus.Visible = true;
                 btnStatus.Visible = false;
                 var lblReason = (Label) e.Row.FindControl("lblReason");
-                lblReason.Text = Globals.GetReturnReasonText(idtl.ReturnReasonChar, idtl.ReturnReasonCatalystCode);
+                lblReason.Text = Globals.GetReturnReasonText(itemDetail.ReturnReasonChar, itemDetail.ReturnReasonCatalystCode);
                 lblReason.Visible = true;
                 ddlReasons.Visible = false;
                 imgReasonError.Visible = false;
@@ -650,12 +650,12 @@ public partial class ucBrowseItems : UserControl
                 imgRoutingError.Visible = false;
             }
 
-            switch (idtl.ItemStatus)
+            switch (itemDetail.ItemStatus)
             {
                 case EItemStatus.Returned:
                     // A single space is the return reason value for a Returned item with no reason
                     // chosen yet.
-                    if (idtl.ReturnReasonChar == " ")
+                    if (itemDetail.ReturnReasonChar == " ")
                     {
                         ddlReasons.CssClass = "invalidElement";
                         imgReasonError.ImageUrl = "../Images/errorIcon.gif";
@@ -667,7 +667,7 @@ public partial class ucBrowseItems : UserControl
                     }
                     // A return routing number is valid only if it has exactly 9 characters after
                     // trimming.
-                    if (String.IsNullOrEmpty(idtl.ReturnRoutingNum) || idtl.ReturnRoutingNum.Trim().Length != 9)
+                    if (String.IsNullOrEmpty(itemDetail.ReturnRoutingNum) || itemDetail.ReturnRoutingNum.Trim().Length != 9)
                     {
                         txtRoutingNum.CssClass = "invalidElement";
                         imgRoutingError.ImageUrl = "../Images/errorIcon.gif";
@@ -702,7 +702,7 @@ public partial class ucBrowseItems : UserControl
             }
 
             // Cell index 1 is assumed to be the status column.
-            e.Row.Cells[1].ToolTip = idtl.ItemStatusText;
+            e.Row.Cells[1].ToolTip = itemDetail.ItemStatusText;
         }
     }
 
