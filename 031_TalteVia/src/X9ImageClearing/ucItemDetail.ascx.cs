@@ -226,11 +226,11 @@ using MelsaRia.Tools;
                                 , itemDetail.FileName, itemDetail.CLID, itemDetail.BundleID, itemDetail.SequenceNum));
                         string sFront = se.Encrypt(this.ucItemImageView.FrontImageUrl);
                         string sRear = se.Encrypt(this.ucItemImageView.RearImageUrl);
-                        string sEQS = string.Format("label={0}&front={1}&rear={2}", Server.UrlEncode(sLabel), Server.UrlEncode(sFront), Server.UrlEncode(sRear));
+                        string encryptedQuery = string.Format("label={0}&front={1}&rear={2}", Server.UrlEncode(sLabel), Server.UrlEncode(sFront), Server.UrlEncode(sRear));
                         // Only scheme, host and port are kept, so ImagePrint.aspx is opened from
                         // the site root whatever page hosts this control.
                         UriBuilder ub = new UriBuilder(Request.Url.Scheme, Request.Url.Host, Request.Url.Port);
-                        btnPrint.OnClientClick = String.Format("javascript:window.open('{0}/ImagePrint.aspx?{1}','',''); return false", ub, sEQS);
+                        btnPrint.OnClientClick = String.Format("javascript:window.open('{0}/ImagePrint.aspx?{1}','',''); return false", ub, encryptedQuery);
                     }
                     else
                     {
