@@ -33,20 +33,20 @@ public partial class Exceptions : System.Web.UI.Page
                 bool LogError = true;
                 // Lowercased and joined with the inner message so every substring test below is
                 // case-insensitive and also checks the wrapped error.
-                String s = lastErrorException.Message.ToLower();
+                String errorText = lastErrorException.Message.ToLower();
                 if (lastErrorException.InnerException != null)
-                    s = s + lastErrorException.InnerException.Message.ToLower();
-                if (s.ToLower().Contains("client disconnected") || s.ToLower().Contains("invalid viewstate"))
+                    errorText = errorText + lastErrorException.InnerException.Message.ToLower();
+                if (errorText.ToLower().Contains("client disconnected") || errorText.ToLower().Contains("invalid viewstate"))
                 {
                     LogError = false;
                     LabelMessage.Text = "The system has logged you off.  Please return to the Home page";
                 }
-                if (s.ToLower().Contains("dangerous"))
+                if (errorText.ToLower().Contains("dangerous"))
                     LogError = false;
                 if (LogError)
                     new DBLogger().LogErrorMessage(lastErrorException, "Error in the website.");
                 // Runs after logging, so a database error still gets a logging attempt first.
-                if (s.Contains("database") || s.Contains("sql server"))
+                if (errorText.Contains("database") || errorText.Contains("sql server"))
                     LabelMessage.Text = "The database is down.";
             }
         }
