@@ -125,34 +125,34 @@ public partial class X9ExportMICR : AuthorizedPageBase
         if (e.Row.RowType == DataControlRowType.DataRow)
         {
             CheckBox ChkBoxExported = (CheckBox)e.Row.Cells[3].Controls[0];
-            bool _returnFault = ChkBoxExported.Checked;
+            bool exported = ChkBoxExported.Checked;
 
             CheckBox ChkBoxProcessing = (CheckBox)e.Row.Cells[4].Controls[0];
-            bool _processing = ChkBoxProcessing.Checked;
+            bool processing = ChkBoxProcessing.Checked;
 
-            CheckBox ChkBoxEnabled = (CheckBox)e.Row.Cells[5].Controls[0];
+            CheckBox ChkBoxLoaded = (CheckBox)e.Row.Cells[5].Controls[0];
             // A cleared flag in column 5 means the file is still loading; the row's generate
             // button is turned off.
-            bool _enabled = ChkBoxEnabled.Checked == false;
+            bool loading = ChkBoxLoaded.Checked == false;
 
-            Button _btnItr = (Button)e.Row.Cells[0].Controls[1];
+            Button btnGenerate = (Button)e.Row.Cells[0].Controls[1];
 
-            if (_processing)
+            if (processing)
             {
                 e.Row.Cells[3].Controls[0].Visible = false;
                 e.Row.Cells[3].Text = "Processing";
             }
-            if (_returnFault)
+            if (exported)
             {
                 e.Row.Cells[3].Text = "Exported";
             }
-            if (_enabled)
+            if (loading)
             {
-                _btnItr.Enabled = false;
+                btnGenerate.Enabled = false;
                 e.Row.Cells[3].Text = "Loading";
             }
             // None of the three states leaves the status cell empty.
-            if(_returnFault == false && _processing == false && _enabled == false)
+            if(exported == false && processing == false && loading == false)
             {
                 e.Row.Cells[3].Text = "";
             }
