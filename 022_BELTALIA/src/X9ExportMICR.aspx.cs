@@ -56,23 +56,23 @@ public partial class X9ExportMICR : AuthorizedPageBase
 
         bool isCashLetterWindow = true;
         bool? excludeSameFileForward = false;
-        DateTime? Like_Item_Date = null;
-        DateTime? NotLike_Item_Date = null;
+        DateTime? startDate = null;
+        DateTime? endDate = null;
         // In this routing mode the list covers all directions and a window from 7 days back to
         // tomorrow instead of the cash-letter window.
         if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
         {
             isCashLetterWindow = false;
             excludeSameFileForward = null;
-            Like_Item_Date = DateTime.Now.AddDays(-7);
-            NotLike_Item_Date = DateTime.Now.AddDays(+1);
+            startDate = DateTime.Now.AddDays(-7);
+            endDate = DateTime.Now.AddDays(+1);
         }
 
 
         List<ItemSummary> isList = db.GetItemSummaryByFile(
             qo,
-            Like_Item_Date,
-            NotLike_Item_Date,
+            startDate,
+            endDate,
             excludeSameFileForward,
             isCashLetterWindow ? EFileDirection.Incoming : EFileDirection.All,
             EItemType.All,
