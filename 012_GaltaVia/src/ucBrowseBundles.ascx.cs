@@ -224,12 +224,12 @@ public partial class ucBrowseBundles : BrowseBaseControl
         {
             List<ItemCategorySummary> itemCatSummary = itemSum.TotalItemCategories;
 
-            ItemCategorySummary founi = itemCatSummary.Find(delegate (ItemCategorySummary cat) { return (cat.ItemCategoryID == categoryID); });
-            if (founi != null)
+            ItemCategorySummary categorySummary = itemCatSummary.Find(delegate (ItemCategorySummary cat) { return (cat.ItemCategoryID == categoryID); });
+            if (categorySummary != null)
             {
                 // A statusIndex outside SubCount throws, the error is logged, and the link stays
                 // hidden.
-                int count = founi.SubCount[statusIndex];
+                int count = categorySummary.SubCount[statusIndex];
                 visible = (count > 0);
                 ((LinkButton)e.Item.FindControl(hyl)).Text = count.ToString();
             }
