@@ -37,14 +37,12 @@ public partial class X9GenReturnICL : AuthorizedPageBase
                 btnShowList.Visible = false; // Hide ShowList button
             }
 
-            // X9-223
             myMP = Master;
             if (myMP != null)
             {
                 myMP.PageTitle = Globals.BuildReturnICLFileOnWebsite ? "Generate Return ICL File" : "Items Marked for Return";
                 myMP.PageName = "X9GenReturnICL";
             }
-            // X9-223-end
 
             // register event handler for BrowseAction events
             ucBrowseItems1.NotifyParentHandler += new ucBrowseItems.BrowseEventHandler(BrowseActionHandler);
@@ -61,7 +59,6 @@ public partial class X9GenReturnICL : AuthorizedPageBase
 
     }
 
-    //-X9-223
     private void PostMessage(string Message)
     {
         if (myMP == null)
@@ -97,7 +94,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         // Build criteria list
         List<ItemDetailCriteria> qcl = new List<ItemDetailCriteria>();
 
-        // X9-99 filter for 'MarkedForReturn', 'ReturnQueued'?
+        // filter for 'MarkedForReturn', 'ReturnQueued'?
         List<string> fl = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.Returned).ToString() };
         // Shows both items still marked and items already queued, so queued items stay visible
         // after generation.
@@ -155,7 +152,6 @@ public partial class X9GenReturnICL : AuthorizedPageBase
     {
         return true;
     }
-    //-X9-223-end
 
 
     protected void BrowseActionHandler(object sender, BrowseEventArgs BEA)
@@ -186,7 +182,7 @@ public partial class X9GenReturnICL : AuthorizedPageBase
     protected void btnTest_Click(object sender, EventArgs e)
     {
 
-        // X9-62 If selected, show screen that identifies any item that is not ready for scanning (no R/T or missing RR)
+        // If selected, show screen that identifies any item that is not ready for scanning (no R/T or missing RR)
         List<MelsaRia.X9SQL.Query.ItemDetail> markedItems = GetMarkedList();
         if (markedItems == null)
             return;
