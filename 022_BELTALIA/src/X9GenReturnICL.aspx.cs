@@ -95,11 +95,10 @@ public partial class X9GenReturnICL : AuthorizedPageBase
         List<ItemDetailCriteria> qcl = new List<ItemDetailCriteria>();
 
         // filter for 'MarkedForReturn', 'ReturnQueued'?
-        List<string> fl = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.Returned).ToString() };
+        List<string> statuses = new List<string>() { ((int)EItemStatus.MarkedForReturn).ToString(), ((int)EItemStatus.Returned).ToString() };
         // Shows both items still marked and items already queued, so queued items stay visible
         // after generation.
-        var f = new ItemDetailCriteria(EItemDetailField.ItemStatus, fl, EFieldOrder.NoOrder);
-        qcl.Add(f);
+        qcl.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, statuses, EFieldOrder.NoOrder));
 
         // Build query options
         QueryOptions qo = new QueryOptions();
