@@ -15,8 +15,8 @@ public partial class SystemStatus : System.Web.UI.Page
             DBLogger dbSystemStatus = new DBLogger();
             try
             {
-                X9ImageClearingRef.IX9ImageClearing s = GaltaVia.Globals.GetService();
-                Result = s.SystemStatus();
+                X9ImageClearingRef.IX9ImageClearing service = GaltaVia.Globals.GetService();
+                Result = service.SystemStatus();
             }
             catch (Exception e)
             {
@@ -77,15 +77,15 @@ public partial class SystemStatus : System.Web.UI.Page
             X9ImageClearingRef.ClrResult Result = new X9ImageClearingRef.ClrResult();
             // The check runs on its own thread so a service that hangs cannot stall the page past
             // the wait below.
-            Thread t = new Thread(() => Result = CheckStatus());
-            t.Start();
+            Thread checkThread = new Thread(() => Result = CheckStatus());
+            checkThread.Start();
             // Waits at most 3 seconds; after that the service is treated as unreachable and the
             // thread is aborted.
-            bool joined = t.Join(3 * 1000);
+            bool joined = checkThread.Join(3 * 1000);
             if (!joined)
             {
                 Result.ReturnCode = X9ImageClearingRef.ClrReturnCode.ServerIsDown;
-                t.Abort();
+                checkThread.Abort();
             }
             // Stores the outcome so calls made before the next check report it.
             GaltaVia.Globals.SystemIsRunning = Result.ReturnCode == X9ImageClearingRef.ClrReturnCode.Success;
