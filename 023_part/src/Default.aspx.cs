@@ -62,12 +62,12 @@ public partial class _Default : System.Web.UI.Page
             System.Web.Security.Roles.CreateRole("User");
         }
 
-        System.Web.Security.MembershipUser a = System.Web.Security.Membership.GetUser("Admin");
+        System.Web.Security.MembershipUser adminUser = System.Web.Security.Membership.GetUser("Admin");
         // The Admin account and its role memberships are set up only when no user named Admin
         // exists.
-        if (a == null)
+        if (adminUser == null)
         {
-            a = System.Web.Security.Membership.CreateUser("Admin", "Admin");
+            adminUser = System.Web.Security.Membership.CreateUser("Admin", "Admin");
             string[] users = new[] { "Admin" };
             string[] rolenames = new[] { "Administrator", "User" };
             System.Web.Security.Roles.AddUsersToRoles(users, rolenames);
@@ -116,9 +116,9 @@ public partial class _Default : System.Web.UI.Page
                 }
             }
         }
-        catch (Exception c)
+        catch (Exception ex)
         {
-            return c.Message;
+            return ex.Message;
         }
         return string.Empty;
     }
