@@ -461,38 +461,38 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             case DateRange.LastHalfMonth:
 
-                int v1Year = DateTime.Today.Year;
-                int v1Month = DateTime.Today.Month;
+                int previousYear = DateTime.Today.Year;
+                int previousMonth = DateTime.Today.Month;
                 // January rolls back to December of the previous year.
-                if (v1Month == 1)
+                if (previousMonth == 1)
                 {
-                    v1Month = 12;
-                    v1Year--;
+                    previousMonth = 12;
+                    previousYear--;
                 }
                 else
                 {
-                    v1Month--;
+                    previousMonth--;
                 }
 
                 // Finds the last day of the previous month; February uses the leap-year rule, so
                 // 2024 gives 29.
                 vDay = 31;
-                if (v1Month == 2)
+                if (previousMonth == 2)
                 {
-                    vDay = DateTime.IsLeapYear(v1Year) ? 29 : 28;
+                    vDay = DateTime.IsLeapYear(previousYear) ? 29 : 28;
                 }
-                else if (v1Month == 9 || v1Month == 4 || v1Month == 6 || v1Month == 11)
+                else if (previousMonth == 9 || previousMonth == 4 || previousMonth == 6 || previousMonth == 11)
                 {
                     vDay = 30;
                 }
 
-                d = new DateTime(v1Year, v1Month, vDay, 23, 59, 59);
+                d = new DateTime(previousYear, previousMonth, vDay, 23, 59, 59);
                 txtToDate.Text = string.Format("{0:" + "d" + "}", d.ToString());
 
                 // The second half starts on the 15th in February and the 16th otherwise, so it
                 // meets the end of FirstHalfMonth.
-                vDay = v1Month == 2 ? 15 : 16;
-                d = new DateTime(v1Year, v1Month, vDay, 0, 0, 0);
+                vDay = previousMonth == 2 ? 15 : 16;
+                d = new DateTime(previousYear, previousMonth, vDay, 0, 0, 0);
                 txtFromDate.Text = string.Format("{0:" + "d" + "}", d.ToString());
 
                 ddlRange.SelectedIndex = ddlRange.Items.IndexOf(ddlRange.Items.FindByValue("Last Half Month"));
