@@ -193,8 +193,7 @@ using MelsaRia.Tools;
                 CreditItemID = iid.CreditItemIDAsNeg1.ToString();
                 ItemStatus = status;
                 DuplicatesOnly = duplicatesOnly;
-                string cs = Globals.ConnectionString;
-                ConnectionInfo ci = new ConnectionInfo(cs);
+                ConnectionInfo ci = new ConnectionInfo(Globals.ConnectionString);
                 // A failed reservation only warns who holds the item. The item is still loaded and
                 // shown to this user.
                 if (!X9Reserve.ReserveItem(ci, iid))
@@ -570,8 +569,7 @@ using MelsaRia.Tools;
         {
             try
             {
-                string cs = Globals.ConnectionString;
-                ConnectionInfo ci = new ConnectionInfo(cs);
+                ConnectionInfo ci = new ConnectionInfo(Globals.ConnectionString);
 
                 ItemIdentifier iid = new ItemIdentifier();
                 iid.ForwardItemID = long.Parse(ItemID);
