@@ -44,12 +44,12 @@ public partial class AMP_X9ImportICL : AuthorizedPageBase
             }
             // The DropImportFolder app setting must exist, or ToString throws outside the try.
             string sPath = System.Configuration.ConfigurationManager.AppSettings["DropImportFolder"].ToString();
-            string s = System.IO.Path.Combine(sPath, sFile);
+            string filePath = System.IO.Path.Combine(sPath, sFile);
             try
             {
                 // Saving into the drop folder is what starts the import; the log panel is shown
                 // only after the save succeeds.
-                fupImport.SaveAs(s);
+                fupImport.SaveAs(filePath);
                 myMP.PostMessage("Import process has been initiated. View the activity log for status updates.");
                 pnlDisplayLog.Visible = true;
                 pnlSelectFile.Visible = false;
