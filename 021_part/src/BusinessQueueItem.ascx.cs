@@ -496,8 +496,7 @@ public class ucBusinessQueueItem : UserControl
 
             #endregion
 
-            var connectionString = ConnectionString;
-            var connectionInfo = new ConnectionInfo(connectionString);
+            var connectionInfo = new ConnectionInfo(ConnectionString);
             if (canEdit)
             {
                 if (x9Item.Reserve())
@@ -620,8 +619,7 @@ public class ucBusinessQueueItem : UserControl
 
     public void ReleaseItem()
     {
-        var connectionString = ConnectionString;
-        var connectionInfo = new ConnectionInfo(connectionString);
+        var connectionInfo = new ConnectionInfo(ConnectionString);
         var itemIdentifier = new ItemIdentifier
         {
             ForwardItemID = ItemID,
