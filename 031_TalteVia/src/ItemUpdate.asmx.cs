@@ -24,8 +24,6 @@ public class ItemUpdate : System.Web.Services.WebService
         string errorMessage = null;
         try
         {
-            string connString = Globals.ConnectionString;
-
             log = new DBLogger();
             log.Subject = "Update Vendor";
 
