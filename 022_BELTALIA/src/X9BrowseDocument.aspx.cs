@@ -752,10 +752,10 @@ public partial class X9BrowseDocument : AuthorizedPageBase
         // controls that are not file lists stay.
         while (i > 0)
         {
-            var ucSomeControl = pnlBrowseFiles.Controls[i-1];
-            if (ucSomeControl is ucBrowseFiles)
+            var control = pnlBrowseFiles.Controls[i-1];
+            if (control is ucBrowseFiles)
             {                
-                pnlBrowseFiles.Controls.Remove(ucSomeControl);
+                pnlBrowseFiles.Controls.Remove(control);
             }
             i--;
         }
