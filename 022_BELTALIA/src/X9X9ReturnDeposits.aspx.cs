@@ -178,8 +178,8 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         else
         {
             int idx = e.Item.ItemIndex;
-            ItemSummary isData = (ItemSummary)e.Item.DataItem;
-            DateTime dt = isData.RecordedDateTime.GetValueOrDefault();
+            ItemSummary summary = (ItemSummary)e.Item.DataItem;
+            DateTime dt = summary.RecordedDateTime.GetValueOrDefault();
 
             if (!_oldestRecordedDateTime.HasValue || dt < _oldestRecordedDateTime)
                 _oldestRecordedDateTime = dt;
@@ -241,9 +241,9 @@ public partial class X9ReturnDeposits : AuthorizedPageBase
         if (dataItem.TotalItemCategories != null)
         {
             // SingleOrDefault throws if two summaries share a category id.
-            ItemCategorySummary tdata = dataItem.TotalItemCategories.SingleOrDefault(c => (c.ItemCategoryID == itemCategory.ItemCategoryID));
-            if (tdata != null)
-                total = tdata.TotalCount.GetValueOrDefault();
+            ItemCategorySummary categoryTotal = dataItem.TotalItemCategories.SingleOrDefault(c => (c.ItemCategoryID == itemCategory.ItemCategoryID));
+            if (categoryTotal != null)
+                total = categoryTotal.TotalCount.GetValueOrDefault();
         }
 
         bool canSeeItemCategory = Globals.CurrentUserRole.IsSuperUser
