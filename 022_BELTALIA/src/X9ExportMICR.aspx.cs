@@ -69,7 +69,7 @@ public partial class X9ExportMICR : AuthorizedPageBase
         }
 
 
-        List<ItemSummary> isList = db.GetItemSummaryByFile(
+        List<ItemSummary> summaries = db.GetItemSummaryByFile(
             qo,
             startDate,
             endDate,
@@ -79,22 +79,22 @@ public partial class X9ExportMICR : AuthorizedPageBase
             exportedFilter
             );
 
-        List<ItemSummary> outIsList = new List<ItemSummary>();
-        foreach (ItemSummary isData in isList)
+        List<ItemSummary> shownSummaries = new List<ItemSummary>();
+        foreach (ItemSummary summary in summaries)
         {
             // Drops exported files unless they were asked for.
-            if (((ShowExported == false && isData.FileExported == true) == false))
+            if (((ShowExported == false && summary.FileExported == true) == false))
             {
-                outIsList.Add(isData);
+                shownSummaries.Add(summary);
             }
-            if (isData.IsProcessing == true
-                || (isData.FileExported == true && ShowExported))
+            if (summary.IsProcessing == true
+                || (summary.FileExported == true && ShowExported))
             {
                 loadedItems += 1;
             }
         }
 
-        gvFileList.DataSource = outIsList;
+        gvFileList.DataSource = shownSummaries;
         gvFileList.DataBind();
         // Renames the exported column header once any row is processing or shown as exported,
         // since rows then show a status text.
