@@ -114,9 +114,9 @@ namespace TalteVia
                     }
                     catch (Exception ex)
                     {
-                        string errMsg2 = "Error releasing item.";
-                        ShowMessage(errMsg2);
-                        logger.LogErrorMessage(ex, errMsg2);
+                        string releaseErrMsg = "Error releasing item.";
+                        ShowMessage(releaseErrMsg);
+                        logger.LogErrorMessage(ex, releaseErrMsg);
                     }
                 }
 
