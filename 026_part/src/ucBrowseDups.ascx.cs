@@ -649,15 +649,15 @@ public partial class ucBrowseDups : System.Web.UI.UserControl
             long itemID = Convert.ToInt32(grdMatches.DataKeys[index][0]);
             int PayorSequenceNumIndex = Globals.GetColumnIndexByName(grdMatches.Rows[index], "PayorSequenceNum");
             string DIN = grdMatches.Rows[index].Cells[PayorSequenceNumIndex].Text;
-            MelsaRia.X9SQL.ItemIdentifier ii = new MelsaRia.X9SQL.ItemIdentifier(MelsaRia.X9SQL.EItemType.ForwardItem, itemID);
-            if (!X9Reserve.ManuallyReleaseItem(new ConnectionInfo(GaltaVia.Globals.ConnectionString), ii))
-                ShowMessage("Unable to release item " + DIN, ii);
+            MelsaRia.X9SQL.ItemIdentifier itemIdentifier = new MelsaRia.X9SQL.ItemIdentifier(MelsaRia.X9SQL.EItemType.ForwardItem, itemID);
+            if (!X9Reserve.ManuallyReleaseItem(new ConnectionInfo(GaltaVia.Globals.ConnectionString), itemIdentifier))
+                ShowMessage("Unable to release item " + DIN, itemIdentifier);
             else
             {
                 // The grid is rebound before the message so that the released row shows its new
                 // state.
                 BindPagingGrid();
-                ShowMessage("Released item " + DIN, ii);
+                ShowMessage("Released item " + DIN, itemIdentifier);
             }
         }
     }
