@@ -177,8 +177,8 @@ public partial class ucFolderNav : System.Web.UI.UserControl
                 // backslashes into slashes.
                 string realurl = this.WebRoot + @"/" + Path.Replace(@"\", @"/") + @"/" + f.Name;
 
-                string fromfile = Page.ResolveUrl(realurl);
-                HyperLinkFileName.Attributes.Add("OnMouseDown", string.Format("window.open('{0}');", HttpUtility.JavaScriptStringEncode(fromfile)));
+                string resolvedUrl = Page.ResolveUrl(realurl);
+                HyperLinkFileName.Attributes.Add("OnMouseDown", string.Format("window.open('{0}');", HttpUtility.JavaScriptStringEncode(resolvedUrl)));
                 HyperLinkFileName.NavigateUrl = Page.ResolveUrl(realurl);
             }
             else
