@@ -71,10 +71,10 @@ public partial class SystemUsage : AuthorizedPageBase
     {
         // Column 0 holds the user ID, column 2 the date and column 3 the user's display name;
         // reordering grid columns breaks this, and a non-numeric column 0 makes Parse throw.
-        Int32 UserID = Int32.Parse(e.Item.Cells[0].Text.ToString());
-        string Date = e.Item.Cells[2].Text.ToString();
+        Int32 UserID = Int32.Parse(e.Item.Cells[0].Text);
+        string Date = e.Item.Cells[2].Text;
 
-        lblUser.Text = e.Item.Cells[3].Text.ToString();
+        lblUser.Text = e.Item.Cells[3].Text;
 
         LoadPersonUsageForPeriod(UserID, Date);
     }
@@ -122,8 +122,7 @@ public partial class SystemUsage : AuthorizedPageBase
     private void grdUsage_PageIndexChanged(object source, System.Web.UI.WebControls.DataGridPageChangedEventArgs e)
     {
         // Loads the page the grid asked for; every other reload starts from page 0.
-        Int32 newPage = e.NewPageIndex;
-        LoadData(newPage);
+        LoadData(e.NewPageIndex);
     }
 
     private void rblRange_SelectedIndexChanged(object sender, System.EventArgs e)
