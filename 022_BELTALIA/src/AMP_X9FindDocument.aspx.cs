@@ -881,7 +881,7 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         List<ItemDetailCriteria> CriteriaList = new List<ItemDetailCriteria>();
 
         // Always get the fileID so they can't browse files that aren't theirs.
-        int FileID = int.Parse(ddlFindFile.SelectedItem.Value.ToString());
+        int FileID = int.Parse(ddlFindFile.SelectedItem.Value);
         if (FileID > 0)
             CriteriaList.Add(NewCriteria(EItemDetailField.FileID, FileID.ToString(), "", 0, false));
 
