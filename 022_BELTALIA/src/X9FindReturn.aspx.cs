@@ -686,7 +686,7 @@ public partial class X9FindReturn : AuthorizedPageBase
 
         // The "[All Files]" entry carries -1, so only a real file id (greater than zero) adds a
         // FileID filter. A non-numeric value would throw here.
-        int fileid = int.Parse(ddlFindFile.SelectedItem.Value.ToString());
+        int fileid = int.Parse(ddlFindFile.SelectedItem.Value);
         if (fileid > 0)
         {
             CriteriaList.Add(NewCriteria(EItemDetailField.FileID, fileid.ToString(), "", EFieldCompareMethod.Full, false));
