@@ -39,7 +39,7 @@ public class AMP_RoleTest : AuthorizedPageBase
                 RadioButtonList1.Items.Add(new ListItem(string.Format("{0} ({1})", ConfigurationManager.AppSettings.Get("AdminGroup").ToString(), "AdminGroup"), ConfigurationManager.AppSettings.Get("AdminGroup").ToString()));
                 RadioButtonList1.Items[0].Selected = true;
                 // Prefills the text box with the first group so Check works without a selection.
-                TextBox1.Text = RadioButtonList1.SelectedValue.ToString();
+                TextBox1.Text = RadioButtonList1.SelectedValue;
             }
         }
         catch (Exception ex)
@@ -49,7 +49,7 @@ public class AMP_RoleTest : AuthorizedPageBase
     }
     protected void RadioButtonList1_SelectedIndexChanged(object sender, EventArgs e)
     {
-        TextBox1.Text = RadioButtonList1.SelectedValue.ToString();
+        TextBox1.Text = RadioButtonList1.SelectedValue;
 
     }
     protected void btnCheck_Click(object sender, EventArgs e)
