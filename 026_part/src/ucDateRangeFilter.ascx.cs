@@ -26,7 +26,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
     {
         // The dropdown value is matched case-insensitively against display names such as "month to
         // date"; any value not listed there reads back as Custom.
-        get { return this.DateRangeFromString(this.ddlRange.SelectedValue.ToString()); }
+        get { return this.DateRangeFromString(this.ddlRange.SelectedValue); }
         // Assigns the enum name with spaces between words (for example "Month To Date") as the
         // dropdown value, matching the values DateRangeFromString maps back; the list's All To
         // Date item has the value AllToDate, the value Reset selects.
@@ -55,7 +55,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             try
             {
-                dtFrom = DateTime.Parse(txtFromDate.Text.ToString());
+                dtFrom = DateTime.Parse(txtFromDate.Text);
                 return (dtFrom);
             }
             catch
@@ -106,7 +106,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
             DateTime dtFrom;
             try
             {
-                dtFrom = DateTime.Parse(txtFromDate.Text.ToString());
+                dtFrom = DateTime.Parse(txtFromDate.Text);
                 return (dtFrom.ToString());
             }
             catch
@@ -155,7 +155,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             try
             {
-                dtTo = DateTime.Parse(txtToDate.Text.ToString());
+                dtTo = DateTime.Parse(txtToDate.Text);
                 return (dtTo);
             }
             catch
@@ -216,10 +216,10 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         {
             try
             {
-                DateTime dtTo = DateTime.Parse(txtToDate.Text.ToString());
+                DateTime dtTo = DateTime.Parse(txtToDate.Text);
                 // Returns the box text unchanged once it parses; the parse only serves as
                 // validation.
-                return string.Format("{0:" + "d" + "}", txtToDate.Text.ToString());
+                return string.Format("{0:" + "d" + "}", txtToDate.Text);
             }
             catch
             {
@@ -610,7 +610,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         DateTime vDateFrom;
         try
         {
-            vDateFrom = DateTime.Parse(txtFromDate.Text.ToString());
+            vDateFrom = DateTime.Parse(txtFromDate.Text);
         }
         catch
         {
@@ -625,7 +625,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
             {
                 return;
             }
-            vDateTo = DateTime.Parse(txtToDate.Text.ToString());
+            vDateTo = DateTime.Parse(txtToDate.Text);
         }
         catch
         {
