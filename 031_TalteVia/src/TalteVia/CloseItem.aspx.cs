@@ -45,15 +45,15 @@ namespace TalteVia
             try
             {
                 ConnectionInfo connectionInfo = new ConnectionInfo();
-                X9Item i = new X9Item(connectionInfo);
-                if (!i.SetItemIndentifier(rrn.Value))
+                X9Item item = new X9Item(connectionInfo);
+                if (!item.SetItemIndentifier(rrn.Value))
                 {
                     ShowMessage("Item for " + tbRRN.Text + " not found");
                     return;
                 }
                 // The item must be located first. Returning on failure leaves the form visible for
                 // another attempt.
-                if (!i.ForceClose())
+                if (!item.ForceClose())
                 {
                     ShowMessage("Unable to close item for  " + tbRRN.Text);
                     return;
