@@ -22,11 +22,11 @@ public class ExportImagesItem
         {
             _cashLetterDate = value;
             var x9Query = GaltaVia.Globals.NewX9Query();
-            var QueryOptions = new QueryOptions();
-            QueryOptions.QueryRows = EQueryRows.All;
+            var options = new QueryOptions();
+            options.QueryRows = EQueryRows.All;
 
             // Record the result in order to determine if it is still processing
-            _fileDetailList = x9Query.GetFiles(QueryOptions, _cashLetterDate, true);
+            _fileDetailList = x9Query.GetFiles(options, _cashLetterDate, true);
         }
     }
 
