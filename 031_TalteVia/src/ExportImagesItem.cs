@@ -43,15 +43,15 @@ public class ExportImagesItem
         {
             var sb = new StringBuilder();
 
-            foreach (var obj in _fileDetailList)
+            foreach (var file in _fileDetailList)
             {
                 if (sb.Length == 0)
                 {
-                    sb.AppendFormat("{0}", obj.FileID);
+                    sb.AppendFormat("{0}", file.FileID);
                 }
                 else
                 {
-                    sb.AppendFormat("{1}{0}", obj.FileID, ",");
+                    sb.AppendFormat("{1}{0}", file.FileID, ",");
                 }
             }
             return sb.ToString();
@@ -64,15 +64,15 @@ public class ExportImagesItem
         {
             var sb = new StringBuilder();
 
-            foreach (var obj in _fileDetailList)
+            foreach (var file in _fileDetailList)
             {
                 if (sb.Length == 0)
                 {
-                    sb.AppendFormat("{0}", obj.FileName);
+                    sb.AppendFormat("{0}", file.FileName);
                 }
                 else
                 {
-                    sb.AppendFormat("{1}{0}", obj.FileName, "<br />");
+                    sb.AppendFormat("{1}{0}", file.FileName, "<br />");
                 }
             }
             return sb.ToString();
@@ -85,10 +85,10 @@ public class ExportImagesItem
         {
             var sb = new StringBuilder();
 
-            foreach(var obj in _fileDetailList)
+            foreach(var file in _fileDetailList)
             {
                  if (sb.Length > 0) { sb.Append("<br />"); }
-                 sb.AppendFormat("{0}", (obj.IsProcessing.HasValue && obj.IsProcessing.Value ? true : false) ? "Processing" : "OK");
+                 sb.AppendFormat("{0}", (file.IsProcessing.HasValue && file.IsProcessing.Value ? true : false) ? "Processing" : "OK");
             }
             return sb.ToString();
         }
