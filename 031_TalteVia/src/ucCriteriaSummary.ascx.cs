@@ -36,13 +36,13 @@ public class ucCriteriaSummary : UserControl
                     // Every user-supplied value is HTML-encoded because the summary is assigned to
                     // a Label and rendered as markup alongside the literal <br/> tags.
                     if (criteria.CompareMethod == EFieldCompareMethod.Like)
-                        sb.AppendFormat(" {0} contains {1}<br/>", mFieldName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.EqualValue));
+                        sb.AppendFormat(" {0} contains {1}<br/>", FieldDisplayName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.EqualValue));
                     else
-                        sb.AppendFormat(" {0} equals {1}<br/>", mFieldName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.EqualValue));
+                        sb.AppendFormat(" {0} equals {1}<br/>", FieldDisplayName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.EqualValue));
                 }
                 else
                 {
-                    sb.AppendFormat(" {0} between {1} and {2}<br/>", mFieldName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.LowValue), HttpUtility.HtmlEncode(criteria.HighValue));
+                    sb.AppendFormat(" {0} between {1} and {2}<br/>", FieldDisplayName(criteria.FieldTag), HttpUtility.HtmlEncode(criteria.LowValue), HttpUtility.HtmlEncode(criteria.HighValue));
                 }
             }
         }
@@ -51,7 +51,7 @@ public class ucCriteriaSummary : UserControl
     /// <summary>
     /// Two fields get friendly captions; every other field falls back to its enum name.
     /// </summary>
-    string mFieldName(EItemDetailField FieldTag)
+    string FieldDisplayName(EItemDetailField FieldTag)
     {
         switch (FieldTag)
         {

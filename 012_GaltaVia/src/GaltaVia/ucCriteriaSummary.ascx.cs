@@ -35,12 +35,12 @@ namespace GaltaVia
         /// <param name="status">browseable status</param>
         public void ShowSummary(List<ItemDetailCriteria> criteriaList, int ShowCount, BrowseEventArgs.BrowseStatus status)
         {
-            StringBuilder s = new StringBuilder();
+            StringBuilder summary = new StringBuilder();
 
             // first line - show count
-            s.AppendFormat(ShowCount == -1 ? "All Records" : "First {0} records", ShowCount);
+            summary.AppendFormat(ShowCount == -1 ? "All Records" : "First {0} records", ShowCount);
             // second line - status or all
-            s.AppendFormat(
+            summary.AppendFormat(
                 (status == BrowseEventArgs.BrowseStatus.All)
                     ? " of ANY status<br/>"
                     : " where status is {0}<br/>",
@@ -60,22 +60,22 @@ namespace GaltaVia
                         {
                             // Values are HTML-encoded because the text goes into the label as raw
                             // HTML next to the br tags.
-                            s.AppendFormat(" {0} contains {1}<br/>", mFieldName(crit.FieldTag), HttpUtility.HtmlEncode(crit.EqualValue));
+                            summary.AppendFormat(" {0} contains {1}<br/>", FieldDisplayName(crit.FieldTag), HttpUtility.HtmlEncode(crit.EqualValue));
                         }
                         else
                         {
-                            s.AppendFormat(" {0} equals {1}<br/>", mFieldName(crit.FieldTag), HttpUtility.HtmlEncode(crit.EqualValue));
+                            summary.AppendFormat(" {0} equals {1}<br/>", FieldDisplayName(crit.FieldTag), HttpUtility.HtmlEncode(crit.EqualValue));
                         }
                     }
                     else  // low/high
                     {
-                        s.AppendFormat(" {0} between {1} and {2}<br/>", mFieldName(crit.FieldTag), HttpUtility.HtmlEncode(crit.LowValue), HttpUtility.HtmlEncode(crit.HighValue));
+                        summary.AppendFormat(" {0} between {1} and {2}<br/>", FieldDisplayName(crit.FieldTag), HttpUtility.HtmlEncode(crit.LowValue), HttpUtility.HtmlEncode(crit.HighValue));
                     }
                 }
             }
 
             // show control to user
-            this.lblSummary.Text =  s.ToString();
+            this.lblSummary.Text =  summary.ToString();
         }
 
         /// <summary>
@@ -83,7 +83,7 @@ namespace GaltaVia
         /// </summary>
         /// <param name="FieldTag">tag or field</param>
         /// <returns></returns>
-        private string mFieldName(EItemDetailField FieldTag)
+        private string FieldDisplayName(EItemDetailField FieldTag)
         {
             switch (FieldTag)
             {
