@@ -45,7 +45,7 @@ public partial class ucItemAddendums : System.Web.UI.UserControl
     {
         try
         {
-            var billerTurnsIntoReturnType = false;
+            var billerTraceAdded = false;
 
             var query = Globals.NewX9Query();
 
@@ -61,7 +61,7 @@ public partial class ucItemAddendums : System.Web.UI.UserControl
             var billerTrace = query.GetBillerTrace(itemIdentifier);
             if (billerTrace != null)
             {
-                billerTurnsIntoReturnType = true;
+                billerTraceAdded = true;
                 var addendum = new BillerTraceAsAddendumDetail
                                    {
                                        RoutingNum = billerTrace.OwnerIdentifier, // NOTE: This is the raw value, _not_ formatted.
@@ -87,7 +87,7 @@ public partial class ucItemAddendums : System.Web.UI.UserControl
             grdAddendumRecords.DataBind();
             // The reason column is relabelled only when a biller trace row was added, because that
             // column then also holds user data.
-            if (billerTurnsIntoReturnType)
+            if (billerTraceAdded)
             {
                 if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
                     Globals.ReLabelColumn(this.grdAddendumRecords, "Return Reason", "Return Reason / Early Warning");
