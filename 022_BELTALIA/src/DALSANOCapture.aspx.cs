@@ -618,10 +618,10 @@ public partial class DALSANOCapture : AuthorizedPageBase {
 				}
 
 
-				// Only items that come back in this page's category, and not with status 10, open
+				// Only items that come back in this page's category, and not Completed, open
 				// the business queue. The return URL brings the user back here afterwards.
 				if (clrResult.ItemCategoryID == X9Settings.RoutingRules.SavingsAndCheckingItemCategoryID &&
-					 clrResult.ItemStatus != 10) {
+					 clrResult.ItemStatus != (int)EItemStatus.Completed) {
 					String url = String.Format("~/AMP/X9BusinessQueueItem.aspx?returnItemId={0}&itemId=-1&creditItemId=-1&ItemCategoryId={1}&ReturnUrl={2}&ReturnButtonText={3}",
 						clrResult.ReturnItemID.GetValueOrDefault(),
 						clrResult.ItemCategoryID.GetValueOrDefault(),
