@@ -286,7 +286,7 @@ public class ucBusinessQueueItem : UserControl
 
     protected void btnBack_OnClick(object sender, EventArgs e)
     {
-        // Update Item Type on exit (FB# 18251644)
+        // Update Item Type on exit
         X9Calc.RecalcItemSummary(X9Settings.ConnectionString, EGroupBy.None, inBackground: false,
             fullCalc: false);
         FireNavigateBack();
@@ -308,7 +308,7 @@ public class ucBusinessQueueItem : UserControl
     {
         var action = new ResearchAction
         {
-            ActionId = 15,
+            ActionId = (int) EReviewAction.Save,
             DisplayText = "Save"
         };
 
@@ -320,7 +320,7 @@ public class ucBusinessQueueItem : UserControl
         ucItemReturnsResearch.DisplayReturnsResearch(ItemDetail, !CanEditField(FieldType.General));
         ucItemPostingNotes.DisplayPostingNotes(X9Item, ItemDetail, !CanEditField(FieldType.General));
     }
-    #region More Changes  (FB# 18135528)
+    #region More Changes
 
     protected void ucItemAccounts_OnAccountsUpdated(object sender, EventArgs e)
     {
@@ -427,7 +427,7 @@ public class ucBusinessQueueItem : UserControl
             ItemStatus = itemStatus;
 
             btnUnlockItem.Visible = false;
-            #region Checking Reserve State of Item  (18239862)
+            #region Checking Reserve State of Item
 
             var itemIdentifier = new ItemIdentifier
             {
@@ -496,8 +496,7 @@ public class ucBusinessQueueItem : UserControl
 
             #endregion
 
-            var connectionString = ConnectionString;
-            var connectionInfo = new ConnectionInfo(connectionString);
+            var connectionInfo = new ConnectionInfo(ConnectionString);
             if (canEdit)
             {
                 if (x9Item.Reserve())
@@ -620,8 +619,7 @@ public class ucBusinessQueueItem : UserControl
 
     public void ReleaseItem()
     {
-        var connectionString = ConnectionString;
-        var connectionInfo = new ConnectionInfo(connectionString);
+        var connectionInfo = new ConnectionInfo(ConnectionString);
         var itemIdentifier = new ItemIdentifier
         {
             ForwardItemID = ItemID,
@@ -1198,9 +1196,9 @@ public class ucBusinessQueueItem : UserControl
 
             var isRematch = action.ActionId == (int) EReviewAction.Rematch;
 
-            // Rematch and action 16 both reset the research fields. The stored match fields are
+            // Rematch and LookupAccountAndTransferToResearch both reset the research fields. The stored match fields are
             // cleared only while the item is not closed.
-            if (isRematch || action.ActionId == 16)
+            if (isRematch || action.ActionId == (int) EReviewAction.LookupAccountAndTransferToResearch)
             {
                 if (ItemDetail.ItemStatus != EItemStatus.Completed)
                 {
@@ -1327,9 +1325,9 @@ public class ucBusinessQueueItem : UserControl
                 }
             }
 
-            // Action 16 always forces the deposit account override without a rematch, whatever the
+            // LookupAccountAndTransferToResearch always forces the deposit account override without a rematch, whatever the
             // checks above decided.
-            if (action.ActionId == 16)
+            if (action.ActionId == (int) EReviewAction.LookupAccountAndTransferToResearch)
             {
                 updateInfo.ForceOverrideDepositAccount = true;
                 updateInfo.ForceRematch = false;
@@ -1422,8 +1420,8 @@ public class ucBusinessQueueItem : UserControl
 
             #region "Save" Action stays on the item
 
-            // Action 15 (Save) stays on the current item and never moves to the next one.
-            if (action.ActionId == 15)
+            // Save stays on the current item and never moves to the next one.
+            if (action.ActionId == (int) EReviewAction.Save)
             {
                 return;
             }
@@ -1437,10 +1435,10 @@ public class ucBusinessQueueItem : UserControl
             // These actions can move the item to another queue or subqueue. The code reloads the
             // item to decide whether the user keeps working on it.
             if (isRematch
-                || action.ActionId == 2
-                || action.ActionId == 11
+                || action.ActionId == (int) EReviewAction.Research
+                || action.ActionId == (int) EReviewAction.Exception
                 || action.ActionId == (int) EReviewAction.Reassign
-                || action.ActionId == 14)
+                || action.ActionId == (int) EReviewAction.LateReturns)
             {
                 var newItemDetail = LoadItemDetail(X9Item.ItemIdentifier.ForwardItemID.GetValueOrDefault(),
                     X9Item.ItemIdentifier.ReturnItemID.GetValueOrDefault(),
@@ -1519,7 +1517,7 @@ public class ucBusinessQueueItem : UserControl
                 if (ItemDetail.ItemStatus == EItemStatus.Completed && !string.IsNullOrWhiteSpace(finalResult.Message))
                     ShowError("Success. " + finalResult.Message);
             }
-            else if (ItemDetail.ItemStatus == EItemStatus.Completed && action.ActionId != 10
+            else if (ItemDetail.ItemStatus == EItemStatus.Completed && action.ActionId != (int) EReviewAction.Skip
                      && !string.IsNullOrWhiteSpace(finalResult.Message))
             {
                 ShowError("Success. " + finalResult.Message);

@@ -881,16 +881,16 @@ public partial class AMP_X9FindDocument : AuthorizedPageBase
         List<ItemDetailCriteria> CriteriaList = new List<ItemDetailCriteria>();
 
         // Always get the fileID so they can't browse files that aren't theirs.
-        int FileID = int.Parse(ddlFindFile.SelectedItem.Value.ToString());
+        int FileID = int.Parse(ddlFindFile.SelectedItem.Value);
         if (FileID > 0)
             CriteriaList.Add(NewCriteria(EItemDetailField.FileID, FileID.ToString(), "", 0, false));
 
         // The status radio filter applies to every search, whichever button was pressed.
         if (rblStatus.SelectedItem.Text.ToUpper() != "ALL")
         {
-            var intstat = (EItemStatus)rblStatus.SelectedValue.ToInteger();
+            var status = (EItemStatus)rblStatus.SelectedValue.ToInteger();
 
-            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((int)intstat).ToString(),
+            CriteriaList.Add(new ItemDetailCriteria(EItemDetailField.ItemStatus, ((int)status).ToString(),
                             EFieldOrder.NoOrder));
         }
 

@@ -56,45 +56,45 @@ public partial class X9ExportMICR : AuthorizedPageBase
 
         bool isCashLetterWindow = true;
         bool? excludeSameFileForward = false;
-        DateTime? Like_Item_Date = null;
-        DateTime? NotLike_Item_Date = null;
+        DateTime? startDate = null;
+        DateTime? endDate = null;
         // In this routing mode the list covers all directions and a window from 7 days back to
         // tomorrow instead of the cash-letter window.
         if (X9Settings.ReturnDeposits_Routing_InReturns_OutForwards)
         {
             isCashLetterWindow = false;
             excludeSameFileForward = null;
-            Like_Item_Date = DateTime.Now.AddDays(-7);
-            NotLike_Item_Date = DateTime.Now.AddDays(+1);
+            startDate = DateTime.Now.AddDays(-7);
+            endDate = DateTime.Now.AddDays(+1);
         }
 
 
-        List<ItemSummary> isList = db.GetItemSummaryByFile(
+        List<ItemSummary> summaries = db.GetItemSummaryByFile(
             qo,
-            Like_Item_Date,
-            NotLike_Item_Date,
+            startDate,
+            endDate,
             excludeSameFileForward,
             isCashLetterWindow ? EFileDirection.Incoming : EFileDirection.All,
             EItemType.All,
             exportedFilter
             );
 
-        List<ItemSummary> outIsList = new List<ItemSummary>();
-        foreach (ItemSummary isData in isList)
+        List<ItemSummary> shownSummaries = new List<ItemSummary>();
+        foreach (ItemSummary summary in summaries)
         {
             // Drops exported files unless they were asked for.
-            if (((ShowExported == false && isData.FileExported == true) == false))
+            if (((ShowExported == false && summary.FileExported == true) == false))
             {
-                outIsList.Add(isData);
+                shownSummaries.Add(summary);
             }
-            if (isData.IsProcessing == true
-                || (isData.FileExported == true && ShowExported))
+            if (summary.IsProcessing == true
+                || (summary.FileExported == true && ShowExported))
             {
                 loadedItems += 1;
             }
         }
 
-        gvFileList.DataSource = outIsList;
+        gvFileList.DataSource = shownSummaries;
         gvFileList.DataBind();
         // Renames the exported column header once any row is processing or shown as exported,
         // since rows then show a status text.
@@ -125,34 +125,34 @@ public partial class X9ExportMICR : AuthorizedPageBase
         if (e.Row.RowType == DataControlRowType.DataRow)
         {
             CheckBox ChkBoxExported = (CheckBox)e.Row.Cells[3].Controls[0];
-            bool _returnFault = ChkBoxExported.Checked;
+            bool exported = ChkBoxExported.Checked;
 
             CheckBox ChkBoxProcessing = (CheckBox)e.Row.Cells[4].Controls[0];
-            bool _processing = ChkBoxProcessing.Checked;
+            bool processing = ChkBoxProcessing.Checked;
 
-            CheckBox ChkBoxEnabled = (CheckBox)e.Row.Cells[5].Controls[0];
+            CheckBox ChkBoxLoaded = (CheckBox)e.Row.Cells[5].Controls[0];
             // A cleared flag in column 5 means the file is still loading; the row's generate
             // button is turned off.
-            bool _enabled = ChkBoxEnabled.Checked == false;
+            bool loading = ChkBoxLoaded.Checked == false;
 
-            Button _btnItr = (Button)e.Row.Cells[0].Controls[1];
+            Button btnGenerate = (Button)e.Row.Cells[0].Controls[1];
 
-            if (_processing)
+            if (processing)
             {
                 e.Row.Cells[3].Controls[0].Visible = false;
                 e.Row.Cells[3].Text = "Processing";
             }
-            if (_returnFault)
+            if (exported)
             {
                 e.Row.Cells[3].Text = "Exported";
             }
-            if (_enabled)
+            if (loading)
             {
-                _btnItr.Enabled = false;
+                btnGenerate.Enabled = false;
                 e.Row.Cells[3].Text = "Loading";
             }
             // None of the three states leaves the status cell empty.
-            if(_returnFault == false && _processing == false && _enabled == false)
+            if(exported == false && processing == false && loading == false)
             {
                 e.Row.Cells[3].Text = "";
             }

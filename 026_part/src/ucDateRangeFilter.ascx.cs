@@ -26,7 +26,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
     {
         // The dropdown value is matched case-insensitively against display names such as "month to
         // date"; any value not listed there reads back as Custom.
-        get { return this.DateRangeFromString(this.ddlRange.SelectedValue.ToString()); }
+        get { return this.DateRangeFromString(this.ddlRange.SelectedValue); }
         // Assigns the enum name with spaces between words (for example "Month To Date") as the
         // dropdown value, matching the values DateRangeFromString maps back; the list's All To
         // Date item has the value AllToDate, the value Reset selects.
@@ -55,7 +55,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             try
             {
-                dtFrom = DateTime.Parse(txtFromDate.Text.ToString());
+                dtFrom = DateTime.Parse(txtFromDate.Text);
                 return (dtFrom);
             }
             catch
@@ -106,7 +106,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
             DateTime dtFrom;
             try
             {
-                dtFrom = DateTime.Parse(txtFromDate.Text.ToString());
+                dtFrom = DateTime.Parse(txtFromDate.Text);
                 return (dtFrom.ToString());
             }
             catch
@@ -155,7 +155,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             try
             {
-                dtTo = DateTime.Parse(txtToDate.Text.ToString());
+                dtTo = DateTime.Parse(txtToDate.Text);
                 return (dtTo);
             }
             catch
@@ -216,10 +216,10 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         {
             try
             {
-                DateTime dtTo = DateTime.Parse(txtToDate.Text.ToString());
+                DateTime dtTo = DateTime.Parse(txtToDate.Text);
                 // Returns the box text unchanged once it parses; the parse only serves as
                 // validation.
-                return string.Format("{0:" + "d" + "}", txtToDate.Text.ToString());
+                return string.Format("{0:" + "d" + "}", txtToDate.Text);
             }
             catch
             {
@@ -461,38 +461,38 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
 
             case DateRange.LastHalfMonth:
 
-                int v1Year = DateTime.Today.Year;
-                int v1Month = DateTime.Today.Month;
+                int previousYear = DateTime.Today.Year;
+                int previousMonth = DateTime.Today.Month;
                 // January rolls back to December of the previous year.
-                if (v1Month == 1)
+                if (previousMonth == 1)
                 {
-                    v1Month = 12;
-                    v1Year--;
+                    previousMonth = 12;
+                    previousYear--;
                 }
                 else
                 {
-                    v1Month--;
+                    previousMonth--;
                 }
 
                 // Finds the last day of the previous month; February uses the leap-year rule, so
                 // 2024 gives 29.
                 vDay = 31;
-                if (v1Month == 2)
+                if (previousMonth == 2)
                 {
-                    vDay = DateTime.IsLeapYear(v1Year) ? 29 : 28;
+                    vDay = DateTime.IsLeapYear(previousYear) ? 29 : 28;
                 }
-                else if (v1Month == 9 || v1Month == 4 || v1Month == 6 || v1Month == 11)
+                else if (previousMonth == 9 || previousMonth == 4 || previousMonth == 6 || previousMonth == 11)
                 {
                     vDay = 30;
                 }
 
-                d = new DateTime(v1Year, v1Month, vDay, 23, 59, 59);
+                d = new DateTime(previousYear, previousMonth, vDay, 23, 59, 59);
                 txtToDate.Text = string.Format("{0:" + "d" + "}", d.ToString());
 
                 // The second half starts on the 15th in February and the 16th otherwise, so it
                 // meets the end of FirstHalfMonth.
-                vDay = v1Month == 2 ? 15 : 16;
-                d = new DateTime(v1Year, v1Month, vDay, 0, 0, 0);
+                vDay = previousMonth == 2 ? 15 : 16;
+                d = new DateTime(previousYear, previousMonth, vDay, 0, 0, 0);
                 txtFromDate.Text = string.Format("{0:" + "d" + "}", d.ToString());
 
                 ddlRange.SelectedIndex = ddlRange.Items.IndexOf(ddlRange.Items.FindByValue("Last Half Month"));
@@ -610,7 +610,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
         DateTime vDateFrom;
         try
         {
-            vDateFrom = DateTime.Parse(txtFromDate.Text.ToString());
+            vDateFrom = DateTime.Parse(txtFromDate.Text);
         }
         catch
         {
@@ -625,7 +625,7 @@ public partial class ucDateRangeFilter : System.Web.UI.UserControl
             {
                 return;
             }
-            vDateTo = DateTime.Parse(txtToDate.Text.ToString());
+            vDateTo = DateTime.Parse(txtToDate.Text);
         }
         catch
         {

@@ -45,8 +45,7 @@ public class X9MasterPage : System.Web.UI.MasterPage
             SessionStateSection sessionState = (SessionStateSection)config.GetSection("system.web/sessionState");
             int time = (int)sessionState.Timeout.TotalMinutes;
             TimeSpan t = TimeSpan.FromMinutes(time);
-            double total = t.TotalSeconds;
-            return total;
+            return t.TotalSeconds;
         }
     }
 
@@ -149,10 +148,10 @@ public class X9MasterPage : System.Web.UI.MasterPage
             }
             catch
             {
-                bool x = (ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
+                bool showMenu = (ConfigurationManager.AppSettings["ShowPublicMenu"].ToLower().Equals("yes") ? true : false);
                 Session.Remove("ShowPublicMenu");
-                Session.Add("ShowPublicMenu", x);
-                return x;
+                Session.Add("ShowPublicMenu", showMenu);
+                return showMenu;
             }
         }
         set

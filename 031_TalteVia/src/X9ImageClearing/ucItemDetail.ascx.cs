@@ -193,8 +193,7 @@ using MelsaRia.Tools;
                 CreditItemID = iid.CreditItemIDAsNeg1.ToString();
                 ItemStatus = status;
                 DuplicatesOnly = duplicatesOnly;
-                string cs = Globals.ConnectionString;
-                ConnectionInfo ci = new ConnectionInfo(cs);
+                ConnectionInfo ci = new ConnectionInfo(Globals.ConnectionString);
                 // A failed reservation only warns who holds the item. The item is still loaded and
                 // shown to this user.
                 if (!X9Reserve.ReserveItem(ci, iid))
@@ -226,11 +225,11 @@ using MelsaRia.Tools;
                                 , itemDetail.FileName, itemDetail.CLID, itemDetail.BundleID, itemDetail.SequenceNum));
                         string sFront = se.Encrypt(this.ucItemImageView.FrontImageUrl);
                         string sRear = se.Encrypt(this.ucItemImageView.RearImageUrl);
-                        string sEQS = string.Format("label={0}&front={1}&rear={2}", Server.UrlEncode(sLabel), Server.UrlEncode(sFront), Server.UrlEncode(sRear));
+                        string encryptedQuery = string.Format("label={0}&front={1}&rear={2}", Server.UrlEncode(sLabel), Server.UrlEncode(sFront), Server.UrlEncode(sRear));
                         // Only scheme, host and port are kept, so ImagePrint.aspx is opened from
                         // the site root whatever page hosts this control.
                         UriBuilder ub = new UriBuilder(Request.Url.Scheme, Request.Url.Host, Request.Url.Port);
-                        btnPrint.OnClientClick = String.Format("javascript:window.open('{0}/ImagePrint.aspx?{1}','',''); return false", ub, sEQS);
+                        btnPrint.OnClientClick = String.Format("javascript:window.open('{0}/ImagePrint.aspx?{1}','',''); return false", ub, encryptedQuery);
                     }
                     else
                     {
@@ -570,8 +569,7 @@ using MelsaRia.Tools;
         {
             try
             {
-                string cs = Globals.ConnectionString;
-                ConnectionInfo ci = new ConnectionInfo(cs);
+                ConnectionInfo ci = new ConnectionInfo(Globals.ConnectionString);
 
                 ItemIdentifier iid = new ItemIdentifier();
                 iid.ForwardItemID = long.Parse(ItemID);
