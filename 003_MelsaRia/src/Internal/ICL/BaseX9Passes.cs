@@ -115,7 +115,7 @@ namespace MelsaRia.Internal.ICL
         /// <summary>
         /// Declared here but not read by the code in this class.
         /// </summary>
-        protected bool IngoreNonConforming { get; set; } = true;
+        protected bool IgnoreNonConforming { get; set; } = true;
 
         /// <summary>
         /// On a bad result the library's ax9lib.err file in the current pass folder is copied into
