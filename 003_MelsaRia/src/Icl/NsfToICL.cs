@@ -109,28 +109,28 @@ namespace MelsaRia.Icl
                 //
                 // Set additional fields
 
-                int toc;
-                nuint strLength;
+                int tocCount;
+                nuint pToc;
 
                 // Fields are written through the TOC of the converted file, so this must follow
                 // the NSF conversion pass.
-                result = x9Pass.LoadTOC(Source937, out toc, out strLength);
+                result = x9Pass.LoadTOC(Source937, out tocCount, out pToc);
                 HandleResult(result, "Error loading TOC. " + LogKey);
-                string cash = _IclFormat.IsTestFile ? "T" : "P";
+                string testFileIndicator = _IclFormat.IsTestFile ? "T" : "P";
 
-                // The cash flag is "T" for a test file and "P" otherwise. The last argument
+                // The test file indicator is "T" for a test file and "P" otherwise. The last argument
                 // matches the value's width: 1 here, 18 for the names, 4 for the user field.
-                result = SetFieldTOC(toc, strLength, 0, 0, 0, 1, 3, 0, cash, 1);
-                result = SetFieldTOC(toc, strLength, 0, 0, 0, 1, 9, 0, _IclFormat.R01F9_DestinationName, 18);
-                result = SetFieldTOC(toc, strLength, 0, 0, 0, 1, 10, 0, _IclFormat.R01F10_OriginName, 18);
-                result = SetFieldTOC(toc, strLength, 0, 0, 0, 1, 13, 0, _IclFormat.R01F13_UserField, 4);
-                result = SetFieldTOC(toc, strLength, 0, 0, 0, 1, 14, 0, _IclFormat.R01F14_CompanionDocVersion, 1);
-                result = SetFieldTOC(toc, strLength, 1, 0, 0, 10, 11, 1, _IclFormat.R10F11_OriginContactName, 14);
-                result = SetFieldTOC(toc, strLength, 1, 0, 0, 10, 12, 1, _IclFormat.R10F12_OriginContactPhone, 10);
-                result = SetFieldTOC(toc, strLength, 1, 0, 0, 10, 13, 1, _IclFormat.R10F13_FedWorkType, 1);
+                result = SetFieldTOC(tocCount, pToc, 0, 0, 0, 1, 3, 0, testFileIndicator, 1);
+                result = SetFieldTOC(tocCount, pToc, 0, 0, 0, 1, 9, 0, _IclFormat.R01F9_DestinationName, 18);
+                result = SetFieldTOC(tocCount, pToc, 0, 0, 0, 1, 10, 0, _IclFormat.R01F10_OriginName, 18);
+                result = SetFieldTOC(tocCount, pToc, 0, 0, 0, 1, 13, 0, _IclFormat.R01F13_UserField, 4);
+                result = SetFieldTOC(tocCount, pToc, 0, 0, 0, 1, 14, 0, _IclFormat.R01F14_CompanionDocVersion, 1);
+                result = SetFieldTOC(tocCount, pToc, 1, 0, 0, 10, 11, 1, _IclFormat.R10F11_OriginContactName, 14);
+                result = SetFieldTOC(tocCount, pToc, 1, 0, 0, 10, 12, 1, _IclFormat.R10F12_OriginContactPhone, 10);
+                result = SetFieldTOC(tocCount, pToc, 1, 0, 0, 10, 13, 1, _IclFormat.R10F13_FedWorkType, 1);
                 // The TOC loaded above is released here. This must happen after the last
                 // SetFieldTOC call and before the next pass starts.
-                x9Pass.UnLoadTOC(strLength);
+                x9Pass.UnLoadTOC(pToc);
 
                 //
                 // Limit the total bundles
