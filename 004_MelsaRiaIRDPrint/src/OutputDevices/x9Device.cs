@@ -406,10 +406,10 @@ namespace MelsaRia.IRDPrint.OutputDevices
                         else
                         {
                             // Create the void back image
-                            Font OCRBFont = new Font(x9Device.OCRAFontName, 10);
+                            Font OCRAFont = new Font(x9Device.OCRAFontName, 10);
                             // The mixed newline pair is drawn as given with vertical text
                             // direction.
-                            string voidMine = "  VOID VOID  VOID\n\rVOID  VOID VOID";
+                            string voidText = "  VOID VOID  VOID\n\rVOID  VOID VOID";
                             StringFormat sFormat = new StringFormat();
                             SolidBrush voidBrush = new SolidBrush(Color.FromArgb(255, 0, 0, 255));
                             sFormat.FormatFlags = StringFormatFlags.DirectionVertical;
@@ -417,7 +417,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                             Brush voidBrush1 = new SolidBrush(Color.Black);
                             RectangleF voidRect = new RectangleF(voidBackPoint, new SizeF(30F, 275F));
 
-                            g.DrawString(voidMine, OCRBFont, voidBrush1, voidRect, sFormat);
+                            g.DrawString(voidText, OCRAFont, voidBrush1, voidRect, sFormat);
                             g.Save();
                             bmp.Save(VoidRearPath, ImageFormat.Tiff);
                         }
