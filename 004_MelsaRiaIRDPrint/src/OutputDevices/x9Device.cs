@@ -67,17 +67,17 @@ namespace MelsaRia.IRDPrint.OutputDevices
 
         public static x9Device PdfFile()
         {
-            return Getx9Device("PDF File");
+            return Getx9Device(x9PDF_File.DeviceName);
         }
         public static x9Device TifFile()
         {
-            return Getx9Device("TIF File");
+            return Getx9Device(x9TIF_File.DeviceName);
         }
 
         public static x9Device DirectPrinter(string printerName)
         {
             // Throws if no device has this description, because d would be null.
-            x9Device d = Getx9Device("Direct Printer");
+            x9Device d = Getx9Device(x9Direct_Printer.DeviceName);
             d.PrinterName = printerName;
             return d;
         }
