@@ -329,12 +329,12 @@ namespace MelsaRia.IRDPrint.OutputDevices
 
                                 Int16 paper = Papers[index];
 
-                                Int32 w = Points[index * 2];
-                                Int32 h1 = Points[index * 2 + 1];
+                                Int32 width = Points[index * 2];
+                                Int32 height = Points[index * 2 + 1];
 
                                 // DC_PAPERSIZE reports tenths of a millimetre; dividing by 254
                                 // gives inches, e.g. 2159 x 2794 becomes 8.5 x 11.
-                                SizeF s = new SizeF(w / 254F, h1 / 254F);
+                                SizeF s = new SizeF(width / 254F, height / 254F);
 
                                 m_forms.Add(new x9Form_Implementation((gdiPAPER)paper, name, s));
                             }
