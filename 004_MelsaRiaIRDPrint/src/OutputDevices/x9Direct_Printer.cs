@@ -67,10 +67,10 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 }
                 // Hundredths of an inch per image slot; qualified returns use the taller slot, and
                 // every stacked image advances by this amount.
-                float num = x9Size.NonQualifiedHeight.Inches100;
+                float slotHeight = x9Size.NonQualifiedHeight.Inches100;
                 if (m_isQualifiedReturn)
                 {
-                    num = x9Size.QualifiedHeight.Inches100;
+                    slotHeight = x9Size.QualifiedHeight.Inches100;
                 }
                 // Offsets are truncated to whole hundredths, so 2.7 becomes 2.
                 int xoffsetFrontBack = (int)(IsFront ? m_front_Xoffset : m_back_Xoffset);
@@ -83,14 +83,14 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     System.Drawing.Image ird = GetIrd(m_imageIndex);
                     if (ird != null && IsFront)
                     {
-                        string text = "";
+                        string letterPath = "";
                         try
                         {
                             // The letter image is found by swapping "_F" for "_L" in the front
                             // image path; a missing letter is only logged and the IRD still prints
                             // below it.
-                            text = m_images[m_imageIndex].Replace("_F", "_L");
-                            System.Drawing.Image image = System.Drawing.Image.FromFile(text);
+                            letterPath = m_images[m_imageIndex].Replace("_F", "_L");
+                            System.Drawing.Image image = System.Drawing.Image.FromFile(letterPath);
                             if (image != null)
                             {
                                 DrawAtSize(e.Graphics, image, point);
@@ -99,11 +99,11 @@ namespace MelsaRia.IRDPrint.OutputDevices
                         }
                         catch (System.Exception ex)
                         {
-                            MelsaRia.IRDPrint.x9Log.LogErrorMessage(ex, "Unable to print letter " + text);
+                            MelsaRia.IRDPrint.x9Log.LogErrorMessage(ex, "Unable to print letter " + letterPath);
                         }
                     }
                     // The IRD is drawn two slots down, leaving the top two slots for the letter.
-                    point.Y += num * 2f;
+                    point.Y += slotHeight * 2f;
                     // On the back side nothing is drawn above, so the IRD still lands two slots
                     // down.
                     DrawAtSize(e.Graphics, ird, point);
@@ -114,29 +114,29 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 // height down from the top.
                 if (m_nUp == 1 && m_PaperType == MelsaRia.IRDPrint.Formatters.PaperType.NonQualified_1up_11inch_AtBottom)
                 {
-                    point.Y += num * 2f;
+                    point.Y += slotHeight * 2f;
                 }
                 DrawImage(m_imageIndex, point, e.Graphics);
                 // Up to four images are stacked, one slot apart, from consecutive indexes.
                 if (m_nUp > 1)
                 {
-                    point.Y += num;
+                    point.Y += slotHeight;
                     DrawImage(m_imageIndex + 1, point, e.Graphics);
                 }
                 if (m_nUp > 2)
                 {
-                    point.Y += num;
+                    point.Y += slotHeight;
                     DrawImage(m_imageIndex + 2, point, e.Graphics);
                 }
                 if (m_nUp > 3)
                 {
-                    point.Y += num;
+                    point.Y += slotHeight;
                     DrawImage(m_imageIndex + 3, point, e.Graphics);
                 }
             }
-            catch (System.Exception innerException)
+            catch (System.Exception ex)
             {
-                HandleException(innerException, "Error with printing page", true);
+                HandleException(ex, "Error with printing page", true);
             }
             finally
             {
@@ -193,16 +193,16 @@ namespace MelsaRia.IRDPrint.OutputDevices
         public override x9Result Print(MelsaRia.IRDPrint.Formatters.x9IRD ird)
         {
             // Code 0 is returned as the result when nothing goes wrong.
-            x9Result x9Result = new x9Result(0);
+            x9Result result = new x9Result(0);
             try
             {
                 ird.Validate();
                 // The intermediate TIF images have to exist before the tray and offset settings
                 // matter; a failed result stops here without printing.
-                x9Result = PrintIntermediateTIFs(ird);
-                if (!x9Result.Success)
+                result = PrintIntermediateTIFs(ird);
+                if (!result.Success)
                 {
-                    return x9Result;
+                    return result;
                 }
                 // A free-text tray description wins over the tray object's own description.
                 m_separatorTray = ((ird.SeparatorTrayDescription == null) ? ird.SeparatorTray.Description : ird.SeparatorTrayDescription);
@@ -248,13 +248,13 @@ namespace MelsaRia.IRDPrint.OutputDevices
             catch (System.x9Exception ex)
             {
                 HandleException(ex, "Error printing to printer", false);
-                x9Result = ex.Result;
+                result = ex.Result;
             }
             catch (System.Exception ex)
             {
-                x9Result = HandleException(ex, "Error printing to printer", false);
+                result = HandleException(ex, "Error printing to printer", false);
             }
-            return x9Result;
+            return result;
         }
 
         //
@@ -284,9 +284,9 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     }
                 }
             }
-            catch (System.Exception innerException)
+            catch (System.Exception ex)
             {
-                HandleException(innerException, "Unable to draw image", true);
+                HandleException(ex, "Unable to draw image", true);
             }
         }
 
