@@ -28,7 +28,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
         public x9Direct_Printer()
             : base(DeviceName)
         {
-            PrinterName = "<Default Printer>";
+            PrinterName = DefaultPrinter;
         }
 
         private void PrintDocument_PrintPage(object sender, System.Drawing.Printing.PrintPageEventArgs e)
@@ -212,14 +212,14 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 m_back_Xoffset = ird.BackSideOffsets.X;
                 m_back_Yoffset = ird.BackSideOffsets.Y;
                 // A placeholder printer name in the IRD keeps the name this device already has.
-                if (ird.PrinterName != "<Default Printer>")
+                if (ird.PrinterName != DefaultPrinter)
                 {
                     PrinterName = ird.PrinterName;
                 }
                 System.Drawing.Printing.PaperSize paperSize = new System.Drawing.Printing.PaperSize("IRDPaper", (int)ird.PaperSizeX.Inches100, (int)ird.PaperSizeY.Inches100);
                 System.Drawing.Printing.PrintDocument printDocument = new System.Drawing.Printing.PrintDocument();
                 // Only a real printer name is set; otherwise the system default printer is used.
-                if (!string.IsNullOrEmpty(PrinterName) && PrinterName != "Direct Printer" && PrinterName != "<Default Printer>")
+                if (!string.IsNullOrEmpty(PrinterName) && PrinterName != DeviceName && PrinterName != DefaultPrinter)
                 {
                     printDocument.PrinterSettings.PrinterName = PrinterName;
                 }
@@ -410,8 +410,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 else
                 {
                 System.IntPtr hdc = e.Graphics.GetHdc();
-                HardMarginLeft = GetDeviceCaps(hdc, 112);
-                HardMarginTop = GetDeviceCaps(hdc, 113);
+                HardMarginLeft = GetDeviceCaps(hdc, PHYSICALOFFSETX);
+                HardMarginTop = GetDeviceCaps(hdc, PHYSICALOFFSETY);
                 e.Graphics.ReleaseHdc(hdc);
                 // Converts device pixels to hundredths of an inch, e.g. 50 px at 600 DPI gives 8.
                 HardMarginLeft = (int)((double)HardMarginLeft * 100.0 / (double)e.Graphics.DpiX);
