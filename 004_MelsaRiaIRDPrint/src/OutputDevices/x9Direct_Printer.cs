@@ -414,8 +414,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 HardMarginTop = GetDeviceCaps(hdc, PHYSICALOFFSETY);
                 e.Graphics.ReleaseHdc(hdc);
                 // Converts device pixels to hundredths of an inch, e.g. 50 px at 600 DPI gives 8.
-                HardMarginLeft = (int)((double)HardMarginLeft * 100.0 / (double)e.Graphics.DpiX);
-                HardMarginTop = (int)((double)HardMarginTop * 100.0 / (double)e.Graphics.DpiY);
+                HardMarginLeft = (int)(HardMarginLeft * 100.0 / e.Graphics.DpiX);
+                HardMarginTop = (int)(HardMarginTop * 100.0 / e.Graphics.DpiY);
                 }
                 Bounds = e.MarginBounds;
                 Bounds.Offset(-HardMarginLeft, -HardMarginTop);
