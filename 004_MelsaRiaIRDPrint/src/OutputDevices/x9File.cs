@@ -74,61 +74,61 @@ namespace MelsaRia.IRDPrint.OutputDevices
         //     x9Result object with code and status
         public override x9Result Print(x9IRD ird)
         {
-            x9Result x9Result = new x9Result(0);
+            x9Result result = new x9Result(0);
             try
             {
                 ird.Validate();
                 // Subclasses adjust the IRD settings before anything is read from it.
                 ForcePrintSettings(ird);
-                x9Parameters x9Parameters = default(x9Parameters);
+                x9Parameters param = default(x9Parameters);
                 if (string.IsNullOrEmpty(ird.OutputToFileDestination))
                 {
                     // With no destination, the output goes beside the source file, using its name
                     // without an extension.
                     ird.OutputToFileDestination = Path.Combine(Path.GetDirectoryName(ird.File), Path.GetFileNameWithoutExtension(ird.File));
                 }
-                x9Parameters.szPrinterName = GetOutputKey(ird.OutputToFileDestination);
-                x9Parameters.printerType = PrinterType.Image;
+                param.szPrinterName = GetOutputKey(ird.OutputToFileDestination);
+                param.printerType = PrinterType.Image;
                 // Zero offsets and unit scale leave images unchanged in file output; per-side
                 // offsets only apply to physical printing.
-                x9Parameters.front_dblXoffset = 0.0;
-                x9Parameters.front_dblYoffset = 0.0;
-                x9Parameters.front_dblXsclae = 1.0;
-                x9Parameters.front_dblYscale = 1.0;
-                x9Parameters.back_dblXoffset = 0.0;
-                x9Parameters.back_dblYoffset = 0.0;
-                x9Parameters.back_dblXsclae = 1.0;
-                x9Parameters.back_dblYscale = 1.0;
-                x9Parameters.szCreatorRouting = ird.CreatorRoutingNumber;
+                param.front_dblXoffset = 0.0;
+                param.front_dblYoffset = 0.0;
+                param.front_dblXsclae = 1.0;
+                param.front_dblYscale = 1.0;
+                param.back_dblXoffset = 0.0;
+                param.back_dblYoffset = 0.0;
+                param.back_dblXsclae = 1.0;
+                param.back_dblYscale = 1.0;
+                param.szCreatorRouting = ird.CreatorRoutingNumber;
                 // The creator date is sent as the eight-digit text yyyyMMdd.
-                x9Parameters.szCreatorDate = ird.CreationDate.ToString("yyyyMMdd");
-                x9Parameters.nUp = ird.nUp;
-                x9Parameters.nParseOnly = 0;
-                x9Parameters.nQualified = (ird.IsQualifiedReturn ? 1 : 0);
-                x9Parameters.nGenerateSeparator = (ird.GenerateSeparatorPages ? 1 : 0);
-                x9Parameters.szWorkingDir = ird.WorkDirectory;
-                x9Parameters.nMicrVerify = 0;
-                x9Parameters.nPrintSelective = 0;
-                x9Parameters.nCsvOn = 0;
-                x9Parameters.reverseFrontBack = (ird.ReverseFrontAndBack ? 1 : 0);
-                x9Parameters.reverseTopBottom = 0;
-                x9Parameters.nVerifyRoutingSort = 0;
-                x9Parameters.nVerifyType = 0;
-                x9Parameters.nVerifyAutoInsert = 0;
-                x9Parameters.nVerifyBestOK = 0;
-                x9Parameters.nPrintToFile = 0;
+                param.szCreatorDate = ird.CreationDate.ToString("yyyyMMdd");
+                param.nUp = ird.nUp;
+                param.nParseOnly = 0;
+                param.nQualified = (ird.IsQualifiedReturn ? 1 : 0);
+                param.nGenerateSeparator = (ird.GenerateSeparatorPages ? 1 : 0);
+                param.szWorkingDir = ird.WorkDirectory;
+                param.nMicrVerify = 0;
+                param.nPrintSelective = 0;
+                param.nCsvOn = 0;
+                param.reverseFrontBack = (ird.ReverseFrontAndBack ? 1 : 0);
+                param.reverseTopBottom = 0;
+                param.nVerifyRoutingSort = 0;
+                param.nVerifyType = 0;
+                param.nVerifyAutoInsert = 0;
+                param.nVerifyBestOK = 0;
+                param.nPrintToFile = 0;
                 // Reads the OEM value from the registry and uses an empty string when the value is
                 // missing.
-                x9Parameters.szCustomerId = (string)Registry.GetValue("HKEY_LOCAL_MACHINE\\Software\\MelsaRia", "OEM", "");
-                x9Parameters.nCompression = 3;
-                x9Parameters.nOutputDPI = ird.DPI;
+                param.szCustomerId = (string)Registry.GetValue("HKEY_LOCAL_MACHINE\\Software\\MelsaRia", "OEM", "");
+                param.nCompression = 3;
+                param.nOutputDPI = ird.DPI;
                 // The progress callback always returns false and ignores its argument.
-                x9Parameters.fnProgress = ((nint hdc) => false);
-                x9Parameters.progressContext = IntPtr.Zero;
-                x9Parameters.bCRD = ((ird is x9CRD) ? 1 : 0);
-                x9Parameters.bImagesOnly = ((ird is x9Images) ? 1 : 0);
-                x9Parameters.bRNL = (ird.IsRNL ? 1 : 0);
-                x9Parameters.bVOID = (ird.Void ? 1 : 0);
+                param.fnProgress = ((nint hdc) => false);
+                param.progressContext = IntPtr.Zero;
+                param.bCRD = ((ird is x9CRD) ? 1 : 0);
+                param.bImagesOnly = ((ird is x9Images) ? 1 : 0);
+                param.bRNL = (ird.IsRNL ? 1 : 0);
+                param.bVOID = (ird.Void ? 1 : 0);
                 x9PrintRange printRange = default(x9PrintRange);
                 printRange.startCl = 0;
                 printRange.startBu = 0;
@@ -138,8 +138,8 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 printRange.stopCl = int.MaxValue;
                 printRange.stopBu = int.MaxValue;
                 printRange.stopIt = int.MaxValue;
-                x9Parameters.bGenerateSemaphoreFiles = (ird.GenerateSemaphoreFiles ? 1 : 0);
-                int num = 0;
+                param.bGenerateSemaphoreFiles = (ird.GenerateSemaphoreFiles ? 1 : 0);
+                int errorCode = 0;
                 // One lock is shared by all devices, so only one print runs at a time; the status
                 // file is reset before each run in the shared work directory.
                 lock (s_deviceSyncLock)
@@ -147,7 +147,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     IrdStatus status = new IrdStatus();
                     IrdStatusFile irdStatusFile = new IrdStatusFile(ird.WorkDirectory);
                     irdStatusFile.Save(status);
-                    num = x9plib.PrintRange(ird.File, x9Parameters, printRange);
+                    errorCode = x9plib.PrintRange(ird.File, param, printRange);
                 }
                 // Log files are moved out of the work directory before an optional purge would
                 // delete them.
@@ -157,16 +157,16 @@ namespace MelsaRia.IRDPrint.OutputDevices
                     Purge(ird.WorkDirectory);
                 }
                 // The native return code becomes the result code.
-                x9Result = new x9Result(num);
+                result = new x9Result(errorCode);
             }
             catch (Exception ex)
             {
                 LastMessage = ex.DeepMessage();
                 // Any exception, including one from validation, comes back as ERRORPRINTING with
                 // the deepest exception message.
-                x9Result = new x9Result(x9Result.Code.ERRORPRINTING, LastMessage);
+                result = new x9Result(x9Result.Code.ERRORPRINTING, LastMessage);
             }
-            return x9Result;
+            return result;
         }
     }
 }
