@@ -120,7 +120,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 // Reads the OEM value from the registry and uses an empty string when the value is
                 // missing.
                 param.szCustomerId = (string)Registry.GetValue("HKEY_LOCAL_MACHINE\\Software\\MelsaRia", "OEM", "");
-                param.nCompression = 3;
+                param.nCompression = (int)CompressionType.G32D;
                 param.nOutputDPI = ird.DPI;
                 // The progress callback always returns false and ignores its argument.
                 param.fnProgress = ((nint hdc) => false);
