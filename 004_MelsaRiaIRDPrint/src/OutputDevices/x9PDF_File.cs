@@ -144,7 +144,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
         //     x9Result object of status
         public override x9Result Print(x9IRD ird)
         {
-            x9Result x9Result = new x9Result(0);
+            x9Result result = new x9Result(0);
             try
             {
                 // The destination is filled in before Validate runs, so a missing one does not
@@ -157,24 +157,24 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 // Void images have to exist because slots past the last image are filled from
                 // them.
                 CreateVoidIrds();
-                x9Result = PrintIntermediateTIFs(ird);
-                if (!x9Result.Success)
+                result = PrintIntermediateTIFs(ird);
+                if (!result.Success)
                 {
-                    return x9Result;
+                    return result;
                 }
-                x9Result = ((ird.IsRNL) ? PrintRNL(ird) : PrintIRD(ird));
+                result = ((ird.IsRNL) ? PrintRNL(ird) : PrintIRD(ird));
                 CleanUp(ird);
             }
             catch (x9Exception ex)
             {
                 HandleException(ex, "Error printing to PDF file", false);
-                x9Result = ex.Result;
+                result = ex.Result;
             }
             catch (Exception ex)
             {
-                x9Result = HandleException(ex, "Error printing to PDF file. " + LastMessage, false);
+                result = HandleException(ex, "Error printing to PDF file. " + LastMessage, false);
             }
-            return x9Result;
+            return result;
         }
 
         //
@@ -189,7 +189,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
         //     x9Result status
         private x9Result PrintRNL(x9IRD ird)
         {
-            x9Result x9Result = new x9Result(0);
+            x9Result result = new x9Result(0);
             try
             {
                 // The starting height is replaced by the height of the loaded IRD image on each
@@ -206,18 +206,18 @@ namespace MelsaRia.IRDPrint.OutputDevices
                         pdfPage.Orientation = PageOrientation.Portrait;
                         pdfDocument.Pages.Add(pdfPage);
                         XGraphics xGraphics = XGraphics.FromPdfPage(pdfDocument.Pages[i - 1]);
-                        XImage irdPdfSharp = GetIrdPdfSharp(0);
+                        XImage irdImage = GetIrdPdfSharp(0);
                         // Space for the letter is twice the IRD image's own height, not the
                         // standard slot height.
-                        heightInPoint = (float)irdPdfSharp.PointHeight;
+                        heightInPoint = (float)irdImage.PointHeight;
                         PointF point = new PointF(0f, 0f);
-                        string text = "";
+                        string letterPath = "";
                         try
                         {
-                            if (irdPdfSharp != null && IsFront)
+                            if (irdImage != null && IsFront)
                             {
-                                text = m_images[m_imageIndex].Replace("_F", "_L");
-                                XImage xImage = FromFile(text);
+                                letterPath = m_images[m_imageIndex].Replace("_F", "_L");
+                                XImage xImage = FromFile(letterPath);
                                 if (xImage != null)
                                 {
                                     xGraphics.DrawImage(xImage, point);
@@ -227,11 +227,11 @@ namespace MelsaRia.IRDPrint.OutputDevices
                         }
                         catch (Exception ex)
                         {
-                            x9Log.LogErrorMessage(ex, "Unable to print letter " + text);
+                            x9Log.LogErrorMessage(ex, "Unable to print letter " + letterPath);
                         }
                         point.Y += heightInPoint * 2f;
-                        xGraphics.DrawImage(irdPdfSharp, point);
-                        irdPdfSharp.Dispose();
+                        xGraphics.DrawImage(irdImage, point);
+                        irdImage.Dispose();
                     }
                     pdfDocument.Save(ird.OutputToFileDestination);
                     pdfDocument.Close();
@@ -239,9 +239,9 @@ namespace MelsaRia.IRDPrint.OutputDevices
             }
             catch (Exception ex)
             {
-                x9Result = HandleException(ex, "Error printing RNL to PDF File", false);
+                result = HandleException(ex, "Error printing RNL to PDF File", false);
             }
-            return x9Result;
+            return result;
         }
 
         //
@@ -256,32 +256,32 @@ namespace MelsaRia.IRDPrint.OutputDevices
         //     x9Result object of status
         private x9Result PrintIRD(x9IRD ird)
         {
-            x9Result x9Result = new x9Result(0);
+            x9Result result = new x9Result(0);
             try
             {
                 using (PdfDocument pdfDocument = new PdfDocument())
                 {
                     // Ceiling division gives the sheet count, e.g. 5 images at 2-up make (4 / 2) +
                     // 1 = 3 sheets.
-                    int num = (m_images.Length - 1) / ird.nUp + 1;
-                    int num2 = 0;
-                    int num3 = 0;
-                    for (int i = 1; i <= num; i++)
+                    int sheetCount = (m_images.Length - 1) / ird.nUp + 1;
+                    int imageIndex = 0;
+                    int pageIndex = 0;
+                    for (int i = 1; i <= sheetCount; i++)
                     {
-                        int num4 = num2;
+                        int sheetFirstImage = imageIndex;
                         for (int j = 1; j <= 2; j++)
                         {
                             m_isPageSide1 = j == 1;
                             // Each side restarts from the sheet's first image index, so the front
                             // and back show the same group.
-                            num2 = num4;
+                            imageIndex = sheetFirstImage;
                             PdfPage pdfPage = new PdfPage();
                             pdfPage.Orientation = PageOrientation.Portrait;
                             pdfPage.Height = ird.PaperSizeY.Points;
                             pdfDocument.AddPage(pdfPage);
-                            // num3 counts every page added, two per sheet, so it always points at
+                            // pageIndex counts every page added, two per sheet, so it always points at
                             // the page just added.
-                            XGraphics xGraphics = XGraphics.FromPdfPage(pdfDocument.Pages[num3]);
+                            XGraphics xGraphics = XGraphics.FromPdfPage(pdfDocument.Pages[pageIndex]);
                             PointF point = new PointF(0f, 0f);
                             for (int k = 1; k <= ird.nUp; k++)
                             {
@@ -291,10 +291,10 @@ namespace MelsaRia.IRDPrint.OutputDevices
                                 {
                                     point.Y = x9Size.NonQualifiedHeight.Points * 2f;
                                 }
-                                point = DrawImage(num2, point, xGraphics);
-                                num2++;
+                                point = DrawImage(imageIndex, point, xGraphics);
+                                imageIndex++;
                             }
-                            num3++;
+                            pageIndex++;
                         }
                     }
                     // Registers the code-page encodings before the PDF is saved.
@@ -305,9 +305,9 @@ namespace MelsaRia.IRDPrint.OutputDevices
             }
             catch (Exception ex)
             {
-                x9Result = HandleException(ex, "Error printing IRD to PDF File. ", false);
+                result = HandleException(ex, "Error printing IRD to PDF File. ", false);
             }
-            return x9Result;
+            return result;
         }
 
         // PDFsharp's netstandard build reads no TIFF: the image is handed to it as BMP, with the
