@@ -35,7 +35,7 @@ namespace MelsaRia.IRDPrint.OutputDevices
         {
             get
             {
-                return "PDF File";
+                return DeviceName;
             }
         }
         
