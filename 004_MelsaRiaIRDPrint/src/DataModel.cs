@@ -59,12 +59,12 @@ namespace MelsaRia.IRDPrint
         /// <summary>
         /// The field name must match the layout; renaming is safe but retyping or moving is not.
         /// </summary>
-        public double front_dblXsclae;
+        public double front_dblXscale;
         public double front_dblYscale;
 
         public double back_dblXoffset;
         public double back_dblYoffset;
-        public double back_dblXsclae;
+        public double back_dblXscale;
         public double back_dblYscale;
 
         [MarshalAs(UnmanagedType.LPStr)]

@@ -93,11 +93,11 @@ namespace MelsaRia.IRDPrint.OutputDevices
                 // offsets only apply to physical printing.
                 param.front_dblXoffset = 0.0;
                 param.front_dblYoffset = 0.0;
-                param.front_dblXsclae = 1.0;
+                param.front_dblXscale = 1.0;
                 param.front_dblYscale = 1.0;
                 param.back_dblXoffset = 0.0;
                 param.back_dblYoffset = 0.0;
-                param.back_dblXsclae = 1.0;
+                param.back_dblXscale = 1.0;
                 param.back_dblYscale = 1.0;
                 param.szCreatorRouting = ird.CreatorRoutingNumber;
                 // The creator date is sent as the eight-digit text yyyyMMdd.
