@@ -17,19 +17,19 @@ namespace MelsaRia.IRDPrint.Formatters
             // here, and the next line then throws.
             if (device is OutputDevices.x9Printer)
             {
-                OutputDevices.x9Printer x9Printer = device as OutputDevices.x9Printer;
-                m_x9Out = x9Printer.GetIF(null);
+                OutputDevices.x9Printer printer = device as OutputDevices.x9Printer;
+                m_x9Out = printer.GetIF(null);
             }
             else
             {
-                OutputDevices.x9File x9File = device as OutputDevices.x9File;
-                m_x9Out = x9File.GetIF(null);
+                OutputDevices.x9File fileDevice = device as OutputDevices.x9File;
+                m_x9Out = fileDevice.GetIF(null);
             }
 
             if (m_x9Out != null)
             {
-                bool b;
-                m_x9Out.Open(out b);
+                bool hasXIP;
+                m_x9Out.Open(out hasXIP);
 
 
                 // form must be an x9Form_Implementation, or this cast throws.
