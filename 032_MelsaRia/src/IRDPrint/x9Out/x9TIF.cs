@@ -21,8 +21,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
             x9Trace.WriteLine("x9TIF::EndIRD - " + DirtyPage.ToString());
 
-            var s = new IrdStatusFile(WorkFolder);
-            var j = s.Get();
+            var statusFile = new IrdStatusFile(WorkFolder);
+            var status = statusFile.Get();
 
             if (DirtyPage)
             {
@@ -32,11 +32,11 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 Bitmap.Save(jpgPath, ImageFormat.Jpeg);
 
-                IntPtr tif1 = IntPtr.Zero;
+                IntPtr workImage = IntPtr.Zero;
                 int tifSize = 0;
                 int tifHandle = 0;
 
-                var ret = AmpLibAPI.ampCreateWorkImage(ref tif1, ref tifSize, ref tifHandle);
+                var ret = AmpLibAPI.ampCreateWorkImage(ref workImage, ref tifSize, ref tifHandle);
 
                 x9Trace.WriteLine("ampCreateWorkImage: " + ret);
 
@@ -49,7 +49,7 @@ namespace MelsaRia.IRDPrint.x9Out
                     int nParam1 = DecompLzw;
                     int nParam2 = 0;
 
-                    ret = AmpLibAPI.ampLoadImage(ref tif1, ref jpgPath, ref tmp, ref key, ref nParam1);
+                    ret = AmpLibAPI.ampLoadImage(ref workImage, ref jpgPath, ref tmp, ref key, ref nParam1);
 
                     x9Trace.WriteLine("ampLoadImage: " + ret);
 
@@ -58,12 +58,12 @@ namespace MelsaRia.IRDPrint.x9Out
                         // Only front pages advance FrontCount, so a back page reuses its front's
                         // item number and differs only by the F/B suffix.
                         if (Side == 0)
-                            j.FrontCount++;
+                            status.FrontCount++;
 
-                        var tifPath = Path.Combine(Folder, $"{j.BundleCount}_{j.FrontCount}_{ECE}_{(Side == 0 ? "F" : "B")}.tif");
+                        var tifPath = Path.Combine(Folder, $"{status.BundleCount}_{status.FrontCount}_{ECE}_{(Side == 0 ? "F" : "B")}.tif");
 
                         tmp = "R=300";
-                        ret = AmpLibAPI.ampSaveImage(ref tif1, ref tifPath, ref tmp, ref key, ref nParam2);
+                        ret = AmpLibAPI.ampSaveImage(ref workImage, ref tifPath, ref tmp, ref key, ref nParam2);
 
                         // When the library save returns 107, the TIFF is written with
                         // System.Drawing instead, so the file still exists under the same name.
@@ -81,7 +81,7 @@ namespace MelsaRia.IRDPrint.x9Out
                         x9Trace.WriteLine("ampSaveImage: " + ret);
                     }
 
-                    AmpLibAPI.ampFreeImage(ref tif1);
+                    AmpLibAPI.ampFreeImage(ref workImage);
                 }
 
                 if (System.IO.File.Exists(jpgPath))
@@ -95,8 +95,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 // Count rises once per dirty page, and the status file is saved even when the
                 // native calls fail.
-                j.Count++;
-                s.Save(j);
+                status.Count++;
+                statusFile.Save(status);
             }
 
             return 0;
