@@ -75,12 +75,12 @@ namespace MelsaRia.IRDPrint.x9Out
             // file is located from it.
             WorkFolder = workFolder;
 
-            var jsfile = new IrdStatusFile(WorkFolder);
-            var jstat = jsfile.Get();
-            jstat.BundleCount = jstat.BundleCount + 1;
-            jsfile.Save(jstat);
+            var statusFile = new IrdStatusFile(WorkFolder);
+            var status = statusFile.Get();
+            status.BundleCount = status.BundleCount + 1;
+            statusFile.Save(status);
 
-            if (jstat.BundleCount == 1)
+            if (status.BundleCount == 1)
             {
                 // Strips a file URI prefix so that Path methods see a plain path.
                 if (s.StartsWith("file://"))
@@ -460,15 +460,15 @@ namespace MelsaRia.IRDPrint.x9Out
             hasXIP = false;
 
             // Reset FrontCount at the start of every bundle.
-            var jsfile = new IrdStatusFile(WorkFolder);
-            var jstat = jsfile.Get();
-            jstat.FrontCount = 0;
-            jsfile.Save(jstat);
+            var statusFile = new IrdStatusFile(WorkFolder);
+            var status = statusFile.Get();
+            status.FrontCount = 0;
+            statusFile.Save(status);
 
             // Return codes: 1 means a new folder was made or this is a later bundle, 60 means
             // creating the folder failed, and 200 means the folder already exists on the first
             // bundle.
-            if (jstat.BundleCount == 1)
+            if (status.BundleCount == 1)
             {
                 if (!Directory.Exists(Folder))
                 {
@@ -869,12 +869,12 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 stringFormat.SetMeasurableCharacterRanges(ranges);
 
-                Region[] measurRanges =
+                Region[] measuredRanges =
                     this.Graphics.MeasureCharacterRanges(s,
                                                         m_font,
                                                         sizeOfText,
                                                         stringFormat);
-                RectangleF boundsOfText = measurRanges[0].GetBounds(this.Graphics);
+                RectangleF boundsOfText = measuredRanges[0].GetBounds(this.Graphics);
                 x9Trace.WriteLine("  nnn: " + boundsOfText.ToString());
 
                 //
