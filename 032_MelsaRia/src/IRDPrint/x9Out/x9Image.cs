@@ -302,8 +302,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 // Positions are converted from page coordinates into coordinates relative to the
                 // IRD origin, because the bitmap starts at the IRD origin.
-                img.OutputLocation = new PointF((float)Bounds.X - IRDSize.X, (float)Bounds.Y - IRDSize.Y);
-                img.CanvasSize = new SizeF((float)Bounds.Width, (float)Bounds.Height);
+                img.OutputLocation = new PointF(Bounds.X - IRDSize.X, Bounds.Y - IRDSize.Y);
+                img.CanvasSize = new SizeF(Bounds.Width, Bounds.Height);
                 img.PrintablePage = new RectangleF(0, 0, IRDSize.Width, IRDSize.Height);
 
                 x9Trace.WriteLine("pp: " + img.PrintablePage.ToString());
@@ -351,8 +351,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
                         // Fits "VOID" inside the image: the image size in inches, divided by
                         // per-axis factors, gives the font size, and the smaller axis wins.
-                        float dx = (float)img.DX / (float)img.xDPI / 2.44f;
-                        float dy = (float)img.DY / (float)img.yDPI / 0.74f;
+                        float dx = (float)img.DX / img.xDPI / 2.44f;
+                        float dy = (float)img.DY / img.yDPI / 0.74f;
 
                         float emSize = (dx < dy) ? dx : dy;
 
