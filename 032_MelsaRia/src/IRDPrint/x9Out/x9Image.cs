@@ -486,7 +486,7 @@ namespace MelsaRia.IRDPrint.x9Out
                     catch (Exception e)
                     {
                         x9Trace.WriteLine(e);
-                        return 60;
+                        return (int)x9Result.Code.CREATE_FOLDER_FAILED;
                     }
                 }
 
