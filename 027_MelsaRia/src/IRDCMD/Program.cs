@@ -75,14 +75,14 @@ namespace IRDCMD
 					if (!string.IsNullOrWhiteSpace(command))
 					{
 						x9Device outputDevice = defPrinter;
-						object od = cl["outputDevice"];
+						object outputDeviceName = cl["outputDevice"];
 						// The parser has already checked the name against the device list, so a
 						// match is found here.
-						if (od != null)
+						if (outputDeviceName != null)
 						{
 							foreach (x9Device device in devices)
 							{
-								if (string.Compare((string)od, device.Description, true) == 0)
+								if (string.Compare((string)outputDeviceName, device.Description, true) == 0)
 								{
 									outputDevice = device;
 									break;
@@ -95,22 +95,22 @@ namespace IRDCMD
 
 						commandOptions.Dump();
 
-                        x9IRD fo = null;
-                        // Only the four commands registered above reach this switch, so fo is
+                        x9IRD ird = null;
+                        // Only the four commands registered above reach this switch, so ird is
                         // never left null by the switch.
                         switch (command)
                         {
                             case "crd":
-                                fo = new x9CRD(file);
+                                ird = new x9CRD(file);
                                 break;
                             case "images":
-                                fo = new x9Images(file);
+                                ird = new x9Images(file);
                                 break;
                             case "ird":
-                                fo = new x9IRD(file);
+                                ird = new x9IRD(file);
                                 break;
                             case "rnl":
-                                fo = new x9RNL(file);
+                                ird = new x9RNL(file);
                                 break;
                         }
 
@@ -119,18 +119,18 @@ namespace IRDCMD
                         if (outputDevice is x9Printer)
 						{
 							x9Printer p = (x9Printer)outputDevice;
-							fo.BackSideOffsets = new System.Drawing.PointF(0f, 0f);
-							fo.FrontSideOffsets = new System.Drawing.PointF(0f, 0f);
-							fo.MainTray = x9Tray.Default;
-							fo.SeparatorTray = x9Tray.Default;
+							ird.BackSideOffsets = new System.Drawing.PointF(0f, 0f);
+							ird.FrontSideOffsets = new System.Drawing.PointF(0f, 0f);
+							ird.MainTray = x9Tray.Default;
+							ird.SeparatorTray = x9Tray.Default;
 							if (!string.IsNullOrWhiteSpace(commandOptions.File))
                             {
-								fo.OutputToFileDestination = commandOptions.File;
+								ird.OutputToFileDestination = commandOptions.File;
                             }
 						}
 						if (outputDevice is x9Direct_Printer)
 						{
-							fo.PrinterName = commandOptions.PrinterName;
+							ird.PrinterName = commandOptions.PrinterName;
 						}
 						// File output requires the file switch; without it the argument error is
 						// reported with usage.
@@ -142,31 +142,31 @@ namespace IRDCMD
 							{
 								throw new ArgumentException("Output device requires a file.");
 							}
-							fo.OutputToFileDestination = commandOptions.File;
+							ird.OutputToFileDestination = commandOptions.File;
 						}
 
-                        fo.CreationDate = commandOptions.CreationDate;
-                        fo.CreatorRoutingNumber = commandOptions.RouteNumber;
-                        fo.DPI = commandOptions.DPI;
-                        fo.GenerateSeparatorPages = commandOptions.GenerateSeparatorPages;
-                        fo.IsQualifiedReturn = commandOptions.QualifiedReturn;
-                        fo.nUp = commandOptions.nUp;
-                        fo.ReverseFrontAndBack = commandOptions.ReverseFrontAndBack;
-                        fo.Void = commandOptions.Void;
+                        ird.CreationDate = commandOptions.CreationDate;
+                        ird.CreatorRoutingNumber = commandOptions.RouteNumber;
+                        ird.DPI = commandOptions.DPI;
+                        ird.GenerateSeparatorPages = commandOptions.GenerateSeparatorPages;
+                        ird.IsQualifiedReturn = commandOptions.QualifiedReturn;
+                        ird.nUp = commandOptions.nUp;
+                        ird.ReverseFrontAndBack = commandOptions.ReverseFrontAndBack;
+                        ird.Void = commandOptions.Void;
                         // -1 means the switch was not given; casting an int to an enum does not
                         // throw for an undefined value.
                         if (commandOptions.PaperType != -1) {
                             try {
-                                fo.PaperType = (PaperType)commandOptions.PaperType;
+                                ird.PaperType = (PaperType)commandOptions.PaperType;
                             }
                             catch {
                                 Console.WriteLine(string.Format("PaperType of {0} is invalid", commandOptions.PaperType));
                             }
                         }
                         // Ranges from zero to int.MaxValue select every cash letter, bundle and item.
-                        fo.CashLetterRange = new System.Range(0, int.MaxValue);
-                        fo.BundleRange = new System.Range(0, int.MaxValue);
-                        fo.ItemRange = new System.Range(0, int.MaxValue);
+                        ird.CashLetterRange = new System.Range(0, int.MaxValue);
+                        ird.BundleRange = new System.Range(0, int.MaxValue);
+                        ird.ItemRange = new System.Range(0, int.MaxValue);
 
                         string path = System.IO.Path.GetTempPath();
                         // A new GUID plus the process id gives each run its own work folder under
@@ -174,8 +174,8 @@ namespace IRDCMD
                         path = System.IO.Path.Combine(path, System.Guid.NewGuid().ToString() + "." + Process.GetCurrentProcess().Id.ToString());
                         Directory.CreateDirectory(path);
 
-                        fo.WorkDirectory = path;
-                        outputDevice.Print(fo);
+                        ird.WorkDirectory = path;
+                        outputDevice.Print(ird);
                     }
                 }
 			}
