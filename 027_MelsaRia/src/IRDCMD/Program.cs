@@ -118,7 +118,6 @@ namespace IRDCMD
                         // switch sets them.
                         if (outputDevice is x9Printer)
 						{
-							x9Printer p = (x9Printer)outputDevice;
 							ird.BackSideOffsets = new System.Drawing.PointF(0f, 0f);
 							ird.FrontSideOffsets = new System.Drawing.PointF(0f, 0f);
 							ird.MainTray = x9Tray.Default;
@@ -136,8 +135,6 @@ namespace IRDCMD
 						// reported with usage.
 						if (outputDevice is x9File)
 						{
-							x9File f = (x9File)outputDevice;
-
 							if (string.IsNullOrWhiteSpace(commandOptions.File))
 							{
 								throw new ArgumentException("Output device requires a file.");
