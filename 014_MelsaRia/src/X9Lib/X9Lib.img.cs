@@ -4174,16 +4174,16 @@ namespace MelsaRia.X9Lib
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_add28.937";
                 }
                 var save = DestinationFile;
-                var fileNameWhoCsv = $"{DestinationFile}_add28csv.csv";
-                DestinationFile = fileNameWhoCsv;
+                var fileNameAdd28Csv = $"{DestinationFile}_add28csv.csv";
+                DestinationFile = fileNameAdd28Csv;
                 rc = ConvertToCsvSit(from937File);
                 if (rc == X9Result.Success)
                 {
-                    var noCreditItems = File.ReadAllLines(fileNameWhoCsv);
-                    noCreditItems = AddRecord28ToCsv(noCreditItems, onlyAddIfNotExists, endorsingBankRouting, record28Type);
-                    if (noCreditItems != null && noCreditItems.Length > 0)
+                    var csvLines = File.ReadAllLines(fileNameAdd28Csv);
+                    csvLines = AddRecord28ToCsv(csvLines, onlyAddIfNotExists, endorsingBankRouting, record28Type);
+                    if (csvLines != null && csvLines.Length > 0)
                     {
-                        File.WriteAllLines(fileNameWhoCsv, noCreditItems);
+                        File.WriteAllLines(fileNameAdd28Csv, csvLines);
                     }
                 }
 
@@ -4192,7 +4192,7 @@ namespace MelsaRia.X9Lib
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_add28.937";
                     var save2 = VersionDestRecord61;
                     VersionDestRecord61 = 0;
-                    rc = ConvertFromCsv(fileNameWhoCsv, encoding, byteOrder, tiffByteOrder);
+                    rc = ConvertFromCsv(fileNameAdd28Csv, encoding, byteOrder, tiffByteOrder);
                     if (rc == X9Result.Success)
                     {
                         var x9 = new X9Lib { WorkingDirectory = WorkingDirectory };
