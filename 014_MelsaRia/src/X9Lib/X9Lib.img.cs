@@ -4118,7 +4118,7 @@ namespace MelsaRia.X9Lib
                 if (rc == X9Result.Success)
                 {
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_no61.937";
-                    var save2 = VersionDestRecord61;
+                    var savedVersionDestRecord61 = VersionDestRecord61;
                     // Destination version 0 for the rebuild; the caller's value is put back
                     // afterwards.
                     VersionDestRecord61 = 0;
@@ -4137,7 +4137,7 @@ namespace MelsaRia.X9Lib
                         }
                         File.Move(DestinationFile, save);
                     }
-                    VersionDestRecord61 = save2;
+                    VersionDestRecord61 = savedVersionDestRecord61;
                 }
                 DestinationFile = save;
             }
@@ -4190,7 +4190,7 @@ namespace MelsaRia.X9Lib
                 if (rc == X9Result.Success)
                 {
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_add28.937";
-                    var save2 = VersionDestRecord61;
+                    var savedVersionDestRecord61 = VersionDestRecord61;
                     VersionDestRecord61 = 0;
                     rc = ConvertFromCsv(fileNameAdd28Csv, encoding, byteOrder, tiffByteOrder);
                     if (rc == X9Result.Success)
@@ -4203,7 +4203,7 @@ namespace MelsaRia.X9Lib
                         }
                         File.Move(DestinationFile, save);
                     }
-                    VersionDestRecord61 = save2;
+                    VersionDestRecord61 = savedVersionDestRecord61;
                 }
                 DestinationFile = save;
             }
