@@ -446,7 +446,7 @@ namespace x9Cmd
                             {
                                 if (mySettings.LogColumns[j].DisplayIndex == i)
                                 {
-                                    if (mySettings.LogColumns[j].Guid != "ddf1b7a6-867f-48ae-993d-458b1bcd38c2") ordered.Add(mySettings.LogColumns[j]);
+                                    if (mySettings.LogColumns[j].Guid != LogColumn.TheErrorNumberID) ordered.Add(mySettings.LogColumns[j]);
                                     break;
                                 }
                             }
@@ -560,40 +560,40 @@ namespace x9Cmd
         {
             switch (guid)
             {
-                case "c632a534-00c3-481f-bdf0-f798d2504f03":
+                case LogColumn.TheAmountID:
                     {
                         return FormatForDisplay(item.Amount, item.IsCanadian);
                     }
-                case "307ce1fb-7c88-4451-8056-7b2fbb1c5fdf":
+                case LogColumn.TheBundleID:
                     {
                         // Indices of zero or less mean "not applicable" and are shown blank.
                         return item.BundleIndex <= 0 ? "" : item.BundleIndex.ToString();
                     }
-                case "e820e5ce-d476-442d-b67a-d0a7064a3364":
+                case LogColumn.TheCashLetterID:
                     {
                         return item.CashLetterIndex <= 0 ? "" : item.CashLetterIndex.ToString();
                     }
-                case "cc3ce0fc-3964-4a3d-be82-d02f8ea9291c":
+                case LogColumn.TheLogCodeID:
                     {
                         frbCode fc = item.Code as frbCode;
                         if (fc == null) return "";
                         else return fc.ErrorCode.ToString("D6");
                     }
-                case "f73a58c9-d8a1-4889-b139-5436e2a6cd00":
+                case LogColumn.TheLogMessageID:
                     {
                         return item.FormatForDisplay();
                     }
-                case "e06e6fba-0c37-44ba-ae96-4c967379bc64":
+                case LogColumn.TheECEID:
                     {
                         return item.ECE;
                     }
-                case "17dccdc0-b46e-4e88-94f1-9cb4a9766645":
+                case LogColumn.TheFieldID:
                     {
                         // FieldIndex is shown 1-based, so stored 3 shows "4". Index 0 shows blank
                         // rather than "1".
                         return item.FieldIndex == 0 ? "" : (item.FieldIndex + 1).ToString();
                     }
-                case "9a55c2e3-8364-4c76-bfde-4cbd38744cd4":
+                case LogColumn.TheItemID:
                     {
                         if (item.ItemIndex <= 0) return "";
                         else
@@ -605,23 +605,23 @@ namespace x9Cmd
                             return s;
                         }
                     }
-                case "16cb08fa-592f-482d-8e39-3d918fd1132a":
+                case LogColumn.TheRecordID:
                     {
                         return item.RecordIndex <= 0 ? "" : item.RecordIndex.ToString();
                     }
-                case "d7915ece-6157-4f1a-b81c-f47053e0bd0b":
+                case LogColumn.TheCrecordID:
                     {
                         return item.RecordNumber <= 0 ? "" : item.RecordNumber.ToString();
                     }
-                case "ddf1b7a6-867f-48ae-993d-458b1bcd38c2":
+                case LogColumn.TheErrorNumberID:
                     {
                         return "";
                     }
-                case "bb481392-9943-46e4-9fb5-079c654af40f":
+                case LogColumn.TheFieldValueID:
                     {
                         return item.Field.Text;
                     }
-                case "6e33e267-718d-4092-aa82-03500a248057":
+                case LogColumn.TheFileOffsetID:
                     {
                         switch (item.Weight)
                         {
