@@ -124,7 +124,7 @@ namespace MelsaRia.X9Lib
                 // adds 61 records.
                 if (AddCreditImageRecordsWithNoImages == 1)
                 {
-                    // Per NJS-553, if the user wants to add 61 records without images, we need to create empty credit images to allow
+                    // If the user wants to add 61 records without images, we need to create empty credit images to allow
                     // 61 records to be added that otherwise wouldn't be added (see PICAlternate() in Convert937ToPIC.c).
                     CreateEmptyFile(Path.Combine(WorkingDirectory, FrontCreditImageFilename));
                     CreateEmptyFile(Path.Combine(WorkingDirectory, BackCreditImageFilename));
