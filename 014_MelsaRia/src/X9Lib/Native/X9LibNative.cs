@@ -72,15 +72,15 @@ namespace MelsaRia.X9Lib.Native
             name = "";
             StringBuilder sb;
             // The native call also fills this value, but the wrapper drops it.
-            int var = 0;
+            int fileVersion = 0;
 
             // init local variables
             axString.InitStr(128, ref name, out sb);
 
             if (Is64())
-                rc = Ax9Lib64.ax9GetAmplibFileVersionInfo(sb, ref var, ref major1, ref major2, ref minor1, ref minor2);
+                rc = Ax9Lib64.ax9GetAmplibFileVersionInfo(sb, ref fileVersion, ref major1, ref major2, ref minor1, ref minor2);
             else
-                rc = Ax9Lib32.ax9GetAmplibFileVersionInfo(sb, ref var, ref major1, ref major2, ref minor1, ref minor2);
+                rc = Ax9Lib32.ax9GetAmplibFileVersionInfo(sb, ref fileVersion, ref major1, ref major2, ref minor1, ref minor2);
 
             // The name is copied back even when rc reports an error.
             name = sb.ToString();
