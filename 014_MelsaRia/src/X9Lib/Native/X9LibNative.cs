@@ -2441,7 +2441,7 @@ namespace MelsaRia.X9Lib.Native
         public bool FormatHasCreditImages(int format)
         {
             // local variables
-            bool crediImages = false;
+            bool creditImages = false;
             // Only a native result of exactly 1 counts as true; 0, negative values and any other
             // code give false.
             int rc = 0;
@@ -2454,10 +2454,10 @@ namespace MelsaRia.X9Lib.Native
 
             // return success
             if (rc == 1)
-                crediImages = true;
+                creditImages = true;
 
             // False also covers any native error code.
-            return crediImages;
+            return creditImages;
         }
 
         /// <summary>
