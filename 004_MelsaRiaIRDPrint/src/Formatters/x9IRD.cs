@@ -63,7 +63,7 @@ namespace MelsaRia.IRDPrint.Formatters
                 // Each set first resets to 8.5 x 11 inches, non-qualified and 3-up. Cases then
                 // change only what differs, so an unlisted value keeps these defaults.
                 PaperSizeX.Inches = (float)8.5;
-                PaperSizeY.Inches = (float)11;
+                PaperSizeY.Inches = 11;
                 IsQualifiedReturn = false;
                 nUp = 3;
                 _PaperType = value;
