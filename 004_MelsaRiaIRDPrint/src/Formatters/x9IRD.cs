@@ -32,7 +32,7 @@ namespace MelsaRia.IRDPrint.Formatters
             BundleRange = new Range(0, Int32.MaxValue);
             ItemRange = new Range(0, Int32.MaxValue);
             IsRNL = false;
-            PrinterName = "<Default Printer>";
+            PrinterName = OutputDevices.x9Direct_Printer.DefaultPrinter;
 
             // Stored as a full path, resolved against the current directory when the object is
             // constructed.
