@@ -32,7 +32,7 @@ namespace MelsaRia.IRDPrint.Formatters
             BundleRange = new Range(0, Int32.MaxValue);
             ItemRange = new Range(0, Int32.MaxValue);
             IsRNL = false;
-            PrinterName = "<Default Printer>";
+            PrinterName = OutputDevices.x9Direct_Printer.DefaultPrinter;
 
             // Stored as a full path, resolved against the current directory when the object is
             // constructed.
@@ -63,7 +63,7 @@ namespace MelsaRia.IRDPrint.Formatters
                 // Each set first resets to 8.5 x 11 inches, non-qualified and 3-up. Cases then
                 // change only what differs, so an unlisted value keeps these defaults.
                 PaperSizeX.Inches = (float)8.5;
-                PaperSizeY.Inches = (float)11;
+                PaperSizeY.Inches = 11;
                 IsQualifiedReturn = false;
                 nUp = 3;
                 _PaperType = value;

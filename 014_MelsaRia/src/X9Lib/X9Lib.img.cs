@@ -4118,7 +4118,7 @@ namespace MelsaRia.X9Lib
                 if (rc == X9Result.Success)
                 {
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_no61.937";
-                    var save2 = VersionDestRecord61;
+                    var savedVersionDestRecord61 = VersionDestRecord61;
                     // Destination version 0 for the rebuild; the caller's value is put back
                     // afterwards.
                     VersionDestRecord61 = 0;
@@ -4137,7 +4137,7 @@ namespace MelsaRia.X9Lib
                         }
                         File.Move(DestinationFile, save);
                     }
-                    VersionDestRecord61 = save2;
+                    VersionDestRecord61 = savedVersionDestRecord61;
                 }
                 DestinationFile = save;
             }
@@ -4174,25 +4174,25 @@ namespace MelsaRia.X9Lib
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_add28.937";
                 }
                 var save = DestinationFile;
-                var fileNameWhoCsv = $"{DestinationFile}_add28csv.csv";
-                DestinationFile = fileNameWhoCsv;
+                var fileNameAdd28Csv = $"{DestinationFile}_add28csv.csv";
+                DestinationFile = fileNameAdd28Csv;
                 rc = ConvertToCsvSit(from937File);
                 if (rc == X9Result.Success)
                 {
-                    var noCreditItems = File.ReadAllLines(fileNameWhoCsv);
-                    noCreditItems = AddRecord28ToCsv(noCreditItems, onlyAddIfNotExists, endorsingBankRouting, record28Type);
-                    if (noCreditItems != null && noCreditItems.Length > 0)
+                    var csvLines = File.ReadAllLines(fileNameAdd28Csv);
+                    csvLines = AddRecord28ToCsv(csvLines, onlyAddIfNotExists, endorsingBankRouting, record28Type);
+                    if (csvLines != null && csvLines.Length > 0)
                     {
-                        File.WriteAllLines(fileNameWhoCsv, noCreditItems);
+                        File.WriteAllLines(fileNameAdd28Csv, csvLines);
                     }
                 }
 
                 if (rc == X9Result.Success)
                 {
                     DestinationFile = $"{WorkingDirectory}\\{Path.GetFileName(from937File)}_add28.937";
-                    var save2 = VersionDestRecord61;
+                    var savedVersionDestRecord61 = VersionDestRecord61;
                     VersionDestRecord61 = 0;
-                    rc = ConvertFromCsv(fileNameWhoCsv, encoding, byteOrder, tiffByteOrder);
+                    rc = ConvertFromCsv(fileNameAdd28Csv, encoding, byteOrder, tiffByteOrder);
                     if (rc == X9Result.Success)
                     {
                         var x9 = new X9Lib { WorkingDirectory = WorkingDirectory };
@@ -4203,7 +4203,7 @@ namespace MelsaRia.X9Lib
                         }
                         File.Move(DestinationFile, save);
                     }
-                    VersionDestRecord61 = save2;
+                    VersionDestRecord61 = savedVersionDestRecord61;
                 }
                 DestinationFile = save;
             }

@@ -72,15 +72,15 @@ namespace MelsaRia.X9Lib.Native
             name = "";
             StringBuilder sb;
             // The native call also fills this value, but the wrapper drops it.
-            int var = 0;
+            int fileVersion = 0;
 
             // init local variables
             axString.InitStr(128, ref name, out sb);
 
             if (Is64())
-                rc = Ax9Lib64.ax9GetAmplibFileVersionInfo(sb, ref var, ref major1, ref major2, ref minor1, ref minor2);
+                rc = Ax9Lib64.ax9GetAmplibFileVersionInfo(sb, ref fileVersion, ref major1, ref major2, ref minor1, ref minor2);
             else
-                rc = Ax9Lib32.ax9GetAmplibFileVersionInfo(sb, ref var, ref major1, ref major2, ref minor1, ref minor2);
+                rc = Ax9Lib32.ax9GetAmplibFileVersionInfo(sb, ref fileVersion, ref major1, ref major2, ref minor1, ref minor2);
 
             // The name is copied back even when rc reports an error.
             name = sb.ToString();
@@ -2441,7 +2441,7 @@ namespace MelsaRia.X9Lib.Native
         public bool FormatHasCreditImages(int format)
         {
             // local variables
-            bool crediImages = false;
+            bool creditImages = false;
             // Only a native result of exactly 1 counts as true; 0, negative values and any other
             // code give false.
             int rc = 0;
@@ -2454,10 +2454,10 @@ namespace MelsaRia.X9Lib.Native
 
             // return success
             if (rc == 1)
-                crediImages = true;
+                creditImages = true;
 
             // False also covers any native error code.
-            return crediImages;
+            return creditImages;
         }
 
         /// <summary>

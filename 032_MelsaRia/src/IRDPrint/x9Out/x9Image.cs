@@ -75,12 +75,12 @@ namespace MelsaRia.IRDPrint.x9Out
             // file is located from it.
             WorkFolder = workFolder;
 
-            var jsfile = new IrdStatusFile(WorkFolder);
-            var jstat = jsfile.Get();
-            jstat.BundleCount = jstat.BundleCount + 1;
-            jsfile.Save(jstat);
+            var statusFile = new IrdStatusFile(WorkFolder);
+            var status = statusFile.Get();
+            status.BundleCount = status.BundleCount + 1;
+            statusFile.Save(status);
 
-            if (jstat.BundleCount == 1)
+            if (status.BundleCount == 1)
             {
                 // Strips a file URI prefix so that Path methods see a plain path.
                 if (s.StartsWith("file://"))
@@ -302,8 +302,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 // Positions are converted from page coordinates into coordinates relative to the
                 // IRD origin, because the bitmap starts at the IRD origin.
-                img.OutputLocation = new PointF((float)Bounds.X - IRDSize.X, (float)Bounds.Y - IRDSize.Y);
-                img.CanvasSize = new SizeF((float)Bounds.Width, (float)Bounds.Height);
+                img.OutputLocation = new PointF(Bounds.X - IRDSize.X, Bounds.Y - IRDSize.Y);
+                img.CanvasSize = new SizeF(Bounds.Width, Bounds.Height);
                 img.PrintablePage = new RectangleF(0, 0, IRDSize.Width, IRDSize.Height);
 
                 x9Trace.WriteLine("pp: " + img.PrintablePage.ToString());
@@ -351,8 +351,8 @@ namespace MelsaRia.IRDPrint.x9Out
 
                         // Fits "VOID" inside the image: the image size in inches, divided by
                         // per-axis factors, gives the font size, and the smaller axis wins.
-                        float dx = (float)img.DX / (float)img.xDPI / 2.44f;
-                        float dy = (float)img.DY / (float)img.yDPI / 0.74f;
+                        float dx = (float)img.DX / img.xDPI / 2.44f;
+                        float dy = (float)img.DY / img.yDPI / 0.74f;
 
                         float emSize = (dx < dy) ? dx : dy;
 
@@ -460,15 +460,15 @@ namespace MelsaRia.IRDPrint.x9Out
             hasXIP = false;
 
             // Reset FrontCount at the start of every bundle.
-            var jsfile = new IrdStatusFile(WorkFolder);
-            var jstat = jsfile.Get();
-            jstat.FrontCount = 0;
-            jsfile.Save(jstat);
+            var statusFile = new IrdStatusFile(WorkFolder);
+            var status = statusFile.Get();
+            status.FrontCount = 0;
+            statusFile.Save(status);
 
             // Return codes: 1 means a new folder was made or this is a later bundle, 60 means
             // creating the folder failed, and 200 means the folder already exists on the first
             // bundle.
-            if (jstat.BundleCount == 1)
+            if (status.BundleCount == 1)
             {
                 if (!Directory.Exists(Folder))
                 {
@@ -486,7 +486,7 @@ namespace MelsaRia.IRDPrint.x9Out
                     catch (Exception e)
                     {
                         x9Trace.WriteLine(e);
-                        return 60;
+                        return (int)x9Result.Code.CREATE_FOLDER_FAILED;
                     }
                 }
 
@@ -869,12 +869,12 @@ namespace MelsaRia.IRDPrint.x9Out
 
                 stringFormat.SetMeasurableCharacterRanges(ranges);
 
-                Region[] measurRanges =
+                Region[] measuredRanges =
                     this.Graphics.MeasureCharacterRanges(s,
                                                         m_font,
                                                         sizeOfText,
                                                         stringFormat);
-                RectangleF boundsOfText = measurRanges[0].GetBounds(this.Graphics);
+                RectangleF boundsOfText = measuredRanges[0].GetBounds(this.Graphics);
                 x9Trace.WriteLine("  nnn: " + boundsOfText.ToString());
 
                 //
