@@ -17,12 +17,11 @@ namespace MelsaRia.X9SQL.ICL
 
         /// <summary>
         /// Weighted 3-7-1 checksum over nine digits; valid when the sum is a multiple of ten.
-        /// Non-digits are not rejected and simply yield odd weights.
         /// </summary>
         public static bool IsValidRT(string rn)
         {
             bool s = false;
-            if (rn != null && rn.Length == 9)
+            if (rn != null && rn.Length == 9 && rn.IsWholeNumber())
             {
                 // Example: 011000015 gives 0+7+1+0+0+0+0+7+5 = 20, and 20 % 10 == 0, so it is
                 // valid.

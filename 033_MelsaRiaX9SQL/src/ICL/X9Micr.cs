@@ -16,14 +16,13 @@ namespace MelsaRia.X9SQL.ICL
         }
         /// <summary>
         /// Checks a 9-digit routing number with the 3-7-1 weighted sum, which must be a multiple of
-        /// 10. With 011000015 the sum is 10, so it is valid. Non-digits are not rejected
-        /// beforehand.
+        /// 10. With 011000015 the sum is 10, so it is valid.
         /// </summary>
         public static bool IsValidRT(string rn)
         {
             bool result = false;
 
-            if (rn != null && rn.Length == 9)
+            if (rn != null && rn.Length == 9 && rn.IsWholeNumber())
             {
                 int d1 = rn[0] - 48;
                 int d2 = rn[1] - 48;
