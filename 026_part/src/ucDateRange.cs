@@ -213,6 +213,7 @@ public class ucDateRange : System.Web.UI.UserControl {
                 break;
             case DateRange.Yesterday:
                 txtFromDate.Text = DateTime.Today.AddDays(-1).ToShortDateString();
+                txtToDate.Text = txtFromDate.Text;
                 ddlRange.SelectedIndex = ddlRange.Items.IndexOf(ddlRange.Items.FindByValue("Yesterday"));
                 break;
             case DateRange.FirstHalfMonth:
