@@ -83,9 +83,8 @@ namespace MelsaRia.X9SQL
                 {
                 }
 
-                // Strips any domain prefix, so for example "DOMAIN\\jsmith" becomes "jsmith", but
-                // a name holding a dot also loses its text from the dot on.
-                return Path.GetFileNameWithoutExtension(name);
+                // Strips any domain prefix, so for example "DOMAIN\\jsmith" becomes "jsmith"; dots are kept.
+                return Path.GetFileName(name);
             }
         }
 
@@ -233,7 +232,7 @@ namespace MelsaRia.X9SQL
             UserInfo info = new UserInfo();
             // Uses the same domain stripping as CurrentUserName, so a name supplied in domain form
             // matches the stored one.
-            info.UserName = Path.GetFileNameWithoutExtension(userName);
+            info.UserName = Path.GetFileName(userName);
 
             try
             {
