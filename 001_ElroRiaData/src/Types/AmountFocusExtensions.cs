@@ -27,7 +27,7 @@ namespace ElroRia.Data.Types
             {
                 int len = 0;
                 //  Strip out any zero-valued flags.
-                var amountFocusFlags = Enum.GetValues(typeof(AmountFocus)).Cast<AmountFocus>();
+                var amountFocusFlags = Enum.GetValues(typeof(AmountFocus)).Cast<AmountFocus>().Distinct();
                 foreach (AmountFocus amountFocusFlag in amountFocusFlags)
                 {
                     // The zero value is skipped because HasFlag is true for a zero-valued flag on every

@@ -25,7 +25,7 @@ namespace ElroRia.Data.Types
             int count = 0;
             // Flags appear in enum declaration order, comma separated, e.g. two set flags give
             // "A,B. " with a trailing space.
-            foreach (ErrorFocus incomingErrorFocus in Enum.GetValues(typeof(ErrorFocus)).Cast<ErrorFocus>())
+            foreach (ErrorFocus incomingErrorFocus in Enum.GetValues(typeof(ErrorFocus)).Cast<ErrorFocus>().Distinct())
             {
                 if (incomingErrorFocus != ErrorFocus.None && errorFocus.HasFlag(incomingErrorFocus))
                 {

@@ -25,7 +25,7 @@ namespace ElroRia.Data.Types
             int count = 0;
             // Flags are joined in declaration order with commas, then ". " is added; no match
             // gives an empty string.
-            foreach (ImageFocus incomingImageFocus in Enum.GetValues(typeof(ImageFocus)).Cast<ImageFocus>())
+            foreach (ImageFocus incomingImageFocus in Enum.GetValues(typeof(ImageFocus)).Cast<ImageFocus>().Distinct())
             {
                 if (incomingImageFocus != ImageFocus.None && imageFocus.HasFlag(incomingImageFocus))
                 {

@@ -25,7 +25,7 @@ namespace ElroRia.Data.Types
             int count = 0;
             // Set flags are joined in declaration order with commas and end in ". "; no match
             // gives an empty string.
-            foreach (MicrFocus incomingMicrFocus in Enum.GetValues(typeof(MicrFocus)).Cast<MicrFocus>())
+            foreach (MicrFocus incomingMicrFocus in Enum.GetValues(typeof(MicrFocus)).Cast<MicrFocus>().Distinct())
             {
                 if (incomingMicrFocus != MicrFocus.None && micrFocus.HasFlag(incomingMicrFocus))
                 {
