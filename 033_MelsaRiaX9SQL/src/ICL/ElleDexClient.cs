@@ -130,9 +130,8 @@ namespace MelsaRia.X9SQL.ICL
 				long? bundleID;
 				string filename;
 				string YYYYMMDD;
-				// The result of GetPaperIDs is not checked. On failure bundleID is null, and the
-				// item is saved with ForeignKeyID -1.
-				GetPaperIDs(info, out fileID, out clID, out bundleID, out filename, out YYYYMMDD);
+				if (!GetPaperIDs(info, out fileID, out clID, out bundleID, out filename, out YYYYMMDD))
+					throw new Exception("Paper file IDs could not be obtained");
 				X937Record25 rec = new X937Record25();
 				rec.DBConnectionString = X9Settings.ConnectionString;
 				rec.LoadOptions = loadOptions;
@@ -250,7 +249,8 @@ namespace MelsaRia.X9SQL.ICL
 					rec01.StandardLevel = "03";
 					rec01.TestFileIndicator = "T";
 					rec01.ResendIndicator = "N";
-					rec01.Save();
+					if (!rec01.Save())
+						throw new Exception("Paper file could not be saved");
 					X937Record10 rec10 = new X937Record10();
 					rec10.DBConnectionString = X9Settings.ConnectionString;
 					rec10.LoadOptions = loadOptions;
@@ -264,7 +264,8 @@ namespace MelsaRia.X9SQL.ICL
 					rec10.CashLetterCreationTime = rec01.FileCreationTime;
 					rec10.CashLetterRecordTypeIndicator = "I";
 					rec10.CashLetterDocumentationTypeIndicator = "G";
-					rec10.Save();
+					if (!rec10.Save())
+						throw new Exception("Paper cash letter could not be saved");
 					X937Record20 rec20 = new X937Record20();
 					rec20.DBConnectionString = X9Settings.ConnectionString;
 					rec20.LoadOptions = loadOptions;
@@ -272,7 +273,8 @@ namespace MelsaRia.X9SQL.ICL
 					rec20.BundleID = bundleid;
 					rec20.BundleBusinessDate = rec01.FileCreationDate;
 					rec20.BundleCreationDate = rec01.FileCreationDate;
-					rec20.Save();
+					if (!rec20.Save())
+						throw new Exception("Paper bundle could not be saved");
 					X937Record70 rec70 = new X937Record70();
 					rec70.DBConnectionString = X9Settings.ConnectionString;
 					rec70.LoadOptions = loadOptions;
