@@ -643,15 +643,7 @@ namespace MelsaRia.X9SQL
                             if (forwardIDs.Count >= 5000 || //Deadlocks at too many otherwise
                                (i >= items.Count - 1 && forwardIDs.Count > 0))
                             {
-
-                                if (bChangeStatus)//Doing process temp file - don't mark items yet
-                                {
-
-                                    X9Update.UpdateItemStatus(conn, forwardIDs, EItemStatus.Returned);
-                                }
-                                X9Update.UpdateLastAddendumC(conn, forwardIDs, forwardReason);
-                                
-                                forwardIDs.Clear();
+                                FlushForwardItems(conn, forwardIDs, forwardReason, bChangeStatus);
                             }
                         }
 

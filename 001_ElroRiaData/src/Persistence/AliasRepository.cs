@@ -121,12 +121,7 @@ namespace ElroRia.Data.Persistence
 
                     // A failed call throws from ExecuteNonQuery, and no return status is checked.
                     databaseProvider.Command.ExecuteNonQuery();
-
-                    object idValue = ((IDataParameter)databaseProvider.Command.Parameters["@Id"]).Value;
-                    if (idValue != null && idValue != DBNull.Value)
-                    {
-                        alias.Id = Convert.ToInt32(idValue);
-                    }
+                    alias.Id = databaseProvider.OutputAsInt("@Id", alias.Id);
                 }
             }
         }

@@ -87,11 +87,7 @@ namespace ElroRia.Data.Persistence
                     sq.AddParameter("@Value", DbType.String, ss.Value, ParameterDirection.Input);
 
                     sq.Command.ExecuteNonQuery();
-                    object idValue = ((IDataParameter)sq.Command.Parameters["@Id"]).Value;
-                    if (idValue != null && idValue != DBNull.Value)
-                    {
-                        ss.Id = Convert.ToInt32(idValue);
-                    }
+                    ss.Id = sq.OutputAsInt("@Id", ss.Id);
                 }
             }
         }

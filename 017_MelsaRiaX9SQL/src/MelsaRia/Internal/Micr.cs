@@ -1,5 +1,4 @@
 using System;
-using System.Linq;
 using MelsaRia.Internal.Extensions;
 
 namespace MelsaRia.Internal
@@ -60,7 +59,7 @@ namespace MelsaRia.Internal
 
             if (rn != null)
             {
-                if (rn.Length == 9 && rn.All(c => c >= '0' && c <= '9'))
+                if (rn.Length == 9 && rn.IsWholeNumber())
                 {
                     int sum = ((rn[0] - '0') * 3 + (rn[1] - '0') * 7 + (rn[2] - '0') + (rn[3] - '0') * 3 + (rn[4] - '0') * 7 + (rn[5] - '0') + (rn[6] - '0') * 3 + (rn[7] - '0') * 7 + (rn[8] - '0'));
 
