@@ -611,8 +611,9 @@ namespace MelsaRia.Internal
 
             // The check is an ordinal, case-sensitive prefix test on the full path, ending at a
             // folder boundary so sibling folders that begin with the same name do not match.
+            // An empty root (Path.GetPathRoot of a relative path) accepts any path, as before.
             string rootPath = expectedRootpath.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar);
-            if (!(fullInputFilePath == rootPath || fullInputFilePath.StartsWith(rootPath + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
+            if (!(rootPath.Length == 0 || fullInputFilePath == rootPath || fullInputFilePath.StartsWith(rootPath + Path.DirectorySeparatorChar, StringComparison.Ordinal)))
                 throw new Exception("Path " + path + " is not safe. Not in " + expectedRootpath);
 
             return true;
