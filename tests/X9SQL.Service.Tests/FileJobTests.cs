@@ -8,7 +8,7 @@ namespace X9SQL.Service.Tests
 {
     public class FileJobTests
     {
-        /// <summary>S1: an ICL dropped into the watch folder is picked up and pre-loaded into a load task.</summary>
+        /// <summary>An ICL dropped into the watch folder is picked up and pre-loaded into a load task.</summary>
         [Fact]
         public void DroppedIclIsPreLoadedIntoALoadTask()
         {
@@ -39,7 +39,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S3: the FileLoad worker's load, entered behind X9Loader's licence check (what LoadFileToDB runs
+        /// The FileLoad worker's load, entered behind X9Loader's licence check (what LoadFileToDB runs
         /// after it, with the worker's load options), stores the ICL's file and items.
         /// </summary>
         [Fact]
@@ -51,7 +51,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S3 in routing mode: after the load the worker writes the duplicate report (ExportItemDuplicates); an item
+        /// In routing mode, after the FileLoad worker's load, the worker writes the duplicate report (ExportItemDuplicates); an item
         /// loaded again lists its original. The files are deleted and the X9 Returns mode put back after.
         /// </summary>
         [Fact]
@@ -68,7 +68,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S3 with the duplicate-item checks on, then the duplicates page's count (X9Wrapper.DuplicatesListCount) of the
+        /// The FileLoad worker's load with the duplicate-item checks on, then the duplicates page's count (X9Wrapper.DuplicatesListCount) of the
         /// second file, its cash letter and its bundle: the pairs the duplicate list shows, the item loaded again with its
         /// original and with itself (the MICR pairs: the load flags no image duplicates).
         /// </summary>
@@ -115,7 +115,7 @@ namespace X9SQL.Service.Tests
             }
         }
 
-        /// <summary>S3's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
+        /// <summary>The FileLoad worker's load (behind X9Loader's licence check) of a two-item ICL written in a fresh folder.</summary>
         internal static X9File Load(string name)
         {
             string folder = Service.Folder(name);
@@ -150,7 +150,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S6: the scheduler's return-ICL task is received by the export worker and handed to X9Export, which stops at
+        /// The scheduler's return-ICL task is received by the export worker and handed to X9Export, which stops at
         /// its licence check (the return file built behind the check is X9SQL.Tests' ReturnTests).
         /// </summary>
         [Fact]

@@ -8,7 +8,7 @@ namespace X9SQL.Service.Tests
     public class InboundDropTests
     {
         /// <summary>
-        /// S1: a file dropped under the name of one already pre-loaded (moved out of the watch folder) is pre-loaded
+        /// A file dropped under the name of one already pre-loaded (moved out of the watch folder) is pre-loaded
         /// too: it leaves the folder and its load task is queued.
         /// </summary>
         [Fact]

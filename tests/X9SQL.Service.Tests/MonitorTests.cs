@@ -7,7 +7,7 @@ namespace X9SQL.Service.Tests
 {
     public class MonitorTests
     {
-        /// <summary>S12: the log monitor finds an error in the activity log and e-mails it.</summary>
+        /// <summary>The log monitor finds an error in the activity log and e-mails it.</summary>
         [Fact]
         public void LogMonitorMailsAnError()
         {
@@ -28,7 +28,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S10: the daily purge's log step removes log rows older than the days to keep (its other steps would purge the
+        /// The daily purge's log step removes log rows older than the days to keep (its other steps would purge the
         /// calendar and ICL files the other test assemblies on this database rely on).
         /// </summary>
         [Fact]

@@ -10,7 +10,7 @@ namespace X9SQL.Service.Tests
     public class RoutingTests
     {
         /// <summary>
-        /// S8: the routing worker routes a loaded return whose account was entered by hand, looking the account up in the
+        /// The routing worker routes a loaded return whose account was entered by hand, looking the account up in the
         /// core-banking SOA (the stand-in): the member's accounts and access number are stored with the item, which has no
         /// clearing history and so goes to the unmatched queue. A later pass, with nothing left to route, completes the
         /// file's routing step on its check list.
@@ -58,7 +58,7 @@ namespace X9SQL.Service.Tests
         }
 
         /// <summary>
-        /// S9: the routing worker routes two returns that the load matched to one forward item (its deposit account in
+        /// The routing worker routes two returns that the load matched to one forward item (its deposit account in
         /// record 26). Each one's clearing history holds the deposit and both returns: the first counts two returns (Second)
         /// and leaves the Matched Only category's load status for a sub-queue of the business unit that serves that queue
         /// (the shipped settings had none: "Business unit is not found", stuck in Research); the second is the newest row of

@@ -52,7 +52,7 @@ namespace X9SQL.Service.Tests
             Assert.True(Service.Logged("The current MelsaRia license does not include AMPSQL.", since));
         }
 
-        /// <summary>S13: the WCF service hosted as StartMe hosts it (from app.config), called through the 013 client: status, an image, a review action.</summary>
+        /// <summary>The WCF service hosted as StartMe hosts it (from app.config), called through the 013 client: status, an image, a review action.</summary>
         [Fact]
         public void WcfServiceAnswersThroughTheClient()
         {

@@ -8,7 +8,7 @@ namespace X9SQL.Service.Tests
 {
     public class WcfActionTests
     {
-        /// <summary>S13: a review action asked for while the database is in maintenance is refused, not run.</summary>
+        /// <summary>A review action asked for while the database is in maintenance is refused, not run.</summary>
         [Fact]
         public void ReviewActionIsRefusedDuringMaintenance()
         {
