@@ -257,6 +257,8 @@ Partial Public Class AmpLibAPI
         ret = (ampGetBarCodeData32_DLL(BarOutAddress, pPage, Number, state, StrItemAddr, pBarCodeInfo))
       End If
     Catch ex As Exception
+      ret = AMPLIB_WRAPPER_EXCEPTION
+      Marshal.WriteByte(StrItemAddr, 0)
     End Try
 
     ' The text is copied out before the block is freed, and it ends at the first zero byte. The
@@ -1528,7 +1530,7 @@ Partial Public Class AmpLibAPI
                                          szOnUs As String,
                                          szAmount As String,
                                          szTranslation As String,
-                                         szOutputMICR As String) As Integer
+                                         ByRef szOutputMICR As String) As Integer
 
 
     ' The assembled code line comes back as a zero-terminated ANSI string, so it must fit in 303
@@ -1772,7 +1774,7 @@ Partial Public Class AmpLibAPI
     ' The upper bound is confidenceSize - 1, so the array holds exactly confidenceSize bytes. For
     ' example, a 24-byte structure gives indices 0 to 23.
     ReDim confidenceMinOutput(confidenceSize - 1)
-    Marshal.StructureToPtr(confidenceSize, confidenceAddr, False)
+    Marshal.StructureToPtr(pConfidenceMinOutput, confidenceAddr, False)
     Marshal.Copy(confidenceAddr, confidenceMinOutput, 0, confidenceSize)
     ' The unmanaged block is released before the native call; only the managed byte array goes to
     ' the native side as the output area.
@@ -1863,7 +1865,7 @@ Partial Public Class AmpLibAPI
     confidenceSize = Marshal.SizeOf(pConfidenceMinOutput)
     confidenceAddr = Marshal.AllocHGlobal(confidenceSize)
     ReDim confidenceMinOutput(confidenceSize - 1)
-    Marshal.StructureToPtr(confidenceSize, confidenceAddr, False)
+    Marshal.StructureToPtr(pConfidenceMinOutput, confidenceAddr, False)
     Marshal.Copy(confidenceAddr, confidenceMinOutput, 0, confidenceSize)
     Marshal.FreeHGlobal(confidenceAddr)
 
