@@ -173,9 +173,9 @@ Partial Public Class AmpLibAPI
             ' ReDim takes an upper bound, so 31 gives indices 0 to 31, which is the 32 elements
             ' SizeConst requires.
             ReDim blobloc(31)
-            ' The upper bound is ampERR_INVRES - 1, so the array holds ampERR_INVRES elements.
+            ' The upper bound is 20 * 2 - 1, so the array holds 40 elements.
             ' That count must equal the SizeConst of 40 on streakloc for marshaling to succeed.
-            ReDim streakloc(ampERR_INVRES - 1)
+            ReDim streakloc(20 * 2 - 1)
         End Sub
 
         ' clear memory 
