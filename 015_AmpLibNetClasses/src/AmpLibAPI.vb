@@ -614,7 +614,7 @@ Partial Public Class AmpLibAPI
     ''' The Ex form passes three ampFIELDCONFIDENCE structures by reference instead of a Byte array,
     ''' and takes nEngineMax by value as the last argument.
     ''' </summary>
-    Private Declare Function ampFieldVerifyEx64_DLL Lib "AMPLIB64.DLL" Alias "ampFieldVerifyEx" (ByVal IntPtr As Integer, ByRef pMicrPInfo As ampMICRINFO, ByRef pMicrPHInfo As ampMICRINFO, ByRef pMicrPRInfo As ampMICRINFO, ByRef pConfidenceMinInput As ampFIELDCONFIDENCE, ByRef pConfidenceResult As ampFIELDCONFIDENCE, ByRef pInputFieldPresent As ampFIELDCONFIDENCE, ByRef engineLevel As Integer, ByRef allVerify As Integer, ByVal nEngineMax As Integer) As Integer
+    Private Declare Function ampFieldVerifyEx64_DLL Lib "AMPLIB64.DLL" Alias "ampFieldVerifyEx" (ByVal IntPtr As IntPtr, ByRef pMicrPInfo As ampMICRINFO, ByRef pMicrPHInfo As ampMICRINFO, ByRef pMicrPRInfo As ampMICRINFO, ByRef pConfidenceMinInput As ampFIELDCONFIDENCE, ByRef pConfidenceResult As ampFIELDCONFIDENCE, ByRef pInputFieldPresent As ampFIELDCONFIDENCE, ByRef engineLevel As Integer, ByRef allVerify As Integer, ByVal nEngineMax As Integer) As Integer
     Private Declare Function ampFieldVerifyEx32_DLL Lib "AMPLIB.DLL" Alias "ampFieldVerifyEx" (ByVal IntPtr As Integer, ByRef pMicrPInfo As ampMICRINFO, ByRef pMicrPHInfo As ampMICRINFO, ByRef pMicrPRInfo As ampMICRINFO, ByRef pConfidenceMinInput As ampFIELDCONFIDENCE, ByRef pConfidenceResult As ampFIELDCONFIDENCE, ByRef pInputFieldPresent As ampFIELDCONFIDENCE, ByRef engineLevel As Integer, ByRef allVerify As Integer, ByVal nEngineMax As Integer) As Integer
     Private Declare Function ampParseMicr64_DLL Lib "AMPLIB64.DLL" Alias "ampParseMicr" (ByRef pMicrInfo As ampMICRINFO, ByRef prMicrInfo As ampMICRINFO) As Integer
     Private Declare Function ampParseMicr32_DLL Lib "AMPLIB.DLL" Alias "ampParseMicr" (ByRef pMicrInfo As ampMICRINFO, ByRef prMicrInfo As ampMICRINFO) As Integer
@@ -734,11 +734,11 @@ Partial Public Class AmpLibAPI
     Private Declare Function ampStartDecompressData64_DLL Lib "AMPLIB64.DLL" Alias "ampStartDecompressData" (ByVal pWorkImage As IntPtr, ByVal szOpts As String, ByVal szCtype As String) As Integer
     Private Declare Function ampStartDecompressData32_DLL Lib "AMPLIB.DLL" Alias "ampStartDecompressData" (ByVal pWorkImage As IntPtr, ByVal szOpts As String, ByVal szCtype As String) As Integer
     Private Declare Function ampDecompressData64_DLL Lib "AMPLIB64.DLL" Alias "ampDecompressData" (ByVal pWorkImage As IntPtr, ByVal pData As Long, ByVal iCountW As Integer) As Integer
-    Private Declare Function ampDecompressData32_DLL Lib "AMPLIB.DLL" Alias "ampDecompressData" (ByVal pWorkImage As IntPtr, ByVal pData As Long, ByVal iCountW As Integer) As Integer
+    Private Declare Function ampDecompressData32_DLL Lib "AMPLIB.DLL" Alias "ampDecompressData" (ByVal pWorkImage As IntPtr, ByVal pData As IntPtr, ByVal iCountW As Integer) As Integer
     Private Declare Function ampStartCompressData64_DLL Lib "AMPLIB64.DLL" Alias "ampStartCompressData" (ByVal pWorkImage As IntPtr, ByVal szOpts As String, ByVal szCtype As String, ByVal kdy As Integer) As Integer
     Private Declare Function ampStartCompressData32_DLL Lib "AMPLIB.DLL" Alias "ampStartCompressData" (ByVal pWorkImage As IntPtr, ByVal szOpts As String, ByVal szCtype As String, ByVal kdy As Integer) As Integer
     Private Declare Function ampCompressData64_DLL Lib "AMPLIB64.DLL" Alias "ampCompressData" (ByVal pWorkImage As IntPtr, ByVal pData As Long, ByVal BufSizeW As Integer, ByVal pCountW As Long) As Integer
-    Private Declare Function ampCompressData32_DLL Lib "AMPLIB.DLL" Alias "ampCompressData" (ByVal pWorkImage As IntPtr, ByVal pData As Long, ByVal BufSizeW As Integer, ByVal pCountW As Long) As Integer
+    Private Declare Function ampCompressData32_DLL Lib "AMPLIB.DLL" Alias "ampCompressData" (ByVal pWorkImage As IntPtr, ByVal pData As IntPtr, ByVal BufSizeW As Integer, ByVal pCountW As IntPtr) As Integer
     ''' <summary>
     ''' annotateROI is ByRef, so the library receives its address, and any change it makes comes
     ''' back in the caller's ampRECT.
