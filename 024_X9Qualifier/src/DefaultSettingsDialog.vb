@@ -5,8 +5,7 @@ Imports System
 Imports System.Windows.Forms
 
 ''' <summary>
-''' Shows the default folders and files; only the working and results directories are written back,
-''' and only on OK.
+''' Shows the default folders and files; they are written back only on OK.
 ''' </summary>
 Public Class DefaultSettingsDialog
 
@@ -44,13 +43,15 @@ Public Class DefaultSettingsDialog
 	End Sub
 
 	''' <summary>
-	''' The report, pick list and analysis fields are not saved here, so a file chosen for them is
-	''' dropped when the dialog closes.
+	''' Writes the directories and the report, pick list and analysis files back to VBG.
 	''' </summary>
 	Private Sub OK_Button_Click(ByVal sender As Object, ByVal e As System.EventArgs) Handles OK_Button.Click
 
 		VBG.g_ax9workingDir = Me.T_WorkingDir.Text
 		VBG.g_ax9resultsDir = Me.T_ResultsDir.Text
+		VBG.g_ReportFile = Me.T_ReportFile.Text
+		VBG.g_PickFile = Me.T_PickFile.Text
+		VBG.g_AnalysisFile = Me.T_AnalysisFile.Text
 		Me.DialogResult = DialogResult.OK
 		Me.Close()
 
