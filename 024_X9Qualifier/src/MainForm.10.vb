@@ -35,6 +35,8 @@ Partial Public Class MainForm
         Dim nLen As Integer
         Dim fileCount As Integer = 0
         Dim doExec As Integer = 0
+        Dim failRc As Integer = 0
+        Dim failStatus = ""
 
         ' A positive result stops here before any state or control is changed.
         If (CheckForActivity("TIFF Conversion") > 0) Then
@@ -162,7 +164,7 @@ Partial Public Class MainForm
 
         ' In batch mode each output keeps its source file name, so the same folder would overwrite
         ' the sources.
-        If ((szSourcePath.ToLower() = szDestPath.ToLower()) And szSourceFn.Contains("*")) Then
+        If ((szSourcePath.ToLower() = szDestPath.ToLower()) And (szSourceFn.Contains("*") Or (szSourceExt = ".*"))) Then
             szStatus = String.Format("The source and destination paths must be different. Please correct and try again.")
             MessageBox.Show(szStatus, szDescription, MessageBoxButtons.OK, MessageBoxIcon.Warning)
             Return
@@ -241,7 +243,18 @@ Partial Public Class MainForm
             T_QualifierStatus.Text = szActionDescription & "ing files ..."
             Dim fileInfo As FileInfo()
             ' GetFiles is not recursive, so subfolders are not processed.
-            fileInfo = dirInfo.GetFiles()
+            Try
+                fileInfo = dirInfo.GetFiles()
+            Catch ex As Exception
+                actionProgress.CorrectTIFFProgressBar.MarqueeAnimationSpeed = 0
+                actionProgress.Hide()
+                actionProgress.Dispose()
+                szStatus = String.Format("The source directory cannot be read. Please reenter the source directory/filename and try again.")
+                MessageBox.Show(szStatus, szDescription, MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                g_nActiveOperation = 0
+                TIFFCorrectFiles.Enabled = True
+                Return
+            End Try
             fileCount = 0
             For Each thisFile As FileInfo In fileInfo
                 doExec = 0
@@ -277,8 +290,8 @@ Partial Public Class MainForm
                 If (szStatus = szSourceExt.ToUpper()) Then
                     doExec = 1
                 End If
-                ' rc is overwritten for each file, so the summary below reflects the last file
-                ' processed. If nothing matches, rc stays 0 and the summary reports 0 files.
+                ' rc is overwritten for each file; the first failure is kept in failRc for the
+                ' summary below. If nothing matches, rc stays 0 and the summary reports 0 files.
                 If (doExec > 0) Then
                     fileCount = fileCount + 1
                     szStatus = thisFile.FullName
@@ -297,6 +310,10 @@ Partial Public Class MainForm
                     Catch ex As Exception
                         rc = -1
                     End Try
+                    If ((rc <> 0) AndAlso (failRc = 0)) Then
+                        failRc = rc
+                        failStatus = String.Format("Conversion failed with an error of: {0} ({1}), {2}", x9qobj.LastResult, rc, x9qobj.LastMessage)
+                    End If
                     actionProgress.CorrectTIFFProgressCount.Text = "Image Number: " & Format(fileCount)
                     ' This lets the progress form repaint and lets a cancel that clears
                     ' g_nTIFFCorrectDirEnable run between files.
@@ -310,6 +327,9 @@ Partial Public Class MainForm
                     Exit For
                 End If
             Next
+            If (rc = 0) Then
+                rc = failRc
+            End If
             ' The animation is stopped before the progress form is hidden and disposed.
             actionProgress.CorrectTIFFProgressBar.MarqueeAnimationSpeed = 0
             actionProgress.Hide()
@@ -334,6 +354,7 @@ Partial Public Class MainForm
                 T_QualifierStatus.BackColor = Color.MistyRose
             Else
                 szStatus = String.Format("Conversion failed with an error of: {0} ({1}), {2}", x9qobj.LastResult, rc, x9qobj.LastMessage)
+                If (rc = failRc) Then szStatus = failStatus
                 MessageBox.Show(szStatus, szDescription, MessageBoxButtons.OK, MessageBoxIcon.Warning)
                 T_QualifierStatus.Text = szStatus
                 T_QualifierStatus.BackColor = Color.MistyRose
@@ -404,7 +425,7 @@ Partial Public Class MainForm
                 g_fbdTIFFCorrectSelectSourceDir.SelectedPath = tempPath
                 Try
                     If g_fbdTIFFCorrectSelectSourceDir.ShowDialog() = DialogResult.OK Then
-                        T_TIFFCorrectorSource.Text = g_fbdTIFFCorrectSelectSourceDir.SelectedPath
+                        T_TIFFCorrectorSource.Text = Path.Combine(g_fbdTIFFCorrectSelectSourceDir.SelectedPath, "*.*")
                     End If
                 Catch ex As Exception
                     tempPath = ""

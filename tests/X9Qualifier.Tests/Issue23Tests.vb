@@ -47,6 +47,17 @@ Partial Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub TiffTabFolderRunReportsAFailedFile()
+        Dim src = Directory.CreateDirectory(Path.Combine(dir, "in")).FullName
+        X9Maker.Write(Path.Combine(src, "b.tif"), False)
+        For Each name In {"a.tif", "c.tif", "d.tif"}
+            File.WriteAllBytes(Path.Combine(src, name), X9Maker.GreyTiff())
+        Next
+        Dim output = Run("X9Qualifier.Tests.dll", "tiffcorrect", Path.Combine(src, "*.*"), Path.Combine(dir, "out") & Path.DirectorySeparatorChar).Item2
+        Assert.Contains("status=Conversion failed with an error of: ImageFailsX9ConformanceRule (30)", output)
+    End Sub
+
+    <Fact>
     Public Sub TiffTabReportsAnX9FileAsAnError()
         Dim output = Run("X9Qualifier.Tests.dll", "tiffcorrect", bad, Path.Combine(dir, "fixed.tif")).Item2
         Assert.Contains("status=Conversion failed with an error of: ImageFailsX9ConformanceRule (30)", output)
