@@ -193,14 +193,20 @@ Partial Public Class MainForm
             Cursor = Cursors.WaitCursor()
             ' This call blocks the UI thread until it returns. The dialog only changes through the
             ' callback.
-            nRC = x9qobj.ConvertToUCD(strSrcFilename)
-            Cursor = Cursors.Default
-            pDialog.Close()
-            pDialog.Dispose()
+            Try
+                nRC = x9qobj.ConvertToUCD(strSrcFilename)
+            Catch
+                g_nActiveOperation = 0
+                Throw
+            Finally
+                Cursor = Cursors.Default
+                pDialog.Close()
+                pDialog.Dispose()
 
-            CorrectorGoAll.Enabled = True
-            QualifierGo.Enabled = True
-            CorrectorGoBadChar.Enabled = True
+                CorrectorGoAll.Enabled = True
+                QualifierGo.Enabled = True
+                CorrectorGoBadChar.Enabled = True
+            End Try
 
             If nRC = X9Result.X9_RESULT_NORMAL_COMPLETION Then
                 strMessage = "Conversion was successful."
@@ -227,7 +233,7 @@ Partial Public Class MainForm
                 If nRC = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
                     strMessage = "May not conform to Annex F and/or X9.100-181."
                 End If
-                MessageBox.Show("Completed successfully.", "Convert To UCD")
+                MessageBox.Show("Completed successfully. " & strMessage, "Convert To UCD")
                 If nUCDNonConformingCount > 0 Then MessageBox.Show(sUCDMessage, "Convert to UCD Report")
             Else
                 x9qobj.GetMessage(nRC, strMessage)
