@@ -259,9 +259,9 @@ Partial Public Class MainForm
                         Call WaitUpTo30Seconds(1)
                         nAnalysisCode = nAnalysisCode + 1
                         If (nAnalysisCode > 90) Then
-                            nReturnValue = 1
+                            nReturnValue = 0
                         Else
-                            nReturnValue = 1
+                            nReturnValue = 0
                         End If
                         If (nReturnValue > 0) Then
                             nAnalysisStatus = 2        'The user clicked the cancel button
@@ -509,9 +509,9 @@ Partial Public Class MainForm
                         Call WaitUpTo30Seconds(1)
                         nAnalysisCode = nAnalysisCode + 1
                         If (nAnalysisCode > 90) Then
-                            nReturnValue = 1
+                            nReturnValue = 0
                         Else
-                            nReturnValue = 1
+                            nReturnValue = 0
                         End If
                         If (nReturnValue > 0) Then
                             nAnalysisStatus = 2        'The user clicked the cancel button
