@@ -44,10 +44,10 @@ Partial Public Class MainForm
         Dim intVal As Integer
         strText = T_SourceRec61Version.Text
         Try
-            ' Only FormatException is caught. A number outside the Int32 range raises
-            ' OverflowException, which leaves this handler uncaught.
+            ' A number outside the Int32 range raises OverflowException, which also falls
+            ' back to version 1.
             intVal = Convert.ToInt32(strText)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             intVal = 1
         End Try
         ' x9qobj must already be assigned before any of these four boxes changes text, or this
@@ -62,7 +62,7 @@ Partial Public Class MainForm
         strText = T_DestRec61Version.Text
         Try
             intVal = Convert.ToInt32(strText)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             intVal = 1
         End Try
         x9qobj.VersionDestRecord61 = intVal
@@ -75,7 +75,7 @@ Partial Public Class MainForm
         strText = T_SourceRec68Version.Text
         Try
             intVal = Convert.ToInt32(strText)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             intVal = 1
         End Try
         ' Record 68 versions are X9Record68Format in nInitObjectRec61and68Settings, but here a
@@ -91,7 +91,7 @@ Partial Public Class MainForm
         strText = T_DestRec68Version.Text
         Try
             intVal = Convert.ToInt32(strText)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             intVal = 1
         End Try
         x9qobj.VersionDestRecord68 = intVal
@@ -501,13 +501,13 @@ Partial Public Class MainForm
 
         Try
             x9qobj.VersionSourceRecord61 = Integer.Parse(T_SourceRec61Version.Text)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             x9qobj.VersionSourceRecord61 = 1
         End Try
 
         Try
             x9qobj.VersionDestRecord61 = Integer.Parse(T_DestRec61Version.Text)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             x9qobj.VersionDestRecord61 = 1
         End Try
 
@@ -515,13 +515,13 @@ Partial Public Class MainForm
             ' Casting to X9Record68Format does not check that the number is a defined member. An
             ' unlisted value such as 7 is stored as is.
             x9qobj.VersionSourceRecord68 = CType(Integer.Parse(T_SourceRec68Version.Text), X9Record68Format)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             x9qobj.VersionSourceRecord68 = CType(1, X9Record68Format)
         End Try
 
         Try
             x9qobj.VersionDestRecord68 = CType(Integer.Parse(T_DestRec68Version.Text), X9Record68Format)
-        Catch ex As FormatException
+        Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
             x9qobj.VersionDestRecord68 = CType(1, X9Record68Format)
         End Try
 
