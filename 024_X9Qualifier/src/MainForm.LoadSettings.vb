@@ -690,7 +690,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Each edit is pushed to the engine immediately. While the box is empty or holds a partial
     ''' entry such as "-", the engine runs with 6 until a valid number is typed. A digit string
-    ''' beyond Int32 range throws OverflowException out of the handler.
+    ''' beyond Int32 range also gives 6.
     ''' </summary>
     Private Sub T_RepairThresh_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_RepairThresh.TextChanged
         Dim repairthresh As String
@@ -702,6 +702,8 @@ Partial Public Class MainForm
             nrepairthresh = Convert.ToInt32(repairthresh)
         Catch ex As FormatException
             nrepairthresh = 6
+        Catch ex As OverflowException
+            nrepairthresh = 6
         End Try
 
         x9qobj.RepairThreshold = nrepairthresh
@@ -710,7 +712,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' This mirrors the threshold handler. Empty or non-numeric text gives 140000, and out-of-range
-    ''' digits throw OverflowException.
+    ''' digits also give 140000.
     ''' </summary>
     Private Sub T_MaxImageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_MaxImageSize.TextChanged
 
@@ -722,6 +724,8 @@ Partial Public Class MainForm
         Try
             nrepairMaxImageSize = Convert.ToInt32(repairMaxImageSize)
         Catch ex As FormatException
+            nrepairMaxImageSize = 140000
+        Catch ex As OverflowException
             nrepairMaxImageSize = 140000
         End Try
 
