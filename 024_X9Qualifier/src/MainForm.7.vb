@@ -266,7 +266,7 @@ Partial Public Class MainForm
             nMaxFSize = Convert.ToInt32(T_CompMaxFrontSize.Text)
             nMinBSize = Convert.ToInt32(T_CompMinBackSize.Text)
             nMaxBSize = Convert.ToInt32(T_CompMaxBackSize.Text)
-        Catch excpt As FormatException
+        Catch excpt As Exception When TypeOf excpt Is FormatException OrElse TypeOf excpt Is OverflowException
             f_name = "Test File image compression parameter error"
             T_QualifierStatus.Text = f_name
             s_err_msg = String.Format("There was a problem reading one of the image compression parameters.")
@@ -307,6 +307,7 @@ Partial Public Class MainForm
             Return
         End Try
 
+        If T_MinRCCThreshold.Enabled = True And nMinRCC = 0 Then
         Try
             dRCCThreshold = Convert.ToDouble(T_MinRCCThreshold.Text)
         Catch excpt As FormatException
@@ -316,6 +317,7 @@ Partial Public Class MainForm
             MessageBox.Show(s_err_msg, "X9.37 QA Test")
             Return
         End Try
+        End If
 
         Try
 
@@ -356,7 +358,7 @@ Partial Public Class MainForm
             nFSWidth = Convert.ToInt32(T_SpotFrontWidth.Text)
             nFSHeight = Convert.ToInt32(T_SpotFrontHeight.Text)
             nFSDensity = Convert.ToInt32(T_SpotFrontDensity.Text)
-        Catch excpt As FormatException
+        Catch excpt As Exception When TypeOf excpt Is FormatException OrElse TypeOf excpt Is OverflowException
             f_name = "Test File front image spot parameter error"
             T_QualifierStatus.Text = f_name
             s_err_msg = String.Format("There was a problem reading one of the front spot parameters.")
@@ -367,7 +369,7 @@ Partial Public Class MainForm
             nBSWidth = Convert.ToInt32(T_SpotBackWidth.Text)
             nBSHeight = Convert.ToInt32(T_SpotBackHeight.Text)
             nBSDensity = Convert.ToInt32(T_SpotBackDensity.Text)
-        Catch excpt As FormatException
+        Catch excpt As Exception When TypeOf excpt Is FormatException OrElse TypeOf excpt Is OverflowException
             f_name = "Test File back image spot parameter error"
             T_QualifierStatus.Text = f_name
             s_err_msg = String.Format("There was a problem reading one of the back spot parameters.")
