@@ -91,11 +91,14 @@ Partial Public Class MainForm
                 Catch excep As Exception
                     MsgBox("X9Viewer install directory registry key access failed.")
                 End Try
+                x9ViewerReg.Close()
 
                 ' Example: "C:\Program Files\MelsaRia\x9Viewer.exe" "%1"
                 FirstFields = Split(x9ViewerDirectory, """")
 
-                VBG.g_strX9Viewer = FirstFields(1)
+                If UBound(FirstFields) >= 1 Then
+                    VBG.g_strX9Viewer = FirstFields(1)
+                End If
             End If
 
             ' Only the X9 viewer is looked up; the XML and text viewers are always reset to these
@@ -199,8 +202,6 @@ Partial Public Class MainForm
         szPercent = Format(dblPercentComplete, "##0.0% complete ...")
 
         szFinal = szCurrentItem + szTotalItems + szPercent
-        T_QualifierStatus.Text = szFinal
-        T_QualifierStatus.Refresh()
 
         Thread.CurrentThread.Abort()
     End Sub
@@ -226,6 +227,8 @@ Partial Public Class MainForm
         ' synchronous update; the original priority is put back only after that.
         nCurrentThread.Join()
         Thread.CurrentThread.Priority = nCurrentPriority
+        T_QualifierStatus.Text = szFinal
+        T_QualifierStatus.Refresh()
     End Sub
 
 #End Region
@@ -373,7 +376,7 @@ Partial Public Class MainForm
                 Exit Sub
             End If
 
-            g_nINIDirectory = g_LoadPresetDialog.InitialDirectory
+            g_nINIDirectory = Path.GetDirectoryName(strCustomPresetFilename)
             g_nINIFilename = strCustomPresetFilename
 
             ' Earlier run results and the status box are cleared because they belong to the
@@ -534,7 +537,7 @@ Partial Public Class MainForm
                 Exit Sub
             End If
 
-            g_nINIDirectory = g_SavePresetDialog.InitialDirectory
+            g_nINIDirectory = Path.GetDirectoryName(strTempFilename)
             g_nINIFilename = strTempFilename
 
             g_nActiveQualifierResult = 0
