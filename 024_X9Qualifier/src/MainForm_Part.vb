@@ -129,6 +129,7 @@ Partial Public Class MainForm
                             System.IO.Directory.CreateDirectory(strOutputDir)
                         Catch
                             MessageBox.Show(String.Format("The results directory specified does not exist. Reenter a new value in the Files Setup tab and try again."), "X9.37 Correct All", MessageBoxButtons.OK, MessageBoxIcon.Warning)
+                            Exit Sub
                         End Try
                     End If
                 End If
@@ -148,8 +149,8 @@ Partial Public Class MainForm
                 CorrectorGoAll.Enabled = False
                 CorrectorGoBadChar.Enabled = False
 
-                ' 2 marks Correct All as running. It returns to 0 on cancel and on normal
-                ' completion.
+                ' 2 marks Correct All as running. It returns to 0 on cancel, on completion and
+                ' on an error.
                 g_nActiveOperation = ACT_CORRECT
                 'move all non conforming items to a work directory
                 If VBG.g_PickFile <> "" And g_nLastNonConformingCount <> 0 Then
@@ -411,6 +412,7 @@ Partial Public Class MainForm
                     End If
                     strNotCorrectableObjectFile = strWorkDir & "\" & Path.GetFileName(T_Filename.Text) & ".sum"
                     Try
+                        System.IO.File.Delete(strNotCorrectableObjectFile)
                         FileOpen(1, strNotCorrectableObjectFile, OpenMode.Binary)
                         FilePut(1, strErrList)
                         FileClose(1)
@@ -442,6 +444,11 @@ Partial Public Class MainForm
 
             g_nActiveOperation = ACT_NONE
         Catch ex As Exception
+            Cursor = Cursors.Default
+            g_nActiveOperation = 0
+            CorrectorGoAll.Enabled = True
+            QualifierGo.Enabled = True
+            CorrectorGoBadChar.Enabled = True
             MessageBox.Show("Error. " & ex.Message, "X9.37 Correct All")
         End Try
     End Sub
@@ -471,8 +478,8 @@ Partial Public Class MainForm
             End If
             If strSourceName.Length > 0 Then
                 strFCExt = Path.GetExtension(strSourceName)
-                ' The compare is case-sensitive, so ".TIF" falls through to the X9 viewer branch.
-                If strFCExt = ".tif" Then
+                ' The compare ignores case, so ".TIF" also uses the TIFF viewer branch.
+                If strFCExt.ToLowerInvariant() = ".tif" Then
                     strViewerOptions = "rundll32.exe C:\WINDOWS\System32\shimgvw.dll,ImageView_Fullscreen " & strSourceName
                     strMsg = "Now calling the TIFF Viewer using the following options" & vbCrLf
                     x9qobj.LogMessage(strMsg)

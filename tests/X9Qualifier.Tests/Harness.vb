@@ -39,7 +39,7 @@ Public Module Harness
             Case "testfile"
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
-            Case "correctall"
+            Case "correctall", "correctall-overflow"
                 ' Behind the licence checks: the form as a licensed run with full imaging sets them.
                 Form.g_nActiveLicenseFlag = 1
                 Form.g_nAMPLibLicenseFlag = 16
@@ -48,7 +48,10 @@ Public Module Harness
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
                 Ctl("T_CorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
+                ' A repair threshold too large for an Integer.
+                If Environment.GetEnvironmentVariable("X9Q_JOB") = "correctall-overflow" Then Ctl("T_RepairThresh").Text = "99999999999"
                 Handler("CorrectorGoAll_Click", Nothing)
+                Console.WriteLine("idle=" & (Form.g_nActiveOperation = 0 AndAlso Ctl("CorrectorGoAll").Enabled AndAlso Ctl("QualifierGo").Enabled))
             Case "tiffcorrect"
                 Form.g_nActiveLicenseFlag = 1
                 Form.g_nAMPLibLicenseFlag = 16

@@ -58,6 +58,14 @@ Partial Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub CorrectAllLeavesTheFormReadyAfterAnError()
+        Dim grey = X9Maker.Write(Path.Combine(dir, "grey.x9"), False, X9Maker.GreyTiff())
+        Dim output = Run("X9Qualifier.Tests.dll", "correctall-overflow", grey, Path.Combine(dir, "corrected.x9")).Item2
+        Assert.Contains("MessageBoxForm:X9.37 Correct All", output)
+        Assert.Contains("idle=True", output)
+    End Sub
+
+    <Fact>
     Public Sub TiffTabReportsAnX9FileAsAnError()
         Dim output = Run("X9Qualifier.Tests.dll", "tiffcorrect", bad, Path.Combine(dir, "fixed.tif")).Item2
         Assert.Contains("status=Conversion failed with an error of: ImageFailsX9ConformanceRule (30)", output)
