@@ -206,6 +206,17 @@ Class VBAX9FileIO
 
     End Function
 
+    Private Sub CloseWriterQuietly(ByVal w As StreamWriter, ByVal s As FileStream)
+        Try
+            If w IsNot Nothing Then w.Close()
+        Catch
+        End Try
+        Try
+            If s IsNot Nothing Then s.Close()
+        Catch
+        End Try
+    End Sub
+
     Public Sub F_SaveSettings()
     Dim ax9settingsfilename As String
     Dim filelen As Integer
@@ -270,11 +281,13 @@ Class VBAX9FileIO
         ax9settingsfilename = strSaveFilename
         VBG.logMessage("Saving INI file: " + ax9settingsfilename)
 
+        Dim fileStream As FileStream = Nothing
+        Dim writeStream As StreamWriter = Nothing
         Try
             ' Create replaces an existing file entirely. Any key left out of the lines below falls
             ' back on the next load.
-            Dim fileStream As New FileStream(ax9settingsfilename, FileMode.Create)
-            Dim writeStream As New StreamWriter(fileStream)
+            fileStream = New FileStream(ax9settingsfilename, FileMode.Create)
+            writeStream = New StreamWriter(fileStream)
 
             ' Each key must be spelled exactly as F_LoadSettingsFile compares it, such as
             ' OpIRDMICRMismatch, or the value is lost on reload. Line order does not matter to the
@@ -425,8 +438,10 @@ Class VBAX9FileIO
             writeStream.Close()
             fileStream.Close()
         Catch exFile As FileNotFoundException
+            CloseWriterQuietly(writeStream, fileStream)
             Return False
         Catch exIO As IOException
+            CloseWriterQuietly(writeStream, fileStream)
             Return False
         End Try
 
@@ -633,6 +648,7 @@ Class VBAX9FileIO
             If splitParts.Length > 1 Then
                 s_X9Viewer = splitParts(1)   'This should be the default X9 Viewer path
             End If
+            key.Close()
 
         End If
 
@@ -661,7 +677,7 @@ Class VBAX9FileIO
         End If
 
         ' This stays 1 only if F_LoadSettingsFile reads no line at all, meaning the file is
-        ' missing, unopenable, or starts with a blank line.
+        ' missing, unopenable, or empty.
         VBG.g_defaultSettings = 1
         ' The result is ignored, so this method always returns True. On a missing file the
         ' built-in values and registry path above stand.
@@ -715,7 +731,7 @@ Class VBAX9FileIO
         End If
 
         Try
-            fileStream = New FileStream(ax9settingsfilename, FileMode.Open)
+            fileStream = New FileStream(ax9settingsfilename, FileMode.Open, FileAccess.Read)
             readStream = New StreamReader(fileStream)
 
         Catch ex As FileNotFoundException
@@ -738,11 +754,10 @@ Class VBAX9FileIO
                 lpSS = 1
                 Exit While
             End Try
-            ' In Visual Basic a string compared with = to Nothing is also True when the string is
-            ' "", so a blank line ends reading just as end of file does. Keys after a blank line
-            ' are never loaded and keep their earlier values. F_SaveSettingsFile never writes a
+            ' ReadLine returns Nothing only at end of file. A blank line is read like any other
+            ' line, matches no key below, and is skipped. F_SaveSettingsFile never writes a
             ' blank line, because every line it writes starts with a key and "=".
-            If str_Axstring = Nothing Then
+            If str_Axstring Is Nothing Then
                 str_Axstring = ""
                 lpSS = 1
                 Exit While
