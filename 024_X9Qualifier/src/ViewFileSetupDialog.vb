@@ -49,7 +49,7 @@ Public Class ViewFileSetupDialog
                 T_X9Viewer.Text = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
             Else
                 'Code to run on a 32 bit machine.
-                T_X9Viewer.Text = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+                T_X9Viewer.Text = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
             End If
         Else
             Try
@@ -59,11 +59,14 @@ Public Class ViewFileSetupDialog
             Catch ex As Exception
                 MsgBox("X9Viewer install directory registry key access failed.")
             End Try
+            Keyk1.Close()
             ' The path is the text between the first two double quotes. For example, "C:\v\x9.exe"
             ' "%1" splits into "", C:\v\x9.exe, " ", "%1", "". A value with no quote gives only
-            ' one element, so index 1 throws.
+            ' one element, and the box is left as it is.
             RegVals = Split(Key_Value, Chr(34))
-            T_X9Viewer.Text = RegVals(1)
+            If RegVals.Length > 1 Then
+                T_X9Viewer.Text = RegVals(1)
+            End If
         End If
         ' Defaults only fill the boxes; nothing is stored until OK.
         T_XMLViewer.Text = "c:\program files\Internet Explorer\iexplore.exe"
