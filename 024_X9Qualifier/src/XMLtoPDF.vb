@@ -25,9 +25,13 @@ Friend Class XMLtoPDF
         Dim InputDataFilename As String = x_InputXMLFilename
         Dim InputFormatFilename As String = x_InputFormatFilename
         Dim OutputPdfFilename As String = DestPDFFilename
-        Dim dataStream As New FileStream(InputDataFilename, FileMode.Open, FileAccess.Read)
-        Dim formatStream As New FileStream(InputFormatFilename, FileMode.Open, FileAccess.Read)
-        Dim pdfStream As New FileStream(OutputPdfFilename, FileMode.Create, FileAccess.Write)
+        Dim dataStream As FileStream = Nothing
+        Dim formatStream As FileStream = Nothing
+        Dim pdfStream As FileStream = Nothing
+        Try
+        dataStream = New FileStream(InputDataFilename, FileMode.Open, FileAccess.Read)
+        formatStream = New FileStream(InputFormatFilename, FileMode.Open, FileAccess.Read)
+        pdfStream = New FileStream(OutputPdfFilename, FileMode.Create, FileAccess.Write)
 
         Try
             Dim engine = New ibex4.FODocument()
@@ -40,9 +44,11 @@ Friend Class XMLtoPDF
             MessageBox.Show("There was a problem creating the output PDF file: " + OutputPdfFilename, "Create PDF Report")
         End Try
 
-        dataStream.Dispose()
-        formatStream.Dispose()
-        pdfStream.Dispose()
+        Finally
+        If dataStream IsNot Nothing Then dataStream.Dispose()
+        If formatStream IsNot Nothing Then formatStream.Dispose()
+        If pdfStream IsNot Nothing Then pdfStream.Dispose()
+        End Try
     End Function
 
     Private Sub initRegister()
@@ -67,7 +73,9 @@ Friend Class XMLtoPDF
 
     Public Sub copyWithEncryption(ByVal src As String, ByVal dst As String)
         Dim src_encrypted As FileStream = File.OpenRead(src)
-        Dim dst_unencrypted As FileStream = File.Create(dst)
+        Dim dst_unencrypted As FileStream = Nothing
+        Try
+        dst_unencrypted = File.Create(dst)
         Dim nextInt As Integer
         Dim nextInput, nextXor As Byte
         nextInt = 0
@@ -89,8 +97,10 @@ Friend Class XMLtoPDF
 
             nextInt = src_encrypted.ReadByte
         Loop
+        Finally
         src_encrypted.Close()
-        dst_unencrypted.Close()
+        If dst_unencrypted IsNot Nothing Then dst_unencrypted.Close()
+        End Try
 
     End Sub
 
