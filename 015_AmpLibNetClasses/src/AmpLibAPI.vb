@@ -340,10 +340,10 @@ Partial Public Class AmpLibAPI
     Public Const BLOBINDX_W As Short = 6
     Public Const BLOBINDX_NW As Short = 7
 
-    Private Declare Function GlobalAlloc Lib "kernel32" (ByVal wFlags As Integer, ByVal dwBytes As Integer) As Integer
-    Private Declare Function GlobalLock Lib "kernel32" (ByVal hMem As Integer) As Integer
-    Private Declare Function GlobalUnlock Lib "kernel32" (ByVal hMem As Integer) As Integer
-    Private Declare Function GlobalFree Lib "kernel32" (ByVal hMem As Integer) As Integer
+    Private Declare Function GlobalAlloc Lib "kernel32" (ByVal wFlags As Integer, ByVal dwBytes As Integer) As IntPtr
+    Private Declare Function GlobalLock Lib "kernel32" (ByVal hMem As IntPtr) As IntPtr
+    Private Declare Function GlobalUnlock Lib "kernel32" (ByVal hMem As IntPtr) As Integer
+    Private Declare Function GlobalFree Lib "kernel32" (ByVal hMem As IntPtr) As IntPtr
 
     ''' <summary>
     ''' Every entry point is declared twice under one alias: the 64 name binds to AMPLIB64.DLL and
