@@ -990,6 +990,7 @@ Partial Public Class AmpLibAPI
       ' An exception from the native call is turned into AMPLIB_WRAPPER_EXCEPTION instead of being
       ' passed on, and the block below is still read and freed.
       ret = AMPLIB_WRAPPER_EXCEPTION
+      Marshal.WriteByte(StrItemAddr, 0)
     End Try
 
     szMsg = Marshal.PtrToStringAnsi(StrItemAddr)
