@@ -114,4 +114,12 @@ Public Class AmpLibNetTests
         Assert.Equal(AmpLibAPI.ampERR_FILEFMT, a.LoadImageFromMemory(text, "", "", 1))
         Assert.Equal(AmpLibAPI.ampERR_NOIMAGE, a.PasteImageFromBuffer(7))
     End Sub
+
+    ' The library here has no barcode reader, so the call fails: that is no success and no text.
+    <Fact>
+    Public Sub GetBarCodeData_FailedCall_GivesErrorAndNoText()
+        Dim text As String = "x"
+        Assert.Equal(AmpLibAPI.AMPLIB_WRAPPER_EXCEPTION, AmpLibAPI.ampGetBarCodeData(IntPtr.Zero, New AmpLibAPI.ampBarPageInfo(), 1, 0, text, New AmpLibAPI.ampBarCodeInfo()))
+        Assert.Equal("", text)
+    End Sub
 End Class
