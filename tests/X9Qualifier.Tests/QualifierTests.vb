@@ -76,6 +76,13 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub CommandLineReadsTheIniPastABlankLine()
+        ' The keys after the blank line select the file type test alone, as without it.
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & vbLf & "OpX937Format=No" & vbLf & "OpMissingImage=No" & vbLf & "OpType=Yes" & vbLf & "OpTypeEncoding=EBCDIC" & vbLf)
+        Assert.Equal(161, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
+    End Sub
+
+    <Fact>
     Public Sub FreeVersionStartShowsTheNoticeAndAppliesTheFreePreset()
         Dim output = Run("X9Qualifier.Tests.dll", "free").Item2
         Assert.Contains("FreeVersionDialog:", output)
