@@ -605,11 +605,11 @@ Class VBAX9FileIO
         s_CB_OpenAnalysis = "No"
 
         ' IntPtr.Size is 8 in a 64-bit process, which picks the Program Files path. Otherwise the
-        ' (x86) path is used.
+        ' process's own Program Files folder is used.
         If (IntPtr.Size = 8) Then
             s_X9Viewer = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
         Else
-            s_X9Viewer = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+            s_X9Viewer = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
         End If
 
 
@@ -628,7 +628,7 @@ Class VBAX9FileIO
             If (IntPtr.Size = 8) Then
                 s_X9Viewer = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
             Else
-                s_X9Viewer = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+                s_X9Viewer = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
             End If
 
         Else
@@ -1292,7 +1292,7 @@ Class VBAX9FileIO
             If (IntPtr.Size = 8) Then
                 s_X9Viewer = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
             Else
-                s_X9Viewer = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+                s_X9Viewer = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
             End If
 
         End If
@@ -1462,7 +1462,7 @@ Class VBAX9FileIO
         If (IntPtr.Size = 8) Then
             s_X9Viewer = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
         Else
-            s_X9Viewer = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+            s_X9Viewer = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
         End If
 
         s_XMLViewer = "c:\program files\Internet Explorer\iexplore.exe"
