@@ -81,7 +81,7 @@ Partial Public Class MainForm
                 If IntPtr.Size = 8 Then
                     VBG.g_strX9Viewer = "c:\Program Files\MelsaRia\x9viewer\x9viewer.exe"
                 Else
-                    VBG.g_strX9Viewer = "C:\Program Files (x86)\MelsaRia\x9Viewer.exe"
+                    VBG.g_strX9Viewer = Environment.GetFolderPath(Environment.SpecialFolder.ProgramFiles) & "\MelsaRia\x9viewer\x9viewer.exe"
                 End If
             Else
                 ' Registry key was able to be read, so get the value.
