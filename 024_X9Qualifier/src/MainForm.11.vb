@@ -276,6 +276,7 @@ Partial Public Class MainForm
                 Try
                     ' File number 1 belongs to the VB runtime file table and must not be open
                     ' elsewhere when this runs.
+                    System.IO.File.Delete(strSummaryFilename)
                     FileOpen(1, strSummaryFilename, OpenMode.Binary)
                     FilePut(1, sUCDMessage)
                     FileClose(1)
