@@ -398,6 +398,7 @@ Partial Public Class MainForm
                 End If
                 pathReportFilename = resultsPath & "\" & System.IO.Path.GetFileName(T_Filename.Text) & ".sum"
                 Try
+                    System.IO.File.Delete(pathReportFilename)
                     FileOpen(1, pathReportFilename, OpenMode.Binary)
                     FilePut(1, savedstatus)
                     FileClose(1)
