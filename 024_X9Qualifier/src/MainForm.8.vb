@@ -54,9 +54,9 @@ Partial Public Class MainForm
             If strDestFile.Length > 0 Then
 
                 Dim strExtension As String = Path.GetExtension(strDestFile)
-                ' The extension comparisons are case-sensitive, so only the spellings listed
-                ' match; any other spelling falls through to the X9 viewer branch.
-                If strExtension = ".tif" Then
+                ' ".tif" matches in any case. The other comparisons are case-sensitive, so only
+                ' the spellings listed match; any other spelling falls through to the X9 viewer branch.
+                If strExtension.ToLowerInvariant() = ".tif" Then
                     strCommand = "rundll32.exe C:\WINDOWS\System32\shimgvw.dll,ImageView_Fullscreen " & strDestFile
                     Dim strTitle As String = "Now calling the TIFF Viewer using the following options" & vbCrLf
                     ' The command is logged before launching, so it appears in the log even when
