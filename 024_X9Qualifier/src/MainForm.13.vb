@@ -225,7 +225,7 @@ Partial Public Class MainForm
                 ' Setting the operation code before the long call is what makes CheckForActivity
                 ' turn away a second start while the progress dialog keeps the form responsive.
                 ' The three disabled buttons block the same re-entry from the UI. Both are
-                ' restored only after BadCharCorrection returns.
+                ' restored after BadCharCorrection returns or throws.
                 g_nActiveOperation = ACT_CORRECT
                 If (VBG.g_ax9resultsDir.Length = 0) Then
                     If (VBG.g_ax9workingDir.Length = 0) Then
@@ -356,9 +356,13 @@ Partial Public Class MainForm
                 T_QualifierStatus.ForeColor = Color.Black
 
             End If
-            ' The active operation is cleared only on the normal path through this handler.
             g_nActiveOperation = ACT_NONE
         Catch ex As Exception
+            Cursor = Cursors.Default
+            g_nActiveOperation = ACT_NONE
+            CorrectorGoAll.Enabled = True
+            QualifierGo.Enabled = True
+            CorrectorGoBadChar.Enabled = True
             MessageBox.Show("Error. " + ex.Message)
         End Try
     End Sub
