@@ -417,6 +417,11 @@ Partial Public Class MainForm
             g_nActiveOperation = ACT_NONE
 
         Catch ex As System.Exception
+            Cursor = Cursors.Default
+            g_nActiveOperation = ACT_NONE
+            QualifierGo.Enabled = True
+            CorrectorGoAll.Enabled = True
+            CorrectorGoBadChar.Enabled = True
             ' Process exception by displaying message
             MessageBox.Show("Error. " & ex.Message)
         End Try
