@@ -400,9 +400,8 @@ Partial Public Class MainForm
 
         Call nInitObjectRec61and68Settings()
 
-        ' Only FormatException is caught. An empty or non-numeric box falls back to the default,
-        ' but a value outside Int32 range, such as "3000000000", raises OverflowException, which
-        ' leaves this method uncaught. Negative numbers are accepted as typed.
+        ' An empty or non-numeric box, or a value outside Int32 range such as "3000000000", falls
+        ' back to the default. Negative numbers are accepted as typed.
         Try
             ' This parses the text box, not FIO directly, so it depends on T_RepairThresh having
             ' been filled from s_RepairThreshold above. Moving this block before that assignment
@@ -412,6 +411,8 @@ Partial Public Class MainForm
             ' This fallback of 6 must stay equal to the one in T_RepairThresh_TextChanged, or the
             ' engine gets a different threshold depending on which path parsed the text.
             x9qobj.RepairThreshold = 6
+        Catch ex As OverflowException
+            x9qobj.RepairThreshold = 6
         End Try
 
         Try
@@ -419,6 +420,8 @@ Partial Public Class MainForm
         Catch ex As FormatException
             ' This fallback of 140000 must stay equal to the one in T_MaxImageSize_TextChanged for
             ' the same reason.
+            x9qobj.MaxImageSize = 140000
+        Catch ex As OverflowException
             x9qobj.MaxImageSize = 140000
         End Try
 
