@@ -62,6 +62,13 @@ Public Module Harness
                 Handler("MenuDiagnostics_Click", Nothing)
             Case "license"
                 Handler("MenuItemLicAgreement_Click", Nothing)
+            Case "analyze"
+                ' The external analyzer (x9Cmd.exe beside the viewer named in X9Q_DEST).
+                vbg.g_strX9Viewer = Environment.GetEnvironmentVariable("X9Q_DEST")
+                Form.g_nUCDAnalysis_UseCommandLine = 1
+                Ctl("T_SourceConvertToUCD").Text = file
+                Handler("B_AnalyzeSource_Click", Nothing)
+                Console.WriteLine("analysis=" & Form.g_nActiveAnalysisResult)
         End Select
         Console.WriteLine("dialogs=" & String.Join("|", Dialogs))
         For Each name In {"MenuPresetIQA", "MenuPresetBalance", "B_OpCompG4", "B_OpBalance", "B_OpDecompression"}

@@ -133,4 +133,27 @@ Public Class QualifierTests
         Assert.Contains("status=Conversion was successful.", output)
         Assert.True(File.Exists(Path.Combine(dir, "corrected_del.x9")), output)
     End Sub
+
+    <Fact>
+    Public Sub AnalyzeSourceWaitsForTheExternalAnalyzersResult()
+        ' x9Cmd.exe stands in for the analyzer: 2 seconds on, it writes the log (0 errors), then the semaphore file.
+        Dim cmd = Path.Combine(dir, "x9Cmd.exe")
+        File.WriteAllText(cmd, "#!/bin/sh" & vbLf & "sleep 2; echo '""log"",""0""' > ""$2""; touch ""$2.sem""" & vbLf)
+        Process.Start("chmod", "+x """ & cmd & """").WaitForExit()
+        Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
+        Settings("WorkingDirectory=" & Path.Combine(dir, "work"))
+        Assert.Contains("analysis=1", Run("X9Qualifier.Tests.dll", "analyze", good, Path.Combine(dir, "x9View.exe")).Item2)
+    End Sub
+
+    <Fact>
+    Public Sub FormStartsWithARepairThresholdBeyondInt32Saved()
+        Settings("RepairThreshold=3000000000")
+        Assert.Contains("status=", Run("X9Qualifier.Tests.dll", "preset").Item2)
+    End Sub
+
+    ''' <summary>Writes the form's settings file (X9Qualifier.ini in the settings folder).</summary>
+    Private Sub Settings(line As String)
+        Directory.CreateDirectory(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier"))
+        File.WriteAllText(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier", "X9Qualifier.ini"), line & vbLf)
+    End Sub
 End Class
