@@ -37,6 +37,9 @@ Public Module Harness
             Case "preset"
                 Handler("MenuPresets_Click", Ctl("MenuPresetBalance"))
             Case "testfile"
+                ' X9Q_DEST may give one threshold box its text: T_Name=text.
+                Dim box = Environment.GetEnvironmentVariable("X9Q_DEST").Split("="c)
+                If box.Length = 2 Then Ctl(box(0)).Text = box(1)
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
             Case "correctall", "correctall-overflow"

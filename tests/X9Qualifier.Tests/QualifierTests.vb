@@ -109,6 +109,12 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub TestFileButtonReportsACompressionSizeBeyondInt32()
+        Dim output = Run("X9Qualifier.Tests.dll", "testfile", bad, "T_CompMaxFrontSize=99999999999").Item2
+        Assert.Contains("status=Test File image compression parameter error", output)
+    End Sub
+
+    <Fact>
     Public Sub CorrectAllWritesTheCorrectedFile()
         ' Test File finds the grey images non-conforming, so Correct All first lists the non-correctable items.
         Dim grey = X9Maker.Write(Path.Combine(dir, "grey.x9"), False, X9Maker.GreyTiff())
