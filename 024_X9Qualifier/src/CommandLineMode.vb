@@ -371,37 +371,37 @@ Class CommandLineMode
             ' for Nothing, which this catch does not handle.
             Try
                 x9qobj.VersionSourceRecord61 = Integer.Parse(cl_T_SourceRec61Version)
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.VersionSourceRecord61 = 1
             End Try
 
             Try
                 x9qobj.VersionDestRecord61 = Integer.Parse(cl_T_DestRec61Version)
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.VersionDestRecord61 = 1
             End Try
 
             Try
                 x9qobj.VersionSourceRecord68 = Integer.Parse(cl_T_SourceRec68Version)
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.VersionSourceRecord68 = 1
             End Try
 
             Try
                 x9qobj.VersionDestRecord68 = Integer.Parse(cl_T_DestRec68Version)
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.VersionDestRecord68 = 1
             End Try
 
 
             Try
-                ' Only FormatException falls back to the default in these blocks. A value too
-                ' large for its type raises OverflowException, which skips the remaining setup and
+                ' A whole number too large for Int32 falls back to the default too. A decimal too
+                ' large for a Double raises OverflowException, which skips the remaining setup and
                 ' goes to the outer handler. An unset (Nothing) setting string converts to 0
                 ' rather than to the default. Decimal values are read with the current culture's
                 ' separator.
                 x9qobj.MaxImageSize = CInt(Convert.ToInt32((cl_T_RepairMaxImageSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.MaxImageSize = 130000
             End Try
 
@@ -467,31 +467,31 @@ Class CommandLineMode
 
             Try
                 cl_I_CompMinFrontSize = CInt(Convert.ToInt32((cl_T_CompMinFrontSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinFrontSize = 414
             End Try
 
             Try
                 cl_I_CompMaxFrontSize = CInt(Convert.ToInt32((cl_T_CompMaxFrontSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxFrontSize = 140000
             End Try
 
             Try
                 cl_I_CompMinBackSize = CInt(Convert.ToInt32((cl_T_CompMinBackSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinBackSize = 414
             End Try
 
             Try
                 cl_I_CompMaxBackSize = CInt(Convert.ToInt32((cl_T_CompMaxBackSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxBackSize = 100000
             End Try
 
             Try
                 cl_I_DepositSlipAsPCSize = CInt(Convert.ToInt32((cl_T_nDepositSlipAsPCSize)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_DepositSlipAsPCSize = 0
             End Try
 
@@ -618,37 +618,37 @@ Class CommandLineMode
 
             Try
                 FrontSpotWidth = CInt(Convert.ToInt32(cl_T_FrontSpotWidth))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotWidth = 3
             End Try
 
             Try
                 FrontSpotHeight = CInt(Convert.ToInt32(cl_T_FrontSpotHeight))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotHeight = 3
             End Try
 
             Try
                 FrontSpotDensity = CInt(Convert.ToInt32((cl_T_FrontSpotDensity)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotDensity = 100
             End Try
 
             Try
                 BackSpotWidth = CInt(Convert.ToInt32((cl_T_BackSpotWidth)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotWidth = 3
             End Try
 
             Try
                 BackSpotHeight = CInt(Convert.ToInt32((cl_T_BackSpotHeight)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotHeight = 3
             End Try
 
             Try
                 BackSpotDensity = CInt(Convert.ToInt32((cl_T_BackSpotDensity)))
-            Catch ex As FormatException
+            Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotDensity = 100
             End Try
 
@@ -814,8 +814,7 @@ Class CommandLineMode
             x9qobj.MaxImageSize = cl_I_ConvertMode
 
 
-            ' The bare Catch here also handles overflow, unlike the setting blocks above. The
-            ' defaults are repair threshold 6 and bundle limit 5.
+            ' The defaults are repair threshold 6 and bundle limit 5.
             Try
                 CWMR = Convert.ToInt32((cl_T_RepairThreshold))
             Catch
