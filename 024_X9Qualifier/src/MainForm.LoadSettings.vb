@@ -400,9 +400,8 @@ Partial Public Class MainForm
 
         Call nInitObjectRec61and68Settings()
 
-        ' Only FormatException is caught. An empty or non-numeric box falls back to the default,
-        ' but a value outside Int32 range, such as "3000000000", raises OverflowException, which
-        ' leaves this method uncaught. Negative numbers are accepted as typed.
+        ' An empty or non-numeric box, or a value outside Int32 range such as "3000000000", falls
+        ' back to the default. Negative numbers are accepted as typed.
         Try
             ' This parses the text box, not FIO directly, so it depends on T_RepairThresh having
             ' been filled from s_RepairThreshold above. Moving this block before that assignment
@@ -412,6 +411,8 @@ Partial Public Class MainForm
             ' This fallback of 6 must stay equal to the one in T_RepairThresh_TextChanged, or the
             ' engine gets a different threshold depending on which path parsed the text.
             x9qobj.RepairThreshold = 6
+        Catch ex As OverflowException
+            x9qobj.RepairThreshold = 6
         End Try
 
         Try
@@ -419,6 +420,8 @@ Partial Public Class MainForm
         Catch ex As FormatException
             ' This fallback of 140000 must stay equal to the one in T_MaxImageSize_TextChanged for
             ' the same reason.
+            x9qobj.MaxImageSize = 140000
+        Catch ex As OverflowException
             x9qobj.MaxImageSize = 140000
         End Try
 
@@ -690,7 +693,7 @@ Partial Public Class MainForm
     ''' <summary>
     ''' Each edit is pushed to the engine immediately. While the box is empty or holds a partial
     ''' entry such as "-", the engine runs with 6 until a valid number is typed. A digit string
-    ''' beyond Int32 range throws OverflowException out of the handler.
+    ''' beyond Int32 range also gives 6.
     ''' </summary>
     Private Sub T_RepairThresh_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_RepairThresh.TextChanged
         Dim repairthresh As String
@@ -702,6 +705,8 @@ Partial Public Class MainForm
             nrepairthresh = Convert.ToInt32(repairthresh)
         Catch ex As FormatException
             nrepairthresh = 6
+        Catch ex As OverflowException
+            nrepairthresh = 6
         End Try
 
         x9qobj.RepairThreshold = nrepairthresh
@@ -710,7 +715,7 @@ Partial Public Class MainForm
 
     ''' <summary>
     ''' This mirrors the threshold handler. Empty or non-numeric text gives 140000, and out-of-range
-    ''' digits throw OverflowException.
+    ''' digits also give 140000.
     ''' </summary>
     Private Sub T_MaxImageSize_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles T_MaxImageSize.TextChanged
 
@@ -722,6 +727,8 @@ Partial Public Class MainForm
         Try
             nrepairMaxImageSize = Convert.ToInt32(repairMaxImageSize)
         Catch ex As FormatException
+            nrepairMaxImageSize = 140000
+        Catch ex As OverflowException
             nrepairMaxImageSize = 140000
         End Try
 

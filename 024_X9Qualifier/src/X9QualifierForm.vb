@@ -398,6 +398,7 @@ Partial Public Class MainForm
                 End If
                 pathReportFilename = resultsPath & "\" & System.IO.Path.GetFileName(T_Filename.Text) & ".sum"
                 Try
+                    System.IO.File.Delete(pathReportFilename)
                     FileOpen(1, pathReportFilename, OpenMode.Binary)
                     FilePut(1, savedstatus)
                     FileClose(1)
@@ -416,6 +417,11 @@ Partial Public Class MainForm
             g_nActiveOperation = ACT_NONE
 
         Catch ex As System.Exception
+            Cursor = Cursors.Default
+            g_nActiveOperation = ACT_NONE
+            QualifierGo.Enabled = True
+            CorrectorGoAll.Enabled = True
+            CorrectorGoBadChar.Enabled = True
             ' Process exception by displaying message
             MessageBox.Show("Error. " & ex.Message)
         End Try

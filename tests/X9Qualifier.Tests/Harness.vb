@@ -37,9 +37,12 @@ Public Module Harness
             Case "preset"
                 Handler("MenuPresets_Click", Ctl("MenuPresetBalance"))
             Case "testfile"
+                ' X9Q_DEST may give one threshold box its text: T_Name=text.
+                Dim box = Environment.GetEnvironmentVariable("X9Q_DEST").Split("="c)
+                If box.Length = 2 Then Ctl(box(0)).Text = box(1)
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
-            Case "correctall"
+            Case "correctall", "correctall-overflow"
                 ' Behind the licence checks: the form as a licensed run with full imaging sets them.
                 Form.g_nActiveLicenseFlag = 1
                 Form.g_nAMPLibLicenseFlag = 16
@@ -48,7 +51,10 @@ Public Module Harness
                 Ctl("T_Filename").Text = file
                 Handler("QualifierGo_Click_1", Nothing)
                 Ctl("T_CorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
+                ' A repair threshold too large for an Integer.
+                If Environment.GetEnvironmentVariable("X9Q_JOB") = "correctall-overflow" Then Ctl("T_RepairThresh").Text = "99999999999"
                 Handler("CorrectorGoAll_Click", Nothing)
+                Console.WriteLine("idle=" & (Form.g_nActiveOperation = 0 AndAlso Ctl("CorrectorGoAll").Enabled AndAlso Ctl("QualifierGo").Enabled))
             Case "tiffcorrect"
                 Form.g_nActiveLicenseFlag = 1
                 Form.g_nAMPLibLicenseFlag = 16
@@ -59,6 +65,13 @@ Public Module Harness
                 Handler("MenuDiagnostics_Click", Nothing)
             Case "license"
                 Handler("MenuItemLicAgreement_Click", Nothing)
+            Case "analyze"
+                ' The external analyzer (x9Cmd.exe beside the viewer named in X9Q_DEST).
+                vbg.g_strX9Viewer = Environment.GetEnvironmentVariable("X9Q_DEST")
+                Form.g_nUCDAnalysis_UseCommandLine = 1
+                Ctl("T_SourceConvertToUCD").Text = file
+                Handler("B_AnalyzeSource_Click", Nothing)
+                Console.WriteLine("analysis=" & Form.g_nActiveAnalysisResult)
         End Select
         Console.WriteLine("dialogs=" & String.Join("|", Dialogs))
         For Each name In {"MenuPresetIQA", "MenuPresetBalance", "B_OpCompG4", "B_OpBalance", "B_OpDecompression"}

@@ -76,6 +76,13 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub CommandLineReadsTheIniPastABlankLine()
+        ' The keys after the blank line select the file type test alone, as without it.
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & vbLf & "OpX937Format=No" & vbLf & "OpMissingImage=No" & vbLf & "OpType=Yes" & vbLf & "OpTypeEncoding=EBCDIC" & vbLf)
+        Assert.Equal(161, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
+    End Sub
+
+    <Fact>
     Public Sub FreeVersionStartShowsTheNoticeAndAppliesTheFreePreset()
         Dim output = Run("X9Qualifier.Tests.dll", "free").Item2
         Assert.Contains("FreeVersionDialog:", output)
@@ -102,6 +109,12 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub TestFileButtonReportsACompressionSizeBeyondInt32()
+        Dim output = Run("X9Qualifier.Tests.dll", "testfile", bad, "T_CompMaxFrontSize=99999999999").Item2
+        Assert.Contains("status=Test File image compression parameter error", output)
+    End Sub
+
+    <Fact>
     Public Sub CorrectAllWritesTheCorrectedFile()
         ' Test File finds the grey images non-conforming, so Correct All first lists the non-correctable items.
         Dim grey = X9Maker.Write(Path.Combine(dir, "grey.x9"), False, X9Maker.GreyTiff())
@@ -125,5 +138,28 @@ Public Class QualifierTests
         Dim output = Run("X9Qualifier.Tests.dll", "correctall", Path.Combine(dir, "broken.x9"), Path.Combine(dir, "corrected.x9")).Item2
         Assert.Contains("status=Conversion was successful.", output)
         Assert.True(File.Exists(Path.Combine(dir, "corrected_del.x9")), output)
+    End Sub
+
+    <Fact>
+    Public Sub AnalyzeSourceWaitsForTheExternalAnalyzersResult()
+        ' x9Cmd.exe stands in for the analyzer: 2 seconds on, it writes the log (0 errors), then the semaphore file.
+        Dim cmd = Path.Combine(dir, "x9Cmd.exe")
+        File.WriteAllText(cmd, "#!/bin/sh" & vbLf & "sleep 2; echo '""log"",""0""' > ""$2""; touch ""$2.sem""" & vbLf)
+        Process.Start("chmod", "+x """ & cmd & """").WaitForExit()
+        Dim good = X9Maker.Write(Path.Combine(dir, "good.x9"), False)
+        Settings("WorkingDirectory=" & Path.Combine(dir, "work"))
+        Assert.Contains("analysis=1", Run("X9Qualifier.Tests.dll", "analyze", good, Path.Combine(dir, "x9View.exe")).Item2)
+    End Sub
+
+    <Fact>
+    Public Sub FormStartsWithARepairThresholdBeyondInt32Saved()
+        Settings("RepairThreshold=3000000000")
+        Assert.Contains("status=", Run("X9Qualifier.Tests.dll", "preset").Item2)
+    End Sub
+
+    ''' <summary>Writes the form's settings file (X9Qualifier.ini in the settings folder).</summary>
+    Private Sub Settings(line As String)
+        Directory.CreateDirectory(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier"))
+        File.WriteAllText(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier", "X9Qualifier.ini"), line & vbLf)
     End Sub
 End Class
