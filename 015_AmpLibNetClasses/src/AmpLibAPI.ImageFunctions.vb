@@ -235,7 +235,7 @@ Partial Public Class AmpLibAPI
   '                                     to read from Page
   '             state           -   reserved set to zero
   '             szAscii         -   OUT barcode value (the text buffer is
-  '                                     BC_PDF417 bytes)
+  '                                     4096 bytes)
   '             pBarCodeInfo    -   IN pointer to BarcodeInfo structure
   '
   ' RETURNS:    0 if success, else ampLib error code
@@ -246,8 +246,8 @@ Partial Public Class AmpLibAPI
   Public Shared Function ampGetBarCodeData(ByRef BarOutAddress As IntPtr, ByRef pPage As ampBarPageInfo, ByRef Number As Integer, ByRef state As Integer, ByRef szAscii As String, ByRef pBarCodeInfo As ampBarCodeInfo) As Integer
 
     ' The native call writes a zero-terminated ANSI string into this block, so the decoded text
-    ' plus its terminator must fit in BC_PDF417 bytes.
-    Dim StrItemAddr As IntPtr = Marshal.AllocHGlobal(BC_PDF417)
+    ' plus its terminator must fit in 4096 bytes.
+    Dim StrItemAddr As IntPtr = Marshal.AllocHGlobal(4096)
     Dim ret As Integer
 
     Try
@@ -321,7 +321,7 @@ Partial Public Class AmpLibAPI
     End If
 
     'Allocate memory for the barcode data
-    hBarLoc = GlobalAlloc(hglobal, BC_PDF417)
+    hBarLoc = GlobalAlloc(hglobal, 4096)
     ' Only hBarOuts exists at this point, so it is the only block released before returning.
     If (hBarLoc = 0) Then
       'Error occurred so free previous buffer before exiting
