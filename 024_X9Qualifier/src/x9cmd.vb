@@ -266,9 +266,9 @@ Public Class x9cmd
                             nArgCount = m_file.ItemCount - 1
                             For i = 0 To nArgCount
                                 Dim item As x9Item = m_file.GetItem(i)
-                                ' InlineAssignHelper sets IsSelected to the match result and
-                                ' returns that result, so j counts the matches. If ParseRule
-                                ' fails, nothing is selected and nothing is logged.
+                                ' A matching item is selected again (Restore), and j counts the
+                                ' matches. If the rule does not parse, nothing is selected and
+                                ' nothing is logged.
                                 If myRule.IsMatch(m_file.Standard, item.Components) Then item.Restore() : j = j + 1
                             Next
                             sMsg = "Format analysis selected: " + j.ToString
