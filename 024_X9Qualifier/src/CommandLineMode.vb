@@ -271,10 +271,10 @@ Class CommandLineMode
         Dim testoptions As Integer = 0
         Dim IQAoptions As Integer = 0
 
-        Dim SetGui As Boolean = False
-        Dim SetDest As Boolean = False
+        Dim SetIni As Boolean = False
+        Dim SetWork As Boolean = False
         Dim SetRes As Boolean = False
-        Dim SetBadChars As Boolean = False
+        Dim SetDefaultDest As Boolean = False
 
         Dim errorcode As Integer = 0
         Dim message As String
@@ -297,13 +297,13 @@ Class CommandLineMode
                         If iarg + 1 <= param.GetLength(0) - 1 Then
                             FIO.s_AlternateINI = CStr(param.GetValue(iarg + 1))
                             VBG.g_AlternateINI = FIO.s_AlternateINI
-                            SetGui = True
+                            SetIni = True
                         End If
                     End If
                     If CStr(item.Chars(1)) = "w" Then
                         If iarg + 1 <= param.GetLength(0) - 1 Then
                             cl_T_WorkingDir = CStr(param.GetValue(iarg + 1))
-                            SetDest = True
+                            SetWork = True
                         End If
                     End If
                     If CStr(item.Chars(1)) = "r" Then
@@ -315,14 +315,14 @@ Class CommandLineMode
                     ' -d takes no value. It makes the destination default from the settings and,
                     ' like the other switches, ends bare-argument collection.
                     If CStr(item.Chars(1)) = "d" Then
-                        SetBadChars = True
+                        SetDefaultDest = True
                     End If
                 Else
                     ' Bare arguments count only until the first switch that took effect. After
                     ' that every bare argument is ignored. The function name, source file and
                     ' destination file must therefore come first, in that order. A fourth bare
                     ' argument is dropped.
-                    If SetGui = False And SetDest = False And SetRes = False And SetBadChars = False Then
+                    If SetIni = False And SetWork = False And SetRes = False And SetDefaultDest = False Then
                         If cl_T_CommandLineFunction = "" Then
                             cl_T_CommandLineFunction = item
                         ElseIf cl_T_CommandLineFile = "" Then
@@ -345,7 +345,7 @@ Class CommandLineMode
             ' The settings file name is used when no source file was given. The destination comes
             ' from the settings only when -d is present.
             If cl_T_CommandLineFile = "" Then cl_T_CommandLineFile = cl_T_FileName
-            If SetBadChars And cl_T_DestinationFile = "" Then cl_T_DestinationFile = cl_T_DestinationFileName
+            If SetDefaultDest And cl_T_DestinationFile = "" Then cl_T_DestinationFile = cl_T_DestinationFileName
 
             ' The local cl_T_ResultsDir shadows the field of the same name, so Me is needed to
             ' read the setting.
@@ -359,7 +359,7 @@ Class CommandLineMode
                 End If
             End If
 
-            If Not SetDest Then
+            If Not SetWork Then
                 cl_T_WorkingDir = cl_T_SourceDir
             Else
                 If cl_T_WorkingDir <> "" Then
@@ -704,7 +704,7 @@ Class CommandLineMode
             If cl_T_CommandLineFunction = "" Then
                 message = "No command line function detected - transferring to GUI operation."
                 VBG.logMessage(message)
-                If (SetDest AndAlso cl_T_WorkingDir <> "") Then
+                If (SetWork AndAlso cl_T_WorkingDir <> "") Then
                     cl_T_SourceDir = cl_T_WorkingDir
                     FIO.s_WorkingDirectory = cl_T_WorkingDir
                 End If
