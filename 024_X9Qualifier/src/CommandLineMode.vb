@@ -719,12 +719,12 @@ Class CommandLineMode
             End If
 
             Dim T_TIFFFilePath As String = ""
-            Dim cl_I_ConvertMode As Integer
+            Dim maxImageSize As Integer
 
-            Dim CWD As Integer
-            Dim CWMR As Integer
-            Dim cwmv As Integer
-            Dim CWDD As Integer
+            Dim federalFormat As Integer
+            Dim repairThreshold As Integer
+            Dim convertImages As Integer
+            Dim bundleLimit As Integer
             Dim qtversion As String = ""
             Dim versionMajor, versionMinor, versionBuild, versionRevision As Integer
 
@@ -778,18 +778,18 @@ Class CommandLineMode
             ' Only the exact text "False" turns federal format off. Empty or any other value turns
             ' it on.
             If cl_C_FederalFormat = "False" Then
-                CWD = 0
+                federalFormat = 0
             Else
-                CWD = 1
+                federalFormat = 1
             End If
 
-            x9qobj.FederalFormat = (CWD <> 0)
+            x9qobj.FederalFormat = (federalFormat <> 0)
 
 
             If cl_B_ConvertImages = True Then
-                cwmv = 1
+                convertImages = 1
             Else
-                cwmv = 0
+                convertImages = 0
             End If
 
             If cl_B_RepairImages = True Then
@@ -807,29 +807,29 @@ Class CommandLineMode
             ' the value the library keeps. Here any failure, including a number too large for
             ' Int32, falls back to 140000.
             Try
-                cl_I_ConvertMode = Convert.ToInt32((cl_T_RepairMaxImageSize))
+                maxImageSize = Convert.ToInt32((cl_T_RepairMaxImageSize))
             Catch
-                cl_I_ConvertMode = 140000
+                maxImageSize = 140000
             End Try
-            x9qobj.MaxImageSize = cl_I_ConvertMode
+            x9qobj.MaxImageSize = maxImageSize
 
 
             ' The defaults are repair threshold 6 and bundle limit 5.
             Try
-                CWMR = Convert.ToInt32((cl_T_RepairThreshold))
+                repairThreshold = Convert.ToInt32((cl_T_RepairThreshold))
             Catch
-                CWMR = 6
+                repairThreshold = 6
             End Try
-            x9qobj.RepairThreshold = CWMR
+            x9qobj.RepairThreshold = repairThreshold
 
 
 
             Try
-                CWDD = Convert.ToInt32((cl_T_BundleLimit))
+                bundleLimit = Convert.ToInt32((cl_T_BundleLimit))
             Catch
-                CWDD = 5
+                bundleLimit = 5
             End Try
-            x9qobj.MaxBundleItems = CWDD
+            x9qobj.MaxBundleItems = bundleLimit
 
             ' This replaces the DepositSlipAsPCSize value derived from the numeric setting
             ' earlier, so the Yes/No setting decides.
@@ -995,7 +995,7 @@ Class CommandLineMode
 
                     Case "CorrectFile"
                         ' convertfirstdeposit is never assigned, so it is passed as 0.
-                        errorcode = x9qobj.ConvertFrom937Ex(cl_T_CommandLineFile, iSourceEncoding, tagByteOrder, tiffOrder, cwmv, convertfirstdeposit, cl_T_SetInputData, CheckCorrectedFile, itemCount)
+                        errorcode = x9qobj.ConvertFrom937Ex(cl_T_CommandLineFile, iSourceEncoding, tagByteOrder, tiffOrder, convertImages, convertfirstdeposit, cl_T_SetInputData, CheckCorrectedFile, itemCount)
 
                         If errorcode = 0 Then
                             T_Response = "Pass - "
