@@ -400,254 +400,254 @@ Class CommandLineMode
                 ' goes to the outer handler. An unset (Nothing) setting string converts to 0
                 ' rather than to the default. Decimal values are read with the current culture's
                 ' separator.
-                x9qobj.MaxImageSize = CInt(Convert.ToInt32((cl_T_RepairMaxImageSize)))
+                x9qobj.MaxImageSize = Convert.ToInt32(cl_T_RepairMaxImageSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.MaxImageSize = 130000
             End Try
 
             Try
-                cl_D_DimMinWidth = CDbl(Convert.ToDouble(cl_T_DimMinWidth))
+                cl_D_DimMinWidth = Convert.ToDouble(cl_T_DimMinWidth)
             Catch ex As FormatException
                 cl_D_DimMinWidth = 4.2
             End Try
 
             Try
-                cl_D_DimMaxWidth = CDbl(Convert.ToDouble((cl_T_DimMaxWidth)))
+                cl_D_DimMaxWidth = Convert.ToDouble(cl_T_DimMaxWidth)
             Catch ex As FormatException
                 cl_D_DimMaxWidth = 9.4
             End Try
 
             Try
-                cl_D_DimMinHeight = CDbl(Convert.ToDouble((cl_T_DimMinHeight)))
+                cl_D_DimMinHeight = Convert.ToDouble(cl_T_DimMinHeight)
             Catch ex As FormatException
                 cl_D_DimMinHeight = 2.28
             End Try
 
             Try
-                cl_D_DimMaxHeight = CDbl(Convert.ToDouble((cl_T_DimMaxHeight)))
+                cl_D_DimMaxHeight = Convert.ToDouble(cl_T_DimMaxHeight)
             Catch ex As FormatException
                 cl_D_DimMaxHeight = 4.52
             End Try
 
             Try
-                cl_D_PCDimMinWidth = CDbl(Convert.ToDouble(cl_T_PCDimMinWidth))
+                cl_D_PCDimMinWidth = Convert.ToDouble(cl_T_PCDimMinWidth)
             Catch ex As FormatException
                 cl_D_PCDimMinWidth = 4.2
             End Try
 
             Try
-                cl_D_PCDimMaxWidth = CDbl(Convert.ToDouble((cl_T_PCDimMaxWidth)))
+                cl_D_PCDimMaxWidth = Convert.ToDouble(cl_T_PCDimMaxWidth)
             Catch ex As FormatException
                 cl_D_PCDimMaxWidth = 6.25
             End Try
 
             Try
-                cl_D_PCDimMinHeight = CDbl(Convert.ToDouble((cl_T_PCDimMinHeight)))
+                cl_D_PCDimMinHeight = Convert.ToDouble(cl_T_PCDimMinHeight)
             Catch ex As FormatException
                 cl_D_PCDimMinHeight = 2.28
             End Try
 
             Try
-                cl_D_PCDimMaxHeight = CDbl(Convert.ToDouble((cl_T_PCDimMaxHeight)))
+                cl_D_PCDimMaxHeight = Convert.ToDouble(cl_T_PCDimMaxHeight)
             Catch ex As FormatException
                 cl_D_PCDimMaxHeight = 4.52
             End Try
 
             Try
-                cl_D_DimMaxHeightDelta = CDbl(Convert.ToDouble((cl_T_DimMaxHeightDelta)))
+                cl_D_DimMaxHeightDelta = Convert.ToDouble(cl_T_DimMaxHeightDelta)
             Catch ex As FormatException
                 cl_D_DimMaxHeightDelta = 0.6
             End Try
 
             Try
-                cl_D_DimMaxWidthDelta = CDbl(Convert.ToDouble((cl_T_DimMaxWidthDelta)))
+                cl_D_DimMaxWidthDelta = Convert.ToDouble(cl_T_DimMaxWidthDelta)
             Catch ex As FormatException
                 cl_D_DimMaxWidthDelta = 0.5
             End Try
 
             Try
-                cl_I_CompMinFrontSize = CInt(Convert.ToInt32((cl_T_CompMinFrontSize)))
+                cl_I_CompMinFrontSize = Convert.ToInt32(cl_T_CompMinFrontSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinFrontSize = 414
             End Try
 
             Try
-                cl_I_CompMaxFrontSize = CInt(Convert.ToInt32((cl_T_CompMaxFrontSize)))
+                cl_I_CompMaxFrontSize = Convert.ToInt32(cl_T_CompMaxFrontSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxFrontSize = 140000
             End Try
 
             Try
-                cl_I_CompMinBackSize = CInt(Convert.ToInt32((cl_T_CompMinBackSize)))
+                cl_I_CompMinBackSize = Convert.ToInt32(cl_T_CompMinBackSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinBackSize = 414
             End Try
 
             Try
-                cl_I_CompMaxBackSize = CInt(Convert.ToInt32((cl_T_CompMaxBackSize)))
+                cl_I_CompMaxBackSize = Convert.ToInt32(cl_T_CompMaxBackSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxBackSize = 100000
             End Try
 
             Try
-                cl_I_DepositSlipAsPCSize = CInt(Convert.ToInt32((cl_T_nDepositSlipAsPCSize)))
+                cl_I_DepositSlipAsPCSize = Convert.ToInt32(cl_T_nDepositSlipAsPCSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_DepositSlipAsPCSize = 0
             End Try
 
 
             Try
-                cl_D_MinFront = CDbl(Convert.ToDouble((cl_T_DarkMinFront)))
+                cl_D_MinFront = Convert.ToDouble(cl_T_DarkMinFront)
             Catch ex As FormatException
                 cl_D_MinFront = 2.1
             End Try
 
             Try
-                cl_D_MaxFront = CDbl(Convert.ToDouble((cl_T_DarkMaxFront)))
+                cl_D_MaxFront = Convert.ToDouble(cl_T_DarkMaxFront)
             Catch ex As FormatException
                 cl_D_MaxFront = 39
             End Try
 
             Try
-                cl_D_MinBack = CDbl(Convert.ToDouble((cl_T_DarkMinBack)))
+                cl_D_MinBack = Convert.ToDouble(cl_T_DarkMinBack)
             Catch ex As FormatException
                 cl_D_MinBack = 0
             End Try
 
             Try
-                cl_D_MaxBack = CDbl(Convert.ToDouble((cl_T_DarkMaxBack)))
+                cl_D_MaxBack = Convert.ToDouble(cl_T_DarkMaxBack)
             Catch ex As FormatException
                 cl_D_MaxBack = 39
             End Try
 
             Try
-                cl_D_MinAuxOnUs = CDbl(Convert.ToDouble((cl_T_ConfMinAuxOnUs)))
+                cl_D_MinAuxOnUs = Convert.ToDouble(cl_T_ConfMinAuxOnUs)
             Catch ex As FormatException
                 cl_D_MinAuxOnUs = 94
             End Try
 
             Try
-                cl_D_MinRoute = CDbl(Convert.ToDouble((cl_T_ConfMinRoute)))
+                cl_D_MinRoute = Convert.ToDouble(cl_T_ConfMinRoute)
             Catch ex As FormatException
                 cl_D_MinRoute = 94
             End Try
 
             Try
-                cl_D_MinOnUs = CDbl(Convert.ToDouble((cl_T_ConfMinOnUs)))
+                cl_D_MinOnUs = Convert.ToDouble(cl_T_ConfMinOnUs)
             Catch ex As FormatException
                 cl_D_MinOnUs = 94
             End Try
 
             Try
-                cl_D_MinAmount = CDbl(Convert.ToDouble((cl_T_ConfMinAmount)))
+                cl_D_MinAmount = Convert.ToDouble(cl_T_ConfMinAmount)
             Catch ex As FormatException
                 cl_D_MinAmount = 0
             End Try
 
             Try
-                cl_D_MinMicrConfidence = CDbl(Convert.ToDouble((cl_T_MinMicrConfidence)))
+                cl_D_MinMicrConfidence = Convert.ToDouble(cl_T_MinMicrConfidence)
             Catch ex As FormatException
                 cl_D_MinMicrConfidence = 80
             End Try
 
             Try
-                cl_D_MinRCCThreshold = CDbl(Convert.ToDouble((cl_T_MinRCCThreshold)))
+                cl_D_MinRCCThreshold = Convert.ToDouble(cl_T_MinRCCThreshold)
             Catch ex As FormatException
                 cl_D_MinRCCThreshold = 100
             End Try
 
             Try
-                cld_FrontSkew = CDbl(Convert.ToDouble((cl_T_FrontSkew)))
+                cld_FrontSkew = Convert.ToDouble(cl_T_FrontSkew)
             Catch ex As FormatException
                 cld_FrontSkew = 10
             End Try
 
             Try
-                cld_BackSkew = CDbl(Convert.ToDouble((cl_T_BackSkew)))
+                cld_BackSkew = Convert.ToDouble(cl_T_BackSkew)
             Catch ex As FormatException
                 cld_BackSkew = 10
             End Try
 
             Try
-                cld_UpperLeft = CDbl(Convert.ToDouble((cl_T_FTCUpperLeft)))
+                cld_UpperLeft = Convert.ToDouble(cl_T_FTCUpperLeft)
             Catch ex As FormatException
                 cld_UpperLeft = 1
             End Try
 
             Try
-                cld_LowerLeft = CDbl(Convert.ToDouble((cl_T_FTCLowerLeft)))
+                cld_LowerLeft = Convert.ToDouble(cl_T_FTCLowerLeft)
             Catch ex As FormatException
                 cld_LowerLeft = 1
             End Try
 
             Try
-                cld_UpperRight = CDbl(Convert.ToDouble((cl_T_FTCUpperRight)))
+                cld_UpperRight = Convert.ToDouble(cl_T_FTCUpperRight)
             Catch ex As FormatException
                 cld_UpperRight = 1
             End Try
 
             Try
-                cld_LowerRight = CDbl(Convert.ToDouble((cl_T_FTCLowerRight)))
+                cld_LowerRight = Convert.ToDouble(cl_T_FTCLowerRight)
             Catch ex As FormatException
                 cld_LowerRight = 1
             End Try
 
             Try
-                cld_BTCUpperLeft = CDbl(Convert.ToDouble((cl_T_BTCUpperLeft)))
+                cld_BTCUpperLeft = Convert.ToDouble(cl_T_BTCUpperLeft)
             Catch ex As FormatException
                 cld_BTCUpperLeft = 1
             End Try
 
             Try
-                cld_BTCLowerLeft = CDbl(Convert.ToDouble((cl_T_BTCLowerLeft)))
+                cld_BTCLowerLeft = Convert.ToDouble(cl_T_BTCLowerLeft)
             Catch ex As FormatException
                 cld_BTCLowerLeft = 1
             End Try
 
             Try
-                cld_BTCUpperRight = CDbl(Convert.ToDouble((cl_T_BTCUpperRight)))
+                cld_BTCUpperRight = Convert.ToDouble(cl_T_BTCUpperRight)
             Catch ex As FormatException
                 cld_BTCUpperRight = 1
             End Try
 
             Try
-                cld_BTCLowerRight = CDbl(Convert.ToDouble((cl_T_BTCLowerRight)))
+                cld_BTCLowerRight = Convert.ToDouble(cl_T_BTCLowerRight)
             Catch ex As FormatException
                 cld_BTCLowerRight = 1
             End Try
 
             Try
-                FrontSpotWidth = CInt(Convert.ToInt32(cl_T_FrontSpotWidth))
+                FrontSpotWidth = Convert.ToInt32(cl_T_FrontSpotWidth)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotWidth = 3
             End Try
 
             Try
-                FrontSpotHeight = CInt(Convert.ToInt32(cl_T_FrontSpotHeight))
+                FrontSpotHeight = Convert.ToInt32(cl_T_FrontSpotHeight)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotHeight = 3
             End Try
 
             Try
-                FrontSpotDensity = CInt(Convert.ToInt32((cl_T_FrontSpotDensity)))
+                FrontSpotDensity = Convert.ToInt32(cl_T_FrontSpotDensity)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotDensity = 100
             End Try
 
             Try
-                BackSpotWidth = CInt(Convert.ToInt32((cl_T_BackSpotWidth)))
+                BackSpotWidth = Convert.ToInt32(cl_T_BackSpotWidth)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotWidth = 3
             End Try
 
             Try
-                BackSpotHeight = CInt(Convert.ToInt32((cl_T_BackSpotHeight)))
+                BackSpotHeight = Convert.ToInt32(cl_T_BackSpotHeight)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotHeight = 3
             End Try
 
             Try
-                BackSpotDensity = CInt(Convert.ToInt32((cl_T_BackSpotDensity)))
+                BackSpotDensity = Convert.ToInt32(cl_T_BackSpotDensity)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotDensity = 100
             End Try
