@@ -22,7 +22,7 @@ Partial Public Class MainForm
         Dim btsnd_byteorder As Integer = C_ByteOrder.SelectedIndex + 1
         Dim btsnd_imgByteOrd As Integer = C_TIFFByteOrder.SelectedIndex
 
-        Dim CryptoValue As Integer
+        Dim nSummaryCount As Integer
         Dim Retval As Integer
         Dim pathReportFilename As String
         Dim imagePath As String
@@ -321,7 +321,7 @@ Partial Public Class MainForm
                 T_QualifierStatus.BackColor = Color.LightGreen
                 MessageBox.Show("Completed successfully.", "X9.37 Correct MICR")
 
-                If CryptoValue > 0 Then
+                If nSummaryCount > 0 Then
                     MessageBox.Show(savedstatus, "X9.37 Correct MICR Report")
                 End If
             ElseIf Retval = X9Code.x9CorrectXtdAuxOnusError Or Retval = X9Code.x9CorrectUnprintable Or
@@ -345,7 +345,7 @@ Partial Public Class MainForm
                     srcfilename = "May not conform to Annex F and/or X9.100-181."
                 End If
                 MessageBox.Show("Completed successfully.", "X9.37 Correct MICR")
-                If CryptoValue > 0 Then
+                If nSummaryCount > 0 Then
                     MessageBox.Show(savedstatus, "X9.37 Correct MICR")
                 End If
             Else
@@ -382,7 +382,7 @@ Partial Public Class MainForm
             End If
 
             ' Copy to .sum file
-            If CryptoValue > 0 Then
+            If nSummaryCount > 0 Then
                 ' With no results directory, the summary goes to the working directory or the
                 ' Images folder, and the results directory is then set to the Results folder.
                 ' Example: D:\In\Results with source day.x937 gives D:\In\Results\day.x937.sum.
@@ -405,7 +405,7 @@ Partial Public Class MainForm
                 Catch
                     MessageBox.Show("There was a problem creating the summary file.", "X9.37 Correct MICR")
                 End Try
-            End If '** CryptoValue
+            End If '** nSummaryCount
 
             ' If repairs were made to create this file then delete the version before repairs were made.
             If nRepairedRecordCount > 0 Then
