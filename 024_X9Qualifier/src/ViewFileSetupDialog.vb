@@ -30,19 +30,19 @@ Public Class ViewFileSetupDialog
     End Sub
 
     Private Sub B_ViewerRestoreDefaults_Click(sender As Object, e As EventArgs) Handles B_ViewerRestoreDefaults.Click
-        Dim Keyk1 As Microsoft.Win32.RegistryKey = Nothing
+        Dim key As Microsoft.Win32.RegistryKey = Nothing
         Dim Key_Value As String = ""
         Dim RegVals() As String
 
         Try
-            ' A missing key returns Nothing, and a thrown error leaves Keyk1 as Nothing. Both fall
+            ' A missing key returns Nothing, and a thrown error leaves key as Nothing. Both fall
             ' back to the fixed paths.
-            Keyk1 = Registry.ClassesRoot.OpenSubKey("X9.37 Image Files\shell\open\command\", False)
+            key = Registry.ClassesRoot.OpenSubKey("X9.37 Image Files\shell\open\command\", False)
         Catch ex As Exception
             MsgBox("X9Viewer install directory registry access failed.")
         End Try
 
-        If Keyk1 Is Nothing Then
+        If key Is Nothing Then
             ' IntPtr.Size gives the bitness of the running process, not of the OS.
             If IntPtr.Size = 8 Then
                 'Code to run on a 64 bit machine.
@@ -55,11 +55,11 @@ Public Class ViewFileSetupDialog
             Try
                 ' The empty name reads the key's default value. If the read fails, Key_Value stays
                 ' empty.
-                Key_Value = Keyk1.GetValue("")
+                Key_Value = key.GetValue("")
             Catch ex As Exception
                 MsgBox("X9Viewer install directory registry key access failed.")
             End Try
-            Keyk1.Close()
+            key.Close()
             ' The path is the text between the first two double quotes. For example, "C:\v\x9.exe"
             ' "%1" splits into "", C:\v\x9.exe, " ", "%1", "". A value with no quote gives only
             ' one element, and the box is left as it is.
