@@ -271,10 +271,10 @@ Class CommandLineMode
         Dim testoptions As Integer = 0
         Dim IQAoptions As Integer = 0
 
-        Dim SetGui As Boolean = False
-        Dim SetDest As Boolean = False
+        Dim SetIni As Boolean = False
+        Dim SetWork As Boolean = False
         Dim SetRes As Boolean = False
-        Dim SetBadChars As Boolean = False
+        Dim SetDefaultDest As Boolean = False
 
         Dim errorcode As Integer = 0
         Dim message As String
@@ -297,13 +297,13 @@ Class CommandLineMode
                         If iarg + 1 <= param.GetLength(0) - 1 Then
                             FIO.s_AlternateINI = CStr(param.GetValue(iarg + 1))
                             VBG.g_AlternateINI = FIO.s_AlternateINI
-                            SetGui = True
+                            SetIni = True
                         End If
                     End If
                     If CStr(item.Chars(1)) = "w" Then
                         If iarg + 1 <= param.GetLength(0) - 1 Then
                             cl_T_WorkingDir = CStr(param.GetValue(iarg + 1))
-                            SetDest = True
+                            SetWork = True
                         End If
                     End If
                     If CStr(item.Chars(1)) = "r" Then
@@ -315,14 +315,14 @@ Class CommandLineMode
                     ' -d takes no value. It makes the destination default from the settings and,
                     ' like the other switches, ends bare-argument collection.
                     If CStr(item.Chars(1)) = "d" Then
-                        SetBadChars = True
+                        SetDefaultDest = True
                     End If
                 Else
                     ' Bare arguments count only until the first switch that took effect. After
                     ' that every bare argument is ignored. The function name, source file and
                     ' destination file must therefore come first, in that order. A fourth bare
                     ' argument is dropped.
-                    If SetGui = False And SetDest = False And SetRes = False And SetBadChars = False Then
+                    If SetIni = False And SetWork = False And SetRes = False And SetDefaultDest = False Then
                         If cl_T_CommandLineFunction = "" Then
                             cl_T_CommandLineFunction = item
                         ElseIf cl_T_CommandLineFile = "" Then
@@ -345,7 +345,7 @@ Class CommandLineMode
             ' The settings file name is used when no source file was given. The destination comes
             ' from the settings only when -d is present.
             If cl_T_CommandLineFile = "" Then cl_T_CommandLineFile = cl_T_FileName
-            If SetBadChars And cl_T_DestinationFile = "" Then cl_T_DestinationFile = cl_T_DestinationFileName
+            If SetDefaultDest And cl_T_DestinationFile = "" Then cl_T_DestinationFile = cl_T_DestinationFileName
 
             ' The local cl_T_ResultsDir shadows the field of the same name, so Me is needed to
             ' read the setting.
@@ -359,7 +359,7 @@ Class CommandLineMode
                 End If
             End If
 
-            If Not SetDest Then
+            If Not SetWork Then
                 cl_T_WorkingDir = cl_T_SourceDir
             Else
                 If cl_T_WorkingDir <> "" Then
@@ -400,254 +400,254 @@ Class CommandLineMode
                 ' goes to the outer handler. An unset (Nothing) setting string converts to 0
                 ' rather than to the default. Decimal values are read with the current culture's
                 ' separator.
-                x9qobj.MaxImageSize = CInt(Convert.ToInt32((cl_T_RepairMaxImageSize)))
+                x9qobj.MaxImageSize = Convert.ToInt32(cl_T_RepairMaxImageSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 x9qobj.MaxImageSize = 130000
             End Try
 
             Try
-                cl_D_DimMinWidth = CDbl(Convert.ToDouble(cl_T_DimMinWidth))
+                cl_D_DimMinWidth = Convert.ToDouble(cl_T_DimMinWidth)
             Catch ex As FormatException
                 cl_D_DimMinWidth = 4.2
             End Try
 
             Try
-                cl_D_DimMaxWidth = CDbl(Convert.ToDouble((cl_T_DimMaxWidth)))
+                cl_D_DimMaxWidth = Convert.ToDouble(cl_T_DimMaxWidth)
             Catch ex As FormatException
                 cl_D_DimMaxWidth = 9.4
             End Try
 
             Try
-                cl_D_DimMinHeight = CDbl(Convert.ToDouble((cl_T_DimMinHeight)))
+                cl_D_DimMinHeight = Convert.ToDouble(cl_T_DimMinHeight)
             Catch ex As FormatException
                 cl_D_DimMinHeight = 2.28
             End Try
 
             Try
-                cl_D_DimMaxHeight = CDbl(Convert.ToDouble((cl_T_DimMaxHeight)))
+                cl_D_DimMaxHeight = Convert.ToDouble(cl_T_DimMaxHeight)
             Catch ex As FormatException
                 cl_D_DimMaxHeight = 4.52
             End Try
 
             Try
-                cl_D_PCDimMinWidth = CDbl(Convert.ToDouble(cl_T_PCDimMinWidth))
+                cl_D_PCDimMinWidth = Convert.ToDouble(cl_T_PCDimMinWidth)
             Catch ex As FormatException
                 cl_D_PCDimMinWidth = 4.2
             End Try
 
             Try
-                cl_D_PCDimMaxWidth = CDbl(Convert.ToDouble((cl_T_PCDimMaxWidth)))
+                cl_D_PCDimMaxWidth = Convert.ToDouble(cl_T_PCDimMaxWidth)
             Catch ex As FormatException
                 cl_D_PCDimMaxWidth = 6.25
             End Try
 
             Try
-                cl_D_PCDimMinHeight = CDbl(Convert.ToDouble((cl_T_PCDimMinHeight)))
+                cl_D_PCDimMinHeight = Convert.ToDouble(cl_T_PCDimMinHeight)
             Catch ex As FormatException
                 cl_D_PCDimMinHeight = 2.28
             End Try
 
             Try
-                cl_D_PCDimMaxHeight = CDbl(Convert.ToDouble((cl_T_PCDimMaxHeight)))
+                cl_D_PCDimMaxHeight = Convert.ToDouble(cl_T_PCDimMaxHeight)
             Catch ex As FormatException
                 cl_D_PCDimMaxHeight = 4.52
             End Try
 
             Try
-                cl_D_DimMaxHeightDelta = CDbl(Convert.ToDouble((cl_T_DimMaxHeightDelta)))
+                cl_D_DimMaxHeightDelta = Convert.ToDouble(cl_T_DimMaxHeightDelta)
             Catch ex As FormatException
                 cl_D_DimMaxHeightDelta = 0.6
             End Try
 
             Try
-                cl_D_DimMaxWidthDelta = CDbl(Convert.ToDouble((cl_T_DimMaxWidthDelta)))
+                cl_D_DimMaxWidthDelta = Convert.ToDouble(cl_T_DimMaxWidthDelta)
             Catch ex As FormatException
                 cl_D_DimMaxWidthDelta = 0.5
             End Try
 
             Try
-                cl_I_CompMinFrontSize = CInt(Convert.ToInt32((cl_T_CompMinFrontSize)))
+                cl_I_CompMinFrontSize = Convert.ToInt32(cl_T_CompMinFrontSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinFrontSize = 414
             End Try
 
             Try
-                cl_I_CompMaxFrontSize = CInt(Convert.ToInt32((cl_T_CompMaxFrontSize)))
+                cl_I_CompMaxFrontSize = Convert.ToInt32(cl_T_CompMaxFrontSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxFrontSize = 140000
             End Try
 
             Try
-                cl_I_CompMinBackSize = CInt(Convert.ToInt32((cl_T_CompMinBackSize)))
+                cl_I_CompMinBackSize = Convert.ToInt32(cl_T_CompMinBackSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMinBackSize = 414
             End Try
 
             Try
-                cl_I_CompMaxBackSize = CInt(Convert.ToInt32((cl_T_CompMaxBackSize)))
+                cl_I_CompMaxBackSize = Convert.ToInt32(cl_T_CompMaxBackSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_CompMaxBackSize = 100000
             End Try
 
             Try
-                cl_I_DepositSlipAsPCSize = CInt(Convert.ToInt32((cl_T_nDepositSlipAsPCSize)))
+                cl_I_DepositSlipAsPCSize = Convert.ToInt32(cl_T_nDepositSlipAsPCSize)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 cl_I_DepositSlipAsPCSize = 0
             End Try
 
 
             Try
-                cl_D_MinFront = CDbl(Convert.ToDouble((cl_T_DarkMinFront)))
+                cl_D_MinFront = Convert.ToDouble(cl_T_DarkMinFront)
             Catch ex As FormatException
                 cl_D_MinFront = 2.1
             End Try
 
             Try
-                cl_D_MaxFront = CDbl(Convert.ToDouble((cl_T_DarkMaxFront)))
+                cl_D_MaxFront = Convert.ToDouble(cl_T_DarkMaxFront)
             Catch ex As FormatException
                 cl_D_MaxFront = 39
             End Try
 
             Try
-                cl_D_MinBack = CDbl(Convert.ToDouble((cl_T_DarkMinBack)))
+                cl_D_MinBack = Convert.ToDouble(cl_T_DarkMinBack)
             Catch ex As FormatException
                 cl_D_MinBack = 0
             End Try
 
             Try
-                cl_D_MaxBack = CDbl(Convert.ToDouble((cl_T_DarkMaxBack)))
+                cl_D_MaxBack = Convert.ToDouble(cl_T_DarkMaxBack)
             Catch ex As FormatException
                 cl_D_MaxBack = 39
             End Try
 
             Try
-                cl_D_MinAuxOnUs = CDbl(Convert.ToDouble((cl_T_ConfMinAuxOnUs)))
+                cl_D_MinAuxOnUs = Convert.ToDouble(cl_T_ConfMinAuxOnUs)
             Catch ex As FormatException
                 cl_D_MinAuxOnUs = 94
             End Try
 
             Try
-                cl_D_MinRoute = CDbl(Convert.ToDouble((cl_T_ConfMinRoute)))
+                cl_D_MinRoute = Convert.ToDouble(cl_T_ConfMinRoute)
             Catch ex As FormatException
                 cl_D_MinRoute = 94
             End Try
 
             Try
-                cl_D_MinOnUs = CDbl(Convert.ToDouble((cl_T_ConfMinOnUs)))
+                cl_D_MinOnUs = Convert.ToDouble(cl_T_ConfMinOnUs)
             Catch ex As FormatException
                 cl_D_MinOnUs = 94
             End Try
 
             Try
-                cl_D_MinAmount = CDbl(Convert.ToDouble((cl_T_ConfMinAmount)))
+                cl_D_MinAmount = Convert.ToDouble(cl_T_ConfMinAmount)
             Catch ex As FormatException
                 cl_D_MinAmount = 0
             End Try
 
             Try
-                cl_D_MinMicrConfidence = CDbl(Convert.ToDouble((cl_T_MinMicrConfidence)))
+                cl_D_MinMicrConfidence = Convert.ToDouble(cl_T_MinMicrConfidence)
             Catch ex As FormatException
                 cl_D_MinMicrConfidence = 80
             End Try
 
             Try
-                cl_D_MinRCCThreshold = CDbl(Convert.ToDouble((cl_T_MinRCCThreshold)))
+                cl_D_MinRCCThreshold = Convert.ToDouble(cl_T_MinRCCThreshold)
             Catch ex As FormatException
                 cl_D_MinRCCThreshold = 100
             End Try
 
             Try
-                cld_FrontSkew = CDbl(Convert.ToDouble((cl_T_FrontSkew)))
+                cld_FrontSkew = Convert.ToDouble(cl_T_FrontSkew)
             Catch ex As FormatException
                 cld_FrontSkew = 10
             End Try
 
             Try
-                cld_BackSkew = CDbl(Convert.ToDouble((cl_T_BackSkew)))
+                cld_BackSkew = Convert.ToDouble(cl_T_BackSkew)
             Catch ex As FormatException
                 cld_BackSkew = 10
             End Try
 
             Try
-                cld_UpperLeft = CDbl(Convert.ToDouble((cl_T_FTCUpperLeft)))
+                cld_UpperLeft = Convert.ToDouble(cl_T_FTCUpperLeft)
             Catch ex As FormatException
                 cld_UpperLeft = 1
             End Try
 
             Try
-                cld_LowerLeft = CDbl(Convert.ToDouble((cl_T_FTCLowerLeft)))
+                cld_LowerLeft = Convert.ToDouble(cl_T_FTCLowerLeft)
             Catch ex As FormatException
                 cld_LowerLeft = 1
             End Try
 
             Try
-                cld_UpperRight = CDbl(Convert.ToDouble((cl_T_FTCUpperRight)))
+                cld_UpperRight = Convert.ToDouble(cl_T_FTCUpperRight)
             Catch ex As FormatException
                 cld_UpperRight = 1
             End Try
 
             Try
-                cld_LowerRight = CDbl(Convert.ToDouble((cl_T_FTCLowerRight)))
+                cld_LowerRight = Convert.ToDouble(cl_T_FTCLowerRight)
             Catch ex As FormatException
                 cld_LowerRight = 1
             End Try
 
             Try
-                cld_BTCUpperLeft = CDbl(Convert.ToDouble((cl_T_BTCUpperLeft)))
+                cld_BTCUpperLeft = Convert.ToDouble(cl_T_BTCUpperLeft)
             Catch ex As FormatException
                 cld_BTCUpperLeft = 1
             End Try
 
             Try
-                cld_BTCLowerLeft = CDbl(Convert.ToDouble((cl_T_BTCLowerLeft)))
+                cld_BTCLowerLeft = Convert.ToDouble(cl_T_BTCLowerLeft)
             Catch ex As FormatException
                 cld_BTCLowerLeft = 1
             End Try
 
             Try
-                cld_BTCUpperRight = CDbl(Convert.ToDouble((cl_T_BTCUpperRight)))
+                cld_BTCUpperRight = Convert.ToDouble(cl_T_BTCUpperRight)
             Catch ex As FormatException
                 cld_BTCUpperRight = 1
             End Try
 
             Try
-                cld_BTCLowerRight = CDbl(Convert.ToDouble((cl_T_BTCLowerRight)))
+                cld_BTCLowerRight = Convert.ToDouble(cl_T_BTCLowerRight)
             Catch ex As FormatException
                 cld_BTCLowerRight = 1
             End Try
 
             Try
-                FrontSpotWidth = CInt(Convert.ToInt32(cl_T_FrontSpotWidth))
+                FrontSpotWidth = Convert.ToInt32(cl_T_FrontSpotWidth)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotWidth = 3
             End Try
 
             Try
-                FrontSpotHeight = CInt(Convert.ToInt32(cl_T_FrontSpotHeight))
+                FrontSpotHeight = Convert.ToInt32(cl_T_FrontSpotHeight)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotHeight = 3
             End Try
 
             Try
-                FrontSpotDensity = CInt(Convert.ToInt32((cl_T_FrontSpotDensity)))
+                FrontSpotDensity = Convert.ToInt32(cl_T_FrontSpotDensity)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 FrontSpotDensity = 100
             End Try
 
             Try
-                BackSpotWidth = CInt(Convert.ToInt32((cl_T_BackSpotWidth)))
+                BackSpotWidth = Convert.ToInt32(cl_T_BackSpotWidth)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotWidth = 3
             End Try
 
             Try
-                BackSpotHeight = CInt(Convert.ToInt32((cl_T_BackSpotHeight)))
+                BackSpotHeight = Convert.ToInt32(cl_T_BackSpotHeight)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotHeight = 3
             End Try
 
             Try
-                BackSpotDensity = CInt(Convert.ToInt32((cl_T_BackSpotDensity)))
+                BackSpotDensity = Convert.ToInt32(cl_T_BackSpotDensity)
             Catch ex As Exception When TypeOf ex Is FormatException OrElse TypeOf ex Is OverflowException
                 BackSpotDensity = 100
             End Try
@@ -704,7 +704,7 @@ Class CommandLineMode
             If cl_T_CommandLineFunction = "" Then
                 message = "No command line function detected - transferring to GUI operation."
                 VBG.logMessage(message)
-                If (SetDest AndAlso cl_T_WorkingDir <> "") Then
+                If (SetWork AndAlso cl_T_WorkingDir <> "") Then
                     cl_T_SourceDir = cl_T_WorkingDir
                     FIO.s_WorkingDirectory = cl_T_WorkingDir
                 End If
@@ -719,12 +719,12 @@ Class CommandLineMode
             End If
 
             Dim T_TIFFFilePath As String = ""
-            Dim cl_I_ConvertMode As Integer
+            Dim maxImageSize As Integer
 
-            Dim CWD As Integer
-            Dim CWMR As Integer
-            Dim cwmv As Integer
-            Dim CWDD As Integer
+            Dim federalFormat As Integer
+            Dim repairThreshold As Integer
+            Dim convertImages As Integer
+            Dim bundleLimit As Integer
             Dim qtversion As String = ""
             Dim versionMajor, versionMinor, versionBuild, versionRevision As Integer
 
@@ -778,18 +778,18 @@ Class CommandLineMode
             ' Only the exact text "False" turns federal format off. Empty or any other value turns
             ' it on.
             If cl_C_FederalFormat = "False" Then
-                CWD = 0
+                federalFormat = 0
             Else
-                CWD = 1
+                federalFormat = 1
             End If
 
-            x9qobj.FederalFormat = (CWD <> 0)
+            x9qobj.FederalFormat = (federalFormat <> 0)
 
 
             If cl_B_ConvertImages = True Then
-                cwmv = 1
+                convertImages = 1
             Else
-                cwmv = 0
+                convertImages = 0
             End If
 
             If cl_B_RepairImages = True Then
@@ -807,29 +807,29 @@ Class CommandLineMode
             ' the value the library keeps. Here any failure, including a number too large for
             ' Int32, falls back to 140000.
             Try
-                cl_I_ConvertMode = Convert.ToInt32((cl_T_RepairMaxImageSize))
+                maxImageSize = Convert.ToInt32((cl_T_RepairMaxImageSize))
             Catch
-                cl_I_ConvertMode = 140000
+                maxImageSize = 140000
             End Try
-            x9qobj.MaxImageSize = cl_I_ConvertMode
+            x9qobj.MaxImageSize = maxImageSize
 
 
             ' The defaults are repair threshold 6 and bundle limit 5.
             Try
-                CWMR = Convert.ToInt32((cl_T_RepairThreshold))
+                repairThreshold = Convert.ToInt32((cl_T_RepairThreshold))
             Catch
-                CWMR = 6
+                repairThreshold = 6
             End Try
-            x9qobj.RepairThreshold = CWMR
+            x9qobj.RepairThreshold = repairThreshold
 
 
 
             Try
-                CWDD = Convert.ToInt32((cl_T_BundleLimit))
+                bundleLimit = Convert.ToInt32((cl_T_BundleLimit))
             Catch
-                CWDD = 5
+                bundleLimit = 5
             End Try
-            x9qobj.MaxBundleItems = CWDD
+            x9qobj.MaxBundleItems = bundleLimit
 
             ' This replaces the DepositSlipAsPCSize value derived from the numeric setting
             ' earlier, so the Yes/No setting decides.
@@ -995,7 +995,7 @@ Class CommandLineMode
 
                     Case "CorrectFile"
                         ' convertfirstdeposit is never assigned, so it is passed as 0.
-                        errorcode = x9qobj.ConvertFrom937Ex(cl_T_CommandLineFile, iSourceEncoding, tagByteOrder, tiffOrder, cwmv, convertfirstdeposit, cl_T_SetInputData, CheckCorrectedFile, itemCount)
+                        errorcode = x9qobj.ConvertFrom937Ex(cl_T_CommandLineFile, iSourceEncoding, tagByteOrder, tiffOrder, convertImages, convertfirstdeposit, cl_T_SetInputData, CheckCorrectedFile, itemCount)
 
                         If errorcode = 0 Then
                             T_Response = "Pass - "
