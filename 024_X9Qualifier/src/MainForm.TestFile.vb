@@ -24,7 +24,7 @@ Partial Public Class MainForm
         Dim image_working As String
         Dim res_dir As String
         Dim image_name As String
-        Dim enable_files As Integer
+        Dim n_encoding As Integer
         Dim dMinW As Double
         Dim dMaxW As Double
         Dim dMinH As Double
@@ -57,7 +57,7 @@ Partial Public Class MainForm
         Dim dFTCLowerLeft As Double = 1
         Dim dFTCUpperRight As Double = 1
         Dim dFTCLowerRight As Double = 1
-        Dim bTCUpperLeft As Double = 1
+        Dim dBTCUpperLeft As Double = 1
         Dim dBTCLowerLeft As Double = 1
         Dim dBTCUpperRight As Double = 1
         Dim dBTCLowerRight As Double = 1
@@ -195,7 +195,7 @@ Partial Public Class MainForm
         ' rather than the previous run's value.
         g_nLastNonConformingCount = 0
         Dim dep_pc_size As Integer
-        Dim ec_Opt_p As Integer
+        Dim n_byte_order As Integer
 
         If B_DepositSlipAsPCSize.Checked = True Then
             dep_pc_size = 1
@@ -343,7 +343,7 @@ Partial Public Class MainForm
             Return
         End Try
         Try
-            bTCUpperLeft = Convert.ToDouble(T_BTCUpperLeft.Text)
+            dBTCUpperLeft = Convert.ToDouble(T_BTCUpperLeft.Text)
             dBTCLowerLeft = Convert.ToDouble(T_BTCLowerLeft.Text)
             dBTCUpperRight = Convert.ToDouble(T_BTCUpperRight.Text)
             dBTCLowerRight = Convert.ToDouble(T_BTCLowerRight.Text)
@@ -395,27 +395,27 @@ Partial Public Class MainForm
         ' The same pattern applies here: both minimums come first, then both maximums.
         x9qobj.SetQAPCDimensionParams(dMinPCW, dMinPCH, dMaxPCW, dMaxPCH)
         x9qobj.DepositSlipAsPCSize = dep_pc_size <> 0
-        x9qobj.SetQACornerParams(dFTCUpperLeft, dFTCLowerLeft, dFTCUpperRight, dFTCLowerRight, bTCUpperLeft, dBTCLowerLeft, dBTCUpperRight, dBTCLowerRight)
+        x9qobj.SetQACornerParams(dFTCUpperLeft, dFTCLowerLeft, dFTCUpperRight, dFTCLowerRight, dBTCUpperLeft, dBTCLowerLeft, dBTCUpperRight, dBTCLowerRight)
         x9qobj.SetQASkewParams(dFrontSkew, dBackSkew)
         x9qobj.SetQASpotParams(nFSWidth, nFSHeight, nFSDensity, nBSWidth, nBSHeight, nBSDensity)
         ' Byte order goes to the library as 1 for Intel, 2 for Motorola and 0 when neither is
         ' chosen. The character set is sent the same way: 1 for EBCDIC, 2 for ASCII, 0 for
         ' neither.
         If FBO_Intel.Checked = True Then
-            ec_Opt_p = 1
+            n_byte_order = 1
         ElseIf FBO_Motorola.Checked = True Then
-            ec_Opt_p = 2
+            n_byte_order = 2
         Else
-            ec_Opt_p = 0
+            n_byte_order = 0
         End If
         If FCT_EBCDIC.Checked = True Then
-            enable_files = 1
+            n_encoding = 1
         ElseIf FCT_ASCII.Checked = True Then
-            enable_files = 2
+            n_encoding = 2
         Else
-            enable_files = 0
+            n_encoding = 0
         End If
-        x9qobj.SetQATypeParams(ec_Opt_p, enable_files)
+        x9qobj.SetQATypeParams(n_byte_order, n_encoding)
         x9qobj.DestinationFile = ""      'reset from most recently saved results file
         BuildSuspectsFilename()
         BuildReportFilename()
