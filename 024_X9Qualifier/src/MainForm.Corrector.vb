@@ -445,7 +445,7 @@ Partial Public Class MainForm
             g_nActiveOperation = ACT_NONE
         Catch ex As Exception
             Cursor = Cursors.Default
-            g_nActiveOperation = 0
+            g_nActiveOperation = ACT_NONE
             CorrectorGoAll.Enabled = True
             QualifierGo.Enabled = True
             CorrectorGoBadChar.Enabled = True

@@ -251,7 +251,7 @@ Partial Public Class MainForm
                 actionProgress.Dispose()
                 szStatus = String.Format("The source directory cannot be read. Please reenter the source directory/filename and try again.")
                 MessageBox.Show(szStatus, szDescription, MessageBoxButtons.OK, MessageBoxIcon.Warning)
-                g_nActiveOperation = 0
+                g_nActiveOperation = ACT_NONE
                 TIFFCorrectFiles.Enabled = True
                 Return
             End Try

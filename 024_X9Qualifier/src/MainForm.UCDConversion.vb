@@ -196,7 +196,7 @@ Partial Public Class MainForm
             Try
                 nRC = x9qobj.ConvertToUCD(strSrcFilename)
             Catch
-                g_nActiveOperation = 0
+                g_nActiveOperation = ACT_NONE
                 Throw
             Finally
                 Cursor = Cursors.Default
