@@ -107,7 +107,7 @@ Partial Public Class MainForm
             Dim workingDirectory, resultsDirectory As String
             Dim result As Integer
             g_nActiveOperation = ACT_NONE
-            x9qobj.ProgressStatus = 0
+            x9qobj.ProgressStatus = X9ProgressStatus.Go
             T_QualifierStatus.Text = ""
             T_QualifierStatus.BackColor = Color.White
             T_QualifierStatus.ForeColor = Color.Black

@@ -94,7 +94,7 @@ Partial Public Class MainForm
         End If
         addToRecentFileList(T_Filename.Text)
         g_nActiveOperation = ACT_NONE
-        x9qobj.ProgressStatus = 0
+        x9qobj.ProgressStatus = X9ProgressStatus.Go
         ' The license flag is treated as a level, not a bit mask: each feature needs the flag at
         ' or above its own value. A flag of 4 passes the decompression and image QA checks but not
         ' MICR match, which needs 16.
