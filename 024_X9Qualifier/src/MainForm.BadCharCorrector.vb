@@ -88,15 +88,15 @@ Partial Public Class MainForm
     End Function
     Private Sub CorrectorGoBadChar_Click(ByVal sender As Object, ByVal e As EventArgs) Handles CorrectorGoBadChar.Click
         ' SelectedIndex is -1 when nothing is selected, so these 1-based choices become 0 in that
-        ' case. nFileOrderChoice stays 0-based.
-        Dim nConvertChoice As Integer = C_Encoding.SelectedIndex + 1
-        Dim nBatchChoice As Integer = C_ByteOrder.SelectedIndex + 1
-        Dim nFileOrderChoice As Integer = C_TIFFByteOrder.SelectedIndex
+        ' case. nTIFFByteOrderChoice stays 0-based.
+        Dim nEncodingChoice As Integer = C_Encoding.SelectedIndex + 1
+        Dim nByteOrderChoice As Integer = C_ByteOrder.SelectedIndex + 1
+        Dim nTIFFByteOrderChoice As Integer = C_TIFFByteOrder.SelectedIndex
         Dim nOutputEncoding As Integer
         Dim nOutputItemOrder As Integer = 0
-        Dim nOutputFileOrder As Integer
+        Dim nOutputTIFFByteOrder As Integer
         Dim strTIFFFileFormat As String = ""
-        nOutputFileOrder = nFileOrderChoice
+        nOutputTIFFByteOrder = nTIFFByteOrderChoice
 
         Try
 
