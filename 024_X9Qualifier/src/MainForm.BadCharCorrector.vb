@@ -285,7 +285,7 @@ Partial Public Class MainForm
                     End If
                     g_nActiveQualifierResult = 1
                     g_nActiveCorrectorResult = 1
-                ElseIf result = 156 Then
+                ElseIf result = X9Result.InvalidCharsInSourceFile Then
                     strStatus =
                         "All bad characters were converted to asterisks."
                     T_QualifierStatus.Text = strStatus
@@ -294,19 +294,19 @@ Partial Public Class MainForm
                     If strMsg.Length > 0 Then
                         MessageBox.Show(strMsg, "X9.37 Correct Bad Characters Report")
                     End If
-                ElseIf result = 138 Or result = 150 Or result = 151 Or result = 152 Then
+                ElseIf result = X9Result.X91_conversion_error_unable_to_balance_but_complete Or result = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Or result = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Or result = X9Result.X91_conversion_error_unable_to_balance_and_incomplete Then
                     strStatus =
                         "Correction was successful with some issues."
-                    If result = 151 Then
+                    If result = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
                         strStatus = "Conversion was successful but destination file may not " _
                             + "conform."
-                    ElseIf result = 138 Then
+                    ElseIf result = X9Result.X91_conversion_error_unable_to_balance_but_complete Then
                         strStatus = "Conversion was successful but destination file may not " _
                             + "balance."
-                    ElseIf result = 152 Then
+                    ElseIf result = X9Result.X91_conversion_error_unable_to_balance_and_incomplete Then
                         strStatus = "Conversion was successful but destination file may not " _
                             + "balance."
-                    ElseIf result = 150 Then
+                    ElseIf result = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Then
                         strStatus = "Conversion was successful but destination file may not " _
                             + "print."
                     End If
@@ -315,7 +315,7 @@ Partial Public Class MainForm
                     ' GetMessage overwrites strStatus with the library text only after the status
                     ' box was already set, so the box keeps the fixed message chosen above.
                     x9qobj.GetMessage(result, strStatus)
-                    If result = 151 Then
+                    If result = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
                         strStatus = "May not conform to Annex F and/or X9.100-181."
                     End If
                     MessageBox.Show("Completed successfully.", "X9.37 Correct All")

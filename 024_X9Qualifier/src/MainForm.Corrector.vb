@@ -351,21 +351,21 @@ Partial Public Class MainForm
                     If (errCount > 0) Then
                         MessageBox.Show(strErrList, "X9.37 Correct All Report")
                     End If
-                ElseIf (nRetVal = 138 Or nRetVal = 150 Or nRetVal = 151 Or nRetVal = 152) Then
+                ElseIf (nRetVal = X9Result.X91_conversion_error_unable_to_balance_but_complete Or nRetVal = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Or nRetVal = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Or nRetVal = X9Result.X91_conversion_error_unable_to_balance_and_incomplete) Then
                     strZFSFilename = "Conversion was successful with some issues."
-                    If nRetVal = 151 Then
+                    If nRetVal = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
                         strZFSFilename = "Conversion was successful but destination file may not conform."
-                    ElseIf nRetVal = 138 Then
+                    ElseIf nRetVal = X9Result.X91_conversion_error_unable_to_balance_but_complete Then
                         strZFSFilename = "Conversion was successful but destination file may not balance."
-                    ElseIf nRetVal = 152 Then
+                    ElseIf nRetVal = X9Result.X91_conversion_error_unable_to_balance_and_incomplete Then
                         strZFSFilename = "Conversion was successful but destination file may not balance."
-                    ElseIf nRetVal = 150 Then
+                    ElseIf nRetVal = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Then
                         strZFSFilename = "Conversion was successful but destination file may not print."
                     End If
                     T_QualifierStatus.Text = strZFSFilename
                     T_QualifierStatus.BackColor = Color.LightYellow
                     x9qobj.GetMessage(nRetVal, strZFSFilename)
-                    If nRetVal = 151 Then
+                    If nRetVal = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
                         strZFSFilename = "May not conform to Annex F and/or X9.100-181."
                     End If
                     MessageBox.Show("Completed successfully.", "X9.37 Correct All")

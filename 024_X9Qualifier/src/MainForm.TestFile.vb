@@ -488,13 +488,13 @@ Partial Public Class MainForm
                 s_err_msg = "Pass - the test completed with no errors. No invalid characters were detected."
                 MessageBox.Show(s_err_msg, msg_name)
 
-            ElseIf n_return_code = 156 Then
+            ElseIf n_return_code = X9Result.InvalidCharsInSourceFile Then
                 T_QualifierStatus.BackColor = System.Drawing.Color.MistyRose
                 T_QualifierStatus.Text = "Invalid characters detected in X9.37 file - correction needed"
                 msg_name = "X9.37 Bad Characters Detected"
                 s_err_msg = "Proceed to the Correct X9.37 tab, specify a destination file, and press the Correct Bad Characters button to replace the invalid characters with asterisks (*)."
                 MessageBox.Show(s_err_msg, msg_name, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-            ElseIf n_return_code = 24 Then
+            ElseIf n_return_code = X9Result.IOError Then
                 s_err_msg = "I/O error or file format problem - use View Details->Log for more information."
                 T_QualifierStatus.Text = s_err_msg
                 T_QualifierStatus.BackColor = System.Drawing.Color.White
@@ -517,7 +517,7 @@ Partial Public Class MainForm
             End If
         ElseIf n_return_code = 0 Then
             MessageBox.Show(s_report, "Pass - X9.37 QA Test Successful")
-        ElseIf n_return_code = 132 Or n_return_code = 138 Or n_return_code = 150 Or n_return_code = 151 Then
+        ElseIf n_return_code = X9Result.NonConforming Or n_return_code = X9Result.X91_conversion_error_unable_to_balance_but_complete Or n_return_code = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Or n_return_code = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
             msg_name = "X9.37 Qualifier Report"
             f_name = VB.Format(n_nonconforming, "g")
             s_err_msg = " - Non-Conforming Count = " & f_name
@@ -527,7 +527,7 @@ Partial Public Class MainForm
             Else
                 MessageBox.Show(s_report, msg_name)
             End If
-        ElseIf n_return_code = 152 Then
+        ElseIf n_return_code = X9Result.X91_conversion_error_unable_to_balance_and_incomplete Then
             ' With the balance test on and nothing non-conforming, the balance failure is the only
             ' finding and gets its own status text. A positive count takes precedence over it.
             If B_OpBalance.Checked = True Then
@@ -557,7 +557,7 @@ Partial Public Class MainForm
                     MessageBox.Show(s_report, msg_name)
                 End If
             End If
-        ElseIf n_return_code = 161 Then
+        ElseIf n_return_code = X9Result.WrongFileType Then
             ' This follows the same rule as code 152, with the file type test in place of
             ' balancing.
             If B_OpType.Checked = True Then
@@ -587,7 +587,7 @@ Partial Public Class MainForm
                     MessageBox.Show(s_report, msg_name)
                 End If
             End If
-        ElseIf n_return_code = 156 Then
+        ElseIf n_return_code = X9Result.InvalidCharsInSourceFile Then
             s_err_msg = "Invalid characters were detected in the X9.37 file."
             T_QualifierStatus.Text = s_err_msg
             T_QualifierStatus.BackColor = System.Drawing.Color.White
@@ -597,7 +597,7 @@ Partial Public Class MainForm
             If s_report.Length > 0 Then
                 MessageBox.Show(s_report, "X9.37 Qualifier Report")
             End If
-        ElseIf n_return_code = 24 Then
+        ElseIf n_return_code = X9Result.IOError Then
             s_err_msg = "I/O error or file format problem - use View Details->Log for more information."
             T_QualifierStatus.Text = s_err_msg
             T_QualifierStatus.BackColor = System.Drawing.Color.White
