@@ -24,7 +24,7 @@ Partial Public Class MainForm
         Dim image_working As String
         Dim res_dir As String
         Dim image_name As String
-        Dim enable_files As Integer
+        Dim n_encoding As Integer
         Dim dMinW As Double
         Dim dMaxW As Double
         Dim dMinH As Double
@@ -57,7 +57,7 @@ Partial Public Class MainForm
         Dim dFTCLowerLeft As Double = 1
         Dim dFTCUpperRight As Double = 1
         Dim dFTCLowerRight As Double = 1
-        Dim bTCUpperLeft As Double = 1
+        Dim dBTCUpperLeft As Double = 1
         Dim dBTCLowerLeft As Double = 1
         Dim dBTCUpperRight As Double = 1
         Dim dBTCLowerRight As Double = 1
@@ -94,7 +94,7 @@ Partial Public Class MainForm
         End If
         addToRecentFileList(T_Filename.Text)
         g_nActiveOperation = ACT_NONE
-        x9qobj.ProgressStatus = 0
+        x9qobj.ProgressStatus = X9ProgressStatus.Go
         ' The license flag is treated as a level, not a bit mask: each feature needs the flag at
         ' or above its own value. A flag of 4 passes the decompression and image QA checks but not
         ' MICR match, which needs 16.
@@ -195,7 +195,7 @@ Partial Public Class MainForm
         ' rather than the previous run's value.
         g_nLastNonConformingCount = 0
         Dim dep_pc_size As Integer
-        Dim ec_Opt_p As Integer
+        Dim n_byte_order As Integer
 
         If B_DepositSlipAsPCSize.Checked = True Then
             dep_pc_size = 1
@@ -343,7 +343,7 @@ Partial Public Class MainForm
             Return
         End Try
         Try
-            bTCUpperLeft = Convert.ToDouble(T_BTCUpperLeft.Text)
+            dBTCUpperLeft = Convert.ToDouble(T_BTCUpperLeft.Text)
             dBTCLowerLeft = Convert.ToDouble(T_BTCLowerLeft.Text)
             dBTCUpperRight = Convert.ToDouble(T_BTCUpperRight.Text)
             dBTCLowerRight = Convert.ToDouble(T_BTCLowerRight.Text)
@@ -395,27 +395,27 @@ Partial Public Class MainForm
         ' The same pattern applies here: both minimums come first, then both maximums.
         x9qobj.SetQAPCDimensionParams(dMinPCW, dMinPCH, dMaxPCW, dMaxPCH)
         x9qobj.DepositSlipAsPCSize = dep_pc_size <> 0
-        x9qobj.SetQACornerParams(dFTCUpperLeft, dFTCLowerLeft, dFTCUpperRight, dFTCLowerRight, bTCUpperLeft, dBTCLowerLeft, dBTCUpperRight, dBTCLowerRight)
+        x9qobj.SetQACornerParams(dFTCUpperLeft, dFTCLowerLeft, dFTCUpperRight, dFTCLowerRight, dBTCUpperLeft, dBTCLowerLeft, dBTCUpperRight, dBTCLowerRight)
         x9qobj.SetQASkewParams(dFrontSkew, dBackSkew)
         x9qobj.SetQASpotParams(nFSWidth, nFSHeight, nFSDensity, nBSWidth, nBSHeight, nBSDensity)
         ' Byte order goes to the library as 1 for Intel, 2 for Motorola and 0 when neither is
         ' chosen. The character set is sent the same way: 1 for EBCDIC, 2 for ASCII, 0 for
         ' neither.
         If FBO_Intel.Checked = True Then
-            ec_Opt_p = 1
+            n_byte_order = 1
         ElseIf FBO_Motorola.Checked = True Then
-            ec_Opt_p = 2
+            n_byte_order = 2
         Else
-            ec_Opt_p = 0
+            n_byte_order = 0
         End If
         If FCT_EBCDIC.Checked = True Then
-            enable_files = 1
+            n_encoding = 1
         ElseIf FCT_ASCII.Checked = True Then
-            enable_files = 2
+            n_encoding = 2
         Else
-            enable_files = 0
+            n_encoding = 0
         End If
-        x9qobj.SetQATypeParams(ec_Opt_p, enable_files)
+        x9qobj.SetQATypeParams(n_byte_order, n_encoding)
         x9qobj.DestinationFile = ""      'reset from most recently saved results file
         BuildSuspectsFilename()
         BuildReportFilename()
@@ -488,13 +488,13 @@ Partial Public Class MainForm
                 s_err_msg = "Pass - the test completed with no errors. No invalid characters were detected."
                 MessageBox.Show(s_err_msg, msg_name)
 
-            ElseIf n_return_code = 156 Then
+            ElseIf n_return_code = X9Result.InvalidCharsInSourceFile Then
                 T_QualifierStatus.BackColor = System.Drawing.Color.MistyRose
                 T_QualifierStatus.Text = "Invalid characters detected in X9.37 file - correction needed"
                 msg_name = "X9.37 Bad Characters Detected"
                 s_err_msg = "Proceed to the Correct X9.37 tab, specify a destination file, and press the Correct Bad Characters button to replace the invalid characters with asterisks (*)."
                 MessageBox.Show(s_err_msg, msg_name, MessageBoxButtons.OK, MessageBoxIcon.Exclamation)
-            ElseIf n_return_code = 24 Then
+            ElseIf n_return_code = X9Result.IOError Then
                 s_err_msg = "I/O error or file format problem - use View Details->Log for more information."
                 T_QualifierStatus.Text = s_err_msg
                 T_QualifierStatus.BackColor = System.Drawing.Color.White
@@ -517,7 +517,7 @@ Partial Public Class MainForm
             End If
         ElseIf n_return_code = 0 Then
             MessageBox.Show(s_report, "Pass - X9.37 QA Test Successful")
-        ElseIf n_return_code = 132 Or n_return_code = 138 Or n_return_code = 150 Or n_return_code = 151 Then
+        ElseIf n_return_code = X9Result.NonConforming Or n_return_code = X9Result.X91_conversion_error_unable_to_balance_but_complete Or n_return_code = X9Result.X91_conversion_success_with_nonprintable_bad_data_in_field_removed Or n_return_code = X9Result.X91_Warning_IAC_not_a_legal_value_for_encoding Then
             msg_name = "X9.37 Qualifier Report"
             f_name = VB.Format(n_nonconforming, "g")
             s_err_msg = " - Non-Conforming Count = " & f_name
@@ -527,7 +527,7 @@ Partial Public Class MainForm
             Else
                 MessageBox.Show(s_report, msg_name)
             End If
-        ElseIf n_return_code = 152 Then
+        ElseIf n_return_code = X9Result.X91_conversion_error_unable_to_balance_and_incomplete Then
             ' With the balance test on and nothing non-conforming, the balance failure is the only
             ' finding and gets its own status text. A positive count takes precedence over it.
             If B_OpBalance.Checked = True Then
@@ -557,7 +557,7 @@ Partial Public Class MainForm
                     MessageBox.Show(s_report, msg_name)
                 End If
             End If
-        ElseIf n_return_code = 161 Then
+        ElseIf n_return_code = X9Result.WrongFileType Then
             ' This follows the same rule as code 152, with the file type test in place of
             ' balancing.
             If B_OpType.Checked = True Then
@@ -587,7 +587,7 @@ Partial Public Class MainForm
                     MessageBox.Show(s_report, msg_name)
                 End If
             End If
-        ElseIf n_return_code = 156 Then
+        ElseIf n_return_code = X9Result.InvalidCharsInSourceFile Then
             s_err_msg = "Invalid characters were detected in the X9.37 file."
             T_QualifierStatus.Text = s_err_msg
             T_QualifierStatus.BackColor = System.Drawing.Color.White
@@ -597,7 +597,7 @@ Partial Public Class MainForm
             If s_report.Length > 0 Then
                 MessageBox.Show(s_report, "X9.37 Qualifier Report")
             End If
-        ElseIf n_return_code = 24 Then
+        ElseIf n_return_code = X9Result.IOError Then
             s_err_msg = "I/O error or file format problem - use View Details->Log for more information."
             T_QualifierStatus.Text = s_err_msg
             T_QualifierStatus.BackColor = System.Drawing.Color.White
