@@ -349,7 +349,7 @@ Partial Public Class AmpLibAPI
             ReDim translator(255)
             ReDim char_x(99)
             ReDim route(19)
-            ReDim account(ampERR_NOXOP - 1)
+            ReDim account(20)
             ReDim check(19)
             ReDim amount(19)
             ReDim epc(19)
@@ -577,7 +577,7 @@ Partial Public Class AmpLibAPI
         Public Sub Initialize()
             ReDim AUXONUS(19)
             ReDim ROUTE(19)
-            ReDim ONUS(ampERR_NOTRACE - 1)
+            ReDim ONUS(24)
         End Sub
         Public Sub ZeroMemory()
             MICROK = 0
@@ -642,7 +642,7 @@ Partial Public Class AmpLibAPI
         Public Sub Initialize()
             ReDim AUXONUS(19)
             ReDim ROUTE(19)
-            ReDim ONUS(ampERR_NOTRACE - 1)
+            ReDim ONUS(24)
         End Sub
         Public Sub ZeroMemory()
             MICROK = 0
