@@ -180,6 +180,15 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void ExportNamesImportReportsAnEarlierFailedNameAfterALaterSavedOne()
+        {
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + "exportnames.xml");
+            File.WriteAllText(file, "<exportnames><exportname><type></type><name>NoType</name></exportname><exportname><type>Posting</type><name>N" + Guid.NewGuid().ToString("N") + "</name></exportname></exportnames>");
+
+            Assert.False(new ExportNamesXmlImporter(file, new Logger()).Import());
+        }
+
+        [Fact]
         public void CsvFileBecomesItems()
         {
             string file = Path.GetTempFileName();

@@ -74,9 +74,6 @@ namespace ElroRia.Data.Imports
                                 repository.Save(name);
                                 addedCount++;
                             }
-                            // Reset on every success, so the result reflects only the last item;
-                            // an earlier failed save is hidden if a later one succeeds.
-                            wasSuccessful = true;
                         }
                         catch (Exception e)
                         {
