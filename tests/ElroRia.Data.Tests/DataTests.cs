@@ -236,6 +236,17 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void DeletingAnItemWithoutPurgeKeepsItsImageFile()
+        {
+            var item = NewItem(NewBatch(), ItemType.Check, ItemStatus.Captured, 1m, 1);
+            item.FrontImagePath = Path.GetTempFileName();
+            Insert(item);
+
+            Assert.True(new ItemRepository().Delete(item.Id, 1, false, false, out long? batchId));
+            Assert.True(File.Exists(item.FrontImagePath));
+        }
+
+        [Fact]
         public void LoginProvisionsTheProcessUserFromTheTemplateConfiguration()
         {
             var config = new UserManager().LoginCurrentUser(out User user);

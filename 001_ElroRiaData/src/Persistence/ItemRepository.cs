@@ -1002,22 +1002,24 @@ namespace ElroRia.Data.Persistence
                 // fails.
                 batchId = item.BatchId;
 
-                // The image files are deleted before the database row. If the row delete then
-                // fails or deletes nothing, the files are already gone. The purgeFiles argument is
-                // not consulted here.
-                int filesDeleted = 0;
-                // The count includes only the calls where DeleteFile returned true. For example,
-                // if only the two input images existed, filesDeleted is 2.
-                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.FrontImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.RearImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputFrontImagePath, false) ? 1 : 0;
-                filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputRearImagePath, false) ? 1 : 0;
-
                 var itemIdList = new List<long>();
                 itemIdList.Add(id);
                 // Logging is turned off for the list delete, so only the detailed message below is
                 // written.
                 returnValue = (this.Delete(itemIdList, userId, false) >= 1);
+
+                // The image files are deleted after the database row, and only when purgeFiles is
+                // set; if the row delete fails or deletes nothing, the files stay.
+                int filesDeleted = 0;
+                // The count includes only the calls where DeleteFile returned true. For example,
+                // if only the two input images existed, filesDeleted is 2.
+                if (purgeFiles && returnValue)
+                {
+                    filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.FrontImagePath, false) ? 1 : 0;
+                    filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.RearImagePath, false) ? 1 : 0;
+                    filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputFrontImagePath, false) ? 1 : 0;
+                    filesDeleted += MelsaRia.Internal.axFile.DeleteFile(item.InputRearImagePath, false) ? 1 : 0;
+                }
 
                 if (logDelete)
                 {
