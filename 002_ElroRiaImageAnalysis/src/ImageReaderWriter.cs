@@ -90,6 +90,8 @@ namespace ElroRia.ImageAnalysis
                 return false;
             }
 
+            // A new file empties the PDF page cache, so its pages are read from that file.
+            if (CurrentFilename != fileName) PdfImages = null;
             CurrentFilename = fileName;
 
             try
@@ -1167,9 +1169,8 @@ namespace ElroRia.ImageAnalysis
                     Document.AddLicense(ThirdPartyLicenseKeys.DynamicPdfCoreSuiteLicenseKey);
                     // PDF pages are cached per instance: a repeat call for the same file reuses
                     // PdfImages, so callers asking for several pages of one PDF pay the extraction
-                    // cost once. CurrentFilename is set by LoadImage before this runs, so the
-                    // cache test compares against the file just requested; a null cache forces a
-                    // reload.
+                    // cost once. LoadImage empties the cache when the requested file differs
+                    // from the last one, and a null cache forces a reload.
                     if (this.CurrentFilename != inputPdfFilename || this.PdfImages == null)
                     {
                         var pdfDoc = new PdfDocument(inputPdfFilename);

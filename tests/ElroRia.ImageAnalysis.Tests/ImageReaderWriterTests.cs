@@ -34,6 +34,15 @@ namespace ElroRia.ImageAnalysis.Tests
         }
 
         [Fact]
+        public void LoadImage_ReadsTheSecondPdfsPageAfterAPageOfAnotherPdf()
+        {
+            var dir = Images.Folder("twopdfs");
+            var reader = new ImageReaderWriter();
+            Assert.True(reader.LoadImage(Images.Pdf(Path.Combine(dir, "one.pdf"), 1), 1, new AmpLibNetClasses.AmpLibNet()));
+            Assert.True(reader.LoadImage(Images.Pdf(Path.Combine(dir, "two.pdf"), 2), 2, new AmpLibNetClasses.AmpLibNet()));
+        }
+
+        [Fact]
         public void EndorseImage_PrintsTheZoneLineWithThePayeeOnTheRear()
         {
             var dir = Images.Folder("endorse");
