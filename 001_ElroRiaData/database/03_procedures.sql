@@ -248,9 +248,10 @@ BEGIN
 END
 $$;
 
-CREATE TYPE spDepositAccountGetByName_Result AS (Id bigint, Account varchar, CustomerId bigint, IclFormatType int);
+CREATE TYPE spDepositAccountGetByName_Result AS (Id bigint, Account varchar, CustomerId bigint, IclFormatType int, CustomerTableId bigint, CustomerIdentifier varchar, LastName varchar, FirstName varchar, ThirtyDayLimit numeric, DailyLimit numeric, CheckLimit numeric);
 CREATE FUNCTION spDepositAccountGetByName(Name varchar DEFAULT NULL, IncludeCustomer boolean DEFAULT NULL) RETURNS SETOF spDepositAccountGetByName_Result LANGUAGE sql AS $$
-SELECT d.Id, d.Account, d.CustomerId, d.IclFormatType FROM DepositAccount d WHERE d.Account = $1
+SELECT d.Id, d.Account, d.CustomerId, d.IclFormatType, c.Id, c.CustomerIdentifier, c.LastName, c.FirstName, c.ThirtyDayLimit, c.DailyLimit, c.CheckLimit
+FROM DepositAccount d LEFT JOIN Customer c ON $2 AND c.Id = d.CustomerId WHERE d.Account = $1
 $$;
 
 CREATE FUNCTION spDepositAccountAddOrUpdate(INOUT Id bigint DEFAULT NULL, CustomerId bigint DEFAULT NULL, Account varchar DEFAULT NULL, IclFormatType int DEFAULT NULL) LANGUAGE plpgsql AS $$

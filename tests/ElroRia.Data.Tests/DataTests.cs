@@ -247,6 +247,20 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void DepositAccountByNameCarriesItsCustomersOwnId()
+        {
+            var account = new DepositAccount { Id = -1, Account = "A" + Guid.NewGuid().ToString("N").Substring(0, 12) };
+            new DepositAccountRepository().Save(account);
+            Customer first = new Customer { CustomerIdentifier = Guid.NewGuid().ToString() }, second = new Customer { CustomerIdentifier = Guid.NewGuid().ToString() };
+            new CustomerRepository().Save(first);
+            new CustomerRepository().Save(second);
+            account.CustomerId = first.Id != account.Id ? first.Id : second.Id;
+            new DepositAccountRepository().Save(account);
+
+            Assert.Equal(account.CustomerId, new DepositAccountRepository().GetByName(account.Account, true).Customer.Id);
+        }
+
+        [Fact]
         public void LoginProvisionsTheProcessUserFromTheTemplateConfiguration()
         {
             var config = new UserManager().LoginCurrentUser(out User user);

@@ -309,6 +309,8 @@ namespace ElroRia.Data.Persistence
                 if(reader.GetLongOrNull("CustomerTableId")!=null)
                 {
                     depositAccount.Customer = CustomerRepository.Get(reader, false);
+                    // The row's Id column is the account's; the customer's own key is CustomerTableId.
+                    depositAccount.Customer.Id = reader.GetLong("CustomerTableId");
                 }
             }
             return depositAccount;
