@@ -261,6 +261,17 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void DepositAccountFormatIsTheFormatOfItsIclFormatType()
+        {
+            var format = new CashLetterFormat { Id = -1, Name = "F" + Guid.NewGuid().ToString("N").Substring(0, 10), IclFormatType = (int)IclFormatType.Umpqua, IsEnabled = true };
+            format.Id = new CashLetterFormatRepository().Save(format);
+            var account = new DepositAccount { Id = -1, Account = "A" + Guid.NewGuid().ToString("N").Substring(0, 12), IclFormatType = (int)IclFormatType.Umpqua };
+            new DepositAccountRepository().Save(account);
+
+            Assert.Equal(format.IclFormatType, new DepositAccountRepository().GetFormat(account.Id.Value).IclFormatType);
+        }
+
+        [Fact]
         public void LoginProvisionsTheProcessUserFromTheTemplateConfiguration()
         {
             var config = new UserManager().LoginCurrentUser(out User user);

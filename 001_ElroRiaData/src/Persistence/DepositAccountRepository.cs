@@ -258,7 +258,7 @@ namespace ElroRia.Data.Persistence
                 if (da == null || !da.IclFormatType.HasValue) return null;
 
                 CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
-                return repo.Get(da.IclFormatType.Value);
+                return repo.Get((IclFormatType)da.IclFormatType.Value);
             }
             catch (Exception ex)
             {
