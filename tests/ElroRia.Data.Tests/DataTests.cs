@@ -189,6 +189,15 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void ExportTypesImportReportsAnEarlierFailedTypeAfterALaterSavedOne()
+        {
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + "exporttypes.xml");
+            File.WriteAllText(file, "<exporttypes><exporttype><type></type></exporttype><exporttype><type>T" + Guid.NewGuid().ToString("N").Substring(0, 8) + "</type></exporttype></exporttypes>");
+
+            Assert.False(new ExportTypesXmlImporter(file, new Logger()).Import());
+        }
+
+        [Fact]
         public void CsvFileBecomesItems()
         {
             string file = Path.GetTempFileName();

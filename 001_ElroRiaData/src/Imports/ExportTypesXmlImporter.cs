@@ -69,9 +69,6 @@ namespace ElroRia.Data.Imports
                             {
                                 addedCount++;
                             }
-                            // Reset on every success, so the result reflects only the last item;
-                            // earlier failures are hidden.
-                            wasSuccessful = true;
                         }
                         catch (Exception e)
                         {
