@@ -161,7 +161,7 @@ Public Class x9cmd
                     Case "-o", "-output", "-out"
                         If astrCommandLineArgs(j + 1) = "" Then
                             bIsOK = False
-                        ElseIf System.IO.File.Exists(astrCommandLineArgs(j)) = True Then
+                        ElseIf System.IO.File.Exists(astrCommandLineArgs(j + 1)) = True Then
                             bIsOK = False
                         Else
                             CommandLineInfo.Add("dst", astrCommandLineArgs(j + 1))

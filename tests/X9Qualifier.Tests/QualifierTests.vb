@@ -157,6 +157,23 @@ Public Class QualifierTests
         Assert.Contains("status=", Run("X9Qualifier.Tests.dll", "preset").Item2)
     End Sub
 
+    <Fact>
+    Public Sub InProcessAnalyzerRefusesAnExistingOutputFile()
+        ' A leading / reads as a switch, so the paths are relative to the test folder.
+        Dim here = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            File.Copy(bad, "out.x9")
+            Dim status = -1
+            Dim x9q As Global.MelsaRia.X9Lib.IX9qLib = New Global.MelsaRia.X9Lib.X9qLib()
+            Dim cmd As New x9cmd(" -o ""./out.x9"" ""./bad.x9""", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
+            ' Parsing refuses the existing output, so the run ends before the licence check (2 here).
+            Assert.Equal(0, status)
+        Finally
+            Environment.CurrentDirectory = here
+        End Try
+    End Sub
+
     ''' <summary>Writes the form's settings file (X9Qualifier.ini in the settings folder).</summary>
     Private Sub Settings(line As String)
         Directory.CreateDirectory(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier"))
