@@ -214,7 +214,7 @@ Public Class x9cmd
 
         Else
             For Each objEnum In CommandLineInfo.Keys
-                sMsg = CommandLineInfo.Item(objEnum)
+                sMsg = Convert.ToString(CommandLineInfo.Item(objEnum))
             Next
 
             If CommandLineInfo.ContainsKey("src") = False Then

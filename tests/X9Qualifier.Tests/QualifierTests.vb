@@ -174,6 +174,21 @@ Public Class QualifierTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub InProcessAnalyzerTakesTheFormsVersion()
+        Dim here = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            Dim status = -1
+            Dim x9q As Global.MelsaRia.X9Lib.IX9qLib = New Global.MelsaRia.X9Lib.X9qLib()
+            Dim cmd As New x9cmd(" -v ""ucd"" ""./bad.x9""", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
+            ' It reaches the licence check, refused here.
+            Assert.Equal(2, status)
+        Finally
+            Environment.CurrentDirectory = here
+        End Try
+    End Sub
+
     ''' <summary>Writes the form's settings file (X9Qualifier.ini in the settings folder).</summary>
     Private Sub Settings(line As String)
         Directory.CreateDirectory(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier"))
