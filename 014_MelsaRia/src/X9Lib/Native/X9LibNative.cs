@@ -232,12 +232,14 @@ namespace MelsaRia.X9Lib.Native
         {
             // local variables
             int rc = Error;
+            long total = 0;
 
-            // call native function
+            // call native function (the export writes the amount as a long)
             if (Is64())
-                rc = Ax9Lib64.ax9ItemsInFile(ref param, fileName, ref items, ref cashLetters, ref records, ref amount);
+                rc = Ax9Lib64.ax9ItemsInFile(ref param, fileName, ref items, ref cashLetters, ref records, ref total);
             else
-                rc = Ax9Lib32.ax9ItemsInFile(ref param, fileName, ref items, ref cashLetters, ref records, ref amount);
+                rc = Ax9Lib32.ax9ItemsInFile(ref param, fileName, ref items, ref cashLetters, ref records, ref total);
+            amount = total;
 
             // return success
             return rc;
