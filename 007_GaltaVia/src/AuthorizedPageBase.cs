@@ -12,16 +12,16 @@ public class AuthorizedPageBase : System.Web.UI.Page
 {
     protected override void OnLoad(EventArgs e)
     {
-        base.OnLoad(e);
-
-        // Response.Redirect(string) ends the response, so the tracker check below runs only for
-        // logged-in users.
+        // Response.Redirect(string) ends the response, so the page's own load handlers and the
+        // tracker check below run only for logged-in users.
         if (!Globals.IsLoginUser())
         {
             // If the user does not have a valid for this page, 
             // cause the application to redirect to the login page.
             Response.Redirect("~/Default.aspx");
         }
+
+        base.OnLoad(e);
 
         // Only called on first load.
         if (!this.Page.IsPostBack)

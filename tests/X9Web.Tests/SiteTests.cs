@@ -57,6 +57,16 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void GuestIsSentAwayBeforeThePageLoads()
+        {
+            var before = Convert.ToInt32(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE Message = 'Logout successful.'"));
+            var guest = new WebSite("X9DOMAIN\\guest", "guest");
+            guest.Open("AMP/Logout.aspx");
+            Assert.Equal(HttpStatusCode.Found, guest.Status);
+            Assert.Equal(before, Convert.ToInt32(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE Message = 'Logout successful.'")));
+        }
+
+        [Fact]
         public void WrongPasswordIsAskedAgain()
         {
             var w = new WebSite("X9DOMAIN\\admin", "wrong");
