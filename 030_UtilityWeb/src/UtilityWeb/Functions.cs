@@ -159,7 +159,7 @@ namespace UtilityWeb
 
 
         /// <summary>
-        /// Returns TRUE if a user is logged in
+        /// Returns TRUE if a user is logged in and holds the access right (one of the user's roles)
         /// </summary>
         /// <param name="AccessRight"></param>
         /// <returns></returns>
@@ -180,7 +180,7 @@ namespace UtilityWeb
                 return false;
             }
 
-            return true;
+            return this.Page.User.IsInRole(AccessRight);
 
         }
 
