@@ -186,7 +186,7 @@ namespace UtilityWeb
 
         public static bool UserCan(int LoggedInUserID, string AccessRight)
         {
-            return true;
+            return LoggedInUserID != 0 && HttpContext.Current.User.IsInRole(AccessRight);
         }
 
         public void AddConfirmToWebControl(WebControl WC, string Message)
