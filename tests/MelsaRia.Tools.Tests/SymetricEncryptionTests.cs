@@ -15,5 +15,15 @@ namespace ToolsTests
             Assert.Equal("Prüfung 1", enc.DecryptFIPS(enc.EncryptFIPS("Prüfung 1")));
             Assert.Null(enc.EncryptFIPS(null));
         }
+
+        [Fact]
+        public void SameTextTwiceGivesTwoCiphertextsThatBothDecrypt()
+        {
+            var enc = new SymetricEncryption("EncryptPassword");
+            var first = enc.Encrypt("File: web9101.icl");
+            var second = enc.Encrypt("File: web9101.icl");
+            Assert.NotEqual(first, second);
+            Assert.Equal("File: web9101.icl", enc.Decrypt(second));
+        }
     }
 }

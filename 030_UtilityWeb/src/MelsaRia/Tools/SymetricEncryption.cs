@@ -13,28 +13,28 @@ namespace MelsaRia.Tools
        private const string Key2 = "PLACEHOLDER_KEY_32_CHARACTERS___";
 
     
-        private byte[] Key;
+        private string Password;
 
-        private byte[] Vector;
-
+        // Each text gets a random salt, written ahead of its ciphertext; key and IV come from the
+        // password and that salt, so equal texts give different ciphertexts.
         public SymetricEncryption(string password)
         {
-            SHA384Managed sha384 = new SHA384Managed();
-            byte[] hash = sha384.ComputeHash(new ASCIIEncoding().GetBytes(password));
-
-            Key = ByteSubArray(hash, 0, 32);
-            Vector = ByteSubArray(hash, 32, 16);
+            Password = password;
         }
         
         public string Encrypt(string plainText)
         {
             string retval = "";
             byte[] buffer = new ASCIIEncoding().GetBytes(plainText);
+            byte[] salt = new byte[16];
+            new RNGCryptoServiceProvider().GetBytes(salt);
+            Rfc2898DeriveBytes kdf = new Rfc2898DeriveBytes(this.Password, salt, 10000);
 
-            ICryptoTransform encryptor = new RijndaelManaged { Padding = PaddingMode.ANSIX923 }.CreateEncryptor(this.Key, this.Vector);
+            ICryptoTransform encryptor = new RijndaelManaged { Padding = PaddingMode.ANSIX923 }.CreateEncryptor(kdf.GetBytes(32), kdf.GetBytes(16));
             using(MemoryStream stream = new MemoryStream())
             using (CryptoStream stream2 = new CryptoStream(stream, encryptor, CryptoStreamMode.Write))
             {
+                stream.Write(salt, 0, salt.Length);
                 stream2.Write(buffer, 0, buffer.Length);
                 stream2.FlushFinalBlock();
                 retval = Convert.ToBase64String(stream.ToArray());
@@ -49,9 +49,10 @@ namespace MelsaRia.Tools
             try
             {
                 byte[] buffer = Convert.FromBase64String(encryptedText);
+                Rfc2898DeriveBytes kdf = new Rfc2898DeriveBytes(this.Password, ByteSubArray(buffer, 0, 16), 10000);
 
-                ICryptoTransform decryptor = new RijndaelManaged { Padding = PaddingMode.ANSIX923 }.CreateDecryptor(this.Key, this.Vector);
-                using (MemoryStream stream = new MemoryStream(buffer))
+                ICryptoTransform decryptor = new RijndaelManaged { Padding = PaddingMode.ANSIX923 }.CreateDecryptor(kdf.GetBytes(32), kdf.GetBytes(16));
+                using (MemoryStream stream = new MemoryStream(buffer, 16, buffer.Length - 16))
                 using (CryptoStream stream2 = new CryptoStream(stream, decryptor, CryptoStreamMode.Read))
                 {
                     byte[] buffer3 = new byte[buffer.Length];
