@@ -367,6 +367,17 @@ public partial class ucDBLogDisplay : System.Web.UI.UserControl
             LECList.Add(new LogEntryCriteria(ELogEntryField.ReturnRef, rrnLo, rrnHi, EFieldOrder.NoOrder));
         }
 
+        // apply DIN range criteria the same way; the query joins the payor sequence in this mode only
+        if (X9Settings.X9Returns_InForwards_OutReturns && (!string.IsNullOrWhiteSpace(this.txtDinLow.Text) || !string.IsNullOrWhiteSpace(this.txtDinHigh.Text)))
+        {
+            string dinLo = this.txtDinLow.Text.Trim();
+            string dinHi = this.txtDinHigh.Text.Trim();
+            if (dinLo == "") { dinLo = dinHi; }
+            if (dinHi == "") { dinHi = dinLo; }
+
+            LECList.Add(new LogEntryCriteria(ELogEntryField.PayorSequenceNum, dinLo, dinHi, EFieldOrder.NoOrder));
+        }
+
         // apply username
         string userName = this.ddlUsers.SelectedValue;
         // The blank first entry added by RefreshUsers means no user filter.

@@ -157,6 +157,23 @@ namespace X9Web.Tests
             Assert.DoesNotContain(message, w.Text);
         }
 
+        [Fact]
+        public void ActivityLogShowsOnlyTheTypedDinsEntries()
+        {
+            var tag = Guid.NewGuid().ToString("N");
+            foreach (var item in new[] { 9101, 9102 })
+            {
+                WebSite.Exec("INSERT INTO _X937_28_AddendumC (ItemID, EndorsingSeqNum, IsInternal) VALUES (@p0, @p1, 1)", item, item.ToString());
+                WebSite.Exec("INSERT INTO _DBLog (LogType, AuditType, Subject, Message, ItemID, LogDateTime) VALUES (2, 0, 'Web test', @p0, @p1, @p2)", "din entry " + item + " " + tag, item, DateTime.Now);
+            }
+            var w = Admin();
+            w.Open("AMP/X9ShowDBLog.aspx");
+            var size = w.Name("ddlPageSize");
+            w.PostBack("AMP/X9ShowDBLog.aspx", size, new Dictionary<string, string> { { size, "50" }, { w.Name("txtDinLow"), "9101" } });
+            Assert.Contains("din entry 9101 " + tag, w.Text);
+            Assert.DoesNotContain("din entry 9102 " + tag, w.Text);
+        }
+
         [Theory]
         [InlineData("X9DOMAIN\\admin", "admin", "X9Admins", "TRUE")]
         [InlineData("X9DOMAIN\\user", "user", "X9Admins", "FALSE")]
