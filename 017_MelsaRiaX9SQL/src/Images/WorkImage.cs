@@ -466,8 +466,6 @@ namespace MelsaRia.X9SQL.Images
                 double scaleFactor = Math.Min(widthScale, heightScale);
                 int adjustedHeight = (int)((double)DY * scaleFactor + 0.5);
                 int adjustedWidth = (int)((double)DX * scaleFactor + 0.5);
-                adjustedHeight = DY;
-                adjustedWidth = DX;
                 if ((rc = ampScaleImage(m_workImage, ip, 0, DX, adjustedWidth, DY, adjustedHeight)) != 0)
                 {
                     throw new Exception("ampScaleImage -> " + rc.ToString());
