@@ -49,6 +49,9 @@ namespace MelsaRia.Internal
                 case HashType.SHA512:
                     strHash = GetSHA512(buf);
                     break;
+                case HashType.FIPS_SHA1:
+                    strHash = GetFIPS_SHA1(buf);
+                    break;
                 case HashType.FIPS_SHA256:
                     strHash = GetFIPS_SHA256(buf);
                     break;
@@ -78,6 +81,9 @@ namespace MelsaRia.Internal
                     break;
                 case HashType.SHA512:
                     strHash = GetSHA512(strPlain);
+                    break;
+                case HashType.FIPS_SHA1:
+                    strHash = GetFIPS_SHA1(strPlain);
                     break;
                 case HashType.FIPS_SHA256:
                     strHash = GetFIPS_SHA256(strPlain);
@@ -148,6 +154,32 @@ namespace MelsaRia.Internal
             foreach (byte b in byteHash)
             {
                 // The HMAC output is 32 bytes, so the text is 64 hex characters.
+                outStr += String.Format("{0:x2}", b);
+            }
+            return outStr;
+        }
+
+        private static string GetFIPS_SHA1(string strPlain)
+        {
+            System.Text.UnicodeEncoding uEncoding = new System.Text.UnicodeEncoding();
+
+            byte[] byteHash = uEncoding.GetBytes(strPlain);
+            return GetFIPS_SHA1(byteHash);
+        }
+        /// <summary>
+        /// The SHA-1 counterpart of GetFIPS_SHA256: a keyed HMAC-SHA1 with the same key.
+        /// </summary>
+        private static string GetFIPS_SHA1(byte[] buf)
+        {
+            System.Security.Cryptography.HMACSHA1 HMACsha1 =
+                new System.Security.Cryptography.HMACSHA1(
+                Encoding.UTF8.GetBytes("HMAC_KEY_PLACEHOLDER"));
+            string outStr = "";
+
+            byte[] byteHash = HMACsha1.ComputeHash(buf);
+            foreach (byte b in byteHash)
+            {
+                // The HMAC output is 20 bytes, so the text is 40 hex characters.
                 outStr += String.Format("{0:x2}", b);
             }
             return outStr;
