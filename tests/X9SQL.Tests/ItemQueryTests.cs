@@ -41,6 +41,20 @@ namespace X9SQL.Tests
         }
 
         [Fact]
+        public void ItemsFoundByTheUserWhoPrintedTheirIrd()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "ird" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 100), (s2, 200))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            Db.Scalar("INSERT INTO _ItemEx (ItemID, IrdPrintUserID) SELECT ItemID, 2 FROM _X937_25_Item WHERE SequenceNum = @p0", s2);
+
+            var items = new X9Query(Db.Conn).GetItemDetailP(new QueryOptions(), new[] {
+                new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()),
+                new ItemDetailCriteria(EItemDetailField.IrdPrintUserID, "2") }.ToList(), null, EItemType.ForwardItem);
+            Assert.Equal(s2, Assert.Single(items).SequenceNum);
+        }
+
+        [Fact]
         public void AfterBundleItemIsTheFirstItemOfTheNextBundle()
         {
             Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9017");

@@ -428,9 +428,8 @@ namespace MelsaRia.X9SQL.Query {
 				return valid;
 			} }
 		/// <summary>
-		/// Only tables listed here get an alias; ItemSuspect, IrdPrintUserID and CloseUserID fall
-		/// through to an empty alias, so their columns come out unqualified unless DBField already
-		/// qualifies them.
+		/// Only tables listed here get an alias; ItemSuspect falls through to an empty alias, so its
+		/// columns come out unqualified unless DBField already qualifies them.
 		/// </summary>
 		private string TableAlias
 		{
@@ -489,6 +488,12 @@ namespace MelsaRia.X9SQL.Query {
 						break;
 					case EDbTable.PaperCaptureUser:
 						sTableAlias = "PaperCaptureU";
+						break;
+					case EDbTable.IrdPrintUserID:
+						sTableAlias = "IrdPrintU";
+						break;
+					case EDbTable.CloseUserID:
+						sTableAlias = "CloseU";
 						break;
 					case EDbTable.Channel:
 						sTableAlias = "CH";

@@ -382,9 +382,8 @@ namespace MelsaRia.X9SQL.Query {
 
         /// <summary>
         /// Tables missing from this switch fall through to the empty string, just like NoTable, so
-        /// their column is emitted without a prefix. These are ItemSuspect, IrdPrintUserID and
-        /// CloseUserID. The suspect-status fields therefore rely on the alias they format in
-        /// themselves.
+        /// their column is emitted without a prefix. That is ItemSuspect. The suspect-status fields
+        /// therefore rely on the alias they format in themselves.
         /// </summary>
         private String TableAlias {
             get {
@@ -437,6 +436,12 @@ namespace MelsaRia.X9SQL.Query {
                         break;
                     case EDbTable.AccessedByUser:
                         tableAlias = "AccessedByU";
+                        break;
+                    case EDbTable.IrdPrintUserID:
+                        tableAlias = "IrdPrintU";
+                        break;
+                    case EDbTable.CloseUserID:
+                        tableAlias = "CloseU";
                         break;
                     case EDbTable.Channel:
                         tableAlias = "CH";
