@@ -1,4 +1,5 @@
 using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Collections.Generic;
@@ -52,6 +53,18 @@ namespace X9SQL.Tests
                 new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()),
                 new ItemDetailCriteria(EItemDetailField.IrdPrintUserID, "2") }.ToList(), null, EItemType.ForwardItem);
             Assert.Equal(s2, Assert.Single(items).SequenceNum);
+        }
+
+        [Fact]
+        public void DuplicatesOfTheDayAreCounted()
+        {
+            var s = LoadTests.NewSeq();
+            var o = new LoadOptions { CheckForDuplicateItems = true, CheckForDuplicateMicr = true, MaxDuplicatesAllowed = 10 };
+            Assert.Equal(ResultCode.Success, LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "dayA" + s + ".icl", X9FileGen.File("A" + s.Substring(s.Length - 7), false, (s, 700))), o).LastOperationResult);
+            var q = new X9Query(Db.Conn);
+            long before = q.CountDuplicateItemDetail(new QueryOptions(), EByID.DayDate, null, DateTime.Today);
+            Assert.Equal(ResultCode.Success, LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "dayB" + s + ".icl", X9FileGen.File("B" + s.Substring(s.Length - 7), false, (s, 700))), o).LastOperationResult);
+            Assert.Equal(before + 2, q.CountDuplicateItemDetail(new QueryOptions(), EByID.DayDate, null, DateTime.Today));
         }
 
         [Fact]

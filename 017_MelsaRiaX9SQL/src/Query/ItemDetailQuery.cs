@@ -684,9 +684,10 @@ namespace MelsaRia.X9SQL.Query
 
             List<object> sqlParms = new List<object>();
 
-            // nID is passed as a query parameter here, but the FROM text also has nID formatted
-            // into it by GetDupItemDetailFromClause.
-            sqlParms.Add(nID);
+            // nID is passed as a query parameter here when it is given (a null one has no type),
+            // but the FROM text also has nID formatted into it by GetDupItemDetailFromClause.
+            if (nID.HasValue)
+                sqlParms.Add(nID);
 
             // Input items, then output items
 
@@ -697,6 +698,7 @@ namespace MelsaRia.X9SQL.Query
             // IsForCount makes GetFromClause skip the user, channel and forward addendum joins. It
             // also sets the image sample to MaxTop.
             parms.IsForCount = true;
+            parms.IsByDay = day.HasValue;
 
             StringBuilder SQL = new StringBuilder();
 
