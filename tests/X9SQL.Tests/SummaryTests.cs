@@ -35,5 +35,15 @@ namespace X9SQL.Tests
                 X9Settings.LoadSettingsFromDb();
             }
         }
+
+        [Fact]
+        public void GrandSummaryCoversOnlyTheDateRange()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "grand" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            var lastYear = DateTime.Today.AddYears(-1);
+            Assert.Null(new X9Query(Db.Conn).GetGrandItemSummary(new QueryOptions(), lastYear, lastYear.AddDays(1), null, null).NumItems);
+        }
     }
 }

@@ -438,7 +438,7 @@ namespace MelsaRia.X9SQL.Query
 
             m_SQL.AppendWithNoComma(GetSumSelectClause(parms, null), ref sb);
             m_SQL.AppendWithNoComma(GetFromClause(parms), ref sb);
-            m_SQL.AppendWithNoComma(GetSumWhereClause(parms, null, null, null, null, null, bReleased), ref sb);
+            m_SQL.AppendWithNoComma(GetSumWhereClause(parms, null, dtFrom, dtTo, null, null, bReleased), ref sb);
             
             // grand totals are not grouped by anything, only by the item categories, if any
             if (parms.IncludeItemCategories)
@@ -472,7 +472,7 @@ namespace MelsaRia.X9SQL.Query
 
             m_SQL.AppendWithNoComma(GetSumSelectClause(parms, null), ref sb);
             m_SQL.AppendWithNoComma(GetFromClause(parms), ref sb);
-            m_SQL.AppendWithNoComma(GetSumWhereClause(parms, null, null, null, null, null, null), ref sb);
+            m_SQL.AppendWithNoComma(GetSumWhereClause(parms, null, dtFrom, dtTo, null, null, null), ref sb);
             // Day is the date-only expression, so all files of one calendar day are summed per
             // category.
             m_SQL.AppendWithNoComma(string.Format("GROUP BY {0}, ItemCategoryID ORDER BY Day {1}", GroupByDay,
