@@ -1,7 +1,10 @@
 using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.ICL;
+using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Linq;
+using System.Reflection;
 using Xunit;
 
 namespace X9SQL.Tests
@@ -44,6 +47,16 @@ namespace X9SQL.Tests
             Assert.Equal(ResultCode.Success, f.LastOperationResult);
             var lastYear = DateTime.Today.AddYears(-1);
             Assert.Null(new X9Query(Db.Conn).GetGrandItemSummary(new QueryOptions(), lastYear, lastYear.AddDays(1), null, null).NumItems);
+        }
+
+        [Fact]
+        public void SummaryByFileRefIsThatFiles()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            string path = X9FileGen.WriteFile(LoadTests.Dir, "ref" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000)));
+            var f = new X9File(new ConnectionInfo(Db.Conn)) { FileName = path, ChannelID = 1, FileRef = long.Parse(s1) };
+            Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
+            Assert.Equal(f.FileID, new X9Query(Db.Conn).GetItemSummaryByFileRef(f.FileRef).FileID);
         }
     }
 }

@@ -735,7 +735,7 @@ namespace MelsaRia.X9SQL.Query
             sb.Append("\n");
 
             sb.Append("WHERE ");
-            sb.AppendFormat("F.FileID = {0}", nFileRef);
+            sb.AppendFormat("F.FileRef = {0}", nFileRef);
 
             List<ItemSummary> iss = ExecuteQuery(sb.ToString(), "ItemSummaryPreCalcByFileRef");
             if (iss.Count > 0)
