@@ -332,7 +332,7 @@ namespace MelsaRia.X9SQL.Query
             if (nFileRef != null)
             {
                 AddAND(ref sb);
-                sb.AppendFormat("F.FileID = '{0}'", nFileRef);
+                sb.AppendFormat("F.FileRef = '{0}'", nFileRef);
             }
 
             if (bReleased != null)
