@@ -4,12 +4,12 @@ public class AuthorizedPageBase : System.Web.UI.Page
 {
     protected override void OnLoad(System.EventArgs e)
     {
-        base.OnLoad(e);
-
         if (!Globals.IsUser())
         {
             Response.Redirect("~/Default.aspx");
         }
+
+        base.OnLoad(e);
 
         if (!Page.IsPostBack)
         {
