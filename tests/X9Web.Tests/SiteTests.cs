@@ -95,7 +95,7 @@ namespace X9Web.Tests
             WebSite.Exec("UPDATE _X937_25_Item SET IsMicrDuplicate = @p0 WHERE ItemID = 9102", true);
             WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9101");
             var w = OpenFileList();
-            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFileDuplicates"));
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFile", FileName) + "Duplicates");
             Assert.Contains("$60.25", w.Text);
         }
 
