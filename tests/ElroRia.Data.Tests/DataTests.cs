@@ -180,6 +180,24 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void ExportNamesImportReportsAnEarlierFailedNameAfterALaterSavedOne()
+        {
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + "exportnames.xml");
+            File.WriteAllText(file, "<exportnames><exportname><type></type><name>NoType</name></exportname><exportname><type>Posting</type><name>N" + Guid.NewGuid().ToString("N") + "</name></exportname></exportnames>");
+
+            Assert.False(new ExportNamesXmlImporter(file, new Logger()).Import());
+        }
+
+        [Fact]
+        public void ExportTypesImportReportsAnEarlierFailedTypeAfterALaterSavedOne()
+        {
+            string file = Path.Combine(Path.GetTempPath(), Guid.NewGuid().ToString("N") + "exporttypes.xml");
+            File.WriteAllText(file, "<exporttypes><exporttype><type></type></exporttype><exporttype><type>T" + Guid.NewGuid().ToString("N").Substring(0, 8) + "</type></exporttype></exporttypes>");
+
+            Assert.False(new ExportTypesXmlImporter(file, new Logger()).Import());
+        }
+
+        [Fact]
         public void CsvFileBecomesItems()
         {
             string file = Path.GetTempFileName();
@@ -224,6 +242,42 @@ namespace ElroRia.Data.Tests
             Assert.Equal(1, counts.FileCount);
             Assert.Equal(1, counts.ItemCount);
             Assert.Null(new ItemRepository().Get(item.Id));
+        }
+
+        [Fact]
+        public void DeletingAnItemWithoutPurgeKeepsItsImageFile()
+        {
+            var item = NewItem(NewBatch(), ItemType.Check, ItemStatus.Captured, 1m, 1);
+            item.FrontImagePath = Path.GetTempFileName();
+            Insert(item);
+
+            Assert.True(new ItemRepository().Delete(item.Id, 1, false, false, out long? batchId));
+            Assert.True(File.Exists(item.FrontImagePath));
+        }
+
+        [Fact]
+        public void DepositAccountByNameCarriesItsCustomersOwnId()
+        {
+            var account = new DepositAccount { Id = -1, Account = "A" + Guid.NewGuid().ToString("N").Substring(0, 12) };
+            new DepositAccountRepository().Save(account);
+            Customer first = new Customer { CustomerIdentifier = Guid.NewGuid().ToString() }, second = new Customer { CustomerIdentifier = Guid.NewGuid().ToString() };
+            new CustomerRepository().Save(first);
+            new CustomerRepository().Save(second);
+            account.CustomerId = first.Id != account.Id ? first.Id : second.Id;
+            new DepositAccountRepository().Save(account);
+
+            Assert.Equal(account.CustomerId, new DepositAccountRepository().GetByName(account.Account, true).Customer.Id);
+        }
+
+        [Fact]
+        public void DepositAccountFormatIsTheFormatOfItsIclFormatType()
+        {
+            var format = new CashLetterFormat { Id = -1, Name = "F" + Guid.NewGuid().ToString("N").Substring(0, 10), IclFormatType = (int)IclFormatType.Umpqua, IsEnabled = true };
+            format.Id = new CashLetterFormatRepository().Save(format);
+            var account = new DepositAccount { Id = -1, Account = "A" + Guid.NewGuid().ToString("N").Substring(0, 12), IclFormatType = (int)IclFormatType.Umpqua };
+            new DepositAccountRepository().Save(account);
+
+            Assert.Equal(format.IclFormatType, new DepositAccountRepository().GetFormat(account.Id.Value).IclFormatType);
         }
 
         [Fact]

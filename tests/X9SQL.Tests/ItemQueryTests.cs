@@ -1,4 +1,5 @@
 using MelsaRia.X9SQL;
+using MelsaRia.X9SQL.Import;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Collections.Generic;
@@ -38,6 +39,32 @@ namespace X9SQL.Tests
             Assert.Equal(seqs[2], page[0].SequenceNum);
             var second = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions { QueryRows = EQueryRows.ByStartEnd, Start = 2, End = 3 }, inFile, amount);
             Assert.Equal(new decimal?[] { 2.00m, 1.00m }, second.Select(i => i.ItemAmount));
+        }
+
+        [Fact]
+        public void ItemsFoundByTheUserWhoPrintedTheirIrd()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "ird" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 100), (s2, 200))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            Db.Scalar("INSERT INTO _ItemEx (ItemID, IrdPrintUserID) SELECT ItemID, 2 FROM _X937_25_Item WHERE SequenceNum = @p0", s2);
+
+            var items = new X9Query(Db.Conn).GetItemDetailP(new QueryOptions(), new[] {
+                new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()),
+                new ItemDetailCriteria(EItemDetailField.IrdPrintUserID, "2") }.ToList(), null, EItemType.ForwardItem);
+            Assert.Equal(s2, Assert.Single(items).SequenceNum);
+        }
+
+        [Fact]
+        public void DuplicatesOfTheDayAreCounted()
+        {
+            var s = LoadTests.NewSeq();
+            var o = new LoadOptions { CheckForDuplicateItems = true, CheckForDuplicateMicr = true, MaxDuplicatesAllowed = 10 };
+            Assert.Equal(ResultCode.Success, LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "dayA" + s + ".icl", X9FileGen.File("A" + s.Substring(s.Length - 7), false, (s, 700))), o).LastOperationResult);
+            var q = new X9Query(Db.Conn);
+            long before = q.CountDuplicateItemDetail(new QueryOptions(), EByID.DayDate, null, DateTime.Today);
+            Assert.Equal(ResultCode.Success, LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "dayB" + s + ".icl", X9FileGen.File("B" + s.Substring(s.Length - 7), false, (s, 700))), o).LastOperationResult);
+            Assert.Equal(before + 2, q.CountDuplicateItemDetail(new QueryOptions(), EByID.DayDate, null, DateTime.Today));
         }
 
         [Fact]

@@ -57,6 +57,16 @@ namespace X9Web.Tests
         }
 
         [Fact]
+        public void GuestIsSentAwayBeforeThePageLoads()
+        {
+            var before = Convert.ToInt32(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE Message = 'Logout successful.'"));
+            var guest = new WebSite("X9DOMAIN\\guest", "guest");
+            guest.Open("AMP/Logout.aspx");
+            Assert.Equal(HttpStatusCode.Found, guest.Status);
+            Assert.Equal(before, Convert.ToInt32(WebSite.Scalar("SELECT COUNT(*) FROM _DBLog WHERE Message = 'Logout successful.'")));
+        }
+
+        [Fact]
         public void WrongPasswordIsAskedAgain()
         {
             var w = new WebSite("X9DOMAIN\\admin", "wrong");
@@ -85,7 +95,7 @@ namespace X9Web.Tests
             WebSite.Exec("UPDATE _X937_25_Item SET IsMicrDuplicate = @p0 WHERE ItemID = 9102", true);
             WebSite.Exec("EXEC _ItemSummary_ReCalcFile @FileID = 9101");
             var w = OpenFileList();
-            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFileDuplicates"));
+            w.PostBack("AMP/X9BrowseDocument.aspx", w.LinkTarget("hylFile", FileName) + "Duplicates");
             Assert.Contains("$60.25", w.Text);
         }
 
@@ -145,6 +155,23 @@ namespace X9Web.Tests
             var errors = w.Name("chkShowErrors");
             w.PostBack("AMP/X9ShowDBLog.aspx", errors, new Dictionary<string, string> { { errors, null } });
             Assert.DoesNotContain(message, w.Text);
+        }
+
+        [Fact]
+        public void ActivityLogShowsOnlyTheTypedDinsEntries()
+        {
+            var tag = Guid.NewGuid().ToString("N");
+            foreach (var item in new[] { 9101, 9102 })
+            {
+                WebSite.Exec("INSERT INTO _X937_28_AddendumC (ItemID, EndorsingSeqNum, IsInternal) VALUES (@p0, @p1, 1)", item, item.ToString());
+                WebSite.Exec("INSERT INTO _DBLog (LogType, AuditType, Subject, Message, ItemID, LogDateTime) VALUES (2, 0, 'Web test', @p0, @p1, @p2)", "din entry " + item + " " + tag, item, DateTime.Now);
+            }
+            var w = Admin();
+            w.Open("AMP/X9ShowDBLog.aspx");
+            var size = w.Name("ddlPageSize");
+            w.PostBack("AMP/X9ShowDBLog.aspx", size, new Dictionary<string, string> { { size, "50" }, { w.Name("txtDinLow"), "9101" } });
+            Assert.Contains("din entry 9101 " + tag, w.Text);
+            Assert.DoesNotContain("din entry 9102 " + tag, w.Text);
         }
 
         [Theory]

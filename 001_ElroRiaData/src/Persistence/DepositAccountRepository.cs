@@ -258,7 +258,7 @@ namespace ElroRia.Data.Persistence
                 if (da == null || !da.IclFormatType.HasValue) return null;
 
                 CashLetterFormatRepository repo = new CashLetterFormatRepository(ConnectionString);
-                return repo.Get(da.IclFormatType.Value);
+                return repo.Get((IclFormatType)da.IclFormatType.Value);
             }
             catch (Exception ex)
             {
@@ -309,6 +309,8 @@ namespace ElroRia.Data.Persistence
                 if(reader.GetLongOrNull("CustomerTableId")!=null)
                 {
                     depositAccount.Customer = CustomerRepository.Get(reader, false);
+                    // The row's Id column is the account's; the customer's own key is CustomerTableId.
+                    depositAccount.Customer.Id = reader.GetLong("CustomerTableId");
                 }
             }
             return depositAccount;
