@@ -47,7 +47,7 @@ namespace MelsaRia.X9SQL
         {
             get
             {
-                if (m_ReturnReason == null || m_ReturnReason.Trim() == "" || m_ReturnReason.Length != 1)
+                if (m_ReturnReason == null || m_ReturnReason.Trim() == "")
                     return null;
 
                 return m_ReturnReason;

@@ -18,6 +18,14 @@ namespace X9SQL.Tests
         }
 
         [Fact]
+        public void ExceptionRowWithLongReasonIsRejected()
+        {
+            var row = new ReturnElfException();
+            row.ParseCSV("123456780,20240102,41,,,2,AB,");
+            Assert.Contains("length of 1", Assert.Throws<Exception>(() => row.Validate()).Message);
+        }
+
+        [Fact]
         public void MarkedItemBecomesReturnRecord()
         {
             string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();

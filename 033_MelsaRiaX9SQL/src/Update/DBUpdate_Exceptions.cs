@@ -51,16 +51,14 @@ namespace MelsaRia.X9SQL.Update
         public string PayorSequenceNum { get; set; }
         public EStatus Status { get; set; }
         /// <summary>
-        /// The getter hides any stored value longer than one character. Validate therefore never
-        /// sees a long reason; it reads as null and the SQL writes null.
+        /// A blank reason reads as null; a longer one is kept, so Validate rejects it.
         /// </summary>
         public string ReturnReason
         {
             get
             {
                 if (m_ReturnReason == null ||
-                    m_ReturnReason.Trim() == "" ||
-                    m_ReturnReason.Length != 1)
+                    m_ReturnReason.Trim() == "")
                 {
                     return null;
                 }
