@@ -201,8 +201,7 @@ namespace MelsaRia.X9SQL.ICL
                 // digit.
                 x25.PayorBankRoutingNumber = info.RoutingNum.Left(8);
                 x25.PayorBankRoutingNumberCheckDigit = info.RoutingNum.Right(1);
-                // The amount is scaled to cents here, but the value is replaced by "0" further
-                // down before saving.
+                // The amount is scaled to cents here.
                 x25.ItemAmount = ((info.ItemAmount ?? 0) * 100).ToString();
                 x25.ChannelID = 1;
                 x25.ExternalProcessingCode = info.EPC;
@@ -213,7 +212,6 @@ namespace MelsaRia.X9SQL.ICL
                 x25.ItemCategoryID = (int)X9Settings.DefaultItemCategoryID;
 
                 x25.DocumentationTypeIndicator = "G"; /* must be G to export by Exchange ONLY */
-                x25.ItemAmount = "0";
                 x25.ItemStatus = EItemStatus.Presented;
                 bRtn = x25.Save();
                 if (bRtn)

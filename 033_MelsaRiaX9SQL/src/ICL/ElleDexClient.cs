@@ -152,7 +152,6 @@ namespace MelsaRia.X9SQL.ICL
 				rec.RearImageDataLength = "0";
 				rec.ItemCategoryID = X9Settings.DefaultItemCategoryID;
 				rec.DocumentationTypeIndicator = "G";
-				rec.ItemAmount = "0";
 				rec.ItemStatus = EItemStatus.Presented;
 				success = rec.Save();
 				if (success)
