@@ -158,6 +158,12 @@ namespace MelsaRia.X9SQL.Export
                 // From here on a failure makes the catch block delete this stored file.
                 fileId = oFile.FileID;
 
+                // Compares the count reported by the saved file with the 25 records built.
+                if (oFile.ItemCount != count25)
+                {
+                    throw new Exception($"The number of items do not match the number of forward items in the database. Items:{iddList.Count} Stored Items:{count25}");
+                }
+
                 //mark as done in a second connection
                 conn2.BeginTransaction();            // no longer undoable
                 oFile.Conn = conn;
@@ -168,15 +174,8 @@ namespace MelsaRia.X9SQL.Export
                     UpdateItemStatus(conn2, id.ItemID.GetValueOrDefault(0), EItemStatus.Deposited);
                 }
 
-                // Once committed, the status changes are not rolled back, even if the count check
-                // below throws and the stored file is deleted.
+                // Once committed, the status changes are not rolled back.
                 conn2.EndTransaction(true);     // no longer undoable
-
-                // Compares the count reported by the saved file with the 25 records built.
-                if (oFile.ItemCount != count25)
-                {
-                    throw new Exception($"The number of items do not match the number of forward items in the database. Items:{iddList.Count} Stored Items:{count25}");
-                }
             }
             catch (Exception)
             {
