@@ -33,11 +33,13 @@ namespace MelsaRia.X9SQL.ICL
         /// </summary>
         public RefInteger NumDuplicates;
         public RefInteger NumReturnDuplicates;
+        public RefInteger NumFailures;
     }
 
     class RecordThreadPool
     {
         LargeTaskThreadPool m_ThreadPool;
+        RefInteger m_Failures = new RefInteger();
 
         /// <summary>
         /// Saves one batch in order; each record after the first is checked for duplicates against
@@ -106,12 +108,14 @@ namespace MelsaRia.X9SQL.ICL
             catch (Exception ex)
             {
                 logger.LogErrorMessage(ex, "Issue in thread pool");
+                ro.NumFailures.Inc();
             }
         }
 
         public bool QueueLoadRecords(RecordThreadObject o)
         {
             ThreadPoolDelegate callback = new ThreadPoolDelegate(LoadRecord);
+            o.NumFailures = m_Failures;
             m_ThreadPool.Enqueue(callback, o);
             return true;
         }
@@ -126,10 +130,13 @@ namespace MelsaRia.X9SQL.ICL
             return true;
         }
 
+        /// <summary>
+        /// False when a batch stopped on an exception, leaving the rest of its records unsaved.
+        /// </summary>
         public bool WaitAll()
         {
             m_ThreadPool.Wait();
-            return true;
+            return m_Failures.Value == 0;
         }
 
         public bool Stop()

@@ -1671,8 +1671,12 @@ namespace MelsaRia.X9SQL.ICL
                     }
                 }
                 // The background image saves must finish before the item counts below are compared
-                // with the database.
-                oPool.WaitAll();
+                // with the database. An image batch that stopped on an exception fails the load.
+                if (!oPool.WaitAll() && eResult == ResultCode.Success)
+                {
+                    m_strErrorMessage = "Failed to properly load the file's images into the database, so file was deleted before items were routed.";
+                    eResult = ResultCode.DBLoadingError;
+                }
                 if (eResult == ResultCode.Success)
                 {
                     long n25s, n31s;
