@@ -138,6 +138,17 @@ namespace MelsaRia.IRDPrint.Tests
             Assert.Contains("x9Image::Text: B0000012346B", text);
         }
 
+        [Fact]
+        public void TifText_UnknownFontDrawsNoTextAndDoesNotThrow()
+        {
+            x9Out.x9TIF tif = new x9Out.x9TIF(Path.Combine(m_dir, "font.x9"), Path.Combine(m_dir, "work"));
+            tif.StartIRD(0, "1", 0, 0, 6, 2.75);
+            tif.LoadFont("unknown.sfp", 9);
+            tif.SetFont(9);
+            tif.Bounds = new RectangleF(0.25f, 0.3f, 2f, 0.2f);
+            Assert.Equal(0, tif.Text("*123456780*", ampALIGNMENT.Near, ampALIGNMENT.Near, ampALIGNMENT.Near, 0));
+        }
+
         [Theory]
         [InlineData("missing", 2)]
         [InlineData("notx9", 3)]

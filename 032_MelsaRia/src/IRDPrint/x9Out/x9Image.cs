@@ -603,8 +603,8 @@ namespace MelsaRia.IRDPrint.x9Out
         public void SetFont(int id)
         {
             x9Trace.WriteLine("x9Image::SetFont " + id.ToString());
-            // A missing id clears the font, so following Text calls measure as zero size, and
-            // DrawString receives a null font.
+            // A missing id clears the font, so following Text calls measure as zero size and draw
+            // nothing.
             if (!m_fontTable.TryGetValue(id.ToString(), out m_font))
             {
                 m_font = null;
@@ -854,8 +854,9 @@ namespace MelsaRia.IRDPrint.x9Out
 
             foreach (string s in split)
             {
-                // Blank lines are skipped without advancing Y, so empty lines close up.
-                if (s == null || s.Trim() == "") continue;
+                // Blank lines are skipped without advancing Y, so empty lines close up; with no
+                // font selected no line is drawn.
+                if (s == null || s.Trim() == "" || m_font == null) continue;
 
                 SizeF lineSize = MeasureString(s);
                 x9Trace.WriteLine("  lineSize: " + lineSize.ToString());
