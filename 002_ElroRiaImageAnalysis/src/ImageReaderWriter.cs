@@ -392,13 +392,18 @@ namespace ElroRia.ImageAnalysis
                         _logger.LogErrorMessage(String.Format("Problem saving endorsed rear image {0}. AmpLib returned a status code of {1} when attempting to load or save image.", item.RearImagePath, ampStatus));
                     }
                 }
+                else
+                {
+                    saved = false;
+                }
 
                 // Endorse Front
                 var frontZones = cashLetterFormat.FrontZones;
-                // The front is endorsed only when front zones exist, and its save result
-                // overwrites the rear result, so a rear failure is hidden by a front success.
+                // The front is endorsed only when front zones exist, and the result is then true
+                // only when both the rear and the front were endorsed.
                 if ((frontZones != null) && (frontZones.Count > 0))
                 {
+                    bool rearSaved = saved;
                     saved = LoadImage(item.FrontImagePath, 1, ampLibNet);
                     if (saved)
                     {
@@ -412,6 +417,7 @@ namespace ElroRia.ImageAnalysis
                             _logger.LogErrorMessage(String.Format("Problem saving endorsed front image {0}.", item.FrontImagePath));
                         }
                     }
+                    saved = saved && rearSaved;
                 }
             }
             catch (Exception ex)

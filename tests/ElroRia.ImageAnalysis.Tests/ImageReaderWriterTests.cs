@@ -60,5 +60,21 @@ namespace ElroRia.ImageAnalysis.Tests
             Assert.True(new ImageReaderWriter().EndorseImage(new Item { RearImagePath = rear, FrontImagePath = rear }, format));
             Assert.True(Images.DarkPixels(rear) > 50);
         }
+
+        [Fact]
+        public void EndorseImage_FailsWhenTheRearIsNotEndorsedThoughTheFrontIs()
+        {
+            var dir = Images.Folder("endorsefront");
+            var front = Images.Tiff(Path.Combine(dir, "front.tif"), 1);
+            var zones = new List<EndorsementZone>();
+            foreach (var view in new[] { "back", "front" })
+            {
+                zones.Add(new EndorsementZone { ViewName = view, Orientation = "horizontal", Justification = "left", FontSize = 12 });
+                zones[zones.Count - 1].EndorsementZoneLines.Add(new EndorsementZoneLine { LineNumber = 1, LineText = "FOR DEPOSIT ONLY" });
+            }
+            var format = new CashLetterFormat { Name = "test", EndorsementZones = zones };
+
+            Assert.False(new ImageReaderWriter().EndorseImage(new Item { RearImagePath = Path.Combine(dir, "missing.tif"), FrontImagePath = front }, format));
+        }
     }
 }
