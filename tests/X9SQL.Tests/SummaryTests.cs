@@ -58,5 +58,33 @@ namespace X9SQL.Tests
             Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
             Assert.Equal(f.FileID, new X9Query(Db.Conn).GetItemSummaryByFileRef(f.FileRef).FileID);
         }
+
+        [Fact]
+        public void VendorSummaryComesInTheOrderAskedFor()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            string va = "A" + s1.Substring(s1.Length - 4, 3), vz = "Z" + s1.Substring(s1.Length - 4, 3);
+            foreach (var (s, v) in new[] { (s1, va), (s2, vz) })
+            {
+                var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "vend" + s + ".icl", X9FileGen.File(s.Substring(s.Length - 8), true, (s, 1250))));
+                Assert.Equal(ResultCode.Success, f.LastOperationResult);
+                Db.Scalar("UPDATE _X937_01_File SET VendorIdentifier = @p0 WHERE FileID = @p1", v, f.FileID);
+                Db.Scalar("EXEC _ItemSummary_ReCalcFile @FileID = @p0", f.FileID);
+            }
+
+            var mode = Convert.ToInt32(Db.Scalar("SELECT SystemMode FROM _DBVersion"));
+            Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", (int)ESystemMode.Vendor);
+            X9Settings.LoadSettingsFromDb();
+            try
+            {
+                var ids = new X9Query(Db.Conn).GetItemSummaryByVendor(new QueryOptions(), DateTime.Today.AddDays(-1), DateTime.Today.AddDays(1), false, false).Select(i => i.VendorIdentifier);
+                Assert.Equal(new[] { vz, va }, ids.Where(i => i == va || i == vz));
+            }
+            finally
+            {
+                Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
     }
 }

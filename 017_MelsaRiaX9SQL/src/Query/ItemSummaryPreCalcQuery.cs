@@ -528,7 +528,7 @@ namespace MelsaRia.X9SQL.Query
         /// Return-side summaries (RS) are joined to forward-side ones (FS) per vendor ID. Vendor
         /// names are then resolved per row.
         /// </summary>
-        public List<ItemSummary> GetItemSummaryByVendor(DateTime? dtFrom, DateTime? dtTo, bool inBackground)
+        public List<ItemSummary> GetItemSummaryByVendor(DateTime? dtFrom, DateTime? dtTo, bool inBackground, bool bAscending = true)
         {
             Parms parms = new Parms();
             parms.eBy = EGroupBy.ByVendor;
@@ -547,7 +547,7 @@ namespace MelsaRia.X9SQL.Query
             sb.AppendFormat("({0}) AS RS", GetSumSubSelect(parms, true, dtFrom, dtTo, null, null, null));
             sb.AppendFormat("\nFULL OUTER JOIN ({0}) AS FS ON FS.GroupAltID = RS.GroupAltID",
                 GetSumSubSelect(parms, false, dtFrom, dtTo, null, null, null));
-            m_SQL.AppendWithNoComma("ORDER BY RS.GroupAltID ASC ", ref sb);
+            m_SQL.AppendWithNoComma(string.Format("ORDER BY RS.GroupAltID {0} ", bAscending ? "ASC" : "DESC"), ref sb);
 
             // The vendor rows carry no SummaryID, so ExecuteQuery keeps each of them as it is.
             SqlParms = parms;

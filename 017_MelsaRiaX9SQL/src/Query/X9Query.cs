@@ -99,9 +99,9 @@ namespace MelsaRia.X9SQL.Query
         {
             QueryOptions = o;
             X9Calc.RecalcItemSummary(DBConnection, EGroupBy.ByFile, false, false);
-            // bIncomingFilesOnly and bAscending are accepted but not forwarded. The precalc query
-            // always receives false.
-            return new ItemSummaryPreCalcQuery() { QueryOptions = QueryOptions, Conn = Conn }.GetItemSummaryByVendor(dtFrom, dtTo, false);
+            // bIncomingFilesOnly is not forwarded: the vendor sub-selects always take incoming
+            // files only. The sort order is forwarded.
+            return new ItemSummaryPreCalcQuery() { QueryOptions = QueryOptions, Conn = Conn }.GetItemSummaryByVendor(dtFrom, dtTo, false, bAscending);
         }
 
         public List<ItemSummary> GetItemSummaryByVendor(
