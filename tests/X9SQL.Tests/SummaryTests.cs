@@ -1,6 +1,7 @@
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Import;
+using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Linq;
@@ -85,6 +86,19 @@ namespace X9SQL.Tests
                 Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
                 X9Settings.LoadSettingsFromDb();
             }
+        }
+
+        [Fact]
+        public void CalcFailingInEveryPassIsNotCompleted()
+        {
+            Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9032");
+            Db.Scalar("INSERT INTO _X937_01_File (FileID, FileName, RecdDtTm) VALUES (9032, 'c9032.icl', @p0)", DateTime.Now);
+            Db.Scalar("INSERT INTO _X937_10_CashLetter (CLID, FileID, BusinessDt) VALUES (9032, 9032, @p0)", DateTime.Today);
+            Db.Scalar("INSERT INTO _X937_20_Bundle (BundleID, CLID) VALUES (9032, 9032)");
+            // two amounts whose total overflows the summary's amount column, so every pass that counts this file fails
+            Db.Scalar("INSERT INTO _X937_25_Item (ItemID, BundleID, ItemAmt) VALUES (9032001, 9032, 900000000000000), (9032002, 9032, 900000000000000)");
+            try { Assert.False(X9Calc.ItemSummaryCalcCompleted(9032)); }
+            finally { Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9032"); }
         }
     }
 }

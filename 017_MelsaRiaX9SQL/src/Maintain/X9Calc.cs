@@ -16,17 +16,16 @@ namespace MelsaRia.X9SQL.Maintain
         }
 
 		/// <summary>
-		/// Runs a full recalculation across all groupings, then one limited to the given file. Any
-		/// exception gives false.
+		/// Runs a full recalculation across all groupings, then one limited to the given file. True
+		/// when either of them completed (see RecalcItemSummary); any exception gives false.
 		/// </summary>
 		public static bool ItemSummaryCalcCompleted(long? fileId)
 		{
 			bool result = false;
 			try
 			{
-				RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true);
-				RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true, fileId);
-				result = true;
+				result = RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true)
+					| RecalcItemSummary(X9Settings.ConnectionString, false, fullCalc: true, fileId);
 			}
 			catch
 			{
