@@ -416,6 +416,7 @@ CREATE TABLE _itemsuspect (
   itemsuspectid bigserial PRIMARY KEY,
   itemid bigint REFERENCES _x937_25_item (itemid) ON DELETE CASCADE,
   returnitemid bigint REFERENCES _x937_31_returnitem (returnitemid) ON DELETE CASCADE,
+  bundleid bigint, clid bigint, fileid bigint, channelid int,
   suspecttype int NOT NULL, suspectstatus int, suspectuserid int, suspectdatetime timestamp, suspectfields varchar(1000));
 CREATE UNIQUE INDEX ux_itemsuspect ON _itemsuspect (coalesce(itemid, 0), coalesce(returnitemid, 0), suspecttype);
 

@@ -902,8 +902,9 @@ CREATE FUNCTION _itemsuspect_insert(itemid bigint DEFAULT NULL, returnitemid big
   OUT return_value int) LANGUAGE plpgsql AS $$
 #variable_conflict use_column
 BEGIN
-  INSERT INTO _itemsuspect (itemid, returnitemid, suspecttype, suspectstatus, suspectuserid, suspectdatetime, suspectfields)
-  VALUES ($1, $2, $7, $8, $9, now(), $10)
+  INSERT INTO _itemsuspect (itemid, returnitemid, bundleid, clid, fileid, channelid, suspecttype, suspectstatus, suspectuserid,
+    suspectdatetime, suspectfields)
+  VALUES ($1, $2, $3, $4, $5, $6, $7, $8, $9, now(), $10)
   ON CONFLICT (coalesce(itemid, 0), coalesce(returnitemid, 0), suspecttype) DO UPDATE SET suspectstatus = excluded.suspectstatus,
      suspectuserid = excluded.suspectuserid, suspectdatetime = now(), suspectfields = excluded.suspectfields;
   GET DIAGNOSTICS updated = ROW_COUNT;

@@ -48,5 +48,36 @@ namespace X9SQL.Tests
                 X9Settings.LoadSettingsFromDb();
             }
         }
+
+        /// <summary>Of a file's two imported suspects, the one already accepted is not reserved for review with the All type.</summary>
+        [Fact]
+        public void ReviewWithAllTypesReservesOnlyWaitingSuspects()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            string path = X9FileGen.WriteFile(LoadTests.Dir, "rsv" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000)));
+            var f = new X9File(new ConnectionInfo(Db.Conn)) { FileName = path, ChannelID = 1, FileRef = long.Parse(s1) };
+            Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
+            string pickList = Path.Combine(LoadTests.Dir, "rsv" + s1 + ".txt");
+            File.WriteAllText(pickList, $"1,1,1,,{X9FileGen.Rt},5555/,1250\r\n1,1,2,,{X9FileGen.Rt},5555/,4000\r\n");
+
+            var mode = Convert.ToInt32(Db.Scalar("SELECT SystemMode FROM _DBVersion"));
+            Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", (int)ESystemMode.MultiSuspect);
+            X9Settings.LoadSettingsFromDb();
+            try
+            {
+                var x9s = new X9Suspect(Db.Conn);
+                Assert.Equal(ResultCode.Success, x9s.ImportSuspects(pickList, null, f.FileRef, EValidationMode.Tiff));
+                var accepted = (long?)Convert.ToInt64(Db.Scalar("SELECT ItemID FROM _X937_25_Item WHERE SequenceNum = @p0", s1));
+                Db.Scalar("UPDATE _ItemSuspect SET SuspectStatus = @p0 WHERE ItemID = @p1", (int)ESuspectStatus.Accept, accepted);
+                var ids = x9s.GetNextItemForReview(0, null, ESuspectType.All, 100000).Select(i => i.ItemID).ToList();
+                Assert.Contains((long?)Convert.ToInt64(Db.Scalar("SELECT ItemID FROM _X937_25_Item WHERE SequenceNum = @p0", s2)), ids);
+                Assert.DoesNotContain(accepted, ids);
+            }
+            finally
+            {
+                Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
     }
 }

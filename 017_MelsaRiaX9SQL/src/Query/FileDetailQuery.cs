@@ -150,8 +150,17 @@ namespace MelsaRia.X9SQL.Query
                 return sb.ToString();
             }
             
+            if (parms.IsForReturns)
+            {
+                m_SQL.AppendWithNoComma(string.Format("INNER JOIN _X937_31_ReturnItem AS I ON I.ReturnItemID = {0}.ReturnItemID", alias), nTabs, ref sb);
+            }
+            else
+            {
+                m_SQL.AppendWithNoComma(string.Format("INNER JOIN _X937_25_Item AS I ON I.ItemID = {0}.ItemID", alias), nTabs, ref sb);
+            }
             // All suspect tables are left-joined when every type is wanted. This happens for an
-            // explicit All, or when no type is given and multi-suspect mode is on.
+            // explicit All, or when no type is given and multi-suspect mode is on. They join on I, so
+            // they come after it.
             if ((X9Settings.MultiSuspectMode && parms.eType == null) ||
                 parms.eType == ESuspectType.All)
             {
@@ -161,14 +170,6 @@ namespace MelsaRia.X9SQL.Query
                 m_SQL.AppendSuspectTablesLeftOuterJoin(parms.IsForReturns, ESuspectType.Iqa, nTabs, ref sb);
                 m_SQL.AppendSuspectTablesLeftOuterJoin(parms.IsForReturns, ESuspectType.Micr, nTabs, ref sb);
             }
-            if (parms.IsForReturns)
-            {
-                m_SQL.AppendWithNoComma(string.Format("INNER JOIN _X937_31_ReturnItem AS I ON I.ReturnItemID = {0}.ReturnItemID", alias), nTabs, ref sb);
-            }
-            else
-            {
-                m_SQL.AppendWithNoComma(string.Format("INNER JOIN _X937_25_Item AS I ON I.ItemID = {0}.ItemID", alias), nTabs, ref sb);
-            }
             m_SQL.AppendWithNoComma("INNER JOIN _X937_20_Bundle AS B ON B.BundleID = I.BundleID", nTabs, ref sb);
             m_SQL.AppendWithNoComma("INNER JOIN _X937_10_CashLetter AS C ON C.CLID = B.CLID", nTabs, ref sb);
             m_SQL.AppendWithNoComma("INNER JOIN _X937_01_File AS F ON F.FileID = C.FileID", nTabs, ref sb);
@@ -176,21 +177,21 @@ namespace MelsaRia.X9SQL.Query
         }
 
         /// <summary>
-        /// For All, no filter is produced at all, so every status and every row that is in use
-        /// qualifies.
+        /// For All, only the suspect type filter is left out, so rows of every type with the
+        /// status that are not in use qualify.
         /// </summary>
         private string GetWhereClause(ESuspectType eType, ESuspectStatus eStatus)
         {
             StringBuilder sb = new StringBuilder();
+            sb.AppendFormat("WHERE {0} = {1}",
+                m_SQL.GetSuspectStatusField(eType),
+                (int)eStatus);
             if (eType != ESuspectType.All)
             {
-                sb.AppendFormat("WHERE {0} = {1}",
-                    m_SQL.GetSuspectStatusField(eType),
-                    (int)eStatus);
                 sb.AppendFormat(" AND SuspectType = {0}",
                     (int)eType);
-                sb.Append(" AND U.ItemID IS NULL");
             }
+            sb.Append(" AND U.ItemID IS NULL");
             return sb.ToString();
         }
 

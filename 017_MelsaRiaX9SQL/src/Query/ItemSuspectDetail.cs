@@ -24,7 +24,7 @@ namespace MelsaRia.X9SQL.Query
         public int? AmountUserID { get; set; }
         public int? IqaUserID { get; set; }
         public int? BofdUserID { get; set; }
-        public DateTime DuplicateDateTime { get; set; }
+        public DateTime? DuplicateDateTime { get; set; }
         public DateTime MicrUserDateTime { get; set; }
         public DateTime AmountUserDateTime { get; set; }
         public DateTime IqaUserDateTime { get; set; }
