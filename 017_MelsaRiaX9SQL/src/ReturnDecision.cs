@@ -135,7 +135,7 @@ namespace MelsaRia.X9SQL
         public static int GetChannelId(string shortName)
         {
             // 1 is the fallback id for a short name that is not known. GetChannelIDWithSequenceNum
-            // treats 1 as not found.
+            // treats 1 as not found unless the name is channel 1's own.
             int id = 1;
             if (m_ChannelsByShortName.ContainsKey(shortName))
             {
@@ -193,9 +193,9 @@ namespace MelsaRia.X9SQL
             // channel name. For example, "12345" becomes "000012345", so the name is "000".
             string channelName = seq.TrimAndPadLeft(9, '0').Substring(0, 3);
             channelId = GetChannelId(channelName);
-            // A name that is not found, or one that maps to id 1 itself, causes an insert into the
-            // database and a cache entry. Add throws if the id or name is already present.
-            if (channelId == null || channelId == 1)
+            // A name that is not found (GetChannelId's fallback of 1) causes an insert into the
+            // database and a cache entry; a name that maps to channel 1 itself keeps that channel.
+            if (channelId == null || (channelId == 1 && !m_ChannelsByShortName.ContainsKey(channelName)))
             {
                 channelId = DbChannel.ChannelInsert(DbCommon.GetOptions(X9Settings.ConnectionString), channelName);
                 if (channelId != null)

@@ -20,5 +20,18 @@ namespace X9SQL.Tests
             // SeqNumFormatAddLeading0or1 (on by default) turns the lone counter digit into the marker.
             Assert.Equal(DateTime.Now.ToString("yyMMdd") + "1", id);
         }
+
+        [Fact]
+        public void SequenceOfTheFirstChannelsNameGivesThatChannel()
+        {
+            Db.Scalar("UPDATE _Channel SET ShortName = '017' WHERE ChannelID = 1");
+            X9Settings.LoadSettingsFromDb();
+            try { Assert.Equal(1, X9Settings.GetChannelIDWithSequenceNum("017000001")); }
+            finally
+            {
+                Db.Scalar("UPDATE _Channel SET ShortName = 'DEFAULT' WHERE ChannelID = 1");
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
     }
 }
