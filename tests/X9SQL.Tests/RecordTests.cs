@@ -1,8 +1,10 @@
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Utils;
+using System.Globalization;
 using System.IO;
 using System.Linq;
 using System.Text;
+using System.Threading;
 using Xunit;
 
 namespace X9SQL.Tests
@@ -51,6 +53,19 @@ namespace X9SQL.Tests
                         Assert.True(values[i] == parsed.Field(i), $"{type} {rec.InternalFields[i].Label}: '{values[i]}' read as '{parsed.Field(i)}'");
                 Assert.Equal(bytes, X9FileGen.Write(new[] { parsed }, ebcdic, bigEndian));
             }
+        }
+
+        [Fact]
+        public void AmountWithADecimalPointIsWrittenInCentsInAnyCulture()
+        {
+            var culture = Thread.CurrentThread.CurrentCulture;
+            Thread.CurrentThread.CurrentCulture = new CultureInfo("fr-FR"); // its decimal point is a comma
+            try
+            {
+                var bytes = X9FileGen.Write(new[] { X9FileGen.Rec("25", "@ItemAmt", "12.34") }, false, false);
+                Assert.Contains("0000001234", Encoding.ASCII.GetString(bytes));
+            }
+            finally { Thread.CurrentThread.CurrentCulture = culture; }
         }
     }
 }

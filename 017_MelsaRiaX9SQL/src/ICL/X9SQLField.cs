@@ -126,9 +126,10 @@ namespace MelsaRia.X9SQL.ICL
                 // (cents), while "1234" is returned unchanged and is taken to be in cents already.
                 if (str.Contains("."))
                 {
-                    // Convert.ToInt64 rounds to the nearest integer, so a third decimal place is
-                    // rounded away. For example, "1.005" times 100 is 100.5, which rounds to 100.
-                    strResult = Convert.ToInt64(Convert.ToDecimal(str) * 100).ToString();
+                    // The point is read as the decimal point in any culture. Convert.ToInt64 rounds
+                    // to the nearest integer, so a third decimal place is rounded away. For
+                    // example, "1.005" times 100 is 100.5, which rounds to 100.
+                    strResult = Convert.ToInt64(Convert.ToDecimal(str, System.Globalization.CultureInfo.InvariantCulture) * 100).ToString();
                 }
                 else
                 {
@@ -444,9 +445,9 @@ namespace MelsaRia.X9SQL.ICL
                     }
                     else if (m_dbType == SqlDbType.Money)
                     {
-                        // Money columns read as "12.3400" and become whole cents ("1234") to match
-                        // the file's implied-decimal amounts.
-                        data = ToX9Money(strRaw);
+                        // Money columns read as "12.3400" (in any culture) and become whole cents
+                        // ("1234") to match the file's implied-decimal amounts.
+                        data = ToX9Money(Convert.ToString(rdr[nIndex], System.Globalization.CultureInfo.InvariantCulture));
                     }
                     else if (m_dbType == SqlDbType.Bit)
                     {
