@@ -120,7 +120,9 @@ namespace X9Web.Tests
             WebSite.Exec("UPDATE _DBVersion SET DoingMaintenance = 1");
             try
             {
-                Assert.Contains("System is doing maintenance", Click(Admin(), "TalteVia/Recalc.aspx", "btnConfirm").Text);
+                var text = Click(Admin(), "TalteVia/Recalc.aspx", "btnConfirm").Text;
+                Assert.Contains("System is doing maintenance", text);
+                Assert.DoesNotContain("Recalculate summaries requested", text);
             }
             finally
             {

@@ -61,11 +61,6 @@ namespace TalteVia
             var logger = new MelsaRia.X9SQL.DBLogger("Recalculate Summaries");
             try
             {
-                // The success panel is shown before any work, so it stays visible even when
-                // maintenance or a failure ends the attempt.
-                pnlSuccess.Visible = true;
-                btnConfirm.Visible = false;
-
                 // Recalculation is refused while maintenance runs; the logged text is shown back
                 // through LastMessage.
                 if (X9Calc.IsDoingMaintenance())
@@ -80,6 +75,8 @@ namespace TalteVia
                 if (X9Calc.RecalcItemSummary(X9Settings.ConnectionString, false, true))
                 {
                     logger.LogInformationMessage("Recalculated summaries");
+                    pnlSuccess.Visible = true;
+                    btnConfirm.Visible = false;
                 }
                 else
                 {
