@@ -312,8 +312,8 @@ namespace x9Cmd
                         if (AmpLM.IsFreeVersion) Console.WriteLine("ERROR: required license not present.");
                         else
                         {
-                            // Open returns true whenever a source was given, even if opening or
-                            // parsing threw, so the steps below can run on a partly loaded file.
+                            // Open returns false when opening, parsing or analysis threw, so the
+                            // steps below never run on a partly loaded file.
                             if (Program.Open(parameters))
                             {
                                 Console.WriteLine("Items: " + m_file.ItemCount);
@@ -488,6 +488,7 @@ namespace x9Cmd
                 {
                     Console.WriteLine(e.Message);
                     Console.WriteLine(e.StackTrace);
+                    return false;
                 }
 
                 wasOpen = true;

@@ -424,6 +424,7 @@ Public Class x9cmd
                     m_analysisLog = Nothing
                 End If
             Catch ex As Exception
+                Return False
             End Try
             bResult = True
         End If

@@ -189,6 +189,22 @@ Public Class QualifierTests
         End Try
     End Sub
 
+    <Fact>
+    Public Sub InProcessAnalyzerOpenFailsOnAFileItCannotRead()
+        Dim here = Environment.CurrentDirectory
+        Environment.CurrentDirectory = dir
+        Try
+            File.WriteAllText("short.x9", "01")
+            Dim status = -1
+            Dim x9q As Global.MelsaRia.X9Lib.IX9qLib = New Global.MelsaRia.X9Lib.X9qLib()
+            ' An unknown switch ends the run before the licence check; Open is then called as the run calls it.
+            Dim cmd As New x9cmd(" -z", 1, IntPtr.Zero, IntPtr.Zero, x9q, status)
+            Assert.False(cmd.Open(New Dictionary(Of String, Object) From {{"src", "./short.x9"}}))
+        Finally
+            Environment.CurrentDirectory = here
+        End Try
+    End Sub
+
     ''' <summary>Writes the form's settings file (X9Qualifier.ini in the settings folder).</summary>
     Private Sub Settings(line As String)
         Directory.CreateDirectory(Path.Combine(dir, ".config", "MelsaRia", "X9Qualifier"))
