@@ -633,13 +633,11 @@ namespace ElroRia.ImageAnalysis
                 }
                 double origWidth = origImage.Width;
                 double origHeight = origImage.Height;
-                // Only width and height are checked; a selection that is offset past the image
-                // edge still passes and is drawn partly empty.
-                if (selectionRect.Width > origWidth || selectionRect.Width <= 0)
+                if (selectionRect.Right > origWidth || selectionRect.Width <= 0)
                 {
                     throw new Exception("Crop width selection is invalid.  Width must be greater than zero, and less than or equal to the width of original image.");
                 }
-                if (selectionRect.Height > origHeight || selectionRect.Height <= 0)
+                if (selectionRect.Bottom > origHeight || selectionRect.Height <= 0)
                 {
                     throw new Exception("Crop height selection is invalid.  Height must be greater than zero, and less than or equal to the height of original image.");
                 }

@@ -199,9 +199,7 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
                     selectionRect.Y = 0;
                     selectionRect.Height = fullImage.Height;
                 }
-                // X + Width is not checked against the image size, so an offset selection can
-                // still extend past the edge and make Clone throw, which the catch below logs.
-                if (selectionRect.X < 0 || selectionRect.Y < 0 || selectionRect.Width > fullImage.Width || selectionRect.Height > fullImage.Height)
+                if (selectionRect.X < 0 || selectionRect.Y < 0 || selectionRect.Right > fullImage.Width || selectionRect.Bottom > fullImage.Height)
                 {
                     throw new InvalidOperationException("Invalid image selection.");
                 }
@@ -257,7 +255,7 @@ public partial class ucImageRegionSelector : System.Web.UI.UserControl
             int h;
             using (var fullImage = (Bitmap)System.Drawing.Image.FromFile(imagePhysicalPath))
             {
-                if (selectionRect.X < 0 || selectionRect.Y < 0 || selectionRect.Width > fullImage.Width || selectionRect.Height > fullImage.Height)
+                if (selectionRect.X < 0 || selectionRect.Y < 0 || selectionRect.Right > fullImage.Width || selectionRect.Bottom > fullImage.Height)
                 {
                     throw new InvalidOperationException("Invalid image selection.");
                 }

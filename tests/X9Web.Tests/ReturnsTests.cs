@@ -103,5 +103,19 @@ namespace X9Web.Tests
             Assert.Equal(42.10m, System.Convert.ToDecimal(WebSite.Scalar("SELECT ItemAmt FROM _X937_31_ReturnItem WHERE ReturnRef = @p0", long.Parse(rrn))));
             Assert.Contains("Item added to the system", w.Text); // the service's answer (nothing to match it with here)
         }
+
+        [Fact]
+        public void PaperCaptureRefusesARegionPastThePageBorder()
+        {
+            const string page = "AMP/DALSANOCapture.aspx";
+            var shared = System.IO.Path.Combine(WebSite.SiteFolder, WebSite.AppSetting("PaperCaptureSharedFolder"));
+            System.IO.File.WriteAllBytes(System.IO.Path.Combine(shared, "web9403.pdf"), Pdf());
+            var w = ReturnsSite.Admin();
+            w.Open(page);
+            w.PostBack(page, w.LinkTarget("lnkSelectFile", "web9403.pdf"));
+            // starts inside the page, ends past its right edge
+            w.PostBack(page, null, new Dictionary<string, string> { { w.Name("hdnSelectedRegion"), "{\"X\":400,\"Y\":40,\"Width\":1500,\"Height\":600}" }, { w.Name("btnSetFrontImage"), "Set" } });
+            Assert.Contains("Error extracting the front check image.", w.Text);
+        }
     }
 }

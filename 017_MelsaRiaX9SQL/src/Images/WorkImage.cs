@@ -854,11 +854,11 @@ namespace MelsaRia.X9SQL.Images
                     selectionRect.Y = 0;
                     selectionRect.Height = original.Height;
                 }
-                if (selectionRect.Width > original.Width || selectionRect.Width <= 0)
+                if (selectionRect.Right > original.Width || selectionRect.Width <= 0)
                 {
                     throw new Exception("Crop width selection is invalid.  Width must be greater than zero, and less than or equal to the width of original image.");
                 }
-                if (selectionRect.Height > original.Height || selectionRect.Height <= 0)
+                if (selectionRect.Bottom > original.Height || selectionRect.Height <= 0)
                 {
                     throw new Exception("Crop height selection is invalid.  Height must be greater than zero, and less than or equal to the height of original image.");
                 }
