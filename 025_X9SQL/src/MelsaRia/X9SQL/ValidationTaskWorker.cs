@@ -382,12 +382,12 @@ namespace MelsaRia.X9SQL
 
             ValidationTaskWorker vt = new ValidationTaskWorker();
             ValidationTask vTask = new ValidationTask();
+            vTask.FileRef = Task.FileRef;
+            vTask.FileName = strNew187;
             // Pending means the pass has not started. A status already set by earlier processing
             // is left alone.
             if (fcl.TiffPass == ECheckListStatus.WaitingToRun)
             {
-                vTask.FileRef = Task.FileRef;
-                vTask.FileName = strNew187;
                 vTask.TiffPickList = strPickList;
                 vTask.Mode = EValidationMode.Tiff;
                 if (!vt.TaskSend(vTask))
@@ -397,8 +397,7 @@ namespace MelsaRia.X9SQL
                 }
             }
 
-            // The same task object is reused. FileRef and FileName set above carry over only if
-            // the TIFF branch ran; otherwise they stay at their defaults.
+            // The same task object is reused: both passes get the FileRef and FileName set above.
             if (fcl.MicrIqaPass == ECheckListStatus.WaitingToRun)
             {
                 vTask.TiffPickList = "";
