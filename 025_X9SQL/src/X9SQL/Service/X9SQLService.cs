@@ -719,7 +719,7 @@ namespace X9SQL.Service
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued Tiff suspect load.");
-                                    new FileCheckList().TiffPass = ECheckListStatus.WaitingToRun;
+                                    oQ.UpdateFileCheckList(new FileCheckList { FileRef = oFCL.FileRef, TiffPass = ECheckListStatus.WaitingToRun });
                                 }
                             }
 
@@ -731,7 +731,7 @@ namespace X9SQL.Service
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued Micr Iqa suspect load.");
-                                    new FileCheckList().MicrIqaPass = ECheckListStatus.WaitingToRun;
+                                    oQ.UpdateFileCheckList(new FileCheckList { FileRef = oFCL.FileRef, MicrIqaPass = ECheckListStatus.WaitingToRun });
                                 }
                             }
 
@@ -745,7 +745,7 @@ namespace X9SQL.Service
                                 if (oLoad.TaskSend(oTask))
                                 {
                                     oLogger.LogInformationMessage("Queued CAR suspect load.");
-                                    new FileCheckList().CarPass = ECheckListStatus.WaitingToRun;
+                                    oQ.UpdateFileCheckList(new FileCheckList { FileRef = oFCL.FileRef, CarPass = ECheckListStatus.WaitingToRun });
                                 }
                             }
                         }
