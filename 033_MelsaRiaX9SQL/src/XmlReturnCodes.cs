@@ -218,24 +218,34 @@ namespace MelsaRia.X9SQL
       IEnumerable<XElement> rets = returns.Element("ReturnReasonCodes").Descendants("ReturnReasonCode").Select(code => code);
 
       SqlOptions options = DbCommon.GetOptions();
-      // Every stored row is deleted before any new row is added. If an element further down fails,
-      // the database keeps only the rows added so far, while the in-memory cache keeps its
-      // previous contents.
-      DbReturnCode.DeleteAll(options);
-
-      foreach (XElement rc in rets)
+      // The stored rows are deleted and the new rows added in one transaction. If an element further
+      // down fails, it is rolled back, so the database keeps its previous rows, as the in-memory
+      // cache keeps its previous contents.
+      options.Connection.BeginTransaction();
+      try
       {
-        ReturnCode ret = new ReturnCode();
-        // This throws if the code attribute is missing or empty. Only the first character is kept.
-        ret.Code = rc.Attribute("code").Value[0];
-        ret.Description = rc.AttributeAsString("description");
-        ret.CatalystCode = rc.AttributeAsString("catcode");
-        ret.ShortDescription = rc.AttributeAsString("type");
-        string key = GetKey(ret.Code, ret.CatalystCode);
-        DbReturnCode.Add(options, ret);
-        // With duplicate keys the later element wins in the cache, but each one is still added to
-        // the database.
-        returnReasons[key] = ret;
+        DbReturnCode.DeleteAll(options);
+
+        foreach (XElement rc in rets)
+        {
+          ReturnCode ret = new ReturnCode();
+          // This throws if the code attribute is missing or empty. Only the first character is kept.
+          ret.Code = rc.Attribute("code").Value[0];
+          ret.Description = rc.AttributeAsString("description");
+          ret.CatalystCode = rc.AttributeAsString("catcode");
+          ret.ShortDescription = rc.AttributeAsString("type");
+          string key = GetKey(ret.Code, ret.CatalystCode);
+          DbReturnCode.Add(options, ret);
+          // With duplicate keys the later element wins in the cache, but each one is still added to
+          // the database.
+          returnReasons[key] = ret;
+        }
+        options.Connection.EndTransaction(true);
+      }
+      catch
+      {
+        options.Connection.EndTransaction(false);
+        throw;
       }
 
       // Only the keyed cache is swapped here. The code-only cache keeps whatever the last database

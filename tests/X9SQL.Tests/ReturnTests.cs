@@ -2,6 +2,7 @@ using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.Export;
 using System;
 using System.Collections.Generic;
+using System.IO;
 using Xunit;
 
 namespace X9SQL.Tests
@@ -23,6 +24,17 @@ namespace X9SQL.Tests
             var row = new ReturnElfException();
             row.ParseCSV("123456780,20240102,41,,,2,AB,");
             Assert.Contains("length of 1", Assert.Throws<Exception>(() => row.Validate()).Message);
+        }
+
+        [Fact]
+        public void FailedReturnCodeSaveKeepsStoredCodes()
+        {
+            var count = Db.Scalar("SELECT COUNT(*) FROM _ReturnCodes");
+            // B's description is longer than the table's 200 characters, so its add fails after A's.
+            File.WriteAllText(Path.Combine(LoadTests.Dir, "ReturnReasonCodes.xml"), "<ReturnReasonCodes><ReturnReasonCode code=\"A\" type=\"NSF\" description=\"Insufficient Funds\" /><ReturnReasonCode code=\"B\" type=\"Stop Payment\" description=\"" + new string('x', 223) + "\" /></ReturnReasonCodes>");
+            var save = typeof(X9Settings).Assembly.GetType("MelsaRia.X9SQL.XmlReturnCodes").GetMethod("SaveToDb");
+            Assert.Throws<System.Reflection.TargetInvocationException>(() => save.Invoke(null, new object[] { LoadTests.Dir }));
+            Assert.Equal(count, Db.Scalar("SELECT COUNT(*) FROM _ReturnCodes"));
         }
 
         [Fact]

@@ -148,22 +148,19 @@ namespace MelsaRia.X9SQL.Database
 
             try
             {
-                using (SqlConnection cn = new SqlConnection(o.ConnectionString))
+                // Runs on the connection in o, so it takes part in a transaction begun there.
+                o.Connection.Open();
+                using (SqlCommand cm = SqlCommandEx.GetSqlCommand("_ReturnCode_INSERT", o.Connection))
                 {
-                    using (SqlCommand cm = new SqlCommand("_ReturnCode_INSERT", cn))
-                    {
-                        cm.CommandType = CommandType.StoredProcedure;
-                        cn.Open();
-                        
-                        cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@Code", r.Code));
-                        cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@Description", r.Description,256));
-                        cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@ShortDescription", r.ShortDescription, 15));
-                        cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@CatalystCode", r.CatalystCode,3));
+                    cm.CommandType = CommandType.StoredProcedure;
+                    
+                    cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@Code", r.Code));
+                    cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@Description", r.Description,256));
+                    cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@ShortDescription", r.ShortDescription, 15));
+                    cm.Parameters.Add(SqlParameterEx.CreateAsVarChar("@CatalystCode", r.CatalystCode,3));
 
-                        cm.ExecuteInsertWithRetry(o);
-                        
-
-                    }
+                    cm.ExecuteInsertWithRetry(o);
+                    
 
                 }
 
@@ -172,6 +169,10 @@ namespace MelsaRia.X9SQL.Database
             {
                 b = false;
                 DbCommon.HandleException(ex, o);
+            }
+            finally
+            {
+                o.Connection.Close();
             }
 
             return b;
@@ -188,17 +189,14 @@ namespace MelsaRia.X9SQL.Database
 
             try
             {
-                using (SqlConnection cn = new SqlConnection(o.ConnectionString))
+                // Runs on the connection in o, so it takes part in a transaction begun there.
+                o.Connection.Open();
+                using (SqlCommand cm = SqlCommandEx.GetSqlCommand("_ReturnCode_DELETEALL", o.Connection))
                 {
-                    using (SqlCommand cm = new SqlCommand("_ReturnCode_DELETEALL", cn))
-                    {
-                        cm.CommandType = CommandType.StoredProcedure;
-                        cn.Open();
-                       
-                        cm.ExecuteNonQueryWithRetry(o);
+                    cm.CommandType = CommandType.StoredProcedure;
+                   
+                    cm.ExecuteNonQueryWithRetry(o);
 
-
-                    }
 
                 }
 
@@ -207,6 +205,10 @@ namespace MelsaRia.X9SQL.Database
             {
                 b = false;
                 DbCommon.HandleException(ex, o);
+            }
+            finally
+            {
+                o.Connection.Close();
             }
 
             return b;
