@@ -1,6 +1,7 @@
 using MelsaRia.X9SQL;
 using MelsaRia.X9SQL.ICL;
 using MelsaRia.X9SQL.Import;
+using MelsaRia.X9SQL.Maintain;
 using MelsaRia.X9SQL.Query;
 using System;
 using System.Linq;
@@ -57,6 +58,47 @@ namespace X9SQL.Tests
             var f = new X9File(new ConnectionInfo(Db.Conn)) { FileName = path, ChannelID = 1, FileRef = long.Parse(s1) };
             Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
             Assert.Equal(f.FileID, new X9Query(Db.Conn).GetItemSummaryByFileRef(f.FileRef).FileID);
+        }
+
+        [Fact]
+        public void VendorSummaryComesInTheOrderAskedFor()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            string va = "A" + s1.Substring(s1.Length - 4, 3), vz = "Z" + s1.Substring(s1.Length - 4, 3);
+            foreach (var (s, v) in new[] { (s1, va), (s2, vz) })
+            {
+                var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "vend" + s + ".icl", X9FileGen.File(s.Substring(s.Length - 8), true, (s, 1250))));
+                Assert.Equal(ResultCode.Success, f.LastOperationResult);
+                Db.Scalar("UPDATE _X937_01_File SET VendorIdentifier = @p0 WHERE FileID = @p1", v, f.FileID);
+                Db.Scalar("EXEC _ItemSummary_ReCalcFile @FileID = @p0", f.FileID);
+            }
+
+            var mode = Convert.ToInt32(Db.Scalar("SELECT SystemMode FROM _DBVersion"));
+            Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", (int)ESystemMode.Vendor);
+            X9Settings.LoadSettingsFromDb();
+            try
+            {
+                var ids = new X9Query(Db.Conn).GetItemSummaryByVendor(new QueryOptions(), DateTime.Today.AddDays(-1), DateTime.Today.AddDays(1), false, false).Select(i => i.VendorIdentifier);
+                Assert.Equal(new[] { vz, va }, ids.Where(i => i == va || i == vz));
+            }
+            finally
+            {
+                Db.Scalar("UPDATE _DBVersion SET SystemMode = @p0", mode);
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
+
+        [Fact]
+        public void CalcFailingInEveryPassIsNotCompleted()
+        {
+            Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9032");
+            Db.Scalar("INSERT INTO _X937_01_File (FileID, FileName, RecdDtTm) VALUES (9032, 'c9032.icl', @p0)", DateTime.Now);
+            Db.Scalar("INSERT INTO _X937_10_CashLetter (CLID, FileID, BusinessDt) VALUES (9032, 9032, @p0)", DateTime.Today);
+            Db.Scalar("INSERT INTO _X937_20_Bundle (BundleID, CLID) VALUES (9032, 9032)");
+            // two amounts whose total overflows the summary's amount column, so every pass that counts this file fails
+            Db.Scalar("INSERT INTO _X937_25_Item (ItemID, BundleID, ItemAmt) VALUES (9032001, 9032, 900000000000000), (9032002, 9032, 900000000000000)");
+            try { Assert.False(X9Calc.ItemSummaryCalcCompleted(9032)); }
+            finally { Db.Scalar("DELETE FROM _X937_01_File WHERE FileID = 9032"); }
         }
     }
 }
