@@ -42,6 +42,15 @@ namespace Ax9LibNet.Tests
         }
 
         [Fact]
+        public void ConvertFromMalCallsTheMalReader()
+        {
+            File.WriteAllText(Path.Combine(dir, "in.mal"), "25,072000018,12345678/,0000001000\n");
+            // the stand-in converts no MAL files; its error file names the entry point called
+            Assert.Equal(X9Result.FunctionNotAvailable, Lib().ConvertFromMal(Path.Combine(dir, "in.mal")));
+            Assert.Contains("ax9ReadMalWrite937:", File.ReadAllText(Path.Combine(dir, "ax9lib.err")));
+        }
+
+        [Fact]
         public void AddRecord28FailsOnAShortRecord25AndKeepsTheLines()
         {
             var lines = new[] { "01,03,T", "25,1,2", "50,1" };

@@ -2537,9 +2537,9 @@ namespace MelsaRia.X9Lib
                 LogX9Parameters(fileName, param);
 
                 int attempt = 0;
-                while (OkToAttemptMethod(ref attempt, rc, nameof(ConvertFromMal), nameof(oNative.ax9Read937WriteMal)))
+                while (OkToAttemptMethod(ref attempt, rc, nameof(ConvertFromMal), nameof(oNative.ax9ReadMalWrite937)))
                 {
-                    rc = (X9Result)oNative.ax9Read937WriteMal(fileName, ref param);
+                    rc = (X9Result)oNative.ax9ReadMalWrite937(fileName, ref param);
                 }
             }
             catch (Exception exception)
