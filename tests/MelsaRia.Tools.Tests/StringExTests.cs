@@ -23,6 +23,8 @@ namespace ToolsTests
         {
             Assert.True("".ToBool(true));
             Assert.True("TRUE".ToBool());
+            Assert.True("yes".ToBool(true));
+            Assert.False("false".ToBool(true));
             Assert.Null(" ".Trim().ToBoolOrNull());
             Assert.Equal(new DateTime(2018, 1, 3), "20180103".ToDateTime(true));
             Assert.Equal(default(DateTime), "".ToDateTime(true));

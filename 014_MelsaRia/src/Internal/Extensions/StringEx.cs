@@ -468,7 +468,10 @@ namespace MelsaRia.Internal.Extensions
 
             try
             {
-                bool.TryParse(s, out result);
+                if (!bool.TryParse(s, out result))
+                {
+                    result = defaultValue;
+                }
             }
             catch (Exception ex)
             {
