@@ -364,8 +364,8 @@ Partial Public Class AmpLibAPI
     End If
 
     ' Dim up the returned data information
-    ReDim pstrBarValues(totalbarsread)
-    ReDim pnReturnCodes(totalbarsread)
+    ReDim pstrBarValues(totalbarsread - 1)
+    ReDim pnReturnCodes(totalbarsread - 1)
 
     ' Loop through all of the bars and put the values in  the return code and values
     For i = 0 To CInt(totalbarsread - 1)
