@@ -297,8 +297,8 @@ Partial Public Class AmpLibAPI
                                         ByRef pstrBarValues() As String) As Integer
 
     Dim stro As String = ""               ' holds the returned barcode data
-    ' barops only sizes the allocation below through Len of one ampBarOut; its contents are never
-    ' read or passed to the native library.
+    ' barops only sizes the allocation below through Marshal.SizeOf of one ampBarOut; its contents
+    ' are never read or passed to the native library.
     Dim barops(1) As ampBarOut            ' used as "LP" in the reference
     Dim hBarOuts As IntPtr
     Dim bar_OutAddress As IntPtr
@@ -313,7 +313,7 @@ Partial Public Class AmpLibAPI
 
     'Allocate buffer to hold the return from the read
     '   which may be up to 200 barcodes
-    hBarOuts = GlobalAlloc(hglobal, (200 * Len(barops(1))))
+    hBarOuts = GlobalAlloc(hglobal, (200 * Marshal.SizeOf(barops(1))))
     ' GlobalAlloc returns a zero handle on failure. The wrapper reports both allocation failures
     ' as 1, before any native barcode call is made.
     If (hBarOuts = 0) Then
