@@ -2,6 +2,7 @@ using System;
 using System.Collections.Generic;
 using System.IO;
 using System.Linq;
+using System.Runtime.CompilerServices;
 
 using MelsaRia.Internal.Extensions;
 
@@ -38,8 +39,8 @@ namespace MelsaRia.X9SQL
     }
 
     /// <summary>
-    /// The maps are static and shared across threads without a lock. LoadFromDb clears them and
-    /// refills them in place.
+    /// The maps are static and shared across threads; the methods that read or change them are
+    /// synchronized, so a lookup waits while LoadFromDb clears and refills them in place.
     /// </summary>
     internal static class Channels
     {
@@ -52,6 +53,7 @@ namespace MelsaRia.X9SQL
             m_ChannelsByShortName = new Dictionary<string, Channel>();
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static void LoadFromDb()
         {
             try
@@ -132,6 +134,7 @@ namespace MelsaRia.X9SQL
             return channel == null ? "NA" : channel.LongName;
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static int GetChannelId(string shortName)
         {
             // 1 is the fallback id for a short name that is not known. GetChannelIDWithSequenceNum
@@ -144,6 +147,7 @@ namespace MelsaRia.X9SQL
             return id;
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static Channel GetChannel(string strFileName)
         {
             Channel channel = null;
@@ -182,6 +186,7 @@ namespace MelsaRia.X9SQL
             return name;
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static int GetChannelIDWithSequenceNum(string seq)
         {
             int? channelId = null;
@@ -213,11 +218,13 @@ namespace MelsaRia.X9SQL
             return channelId ?? 1;
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static IEnumerable<Channel> GetChannels()
         {
-            return m_channels.Values;
+            return m_channels.Values.ToList();
         }
 
+        [MethodImpl(MethodImplOptions.Synchronized)]
         public static Channel GetChannel(int? id)
         {
             //null if does not exist

@@ -1,5 +1,7 @@
 using MelsaRia.X9SQL;
 using System;
+using System.Linq;
+using System.Threading.Tasks;
 using Xunit;
 
 namespace X9SQL.Tests
@@ -30,6 +32,18 @@ namespace X9SQL.Tests
             finally
             {
                 Db.Scalar("UPDATE _Channel SET ShortName = 'DEFAULT' WHERE ChannelID = 1");
+                X9Settings.LoadSettingsFromDb();
+            }
+        }
+
+        [Fact]
+        public void NewChannelNameSeenByManyThreadsAtOnceIsAddedOnce()
+        {
+            var runs = Enumerable.Range(0, 8).Select(i => Task.Factory.StartNew(() => X9Settings.GetChannelIDWithSequenceNum("Q55000001"), TaskCreationOptions.LongRunning)).ToArray();
+            try { Task.WaitAll(runs); Assert.Single(runs.Select(t => t.Result).Distinct()); }
+            finally
+            {
+                Db.Scalar("DELETE FROM _Channel WHERE ShortName = 'Q55'");
                 X9Settings.LoadSettingsFromDb();
             }
         }
