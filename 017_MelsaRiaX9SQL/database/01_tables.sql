@@ -338,7 +338,8 @@ CREATE TABLE _itemex (
   depositdate timestamp, checkdate timestamp, closestatus int, closeuserid int, closeddatetime timestamp,
   routingstatus int, routeddatetime timestamp, holdstatus int, holddatetime timestamp, holdreleasedatetime timestamp,
   irdprintuserid int, irdprintdatetime timestamp,
-  overdrawnstatus int, lettergenstatus tinyint, lastupdated timestamp NOT NULL DEFAULT now());
+  overdrawnstatus int, lettergenstatus tinyint, lettergentype_deprecated int, lettergendatetime_deprecated timestamp,
+  lastupdated timestamp NOT NULL DEFAULT now());
 
 -- Accounts an item is split across / posted to.
 CREATE TABLE _itemaccount (

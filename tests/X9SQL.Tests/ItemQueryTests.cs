@@ -13,14 +13,16 @@ namespace X9SQL.Tests
     {
         public ItemQueryTests() { Db.Init(); }
 
-        private static object Run(string method, QueryOptions o, params ItemDetailCriteriaP[] criteria)
+        private static object Run(string method, QueryOptions o, params ItemDetailCriteriaP[] criteria) => Run(method, o, EItemType.ForwardItem, criteria);
+
+        private static object Run(string method, QueryOptions o, EItemType type, params ItemDetailCriteriaP[] criteria)
         {
             var t = typeof(X9Query).Assembly.GetType("MelsaRia.X9SQL.Query.ItemDetailQueryP");
             var q = Activator.CreateInstance(t, true);
             var conn = new ConnectionInfo(Db.Conn);
             t.GetProperty("Conn").SetValue(q, conn);
             t.GetProperty("QueryOptions").SetValue(q, o);
-            return t.GetMethod(method).Invoke(q, new object[] { conn, o, criteria.ToList(), EItemType.ForwardItem, false });
+            return t.GetMethod(method).Invoke(q, new object[] { conn, o, criteria.ToList(), type, false });
         }
 
         [Fact]
@@ -53,6 +55,25 @@ namespace X9SQL.Tests
                 new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()),
                 new ItemDetailCriteria(EItemDetailField.IrdPrintUserID, "2") }.ToList(), null, EItemType.ForwardItem);
             Assert.Equal(s2, Assert.Single(items).SequenceNum);
+        }
+
+        [Fact]
+        public void LegacyLetterPrintTimeAndTypeFoundByRange()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            var f = LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "letter" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), true, (s1, 100), (s2, 200))));
+            Assert.Equal(ResultCode.Success, f.LastOperationResult);
+            Db.Scalar("UPDATE _ItemEx SET LetterGenType_DEPRECATED = 2, LetterGenDateTime_DEPRECATED = @p1 WHERE ReturnItemID = (SELECT ReturnItemID FROM _X937_31_ReturnItem WHERE SequenceNum = @p0)", s2, DateTime.Today.AddHours(10));
+
+            foreach (var range in new[] { new ItemDetailCriteria(EItemDetailField.LetterPrintDateTime, DateTime.Today.ToString("s"), DateTime.Today.AddDays(1).ToString("s"), EFieldOrder.NoOrder),
+                                          new ItemDetailCriteria(EItemDetailField.LetterType, "1", "3", EFieldOrder.NoOrder) })
+            {
+                var items = new X9Query(Db.Conn).GetItemDetailP(new QueryOptions(), new[] { new ItemDetailCriteria(EItemDetailField.FileID, f.FileID.ToString()), range }.ToList(), null, EItemType.ReturnItem);
+                Assert.Equal(s2, Assert.Single(items).SequenceNum);
+                var itemsP = (List<ItemDetail>)Run("GetItemDetail", new QueryOptions(), EItemType.ReturnItem, new ItemDetailCriteriaP(EItemDetailField.FileID, f.FileID.ToString(), EFieldOrder.NoOrder),
+                    new ItemDetailCriteriaP(range.FieldTag, range.LowValue, range.HighValue, EFieldOrder.NoOrder));
+                Assert.Equal(s2, Assert.Single(itemsP).SequenceNum);
+            }
         }
 
         [Fact]

@@ -182,8 +182,8 @@ namespace MelsaRia.X9SQL.Query
                             // the condition. For type and print time, a match on the older column
                             // also counts. Status uses the EXISTS test only.
                             c.WhereEqualFormatString = sExist + "{0} = {1}))";
-                            c.WhereLowFormatString = sExist + "{0} >= {1}))";
-                            c.WhereHighFormatString = sExist + "{0} <= {1}))";
+                            c.WhereLowFormatString = sExist.Replace(" ={1}", " >={1}") + "{0} >= {1}))";
+                            c.WhereHighFormatString = sExist.Replace(" ={1}", " <={1}") + "{0} <= {1}))";
                             break;
                         }
                     case EItemDetailField.LetterSubmitDateTime:

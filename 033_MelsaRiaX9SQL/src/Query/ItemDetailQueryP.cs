@@ -113,14 +113,14 @@ namespace MelsaRia.X9SQL.Query
                             }
                             else
                             {
-                                // Letter type and print time match when X holds the value, or when
+                                // Letter type and print time match when X's value meets the test, or when
                                 // any letter on any of the return's accounts matches. {0} is the
                                 // letter column and {1} is the parameter.
                                 sWhereCriteria = "(X." + paramField + " ={1} OR EXISTS(SELECT L.AccountLetterID FROM _ItemAccount A INNER JOIN _AccountLetter L ON L.ItemAccountID = A.ItemAccountID WHERE ReturnItemID = I.ReturnItemID AND ";
                             }
                             c.WhereEqualFormatString = sWhereCriteria + "{0} = {1}))";
-                            c.WhereLowFormatString = sWhereCriteria + "{0} >= {1}))";
-                            c.WhereHighFormatString = sWhereCriteria + "{0} <= {1}))";
+                            c.WhereLowFormatString = sWhereCriteria.Replace(" ={1}", " >={1}") + "{0} >= {1}))";
+                            c.WhereHighFormatString = sWhereCriteria.Replace(" ={1}", " <={1}") + "{0} <= {1}))";
                             break;
                         }
                     case EItemDetailField.LetterSubmitDateTime:
