@@ -19,8 +19,8 @@ namespace MelsaRia.X9SQL
         }
 
         /// <summary>
-        /// The reservation result is not checked; the update is sent even if another user holds the
-        /// item.
+        /// When another user holds the item the reservation fails and nothing is written: this and
+        /// the three methods below throw an X9Exception (ItemAlreadyReserved).
         /// </summary>
         public static void MarkReturnItemForReturn(string strConn, long nReturnItemID)
         {
@@ -31,7 +31,8 @@ namespace MelsaRia.X9SQL
             info.ItemStatus = EItemStatus.MarkedForReturn;
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ReturnItem, nReturnItemID);
-            X9Reserve.ReserveItem(conn, iid);
+            if (X9Reserve.ReserveItem(conn, iid) == false)
+                throw new X9Exception(ResultCode.ItemAlreadyReserved, "Unable to reserve item");
             try
             {
                 X9Update.UpdateItem(conn, info);
@@ -53,7 +54,8 @@ namespace MelsaRia.X9SQL
             info.ItemStatus = e;
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
-            X9Reserve.ReserveItem(conn, iid);
+            if (X9Reserve.ReserveItem(conn, iid) == false)
+                throw new X9Exception(ResultCode.ItemAlreadyReserved, "Unable to reserve item");
             try
             {
                 X9Update.UpdateItem(conn, info);
@@ -74,7 +76,8 @@ namespace MelsaRia.X9SQL
             info.MarkedForReturnCatalystReason = catcode;
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
-            X9Reserve.ReserveItem(conn, iid);
+            if (X9Reserve.ReserveItem(conn, iid) == false)
+                throw new X9Exception(ResultCode.ItemAlreadyReserved, "Unable to reserve item");
             try
             {
                 X9Update.UpdateItem(conn, info);
@@ -94,7 +97,8 @@ namespace MelsaRia.X9SQL
             info.ManualReturnRoutingNum = rt;
 
             ItemIdentifier iid = new ItemIdentifier(EItemType.ForwardItem, nItemID);
-            X9Reserve.ReserveItem(conn, iid);
+            if (X9Reserve.ReserveItem(conn, iid) == false)
+                throw new X9Exception(ResultCode.ItemAlreadyReserved, "Unable to reserve item");
             try
             {
                 X9Update.UpdateItem(conn, info);

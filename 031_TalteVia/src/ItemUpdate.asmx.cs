@@ -55,7 +55,8 @@ public class ItemUpdate : System.Web.Services.WebService
         var x9item = new X9Item(connString, iid);
         try
         {
-            x9item.Reserve();
+            if (!x9item.Reserve())
+                return false;
             var dynStatus = new DynItemStatus();
             dynStatus.name = status.Replace(" ", ""); // Convert Marked for Return to MarkedForReturn;
             var dynReturnCode = X9Settings.GetReturnCode(sReason, null)?.Code;

@@ -57,5 +57,20 @@ namespace X9SQL.Tests
             Assert.Equal(15.00m, Convert.ToDecimal(Db.Scalar("SELECT R.ItemAmt FROM _X937_31_ReturnItem R JOIN _X937_20_Bundle B ON B.BundleID = R.BundleID JOIN _X937_10_CashLetter C ON C.CLID = B.CLID WHERE C.FileID = @p0 AND R.ReturnReason = 'A'", fileID)));
             Assert.Equal((int)EItemStatus.Returned, Convert.ToInt32(Db.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = @p0", id)));
         }
+
+        /// <summary>A single-item change to an item another user has reserved is refused and writes nothing.</summary>
+        [Fact]
+        public void ItemReservedByAnotherUserIsNotChanged()
+        {
+            string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+            LoadTests.Load(X9FileGen.WriteFile(LoadTests.Dir, "rsv" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1500), (s2, 2500))));
+            var id = Convert.ToInt64(Db.Scalar("SELECT ItemID FROM _X937_25_Item WHERE SequenceNum = @p0", s1));
+            Db.Scalar("INSERT INTO _InUse (ItemID, UserID) VALUES (@p0, 0)", id); // user 0 is not the current user
+
+            Assert.Throws<X9Exception>(() => X9ReturnClient.UpdateManualReturnRoutingNum(Db.Conn, id, "123456780"));
+            Assert.Throws<X9Exception>(() => X9ReturnClient.UpdateItemStatus(Db.Conn, id, EItemStatus.MarkedForReturn));
+            Assert.Equal(DBNull.Value, Db.Scalar("SELECT ManualReturnRoutingNum FROM _X937_25_Item WHERE ItemID = @p0", id));
+            Assert.Equal((int)EItemStatus.Presented, Convert.ToInt32(Db.Scalar("SELECT ItemStatus FROM _X937_25_Item WHERE ItemID = @p0", id)));
+        }
     }
 }
