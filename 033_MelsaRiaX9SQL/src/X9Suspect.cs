@@ -104,7 +104,7 @@ namespace MelsaRia.X9SQL
                     Query.ItemSuspectDetailQuery detailQuery = new Query.ItemSuspectDetailQuery();
                     detailQuery.ConnectionString = DBConnectionString;
 
-                    items = detailQuery.ReserveNextItemForReview(dbConnection, Txn, eType, nItems);
+                    items = detailQuery.ReserveNextItemForReview(dbConnection, Txn, eType, nItems, nFileID);
                     if (items != null)
                     {
                         try

@@ -79,5 +79,26 @@ namespace X9SQL.Tests
                 X9Settings.LoadSettingsFromDb();
             }
         }
+
+        /// <summary>Of two files with a suspect waiting each, the review of the first file takes that file's suspect alone.</summary>
+        [Fact]
+        public void ReviewOfOneFileTakesOnlyItsSuspects()
+        {
+            var files = new long[2];
+            var x9s = new X9Suspect(Db.Conn);
+            for (int n = 0; n < 2; n++)
+            {
+                string s1 = LoadTests.NewSeq(), s2 = LoadTests.NewSeq();
+                string path = X9FileGen.WriteFile(LoadTests.Dir, "rvf" + s1 + ".icl", X9FileGen.File(s1.Substring(s1.Length - 8), false, (s1, 1250), (s2, 4000)));
+                var f = new X9File(new ConnectionInfo(Db.Conn)) { FileName = path, ChannelID = 1, FileRef = long.Parse(s1) };
+                Assert.Equal(ResultCode.Success, typeof(X9File).GetMethod("LoadFileToDB", BindingFlags.NonPublic | BindingFlags.Instance).Invoke(f, new object[] { new LoadOptions { SourceFileName = path } }));
+                string pickList = Path.Combine(LoadTests.Dir, "rvf" + s1 + ".txt");
+                File.WriteAllText(pickList, $"1,1,2,,{X9FileGen.Rt},5555/,4000\r\n");
+                Assert.Equal(ResultCode.Success, x9s.ImportSuspects(pickList, null, f.FileRef, EValidationMode.Tiff));
+                files[n] = f.FileID;
+            }
+            var items = x9s.GetNextItemForReview(0, files[0], ESuspectType.Iqa, 100000);
+            Assert.Equal(files[0], Assert.Single(items).FileID);
+        }
     }
 }

@@ -271,7 +271,8 @@ namespace MelsaRia.X9SQL.Query
         public List<ItemSuspectDetail> ReserveNextItemForReview(System.Data.SqlClient.SqlConnection sqlConn,
             System.Data.SqlClient.SqlTransaction sqlTrans,
             ESuspectType eType,
-            int nItems)
+            int nItems,
+            long? nFileID = null)
         {
             Parms pm = new Parms();
             pm.eType = eType;
@@ -288,13 +289,20 @@ namespace MelsaRia.X9SQL.Query
             sb.Append(GetFromClause(pm));
             sb.Append("\n");
             sb.Append(GetWhereClause(eType, ESuspectStatus.WaitingForReview));
+            // A given file limits the rows to that file's suspects; {0} is filled from nFileID.
+            List<object> parms = new List<object>();
+            if (nFileID.HasValue)
+            {
+                sb.AppendFormat(" AND {0}.FileID = {{0}}", m_SQL.ItemSuspectTableAlias(eType));
+                parms.Add(nFileID.Value);
+            }
             sb.Append("\n");
             // Rows are taken in channel priority order. Channels with a null priority sort first
             // here, even though the select list reports them as priority 1.
             sb.Append("ORDER BY CH.Priority");
 
             List<ItemSuspectDetail> col =
-                ExecuteQuery(sb.ToString(), "ReserveNextItemForReview");
+                ExecuteQuery(sb.ToString(), "ReserveNextItemForReview", parms.ToArray());
             return col;
         }
         protected override string GetFromClause(List<BaseCriteria<EmptyFieldTag>> criteria, object parms)
