@@ -261,8 +261,7 @@ namespace ElroRia.ImageAnalysis
                 var saveOptions = String.Format("B=1 r={0}", resolution);
                 // create ampReader for save
                 var ampLib = new AmpLibNet();
-                // A failed load leaves writeSuccess true, so this overload reports success when
-                // nothing was written; only a failed save or an exception returns false.
+                // A failed load (logged by LoadImage), a failed save or an exception returns false.
                 if (LoadImage(fromFile, pageIndex, ampLib))
                 {
                     if (!SaveImage(toFile, saveOptions, "TIF", fromFile, ampLib))
@@ -270,6 +269,10 @@ namespace ElroRia.ImageAnalysis
                         writeSuccess = false;
                         _logger.LogErrorMessage(String.Format("Cannot save image {0}.", toFile));
                     }
+                }
+                else
+                {
+                    writeSuccess = false;
                 }
             }
             catch (Exception ex)

@@ -34,6 +34,13 @@ namespace ElroRia.ImageAnalysis.Tests
         }
 
         [Fact]
+        public void WriteConformingImage_FailsWhenTheSourceCannotBeLoaded()
+        {
+            var dir = Images.Folder("conformmissing");
+            Assert.False(new ImageReaderWriter().WriteConformingImage(Path.Combine(dir, "missing.tif"), Path.Combine(dir, "out.tif"), 200, 1));
+        }
+
+        [Fact]
         public void LoadImage_ReadsTheSecondPdfsPageAfterAPageOfAnotherPdf()
         {
             var dir = Images.Folder("twopdfs");
