@@ -83,6 +83,13 @@ namespace ElroRia.Data.Tests
         }
 
         [Fact]
+        public void ItemQueriesAnswerWhenNoItemMatches()
+        {
+            // An item id not in the database has no status, which IsProcessing counts as processing.
+            Assert.True(new ItemRepository().IsProcessing(-1));
+        }
+
+        [Fact]
         public void DuplicateKeyIsAnsweredWithMinusTwo()
         {
             var item = Insert(NewItem(NewBatch(), ItemType.Check, ItemStatus.Captured, 1m, 1))[0];

@@ -2832,12 +2832,12 @@ namespace ElroRia.Data.Persistence
                 if (sqlDb.Command != null)
                 {
                     sqlDb.AddParameter("@Id", DbType.Int64, id, ParameterDirection.Input);
-                    // The output parameter starts as null. Any non-null result is cast directly to
-                    // int.
+                    // The output parameter starts as null. It comes back as DBNull when the item
+                    // is not found, which leaves the status null.
                     sqlDb.AddParameter("@itemStatus", DbType.Int32, null, ParameterDirection.Output);
                     sqlDb.Command.ExecuteNonQuery();
                     var idParam = (IDataParameter)sqlDb.Command.Parameters["@itemStatus"];
-                    if (idParam.Value != null)
+                    if (idParam.Value != null && idParam.Value != DBNull.Value)
                     {
                         status = (int)idParam.Value;
                     }
