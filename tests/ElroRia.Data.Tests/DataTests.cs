@@ -87,6 +87,7 @@ namespace ElroRia.Data.Tests
         {
             // An item id not in the database has no status, which IsProcessing counts as processing.
             Assert.True(new ItemRepository().IsProcessing(-1));
+            Assert.Equal(0, new ItemRepository().MaxId(DateTime.Now.AddYears(1)));
         }
 
         [Fact]

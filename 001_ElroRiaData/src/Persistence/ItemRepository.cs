@@ -1129,9 +1129,8 @@ namespace ElroRia.Data.Persistence
 
                     sqlDb.Command.ExecuteNonQuery();
                     var idParam = (IDataParameter)sqlDb.Command.Parameters["@ItemId"];
-                    // This checks for a .NET null only. Any non-null value is cast directly to
-                    // long.
-                    if (idParam.Value != null)
+                    // A DBNull value (no item added since the date) leaves the id at 0.
+                    if (idParam.Value != null && idParam.Value != DBNull.Value)
                     {
                         returnValue = (long)idParam.Value;
                     } 
