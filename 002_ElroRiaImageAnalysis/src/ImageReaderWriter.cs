@@ -625,11 +625,12 @@ namespace ElroRia.ImageAnalysis
         public Result CropToConformingScaledImage(Rectangle selectionRect, string imagePhysicalPath, string croppedImagePhysicalPath, long itemId)
         {
             var result = new Result();
+            Bitmap origImage = null;
 
             try
             {
                 // get original image resolution
-                var origImage = Image.FromFile(imagePhysicalPath) as Bitmap;
+                origImage = Image.FromFile(imagePhysicalPath) as Bitmap;
                 if (origImage == null)
                 {
                     throw new InvalidOperationException(String.Format("Cannot convert source image {0} to a bitmap form.", imagePhysicalPath));
@@ -659,8 +660,7 @@ namespace ElroRia.ImageAnalysis
                     _logger.LogErrorMessage(itemId, AuditType.CaptureImages, "Problem scaling and saving cropped image to a conforming image.");
                 }
 
-                // origImage is disposed only on this path; when an exception is thrown earlier it
-                // stays open and keeps the source file locked.
+                // origImage is disposed here, or in the catch when an exception is thrown earlier.
                 origImage.Dispose();
                 if (!result.IsError)
                 {
@@ -669,6 +669,7 @@ namespace ElroRia.ImageAnalysis
             }
             catch (Exception ex)
             {
+                origImage?.Dispose();
                 result.IsError = true;
                 result.ErrorMessage = String.Format("Unable to extract image and crop from selected region. (Image physical path {0}. Error {1}.)", imagePhysicalPath, ex.Message);
                 _logger.LogErrorMessage(ex, itemId, AuditType.CaptureImages, result.ErrorMessage);

@@ -835,9 +835,10 @@ namespace MelsaRia.X9SQL.Images
         {
             bool success = true;
             DBLogger logger = new DBLogger();
+            Bitmap original = null;
             try
             {
-                Bitmap original = Image.FromFile(imagePhysicalPath) as Bitmap;
+                original = Image.FromFile(imagePhysicalPath) as Bitmap;
                 if (original == null)
                 {
                     throw new InvalidOperationException(string.Format("Cannot convert source image {0} to a bitmap form.", imagePhysicalPath));
@@ -883,6 +884,10 @@ namespace MelsaRia.X9SQL.Images
             }
             catch (Exception e)
             {
+                if (original != null)
+                {
+                    original.Dispose();
+                }
                 success = false;
                 string message = string.Format("Unable to extract image and crop from selected region. (Image physical path {0}. Error {1}.)", imagePhysicalPath, e.Message);
                 logger.LogErrorMessage(e, message);
