@@ -1450,6 +1450,7 @@ Class CommandLineMode
 
         Catch ex As Exception
             VBG.logMessage("Inernal error. " + ex.Message)
+            errorcode = (5000)
         End Try
         System.Environment.Exit(errorcode)
     End Sub

@@ -69,10 +69,13 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
-    Public Sub CommandLineRefusesUnknownFunctionAndMissingIni()
+    Public Sub CommandLineRefusesUnknownFunctionMissingIniAndOverflowingSetting()
         ' The exit status keeps the low 8 bits of 5000.
         Assert.Equal(5000 And 255, Run("X9Qualifier.exe NoSuchFunction """ & bad & """" & Switches()).Item1)
         Assert.Equal(5000 And 255, Run("X9Qualifier.exe TestFile """ & bad & """ -i """ & Path.Combine(dir, "none.ini") & """").Item1)
+        ' A MICR confidence too large for an Integer stops the setup.
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & "MinMicrConfidence=3000000000" & vbLf)
+        Assert.Equal(5000 And 255, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
     End Sub
 
     <Fact>
