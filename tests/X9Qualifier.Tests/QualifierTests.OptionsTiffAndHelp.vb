@@ -47,6 +47,15 @@ Partial Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub CommandLineTiffCorrectWritesIntoTheResultsFolder()
+        ' Without a destination the corrected file takes the source's name in the results folder (-r).
+        Dim grey = Path.Combine(dir, "grey.tif")
+        File.WriteAllBytes(grey, X9Maker.GreyTiff())
+        Assert.Equal(0, Run("X9Qualifier.exe TIFFCorrect """ & grey & """" & Switches()).Item1)
+        Assert.True(File.Exists(Path.Combine(dir, "results", "grey.tif")))
+    End Sub
+
+    <Fact>
     Public Sub TiffTabFolderRunReportsAFailedFile()
         Dim src = Directory.CreateDirectory(Path.Combine(dir, "in")).FullName
         X9Maker.Write(Path.Combine(src, "b.tif"), False)
