@@ -1062,7 +1062,7 @@ Class CommandLineMode
 
                     Case "TIFFImageCorrect"
                         If cl_T_DestinationFile = "" Or cl_T_DestinationFile = "*" Then
-                            destadjust = cl_T_ResultsDir + Path.GetFileName(cl_T_CommandLineFile)
+                            destadjust = Path.Combine(cl_T_ResultsDir, Path.GetFileName(cl_T_CommandLineFile))
                         Else
                             destadjust = cl_T_DestinationFile
                         End If

@@ -51,8 +51,11 @@ Partial Public Class QualifierTests
         ' Without a destination the corrected file takes the source's name in the results folder (-r).
         Dim grey = Path.Combine(dir, "grey.tif")
         File.WriteAllBytes(grey, X9Maker.GreyTiff())
-        Assert.Equal(0, Run("X9Qualifier.exe TIFFCorrect """ & grey & """" & Switches()).Item1)
-        Assert.True(File.Exists(Path.Combine(dir, "results", "grey.tif")))
+        For Each func In {"TIFFCorrect", "TIFFImageCorrect"}
+            Assert.Equal(0, Run("X9Qualifier.exe " & func & " """ & grey & """" & Switches()).Item1)
+            Assert.True(File.Exists(Path.Combine(dir, "results", "grey.tif")), func)
+            File.Delete(Path.Combine(dir, "results", "grey.tif"))
+        Next
     End Sub
 
     <Fact>
