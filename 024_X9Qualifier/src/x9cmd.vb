@@ -72,19 +72,14 @@ Public Class x9cmd
         For k = 0 To astrArgs.Length - 1
             s = astrArgs(k).ToLower
             l = s.Length
-            ' A piece containing a colon, backslash or dot is kept whole, so paths keep their
-            ' inner spaces. A piece that starts with a space loses all of its spaces. Any other
-            ' non-empty piece is kept as it is. Every piece is lowercased first.
-            If s.Contains(":") Or s.Contains("\") Or s.Contains(".") Then
-                astrCommandLineArgs(j) = s
-                j = j + 1
-            ElseIf s.StartsWith(" ") Then
-                s = s.Replace(" ", "")
-                l = s.Length
-                If l > 0 Then
-                    astrCommandLineArgs(j) = s
+            ' The odd pieces were inside quotes: each non-empty one is kept whole, so paths keep
+            ' their inner spaces. The even pieces lie outside quotes and give one argument per
+            ' space-separated word. Every piece is lowercased first.
+            If k Mod 2 = 0 Then
+                For Each w As String In s.Split(New Char() {" "c}, StringSplitOptions.RemoveEmptyEntries)
+                    astrCommandLineArgs(j) = w
                     j = j + 1
-                End If
+                Next
             Else
                 If l > 0 Then
                     astrCommandLineArgs(j) = s

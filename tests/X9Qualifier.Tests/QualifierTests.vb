@@ -187,6 +187,10 @@ Public Class QualifierTests
             Dim cmd As New x9cmd(" -v ""ucd"" ""./bad.x9""", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
             ' It reaches the licence check, refused here.
             Assert.Equal(2, status)
+            ' Unquoted, the same arguments are read word by word.
+            status = -1
+            cmd = New x9cmd(" -v ucd ./bad.x9", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
+            Assert.Equal(2, status)
         Finally
             Environment.CurrentDirectory = here
         End Try
