@@ -217,7 +217,7 @@ Class CommandLineMode
         Dim cl_T_PickFile As String = ""
         Dim cl_T_ReportFile As String = ""
         Dim cl_T_AnalysisFile As String = ""
-        Dim cl_T_FirstArgument As String = CStr(param.GetValue(1))
+        Dim cl_T_FirstArgument As String = If(param.Length > 1, CStr(param.GetValue(1)), "")
 
         Dim cl_T_Extract_Path As String = ""
 
@@ -667,9 +667,9 @@ Class CommandLineMode
             x9qobj.SetQASpotParams(FrontSpotWidth, FrontSpotHeight, FrontSpotDensity, BackSpotWidth, BackSpotHeight, BackSpotDensity)
 
             ' Both folders fall back to the source file's folder only when no results folder came
-            ' from -r or the settings. A working folder that is already set is kept. For a bare
-            ' file name, GetDirectoryName returns an empty string.
-            If cl_T_ResultsDir.Length() = 0 Then
+            ' from -r or the settings and a source file is named. A working folder that is already
+            ' set is kept. For a bare file name, GetDirectoryName returns an empty string.
+            If cl_T_ResultsDir.Length() = 0 And cl_T_CommandLineFile <> "" Then
                 If cl_T_WorkingDir.Length() = 0 Then
                     cl_T_WorkingDir = Path.GetDirectoryName(cl_T_CommandLineFile) + "\Images"
                 End If

@@ -61,6 +61,11 @@ Public Module Harness
                 Ctl("T_TIFFCorrectorSource").Text = file
                 Ctl("T_TIFFCorrectorDest").Text = Environment.GetEnvironmentVariable("X9Q_DEST")
                 Handler("TIFFCorrectFiles_Click", Nothing)
+            Case "commandline"
+                ' The command-line mode as the start runs it, here in a process without arguments.
+                vbg.g_GUIMode = 0
+                GetType(MainForm).GetField("CLM", BindingFlags.Instance Or BindingFlags.NonPublic).GetValue(Form).F_RunCommandLineMode()
+                Console.WriteLine("gui=" & vbg.g_GUIMode)
             Case "diagnostics"
                 Handler("MenuDiagnostics_Click", Nothing)
             Case "license"

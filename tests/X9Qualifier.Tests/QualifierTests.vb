@@ -86,6 +86,11 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
+    Public Sub CommandLineModeWithoutArgumentsHandsOverToTheForm()
+        Assert.Contains("gui=1", Run("X9Qualifier.Tests.dll", "commandline").Item2)
+    End Sub
+
+    <Fact>
     Public Sub FreeVersionStartShowsTheNoticeAndAppliesTheFreePreset()
         Dim output = Run("X9Qualifier.Tests.dll", "free").Item2
         Assert.Contains("FreeVersionDialog:", output)
