@@ -261,8 +261,7 @@ namespace ElroRia.ImageAnalysis
                 var saveOptions = String.Format("B=1 r={0}", resolution);
                 // create ampReader for save
                 var ampLib = new AmpLibNet();
-                // A failed load leaves writeSuccess true, so this overload reports success when
-                // nothing was written; only a failed save or an exception returns false.
+                // A failed load (logged by LoadImage), a failed save or an exception returns false.
                 if (LoadImage(fromFile, pageIndex, ampLib))
                 {
                     if (!SaveImage(toFile, saveOptions, "TIF", fromFile, ampLib))
@@ -270,6 +269,10 @@ namespace ElroRia.ImageAnalysis
                         writeSuccess = false;
                         _logger.LogErrorMessage(String.Format("Cannot save image {0}.", toFile));
                     }
+                }
+                else
+                {
+                    writeSuccess = false;
                 }
             }
             catch (Exception ex)
@@ -622,11 +625,12 @@ namespace ElroRia.ImageAnalysis
         public Result CropToConformingScaledImage(Rectangle selectionRect, string imagePhysicalPath, string croppedImagePhysicalPath, long itemId)
         {
             var result = new Result();
+            Bitmap origImage = null;
 
             try
             {
                 // get original image resolution
-                var origImage = Image.FromFile(imagePhysicalPath) as Bitmap;
+                origImage = Image.FromFile(imagePhysicalPath) as Bitmap;
                 if (origImage == null)
                 {
                     throw new InvalidOperationException(String.Format("Cannot convert source image {0} to a bitmap form.", imagePhysicalPath));
@@ -656,8 +660,7 @@ namespace ElroRia.ImageAnalysis
                     _logger.LogErrorMessage(itemId, AuditType.CaptureImages, "Problem scaling and saving cropped image to a conforming image.");
                 }
 
-                // origImage is disposed only on this path; when an exception is thrown earlier it
-                // stays open and keeps the source file locked.
+                // origImage is disposed here, or in the catch when an exception is thrown earlier.
                 origImage.Dispose();
                 if (!result.IsError)
                 {
@@ -666,6 +669,7 @@ namespace ElroRia.ImageAnalysis
             }
             catch (Exception ex)
             {
+                origImage?.Dispose();
                 result.IsError = true;
                 result.ErrorMessage = String.Format("Unable to extract image and crop from selected region. (Image physical path {0}. Error {1}.)", imagePhysicalPath, ex.Message);
                 _logger.LogErrorMessage(ex, itemId, AuditType.CaptureImages, result.ErrorMessage);

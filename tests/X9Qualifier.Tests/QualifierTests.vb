@@ -69,10 +69,13 @@ Public Class QualifierTests
     End Sub
 
     <Fact>
-    Public Sub CommandLineRefusesUnknownFunctionAndMissingIni()
+    Public Sub CommandLineRefusesUnknownFunctionMissingIniAndOverflowingSetting()
         ' The exit status keeps the low 8 bits of 5000.
         Assert.Equal(5000 And 255, Run("X9Qualifier.exe NoSuchFunction """ & bad & """" & Switches()).Item1)
         Assert.Equal(5000 And 255, Run("X9Qualifier.exe TestFile """ & bad & """ -i """ & Path.Combine(dir, "none.ini") & """").Item1)
+        ' A MICR confidence too large for an Integer stops the setup.
+        File.WriteAllText(ini, "OpBadChars=No" & vbLf & "MinMicrConfidence=3000000000" & vbLf)
+        Assert.Equal(5000 And 255, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
     End Sub
 
     <Fact>
@@ -80,6 +83,11 @@ Public Class QualifierTests
         ' The keys after the blank line select the file type test alone, as without it.
         File.WriteAllText(ini, "OpBadChars=No" & vbLf & vbLf & "OpX937Format=No" & vbLf & "OpMissingImage=No" & vbLf & "OpType=Yes" & vbLf & "OpTypeEncoding=EBCDIC" & vbLf)
         Assert.Equal(161, Run("X9Qualifier.exe TestFile """ & bad & """" & Switches()).Item1)
+    End Sub
+
+    <Fact>
+    Public Sub CommandLineModeWithoutArgumentsHandsOverToTheForm()
+        Assert.Contains("gui=1", Run("X9Qualifier.Tests.dll", "commandline").Item2)
     End Sub
 
     <Fact>
@@ -183,6 +191,10 @@ Public Class QualifierTests
             Dim x9q As Global.MelsaRia.X9Lib.IX9qLib = New Global.MelsaRia.X9Lib.X9qLib()
             Dim cmd As New x9cmd(" -v ""ucd"" ""./bad.x9""", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
             ' It reaches the licence check, refused here.
+            Assert.Equal(2, status)
+            ' Unquoted, the same arguments are read word by word.
+            status = -1
+            cmd = New x9cmd(" -v ucd ./bad.x9", 3, IntPtr.Zero, IntPtr.Zero, x9q, status)
             Assert.Equal(2, status)
         Finally
             Environment.CurrentDirectory = here
